@@ -1,0 +1,490 @@
+' Stand-in for the BricsCAD host's Teigha.DatabaseServices: the drawing database, ids, handles,
+' transactions and the xdata buffers, held in memory. Written from the plug-in's calls.
+Imports Teigha.Geometry
+Imports Teigha.Runtime
+
+Namespace Teigha.DatabaseServices
+
+    Public Enum OpenMode
+        ForRead = 0
+        ForWrite = 1
+        ForNotify = 2
+    End Enum
+
+    Partial Public Structure Handle
+        Private ReadOnly m_Val As Long
+        Public Sub New(value As Long)
+            m_Val = value
+        End Sub
+        Public ReadOnly Property Value As Long
+            Get
+                Return m_Val
+            End Get
+        End Property
+        Public Overrides Function ToString() As String
+            Return m_Val.ToString("X")
+        End Function
+        Public Overrides Function Equals(obj As Object) As Boolean
+            Return TypeOf obj Is Handle AndAlso DirectCast(obj, Handle).m_Val = m_Val
+        End Function
+        Public Overrides Function GetHashCode() As Integer
+            Return m_Val.GetHashCode()
+        End Function
+        Public Shared Operator =(a As Handle, b As Handle) As Boolean
+            Return a.m_Val = b.m_Val
+        End Operator
+        Public Shared Operator <>(a As Handle, b As Handle) As Boolean
+            Return a.m_Val <> b.m_Val
+        End Operator
+    End Structure
+
+    ''' <summary>Points at one object of one database; Null points at none.</summary>
+    Partial Public Structure ObjectId
+        Implements IComparable(Of ObjectId)
+        Friend ReadOnly m_Slot As IdSlot
+        Friend Sub New(obj As DBObject)
+            m_Slot = obj.Slot
+        End Sub
+        Friend ReadOnly Property m_Obj As DBObject
+            Get
+                If m_Slot Is Nothing Then Return Nothing
+                Return m_Slot.Obj
+            End Get
+        End Property
+        Public Shared ReadOnly Property Null As ObjectId
+            Get
+                Return New ObjectId()
+            End Get
+        End Property
+        Public ReadOnly Property IsNull As Boolean
+            Get
+                Return m_Obj Is Nothing
+            End Get
+        End Property
+        Public ReadOnly Property IsValid As Boolean
+            Get
+                Return m_Obj IsNot Nothing
+            End Get
+        End Property
+        Public ReadOnly Property IsErased As Boolean
+            Get
+                Return m_Obj IsNot Nothing AndAlso m_Obj.IsErased
+            End Get
+        End Property
+        Public ReadOnly Property IsEffectivelyErased As Boolean
+            Get
+                Return IsErased
+            End Get
+        End Property
+        Public ReadOnly Property IsResident As Boolean
+            Get
+                Return m_Obj IsNot Nothing
+            End Get
+        End Property
+        Public ReadOnly Property Handle As Handle
+            Get
+                If m_Obj Is Nothing Then Return New Handle(0)
+                Return m_Obj.Handle
+            End Get
+        End Property
+        Public ReadOnly Property Database As Database
+            Get
+                If m_Obj Is Nothing Then Return Nothing
+                Return m_Obj.Database
+            End Get
+        End Property
+        Public ReadOnly Property ObjectClass As RXClass
+            Get
+                If m_Obj Is Nothing Then Return Nothing
+                Return RXClass.GetClass(m_Obj.GetType())
+            End Get
+        End Property
+        Public ReadOnly Property OldIdPtr As IntPtr
+            Get
+                Return New IntPtr(Handle.Value)
+            End Get
+        End Property
+        Public Function GetObject(mode As OpenMode) As DBObject
+            Return GetObject(mode, False, False)
+        End Function
+        Public Function GetObject(mode As OpenMode, openErased As Boolean) As DBObject
+            Return GetObject(mode, openErased, False)
+        End Function
+        Public Function GetObject(mode As OpenMode, openErased As Boolean, forceOpenOnLockedLayer As Boolean) As DBObject
+            If m_Obj Is Nothing Then Throw New Teigha.Runtime.Exception(ErrorStatus.NullObjectId)
+            If m_Obj.IsErased AndAlso Not openErased Then Throw New Teigha.Runtime.Exception(ErrorStatus.WasErased)
+            If m_Obj.Database IsNot Nothing Then m_Obj.Database.NoteOpened(m_Obj, mode)
+            Return m_Obj
+        End Function
+        Public Overrides Function Equals(obj As Object) As Boolean
+            Return TypeOf obj Is ObjectId AndAlso DirectCast(obj, ObjectId).m_Slot Is m_Slot
+        End Function
+        Public Overrides Function GetHashCode() As Integer
+            If m_Slot Is Nothing Then Return 0
+            Return m_Slot.GetHashCode()
+        End Function
+        Public Shared Operator =(a As ObjectId, b As ObjectId) As Boolean
+            Return a.m_Slot Is b.m_Slot
+        End Operator
+        Public Shared Operator <>(a As ObjectId, b As ObjectId) As Boolean
+            Return a.m_Slot IsNot b.m_Slot
+        End Operator
+        Public Function CompareTo(other As ObjectId) As Integer Implements IComparable(Of ObjectId).CompareTo
+            Return Handle.Value.CompareTo(other.Handle.Value)
+        End Function
+        Public Overrides Function ToString() As String
+            Return "(" & Handle.Value.ToString() & ")"
+        End Function
+    End Structure
+
+    ''' <summary>What an id points at; swapping ids swaps what their slots hold.</summary>
+    Friend Class IdSlot
+        Public Obj As DBObject
+    End Class
+
+    Partial Public Class ObjectIdCollection
+        Inherits System.Collections.ObjectModel.Collection(Of ObjectId)
+        Public Sub New()
+        End Sub
+        Public Sub New(ids As ObjectId())
+            For Each Oid In ids
+                Add(Oid)
+            Next
+        End Sub
+        Public Sub CopyTo(ary As ObjectId(), index As Integer)
+            MyBase.CopyTo(ary, index)
+        End Sub
+    End Class
+
+    Partial Public Class ObjectEventArgs
+        Inherits EventArgs
+        Public ReadOnly Property DBObject As DBObject
+        Public Sub New(obj As DBObject)
+            DBObject = obj
+        End Sub
+    End Class
+    Partial Public Class ObjectErasedEventArgs
+        Inherits ObjectEventArgs
+        Public ReadOnly Property Erased As Boolean
+        Public Sub New(obj As DBObject, erased As Boolean)
+            MyBase.New(obj)
+            Me.Erased = erased
+        End Sub
+    End Class
+    Public Delegate Sub ObjectEventHandler(sender As Object, e As ObjectEventArgs)
+    Public Delegate Sub ObjectErasedEventHandler(sender As Object, e As ObjectErasedEventArgs)
+
+    ''' <summary>The drawing: its objects by handle, its symbol tables and named dictionary.</summary>
+    Partial Public Class Database
+        Implements IDisposable
+        Private ReadOnly m_Objs As New Dictionary(Of Long, DBObject)
+        Private m_NextHandle As Long = 1
+        Private ReadOnly m_TrnMgr As TransactionManager
+        Public Event ObjectAppended As ObjectEventHandler
+        Public Event ObjectModified As ObjectEventHandler
+        Public Event ObjectErased As ObjectErasedEventHandler
+        Public Event ObjectOpenedForModify As ObjectEventHandler
+
+        Public ReadOnly Property BlockTableId As ObjectId
+        Public ReadOnly Property LayerTableId As ObjectId
+        Public ReadOnly Property TextStyleTableId As ObjectId
+        Public ReadOnly Property LinetypeTableId As ObjectId
+        Public ReadOnly Property RegAppTableId As ObjectId
+        Public ReadOnly Property DimStyleTableId As ObjectId
+        Public ReadOnly Property ViewTableId As ObjectId
+        Public ReadOnly Property UcsTableId As ObjectId
+        Public ReadOnly Property ViewportTableId As ObjectId
+        Public ReadOnly Property NamedObjectsDictionaryId As ObjectId
+        Public ReadOnly Property GroupDictionaryId As ObjectId
+        Public ReadOnly Property LayoutDictionaryId As ObjectId
+        Public Property Clayer As ObjectId
+        Public Property Textstyle As ObjectId
+        Public Property Celtype As ObjectId
+        Public Property Textsize As Double = 2.5
+        Public Property Pdmode As Integer = 0
+        Public Property Pdsize As Double = 0
+        Public Property Insunits As UnitsValue = UnitsValue.Meters
+        Public Property Ltscale As Double = 1.0
+        Public Property Celweight As LineWeight = LineWeight.ByLayer
+        Public Property Cecolor As Teigha.Colors.Color = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByLayer, 256)
+        Public Property Filename As String = ""
+        Public Property Extmin As Point3d = New Point3d(0, 0, 0)
+        Public Property Extmax As Point3d = New Point3d(0, 0, 0)
+        Public Property TileMode As Boolean = True
+        Public Property Angbase As Double = 0
+        Public Property Angdir As Boolean = False
+        Public Property Pline As Boolean = False
+
+        Public Sub New()
+            Me.New(True, False)
+        End Sub
+        Public Sub New(buildDefaultDrawing As Boolean, noDocument As Boolean)
+            m_TrnMgr = New TransactionManager(Me)
+            BlockTableId = AddRoot(New BlockTable())
+            LayerTableId = AddRoot(New LayerTable())
+            TextStyleTableId = AddRoot(New TextStyleTable())
+            LinetypeTableId = AddRoot(New LinetypeTable())
+            RegAppTableId = AddRoot(New RegAppTable())
+            DimStyleTableId = AddRoot(New DimStyleTable())
+            ViewTableId = AddRoot(New ViewTable())
+            UcsTableId = AddRoot(New UcsTable())
+            ViewportTableId = AddRoot(New ViewportTable())
+            NamedObjectsDictionaryId = AddRoot(New DBDictionary())
+            Dim NodDic As DBDictionary = NamedObjectsDictionaryId.m_Obj
+            GroupDictionaryId = NodDic.SetAt("ACAD_GROUP", New DBDictionary())
+            LayoutDictionaryId = NodDic.SetAt("ACAD_LAYOUT", New DBDictionary())
+            Dim BlkTbl As BlockTable = BlockTableId.m_Obj
+            Dim MdlSpc As New BlockTableRecord() With {.Name = BlockTableRecord.ModelSpace}
+            BlkTbl.Add(MdlSpc)
+            BlkTbl.Add(New BlockTableRecord() With {.Name = BlockTableRecord.PaperSpace})
+            CurrentSpaceId = MdlSpc.ObjectId
+            Dim LayTbl As LayerTable = LayerTableId.m_Obj
+            Clayer = LayTbl.Add(New LayerTableRecord() With {.Name = "0"})
+            Dim LtpTbl As LinetypeTable = LinetypeTableId.m_Obj
+            LtpTbl.Add(New LinetypeTableRecord() With {.Name = "ByBlock"})
+            Celtype = LtpTbl.Add(New LinetypeTableRecord() With {.Name = "ByLayer"})
+            LtpTbl.Add(New LinetypeTableRecord() With {.Name = "Continuous"})
+            Dim StyTbl As TextStyleTable = TextStyleTableId.m_Obj
+            Textstyle = StyTbl.Add(New TextStyleTableRecord() With {.Name = "Standard", .FileName = "arial.ttf"})
+            Dim AppTbl As RegAppTable = RegAppTableId.m_Obj
+            AppTbl.Add(New RegAppTableRecord() With {.Name = "ACAD"})
+            Dim DimTbl As DimStyleTable = DimStyleTableId.m_Obj
+            DimTbl.Add(New DimStyleTableRecord() With {.Name = "Standard"})
+        End Sub
+
+        Private Function AddRoot(obj As DBObject) As ObjectId
+            Return AddObject(obj, ObjectId.Null)
+        End Function
+
+        Public Property CurrentSpaceId As ObjectId
+
+        Public ReadOnly Property TransactionManager As TransactionManager
+            Get
+                Return m_TrnMgr
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property WorkingDatabase As Database
+            Get
+                Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
+            End Get
+        End Property
+
+        ''' <summary>Gives the object a handle and id in this database and reports it appended.</summary>
+        Friend Function AddObject(obj As DBObject, ownerId As ObjectId) As ObjectId
+            If obj.Database Is Me Then Return obj.ObjectId
+            obj.Database = Me
+            obj.HandleValue = m_NextHandle
+            m_NextHandle += 1
+            obj.OwnerId = ownerId
+            obj.Slot = New IdSlot With {.Obj = obj}
+            m_Objs(obj.HandleValue) = obj
+            m_TrnMgr.NoteAdded(obj)
+            RaiseEvent ObjectAppended(Me, New ObjectEventArgs(obj))
+            Return obj.ObjectId
+        End Function
+
+        Friend Sub SwapIds(a As DBObject, b As DBObject)
+            m_Objs(a.HandleValue) = a
+            m_Objs(b.HandleValue) = b
+        End Sub
+
+        Friend Sub NoteOpened(obj As DBObject, mode As OpenMode)
+            If mode = OpenMode.ForWrite Then
+                RaiseEvent ObjectOpenedForModify(Me, New ObjectEventArgs(obj))
+                m_TrnMgr.NoteModified(obj)
+            End If
+        End Sub
+        Friend Sub NoteModified(obj As DBObject)
+            RaiseEvent ObjectModified(Me, New ObjectEventArgs(obj))
+        End Sub
+        Friend Sub NoteErased(obj As DBObject, erased As Boolean)
+            RaiseEvent ObjectErased(Me, New ObjectErasedEventArgs(obj, erased))
+        End Sub
+        Friend Sub RemoveObject(obj As DBObject)
+            m_Objs.Remove(obj.HandleValue)
+            Dim OwnObj = obj.OwnerId.m_Obj
+            If TypeOf OwnObj Is BlockTableRecord Then DirectCast(OwnObj, BlockTableRecord).EntIds.Remove(obj.ObjectId)
+        End Sub
+
+        Public Function GetObjectId(createIfNotFound As Boolean, objHandle As Handle, xRefId As Integer) As ObjectId
+            Dim Obj As DBObject = Nothing
+            If m_Objs.TryGetValue(objHandle.Value, Obj) Then Return Obj.ObjectId
+            If createIfNotFound Then Return ObjectId.Null
+            Throw New Teigha.Runtime.Exception(ErrorStatus.UnknownHandle)
+        End Function
+        Public Function TryGetObjectId(objHandle As Handle, ByRef id As ObjectId) As Boolean
+            Dim Obj As DBObject = Nothing
+            If m_Objs.TryGetValue(objHandle.Value, Obj) Then
+                id = Obj.ObjectId
+                Return True
+            End If
+            id = ObjectId.Null
+            Return False
+        End Function
+
+        ''' <summary>Every object of the drawing, in the order they were added.</summary>
+        Public Function StubObjects() As IEnumerable(Of DBObject)
+            Return m_Objs.Values.ToList()
+        End Function
+
+        Public Sub UpdateExt(bestFit As Boolean)
+            Dim ExtAll As Extents3d? = Nothing
+            For Each Obj In m_Objs.Values
+                Dim Ent = TryCast(Obj, Entity)
+                If Ent Is Nothing OrElse Ent.IsErased OrElse Ent.OwnerId <> CurrentSpaceId Then Continue For
+                Try
+                    Dim EntExt = Ent.GeometricExtents
+                    If ExtAll.HasValue Then
+                        Dim Tmp = ExtAll.Value
+                        Tmp.AddExtents(EntExt)
+                        ExtAll = Tmp
+                    Else
+                        ExtAll = EntExt
+                    End If
+                Catch ex As System.Exception
+                End Try
+            Next
+            If ExtAll.HasValue Then
+                Extmin = ExtAll.Value.MinPoint
+                Extmax = ExtAll.Value.MaxPoint
+            End If
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
+    Public Enum UnitsValue
+        Undefined = 0
+        Inches = 1
+        Feet = 2
+        Miles = 3
+        Millimeters = 4
+        Centimeters = 5
+        Meters = 6
+        Kilometers = 7
+        UsSurveyFeet = 21
+    End Enum
+
+    ''' <summary>Hands out the transactions; the innermost open one is the top transaction.</summary>
+    Partial Public Class TransactionManager
+        Private ReadOnly m_Db As Database
+        Private ReadOnly m_Stack As New List(Of Transaction)
+        Friend Sub New(db As Database)
+            m_Db = db
+        End Sub
+        Public Function StartTransaction() As Transaction
+            Dim Trn As New Transaction(m_Db, Me)
+            m_Stack.Add(Trn)
+            Return Trn
+        End Function
+        Public Function StartOpenCloseTransaction() As Transaction
+            Return StartTransaction()
+        End Function
+        Public ReadOnly Property TopTransaction As Transaction
+            Get
+                If m_Stack.Count = 0 Then Return Nothing
+                Return m_Stack(m_Stack.Count - 1)
+            End Get
+        End Property
+        Public ReadOnly Property NumberOfActiveTransactions As Integer
+            Get
+                Return m_Stack.Count
+            End Get
+        End Property
+        Public Function GetObject(id As ObjectId, mode As OpenMode) As DBObject
+            Return id.GetObject(mode)
+        End Function
+        Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean) As DBObject
+            Return id.GetObject(mode, openErased)
+        End Function
+        Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean, forceOpenOnLockedLayer As Boolean) As DBObject
+            Return id.GetObject(mode, openErased)
+        End Function
+        Public Sub AddNewlyCreatedDBObject(obj As DBObject, add As Boolean)
+        End Sub
+        Public Sub QueueForGraphicsFlush()
+        End Sub
+        Public Sub FlushGraphics()
+        End Sub
+        Friend Sub Finish(trn As Transaction)
+            m_Stack.Remove(trn)
+        End Sub
+        Friend Sub NoteAdded(obj As DBObject)
+            If m_Stack.Count > 0 Then m_Stack(m_Stack.Count - 1).Added.Add(obj)
+        End Sub
+        Friend Sub NoteModified(obj As DBObject)
+            If m_Stack.Count > 0 Then m_Stack(m_Stack.Count - 1).Modified.Add(obj)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Objects are changed in place. Commit reports the objects opened for write as modified; an
+    ''' abort (or a Dispose without Commit) takes back the objects added under it.
+    ''' </summary>
+    Partial Public Class Transaction
+        Implements IDisposable
+        Private ReadOnly m_Db As Database
+        Private ReadOnly m_Mgr As TransactionManager
+        Private m_Done As Boolean
+        Friend ReadOnly Added As New List(Of DBObject)
+        Friend ReadOnly Modified As New HashSet(Of DBObject)
+        Friend Sub New(db As Database, mgr As TransactionManager)
+            m_Db = db
+            m_Mgr = mgr
+        End Sub
+        Public ReadOnly Property TransactionManager As TransactionManager
+            Get
+                Return m_Mgr
+            End Get
+        End Property
+        Public Function GetObject(id As ObjectId, mode As OpenMode) As DBObject
+            Return id.GetObject(mode)
+        End Function
+        Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean) As DBObject
+            Return id.GetObject(mode, openErased)
+        End Function
+        Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean, forceOpenOnLockedLayer As Boolean) As DBObject
+            Return id.GetObject(mode, openErased)
+        End Function
+        Public Sub AddNewlyCreatedDBObject(obj As DBObject, add As Boolean)
+        End Sub
+        Public Sub Commit()
+            If m_Done Then Return
+            m_Done = True
+            m_Mgr.Finish(Me)
+            Dim Outer = m_Mgr.TopTransaction
+            If Outer IsNot Nothing Then
+                Outer.Added.AddRange(Added)
+                For Each Obj In Modified
+                    Outer.Modified.Add(Obj)
+                Next
+            Else
+                For Each Obj In Modified
+                    If Not Added.Contains(Obj) AndAlso Obj.Database IsNot Nothing Then m_Db.NoteModified(Obj)
+                Next
+            End If
+        End Sub
+        Public Sub Abort()
+            If m_Done Then Return
+            m_Done = True
+            m_Mgr.Finish(Me)
+            For Each Obj In Added
+                m_Db.RemoveObject(Obj)
+                Obj.Database = Nothing
+            Next
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If Not m_Done Then Abort()
+        End Sub
+    End Class
+
+    Partial Public Class OpenCloseTransaction
+        Inherits Transaction
+        Friend Sub New(db As Database, mgr As TransactionManager)
+            MyBase.New(db, mgr)
+        End Sub
+    End Class
+
+End Namespace

@@ -1,0 +1,322 @@
+' Stand-in for the BricsCAD host's Teigha.DatabaseServices symbol tables, dictionaries, xrecords
+' and groups. Written from the plug-in's calls.
+Imports Teigha.Geometry
+Imports Teigha.Runtime
+
+Namespace Teigha.DatabaseServices
+
+    Partial Public MustInherit Class SymbolTableRecord
+        Inherits DBObject
+        Public Property Name As String = ""
+        Public ReadOnly Property IsDependent As Boolean
+            Get
+                Return Name.Contains("|")
+            End Get
+        End Property
+        Public Overrides Function ToString() As String
+            Return Name
+        End Function
+    End Class
+
+    ''' <summary>Records by name, names compared without case.</summary>
+    Partial Public MustInherit Class SymbolTable
+        Inherits DBObject
+        Implements IEnumerable
+        Friend ReadOnly Recs As New List(Of SymbolTableRecord)
+        Public Function Has(key As String) As Boolean
+            Return Find(key) IsNot Nothing
+        End Function
+        Public Function Has(id As ObjectId) As Boolean
+            Return Recs.Any(Function(r) r.ObjectId = id AndAlso Not r.IsErased)
+        End Function
+        Private Function Find(key As String) As SymbolTableRecord
+            Return Recs.FirstOrDefault(Function(r) Not r.IsErased AndAlso String.Equals(r.Name, key, StringComparison.OrdinalIgnoreCase))
+        End Function
+        Default Public ReadOnly Property Item(key As String) As ObjectId
+            Get
+                Dim Rec = Find(key)
+                If Rec Is Nothing Then Throw New Teigha.Runtime.Exception(ErrorStatus.KeyNotFound)
+                Return Rec.ObjectId
+            End Get
+        End Property
+        Public Function Add(value As SymbolTableRecord) As ObjectId
+            If Has(value.Name) Then Throw New Teigha.Runtime.Exception(ErrorStatus.DuplicateRecordName)
+            Recs.Add(value)
+            If Database IsNot Nothing Then Return Database.AddObject(value, ObjectId)
+            Return ObjectId.Null
+        End Function
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return Recs.Where(Function(r) Not r.IsErased).Select(Function(r) r.ObjectId).ToList().GetEnumerator()
+        End Function
+        Friend Shared Function FindId(db As Database, tblId As ObjectId?, name As String) As ObjectId
+            If db Is Nothing OrElse Not tblId.HasValue Then Return ObjectId.Null
+            Dim Tbl As SymbolTable = tblId.Value.m_Obj
+            Dim Rec = Tbl.Find(name)
+            If Rec Is Nothing Then Return ObjectId.Null
+            Return Rec.ObjectId
+        End Function
+    End Class
+
+    Partial Public Class BlockTable
+        Inherits SymbolTable
+    End Class
+    Partial Public Class LayerTable
+        Inherits SymbolTable
+    End Class
+    Partial Public Class TextStyleTable
+        Inherits SymbolTable
+    End Class
+    Partial Public Class LinetypeTable
+        Inherits SymbolTable
+    End Class
+    Partial Public Class RegAppTable
+        Inherits SymbolTable
+    End Class
+    Partial Public Class DimStyleTable
+        Inherits SymbolTable
+    End Class
+    Partial Public Class ViewTable
+        Inherits SymbolTable
+    End Class
+    Partial Public Class UcsTable
+        Inherits SymbolTable
+    End Class
+    Partial Public Class ViewportTable
+        Inherits SymbolTable
+    End Class
+
+    Partial Public Class BlockTableRecord
+        Inherits SymbolTableRecord
+        Implements IEnumerable
+        Public Const ModelSpace As String = "*Model_Space"
+        Public Const PaperSpace As String = "*Paper_Space"
+        Friend ReadOnly EntIds As New List(Of ObjectId)
+        Public Property Origin As Point3d
+        Public Property Comments As String = ""
+        Public Property Explodable As Boolean = True
+        Public Property Units As UnitsValue = UnitsValue.Undefined
+        Public Property BlockScaling As BlockScaling = BlockScaling.Any
+        Public ReadOnly Property IsLayout As Boolean
+            Get
+                Return Name.StartsWith("*Model_Space", StringComparison.OrdinalIgnoreCase) OrElse Name.StartsWith("*Paper_Space", StringComparison.OrdinalIgnoreCase)
+            End Get
+        End Property
+        Public ReadOnly Property IsAnonymous As Boolean
+            Get
+                Return Name.StartsWith("*") AndAlso Not IsLayout
+            End Get
+        End Property
+        Public ReadOnly Property IsFromExternalReference As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+        Public ReadOnly Property IsFromOverlayReference As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+        Public ReadOnly Property IsDynamicBlock As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+        Public ReadOnly Property HasAttributeDefinitions As Boolean
+            Get
+                Return EntIds.Any(Function(i) TypeOf i.m_Obj Is AttributeDefinition AndAlso Not i.IsErased)
+            End Get
+        End Property
+        Public Function AppendEntity(entity As Entity) As ObjectId
+            If Database Is Nothing Then Throw New Teigha.Runtime.Exception(ErrorStatus.NoDatabase)
+            Dim Oid = Database.AddObject(entity, ObjectId)
+            EntIds.Add(Oid)
+            If TypeOf entity Is BlockReference Then DirectCast(entity, BlockReference).StubAttach()
+            If TypeOf entity Is Polyline3d Then DirectCast(entity, Polyline3d).StubAttach()
+            Return Oid
+        End Function
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return EntIds.Where(Function(i) Not i.IsErased).ToList().GetEnumerator()
+        End Function
+        Public Function GetBlockReferenceIds(directOnly As Boolean, forceValidity As Boolean) As ObjectIdCollection
+            Dim IdCol As New ObjectIdCollection()
+            If Database Is Nothing Then Return IdCol
+            For Each Obj In Database.StubObjects()
+                Dim BlkRef = TryCast(Obj, BlockReference)
+                If BlkRef IsNot Nothing AndAlso Not BlkRef.IsErased AndAlso BlkRef.BlockTableRecord = ObjectId Then IdCol.Add(BlkRef.ObjectId)
+            Next
+            Return IdCol
+        End Function
+        Public Function GetAnonymousBlockIds() As ObjectIdCollection
+            Return New ObjectIdCollection()
+        End Function
+    End Class
+
+    Public Enum BlockScaling
+        Any = 0
+        Uniform = 1
+    End Enum
+
+    Partial Public Class LayerTableRecord
+        Inherits SymbolTableRecord
+        Public Property Color As Teigha.Colors.Color = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByAci, 7)
+        Public Property LinetypeObjectId As ObjectId
+        Public Property LineWeight As LineWeight = LineWeight.ByLineWeightDefault
+        Public Property IsOff As Boolean
+        Public Property IsFrozen As Boolean
+        Public Property IsLocked As Boolean
+        Public Property IsPlottable As Boolean = True
+        Public Property IsHidden As Boolean
+        Public Property Description As String = ""
+        Public Property Transparency As Transparency
+        Public ReadOnly Property IsUsed As Boolean
+            Get
+                Return Database IsNot Nothing AndAlso Database.StubObjects().OfType(Of Entity)().Any(Function(e) Not e.IsErased AndAlso String.Equals(e.Layer, Name, StringComparison.OrdinalIgnoreCase))
+            End Get
+        End Property
+        Public Sub GenerateUsageData()
+        End Sub
+    End Class
+
+    Partial Public Class TextStyleTableRecord
+        Inherits SymbolTableRecord
+        Public Property FileName As String = ""
+        Public Property BigFontFileName As String = ""
+        Public Property TextSize As Double
+        Public Property XScale As Double = 1.0
+        Public Property ObliquingAngle As Double
+        Public Property Font As Teigha.GraphicsInterface.FontDescriptor
+    End Class
+
+    Partial Public Class LinetypeTableRecord
+        Inherits SymbolTableRecord
+        Public Property AsciiDescription As String = ""
+        Public Property PatternLength As Double
+        Public Property NumDashes As Integer
+        Public Property IsScaledToFit As Boolean
+        Public Property Comments As String = ""
+    End Class
+
+    Partial Public Class RegAppTableRecord
+        Inherits SymbolTableRecord
+    End Class
+    Partial Public Class DimStyleTableRecord
+        Inherits SymbolTableRecord
+    End Class
+
+    ''' <summary>Entries by name, names compared without case, in the order they were set.</summary>
+    Partial Public Class DBDictionary
+        Inherits DBObject
+        Implements IEnumerable
+        Private ReadOnly m_Ent As New List(Of KeyValuePair(Of String, ObjectId))
+        Public Function Contains(entryName As String) As Boolean
+            Return m_Ent.Any(Function(e) String.Equals(e.Key, entryName, StringComparison.OrdinalIgnoreCase) AndAlso Not e.Value.IsErased)
+        End Function
+        Public Function Contains(id As ObjectId) As Boolean
+            Return m_Ent.Any(Function(e) e.Value = id)
+        End Function
+        Public Function GetAt(entryName As String) As ObjectId
+            For Each Ent In m_Ent
+                If String.Equals(Ent.Key, entryName, StringComparison.OrdinalIgnoreCase) AndAlso Not Ent.Value.IsErased Then Return Ent.Value
+            Next
+            Throw New Teigha.Runtime.Exception(ErrorStatus.KeyNotFound)
+        End Function
+        Default Public ReadOnly Property Item(entryName As String) As ObjectId
+            Get
+                Return GetAt(entryName)
+            End Get
+        End Property
+        Public Function SetAt(searchKey As String, newValue As DBObject) As ObjectId
+            m_Ent.RemoveAll(Function(e) String.Equals(e.Key, searchKey, StringComparison.OrdinalIgnoreCase))
+            Dim Oid As ObjectId
+            If Database IsNot Nothing Then
+                Oid = Database.AddObject(newValue, ObjectId)
+            Else
+                Oid = newValue.ObjectId
+            End If
+            m_Ent.Add(New KeyValuePair(Of String, ObjectId)(searchKey, Oid))
+            Return Oid
+        End Function
+        Public Sub Remove(entryName As String)
+            m_Ent.RemoveAll(Function(e) String.Equals(e.Key, entryName, StringComparison.OrdinalIgnoreCase))
+        End Sub
+        Public Sub Remove(id As ObjectId)
+            m_Ent.RemoveAll(Function(e) e.Value = id)
+        End Sub
+        Public Function NameAt(id As ObjectId) As String
+            Return m_Ent.FirstOrDefault(Function(e) e.Value = id).Key
+        End Function
+        Public ReadOnly Property Count As Integer
+            Get
+                Return m_Ent.Where(Function(e) Not e.Value.IsErased).Count()
+            End Get
+        End Property
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return m_Ent.Where(Function(e) Not e.Value.IsErased).Select(Function(e) New DBDictionaryEntry(e.Key, e.Value)).ToList().GetEnumerator()
+        End Function
+    End Class
+
+    Partial Public Structure DBDictionaryEntry
+        Public ReadOnly Property Key As String
+        Public ReadOnly Property Value As ObjectId
+        Public Sub New(key As String, value As ObjectId)
+            Me.Key = key
+            Me.Value = value
+        End Sub
+        Public Shared Widening Operator CType(e As DBDictionaryEntry) As KeyValuePair(Of String, ObjectId)
+            Return New KeyValuePair(Of String, ObjectId)(e.Key, e.Value)
+        End Operator
+    End Structure
+
+    Partial Public Class Xrecord
+        Inherits DBObject
+        Public Property Data As ResultBuffer
+        Public Property XlateReferences As Boolean
+    End Class
+
+    ''' <summary>A named set of entity ids, kept in the group dictionary.</summary>
+    Partial Public Class Group
+        Inherits DBObject
+        Private ReadOnly m_Ids As New List(Of ObjectId)
+        Public Property Description As String = ""
+        Public Property Selectable As Boolean = True
+        Public Sub New()
+        End Sub
+        Public Sub New(grpDesc As String, selectable As Boolean)
+            Description = grpDesc
+            Me.Selectable = selectable
+        End Sub
+        Public ReadOnly Property Name As String
+            Get
+                If OwnerId.IsNull Then Return ""
+                Return DirectCast(OwnerId.m_Obj, DBDictionary).NameAt(ObjectId)
+            End Get
+        End Property
+        Public ReadOnly Property NumEntities As Integer
+            Get
+                Return m_Ids.Count
+            End Get
+        End Property
+        Public Sub Append(id As ObjectId)
+            m_Ids.Add(id)
+        End Sub
+        Public Sub Append(ids As ObjectIdCollection)
+            m_Ids.AddRange(ids)
+        End Sub
+        Public Sub Remove(id As ObjectId)
+            m_Ids.Remove(id)
+        End Sub
+        Public Sub Clear()
+            m_Ids.Clear()
+        End Sub
+        Public Function Has(entity As Entity) As Boolean
+            Return m_Ids.Contains(entity.ObjectId)
+        End Function
+        Public Function GetAllEntityIds() As ObjectId()
+            Return m_Ids.Where(Function(i) Not i.IsErased).ToArray()
+        End Function
+        Public Overrides Function ToString() As String
+            Return Name & " [" & String.Join(" ", m_Ids.Select(Function(i) i.Handle.ToString())) & "]"
+        End Function
+    End Class
+
+End Namespace
