@@ -8,8 +8,8 @@ Imports Bricscad.EditorInput
 Imports Bricscad.ApplicationServices
 
 
-Imports Surfaces = MapWorks19G.SupExtSurfaces
-Imports Tolerance = MapWorks19G.SupGenMath
+Imports Surfaces = TorneTix.Surfaces
+Imports Tolerance = TorneTix.SupGenMath
 
 ''' <summary>
 ''' Add-in entry point. It sets up autoload registration, the menu, the display overrules and the

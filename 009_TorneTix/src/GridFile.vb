@@ -581,13 +581,13 @@ Public Class GridFile
                 _ValSur = True
             Case ".E00"
                 Dim CurGrd As String = ""
-                FileOpen(1, FilNam, OpenMode.Input)
+                FileOpen(1, FilNam, Microsoft.VisualBasic.OpenMode.Input)
                 Dim CurStr = InputString(1, 6)
                 FileClose(1)
                 If CurStr = "EXP  0" Then
                     Dim EndGrd As Boolean = False
                     Dim NulVal As Double = 0, LinCnt As Long = 0, ColCnt As Long = 0
-                    FileOpen(1, FilNam, OpenMode.Input)
+                    FileOpen(1, FilNam, Microsoft.VisualBasic.OpenMode.Input)
                     While Not EndGrd
                         Dim LinStr As String = LineInput(1)
                         Dim TypStr As String = Mid$(LinStr, 1, 3)
@@ -643,13 +643,13 @@ Public Class GridFile
                 FileClose(1)
                 _ValSur = True
             Case ".GRD"
-                FileOpen(1, FilNam, OpenMode.Input)
+                FileOpen(1, FilNam, Microsoft.VisualBasic.OpenMode.Input)
                 Dim TitStr As String = LineInput(1).Trim
                 FileClose(1)
                 Dim GrdTyp As String = CType(IIf(Mid$(TitStr, 1, 2) = "DS", UCase(Mid$(TitStr, 1, 4)), "CSAG"), String)
                 Select Case GrdTyp
                     Case "DSAA"
-                        FileOpen(1, FilNam, OpenMode.Input)
+                        FileOpen(1, FilNam, Microsoft.VisualBasic.OpenMode.Input)
                         Dim NumStr As String = ""
                         While Not EOF(1)
                             TitStr = LineInput(1).Trim
@@ -761,7 +761,7 @@ Public Class GridFile
                         End Using
                         _ValSur = True
                     Case "CSAG"
-                        FileOpen(1, FilNam, OpenMode.Input)
+                        FileOpen(1, FilNam, Microsoft.VisualBasic.OpenMode.Input)
                         Dim MinEas As Double = SupExtStrings.ToDouble(LineInput(1))
                         Dim MinNor As Double = SupExtStrings.ToDouble(LineInput(1))
                         Dim MaxEas As Double = SupExtStrings.ToDouble(LineInput(1))
@@ -876,7 +876,7 @@ Public Class GridFile
             Case ".MSG" 'MapWorks Surface Grid Format
                 If FileLen(FilNam) > 200 Then
                     Dim FilNum = FreeFile(), GrdHdr As New GridSupport.GridHeader
-                    FileOpen(FilNum, FilNam, OpenMode.Binary)
+                    FileOpen(FilNum, FilNam, Microsoft.VisualBasic.OpenMode.Binary)
                     FileGet(FilNum, GrdHdr)
                     _CelHgt = GrdHdr.CelHgt : _CelWid = GrdHdr.CelWid
                     _CreNam = GrdHdr.CreNam : _DatTim = GrdHdr.DatTim : _DesStr = GrdHdr.DesStr

@@ -343,7 +343,7 @@ Public Class PointFile
                 ' Legacy VB file functions are 1-based, so Seek(n) puts the position at byte n -
                 ' 1.
                 Dim InpFil As Integer = FreeFile()
-                FileOpen(InpFil, FilNam, OpenMode.Binary)
+                FileOpen(InpFil, FilNam, Microsoft.VisualBasic.OpenMode.Binary)
                 ' The file must start with this 12-char signature. Otherwise no points are read,
                 ' but IsValid is still set.
                 If InputString(InpFil, 12) = "CTCOGO 1.00D" Then
@@ -415,7 +415,7 @@ Public Class PointFile
                 Dim TriRcd As New TripodDataRecord
 
                 Dim InpFil As Integer = FreeFile()
-                FileOpen(InpFil, FilNam, OpenMode.Binary)
+                FileOpen(InpFil, FilNam, Microsoft.VisualBasic.OpenMode.Binary)
                 FileGet(InpFil, TriHed)
 
                 ' The header is 38 bytes (10 + 20 fixed chars plus two Int32s) and each record 45
@@ -455,7 +455,7 @@ Public Class PointFile
                 Dim SurHed As New SurvCADDAlphaHeader
                 Dim SurRcd As New SurvCADDAlphaRecord
 
-                FileOpen(InpFil, FilNam, OpenMode.Binary)
+                FileOpen(InpFil, FilNam, Microsoft.VisualBasic.OpenMode.Binary)
                 EofLoc = LOF(InpFil)
 
                 If EofLoc > Len(SurHed) Then
@@ -942,7 +942,7 @@ Public Class PointFile
                 Dim InpDes As String
 
                 Dim InpFil As Integer = FreeFile()
-                FileOpen(InpFil, FilNam, OpenMode.Binary)
+                FileOpen(InpFil, FilNam, Microsoft.VisualBasic.OpenMode.Binary)
                 ' The file must start with this 25-char signature. Records start at Seek position
                 ' 3300 and are 152 bytes each: 35 name chars, 50 description chars, 3 Doubles and
                 ' 43 skipped bytes.
@@ -1139,7 +1139,7 @@ Public Class PointFile
                 ' otherwise remain past the new records, and the importer counts records from the
                 ' file length.
                 If System.IO.File.Exists(FilNam) Then File.Delete(FilNam)
-                FileOpen(InpFil, FilNam, OpenMode.Binary)
+                FileOpen(InpFil, FilNam, Microsoft.VisualBasic.OpenMode.Binary)
                 FilePut(InpFil, TriHed)
                 For Each CurPnt As SurveyPoint In _PntLst
                     TriRcd.Pnt = CInt(CurPnt.Point & StrDup(10, Chr(0)))
@@ -1168,7 +1168,7 @@ Public Class PointFile
                 SurHed.Id = 0.0#
 
                 If System.IO.File.Exists(FilNam) Then File.Delete(FilNam)
-                FileOpen(InpFil, FilNam, OpenMode.Binary)
+                FileOpen(InpFil, FilNam, Microsoft.VisualBasic.OpenMode.Binary)
                 FilePut(InpFil, SurHed)
                 For Each CurPnt As SurveyPoint In _PntLst
                     SurRcd.Id = CurPnt.Point & StrDup(10, Chr(0))
@@ -1360,7 +1360,7 @@ Public Class PointFile
 
             Case ".PRO"
                 Dim NumFmt As String = "0.00000000"
-                FileOpen(InpFil, FilNam, OpenMode.Output)
+                FileOpen(InpFil, FilNam, Microsoft.VisualBasic.OpenMode.Output)
                 For Each CurPnt As SurveyPoint In _PntLst
                     Print(InpFil, " STORE ")
                     ' Fixed-width columns: the name is right-aligned in 6 chars, N and E in 24,

@@ -286,7 +286,7 @@ Public Class TinFile
                         'Handle the older legacy format
                         Dim UseHed As OldHeader = New OldHeader
                         Dim UseFil As Integer = FreeFile()
-                        FileOpen(UseFil, FilNam, OpenMode.Binary)
+                        FileOpen(UseFil, FilNam, Microsoft.VisualBasic.OpenMode.Binary)
                         FileGet(UseFil, UseHed)
                         SetVarsFromHeader(UseHed)
 
@@ -436,7 +436,7 @@ Public Class TinFile
                     Dim SvyLst As List(Of SvyPoint) = New List(Of SvyPoint)
 
                     Dim PntFilNum As Integer = FreeFile()
-                    FileOpen(PntFilNum, PntFil, OpenMode.Binary)
+                    FileOpen(PntFilNum, PntFil, Microsoft.VisualBasic.OpenMode.Binary)
                     InputString(PntFilNum, 30)
                     For Idx As Integer = 0 To (FilSiz - 1)
                         Dim CurEas As Double
@@ -479,7 +479,7 @@ Public Class TinFile
                     Dim MinAngDeg As Double
 
                     Dim TriFilNum As Integer = FreeFile()
-                    FileOpen(TriFilNum, FilNam, OpenMode.Binary)
+                    FileOpen(TriFilNum, FilNam, Microsoft.VisualBasic.OpenMode.Binary)
                     ' VB file positions are 1-based, so position 1 is the first byte. The
                     ' header holds a Double and an Integer, then six doubles of extents.
                     Seek(TriFilNum, 1)
@@ -583,7 +583,7 @@ Public Class TinFile
             Case ".TN3"
                 'For an ASCII TN3 the beginning of the file will be TIN TRIANGLES
                 Dim StrFil As Integer = FreeFile()
-                FileOpen(StrFil, FilNam, OpenMode.Binary, OpenAccess.Read)
+                FileOpen(StrFil, FilNam, Microsoft.VisualBasic.OpenMode.Binary, OpenAccess.Read)
                 ' The first 256 bytes are read as text only to tell the ASCII layout from any
                 ' other; for anything else IsValid stays False.
                 Dim Word80 As String = InputString(StrFil, &H100)
