@@ -21,18 +21,24 @@ Public Module SupExtBlockRef
     End Function
 
     ''' <summary>
-    ''' Sets the texts of the attributes whose tags are keys of the dictionary
+    ''' Sets the texts of the attributes whose tags are keys of the dictionary; False when one
+    ''' cannot be changed (e.g. its layer is locked)
     ''' </summary>
-    Public Sub SetAttributes(ByVal BlkRef As BlockReference, ByVal AtrDic As Dictionary(Of String, String))
+    Public Function SetAttributes(ByVal BlkRef As BlockReference, ByVal AtrDic As Dictionary(Of String, String)) As Boolean
         Dim KeyDic As New Dictionary(Of String, String)(AtrDic, StringComparer.OrdinalIgnoreCase)
-        For Each AtrOid As ObjectId In BlkRef.AttributeCollection
-            Dim AtrRef As AttributeReference = AtrOid.GetObject(OpenMode.ForRead)
-            If KeyDic.ContainsKey(AtrRef.Tag) Then
-                AtrRef.UpgradeOpen()
-                AtrRef.TextString = KeyDic(AtrRef.Tag)
-            End If
-        Next
-    End Sub
+        Try
+            For Each AtrOid As ObjectId In BlkRef.AttributeCollection
+                Dim AtrRef As AttributeReference = AtrOid.GetObject(OpenMode.ForRead)
+                If KeyDic.ContainsKey(AtrRef.Tag) Then
+                    AtrRef.UpgradeOpen()
+                    AtrRef.TextString = KeyDic(AtrRef.Tag)
+                End If
+            Next
+        Catch Ex As Exception
+            Return False
+        End Try
+        Return True
+    End Function
 
     ''' <summary>
     ''' Keeps the attributes readable: one that would read upside down (pointing between 90 and

@@ -1,9 +1,18 @@
+#If ACAD Then
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Geometry
 Imports Autodesk.AutoCAD.GraphicsInterface
 Imports Autodesk.AutoCAD.Runtime
+#Else
+Imports Bricscad.ApplicationServices
+Imports Teigha.DatabaseServices
+Imports Bricscad.EditorInput
+Imports Teigha.Geometry
+Imports Teigha.GraphicsInterface
+Imports Teigha.Runtime
+#End If
 
 Public Module ExtDataCmds
 

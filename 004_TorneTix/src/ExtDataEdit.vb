@@ -1,7 +1,14 @@
+#If ACAD Then
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.ApplicationServices.Core.Application
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput
+#Else
+Imports Bricscad.ApplicationServices
+Imports Bricscad.ApplicationServices.Application
+Imports Teigha.DatabaseServices
+Imports Bricscad.EditorInput
+#End If
 
 Public Class ExtDataEdit
     ''' <summary>
@@ -138,9 +145,17 @@ Public Class ExtDataEdit
                         ' Only attributes whose tag already matches a field name are overwritten.
                         ' Fields with no matching attribute create no attribute. Changed skips the
                         ' write when nothing matched.
+#If ACAD Then
                         If TypeOf DwgEnt Is Autodesk.AutoCAD.DatabaseServices.BlockReference Then
+#Else
+                        If TypeOf DwgEnt Is Teigha.DatabaseServices.BlockReference Then
+#End If
                             Dim Changed As Boolean = False
+#If ACAD Then
                             Dim BlkRef As Autodesk.AutoCAD.DatabaseServices.BlockReference = DwgEnt
+#Else
+                            Dim BlkRef As Teigha.DatabaseServices.BlockReference = DwgEnt
+#End If
                             Dim AtrDic As Dictionary(Of String, String) = SupExtBlockRef.GetAttributes(BlkRef)
                             For Each Kvp As KeyValuePair(Of String, String) In NewDic
                                 If AtrDic.ContainsKey(Kvp.Key) Then

@@ -1,9 +1,16 @@
 #If Not GlobalDbg Then    'Global Debug flag
 
+#If ACAD Then
 Imports Autodesk.AutoCAD.Runtime
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Geometry
+#Else
+Imports Teigha.Runtime
+Imports Teigha.DatabaseServices
+Imports Bricscad.EditorInput
+Imports Teigha.Geometry
+#End If
 
 Public Class PntAddObjects
   Private OidLst                            As New List(Of ObjectId)
@@ -41,7 +48,11 @@ Public Class PntAddObjects
         If PtsAlo.Checked = True Then
           For Each ActOid As ObjectId In OidLst
             ' GetObject needs the transaction opened above to stay open for the whole loop.
+#If ACAD Then
             Dim ActEnt As Entity = ActOid.GetObject(Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
+#Else
+            Dim ActEnt As Entity = ActOid.GetObject(Teigha.DatabaseServices.OpenMode.ForRead)
+#End If
             If PrcVtx.Checked = True Then
               'Add all entity vertices
               InpPnt.AddRange(ActEnt.Points(0.0).ToArray)

@@ -1,8 +1,16 @@
+#If ACAD Then
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Geometry
 Imports AcAp = Autodesk.AutoCAD.ApplicationServices.Core.Application
+#Else
+Imports Bricscad.ApplicationServices
+Imports Teigha.DatabaseServices
+Imports Bricscad.EditorInput
+Imports Teigha.Geometry
+Imports AcAp = Bricscad.ApplicationServices.Application
+#End If
 
 ''' <summary>
 ''' Dialog that sets the drawing's coordinate system and applies the chosen extents, marker and unit

@@ -1,7 +1,14 @@
+#If ACAD Then
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Geometry
+#Else
+Imports Bricscad.ApplicationServices
+Imports Teigha.DatabaseServices
+Imports Bricscad.EditorInput
+Imports Teigha.Geometry
+#End If
 Imports System
 Imports System.Windows.Forms
 
@@ -42,8 +49,16 @@ Public Class FigDetReport
             Return
         End If
         Dim FigId As ObjectId = PER.ObjectId
+#If ACAD Then
         Using Trans As Autodesk.AutoCAD.DatabaseServices.Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction()
+#Else
+        Using Trans As Teigha.DatabaseServices.Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction()
+#End If
+#If ACAD Then
             Dim Ent As Autodesk.AutoCAD.DatabaseServices.Entity = Trans.GetObject(FigId, OpenMode.ForRead)
+#Else
+            Dim Ent As Teigha.DatabaseServices.Entity = Trans.GetObject(FigId, OpenMode.ForRead)
+#End If
             FigDat = SupExtFigures.GetData(Ent)
             ' A closed entity repeats its first vertex at the end so the loop also walks the
             ' closing leg. The vertex count in the report therefore includes this duplicate.
@@ -65,7 +80,11 @@ Public Class FigDetReport
         If FigDat Is Nothing Then Return
 
         ' The page title is the full drawing path.
+#If ACAD Then
         Dim CurDat As String = CStr(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("DWGPREFIX")) + CStr(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("DWGNAME"))
+#Else
+        Dim CurDat As String = CStr(Bricscad.ApplicationServices.Application.GetSystemVariable("DWGPREFIX")) + CStr(Bricscad.ApplicationServices.Application.GetSystemVariable("DWGNAME"))
+#End If
 
         Dim HasCrv As Boolean = Vertex3dList.HasBulges(FigDat)
 
@@ -127,15 +146,39 @@ Public Class FigDetReport
         Sb.Append("<br>")
 
         ' FigDat must hold at least one vertex. The closure traverse starts at the first one.
+#If ACAD Then
         Dim BegPnt As Autodesk.AutoCAD.Geometry.Point3d = FigDat.Item(0).Point
+#Else
+        Dim BegPnt As Teigha.Geometry.Point3d = FigDat.Item(0).Point
+#End If
+#If ACAD Then
         Dim CloPnt As Autodesk.AutoCAD.Geometry.Point3d = BegPnt
+#Else
+        Dim CloPnt As Teigha.Geometry.Point3d = BegPnt
+#End If
 
         Dim Ctr As Integer
         Dim VrtLen As Double
+#If ACAD Then
         Dim ChdMid As Autodesk.AutoCAD.Geometry.Point3d
+#Else
+        Dim ChdMid As Teigha.Geometry.Point3d
+#End If
+#If ACAD Then
         Dim VrtMid As Autodesk.AutoCAD.Geometry.Point3d
+#Else
+        Dim VrtMid As Teigha.Geometry.Point3d
+#End If
+#If ACAD Then
         Dim VrtFmA As Autodesk.AutoCAD.Geometry.Point3d
+#Else
+        Dim VrtFmA As Teigha.Geometry.Point3d
+#End If
+#If ACAD Then
         Dim VrtFmB As Autodesk.AutoCAD.Geometry.Point3d
+#Else
+        Dim VrtFmB As Teigha.Geometry.Point3d
+#End If
         Dim ChdStr As String
         Dim ChdLen As Double
         Dim ChdFmt As String
@@ -210,7 +253,11 @@ Public Class FigDetReport
                             Crv.SolvePoints()
                             VrtMid = Crv.ArcMid
                             ChdLen = Crv.ArcLen
+#If ACAD Then
                             Dim CtrPnt As Autodesk.AutoCAD.Geometry.Point3d
+#Else
+                            Dim CtrPnt As Teigha.Geometry.Point3d
+#End If
                             ' The center lies perpendicular to the chord at its midpoint, offset
                             ' by Radius minus MidOrd. A positive bulge puts it left of the travel
                             ' direction (azimuth + 270), a negative one right. For example, radius
@@ -337,7 +384,11 @@ Public Class FigDetReport
 
             ' INSUNITS 2 means feet, so area in square feet divided by 43560 gives acres. For
             ' example, 87120 becomes 2.
+#If ACAD Then
             If SupExtStrings.ToInteger(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("INSUNITS").ToString) = 2 Then
+#Else
+            If SupExtStrings.ToInteger(Bricscad.ApplicationServices.Application.GetSystemVariable("INSUNITS").ToString) = 2 Then
+#End If
                 Sb.Append("<tr>")
                 Sb.Append(ChdBg + "Acres:" + ChdEn)
                 Sb.Append(ChdBg + SupGenDouble.DivideBy(Vertex3dList.Area(FigDat), 43560).ToString(StrFmt) + ChdEn)

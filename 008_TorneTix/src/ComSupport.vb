@@ -286,7 +286,7 @@ Module ComSupport
             ' format. Text with no marker is read as percent.
             If AziRes.StringResult.Contains("°") Then
                 ' Degrees are turned into percent through the tangent, so 45° gives 100%.
-                SlpVal = Tan(Deg2Rad(SupExtStrings.ToDouble(AziRes.StringResult.Replace("°", "")))) * 100
+                SlpVal = Math.Tan(Deg2Rad(SupExtStrings.ToDouble(AziRes.StringResult.Replace("°", "")))) * 100
             ElseIf AziRes.StringResult.Contains(":") Then
                 Dim SlpLst As New List(Of String)(AziRes.StringResult.Split(":"c))
                 ' Ratios are horizontal:vertical, so "2:1" gives 1 / 2 * 100 = 50%. Only the first

@@ -1,4 +1,4 @@
-Imports Bricscad = Bricscad
+Imports Bricscad
 Imports BricsApp = Bricscad.ApplicationServices.Application
 Imports Bricscad.EditorInput
 Imports Teigha.DatabaseServices
@@ -107,7 +107,7 @@ Public Module MapLabels
                                     ' A field can only be updated once the attribute is in the
                                     ' database, using the reference's id, which exists since the
                                     ' reference was appended.
-                                    Call SupportExtensions.SupportDatabase.SupportBlockAttributesExtensions.FieldUpdate(AttRef, BlkRefBox.ObjectId)
+                                    Call SupExtAttributeRef.FieldUpdate(AttRef, BlkRefBox.ObjectId)
                                 End If
                             End Using
                         End If
@@ -116,7 +116,7 @@ Public Module MapLabels
 
                 'update custom property - xdata
                 Dim XdtBuf As ResultBuffer : Dim XdtPnt As ResultBuffer
-                Call SupportExtensions.SupportDatabase.SupportDatabaseExtensions.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_UPDATE")
+                Call SupExtDatabase.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_UPDATE")
                 XdtBuf = New ResultBuffer : XdtPnt = XdtBuf
                 XdtPnt.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "DSMW_UPDATE"))
                 XdtPnt.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, "FU1"))
@@ -586,7 +586,7 @@ Public Module MapLabels
             AllOid = Ld1Obj.ObjectId
 
             'add xdata
-            Call SupportExtensions.SupportDatabase.SupportDatabaseExtensions.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_UPDATE")
+            Call SupExtDatabase.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_UPDATE")
             Dim DtaBuf As New ResultBuffer : Dim DtaPnt As ResultBuffer = DtaBuf
             DtaPnt.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "DSMW_UPDATE"))
             DtaPnt.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, UpdCod))
@@ -869,7 +869,7 @@ Public Module MapLabels
                                     Dim TblEnv As Table = TblRef.GetObject(1)
 
                                     'register update application in database
-                                    Call SupportExtensions.SupportDatabase.SupportDatabaseExtensions.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_UPDATE")
+                                    Call SupExtDatabase.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_UPDATE")
                                     Dim TDtaBuf As New ResultBuffer : Dim TDtaPnt As ResultBuffer = TDtaBuf
                                     TDtaPnt.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "DSMW_UPDATE"))
                                     TDtaPnt.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, TblTyp & "T1"))
@@ -1205,7 +1205,7 @@ Public Module MapLabels
             SupExtBlockRef.SetProperties(DwgBlkRef, HshVal)
 
             'register update application in database
-            Call SupportExtensions.SupportDatabase.SupportDatabaseExtensions.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_UPDATE")
+            Call SupExtDatabase.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_UPDATE")
 
             'update xdata
             Dim XdtBuf As New ResultBuffer : Dim XdtPnt As ResultBuffer = XdtBuf
@@ -1268,7 +1268,7 @@ Public Module MapLabels
 
                         'update attribute text it has a field
                         If AttDef.HasFields = True Then
-                            Call SupportExtensions.SupportDatabase.SupportBlockAttributesExtensions.FieldUpdate(AttRef, DwgBlkRef.ObjectId)
+                            Call SupExtAttributeRef.FieldUpdate(AttRef, DwgBlkRef.ObjectId)
                         End If
                     End Using
                 End If
@@ -1302,7 +1302,7 @@ Public Module MapLabels
         End If
 
         'register update application in database
-        Call SupportExtensions.SupportDatabase.SupportDatabaseExtensions.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_UPDATE")
+        Call SupExtDatabase.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_UPDATE")
 
         'update xdata
         Dim XdtBuf As New ResultBuffer : Dim XdtPnt As ResultBuffer = XdtBuf
@@ -1407,7 +1407,7 @@ Public Module MapLabels
             End If
 
             'register update application in database
-            Call SupportExtensions.SupportDatabase.SupportDatabaseExtensions.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_UPDATE")
+            Call SupExtDatabase.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_UPDATE")
 
             'update xdata
             Dim XdtPnt As ResultBuffer
@@ -1488,7 +1488,7 @@ Public Module MapLabels
             AddSlpLab = BlkAll.ObjectId
 
             'register update application in database
-            Call SupportExtensions.SupportDatabase.SupportDatabaseExtensions.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_UPDATE")
+            Call SupExtDatabase.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_UPDATE")
 
             'update xdata
             Dim XdtBuf As New ResultBuffer : Dim XdtPnt As ResultBuffer = XdtBuf
@@ -1546,7 +1546,7 @@ Public Module MapLabels
         End If
 
         'register update application in database
-        Call SupportExtensions.SupportDatabase.SupportDatabaseExtensions.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_UPDATE")
+        Call SupExtDatabase.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_UPDATE")
 
         'update xdata
         Dim XdtBuf As New ResultBuffer : Dim XdtPnt As ResultBuffer = XdtBuf

@@ -137,7 +137,7 @@ Public Class ExtDataDraw
                                 Dim RulLay As String = PrcGrd(6, OptIdx).Value
                                 Dim RulCol As String = PrcGrd(7, OptIdx).Value
                                 Dim RulLtp As String = PrcGrd(8, OptIdx).Value
-                                Dim ObjPts As List(Of Point3d) = Points(ObjEnt, 0.0)
+                                Dim ObjPts As List(Of Point3d) = SupExtEntity.Points(ObjEnt, 0.0)
                                 Select Case RulDrw.ToUpper
                                     Case "HATCH"
                                         ' A hatch is drawn only when the point list encloses a

@@ -247,7 +247,7 @@ Public Class MapFileGdb
                     Case "PL", "PG"
                       ' ** Polyline or Polygon
                       IsClosed(DwgEnt)
-                      Dim SegLst As List(Of Point3d) = Points(DwgEnt, -1)
+                      Dim SegLst As List(Of Point3d) = SupExtEntity.Points(DwgEnt, -1)
                       ' For "PG" tables the last entry of the point list is removed, so it is
                       ' neither written to _ALLPTS_ nor counted in _CRDEND_.
                       If SufNam = "PG" Then

@@ -45,6 +45,48 @@ Partial Public Class ParLegWriter
     Friend WithEvents TbrWav As ToolStripButton
     Public WithEvents SetRes As Button
     Public WithEvents SetUnd As Button
+    Private components As System.ComponentModel.IContainer
+    Friend WithEvents AziLab As Label
+    Friend WithEvents BotBar As ToolStrip
+    Friend WithEvents BotTwo As ToolStripSeparator
+    Friend WithEvents DisLab As Label
+    Friend WithEvents EasLab As Label
+    Friend WithEvents EdtCpy As ToolStripMenuItem
+    Friend WithEvents EdtCut As ToolStripMenuItem
+    Friend WithEvents EdtMnu As ContextMenuStrip
+    Friend WithEvents EdtPst As ToolStripMenuItem
+    Friend WithEvents EdtSel As ToolStripMenuItem
+    Friend WithEvents EdtSep As ToolStripSeparator
+    Friend WithEvents ErrLab As Label
+    Friend WithEvents NorLab As Label
+    Friend WithEvents RatLab As Label
+    Friend WithEvents SelGeo As Button
+    Friend WithEvents SelPln As Button
+    Friend WithEvents ShoHlp As ToolStripButton
+    Friend WithEvents TbrAcd As ToolStripButton
+    Friend WithEvents TbrBul As ToolStripButton
+    Friend WithEvents TbrCpy As ToolStripButton
+    Friend WithEvents TbrCut As ToolStripButton
+    Friend WithEvents TbrExt As ToolStripButton
+    Friend WithEvents TbrFnd As ToolStripButton
+    Friend WithEvents TbrImg As ToolStripButton
+    Friend WithEvents TbrInd As ToolStripButton
+    Friend WithEvents TbrNew As ToolStripButton
+    Friend WithEvents TbrOpn As ToolStripButton
+    Friend WithEvents TbrOut As ToolStripButton
+    Friend WithEvents TbrPst As ToolStripButton
+    Friend WithEvents TbrRed As ToolStripButton
+    Friend WithEvents TbrSav As ToolStripButton
+    Friend WithEvents TbrTxt As ToolStripButton
+    Friend WithEvents TbrUnd As ToolStripButton
+    Friend WithEvents TbrWrd As ToolStripButton
+    Friend WithEvents TopBar As ToolStrip
+    Friend WithEvents TopFiv As ToolStripSeparator
+    Friend WithEvents TopFou As ToolStripSeparator
+    Friend WithEvents TopOne As ToolStripSeparator
+    Friend WithEvents TopSev As ToolStripSeparator
+    Friend WithEvents TopSiz As ToolStripSeparator
+    Friend WithEvents TopTwo As ToolStripSeparator
 
     ''' <summary>
     ''' Switches between the description panel and the settings layout. RtfPan.Visible is the only
@@ -74,20 +116,20 @@ Partial Public Class ParLegWriter
         RtfBox.Clear()
     End Sub
 
-    Private Sub EdtPst_Click(sender As Object, e As EventArgs)
+    Private Sub EdtPst_Click(sender As Object, e As EventArgs) Handles EdtPst.Click
         ' Nothing is passed for sender and e, so the Tbr handlers must not read either argument.
         TbrPst_Click(Nothing, Nothing)
     End Sub
 
-    Private Sub EdtSel_Click(sender As Object, e As EventArgs)
+    Private Sub EdtSel_Click(sender As Object, e As EventArgs) Handles EdtSel.Click
         TbrSel_Click(Nothing, Nothing)
     End Sub
 
-    Private Sub EdtCpy_Click(sender As Object, e As EventArgs)
+    Private Sub EdtCpy_Click(sender As Object, e As EventArgs) Handles EdtCpy.Click
         TbrCpy_Click(Nothing, Nothing)
     End Sub
 
-    Private Sub EdtCut_Click(sender As Object, e As EventArgs)
+    Private Sub EdtCut_Click(sender As Object, e As EventArgs) Handles EdtCut.Click
         TbrCut_Click(Nothing, Nothing)
     End Sub
 End Class

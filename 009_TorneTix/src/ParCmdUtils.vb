@@ -20,7 +20,7 @@ Module ParCmdUtils
         Call SupExtEditor.SetCommandHelp(SupExtEditor.ActEdt, "")
 
         'Define current document
-        Dim curDoc As Document = Application.DocumentManager.MdiActiveDocument
+        Dim curDoc As Document = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
 
         'Define current database
         Dim curDb As Database = curDoc.Database

@@ -315,12 +315,12 @@ Partial Public Class ParLegWriter
         End If
         Return areStr
     End Function
-    Private Sub FntNam_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub FntNam_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles FntNam.SelectedIndexChanged
         If Not IsInit Then
             RtfFontChange()
         End If
     End Sub
-    Private Sub FntSiz_TextChanged(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub FntSiz_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles FntSiz.TextChanged
         If Not IsInit Then
             RtfFontChange()
         End If
@@ -350,7 +350,7 @@ Partial Public Class ParLegWriter
     Private Sub FntBld_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrBld.Click
         RtbChangeStyle(FontStyle.Bold)
     End Sub
-    Private Sub RtfBul_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub RtfBul_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrBul.Click
         RtfBox.SelectionBullet = Not RtfBox.SelectionBullet
     End Sub
     Private Sub RtbChangeStyle(ByVal fs As FontStyle)
@@ -369,14 +369,14 @@ Partial Public Class ParLegWriter
             End If
         End Using
     End Sub
-    Private Sub RtfInd_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub RtfInd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrInd.Click
         ' SelectionIndent is in pixels, so each click moves the text by one pixel.
         RtfBox.SelectionIndent += 1
     End Sub
     Private Sub RtfIta_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrIta.Click
         RtbChangeStyle(FontStyle.Italic)
     End Sub
-    Private Sub RtfOut_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub RtfOut_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrOut.Click
         RtfBox.SelectionIndent -= 1
     End Sub
     Private Sub RtfTxt_Click(ByVal sender As Object, ByVal e As EventArgs) Handles RtfTxt.Click
@@ -389,24 +389,24 @@ Partial Public Class ParLegWriter
     Private Sub RtfUnd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrUdl.Click
         RtbChangeStyle(FontStyle.Underline)
     End Sub
-    Private Sub TbrAcd_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub TbrAcd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrAcd.Click
         RtfBox.SendToMtext()
     End Sub
     Private Sub TbrBro_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrBro.Click
         RtfBox.SendToBrowser()
     End Sub
-    Private Sub TbrCpy_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub TbrCpy_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrCpy.Click
         RtfBox.Copy()
         RtfBox.Focus()
     End Sub
-    Private Sub TbrCut_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub TbrCut_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrCut.Click
         RtfBox.Cut()
         RtfBox.Focus()
     End Sub
-    Private Sub TbrFnd_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub TbrFnd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrFnd.Click
         RtfBox.FindDialog()
     End Sub
-    Private Sub TbrImg_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub TbrImg_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrImg.Click
         Dim UseDlg As New OpenFileDialog With {
         .Filter = "All Supported Images|*.jpg;*.bmp;*.emf;*.gif;*.png;*.tif|" &
                   "Joint Photographic Experts Group (*.jpg)|*.jpg|" &
@@ -435,10 +435,10 @@ Partial Public Class ParLegWriter
             End If
         End If
     End Sub
-    Private Sub TbrNew_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub TbrNew_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrNew.Click
         RtfBox.ResetText()
     End Sub
-    Private Sub TbrOpn_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub TbrOpn_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrOpn.Click
         Dim UseDlg As New OpenFileDialog With {
             .Filter = "All Supported Formats|*.htm;*.rtf;*.txt|" &
                       "Hypertext Markup Language (*.htm)|*.htm|" &
@@ -461,15 +461,15 @@ Partial Public Class ParLegWriter
         End If
         RtfBox.Focus()
     End Sub
-    Private Sub TbrPst_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub TbrPst_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrPst.Click
         RtfBox.Paste()
         RtfBox.Focus()
     End Sub
-    Private Sub TbrRed_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub TbrRed_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrRed.Click
         RtfBox.Redo()
         RtfBox.Focus()
     End Sub
-    Private Sub TbrRev_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub TbrRev_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrRev.Click
         If RtfBox.Text.Length > 0 Then
             If Not BndPln Is Nothing Then
                 If BndPln.NumberOfVertices > 0 Then
@@ -483,7 +483,7 @@ Partial Public Class ParLegWriter
             MsgBox("Nothing to Reverse", MsgBoxStyle.Information, Me.Text)
         End If
     End Sub
-    Private Sub TbrSav_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub TbrSav_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrSav.Click
         Dim UseDlg As New SaveFileDialog With {
             .Filter = "Hypertext Markup Language (*.htm)|*.htm|" &
                           "Rich Text Format (*.rtf)|*.rtf|" &
@@ -531,7 +531,7 @@ Partial Public Class ParLegWriter
             End Using
         End If
     End Sub
-    Private Sub TbrTxt_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub TbrTxt_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrTxt.Click
         ' The form is hidden so the user can pick in the drawing. It is shown again whatever the
         ' outcome.
         FormHide(ActEdt, Me, False)
@@ -557,7 +557,7 @@ Partial Public Class ParLegWriter
         End If
         FormShow(ActEdt, Me, False)
     End Sub
-    Private Sub TbrUnd_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub TbrUnd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrUnd.Click
         RtfBox.Undo()
         RtfBox.Focus()
     End Sub

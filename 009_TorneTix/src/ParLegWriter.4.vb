@@ -11,7 +11,7 @@ Partial Public Class ParLegWriter
 
 #Region "MS Word"
 
-    Private Sub TbrWrd_Click(sender As Object, e As EventArgs)
+    Private Sub TbrWrd_Click(sender As Object, e As EventArgs) Handles TbrWrd.Click
 
         Cursor = Cursors.WaitCursor
 

@@ -30,6 +30,17 @@ Partial Public Class ParLegWriter
 
     Private VarDic As Dictionary(Of String, Object)
 
+    Public Sub New()
+        InitializeComponent()
+        ObjKey = "ParWrtDes"
+        VarDic = New Dictionary(Of String, Object)
+        LegSet = New LegSetClass
+        ' The drop-down lists of the grid, so VarDic keeps each choice as its position.
+        CasLst = New DesCasCls().GetStandardValues(Nothing).Cast(Of String).ToList
+        DesLst = New DesSrcCls().GetStandardValues(Nothing).Cast(Of String).ToList
+        RawLst = New RawOptCls().GetStandardValues(Nothing).Cast(Of String).ToList
+    End Sub
+
     Friend WithEvents SplCon As System.Windows.Forms.SplitContainer
     Friend WithEvents ParMul As System.Windows.Forms.CheckBox
     Friend WithEvents ParPrc As System.Windows.Forms.Button
@@ -48,7 +59,7 @@ Partial Public Class ParLegWriter
     Public WithEvents TolLbl As System.Windows.Forms.Label
     Friend WithEvents RtfPan As System.Windows.Forms.Panel
 
-    Private Sub MainForm_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs)
+    Private Sub MainForm_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
 
         RegPutValue("MapWorks", ObjKey, "SplCon", SplCon.Panel1.Width)
         RegPutValue("MapWorks", ObjKey, "TolVal", TolVal.Value)
@@ -60,11 +71,11 @@ Partial Public Class ParLegWriter
 
     End Sub
 
-    Private Sub MainForm_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
+    Private Sub MainForm_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
         If e.KeyCode = Keys.Escape Then Me.Close()
     End Sub
 
-    Private Sub MainForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub MainForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         If DarkTheme(ActEdt) = True Then Call SetDark(Me)
 
@@ -154,7 +165,7 @@ Partial Public Class ParLegWriter
 
     End Sub
 
-    Private Sub ParLst_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ParLst_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ParLst.SelectedIndexChanged
         ' ParMul_CheckedChanged sets IsInit while it selects or clears every item. Without this
         ' guard, each SetSelected call would run ProcessPair.
         If IsInit = True Then Exit Sub
@@ -173,7 +184,7 @@ Partial Public Class ParLegWriter
 
     End Sub
 
-    Private Sub ParPrc_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ParPrc_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ParPrc.Click
 
         ' Clears the single-parcel name and reference so that batch output is not tied to an
         ' earlier pick.
@@ -234,7 +245,7 @@ Partial Public Class ParLegWriter
 
     End Sub
 
-    Private Sub ParMul_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ParMul_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ParMul.CheckedChanged
         ' Blocks ParLst_SelectedIndexChanged until the selection mode and the select-all loop are
         ' finished.
         IsInit = True    '.Processing
@@ -259,7 +270,7 @@ Partial Public Class ParLegWriter
         If e.Control = True And e.KeyCode.ToString.ToUpper = "A" Then RtfBox.SelectAll()
     End Sub
 
-    Private Sub SelGeo_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub SelGeo_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles SelGeo.Click
 
         ParNam = "" : FormHide(ActEdt, Me, False)
 
@@ -334,7 +345,7 @@ Partial Public Class ParLegWriter
         FormShow(ActEdt, Me, False)
     End Sub
 
-    Private Sub SelPln_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub SelPln_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles SelPln.Click
 
         ParNam = "" : FormHide(ActEdt, Me, False)
 
@@ -375,7 +386,7 @@ Partial Public Class ParLegWriter
         End If
     End Sub
 
-    Private Sub ShoHlp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ShoHlp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ShoHlp.Click
         ShowHelp(ActEdt, ObjKey)
     End Sub
 End Class

@@ -514,3 +514,24 @@ ITypeDescriptorContext) As Boolean
         Return True
     End Function
 End Class
+
+''' <summary>
+''' Same pattern as DesCasCls. The position is the RawOpt value: 0 none, 1 clipboard, 2 .RW5 file.
+''' </summary>
+Friend Class RawOptCls
+    Inherits StringConverter
+    Private _RawOptArr As String() = New String() {"None", "Clipboard", "RW5 File"}
+
+    Public Overrides Function GetStandardValues(ByVal context As ITypeDescriptorContext) _
+As TypeConverter.StandardValuesCollection
+        Return New TypeConverter.StandardValuesCollection(_RawOptArr)
+    End Function
+    Public Overrides Function GetStandardValuesSupported(ByVal context As _
+ITypeDescriptorContext) As Boolean
+        Return True
+    End Function
+    Public Overrides Function GetStandardValuesExclusive(ByVal context As _
+ITypeDescriptorContext) As Boolean
+        Return True
+    End Function
+End Class

@@ -148,7 +148,7 @@ Partial Public Class PntAddTraverse
     ''' Rows whose ShtCod is "--" are shown or hidden together according to ShoCom. All other rows
     ''' keep their visibility.
     ''' </summary>
-    Private Sub ShoCom_Click(sender As Object, e As EventArgs)
+    Private Sub ShoCom_Click(sender As Object, e As EventArgs) Handles ShoCom.Click
         WrkGrd.SuspendLayout()
         ProgressInit(ActEdt(), "Evaluating:", WrkGrd.Rows.Count - 2)
         For X As Integer = 0 To WrkGrd.Rows.Count - 2
@@ -315,7 +315,7 @@ Partial Public Class PntAddTraverse
         CoordCalc(e.RowIndex + 1)
         Exit Sub
     End Sub
-    Private Sub CloAdd_Click(sender As Object, e As EventArgs)
+    Private Sub CloAdd_Click(sender As Object, e As EventArgs) Handles CloAdd.Click
         SupExtDataGrid.RowAdd(CloGrd)
         Exit Sub
     End Sub
@@ -395,16 +395,16 @@ Partial Public Class PntAddTraverse
         End If
         Exit Sub
     End Sub
-    Private Sub CloClr_Click(sender As Object, e As EventArgs)
+    Private Sub CloClr_Click(sender As Object, e As EventArgs) Handles CloClr.Click
         CloGrd.Rows.Clear()
         ClosureClear()
         Exit Sub
     End Sub
-    Private Sub CloDel_Click(sender As Object, e As EventArgs)
+    Private Sub CloDel_Click(sender As Object, e As EventArgs) Handles CloDel.Click
         RowDelete(CloGrd)
         Exit Sub
     End Sub
-    Private Sub CloIns_Click(sender As Object, e As EventArgs)
+    Private Sub CloIns_Click(sender As Object, e As EventArgs) Handles CloIns.Click
         RowInsert(CloGrd)
         Exit Sub
     End Sub

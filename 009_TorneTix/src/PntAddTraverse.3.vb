@@ -22,7 +22,7 @@ Partial Public Class PntAddTraverse
     ''' Lists the traverse points for a closure check. The begin, end and compare points must
     ''' already be in the computed point list, so coordinates have to be calculated first.
     ''' </summary>
-    Private Sub CloLup_Click(sender As Object, e As EventArgs)
+    Private Sub CloLup_Click(sender As Object, e As EventArgs) Handles CloLup.Click
 
         Dim ErrStr As String
         Dim BegPtr As Integer
@@ -84,7 +84,7 @@ Partial Public Class PntAddTraverse
     ''' point to the stored point for each row. Everything is in one transaction, so nothing is
     ''' drawn if an exception prevents the commit.
     ''' </summary>
-    Private Sub PltBeg_Click(sender As Object, e As EventArgs)
+    Private Sub PltBeg_Click(sender As Object, e As EventArgs) Handles PltBeg.Click
 
         Using RstTrn As Transaction = ActDbs.TransactionManager.StartTransaction
 

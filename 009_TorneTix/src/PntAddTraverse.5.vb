@@ -14,7 +14,7 @@ Partial Public Class PntAddTraverse
             End If
         Next N
     End Function
-    Private Sub ProcClosure_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ProcClosure_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles PrcBal.Click
 
     End Sub
 

@@ -13,7 +13,7 @@ Public Class PrjCoordEntry
   Private WasPik As Boolean = False
   Private ObjKey As String = "PrjCrdEnt"
 
-  Private Sub Cancel_Click()
+  Private Sub Cancel_Click() Handles Cancel.Click
     Close()
   End Sub
 
