@@ -248,7 +248,7 @@ Public Class PntAddRadial
     'Pick Hub ...
     Using ThisTrans As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
       HubPnt =
-          Points.SelectPoint("DS> Hub Point:")
+          Points.SelectPoint("DS> Hub Point:", Nothing)
 
       'Extract Values ...
       If HubPnt.ValPik = True Then

@@ -183,7 +183,7 @@ Public Class PntConvText
                 Dim ValDis As Double = CDbl(LinLen.Text)
                 For Each TxjObj As TD.ObjectId In GeoObj
                     Dim TxjEnt As TD.Entity = TxjObj.GetObject(TD.OpenMode.ForRead)
-                    Dim GeoExt As TG.Extents3d = TxjEnt.GeometricExtents
+                    Dim GeoExt As TD.Extents3d = TxjEnt.GeometricExtents
                     ' Only shapes whose extents fit in a LinLen square count; with LinLen 5, a 4 x
                     ' 3 shape is kept and a 6 x 2 one is not.
                     If SupExtExtents3d.Width(GeoExt) <= ValDis AndAlso _

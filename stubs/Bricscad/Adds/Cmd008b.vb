@@ -47,6 +47,132 @@ Namespace Teigha.DatabaseServices
             Return MSize & "x" & NSize & " " & String.Join(" ", m_Pts.Select(Function(p) p.X.ToString("0.###", Globalization.CultureInfo.InvariantCulture) & "," & p.Y.ToString("0.###", Globalization.CultureInfo.InvariantCulture) & "," & p.Z.ToString("0.###", Globalization.CultureInfo.InvariantCulture)))
         End Function
     End Class
+    Partial Public Class Database
+        ''' <summary>The id of layer "0".</summary>
+        Public ReadOnly Property LayerZero As ObjectId
+            Get
+                Return SymbolTable.FindId(Me, LayerTableId, "0")
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class BlockTableRecord
+        ''' <summary>The block's thumbnail; the stand-in keeps none until one is set.</summary>
+        Public Property PreviewIcon As System.Drawing.Bitmap
+    End Class
+
+    ''' <summary>A vertex of a 2D polyline, an object of its own owned by the polyline.</summary>
+    Partial Public Class Vertex2d
+        Inherits Entity
+        Public Property Position As Point3d
+        Public Property Bulge As Double
+        Public Sub New()
+        End Sub
+        Public Sub New(position As Point3d, bulge As Double, startWidth As Double, endWidth As Double, tangent As Double)
+            Me.Position = position : Me.Bulge = bulge
+        End Sub
+        Protected Overrides Function StubPoints() As IEnumerable(Of Point3d)
+            Return {Position}
+        End Function
+        Public Overrides Sub TransformBy(transform As Matrix3d)
+            Position = Position.TransformBy(transform)
+        End Sub
+    End Class
+
+    ''' <summary>The old-style 2D polyline (straight pieces); enumerating it gives its vertex ids.</summary>
+    Partial Public Class Polyline2d
+        Inherits Curve
+        Implements IEnumerable
+        Private m_VtxObj As New List(Of Vertex2d)
+        Private m_Closed As Boolean
+        Public Sub New()
+        End Sub
+        Public Overrides Property Closed As Boolean
+            Get
+                Return m_Closed
+            End Get
+            Set(value As Boolean)
+                m_Closed = value
+            End Set
+        End Property
+        Public Function AppendVertex(vertexToAppend As Vertex2d) As ObjectId
+            m_VtxObj.Add(vertexToAppend)
+            If Database IsNot Nothing Then Return Database.AddObject(vertexToAppend, ObjectId)
+            Return ObjectId.Null
+        End Function
+        Private Function VtxPnts() As List(Of Point3d)
+            If Database IsNot Nothing Then
+                For Each Vtx In m_VtxObj
+                    If Vtx.Database Is Nothing Then Database.AddObject(Vtx, ObjectId)
+                Next
+            End If
+            Return m_VtxObj.Where(Function(v) Not v.IsErased).Select(Function(v) v.Position).ToList()
+        End Function
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            VtxPnts()
+            Return m_VtxObj.Where(Function(v) Not v.IsErased).Select(Function(v) v.ObjectId).ToList().GetEnumerator()
+        End Function
+        Friend Overrides Function Pieces() As List(Of CrvPiece)
+            Dim PntLst = VtxPnts()
+            If PntLst.Count = 0 Then Throw New Teigha.Runtime.Exception(Teigha.Runtime.ErrorStatus.InvalidInput)
+            Dim PcsLst As New List(Of CrvPiece)
+            If PntLst.Count = 1 Then
+                PcsLst.Add(CrvPiece.Line(PntLst(0), PntLst(0), 0, 0))
+                Return PcsLst
+            End If
+            Dim SegCnt = If(m_Closed, PntLst.Count, PntLst.Count - 1)
+            For i = 0 To SegCnt - 1
+                PcsLst.Add(CrvPiece.Line(PntLst(i), PntLst((i + 1) Mod PntLst.Count), i, i + 1))
+            Next
+            Return PcsLst
+        End Function
+        Public Overrides Sub TransformBy(transform As Matrix3d)
+            For Each Vtx In m_VtxObj
+                Vtx.Position = Vtx.Position.TransformBy(transform)
+            Next
+        End Sub
+        Protected Overrides Sub CloneParts()
+            m_VtxObj = m_VtxObj.Where(Function(v) Not v.IsErased).Select(Function(v) New Vertex2d(v.Position, v.Bulge, 0, 0, 0)).ToList()
+        End Sub
+        Public Overrides Function ToString() As String
+            Return If(m_Closed, "closed ", "") & String.Join(" ", VtxPnts().Select(Function(p) StubFmt(p)))
+        End Function
+    End Class
+
+    ''' <summary>A half-infinite line from its base point through its second point.</summary>
+    Partial Public Class Ray
+        Inherits Entity
+        Public Property BasePoint As Point3d
+        Public Property UnitDir As Vector3d = Vector3d.XAxis
+        Public Property SecondPoint As Point3d
+            Get
+                Return BasePoint + UnitDir
+            End Get
+            Set(value As Point3d)
+                UnitDir = (value - BasePoint).GetNormal()
+            End Set
+        End Property
+        Protected Overrides Function StubPoints() As IEnumerable(Of Point3d)
+            Return {BasePoint}
+        End Function
+        Public Overrides Sub TransformBy(transform As Matrix3d)
+            Dim SecPnt = SecondPoint.TransformBy(transform)
+            BasePoint = BasePoint.TransformBy(transform)
+            SecondPoint = SecPnt
+        End Sub
+    End Class
+
+    Partial Public Structure Extents2d
+        ''' <summary>Grows the extents to take in the point (empty extents start at it).</summary>
+        Public Sub AddPoint(point As Point2d)
+            If m_Min = m_Max AndAlso m_Min = Point2d.Origin Then
+                m_Min = point : m_Max = point
+            Else
+                m_Min = New Point2d(Math.Min(m_Min.X, point.X), Math.Min(m_Min.Y, point.Y))
+                m_Max = New Point2d(Math.Max(m_Max.X, point.X), Math.Max(m_Max.Y, point.Y))
+            End If
+        End Sub
+    End Structure
 End Namespace
 
 Namespace Teigha.GraphicsInterface
