@@ -78,7 +78,7 @@ Module ComSections
   Function GetSamplePoints(SmpOid As ObjectId, Optional FltPts As Boolean = False) As List(Of Point3d)
     Dim RetVal As New List(Of Point3d)
     Dim SmpPly As Polyline = SmpOid.GetObject(OpenMode.ForRead)
-    RetVal.AddRange(Points(SmpPly))
+    RetVal.AddRange(SupExtCurve.Points(SmpPly))
     Return RetVal
   End Function
 

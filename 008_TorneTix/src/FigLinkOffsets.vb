@@ -91,7 +91,7 @@ Public Class FigLinkOffsets
             Dim CurDbs As Database = Application.DocumentManager.MdiActiveDocument.Database
             Using CurTrs As Transaction = CurDbs.TransactionManager.StartTransaction
                 Dim FigCrv As Curve = CType(FigOid.GetObject(OpenMode.ForRead), Curve)
-                FigPts = Points(FigCrv, 0)
+                FigPts = SupExtEntity.Points(FigCrv, 0)
                 ' The pointer at the start of the curve shows its drawing direction, which the
                 ' flow setting is relative to.
                 Dim NxtPnt As Point3d = FigCrv.GetPointAtDist(1)
@@ -197,7 +197,7 @@ Public Class FigLinkOffsets
                     For IntK As Integer = 0 To WrkGrd.RowCount - 2
                         FldOff = CDbl(WrkGrd.Item(0, IntK).Value)
                         FldHgt = CDbl(WrkGrd.Item(1, IntK).Value)
-                        If Add(FldOff, FldHgt) <> 0 Then
+                        If SupGenDouble.Add(FldOff, FldHgt) <> 0 Then
                             ValBuf.Add(New TypedValue(1040, FldOff))
                             ValBuf.Add(New TypedValue(1040, FldHgt))
                             ValBuf.Add(New TypedValue(1005, FigLst(IntK).Handle))

@@ -315,7 +315,7 @@ Public Class SurDrape
                     ' Any other type moves vertically as a whole by the Z change at its first
                     ' point, so its shape is not draped.
                     Case Else
-                        Dim PrvPnt As Point3d = Points(TarEnt, -1)(0)
+                        Dim PrvPnt As Point3d = SupExtEntity.Points(TarEnt, -1)(0)
                         Dim NewPnt As Point3d = SurfacePoint(PrvPnt)
                         ' An equal Z, including a surface miss where SurfacePoint returns its
                         ' input, skips the transform.
