@@ -19,6 +19,15 @@ Public Module SupExtControls
     Private ReadOnly DrkSel As Color = Color.FromArgb(0, 122, 204)
 
     ''' <summary>
+    ''' Inside a form a call SetDark(Me) reaches the extension through Me, as Me.SetDark(Me); it
+    ''' darkens the control given.
+    ''' </summary>
+    <Extension>
+    Public Sub SetDark(OwnCtl As Control, CurCtl As Control)
+        SetDark(CurCtl)
+    End Sub
+
+    ''' <summary>
     ''' Gives CurCtl and every control, strip item and menu in it the dark colour scheme.
     ''' </summary>
     <Extension>

@@ -668,6 +668,7 @@ Public Module SupExtPoint3d
     ''' <summary>
     ''' Index Of The First Point With The Plan Position Given, Or -1
     ''' </summary>
+    <Extension>
     Public Function IndexOf(ByVal PntLst As List(Of Point3d), ByVal ChkPnt As Point2d) As Integer
         For VtxIdx As Integer = 0 To PntLst.Count - 1
             If To2D(PntLst(VtxIdx)).IsEqualTo(ChkPnt) Then Return VtxIdx

@@ -1070,7 +1070,7 @@ Public Module SurLidarUtils
         Dim ThisData1 As String = "<td>" & FontOpen & "&nbsp;"
         Dim ThisData2 As String = "&nbsp;" & FontCloz & "</td>"
 
-        Dim BuildCode As New Text.StringBuilder(100000)
+        Dim BuildCode As New System.Text.StringBuilder(100000)
         BuildCode.Append("<html><body style='background-color: " & MapDefault.HtmBakCol & "; color: " & MapDefault.HtmForCol & ";'>")
         BuildCode.Append("<title>Lidar File Report</title>")
 

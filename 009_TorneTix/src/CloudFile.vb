@@ -691,7 +691,7 @@ Public Class CloudFile : Implements IDisposable
             Case ".LAZ"
                 Dim CurCla As Byte = 0
 
-                Dim ZipRead As laszip = New laszip
+                Dim ZipRead As LASzip.Net.laszip = New LASzip.Net.laszip
                 Dim IsComp As Boolean = True
 
                 ZipRead.open_reader(FilNam, IsComp)
@@ -1223,7 +1223,7 @@ Public Class CloudFile : Implements IDisposable
             '' LAZ Format
             ''================================================================================
             Case ".LAZ"
-                Dim ZipWrte As laszip = New laszip
+                Dim ZipWrte As LASzip.Net.laszip = New LASzip.Net.laszip
                 ' clean must return 0 before the header is filled. Every later library call is
                 ' checked the same way.
                 Dim DllVal As Integer = ZipWrte.clean()

@@ -791,7 +791,7 @@ Public Class GridFile
                 Dim MapFilNam As String = Path.ChangeExtension(FilNam, ".hdr")
                 If File.Exists(MapFilNam) Then
                     Dim ByteOrder As String = "LSBFIRST", CtrEasVal As Double = Nothing, CtrNorVal As Double = Nothing
-                    Using Rdr As New StreamReader(MapFilNam, Text.Encoding.Default)
+                    Using Rdr As New StreamReader(MapFilNam, System.Text.Encoding.Default)
                         While Rdr.Peek >= 0
                             Dim LinStr As String = StripDouble(Rdr.ReadLine)
                             Dim LinStrLst As New List(Of String)(LinStr.Split(" "))
@@ -836,7 +836,7 @@ Public Class GridFile
                     Call EchoString(ActEdt, "DS> Companion Header File (*.HDR) Missing !!!", True)
                 End If
             Case ".GXF"
-                Using Rdr As New StreamReader(FilNam, Text.Encoding.Default)
+                Using Rdr As New StreamReader(FilNam, System.Text.Encoding.Default)
                     Dim LinStr As String, EleInd As Integer = 0
                     While Rdr.Peek >= 0
                         LinStr = Rdr.ReadLine.Trim.ToUpper

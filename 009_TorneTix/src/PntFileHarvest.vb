@@ -203,7 +203,7 @@ Public Class PntFileHarvest
               End Using
               SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Total of (" & ColAls.Count.ToString & ") points written to file.", True)
             ElseIf TarKml.Checked Then
-              Dim KmlTxt As New Text.StringBuilder(100000)
+              Dim KmlTxt As New System.Text.StringBuilder(100000)
               Dim PrjNam As String = IIf(True, "4326", "LL84")
               KmlTxt.AppendLine("<?xml version='1.0' encoding='UTF-8'?>")
               KmlTxt.AppendLine("<kml xmlns='http://earth.google.com/kml/2.2'>")

@@ -253,7 +253,7 @@ Public Module Project
                             'Skip since is projection info,but not needed here
                         Case 2112
                             If ChkVrl.data IsNot Nothing Then
-                                Dim DatStr As String = Text.Encoding.ASCII.GetString(ChkVrl.data)
+                                Dim DatStr As String = System.Text.Encoding.ASCII.GetString(ChkVrl.data)
                                 ' Only the text from "PROJCS[" to the first "]" is kept, and
                                 ' spaces become underscores, so a quoted name such as "NAD 1983
                                 ' UTM Zone 15N" is looked up as "NAD_1983_UTM_Zone_15N".
@@ -261,7 +261,7 @@ Public Module Project
                                 ChkSys = EvaluatePrjString("PROJCS[" & DatStr & "]")
                             End If
                         Case 34737
-                            Dim PrjStr As String = Text.Encoding.ASCII.GetString(ChkVrl.data)
+                            Dim PrjStr As String = System.Text.Encoding.ASCII.GetString(ChkVrl.data)
                             ' GeoASCII text may hold several "|"-separated tags; the upper-cased
                             ' value after the last "=" of the "PCS NAME" tag becomes the name,
                             ' otherwise the whole text is passed on.

@@ -53,6 +53,9 @@ Public Module SupOverloads
 #End Region
 
 #Region "CheckAdd"
+    Public Sub CheckAdd(ByVal IntLst As List(Of Integer), ByVal IntVal As Integer)
+        SupGenDouble.CheckAdd(IntLst, IntVal)
+    End Sub
     Public Sub CheckAdd(OidLst As List(Of ObjectId), CurOid As ObjectId)
         SupExtObjectId.CheckAdd(OidLst, CurOid)
     End Sub

@@ -1078,17 +1078,17 @@ Public Class TinFile
                         Dim Edg2 As Integer = CInt(_TriLst(TriIdx).Id2)
                         ' Each vertex pair is put smaller index first, so it matches only
                         ' edges stored with Id1 below Id2.
-                        If (Edg1 > Edg2) Then SwapWith(Edg1, Edg2)
+                        If (Edg1 > Edg2) Then SupGenShared.SwapWith(Edg1, Edg2)
 
                         'Determine index for Edge 2 of the triangle
                         Dim Edg3 As Integer = CInt(_TriLst(TriIdx).Id2)
                         Dim Edg4 As Integer = CInt(_TriLst(TriIdx).Id3)
-                        If (Edg3 > Edg4) Then SwapWith(Edg3, Edg4)
+                        If (Edg3 > Edg4) Then SupGenShared.SwapWith(Edg3, Edg4)
 
                         'Determine index for Edge 3 of the triangle
                         Dim Edg5 As Integer = CInt(_TriLst(TriIdx).Id3)
                         Dim Edg6 As Integer = CInt(_TriLst(TriIdx).Id1)
-                        If (Edg5 > Edg6) Then SwapWith(Edg5, Edg6)
+                        If (Edg5 > Edg6) Then SupGenShared.SwapWith(Edg5, Edg6)
 
                         ' Every edge is scanned for each triangle, so the cost grows with
                         ' triangles times edges. The last match wins, and an unmatched side

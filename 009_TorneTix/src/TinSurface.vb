@@ -1564,15 +1564,15 @@ Public Class TinSurface
         For Each PrjTri As TinSupport.TinTriangle In _TriLst
             Ndx1 = PrjTri.Id1
             EswNdx = PrjTri.Id2
-            If Ndx1 > EswNdx Then SwapWith(Of Integer)(Ndx1, EswNdx)
+            If Ndx1 > EswNdx Then SupGenShared.SwapWith(Of Integer)(Ndx1, EswNdx)
 
             Ndx2 = PrjTri.Id2
             EesNdx = PrjTri.Id3
-            If Ndx2 > EesNdx Then SwapWith(Of Integer)(Ndx2, EesNdx)
+            If Ndx2 > EesNdx Then SupGenShared.SwapWith(Of Integer)(Ndx2, EesNdx)
 
             Ndx3 = PrjTri.Id3
             NesNdx = PrjTri.Id1
-            If Ndx3 > NesNdx Then SwapWith(Of Integer)(Ndx3, NesNdx)
+            If Ndx3 > NesNdx Then SupGenShared.SwapWith(Of Integer)(Ndx3, NesNdx)
 
             ' WRITE THE EDGES
             NewEdg.Id1 = Ndx1

@@ -124,7 +124,7 @@ Namespace LASzip.Net
                     If Hdr.number_of_point_records = 0 Then Hdr.extended_number_of_point_records = ExtCnt
                 End If
                 m_Rdr.BaseStream.Position = Hdr.header_size
-                For v = 1 To Hdr.number_of_variable_length_records
+                For VlrIdx As UInteger = 1 To Hdr.number_of_variable_length_records
                     Dim Vlr As New laszip_vlr()
                     Vlr.reserved = m_Rdr.ReadUInt16()
                     Vlr.user_id = m_Rdr.ReadBytes(16)

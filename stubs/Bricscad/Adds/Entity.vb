@@ -27,6 +27,9 @@ Namespace Teigha.DatabaseServices
         End Sub
         ''' <summary>Replaces each %&lt;\AcObjProp Object(%&lt;\_ObjId N&gt;%).Prop \f "fmt"&gt;% by the property of the
         ''' object whose handle is N; %prN sets the decimals, %ptN picks coordinates (1 X, 2 Y, 4 Z).</summary>
+        Public Sub Evaluate()
+            Evaluate(Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database)
+        End Sub
         Public Sub Evaluate(db As Database)
             Dim RegExp As New System.Text.RegularExpressions.Regex("%<\\AcObjProp\s+Object\(%<\\_ObjId\s+(\d+)>%\)\.(\w+)\s*(?:\\f\s+""([^""]*)"")?\s*>%")
             Value = RegExp.Replace(m_Cod, Function(m) StubPropText(db, CLng(m.Groups(1).Value), m.Groups(2).Value, m.Groups(3).Value))

@@ -285,11 +285,15 @@ Namespace Teigha.DatabaseServices
             Description = grpDesc
             Me.Selectable = selectable
         End Sub
-        Public ReadOnly Property Name As String
+        Public Property Name As String
             Get
                 If OwnerId.IsNull Then Return ""
                 Return DirectCast(OwnerId.m_Obj, DBDictionary).NameAt(ObjectId)
             End Get
+            Set(value As String)
+                ' Renaming a group renames its entry in the group dictionary.
+                DirectCast(OwnerId.m_Obj, DBDictionary).SetName(Name, value)
+            End Set
         End Property
         Public ReadOnly Property NumEntities As Integer
             Get
