@@ -86,7 +86,7 @@ Public Module ExtDataCmds
 
                      EciEnt = SrcRes.ObjectId.GetObject(OpenMode.ForRead)
 
-                     DctXdt = GetExtended(EciEnt, "DSMW_XDATA")
+                     DctXdt = SupExtEntity.GetExtended(EciEnt, "DSMW_XDATA")
 
                      ' On No, ClearValues runs on DctXdt before any target is written, so every
                      ' target receives the same changed dictionary.
@@ -100,7 +100,7 @@ Public Module ExtDataCmds
                      For Each TrgEid In TrgSel.Value.GetObjectIds
                         TrgEny = TrgEid.GetObject(OpenMode.ForWrite)
 
-                        SetExtended(TrgEny, DctXdt, "DSMW_XDATA")
+                        SupExtEntity.SetExtended(TrgEny, DctXdt, "DSMW_XDATA")
 
                      Next
 
@@ -193,7 +193,7 @@ Public Module ExtDataCmds
 
                         TrgEny = TrgEid.GetObject(OpenMode.ForWrite)
 
-                        DctXdt = GetExtended(TrgEny, "DSMW_XDATA")
+                        DctXdt = SupExtEntity.GetExtended(TrgEny, "DSMW_XDATA")
 
                         ' Rows are only collected here and removed after the loop, because
                         ' changing a Dictionary while enumerating it throws
@@ -213,7 +213,7 @@ Public Module ExtDataCmds
 
                               Case "ELEV", "ELEVATION"
 
-                                 SetElevation(TrgEny, ToDouble(SrcPar.Value))
+                                 SupExtEntity.SetElevation(TrgEny, ToDouble(SrcPar.Value))
                                  FndArr.Add(SrcPar.Key)
 
                               Case "LAYER"
@@ -249,7 +249,7 @@ Public Module ExtDataCmds
 
                            ' The remaining rows are written back, replacing the object's
                            ' DSMW_XDATA.
-                           SetExtended(TrgEny, DctXdt, "DSMW_XDATA")
+                           SupExtEntity.SetExtended(TrgEny, DctXdt, "DSMW_XDATA")
 
                         End If
 

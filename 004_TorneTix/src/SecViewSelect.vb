@@ -1,3 +1,4 @@
+#If ACAD Then
 Imports Autodesk.AutoCAD.DatabaseServices
 
 Imports Autodesk.AutoCAD.Geometry
@@ -6,6 +7,13 @@ Imports Autodesk.AutoCAD.EditorInput
 
 Imports Autodesk.AutoCAD.ApplicationServices.Core
 Imports Autodesk.AutoCAD.ApplicationServices
+#Else
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+Imports Bricscad.EditorInput
+Imports Core = Bricscad.ApplicationServices
+Imports Bricscad.ApplicationServices
+#End If
 
 
 Public Class SecViewSelect

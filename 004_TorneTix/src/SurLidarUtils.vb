@@ -1,8 +1,14 @@
 Imports System.Drawing
 Imports System.Windows.Forms
+#If ACAD Then
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Geometry
+#Else
+Imports Teigha.DatabaseServices
+Imports Bricscad.EditorInput
+Imports Teigha.Geometry
+#End If
 
 ''' <summary>
 ''' Lidar commands for the CAD editor. Each reads LAS/LAZ files and then writes new .laz files, adds
@@ -860,7 +866,11 @@ Public Module SurLidarUtils
 
         If BrowserFile.ShowDialog <> Windows.Forms.DialogResult.OK Then Exit Sub
 
+#If ACAD Then
         Dim Database1 As Autodesk.AutoCAD.DatabaseServices.Database = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Database
+#Else
+        Dim Database1 As Teigha.DatabaseServices.Database = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
+#End If
 
         'EXTENTS USED FOR BOUNDARY AND ZOOM
         '==================================
@@ -917,7 +927,11 @@ Public Module SurLidarUtils
                     End If
                 End If
 
+#If ACAD Then
                 Dim TileGround As Autodesk.AutoCAD.DatabaseServices.Polyline = New Autodesk.AutoCAD.DatabaseServices.Polyline(4)
+#Else
+                Dim TileGround As Teigha.DatabaseServices.Polyline = New Teigha.DatabaseServices.Polyline(4)
+#End If
                 TileGround.SetDatabaseDefaults()
                 For IndexCorner1 As Integer = 0 To 3
                     TileGround.AddVertexAt(IndexCorner1, SupExtPoint3d.To2D(ProcCorners(IndexCorner1)), 0, 0, 0)
@@ -978,7 +992,11 @@ Public Module SurLidarUtils
                     End If
                 End If
 
+#If ACAD Then
                 Dim TileMText As New Autodesk.AutoCAD.DatabaseServices.MText
+#Else
+                Dim TileMText As New Teigha.DatabaseServices.MText
+#End If
                 TileMText.SetDatabaseDefaults()
                 TileMText.Attachment = AttachmentPoint.MiddleCenter
 
@@ -1251,7 +1269,11 @@ Public Module SurLidarUtils
 
         If Browser.ShowDialog <> Windows.Forms.DialogResult.OK Then Exit Sub
 
+#If ACAD Then
         Dim Database1 As Autodesk.AutoCAD.DatabaseServices.Database = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Database
+#Else
+        Dim Database1 As Teigha.DatabaseServices.Database = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
+#End If
 
         Dim PointExtents As New Extents3d
 
@@ -1376,7 +1398,11 @@ Public Module SurLidarUtils
             Dim StripID As String = SupExtDateTime.DateTimeKey(Nothing)
 
             SupExtEditor.EchoString(SupExtEditor.ActEdt(), "DS> Plotting (" & PointList1.Count & " Points) ... ", False) : SupGenSystem.DoEvents()
+#If ACAD Then
             Dim db As Autodesk.AutoCAD.DatabaseServices.Database = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Database
+#Else
+            Dim db As Teigha.DatabaseServices.Database = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
+#End If
             Using TRANS1 As Transaction = db.TransactionManager.StartTransaction
 
                 Dim ModelSpaceId As ObjectId = SymbolUtilityServices.GetBlockModelSpaceId(Database1)

@@ -1,6 +1,12 @@
+#If ACAD Then
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput
 Imports Autodesk.AutoCAD.Geometry
+#Else
+Imports Teigha.DatabaseServices
+Imports Bricscad.EditorInput
+Imports Teigha.Geometry
+#End If
 
 Public Class SurVolumes
 
@@ -34,8 +40,8 @@ Public Class SurVolumes
                 ' Both grids span the combined extents of both point sets at the same target size,
                 ' so the two surfaces cover the same area.
                 Dim UseExt As New Extents3d
-                UseExt.AddExtents(Extents(BasLst))
-                UseExt.AddExtents(Extents(CmpLst))
+                UseExt.AddExtents(SupExtPoint3d.Extents(BasLst))
+                UseExt.AddExtents(SupExtPoint3d.Extents(CmpLst))
                 Dim BasSur As New GridSurface(DateTimeKey(Nothing), UseExt, ToDouble(TarGrd.Text))
                 Dim BasTin As New TinSurface
                 BasTin.SetPoints(BasLst)
@@ -78,7 +84,7 @@ Public Class SurVolumes
                     Dim FilAra As String = VolRes.FilAra.ToString(VolFor)
                     Dim FltAra As String = VolRes.FltAra.ToString(VolFor)
                     ' Total area is the sum of the cut, fill and undisturbed areas.
-                    Dim TotAra As String = Add(VolRes.FilAra, VolRes.CutAra + VolRes.FltAra).ToString(VolFor)
+                    Dim TotAra As String = SupGenDouble.Add(VolRes.FilAra, VolRes.CutAra + VolRes.FltAra).ToString(VolFor)
 
                     ResGrd.Rows.Add("In Cut:", UnadjCut, AdjCut, CutAra)
                     ResGrd.Rows.Add("In Fill:", UnadjFil, AdjFil, FilAra)
@@ -254,13 +260,13 @@ Public Class SurVolumes
                     ' list.
                     If UseLst.Contains(oid) Then
                         Dim EntAct As Entity = oid.GetObject(OpenMode.ForRead)
-                        PriLst.AddRange(Points(EntAct, -1.0))
+                        PriLst.AddRange(SupExtEntity.Points(EntAct, -1.0))
                     End If
                 Next
             Else
                 For Each oid As ObjectId In selectResult.Value.GetObjectIds
                     Dim EntAct As Entity = oid.GetObject(OpenMode.ForRead)
-                    PriLst.AddRange(Points(EntAct, -1.0))
+                    PriLst.AddRange(SupExtEntity.Points(EntAct, -1.0))
                 Next
             End If
             ' Zero elevations are removed before duplicates are merged.

@@ -27,7 +27,7 @@ Module ComPipes
     Sub NetworkAdd(ByVal NetNam As String, ByVal StrLst As List(Of ObjectId), ByVal PipLst As List(Of ObjectId))
 
         ' NetworkList finds networks by this prefix and strips it back off.
-        Dim NewGrp As Group = GroupAdd(PipPre & NetNam, "Added " & Now.ToString)
+        Dim NewGrp As Group = SupExtGroup.GroupAdd(PipPre & NetNam, "Added " & Now.ToString)
         AddObjectIds(NewGrp, StrLst.ToArray)
         AddObjectIds(NewGrp, PipLst.ToArray)
 

@@ -85,7 +85,7 @@ Module ComSupport
                                         End If
                                     Next
                                     '-------------------------------------------------------------------------------
-                                    SetExtended(cadDbPoint, DicDat, "DSMW_XDATA")
+                                    SupExtEntity.SetExtended(cadDbPoint, DicDat, "DSMW_XDATA")
                                     '-------------------------------------------------------------------------------
                                 End If
                                 CadExtTbl.AddPoint(CadPntLoc)
@@ -131,7 +131,7 @@ Module ComSupport
                                             End If
                                         Next
                                         '---------------------------------------------------------------------------
-                                        SetExtended(CadPolyLine, DicDat, "DSMW_XDATA")
+                                        SupExtEntity.SetExtended(CadPolyLine, DicDat, "DSMW_XDATA")
                                         '---------------------------------------------------------------------------
                                     End If
                                     ' GeometricExtents are taken before reprojection, and these

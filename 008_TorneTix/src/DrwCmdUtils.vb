@@ -816,7 +816,7 @@ Module DrwCmdUtils
                     End If
 
                     'Get Extents of Boundary ...
-                    Dim ExPart As Extents3d = Extents(lstPnts)
+                    Dim ExPart As Extents3d = SupExtPoint3d.Extents(lstPnts)
                     ' Boundary tracing works on the current view, so the boundary is zoomed to
                     ' with a 5% margin first. The previous view is restored after tracing.
                     Call ZoomWindow(ActEdt, ExPart.MinPoint, ExPart.MaxPoint, 0.05F)
@@ -959,7 +959,7 @@ Module DrwCmdUtils
                                     KeyVals.Add(kv.Key, kv.Value)
                                 Next
 
-                                SetExtended(entPly, KeyVals, "DSMW_XDATA")
+                                SupExtEntity.SetExtended(entPly, KeyVals, "DSMW_XDATA")
                                 plOids.Add(oid)
 
                                 ' Once an outside point owns a cell, it is removed so that no
@@ -996,7 +996,7 @@ Module DrwCmdUtils
                                 For Each oid As ObjectId In plOids
                                     Dim KeyVals As Dictionary(Of String, String) = Nothing
                                     Dim pln As Polyline = oid.GetObject(OpenMode.ForRead)
-                                    KeyVals = GetExtended(pln, "DSMW_XDATA")
+                                    KeyVals = SupExtEntity.GetExtended(pln, "DSMW_XDATA")
 
                                     Dim k As Integer = repGrd.Rows.Add
                                     ' Numeric point numbers are stored as integers so the sort

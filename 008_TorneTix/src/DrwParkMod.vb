@@ -100,7 +100,7 @@ Public Module DrwParkMod
                 Dim TotStalls As Integer = 0 'Integer
                 For Each BlkId As ObjectId In PmtSs.Value.GetObjectIds
                   Dim BlkRef As BlockReference = BlkId.GetObject(OpenMode.ForRead)
-                  Dim XdaBlk As Dictionary(Of String, String) = GetExtended(BlkRef, "DSMW_XDATA")
+                  Dim XdaBlk As Dictionary(Of String, String) = SupExtEntity.GetExtended(BlkRef, "DSMW_XDATA")
                   For Each Etm As KeyValuePair(Of String, String) In XdaBlk
                     If Etm.Key.ToUpper = "AREA" Then
                       Area = SupExtStrings.ToDouble(Etm.Value)
@@ -230,7 +230,7 @@ Public Module DrwParkMod
                 XdaBlk.Add("Length", StaLen.ToString("0.0"))
                 XdaBlk.Add("Width", StaWid.ToString("0.0"))
                 XdaBlk.Add("Area", ParkArea.ToString("0.000"))
-                SetExtended(BlkRef, XdaBlk, "DSMW_XDATA")
+                SupExtEntity.SetExtended(BlkRef, XdaBlk, "DSMW_XDATA")
                 Trans.Commit()
               End Using
               '-----------------------------------------------------------------------------------------------------------

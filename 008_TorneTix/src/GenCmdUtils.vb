@@ -174,7 +174,7 @@ Public Module GenCmdUtils
                         Dim VtxObj As ObjectId
                         For Each VtxObj In EdtSel.Value.GetObjectIds
                             CurEnt = VtxObj.GetObject(OpenMode.ForRead)
-                            CurPts = GetPoints(CurEnt.ObjectId)
+                            CurPts = SupExtObjectId.GetPoints(CurEnt.ObjectId)
                             For Each CurVtx In CurPts
                                 ' FilterIndex is 1-based and follows the order of the pairs in
                                 ' Filter. Reordering the filter entries changes the column layout
@@ -452,14 +452,14 @@ Public Module GenCmdUtils
                                     Dim CurEnt As Entity
                                     For Each EntHdl In EdtSel.Value.GetObjectIds
                                         CurEnt = LckTrn.GetObject(EntHdl, OpenMode.ForWrite, False, True)
-                                        RawPts = GetPoints(CurEnt.ObjectId)
+                                        RawPts = SupExtObjectId.GetPoints(CurEnt.ObjectId)
                                         If RawPts.Count > 0 Then 'Proceed
                                             OutPts = New List(Of Point3d)
                                             For Each CurPnt In RawPts
                                                 ' Each vertex is scaled about the base point with a
                                                 ' separate factor per axis, then written back
                                                 ' through SetPoints.
-                                                OutPts.Add(CurPnt.ScaleBy(BasRes.Value, SclXyz))
+                                                OutPts.Add(SupExtPoint3d.ScaleBy(CurPnt, BasRes.Value, SclXyz))
                                             Next
                                             SetPoints(CurEnt.ObjectId, OutPts, SclBas)
                                         Else 'Chicken Out
@@ -614,7 +614,7 @@ Public Module GenCmdUtils
                             Dim RawPts As List(Of Point3d)
                             For Each EntHdl In EdtSel.Value.GetObjectIds
                                 CurEnt = EntHdl.GetObject(OpenMode.ForWrite)
-                                RawPts = GetPoints(CurEnt.ObjectId)
+                                RawPts = SupExtObjectId.GetPoints(CurEnt.ObjectId)
                                 ' The untouched points are copied before Transform rewrites
                                 ' RawPts, and the results are copied after it. Both lists grow
                                 ' together, so index i in SksObj and NewObj is the same vertex.

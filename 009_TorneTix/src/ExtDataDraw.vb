@@ -37,7 +37,7 @@ Public Class ExtDataDraw
             ProgressInit(ActEdt, "Processing: ", OidLst.Count)
             For Each ObjOid As ObjectId In OidLst
                 Dim ObjEnt As Entity = ObjOid.GetObject(OpenMode.ForRead)
-                Dim ExtDat As Dictionary(Of String, String) = GetExtended(ObjEnt, "ZALSANOR_XDATA")
+                Dim ExtDat As Dictionary(Of String, String) = SupExtEntity.GetExtended(ObjEnt, "ZALSANOR_XDATA")
                 ' Objects with no ZALSANOR_XDATA pairs draw nothing but still advance the progress
                 ' count.
                 If ExtDat.Count > 0 Then

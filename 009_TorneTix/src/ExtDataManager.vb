@@ -80,7 +80,7 @@ Public Class ExtDataManager
                             Dim BlkRef As BlockReference = DbObjOne
                             If BlkRef.AttributeCollection.Count > 0 Then
                                 Dim BlkAtl As Dictionary(Of String, String) = GetAttributes(BlkRef)
-                                Dim XdtObj As Dictionary(Of String, String) = GetExtended(DbObjOne, "DSMW_XDATA")
+                                Dim XdtObj As Dictionary(Of String, String) = SupExtEntity.GetExtended(DbObjOne, "DSMW_XDATA")
                                 Select Case CmdLst.Text
                                     Case "Attribute Copy"
                                         For Each AtlKvp As KeyValuePair(Of String, String) In BlkAtl
@@ -98,7 +98,7 @@ Public Class ExtDataManager
                                         Next
 
                                         ' .. Make Changes & Message
-                                        If SetExtended(DbObjOne, XdtObj, "DSMW_XDATA") = True Then
+                                        If SupExtEntity.SetExtended(DbObjOne, XdtObj, "DSMW_XDATA") = True Then
                                             MsgLog1 = "Changes to Object Xdata Saved"
                                         Else
                                             MsgLog1 = "Error Saving, Layer Locked ???"
@@ -178,7 +178,7 @@ Public Class ExtDataManager
                         ' .. Process List
                         For Each AptOne As ObjectId In OidLst
                             ' .. Get XDictionary
-                            Dim XdtObj As Dictionary(Of String, String) = GetExtended(AptOne.GetObject(OpenMode.ForRead), "DSMW_XDATA")
+                            Dim XdtObj As Dictionary(Of String, String) = SupExtEntity.GetExtended(AptOne.GetObject(OpenMode.ForRead), "DSMW_XDATA")
                             ' Objects without fields add nothing but still advance the progress
                             ' bar.
                             If XdtObj.Count > 0 Then
@@ -262,7 +262,7 @@ Public Class ExtDataManager
                         ' .. Process List
                         For Each AptOne As ObjectId In OidLst
                             ' .. Get XData
-                            Dim XdtLst As Dictionary(Of String, String) = GetExtended(AptOne.GetObject(OpenMode.ForRead), "DSMW_XDATA")
+                            Dim XdtLst As Dictionary(Of String, String) = SupExtEntity.GetExtended(AptOne.GetObject(OpenMode.ForRead), "DSMW_XDATA")
                             ' Objects with no fields get no row, so grid rows do not map
                             ' one-to-one onto the picked objects. This layout has no handle
                             ' column.
@@ -304,7 +304,7 @@ Public Class ExtDataManager
                         ' .. Process List
                         For Each AptOne As ObjectId In OidLst
                             Dim EntObj As Entity = AptOne.GetObject(OpenMode.ForWrite)
-                            Dim XdtObj As Dictionary(Of String, String) = GetExtended(EntObj, "DSMW_XDATA")
+                            Dim XdtObj As Dictionary(Of String, String) = SupExtEntity.GetExtended(EntObj, "DSMW_XDATA")
                             ' With exactly one field selected, FldLst.Text is that field's name.
                             If XdtObj.ContainsKey(FldLst.Text) Then
                                 Dim XdtStr As String = XdtObj(FldLst.Text)
@@ -316,7 +316,7 @@ Public Class ExtDataManager
                                             ' but the row below still reports it as set.
                                             If IsNumeric(XdtStr) Then
                                                 ' .. Set Elevation
-                                                Call SetElevation(EntObj, ToDouble(XdtStr))
+                                                Call SupExtEntity.SetElevation(EntObj, ToDouble(XdtStr))
                                             End If
                                         Case "Layer ByValue"
                                             ' The stored value itself is passed as the layer name.
@@ -354,14 +354,14 @@ Public Class ExtDataManager
                         For Each AptOne As ObjectId In OidLst
                             ' FldTwo holds the default value and may be empty.
                             Dim EntObj As Entity = AptOne.GetObject(OpenMode.ForWrite)
-                            Dim XdtObj As Dictionary(Of String, String) = GetExtended(EntObj, "DSMW_XDATA")
+                            Dim XdtObj As Dictionary(Of String, String) = SupExtEntity.GetExtended(EntObj, "DSMW_XDATA")
 
                             ' Existing fields are never overwritten. The object only gets a grid
                             ' row saying the field already exists.
                             If XdtObj.ContainsKey(FldOne.Text) = False Then
                                 ' .. Add To Dictionary
                                 XdtObj.Add(FldOne.Text, FldTwo.Text)
-                                If SetExtended(EntObj, XdtObj, "DSMW_XDATA") = True Then
+                                If SupExtEntity.SetExtended(EntObj, XdtObj, "DSMW_XDATA") = True Then
                                     MsgLog1 = "Field [" + FldOne.Text + "] Added to XData"
                                 Else
                                     MsgLog1 = "Field Add Failed, Object Layer Locked ???"
@@ -404,7 +404,7 @@ Public Class ExtDataManager
                             ' Every object is written back, including objects that had none of the
                             ' selected fields.
                             Dim EntObj As Entity = AptOne.GetObject(OpenMode.ForWrite)
-                            Dim XdtObj As Dictionary(Of String, String) = GetExtended(EntObj, "DSMW_XDATA")
+                            Dim XdtObj As Dictionary(Of String, String) = SupExtEntity.GetExtended(EntObj, "DSMW_XDATA")
                             Dim NewXdt As New Dictionary(Of String, String)
                             For Each XdtKvp As KeyValuePair(Of String, String) In XdtObj
                                 If FldLst.SelectedItems.Contains(XdtKvp.Key) = False Then
@@ -412,7 +412,7 @@ Public Class ExtDataManager
                                 End If
                             Next
 
-                            If SetExtended(EntObj, NewXdt, "DSMW_XDATA") = True Then
+                            If SupExtEntity.SetExtended(EntObj, NewXdt, "DSMW_XDATA") = True Then
                                 MsgLog1 = "Changes to Object Xdata Saved"
                             Else
                                 MsgLog1 = "Error Saving, Layer Locked ???"
@@ -454,7 +454,7 @@ Public Class ExtDataManager
                             ' .. Process List
                             For Each AptOne As ObjectId In OidLst
                                 Dim EntObj As Entity = AptOne.GetObject(OpenMode.ForWrite)
-                                Dim XdtObj As Dictionary(Of String, String) = GetExtended(EntObj, "DSMW_XDATA")
+                                Dim XdtObj As Dictionary(Of String, String) = SupExtEntity.GetExtended(EntObj, "DSMW_XDATA")
                                 Dim NewXdt As New Dictionary(Of String, String)
                                 For Each XdtKvp As KeyValuePair(Of String, String) In XdtObj
                                     Dim XdtFld As String = XdtKvp.Key, XdtVal As String = XdtKvp.Value
@@ -470,7 +470,7 @@ Public Class ExtDataManager
                                     NewXdt.Add(XdtFld, XdtVal)
                                 Next
 
-                                If SetExtended(EntObj, NewXdt, "DSMW_XDATA") = True Then
+                                If SupExtEntity.SetExtended(EntObj, NewXdt, "DSMW_XDATA") = True Then
                                     MsgLog1 = "Changes to Object Xdata Saved"
                                 Else
                                     MsgLog1 = "Error Saving, Layer Locked ???"
@@ -504,7 +504,7 @@ Public Class ExtDataManager
                     ' .. Process List
                     For Each AptOne As ObjectId In OidLst
                         Dim EntObj As Entity = AptOne.GetObject(OpenMode.ForWrite)
-                        Dim XdtObj As Dictionary(Of String, String) = GetExtended(EntObj, "DSMW_XDATA")
+                        Dim XdtObj As Dictionary(Of String, String) = SupExtEntity.GetExtended(EntObj, "DSMW_XDATA")
                         ' The SortedDictionary orders the field names by key using the default
                         ' string comparer. For example, "Name", "Area", "Depth" becomes "Area",
                         ' "Depth", "Name".
@@ -520,7 +520,7 @@ Public Class ExtDataManager
                             XdtObj.Add(AtlKvp.Key, AtlKvp.Value)
                         Next
 
-                        If SetExtended(EntObj, XdtObj, "DSMW_XDATA") = True Then
+                        If SupExtEntity.SetExtended(EntObj, XdtObj, "DSMW_XDATA") = True Then
                             MsgLog1 = "Changes to Object Xdata Saved"
                         Else
                             MsgLog1 = "Error Saving, Layer Locked ???"
@@ -552,7 +552,7 @@ Public Class ExtDataManager
                                 ' .. Process List
                                 For Each AptOne As ObjectId In OidLst
                                     Dim EntObj As Entity = AptOne.GetObject(OpenMode.ForWrite)
-                                    Dim XdtObj As Dictionary(Of String, String) = GetExtended(EntObj, "DSMW_XDATA")
+                                    Dim XdtObj As Dictionary(Of String, String) = SupExtEntity.GetExtended(EntObj, "DSMW_XDATA")
                                     Dim NewXdt As New Dictionary(Of String, String)
                                     For Each XdtKvp As KeyValuePair(Of String, String) In XdtObj
                                         Dim XdtFld As String = XdtKvp.Key, XdtVal As String = XdtKvp.Value
@@ -590,7 +590,7 @@ Public Class ExtDataManager
                                         NewXdt.Add(XdtFld, XdtVal)
                                     Next
 
-                                    If SetExtended(EntObj, NewXdt, "DSMW_XDATA") = True Then
+                                    If SupExtEntity.SetExtended(EntObj, NewXdt, "DSMW_XDATA") = True Then
                                         MsgLog1 = "Changes to Object Xdata Saved"
                                     Else
                                         MsgLog1 = "Error Saving, Layer Locked ???"
@@ -629,7 +629,7 @@ Public Class ExtDataManager
                         ' .. Process List
                         For Each AptOne As ObjectId In OidLst
                             Dim EntObj As Entity = AptOne.GetObject(OpenMode.ForWrite)
-                            Dim XdtObj As Dictionary(Of String, String) = GetExtended(EntObj, "DSMW_XDATA")
+                            Dim XdtObj As Dictionary(Of String, String) = SupExtEntity.GetExtended(EntObj, "DSMW_XDATA")
                             Dim NewXdt As New Dictionary(Of String, String)
                             For Each XdtKvp As KeyValuePair(Of String, String) In XdtObj
                                 Dim XdtFld As String = XdtKvp.Key, XdtVal As String = XdtKvp.Value
@@ -642,7 +642,7 @@ Public Class ExtDataManager
                                 NewXdt.Add(XdtFld, XdtVal)
                             Next
 
-                            If SetExtended(EntObj, NewXdt, "DSMW_XDATA") = True Then
+                            If SupExtEntity.SetExtended(EntObj, NewXdt, "DSMW_XDATA") = True Then
                                 MsgLog1 = "Changes to Object Xdata Saved"
                             Else
                                 MsgLog1 = "Error Saving, Layer Locked ???"
@@ -674,7 +674,7 @@ Public Class ExtDataManager
                         ' .. Process List
                         For Each AptOne As ObjectId In OidLst
                             Dim EntObj As Entity = AptOne.GetObject(OpenMode.ForWrite)
-                            Dim XdtObj As Dictionary(Of String, String) = GetExtended(EntObj, "DSMW_XDATA")
+                            Dim XdtObj As Dictionary(Of String, String) = SupExtEntity.GetExtended(EntObj, "DSMW_XDATA")
                             Dim NewXdt As New Dictionary(Of String, String)
                             For Each XdtKvp As KeyValuePair(Of String, String) In XdtObj
                                 Dim XdtFld As String = XdtKvp.Key, XdtVal As String = XdtKvp.Value
@@ -686,7 +686,7 @@ Public Class ExtDataManager
                                 NewXdt.Add(XdtFld, XdtVal)
                             Next
 
-                            If SetExtended(EntObj, NewXdt, "DSMW_XDATA") = True Then
+                            If SupExtEntity.SetExtended(EntObj, NewXdt, "DSMW_XDATA") = True Then
                                 MsgLog1 = "Changes to Object Xdata Saved"
                             Else
                                 MsgLog1 = "Error Saving, Layer Locked ???"
@@ -890,7 +890,7 @@ Public Class ExtDataManager
         ' Collects the field names of all objects into one list, in the order they are first seen,
         ' with repeats dropped.
         For Each AptOne As ObjectId In OidLst
-            Dim XdtObj As Dictionary(Of String, String) = GetExtended(AptOne.GetObject(OpenMode.ForRead), "DSMW_XDATA")
+            Dim XdtObj As Dictionary(Of String, String) = SupExtEntity.GetExtended(AptOne.GetObject(OpenMode.ForRead), "DSMW_XDATA")
             For Each AtlKvp As KeyValuePair(Of String, String) In XdtObj
                 If SupExtStrings.Contains(ExtLst, AtlKvp.Key, True) = False Then
                     ExtLst.Add(AtlKvp.Key)

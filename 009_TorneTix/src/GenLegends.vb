@@ -201,7 +201,7 @@ Public Module GenLegends
 
             ' Initialize the table
 
-            Initialize(LtpTab, "Linetype Table", TabLst)
+            SupExtTable.Initialize(LtpTab, "Linetype Table", TabLst)
 
             ' Add to space
 
@@ -565,7 +565,7 @@ Public Module GenLegends
 
                 ' Initialize the table
 
-                Initialize(SymTab, "Symbol Table", TabLst)
+                SupExtTable.Initialize(SymTab, "Symbol Table", TabLst)
 
                 ' Add to space
 

@@ -275,7 +275,7 @@ Public Class MapFileGdb
 
                   ' Each XDATA value goes into a column that ExtendedFields created for this
                   ' table; a key without a matching column raises an error from the DataRow.
-                  Dim FldDic As Dictionary(Of String, String) = GetExtended(DwgEnt, "DSMW_XDATA")
+                  Dim FldDic As Dictionary(Of String, String) = SupExtEntity.GetExtended(DwgEnt, "DSMW_XDATA")
                   For Each FldKey As KeyValuePair(Of String, String) In FldDic
                     RowObj.Item(FldKey.Key) = FldKey.Value
                   Next

@@ -731,7 +731,7 @@ Partial Public Class ParManager
 
                     Dim PlnLab As String = ""
                     Dim LabObj As ObjectId = ObjectId.Null
-                    Dim GeoPnt As List(Of Teigha.Geometry.Point3d) = Points(CType(Pln.GetObject(OpenMode.ForRead), Polyline), -1)
+                    Dim GeoPnt As List(Of Teigha.Geometry.Point3d) = SupExtEntity.Points(CType(Pln.GetObject(OpenMode.ForRead), Polyline), -1)
 
                     If PlnNum.Checked = True Then
 

@@ -61,7 +61,7 @@ Public Class PntAddDiff
                     pntlst.Add(pntinf)
                 Next
                 Using localTransaction As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
-                    Dim addlst As List(Of SurveyPoint) = Points.Add(pntlst, True, GrpFld.Text)
+                    Dim addlst As List(Of ObjectId) = Points.Add(pntlst, True, GrpFld.Text)
                     ' Points.Add returns only the points it created. A shorter list means some
                     ' failed, yet the rest are still committed.
                     If addlst.Count < pntlst.Count Then

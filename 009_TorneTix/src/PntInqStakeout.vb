@@ -441,7 +441,7 @@ Public Class PntInqStakeout
 
             Next
 
-            Dim AliNam As List(Of String) = GetList()
+            Dim AliNam As List(Of String) = Alignments.GetList()
 
             If AliNam.Count > 0 Then
 

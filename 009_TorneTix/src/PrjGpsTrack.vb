@@ -468,7 +468,7 @@ Public Class PrjGpsTrack
                     ExdDic.Add("NAME", TrkNam.Text)
                     ExdDic.Add("DESC", TrkDes.Text)
                     ' NAME and DESC are stored under the DSMW_XDATA application name.
-                    SetExtended(TrkEnt, ExdDic, "DSMW_XDATA")
+                    SupExtEntity.SetExtended(TrkEnt, ExdDic, "DSMW_XDATA")
                     TR.Commit()
                 End Using
             End Using

@@ -343,7 +343,7 @@ Public Class ProObjects
         AcCrv.Highlight()
 
         ' The path's own ObjectId is passed so it is not counted as a crossing.
-        IntersectObjs(Points(AcCrv, -1.0), AcCrv.ObjectId)
+        IntersectObjs(SupExtEntity.Points(AcCrv, -1.0), AcCrv.ObjectId)
 
         AcCrv.Unhighlight()
 

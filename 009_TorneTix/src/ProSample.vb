@@ -160,7 +160,7 @@ Public Class ProSample
       Dim PntRes As Brx.EditorInput.PromptEntityResult = ActEdt.GetEntity(PntOpt)
       If PntRes.Status = Brx.EditorInput.PromptStatus.OK Then
         Using Tm As Transaction = ActDbs.TransactionManager.StartTransaction
-          Dim PntLst As List(Of Point3d) = Points(PntRes.ObjectId.GetObject(OpenMode.ForRead), -1)
+          Dim PntLst As List(Of Point3d) = SupExtEntity.Points(PntRes.ObjectId.GetObject(OpenMode.ForRead), -1)
           PolyPathSample(PntLst)
           Tm.Commit()
         End Using

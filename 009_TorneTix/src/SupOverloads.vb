@@ -10,6 +10,24 @@ Imports Bricscad.EditorInput
 ''' </summary>
 Public Module SupOverloads
 
+#Region "Add"
+    Public Function Add(ByVal DblOne As Double, ByVal DblTwo As Double) As Double
+        Return SupGenDouble.Add(DblOne, DblTwo)
+    End Function
+    Public Function Add(ByVal MrkDat As MarkerData) As ObjectId
+        Return GeoMarker.Add(MrkDat)
+    End Function
+#End Region
+
+#Region "Area"
+    Public Function Area(ByVal PntLst As List(Of Point3d)) As Double
+        Return SupExtPoint3d.Area(PntLst)
+    End Function
+    Public Function Area(ByVal VtxLst As List(Of Vertex3d)) As Double
+        Return Vertex3dList.Area(VtxLst)
+    End Function
+#End Region
+
 #Region "Average"
     Public Function Average(ByVal PntLst As List(Of Point3d)) As Point3d
         Return SupExtPoint3d.Average(PntLst)
@@ -74,6 +92,9 @@ Public Module SupOverloads
     Public Sub CheckAdd(CmbBox As ComboBox, ItmStr As String)
         SupGenForms.CheckAdd(CmbBox, ItmStr)
     End Sub
+    Public Sub CheckAdd(ByVal SegLst As List(Of Segment), ByVal NewSeg As Segment)
+        SegmentList.CheckAdd(SegLst, NewSeg)
+    End Sub
 #End Region
 
 #Region "Clockwise"
@@ -94,6 +115,9 @@ Public Module SupOverloads
     End Function
     Public Function Contains(ByVal StrLst As List(Of String), ByVal TxtStr As String, ByVal IgnCas As Boolean) As Boolean
         Return SupExtStrings.Contains(StrLst, TxtStr, IgnCas)
+    End Function
+    Public Function Contains(ByVal SegLst As List(Of Segment), ByVal PntOne As Point3d, ByVal PntTwo As Point3d) As Boolean
+        Return SegmentList.Contains(SegLst, PntOne, PntTwo)
     End Function
 #End Region
 
@@ -164,6 +188,9 @@ Public Module SupOverloads
     Public Sub GetData(ByVal WrkPln As Polyline, ByRef VtxLst As List(Of Point3d), ByRef BlgLst As List(Of Double))
         SupExtPolyline.GetData(WrkPln, VtxLst, BlgLst)
     End Sub
+    Public Function GetData(ByVal MrkOid As ObjectId) As MarkerData
+        Return GeoMarker.GetData(MrkOid)
+    End Function
 #End Region
 
 #Region "GetProperties"
@@ -175,12 +202,42 @@ Public Module SupOverloads
     End Function
 #End Region
 
+#Region "IndexOf"
+    Public Function IndexOf(ByVal WrkPln As Polyline, ByVal ChkPnt As Point3d, ByVal TolDis As Double) As Integer
+        Return SupExtPolyline.IndexOf(WrkPln, ChkPnt, TolDis)
+    End Function
+    Public Function IndexOf(ByVal PntLst As List(Of Point3d), ByVal ChkPnt As Point2d) As Integer
+        Return SupExtPoint3d.IndexOf(PntLst, ChkPnt)
+    End Function
+    Public Function IndexOf(ByVal PntLst As List(Of SurveyPoint), ByVal PntNam As String) As Integer
+        Return PointList.IndexOf(PntLst, PntNam)
+    End Function
+    Public Function IndexOf(ByVal PntLst As List(Of SurveyPoint), ByVal PntOid As ObjectId) As Integer
+        Return PointList.IndexOf(PntLst, PntOid)
+    End Function
+    Public Function IndexOf(ByVal PntLst As List(Of SurveyPoint), ByVal PntLoc As Point3d) As Integer
+        Return PointList.IndexOf(PntLst, PntLoc)
+    End Function
+#End Region
+
+#Region "Initialize"
+    Public Sub Initialize(ByVal WrkTbl As Table, ByVal TblTit As String, ByVal ColLst As List(Of TableColumn))
+        SupExtTable.Initialize(WrkTbl, TblTit, ColLst)
+    End Sub
+    Public Sub Initialize(ByRef CurExt As Extents3d)
+        SupExtExtents3d.Initialize(CurExt)
+    End Sub
+#End Region
+
 #Region "IsClosed"
     Public Function IsClosed(ByVal WrkEnt As Entity) As Boolean
         Return SupExtEntity.IsClosed(WrkEnt)
     End Function
     Public Function IsClosed(ByVal ChkLst As List(Of Point3d)) As Boolean
         Return SupExtPoint3d.IsClosed(ChkLst)
+    End Function
+    Public Function IsClosed(ByVal VtxLst As List(Of Vertex3d)) As Boolean
+        Return Vertex3dList.IsClosed(VtxLst)
     End Function
 #End Region
 
@@ -199,6 +256,15 @@ Public Module SupOverloads
     End Function
 #End Region
 
+#Region "Length"
+    Public Function Length(ByVal PntLst As List(Of Point3d), Optional ByVal Use3D As Boolean = False) As Double
+        Return SupExtPoint3d.Length(PntLst, Use3D)
+    End Function
+    Public Function Length(ByVal VtxLst As List(Of Vertex3d)) As Double
+        Return Vertex3dList.Length(VtxLst)
+    End Function
+#End Region
+
 #Region "PurgeDups"
     Public Sub PurgeDups(ByRef ChkPts As List(Of Point2d), Optional ByVal KepOrd As Boolean = False)
         SupExtPoint2d.PurgeDups(ChkPts, KepOrd)
@@ -208,12 +274,30 @@ Public Module SupOverloads
     End Sub
 #End Region
 
+#Region "RemoveInline"
+    Public Sub RemoveInline(ByVal WrkPln As Polyline)
+        SupExtPolyline.RemoveInline(WrkPln)
+    End Sub
+    Public Function RemoveInline(ByVal PntLst As List(Of Point3d), ByVal RemLst As List(Of Point3d)) As List(Of Point3d)
+        Return SupExtPoint3d.RemoveInline(PntLst, RemLst)
+    End Function
+#End Region
+
 #Region "Reverse"
     Public Sub Reverse(ByVal WrkFac As Face)
         SupExtFace.Reverse(WrkFac)
     End Sub
     Public Sub Reverse(ByVal WrkPln As Polyline)
         SupExtPolyline.Reverse(WrkPln)
+    End Sub
+#End Region
+
+#Region "SetElevation"
+    Public Sub SetElevation(ByVal PntLst As List(Of Point3d), ByVal NewElv As Double)
+        SupExtPoint3d.SetElevation(PntLst, NewElv)
+    End Sub
+    Public Sub SetElevation(ByVal WrkEnt As Entity, ByVal NewElv As Double)
+        SupExtEntity.SetElevation(WrkEnt, NewElv)
     End Sub
 #End Region
 
@@ -238,6 +322,18 @@ Public Module SupOverloads
     End Function
 #End Region
 
+#Region "ToInteger"
+    Public Function ToInteger(ByVal DblVal As Double) As Integer
+        Return SupGenDouble.ToInteger(DblVal)
+    End Function
+    Public Function ToInteger(ByVal TxtStr As String) As Integer
+        Return SupExtStrings.ToInteger(TxtStr)
+    End Function
+    Public Function ToInteger(ByVal BlnVal As Boolean) As Integer
+        Return SupExtStrings.ToInteger(BlnVal)
+    End Function
+#End Region
+
 #Region "ToList"
     Public Function ToList(Of K, V)(WrkDic As Dictionary(Of K, V)) As List(Of V)
         Return SupExtDictionary.ToList(Of K, V)(WrkDic)
@@ -256,6 +352,9 @@ Public Module SupOverloads
     End Function
     Public Function ToPolyline(ByVal PntLst As List(Of Point3d)) As Polyline
         Return SupExtPoint3d.ToPolyline(PntLst)
+    End Function
+    Public Function ToPolyline(ByVal SegLst As List(Of Segment)) As Polyline
+        Return SegmentList.ToPolyline(SegLst)
     End Function
 #End Region
 

@@ -45,7 +45,7 @@ Public Class SurDrape
 
         Public Sub New(ByVal BoxPts As List(Of Point3d),
                        ByVal TarInt As Double)
-            _ExtBox = Extents(BoxPts)
+            _ExtBox = SupExtPoint3d.Extents(BoxPts)
 
             ' Each corner is the input point nearest to a corner of the 2D extents, with the
             ' extents corner taken at Z 0.

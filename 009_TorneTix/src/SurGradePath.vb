@@ -218,7 +218,7 @@ Public Class SurGradePath
                             ' along CurAng.
                             If FoundGradeDis = True Then
                                 'Zoom If Moving Beyond Boundary.
-                                If PanSwp.Checked = True AndAlso SupExtExtents3d.Encloses(Extents(ActEdt), StaPnt, True) = False Then ZoomCenter(ActEdt, StaPnt, 0)
+                                If PanSwp.Checked = True AndAlso SupExtExtents3d.Encloses(SupExtEditor.Extents(ActEdt), StaPnt, True) = False Then ZoomCenter(ActEdt, StaPnt, 0)
                                 'Locate Candidate Directions.
                                 Dim TmpAzi As New List(Of Double)
                                 Dim PntAng As Double = 0

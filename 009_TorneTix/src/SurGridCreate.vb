@@ -169,7 +169,7 @@ Public Class SurGridCreate
                     If Not SelRes.Value Is Nothing Then
                         For Each LayOid As ObjectId In SelRes.Value.GetObjectIds
                             Dim LayEnt As Entity = LayOid.GetObject(OpenMode.ForRead)
-                            Dim EntPts As List(Of Point3d) = Points(LayEnt, -1.0)
+                            Dim EntPts As List(Of Point3d) = SupExtEntity.Points(LayEnt, -1.0)
                             Me.PntLst.AddRange(EntPts.ToArray)
                             '
                             '   Store Object for Boundaries
@@ -184,7 +184,7 @@ Public Class SurGridCreate
                         '
                         '   Create Grid
                         '
-                        Dim LayExt As Extents3d = Extents(PntLst)
+                        Dim LayExt As Extents3d = SupExtPoint3d.Extents(PntLst)
                         ' In batch mode the grid covers the extents of this layer's points, not
                         ' the picked extents.
                         Dim NewGrd As New GridSurface(DateTimeKey(Nothing), LayExt, ToDouble(Me.CelSiz.Text))
@@ -418,7 +418,7 @@ Public Class SurGridCreate
                 Using AcTrx As Transaction = ActDbs.TransactionManager.StartTransaction()
                     For Each Sel As ObjectId In SelRes.Value.GetObjectIds()
                         Dim Ent As Entity = Sel.GetObject(OpenMode.ForRead)
-                        TinPnt.AddRange(Points(Ent, -1.0))
+                        TinPnt.AddRange(SupExtEntity.Points(Ent, -1.0))
                     Next
                     AcTrx.Commit()
                 End Using
@@ -428,7 +428,7 @@ Public Class SurGridCreate
                 If Me.IgnZer.Checked = True Then PurgeZero(TinPnt)
                 Me.PntLst.Clear()
                 Me.PntLst.AddRange(TinPnt.ToArray)
-                GetExt = Extents(TinPnt)
+                GetExt = SupExtPoint3d.Extents(TinPnt)
                 Me.MinPnt = GetExt.MinPoint
                 Me.MaxPnt = GetExt.MaxPoint
                 Me.SrcInf.Text = "(" & Me.PntLst.Count & ") Points Extracted"

@@ -96,7 +96,7 @@ Public Class SurGridEdit
                 End If
                 ' Every selected cell is flagged red, including null cells that the arithmetic
                 ' skipped.
-                CurCel.Style.ForeColor = Color.Red                                      'Assign red forecolor
+                CurCel.Style.ForeColor = System.Drawing.Color.Red                                      'Assign red forecolor
                 SupExtEditor.ProgressBump(SupExtEditor.ActEdt)
             Next
             SupExtEditor.ProgressStop(SupExtEditor.ActEdt)
@@ -225,7 +225,7 @@ Public Class SurGridEdit
         SupExtDataGrid.SendToWord(WrkGrd, False)                                        'Standard logic
     End Sub
     Private Sub WrkGrd_CellEndEdit(sender As Object, e As DataGridViewCellEventArgs) Handles WrkGrd.CellEndEdit
-        WrkGrd.Item(e.ColumnIndex, e.RowIndex).Style.ForeColor = Color.Red              'Flagging modified value
+        WrkGrd.Item(e.ColumnIndex, e.RowIndex).Style.ForeColor = System.Drawing.Color.Red              'Flagging modified value
         ' The red flag is set first, then the edited value is stored at the flipped data row, so
         ' table and matrix stay in step.
         SurDat(SurObj.RowCount - e.RowIndex - 1, e.ColumnIndex) = CDbl(WrkGrd.Item(e.ColumnIndex, e.RowIndex).Value)

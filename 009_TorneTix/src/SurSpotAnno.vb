@@ -171,7 +171,7 @@ Public Class SurSpotAnno
 
     End Sub
 
-    Private Sub Cancel_Click(sender As Object, e As EventArgs)
+    Private Sub Cancel_Click(sender As Object, e As EventArgs) Handles Cancel.Click
 
         SupExtEditor.DrawClear(SupExtEditor.ActEdt)
 

@@ -179,7 +179,7 @@ Public Class SurTinCreate
                 For Each Oid As ObjectId In OidLst
                     Dim Ent As Entity = Oid.GetObject(OpenMode.ForRead)
 
-                    PntAry.AddRange(Points(Ent, -1))
+                    PntAry.AddRange(SupExtEntity.Points(Ent, -1))
 
                     ProgressBump(ActEdt)
 
@@ -201,7 +201,7 @@ Public Class SurTinCreate
 
             SrcRes.Text = "(" & PntLst.Count.ToString & ") Points Extracted"
 
-            BndBox = Extents(PntAry)
+            BndBox = SupExtPoint3d.Extents(PntAry)
 
             MinPnt = BndBox.MinPoint
             MaxPnt = BndBox.MaxPoint

@@ -177,4 +177,86 @@ Public Class Triangle
     End Function
 #End Region
 
+#Region "Grade"
+    ''' <summary>The centre of mass (the mean of the corners), rounded to DecPnt decimals when 0 or more.</summary>
+    Public Function Mass(Optional ByVal DecPnt As Integer = -1) As Point3d
+        Dim CenPnt As New Point3d((PointA.X + PointB.X + PointC.X) / 3, (PointA.Y + PointB.Y + PointC.Y) / 3, (PointA.Z + PointB.Z + PointC.Z) / 3)
+        If DecPnt >= 0 Then CenPnt = SupExtPoint3d.Rounded(CenPnt, DecPnt)
+        Return CenPnt
+    End Function
+
+    ''' <summary>
+    ''' The points on the sides of the triangle that are reached from StaPnt at the grade (percent,
+    ''' up or down), rounded to DecPnt decimals. StaPnt lies on the triangle's plane.
+    ''' </summary>
+    Public Function ExitPoints(ByVal StaPnt As Point3d, ByVal DgnGrd As Double, ByVal DecPnt As Integer) As List(Of Point3d)
+        Dim RetLst As New List(Of Point3d)
+        Dim GrdFac As Double = DgnGrd / 100.0
+        For Each EdgPts In {({PointA, PointB}), ({PointB, PointC}), ({PointC, PointA})}
+            ' A point of the side is Beg + t (End - Beg); its rise from StaPnt squared equals the
+            ' grade squared times its plan distance squared, a quadratic in t.
+            Dim DxBeg As Double = EdgPts(0).X - StaPnt.X, DyBeg As Double = EdgPts(0).Y - StaPnt.Y, DzBeg As Double = EdgPts(0).Z - StaPnt.Z
+            Dim DxEdg As Double = EdgPts(1).X - EdgPts(0).X, DyEdg As Double = EdgPts(1).Y - EdgPts(0).Y, DzEdg As Double = EdgPts(1).Z - EdgPts(0).Z
+            Dim QuaA As Double = DzEdg * DzEdg - GrdFac * GrdFac * (DxEdg * DxEdg + DyEdg * DyEdg)
+            Dim QuaB As Double = 2 * (DzBeg * DzEdg - GrdFac * GrdFac * (DxBeg * DxEdg + DyBeg * DyEdg))
+            Dim QuaC As Double = DzBeg * DzBeg - GrdFac * GrdFac * (DxBeg * DxBeg + DyBeg * DyBeg)
+            Dim FacLst As New List(Of Double)
+            If Math.Abs(QuaA) < 0.000000000001 Then
+                If Math.Abs(QuaB) > 0.000000000001 Then FacLst.Add(-QuaC / QuaB)
+            Else
+                Dim DisVal As Double = QuaB * QuaB - 4 * QuaA * QuaC
+                If DisVal >= 0 Then
+                    FacLst.Add((-QuaB + Math.Sqrt(DisVal)) / (2 * QuaA))
+                    FacLst.Add((-QuaB - Math.Sqrt(DisVal)) / (2 * QuaA))
+                End If
+            End If
+            For Each EdgFac As Double In FacLst
+                If EdgFac < -0.000000001 OrElse EdgFac > 1.000000001 Then Continue For
+                Dim ExtPnt As New Point3d(EdgPts(0).X + EdgFac * DxEdg, EdgPts(0).Y + EdgFac * DyEdg, EdgPts(0).Z + EdgFac * DzEdg)
+                ' The start itself is no exit.
+                If SupGenMath.Distance(StaPnt, ExtPnt, False) < 0.000001 Then Continue For
+                ExtPnt = SupExtPoint3d.Rounded(ExtPnt, DecPnt)
+                If Not RetLst.Any(Function(p) p.IsEqualTo(ExtPnt)) Then RetLst.Add(ExtPnt)
+            Next
+        Next
+        Return RetLst
+    End Function
+
+    ''' <summary>
+    ''' The least and the greatest grade (percent, as a size) from StaPnt to the sides of the
+    ''' triangle, found along the sides in small steps.
+    ''' </summary>
+    Public Function GradeRange(ByVal StaPnt As Point3d, ByVal DgnGrd As Double) As List(Of Double)
+        Dim MinGrd As Double = Double.MaxValue, MaxGrd As Double = Double.MinValue
+        Const StpCnt As Integer = 360
+        For Each EdgPts In {({PointA, PointB}), ({PointB, PointC}), ({PointC, PointA})}
+            For StpIdx As Integer = 0 To StpCnt
+                Dim EdgPnt As Point3d = SupExtPoint3d.PartWayTo(EdgPts(0), EdgPts(1), StpIdx / StpCnt)
+                Dim RunLen As Double = SupGenMath.Distance(StaPnt, EdgPnt, False)
+                If RunLen < 0.000001 Then Continue For
+                Dim CurGrd As Double = Math.Abs(EdgPnt.Z - StaPnt.Z) / RunLen * 100.0
+                MinGrd = Math.Min(MinGrd, CurGrd)
+                MaxGrd = Math.Max(MaxGrd, CurGrd)
+            Next
+        Next
+        If MinGrd = Double.MaxValue Then MinGrd = 0 : MaxGrd = 0
+        Return New List(Of Double) From {MinGrd, MaxGrd}
+    End Function
+
+    ''' <summary>
+    ''' Where the line through the two points meets the triangle's plane, when that point lies in
+    ''' the triangle; otherwise the origin, which IsValid rejects.
+    ''' </summary>
+    Public Function RayIntersects(ByVal BegPnt As Point3d, ByVal DirPnt As Point3d) As Point3d
+        Dim NrmVec As Vector3d = (PointB - PointA).CrossProduct(PointC - PointA)
+        Dim RayVec As Vector3d = DirPnt - BegPnt
+        Dim DenVal As Double = NrmVec.DotProduct(RayVec)
+        If Math.Abs(DenVal) < 0.000000000001 Then Return Point3d.Origin
+        Dim RayFac As Double = NrmVec.DotProduct(PointA - BegPnt) / DenVal
+        Dim HitPnt As Point3d = BegPnt + RayVec * RayFac
+        If Not Encloses(HitPnt) Then Return Point3d.Origin
+        Return HitPnt
+    End Function
+#End Region
+
 End Class

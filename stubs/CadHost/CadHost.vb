@@ -31,8 +31,22 @@ Public Module HostMain
             Console.Error.WriteLine("usage: mono CadHost.exe <plug-in dll>")
             Return 2
         End If
+        ' The host program is native: a plug-in sees no entry assembly (My.Application.Info then
+        ' describes the plug-in itself). Running the command line in a second application domain
+        ' gives the same view.
+        If AppDomain.CurrentDomain.IsDefaultAppDomain() Then
+            Dim CadDom As AppDomain = AppDomain.CreateDomain("BricsCAD", Nothing, AppDomain.CurrentDomain.SetupInformation)
+            CadDom.SetData("PlugIn", Path.GetFullPath(args(0)))
+            CadDom.DoCallBack(AddressOf RunHost)
+            Console.Out.Flush()
+            Return 0
+        End If
+        Return 0
+    End Function
+
+    Private Sub RunHost()
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolveLoaded
-        LoadPlugin(Path.GetFullPath(args(0)))
+        LoadPlugin(CStr(AppDomain.CurrentDomain.GetData("PlugIn")))
         RunLoop()
         For Each App In ExtApps
             Try
@@ -42,9 +56,7 @@ Public Module HostMain
             End Try
         Next
         Console.Out.Flush()
-        Environment.Exit(0)
-        Return 0
-    End Function
+    End Sub
 
     ' A plug-in binds to the stand-in assembly already loaded here (by simple name), never to a second copy.
     Private Function ResolveLoaded(sender As Object, e As ResolveEventArgs) As Assembly
@@ -115,7 +127,7 @@ Public Module HostMain
         Do
             Console.Write("Command: ")
             Console.Out.Flush()
-            Dim Lin As String = Console.In.ReadLine()
+            Dim Lin As String = Bricscad.EditorInput.Editor.StubReadLine()
             If Lin Is Nothing Then
                 Console.WriteLine()
                 Exit Do

@@ -1,5 +1,6 @@
 ' Stand-in for the BricsCAD host: members added for the plug-in's surface and map modules (Cmd008b):
-' the draw jig (SurPadDesJig) with its point prompt and world drawing, and the polygon mesh (SurDrape).
+' the draw jig (SurPadDesJig) with its point prompt and world drawing, the polygon mesh and materials (SurDrape),
+' raster display options (MapFile), dimension variables, leaders and nested fields (MapLabels).
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 Imports Teigha.GraphicsInterface
@@ -23,7 +24,7 @@ Namespace Teigha.DatabaseServices
         Public Property IsNClosed As Boolean
         Public Sub New()
         End Sub
-        Public Sub New(pType As PolyMeshType, mSize As Short, nSize As Short, vertices As Point3dCollection, isMClosed As Boolean, isNClosed As Boolean)
+        Public Sub New(pType As PolyMeshType, mSize As Integer, nSize As Integer, vertices As Point3dCollection, isMClosed As Boolean, isNClosed As Boolean)
             If vertices.Count <> CInt(mSize) * nSize Then Throw New Teigha.Runtime.Exception(Teigha.Runtime.ErrorStatus.InvalidInput)
             PolyMeshType = pType
             Me.MSize = mSize : Me.NSize = nSize
@@ -173,6 +174,128 @@ Namespace Teigha.DatabaseServices
             End If
         End Sub
     End Structure
+
+    <Flags>
+    Public Enum ImageDisplayOptions
+        Show = 1
+        ShowUnAligned = 2
+        Clip = 4
+        Transparent = 8
+    End Enum
+
+    Partial Public Class RasterImage
+        Public Property DisplayOptions As ImageDisplayOptions = ImageDisplayOptions.Show
+        Public Property ImageTransparency As Boolean
+    End Class
+
+    ''' <summary>The dimension variables the map labels set on a style.</summary>
+    Partial Public Class DimStyleTableRecord
+        Public Property Dimasz As Double = 0.18
+        Public Property Dimcen As Double = 0.09
+        Public Property Dimdec As Integer = 4
+        Public Property Dimsd1 As Boolean
+        Public Property Dimsd2 As Boolean
+        Public Property Dimse1 As Boolean
+        Public Property Dimse2 As Boolean
+        Public Property Dimtad As Integer
+        Public Property Dimtmove As Integer
+        Public Property Dimscale As Double = 1.0
+        Public Property Dimtih As Boolean = True
+        Public Property Dimtoh As Boolean = True
+    End Class
+
+    Partial Public Class Database
+        Private m_DimSty As ObjectId
+        ''' <summary>The current dimension style (Standard until set).</summary>
+        Public Property Dimstyle As ObjectId
+            Get
+                If m_DimSty.IsNull Then m_DimSty = SymbolTable.FindId(Me, DimStyleTableId, "Standard")
+                Return m_DimSty
+            End Get
+            Set(value As ObjectId)
+                m_DimSty = value
+            End Set
+        End Property
+        Public Property Dimscale As Double = 1.0
+        ''' <summary>Leaves in the collection only the ids nothing refers to (a block definition is
+        ''' referred to by a block reference that is not erased).</summary>
+        Public Sub Purge(ids As ObjectIdCollection)
+            Dim UsdIds As New HashSet(Of ObjectId)
+            For Each Obj In StubObjects()
+                Dim BlkRef = TryCast(Obj, BlockReference)
+                If BlkRef IsNot Nothing AndAlso Not BlkRef.IsErased Then UsdIds.Add(BlkRef.BlockTableRecord)
+            Next
+            For Idx = ids.Count - 1 To 0 Step -1
+                If UsdIds.Contains(ids(Idx)) Then ids.RemoveAt(Idx)
+            Next
+        End Sub
+    End Class
+
+    Partial Public Class BlockReference
+        ''' <summary>Adds the block's entities, placed as the reference shows them, to the space holding the reference.</summary>
+        Public Sub ExplodeToOwnerSpace()
+            Dim EntSet As New DBObjectCollection()
+            Explode(EntSet)
+            Dim OwnRec As BlockTableRecord = OwnerId.m_Obj
+            Dim ActTrn = Database.TransactionManager.TopTransaction
+            For Each Ent As Entity In EntSet
+                OwnRec.AppendEntity(Ent)
+                If ActTrn IsNot Nothing Then ActTrn.AddNewlyCreatedDBObject(Ent, True)
+            Next
+        End Sub
+    End Class
+
+    Partial Public Class Leader
+        Public Property Dimscale As Double = 1.0
+        ''' <summary>Recomputes the leader against its annotation; the stand-in keeps the vertices as given.</summary>
+        Public Sub EvaluateLeader()
+        End Sub
+    End Class
+
+    Partial Public Class AlignedDimension
+        Public Property Elevation As Double
+    End Class
+
+    ''' <summary>A field code whose "%&lt;\_FldIdx n&gt;%" placeholders the child fields fill.</summary>
+    Public Class FieldCodeWithChildren
+        Public Property FieldCode As String = ""
+        Friend ReadOnly Children As New SortedDictionary(Of Integer, Field)
+        Public Sub Add(index As Integer, field As Field)
+            Children(index) = field
+        End Sub
+    End Class
+
+    Partial Public Class Field
+        Private m_Chd As New SortedDictionary(Of Integer, Field)
+        Public Property EvaluationOption As Integer
+        ''' <summary>A field from a text holding field placeholders (textField True) or from a field code.</summary>
+        Public Sub New(value As String, textField As Boolean)
+            m_Cod = value
+        End Sub
+        Public Function GetFieldCodeWithChildren() As FieldCodeWithChildren
+            Dim CodChd As New FieldCodeWithChildren With {.FieldCode = m_Cod}
+            For Each KeyVal In m_Chd
+                CodChd.Add(KeyVal.Key, KeyVal.Value)
+            Next
+            Return CodChd
+        End Function
+        Public Sub SetFieldCodeWithChildren(fieldCode As FieldCodeWithChildren)
+            m_Cod = fieldCode.FieldCode
+            m_Chd = New SortedDictionary(Of Integer, Field)(fieldCode.Children)
+        End Sub
+        ''' <summary>Evaluates the children, puts their values in place of their placeholders, then the object properties.</summary>
+        Public Sub Evaluate(evalOption As Integer, db As Database)
+            Dim SavCod As String = m_Cod
+            For Each KeyVal In m_Chd
+                KeyVal.Value.Evaluate(evalOption, db)
+                m_Cod = m_Cod.Replace("%<\_FldIdx " & KeyVal.Key.ToString() & ">%", KeyVal.Value.Value)
+            Next
+            ' A bare child code ("\AcObjProp ...") is read as one field.
+            If m_Cod.StartsWith("\") Then m_Cod = "%<" & m_Cod & ">%"
+            Evaluate(db)
+            m_Cod = SavCod
+        End Sub
+    End Class
 End Namespace
 
 Namespace Teigha.GraphicsInterface
@@ -260,5 +383,134 @@ Namespace Bricscad.EditorInput
                 If Pmt.StubLastStatus = PromptStatus.Cancel Then Return New PromptResult(PromptStatus.Cancel, "")
             Loop
         End Function
+    End Class
+End Namespace
+
+Namespace Teigha.Colors
+    Partial Public Class EntityColor
+        Public ReadOnly Property Red As Byte
+        Public ReadOnly Property Green As Byte
+        Public ReadOnly Property Blue As Byte
+        ''' <summary>A true colour.</summary>
+        Public Sub New(red As Byte, green As Byte, blue As Byte)
+            Me.Red = red : Me.Green = green : Me.Blue = blue
+        End Sub
+    End Class
+End Namespace
+
+Namespace Teigha.GraphicsInterface
+    Public Enum Projection
+        kPlanar = 0
+        kBox = 1
+        kCylinder = 2
+        kSphere = 3
+    End Enum
+    Public Enum Tiling
+        kInheritTiling = 0
+        kTile = 1
+        kCrop = 2
+        kClamp = 3
+        kMirror = 4
+    End Enum
+    Public Enum AutoTransform
+        kInheritAutoTransform = 0
+        kNone = 1
+        kObject = 2
+        kModel = 4
+    End Enum
+    Public Enum Source
+        kScene = 0
+        kFile = 1
+        kProcedural = 2
+    End Enum
+    Public Enum Method
+        kInherit = 0
+        kOverride = 1
+    End Enum
+    ''' <summary>How a material map is laid on an object.</summary>
+    Public Class Mapper
+        Public ReadOnly Property Projection As Projection
+        Public ReadOnly Property UTiling As Tiling
+        Public ReadOnly Property VTiling As Tiling
+        Public ReadOnly Property AutoTransform As AutoTransform
+        Public ReadOnly Property Transform As Matrix3d
+        Public Sub New(projection As Projection, uTiling As Tiling, vTiling As Tiling, autoTransform As AutoTransform, transform As Matrix3d)
+            Me.Projection = projection : Me.UTiling = uTiling : Me.VTiling = vTiling
+            Me.AutoTransform = autoTransform : Me.Transform = transform
+        End Sub
+    End Class
+    Public Class MaterialTexture
+    End Class
+    ''' <summary>An image map of a material: its source file, blend factor and mapper.</summary>
+    Public Class MaterialMap
+        Public ReadOnly Property Source As Source
+        Public ReadOnly Property SourceFileName As String
+        Public ReadOnly Property Texture As MaterialTexture
+        Public ReadOnly Property BlendFactor As Double
+        Public ReadOnly Property Mapper As Mapper
+        Public Sub New(source As Source, fileName As String, texture As MaterialTexture, blendFactor As Double, mapper As Mapper)
+            Me.Source = source : SourceFileName = fileName : Me.Texture = texture
+            Me.BlendFactor = blendFactor : Me.Mapper = mapper
+        End Sub
+    End Class
+    Public Class MaterialColor
+        Public ReadOnly Property Method As Method
+        Public ReadOnly Property Factor As Double
+        Public ReadOnly Property Color As Teigha.Colors.EntityColor
+        Public Sub New(method As Method, factor As Double, color As Teigha.Colors.EntityColor)
+            Me.Method = method : Me.Factor = factor : Me.Color = color
+        End Sub
+    End Class
+    Public Class MaterialDiffuseComponent
+        Public ReadOnly Property Color As MaterialColor
+        Public ReadOnly Property Map As MaterialMap
+        Public Sub New(color As MaterialColor, map As MaterialMap)
+            Me.Color = color : Me.Map = map
+        End Sub
+    End Class
+End Namespace
+
+Namespace Teigha.DatabaseServices
+    ''' <summary>A render material, kept in the drawing's material dictionary.</summary>
+    Public Class Material
+        Inherits DBObject
+        Public Property Name As String = ""
+        Public Property Description As String = ""
+        Public Property Diffuse As Teigha.GraphicsInterface.MaterialDiffuseComponent
+        Public Property Reflectivity As Double
+        Public Property Reflection As Teigha.GraphicsInterface.MaterialMap
+        Public Property SelfIllumination As Double
+    End Class
+
+    Partial Public Class Database
+        ''' <summary>The ACAD_MATERIAL dictionary of the named objects (made on first use).</summary>
+        Public ReadOnly Property MaterialDictionaryId As ObjectId
+            Get
+                Dim NodDic As DBDictionary = NamedObjectsDictionaryId.m_Obj
+                If Not NodDic.Contains("ACAD_MATERIAL") Then NodDic.SetAt("ACAD_MATERIAL", New DBDictionary())
+                Return NodDic.GetAt("ACAD_MATERIAL")
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class Entity
+        Public Property MaterialId As ObjectId
+        ''' <summary>The entity's own coordinate system; the stand-in's entities lie in the world system.</summary>
+        Public Overridable ReadOnly Property Ecs As Matrix3d
+            Get
+                Return Matrix3d.Identity
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class Spline
+        Public ReadOnly Property HasFitData As Boolean
+            Get
+                Return m_Fit.Count > 0
+            End Get
+        End Property
+        Public Sub SetFitPointAt(index As Integer, point As Point3d)
+            m_Fit(index) = point
+        End Sub
     End Class
 End Namespace
