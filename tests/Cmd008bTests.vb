@@ -59,20 +59,19 @@ Public Class Cmd008bTests
     End Sub
 
     <Fact>
-    Public Sub MapFileExport_ShapeFileReadsBackTheSameOutline()
+    Public Sub MapFileExport_BlnFileReadsBackTheSameOutline()
         Dim SrcPln = AddPline(New Point2d(100, 100), New Point2d(140, 100), New Point2d(140, 130))
-        Dim ShpFil = TmpFile(".shp")
+        Dim BlnFil = TmpFile(".bln")
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim OutMap As New TorneTix.MapFile
             OutMap.Entities = New List(Of Entity) From {Trn.GetObject(SrcPln.ObjectId, OpenMode.ForRead)}
-            RunJob(Sub() Assert.True(OutMap.Export(ShpFil)))
+            RunJob(Sub() Assert.True(OutMap.Export(BlnFil)))
         End Using
-        Assert.True(File.Exists(Path.ChangeExtension(ShpFil, ".shx")))
         Dim InpMap As New TorneTix.MapFile
-        RunJob(Sub() InpMap.Import(ShpFil))
-        Dim PntLst = TorneTix.SupExtEntity.Points(InpMap.Entities.Single(), 0)
-        Assert.Contains(New Point3d(140, 130, 0), PntLst)
-        Assert.Contains(New Point3d(100, 100, 0), PntLst)
+        RunJob(Sub() InpMap.Import(BlnFil))
+        Dim InpPln As Polyline = Assert.IsType(Of Polyline)(InpMap.Entities.Single())
+        Dim PntLst = Enumerable.Range(0, InpPln.NumberOfVertices).Select(Function(i) InpPln.GetPoint2dAt(i)).ToList()
+        Assert.Equal({New Point2d(100, 100), New Point2d(140, 100), New Point2d(140, 130)}, PntLst.Take(3))
     End Sub
 
     <Fact>

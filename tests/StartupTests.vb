@@ -17,7 +17,8 @@ Public Class StartupTests
     ''' <summary>Initialize runs, as in the host, where no entry assembly is seen.</summary>
     <Fact>
     Public Sub InitializeRegistersAutoloadMenuAndOverrules()
-        Dim CadDom As AppDomain = AppDomain.CreateDomain("BricsCAD", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Dim DomSet As New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .ShadowCopyFiles = "false"}
+        Dim CadDom As AppDomain = AppDomain.CreateDomain("BricsCAD", Nothing, DomSet)
         CadDom.DoCallBack(AddressOf InitInDomain)
         Assert.EndsWith("TorneTix.dll", CStr(CadDom.GetData("Loader")))
         Assert.Equal(1, CInt(CadDom.GetData("Managed")))
