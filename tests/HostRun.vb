@@ -4,10 +4,17 @@ Imports System.IO
 ''' <summary>Runs the host program with the plug-in, as the README's start command does.</summary>
 Public Module HostRun
 
-    ''' <summary>The checkout's root: the tests run from tests/bin/Debug.</summary>
+    ''' <summary>Where the tests were built (tests/bin/Debug), also when the runner copies them.</summary>
+    Public ReadOnly Property OutDir As String
+        Get
+            Return Path.GetDirectoryName(New Uri(GetType(HostRun).Assembly.CodeBase).LocalPath)
+        End Get
+    End Property
+
+    ''' <summary>The checkout's root.</summary>
     Public ReadOnly Property RepDir As String
         Get
-            Return Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", ".."))
+            Return Path.GetFullPath(Path.Combine(OutDir, "..", "..", ".."))
         End Get
     End Property
 

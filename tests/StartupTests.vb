@@ -17,7 +17,7 @@ Public Class StartupTests
     ''' <summary>Initialize runs, as in the host, where no entry assembly is seen.</summary>
     <Fact>
     Public Sub InitializeRegistersAutoloadMenuAndOverrules()
-        Dim DomSet As New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .ShadowCopyFiles = "false"}
+        Dim DomSet As New AppDomainSetup With {.ApplicationBase = HostRun.OutDir, .ShadowCopyFiles = "false"}
         Dim CadDom As AppDomain = AppDomain.CreateDomain("BricsCAD", Nothing, DomSet)
         CadDom.DoCallBack(AddressOf InitInDomain)
         Assert.EndsWith("TorneTix.dll", CStr(CadDom.GetData("Loader")))
