@@ -44,7 +44,7 @@ Public Module SupExtGroup
     Public ReadOnly Property GroupList As List(Of String)
         Get
             Dim GrpLst As New List(Of String)
-            For Each GrpEnt As DBDictionaryEntry In GroupDictionary(OpenMode.ForRead)
+            For Each GrpEnt As DictionaryEntry In GroupDictionary(OpenMode.ForRead)
                 GrpLst.Add(GrpEnt.Key)
             Next
             Return GrpLst
@@ -54,7 +54,7 @@ Public Module SupExtGroup
     ''' <summary>The groups that hold an entity.</summary>
     Public Function GroupOwnerIds(EntOid As ObjectId) As List(Of ObjectId)
         Dim OwnLst As New List(Of ObjectId)
-        For Each GrpEnt As DBDictionaryEntry In GroupDictionary(OpenMode.ForRead)
+        For Each GrpEnt As DictionaryEntry In GroupDictionary(OpenMode.ForRead)
             Dim CurGrp As Group = SupExtDatabase.ActDbs.TransactionManager.GetObject(GrpEnt.Value, OpenMode.ForRead)
             If CurGrp.GetAllEntityIds().Contains(EntOid) Then OwnLst.Add(GrpEnt.Value)
         Next

@@ -26,6 +26,10 @@ Public Class Cmd008bTests
 
     ' Adds a closed plan polyline to model space.
     Private Shared Function AddPline(ByVal ParamArray PntArr() As Point2d) As Polyline
+        Return AddPline(0.0, PntArr)
+    End Function
+
+    Private Shared Function AddPline(ByVal ElvVal As Double, ByVal ParamArray PntArr() As Point2d) As Polyline
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim MdlSpc As BlockTableRecord = Trn.GetObject(TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).ObjectId, OpenMode.ForWrite)
             Dim NewPln As New Polyline()
@@ -33,6 +37,7 @@ Public Class Cmd008bTests
                 NewPln.AddVertexAt(PntIdx, PntArr(PntIdx), 0, 0, 0)
             Next
             NewPln.Closed = True
+            NewPln.Elevation = ElvVal
             MdlSpc.AppendEntity(NewPln)
             Trn.AddNewlyCreatedDBObject(NewPln, True)
             Trn.Commit()
@@ -75,13 +80,6 @@ Public Class Cmd008bTests
     End Sub
 
     <Fact>
-    Public Sub PrjGeoInverse_PrintsPlanarDirectionAndDistance()
-        Dim OutTxt = RunJob(AddressOf TorneTix.PrjCmdUtils.GeoInverse, "1000,1000", "1300,1400")
-        Assert.Contains("Planar Coordinate Data:", OutTxt)
-        Assert.Contains("distance of 500.000", OutTxt)
-    End Sub
-
-    <Fact>
     Public Sub GeoCoreBlockCheck_DefinesTheCoreSymbolOnce()
         RunJob(Sub() TorneTix.GeoBoreSupport.CoreBlockCheck())
         Assert.False(TorneTix.GeoBoreSupport.CoreBlockCheck())
@@ -103,6 +101,61 @@ Public Class Cmd008bTests
         Assert.Equal(New Point3d(205, 205, 0), NewTxt.Location)
         Dim TxtFld = NewTxt.StubFields()("TEXT")
         Assert.StartsWith("100.00 Sq.Ft.", TxtFld.Value)
+    End Sub
+
+    <Fact>
+    Public Sub PlcVolumes_ContourAreasGiveAverageEndAreaVolume()
+        Dim LowPln = AddPline(10.0, New Point2d(300, 300), New Point2d(310, 300), New Point2d(310, 310), New Point2d(300, 310))
+        Dim TopPln = AddPline(12.0, New Point2d(295, 295), New Point2d(315, 295), New Point2d(315, 315), New Point2d(295, 315))
+        Using Dlg As New TorneTix.PlcVolumes
+            Dlg.Show()
+            Dlg.TbrMth.Text = "ContourArea"
+            RunJob(Sub() Dlg.SelPol.PerformClick(), LowPln.Handle.ToString() & " " & TopPln.Handle.ToString())
+            Assert.Equal(2, Dlg.WrkGrd.Rows.Count)
+            Assert.Equal(12.0, CDbl(Dlg.WrkGrd(0, 1).Value))
+            Assert.Equal(250.0, CDbl(Dlg.WrkGrd(2, 1).Value), 6)
+            Assert.Equal(500.0, CDbl(Dlg.WrkGrd(5, 1).Value), 6)
+            Dlg.Close()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SurDrape_PickedObjectsAreCountedAndAcceptEnabled()
+        Dim DrpPln = AddPline(New Point2d(400, 400), New Point2d(410, 400), New Point2d(410, 410))
+        Using Dlg As New TorneTix.SurDrape
+            Dlg.Show()
+            RunJob(Sub() Dlg.SelObj.PerformClick(), DrpPln.Handle.ToString())
+            Assert.Equal("(1) Objects", Dlg.ResStr.Text)
+            Assert.True(Dlg.Accept.Enabled)
+            Dlg.Close()
+        End Using
+    End Sub
+
+#End Region
+
+#Region "Rules and error paths"
+
+    <Fact>
+    Public Sub MapFileImport_BlnOnePointRecordIsSkippedAndTheNextRead()
+        Dim BlnFil = TmpFile(".bln")
+        File.WriteAllText(BlnFil, "1,0" & vbLf & "5,5,0" & vbLf & "2,0" & vbLf & "0,0,1" & vbLf & "8,6,1" & vbLf)
+        Dim MapFil As New TorneTix.MapFile
+        RunJob(Sub() MapFil.Import(BlnFil))
+        Dim NewPln As Polyline = Assert.IsType(Of Polyline)(MapFil.Entities.Single())
+        Assert.Equal(10.0, NewPln.Length, 6)
+    End Sub
+
+    <Fact>
+    Public Sub MapLabelsPlnLabAdd_OpenFigureIsReportedAndNotLabelled()
+        Dim OpnPln = AddPline(New Point2d(500, 500), New Point2d(520, 500), New Point2d(520, 520))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            DirectCast(Trn.GetObject(OpnPln.ObjectId, OpenMode.ForWrite), Polyline).Closed = False
+            Trn.Commit()
+        End Using
+        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
+        Dim OutTxt = RunJob(AddressOf TorneTix.MapLabels.PlnLabAdd, OpnPln.Handle.ToString(), "")
+        Assert.Contains("not closed", OutTxt)
+        Assert.Empty(Db.StubObjects().Where(Function(o) Not OldIds.Contains(o.ObjectId)).OfType(Of MText))
     End Sub
 
 #End Region

@@ -63,7 +63,7 @@ Partial Public Class AppCommand
 			' instead.
 			If HasData Then
 				' ShowModalDialog blocks this command until the report is closed.
-				Application.ShowModalDialog(New Parcels.ParDetReport)
+				Application.ShowModalDialog(New ParDetReport)
 			Else
 				MsgBox("No Parcels Defined", vbExclamation, "MapWorks")
 			End If
@@ -71,19 +71,19 @@ Partial Public Class AppCommand
 	End Sub
 
 	<CommandMethod("ParManDia")> Public Shared Sub ParManDia()
-		If SysLicValidate(SysLic.Parcel) Then Application.ShowModalDialog(New Parcels.ParManager)
+		If SysLicValidate(SysLic.Parcel) Then Application.ShowModalDialog(New ParManager)
 	End Sub
 
 	<CommandMethod("ParRedTxt")> Public Shared Sub ParRedTxt()
-		If SysLicValidate(SysLic.Parcel) Then Application.ShowModalDialog(New Parcels.ParLegReader)
+		If SysLicValidate(SysLic.Parcel) Then Application.ShowModalDialog(New ParLegReader)
 	End Sub
 
 	<CommandMethod("ParShpRed")> Public Shared Sub ParShpRed()
-		If SysLicValidate(SysLic.Parcel) Then Application.ShowModalDialog(New Parcels.ParShapeRead)
+		If SysLicValidate(SysLic.Parcel) Then Application.ShowModalDialog(New ParShapeRead)
 	End Sub
 
 	<CommandMethod("ParShpWrt")> Public Shared Sub ParShpWrt()
-		If SysLicValidate(SysLic.Parcel) Then Application.ShowModalDialog(New Parcels.ParShapeWrite)
+		If SysLicValidate(SysLic.Parcel) Then Application.ShowModalDialog(New ParShapeWrite)
 	End Sub
 
 	<CommandMethod("ParSumRep")> Public Shared Sub ParSumRep()
@@ -96,7 +96,7 @@ Partial Public Class AppCommand
 				tr.Commit()
 			End Using
 			If HasData Then
-				Application.ShowModalDialog(New Parcels.ParSumReport)
+				Application.ShowModalDialog(New ParSumReport)
 			Else
 				MsgBox("No Parcels Defined", vbExclamation, "MapWorks")
 			End If
@@ -104,7 +104,7 @@ Partial Public Class AppCommand
 	End Sub
 
 	<CommandMethod("ParWrtDes")> Public Shared Sub ParWrtDes()
-		If SysLicValidate(SysLic.Parcel) Then Application.ShowModalDialog(New Parcels.ParLegWriter)
+		If SysLicValidate(SysLic.Parcel) Then Application.ShowModalDialog(New ParLegWriter)
 	End Sub
 
 #End Region
@@ -115,15 +115,15 @@ Partial Public Class AppCommand
 	''' Pipe and structure commands need only the Base tier, not a tier of their own.
 	''' </summary>
 	<CommandMethod("PipDrwSol")> Public Shared Sub PipDrwSol()
-		If SysLicValidate(SysLic.Base) Then Call Pipes.PipCmdUtils.Draw3DGeom()
+		If SysLicValidate(SysLic.Base) Then Call PipCmdUtils.Draw3DGeom()
 	End Sub
 
 	<CommandMethod("PipConFea")> Public Shared Sub PipConFea()
-		If SysLicValidate(SysLic.Base) Then Call Pipes.PipCmdUtils.Connect()
+		If SysLicValidate(SysLic.Base) Then Call PipCmdUtils.Connect()
 	End Sub
 
 	<CommandMethod("PipNetImp")> Public Shared Sub PipNetImp()
-		If SysLicValidate(SysLic.Base) Then Call Pipes.PipCmdUtils.Import()
+		If SysLicValidate(SysLic.Base) Then Call PipCmdUtils.Import()
 	End Sub
 
 	''' <summary>
@@ -181,11 +181,11 @@ Partial Public Class AppCommand
 	End Sub
 
 	<CommandMethod("PntAddDif")> Public Shared Sub PntAddDif()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntAddDiff)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntAddDiff)
 	End Sub
 
 	<CommandMethod("PntAddGrd")> Public Shared Sub PntAddGrd()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntAddGrid)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntAddGrid)
 	End Sub
 
 	<CommandMethod("PntAddInt")> Public Shared Sub PntAddInt()
@@ -201,11 +201,11 @@ Partial Public Class AppCommand
 	End Sub
 
 	<CommandMethod("PntAddObj")> Public Shared Sub PntAddObj()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntAddObjects)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntAddObjects)
 	End Sub
 
 	<CommandMethod("PntAddRad")> Public Shared Sub PntAddRad()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntAddRadial)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntAddRadial)
 	End Sub
 
 	<CommandMethod("PntAddSlp")> Public Shared Sub PntAddSlp()
@@ -213,15 +213,15 @@ Partial Public Class AppCommand
 	End Sub
 
 	<CommandMethod("PntAddSng")> Public Shared Sub PntAddSng()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntAddDialog)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntAddDialog)
 	End Sub
 
 	<CommandMethod("PntAddTrv")> Public Shared Sub PntAddTrv()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntAddTraverse)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntAddTraverse)
 	End Sub
 
 	<CommandMethod("PntCnvBlk")> Public Shared Sub PntCnvBlk()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntConvBlock)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntConvBlock)
 	End Sub
 
 	<CommandMethod("PntCnvLea")> Public Shared Sub PntCnvLea()
@@ -233,7 +233,7 @@ Partial Public Class AppCommand
 	End Sub
 
 	<CommandMethod("PntCnvTxt")> Public Shared Sub PntCnvTxt()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntConvText)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntConvText)
 	End Sub
 
 	<CommandMethod("PntDrwLin")> Public Shared Sub PntDrwLin()
@@ -241,7 +241,7 @@ Partial Public Class AppCommand
 	End Sub
 
 	<CommandMethod("PntDrwAut")> Public Shared Sub PntDrwAut()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntAutoDraw)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntAutoDraw)
 	End Sub
 
 	<CommandMethod("PntEdtAtt")> Public Shared Sub PntEdtAtt()
@@ -253,7 +253,7 @@ Partial Public Class AppCommand
 	End Sub
 
 	<CommandMethod("PntEdtClu")> Public Shared Sub PntEdtClu()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntEditClusters)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntEditClusters)
 	End Sub
 
 	<CommandMethod("PntEdtDup")> Public Shared Sub PntEdtDup()
@@ -285,43 +285,43 @@ Partial Public Class AppCommand
 	End Sub
 
 	<CommandMethod("PntEdtSpr")> Public Shared Sub PntEdtSpr()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntEditSpread)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntEditSpread)
 	End Sub
 
 	<CommandMethod("PntEdtTrn")> Public Shared Sub PntEdtTrn()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntEditTransform)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntEditTransform)
 	End Sub
 
 	<CommandMethod("PntFilCmb")> Public Shared Sub PntFilCmb()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntFileCombine)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntFileCombine)
 	End Sub
 
 	<CommandMethod("PntFilCmp")> Public Shared Sub PntFilCmp()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntFileCompare)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntFileCompare)
 	End Sub
 
 	<CommandMethod("PntFilCnv")> Public Shared Sub PntFilCnv()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntFileConvert)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntFileConvert)
 	End Sub
 
 	<CommandMethod("PntFilExp")> Public Shared Sub PntFilExp()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntFileExport)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntFileExport)
 	End Sub
 
 	<CommandMethod("PntFilHar")> Public Shared Sub PntFilHar()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntFileHarvest)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntFileHarvest)
 	End Sub
 
 	<CommandMethod("PntFilImp")> Public Shared Sub PntFilImp()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntFileImport)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntFileImport)
 	End Sub
 
 	<CommandMethod("PntFilTxt")> Public Shared Sub PntFilTxt()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntFileText)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntFileText)
 	End Sub
 
 	<CommandMethod("PntFilVue")> Public Shared Sub PntFilVue()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntFileView)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntFileView)
 	End Sub
 
 	<CommandMethod("PntGrpCmd")> Public Shared Sub PntGrpCmd()
@@ -329,11 +329,11 @@ Partial Public Class AppCommand
 	End Sub
 
 	<CommandMethod("PntGrpMgr")> Public Shared Sub PntGrpMgr()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntGroupMgr)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntGroupMgr)
 	End Sub
 
 	<CommandMethod("PntInqCmp")> Public Shared Sub PntInqCmp()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntInqCompare)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntInqCompare)
 	End Sub
 
 	<CommandMethod("PntInqHyp")> Public Shared Sub PntInqHyp()
@@ -349,7 +349,7 @@ Partial Public Class AppCommand
 	End Sub
 
 	<CommandMethod("PntInqRep")> Public Shared Sub PntInqRep()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntInqReport)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntInqReport)
 	End Sub
 
 	<CommandMethod("PntInqSel")> Public Shared Sub PntInqSel()
@@ -361,11 +361,11 @@ Partial Public Class AppCommand
 	End Sub
 
 	<CommandMethod("PntInqStk")> Public Shared Sub PntInqStk()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntInqStakeout)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntInqStakeout)
 	End Sub
 
 	<CommandMethod("PntInqTbl")> Public Shared Sub PntInqTbl()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntInqTable)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntInqTable)
 	End Sub
 
 	<CommandMethod("PntInqZom")> Public Shared Sub PntInqZom()
@@ -397,11 +397,11 @@ Partial Public Class AppCommand
 	End Sub
 
 	<CommandMethod("PntShpRed")> Public Shared Sub PntShpRed()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntShapeRead)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntShapeRead)
 	End Sub
 
 	<CommandMethod("PntShpWrt")> Public Shared Sub PntShpWrt()
-		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New Pnt.PntShapeWrite)
+		If SysLicValidate(SysLic.Points) Then Application.ShowModalDialog(New PntShapeWrite)
 	End Sub
 
 #End Region
@@ -481,7 +481,7 @@ Partial Public Class AppCommand
 	<CommandMethod("PrjAltGrd")> Public Shared Sub PrjAltGrd()
 		If SysLicValidate(SysLic.Projection) Then
 			If Project.SystemAssigned Then
-				Application.ShowModalDialog(New Prj.PrjAltGrid)
+				Application.ShowModalDialog(New PrjAltGrid)
 			Else
 				Call EchoString(ActEdt, "DS> Current Drawing System Not Assigned!", True)
 			End If
@@ -511,7 +511,7 @@ Partial Public Class AppCommand
 	<CommandMethod("PrjAltLst")> Public Shared Sub PrjAltLst()
 		If SysLicValidate(SysLic.Projection) Then
 			If Project.SystemAssigned Then
-				Application.ShowModalDialog(New Prj.PrjAltList)
+				Application.ShowModalDialog(New PrjAltList)
 			Else
 				Call EchoString(ActEdt, "DS> Current Drawing System Not Assigned!", True)
 			End If
@@ -521,7 +521,7 @@ Partial Public Class AppCommand
 	<CommandMethod("PrjAltSys")> Public Shared Sub PrjAltSys()
 		If SysLicValidate(SysLic.Projection) Then
 			If Project.SystemAssigned Then
-				Application.ShowModalDialog(New Prj.PrjAltSysSet)
+				Application.ShowModalDialog(New PrjAltSysSet)
 			Else
 				Call EchoString(ActEdt, "DS> Current Drawing System Not Assigned!", True)
 			End If
@@ -531,7 +531,7 @@ Partial Public Class AppCommand
 	<CommandMethod("PrjBlkPlc")> Public Shared Sub PrjBlkPlc()
 		If SysLicValidate(SysLic.Projection) Then
 			If Project.SystemAssigned Then
-				Application.ShowModalDialog(New Prj.PrjBlkPlace)
+				Application.ShowModalDialog(New PrjBlkPlace)
 			Else
 				Call EchoString(ActEdt, "DS> Current Drawing System Not Assigned!", True)
 			End If
@@ -544,11 +544,11 @@ Partial Public Class AppCommand
 	''' a system is assigned.
 	''' </summary>
 	<CommandMethod("PrjCnvLlc")> Public Shared Sub PrjCnvLlc()
-		If SysLicValidate(SysLic.Projection) Then Application.ShowModalDialog(New Prj.PrjCnvLatLon)
+		If SysLicValidate(SysLic.Projection) Then Application.ShowModalDialog(New PrjCnvLatLon)
 	End Sub
 
 	<CommandMethod("PrjCrdEnt")> Public Shared Sub PrjCrdEnt()
-		If SysLicValidate(SysLic.Projection) Then Application.ShowModalDialog(New Prj.PrjCoordEntry)
+		If SysLicValidate(SysLic.Projection) Then Application.ShowModalDialog(New PrjCoordEntry)
 	End Sub
 
 	''' <summary>
@@ -564,7 +564,7 @@ Partial Public Class AppCommand
 				' the palette's saved docking, size and position. Changing the GUID makes the
 				' palette appear as a new one with default placement.
 				CurTrk = New PaletteSet("PrjCurTrk", New Guid("1CE6A13F-A2E3-473F-BEAC-980A4BB56CE6"))
-				Dim crd As New Prj.PrjCursorTrack
+				Dim crd As New PrjCursorTrack
 				CurTrk.Add("PrjCurTrk", crd)
 				' Keeps the palette from being shrunk below 250 by 100 pixels.
 				CurTrk.MinimumSize = New Size(250, 100)
@@ -578,17 +578,17 @@ Partial Public Class AppCommand
 	''' projection licence even though it sits with the Prj commands.
 	''' </summary>
 	<CommandMethod("PrjDwgHar")> Public Shared Sub PrjDwgHar()
-		If SysLicValidate(SysLic.Base) Then Application.ShowModalDialog(New Prj.PrjDwgHarvest)
+		If SysLicValidate(SysLic.Base) Then Application.ShowModalDialog(New PrjDwgHarvest)
 	End Sub
 
 	<CommandMethod("PrjDwgSys")> Public Shared Sub PrjDwgSys()
-		If SysLicValidate(SysLic.Projection) Then Application.ShowModalDialog(New Prj.PrjDwgSysSet)
+		If SysLicValidate(SysLic.Projection) Then Application.ShowModalDialog(New PrjDwgSysSet)
 	End Sub
 
 	<CommandMethod("PrjExlPrc")> Public Shared Sub PrjExlPrc()
 		If SysLicValidate(SysLic.Projection) Then
 			If Project.SystemAssigned Then
-				Application.ShowModalDialog(New Prj.PrjExcelParse)
+				Application.ShowModalDialog(New PrjExcelParse)
 			Else
 				Call EchoString(ActEdt, "DS> Current Drawing System Not Assigned!", True)
 			End If
@@ -596,7 +596,7 @@ Partial Public Class AppCommand
 	End Sub
 
 	<CommandMethod("PrjFndSys")> Public Shared Sub PrjFndSys()
-		If SysLicValidate(SysLic.Projection) Then Application.ShowModalDialog(New Prj.PrjFindSystem)
+		If SysLicValidate(SysLic.Projection) Then Application.ShowModalDialog(New PrjFindSystem)
 	End Sub
 
 	<CommandMethod("PrjGeoCod")> Public Shared Sub PrjGeoCod()
@@ -622,7 +622,7 @@ Partial Public Class AppCommand
 	<CommandMethod("PrjGnsQue")> Public Shared Sub PrjGnsQue()
 		If SysLicValidate(SysLic.Projection) Then
 			If Project.SystemAssigned Then
-				Application.ShowModalDialog(New Prj.PrjGnisQuery)
+				Application.ShowModalDialog(New PrjGnisQuery)
 			Else
 				Call EchoString(ActEdt, "DS> Current Drawing System Not Assigned!", True)
 			End If

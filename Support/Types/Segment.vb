@@ -54,11 +54,14 @@ Public Class Segment
         BulFac = -BulFac
     End Sub
 
-    ''' <summary>True when both segments join the same two points in plan, either way round.</summary>
-    Public Function Compare2d(ByVal ChkSeg As Segment) As Boolean
-        Dim SamDir As Boolean = SupExtPoint3d.FuzzEquals(BegPnt, ChkSeg.BegPnt, False) AndAlso SupExtPoint3d.FuzzEquals(EndPnt, ChkSeg.EndPnt, False)
-        Dim RevDir As Boolean = SupExtPoint3d.FuzzEquals(BegPnt, ChkSeg.EndPnt, False) AndAlso SupExtPoint3d.FuzzEquals(EndPnt, ChkSeg.BegPnt, False)
-        Return SamDir OrElse RevDir
+    ''' <summary>
+    ''' How the other segment lies on this one in plan: 1 when it joins the same two points the
+    ''' same way round, -1 when it runs the other way (reverse it to match), 0 when it does not.
+    ''' </summary>
+    Public Function Compare2d(ByVal ChkSeg As Segment) As Integer
+        If SupExtPoint3d.FuzzEquals(BegPnt, ChkSeg.BegPnt, False) AndAlso SupExtPoint3d.FuzzEquals(EndPnt, ChkSeg.EndPnt, False) Then Return 1
+        If SupExtPoint3d.FuzzEquals(BegPnt, ChkSeg.EndPnt, False) AndAlso SupExtPoint3d.FuzzEquals(EndPnt, ChkSeg.BegPnt, False) Then Return -1
+        Return 0
     End Function
 
     Public Overrides Function Equals(obj As Object) As Boolean

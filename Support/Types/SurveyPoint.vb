@@ -24,7 +24,9 @@ Public Class SurveyPoint
     Public Sub New()
     End Sub
 
+    ''' <summary>A new point at a place; Points.Add gives it the next free number.</summary>
     Public Sub New(ByVal PntLoc As Point3d)
+        Point = "<Auto>"
         Location = PntLoc
     End Sub
 #End Region

@@ -66,6 +66,7 @@ Public Module Vertex3dList
     End Function
 
     ''' <summary>The vertex points.</summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function Points(ByVal VtxLst As List(Of Vertex3d)) As List(Of Point3d)
         Return VtxLst.Select(Function(v) v.Point).ToList()
     End Function

@@ -352,8 +352,14 @@ Namespace Bricscad.EditorInput
     Partial Public Class SelectionSet
         Implements IEnumerable
         Private ReadOnly m_Ids As List(Of ObjectId)
+        Private ReadOnly m_Sel As List(Of SelectedObject)
         Friend Sub New(ids As IEnumerable(Of ObjectId))
             m_Ids = ids.ToList()
+            m_Sel = m_Ids.Select(Function(i) New SelectedObject(i)).ToList()
+        End Sub
+        Friend Sub New(sel As IEnumerable(Of SelectedObject))
+            m_Sel = sel.ToList()
+            m_Ids = m_Sel.Select(Function(o) o.ObjectId).ToList()
         End Sub
         Public ReadOnly Property Count As Integer
             Get
@@ -362,14 +368,14 @@ Namespace Bricscad.EditorInput
         End Property
         Default Public ReadOnly Property Item(index As Integer) As SelectedObject
             Get
-                Return New SelectedObject(m_Ids(index))
+                Return m_Sel(index)
             End Get
         End Property
         Public Function GetObjectIds() As ObjectId()
             Return m_Ids.ToArray()
         End Function
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return m_Ids.Select(Function(i) New SelectedObject(i)).ToList().GetEnumerator()
+            Return m_Sel.GetEnumerator()
         End Function
         Public Shared Function FromObjectIds(ids As ObjectId()) As SelectionSet
             Return New SelectionSet(ids)
@@ -844,15 +850,15 @@ Namespace Bricscad.EditorInput
                 FenPln.AddVertexAt(Idx, New Point2d(Pnt.X, Pnt.Y), 0, 0, 0)
                 Idx += 1
             Next
-            Dim IdLst As New List(Of ObjectId)
+            Dim SelLst As New List(Of SelectedObject)
             For Each Oid In CurrentSpaceIds(filter)
                 Dim Ent = TryCast(Oid.GetObject(OpenMode.ForRead), Entity)
                 Dim HitPts As New Point3dCollection()
                 Ent.IntersectWith(FenPln, Intersect.OnBothOperands, HitPts, IntPtr.Zero, IntPtr.Zero)
-                If HitPts.Count > 0 Then IdLst.Add(Oid)
+                If HitPts.Count > 0 Then SelLst.Add(New FenceSelectedObject(Oid, HitPts.Cast(Of Point3d)()))
             Next
-            If IdLst.Count = 0 Then Return New PromptSelectionResult(PromptStatus.Error, Nothing)
-            Return New PromptSelectionResult(PromptStatus.OK, New SelectionSet(IdLst))
+            If SelLst.Count = 0 Then Return New PromptSelectionResult(PromptStatus.Error, Nothing)
+            Return New PromptSelectionResult(PromptStatus.OK, New SelectionSet(SelLst))
         End Function
         Private Shared Function InPoly(pts As List(Of Point3d), p As Point3d) As Boolean
             Dim Inside = False

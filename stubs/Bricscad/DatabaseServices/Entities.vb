@@ -150,9 +150,6 @@ Namespace Teigha.DatabaseServices
         Public Sub IntersectWith(entityPointer As Entity, intersectType As Intersect, points As Point3dCollection, thisGraphicSystemMarker As IntPtr, otherGraphicSystemMarker As IntPtr)
             StubIntersect.Intersect(Me, entityPointer, intersectType, points)
         End Sub
-        Public Sub IntersectWith(entityPointer As Entity, intersectType As Intersect, points As Point3dCollection, thisGraphicSystemMarker As Long, otherGraphicSystemMarker As Long)
-            StubIntersect.Intersect(Me, entityPointer, intersectType, points)
-        End Sub
         Public Sub IntersectWith(entityPointer As Entity, intersectType As Intersect, projectionPlane As Plane, points As Point3dCollection, thisGraphicSystemMarker As IntPtr, otherGraphicSystemMarker As IntPtr)
             StubIntersect.Intersect(Me, entityPointer, intersectType, points)
         End Sub

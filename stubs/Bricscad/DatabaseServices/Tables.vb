@@ -250,8 +250,9 @@ Namespace Teigha.DatabaseServices
                 Return m_Ent.Where(Function(e) Not e.Value.IsErased).Count()
             End Get
         End Property
+        ''' <summary>The entries as name (Key) and id (Value) pairs.</summary>
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return m_Ent.Where(Function(e) Not e.Value.IsErased).Select(Function(e) New DBDictionaryEntry(e.Key, e.Value)).ToList().GetEnumerator()
+            Return m_Ent.Where(Function(e) Not e.Value.IsErased).Select(Function(e) New DictionaryEntry(e.Key, e.Value)).ToList().GetEnumerator()
         End Function
     End Class
 

@@ -1,0 +1,163 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class SecSampleObjects
+    Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.Label1 = New System.Windows.Forms.Label()
+        Me.AliLst = New System.Windows.Forms.ComboBox()
+        Me.Label2 = New System.Windows.Forms.Label()
+        Me.SerLst = New System.Windows.Forms.ComboBox()
+        Me.ObjFrm = New System.Windows.Forms.GroupBox()
+        Me.ObjSel = New System.Windows.Forms.Button()
+        Me.Label4 = New System.Windows.Forms.Label()
+        Me.DrwLay = New System.Windows.Forms.ComboBox()
+        Me.ShoHlp = New System.Windows.Forms.Button()
+        Me.Cancel = New System.Windows.Forms.Button()
+        Me.Accept = New System.Windows.Forms.Button()
+        Me.SuspendLayout()
+        '
+        'Label1
+        '
+        Me.Label1.AutoSize = True
+        Me.Label1.Location = New System.Drawing.Point(12, 15)
+        Me.Label1.Name = "Label1"
+        Me.Label1.Text = "Alignment:"
+        '
+        'AliLst
+        '
+        Me.AliLst.Location = New System.Drawing.Point(90, 12)
+        Me.AliLst.Name = "AliLst"
+        Me.AliLst.Size = New System.Drawing.Size(242, 21)
+        Me.AliLst.TabIndex = 0
+        Me.AliLst.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+        '
+        'Label2
+        '
+        Me.Label2.AutoSize = True
+        Me.Label2.Location = New System.Drawing.Point(12, 43)
+        Me.Label2.Name = "Label2"
+        Me.Label2.Text = "Series:"
+        '
+        'SerLst
+        '
+        Me.SerLst.Location = New System.Drawing.Point(90, 40)
+        Me.SerLst.Name = "SerLst"
+        Me.SerLst.Size = New System.Drawing.Size(242, 21)
+        Me.SerLst.TabIndex = 1
+        Me.SerLst.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+        '
+        'ObjFrm
+        '
+        Me.ObjFrm.Location = New System.Drawing.Point(12, 66)
+        Me.ObjFrm.Name = "ObjFrm"
+        Me.ObjFrm.Size = New System.Drawing.Size(320, 50)
+        Me.ObjFrm.TabIndex = 2
+        Me.ObjFrm.Text = "Objects (0) Selected"
+        '
+        'ObjSel
+        '
+        Me.ObjSel.Location = New System.Drawing.Point(24, 84)
+        Me.ObjSel.Name = "ObjSel"
+        Me.ObjSel.Size = New System.Drawing.Size(100, 24)
+        Me.ObjSel.TabIndex = 3
+        Me.ObjSel.Text = "Select"
+        '
+        'Label4
+        '
+        Me.Label4.AutoSize = True
+        Me.Label4.Location = New System.Drawing.Point(12, 127)
+        Me.Label4.Name = "Label4"
+        Me.Label4.Text = "Layer:"
+        '
+        'DrwLay
+        '
+        Me.DrwLay.Location = New System.Drawing.Point(90, 124)
+        Me.DrwLay.Name = "DrwLay"
+        Me.DrwLay.Size = New System.Drawing.Size(160, 21)
+        Me.DrwLay.TabIndex = 4
+        '
+        'ShoHlp
+        '
+        Me.ShoHlp.Location = New System.Drawing.Point(101, 150)
+        Me.ShoHlp.Name = "ShoHlp"
+        Me.ShoHlp.Size = New System.Drawing.Size(75, 25)
+        Me.ShoHlp.TabIndex = 5
+        Me.ShoHlp.Text = "Help"
+        '
+        'Cancel
+        '
+        Me.Cancel.Location = New System.Drawing.Point(182, 150)
+        Me.Cancel.Name = "Cancel"
+        Me.Cancel.Size = New System.Drawing.Size(75, 25)
+        Me.Cancel.TabIndex = 6
+        Me.Cancel.Text = "Cancel"
+        Me.Cancel.DialogResult = System.Windows.Forms.DialogResult.Cancel
+        '
+        'Accept
+        '
+        Me.Accept.Location = New System.Drawing.Point(263, 150)
+        Me.Accept.Name = "Accept"
+        Me.Accept.Size = New System.Drawing.Size(75, 25)
+        Me.Accept.TabIndex = 7
+        Me.Accept.Text = "OK"
+        '
+        'SecSampleObjects
+        '
+        Me.AcceptButton = Me.Accept
+        Me.CancelButton = Me.Cancel
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.ClientSize = New System.Drawing.Size(344, 180)
+        Me.Controls.Add(Me.Label1)
+        Me.Controls.Add(Me.AliLst)
+        Me.Controls.Add(Me.Label2)
+        Me.Controls.Add(Me.SerLst)
+        Me.Controls.Add(Me.ObjSel)
+        Me.Controls.Add(Me.Label4)
+        Me.Controls.Add(Me.DrwLay)
+        Me.Controls.Add(Me.ShoHlp)
+        Me.Controls.Add(Me.Cancel)
+        Me.Controls.Add(Me.Accept)
+        Me.Controls.Add(Me.ObjFrm)
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
+        Me.KeyPreview = True
+        Me.MaximizeBox = False
+        Me.MinimizeBox = False
+        Me.Name = "SecSampleObjects"
+        Me.ShowInTaskbar = False
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
+        Me.Text = "Sample Objects"
+        Me.ResumeLayout(False)
+        Me.PerformLayout()
+
+    End Sub
+
+    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents AliLst As System.Windows.Forms.ComboBox
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents SerLst As System.Windows.Forms.ComboBox
+    Friend WithEvents ObjFrm As System.Windows.Forms.GroupBox
+    Friend WithEvents ObjSel As System.Windows.Forms.Button
+    Friend WithEvents Label4 As System.Windows.Forms.Label
+    Friend WithEvents DrwLay As System.Windows.Forms.ComboBox
+    Friend WithEvents ShoHlp As System.Windows.Forms.Button
+    Friend WithEvents Cancel As System.Windows.Forms.Button
+    Friend WithEvents Accept As System.Windows.Forms.Button
+End Class
