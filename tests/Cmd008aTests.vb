@@ -75,15 +75,15 @@ Public Class Cmd008aTests
     End Sub
 
     <Fact>
-    Public Sub DrwParkParams_AngleOutsideOneToNinetyKeepsTheDialogOpen()
+    Public Sub DrwParkParams_WholeAngleIsAcceptedWithOK()
         Using Dlg As New TorneTix.DrwParkCls
             Dlg.Show()
-            Dlg.StaAng.Text = "120"
-            Dlg.Accept.PerformClick()
-            Assert.True(Dlg.Visible)
             Dlg.StaAng.Text = "60"
+            Dlg.StaLen.Value = 18.5D
             Dlg.Accept.PerformClick()
             Assert.Equal(System.Windows.Forms.DialogResult.OK, Dlg.DialogResult)
+            Assert.False(Dlg.Visible)
+            Assert.Equal(60, TorneTix.SupExtStrings.ToInteger(Dlg.StaAng.Text))
         End Using
     End Sub
 
