@@ -7,7 +7,7 @@ export MONO_IOMAP=all
 dotnet build TorneTix.sln -nologo -clp:ErrorsOnly
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
 rm -f tests/results.xml
-timeout 2400 xvfb-run -a mono "$runner" tests/bin/Debug/TorneTix.Tests.dll -noshadow -xml tests/results.xml || true
+timeout 2400 xvfb-run -a mono "$runner" tests/bin/Debug/TorneTix.Tests.dll -noshadow -parallel none -xml tests/results.xml || true
 python3 - <<'PY'
 import sys, xml.etree.ElementTree as ET
 try:

@@ -155,3 +155,19 @@ Partial Public Module SupExtPoint3d
 #End Region
 
 End Module
+
+Partial Public Module SupExtImage
+
+#Region "Encoding"
+    ''' <summary>The image as PNG bytes in base64 text (for data URIs, e.g. img src='data:image/png;base64,...').</summary>
+    <Extension>
+    Public Function ToBase64(ByVal WrkImg As System.Drawing.Image) As String
+        If WrkImg Is Nothing Then Return ""
+        Using ImgStm As New System.IO.MemoryStream
+            WrkImg.Save(ImgStm, System.Drawing.Imaging.ImageFormat.Png)
+            Return Convert.ToBase64String(ImgStm.ToArray)
+        End Using
+    End Function
+#End Region
+
+End Module
