@@ -125,8 +125,22 @@ Public Module SupExtDataGrid
     ''' </summary>
     Public Sub Sort(Grd As DataGridView, ColIdx As Integer, SrtDir As String)
         Dim SrtOrd As ListSortDirection = If(SrtDir.ToUpper.StartsWith("D"), ListSortDirection.Descending, ListSortDirection.Ascending)
-        Grd.Sort(Grd.Columns(ColIdx), SrtOrd)
+        ' Rows are ordered by their cell values, as DataGridView.Sort(column) does on .NET; Mono's
+        ' column sort parses the shown text and fails on formats such as "0+00.00".
+        Grd.Sort(New CellComparer With {.ColIdx = ColIdx, .SrtSgn = If(SrtOrd = ListSortDirection.Descending, -1, 1)})
     End Sub
+
+    ''' <summary>Compares two grid rows by the values of one column (blank values first).</summary>
+    Private Class CellComparer
+        Implements IComparer
+        Public ColIdx As Integer
+        Public SrtSgn As Integer
+        Public Function Compare(RowOne As Object, RowTwo As Object) As Integer Implements IComparer.Compare
+            Dim ValOne As Object = CType(RowOne, DataGridViewRow).Cells(ColIdx).Value
+            Dim ValTwo As Object = CType(RowTwo, DataGridViewRow).Cells(ColIdx).Value
+            Return SrtSgn * System.Collections.Comparer.Default.Compare(ValOne, ValTwo)
+        End Function
+    End Class
 #End Region
 
 #Region " Row Editing "

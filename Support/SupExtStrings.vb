@@ -61,11 +61,13 @@ Public Module SupExtStrings
 
 #Region "Numbers"
 
-    ''' <summary>Parses a number with the invariant culture; blanks and bad text give 0.</summary>
+    ''' <summary>Parses a number with the invariant culture; blanks and bad text give 0. Station text
+    ''' in the station format (AliStaFmt "0+00.00") reads as its number: "2+00.00" gives 200.</summary>
     <Extension>
     Public Function ToDouble(ByVal TxtStr As String) As Double
         Dim RetVal As Double = 0.0
         If IsInvalid(TxtStr) Then Return 0.0
+        If RegularExpressions.Regex.IsMatch(TxtStr, "^\s*-?\d+\+\d+(\.\d*)?\s*$") Then TxtStr = TxtStr.Replace("+", "")
         If Double.TryParse(TxtStr.Trim, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, RetVal) Then Return RetVal
         Return 0.0
     End Function

@@ -29,6 +29,62 @@ Public Class Cmd008aTests
         End Using
     End Function
 
+    ' Adds an entity to model space; returns its handle.
+    Private Shared Function AddEnt(ByVal NewEnt As Entity) As String
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim MdlSpc As BlockTableRecord = TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite)
+            MdlSpc.AppendEntity(NewEnt)
+            Trn.AddNewlyCreatedDBObject(NewEnt, True)
+            Trn.Commit()
+        End Using
+        Return NewEnt.Handle.ToString()
+    End Function
+
+    ' Adds a polyline through the places (x, y, ...); returns its handle.
+    Private Shared Function AddPln(ByVal IsClo As Boolean, ByVal ParamArray XyArr() As Double) As String
+        Dim NewPln As New Polyline()
+        For Idx As Integer = 0 To XyArr.Length - 1 Step 2
+            NewPln.AddVertexAt(NewPln.NumberOfVertices, New Point2d(XyArr(Idx), XyArr(Idx + 1)), 0, 0, 0)
+        Next
+        NewPln.Closed = IsClo
+        Return AddEnt(NewPln)
+    End Function
+
+    ' The entities of one type among the ids that are still in the drawing.
+    Private Shared Function Live(Of T As Entity)(ByVal OidLst As List(Of ObjectId)) As List(Of T)
+        Return OidLst.Select(Function(i) TryCast(i.GetObject(OpenMode.ForRead, True), T)).Where(Function(e) e IsNot Nothing AndAlso Not e.IsErased).ToList()
+    End Function
+
+    Private Shared Function Vtxs(ByVal WrkPln As Polyline) As List(Of Point2d)
+        Return Enumerable.Range(0, WrkPln.NumberOfVertices).Select(Function(i) WrkPln.GetPoint2dAt(i)).ToList()
+    End Function
+
+    ' Posts survey points at the places (east, north) with the drawing's point symbol; returns their handles.
+    Private Shared Function AddSurPnts(ByVal ParamArray XyArr() As Double) As List(Of String)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
+            If Not BlkTbl.Has(TorneTix.MapDefault.PntSymNam) Then
+                Dim BlkRec As BlockTableRecord = TorneTix.SupExtDatabase.BlockAdd(Db, TorneTix.MapDefault.PntSymNam).GetObject(OpenMode.ForWrite)
+                For Each AtrTag In {"POINT", "DESCRIPTION", "ELEVATION"}
+                    Dim AtrDef As New AttributeDefinition(Point3d.Origin, "", AtrTag, AtrTag, ObjectId.Null)
+                    BlkRec.AppendEntity(AtrDef)
+                    Trn.AddNewlyCreatedDBObject(AtrDef, True)
+                Next
+            End If
+            Trn.Commit()
+        End Using
+        Dim PntLst As New List(Of SurveyPoint)
+        For Idx As Integer = 0 To XyArr.Length - 1 Step 2
+            PntLst.Add(New SurveyPoint With {.Point = "<Auto>", .Easting = XyArr(Idx), .Northing = XyArr(Idx + 1), .Elevation = 10, .RawDescription = "DRW"})
+        Next
+        Dim OidLst As List(Of ObjectId) = Nothing
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            OidLst = TorneTix.Points.Add(PntLst, True, "")
+            Trn.Commit()
+        End Using
+        Return OidLst.Select(Function(i) i.Handle.ToString()).ToList()
+    End Function
+
 #Region "Jobs"
 
     <Fact>
@@ -85,6 +141,100 @@ Public Class Cmd008aTests
             Assert.False(Dlg.Visible)
             Assert.Equal(60, TorneTix.SupExtStrings.ToInteger(Dlg.StaAng.Text))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub DrwBufferZone_LineGivesOneOutlineAroundBothEnds()
+        Dim LinHnd = AddEnt(New Line(New Point3d(8200, 0, 0), New Point3d(8210, 0, 0)))
+        Dim NewIds = RunJob(AddressOf TorneTix.DrwCmdUtils.BufferZone, LinHnd, "1")
+        Dim NewPln = Live(Of Polyline)(NewIds).Single()
+        Assert.True(NewPln.Closed)
+        Assert.Equal(20.0 + Math.PI, NewPln.Area, 1)
+        Assert.Equal(8199.0, NewPln.GeometricExtents.MinPoint.X, 3)
+        Assert.Equal(8211.0, NewPln.GeometricExtents.MaxPoint.X, 3)
+        Assert.Empty(Live(Of Region)(NewIds))
+    End Sub
+
+    <Fact>
+    Public Sub DrwBestFitLine_CollinearPointsGiveTheLineFromFirstToLast()
+        Dim HndLst = {New Point3d(7003, 7, 0), New Point3d(7000, 1, 0), New Point3d(7002, 5, 0), New Point3d(7001, 3, 0)}.Select(Function(p) AddEnt(New DBPoint(p))).ToList()
+        Dim NewPln = Live(Of Polyline)(RunJob(AddressOf TorneTix.DrwCmdUtils.BestFitLine, String.Join(" ", HndLst))).Single()
+        Dim VtxLst = Vtxs(NewPln).OrderBy(Function(p) p.X).ToList()
+        Assert.Equal(2, VtxLst.Count)
+        Assert.Equal(7000.0, VtxLst(0).X, 6) : Assert.Equal(1.0, VtxLst(0).Y, 6)
+        Assert.Equal(7003.0, VtxLst(1).X, 6) : Assert.Equal(7.0, VtxLst(1).Y, 6)
+    End Sub
+
+    <Fact>
+    Public Sub DrwPolylineMidway_SamplingDrawsTheCentreLineOnePointPerDivision()
+        Dim FstHnd = AddPln(False, 8000, 0, 8010, 0)
+        Dim ScnHnd = AddPln(False, 8010, 4, 8000, 4)
+        Dim NewPln = Live(Of Polyline)(RunJob(AddressOf TorneTix.DrwCmdUtils.PolylineMidway, FstHnd & " " & ScnHnd, "Sampling", "4")).Single()
+        Dim VtxLst = Vtxs(NewPln)
+        Assert.Equal(5, VtxLst.Count)
+        For Idx As Integer = 0 To 4
+            Assert.Equal(8000.0 + 2.5 * Idx, VtxLst(Idx).X, 6)
+            Assert.Equal(2.0, VtxLst(Idx).Y, 6)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub DrwPolylineMidway_TriangulationDrawsTheZeroContourBetweenThem()
+        Dim FstHnd = AddPln(False, 8100, 0, 8110, 0)
+        Dim ScnHnd = AddPln(False, 8100, 4, 8110, 4)
+        Dim NewPln = Live(Of Polyline)(RunJob(AddressOf TorneTix.DrwCmdUtils.PolylineMidway, FstHnd & " " & ScnHnd, "Triangulation")).Single()
+        Dim VtxLst = Vtxs(NewPln)
+        Assert.All(VtxLst, Sub(p) Assert.Equal(2.0, p.Y, 6))
+        Assert.Equal(8100.0, VtxLst.Min(Function(p) p.X), 6)
+        Assert.Equal(8110.0, VtxLst.Max(Function(p) p.X), 6)
+    End Sub
+
+    <Fact>
+    Public Sub DrwThiessenPolygons_CellsFillTheBoundaryOnePerPoint()
+        For Each KeyVal In {({"DrwPol", "Yes"}), ({"ExtSeg", "Yes"}), ({"GenRep", "No"}), ({"TrmSeg", "Yes"})}
+            TorneTix.SupExtRegistry.RegPutValue("MapWorks", "DrwThePol", KeyVal(0), KeyVal(1))
+        Next
+        Dim BndHnd = AddPln(True, 9000, 0, 9020, 0, 9020, 20, 9000, 20)
+        Dim PntHnd = AddSurPnts(9005, 5, 9015, 6, 9006, 15)
+        Dim CelLst = Live(Of Polyline)(RunJob(AddressOf TorneTix.DrwCmdUtils.ThiessenPolygons, BndHnd, "Drawing", String.Join(" ", PntHnd)))
+        Assert.Equal(3, CelLst.Count)
+        Assert.Equal(400.0, CelLst.Sum(Function(c) c.Area), 3)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim LocLst = CelLst.Select(Function(c) TorneTix.SupExtEntity.GetExtended(c, "DSMW_XDATA")("Location")).OrderBy(Function(s) s).ToList()
+            Assert.Equal({"9005.00,5.00,10.00", "9006.00,15.00,10.00", "9015.00,6.00,10.00"}, LocLst)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DrwLinkedGeom_ExistingLineIsLinkedToItsEndPoints()
+        Dim PntHnd = AddSurPnts(9100, 0, 9110, 5)
+        Dim LinHnd = AddEnt(New Line(New Point3d(9100, 0, 0), New Point3d(9110, 5, 0)))
+        RunJob(AddressOf TorneTix.DrwCmdUtils.LinkedGeom, "Create", "Existing", LinHnd)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim LinEnt As Entity = TorneTix.SupExtObjectId.ObjMix2Oid(LinHnd).GetObject(OpenMode.ForRead)
+            Dim LinVal = LinEnt.GetXDataForApplication("DSMW_UPDATE").AsArray().Select(Function(v) v.Value.ToString()).ToList()
+            Assert.Equal({"DSMW_UPDATE", "PLG", PntHnd(0), PntHnd(1)}, LinVal)
+            Dim PntEnt As Entity = TorneTix.SupExtObjectId.ObjMix2Oid(PntHnd(1)).GetObject(OpenMode.ForRead)
+            Dim PntVal = PntEnt.GetXDataForApplication("DSCS_LNKGEOUPD").AsArray().Select(Function(v) v.Value.ToString()).ToList()
+            Assert.Equal({"DSCS_LNKGEOUPD", LinHnd}, PntVal)
+        End Using
+    End Sub
+
+#End Region
+
+#Region "Rules"
+
+    <Fact>
+    Public Sub DrwBestFitLine_LinesAreSkippedSoOnePointDrawsNothing()
+        Dim PntHnd = AddEnt(New DBPoint(New Point3d(7100, 5, 0)))
+        Dim LinHnd = AddEnt(New Line(New Point3d(7100, 0, 0), New Point3d(7110, 10, 0)))
+        Assert.Empty(Live(Of Polyline)(RunJob(AddressOf TorneTix.DrwCmdUtils.BestFitLine, PntHnd & " " & LinHnd)))
+    End Sub
+
+    <Fact>
+    Public Sub DrwPolylineMidway_OnePolylineIsRefused()
+        Dim FstHnd = AddPln(False, 8300, 0, 8310, 0)
+        Assert.Empty(RunJob(AddressOf TorneTix.DrwCmdUtils.PolylineMidway, FstHnd))
     End Sub
 
 #End Region

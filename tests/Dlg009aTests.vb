@@ -69,4 +69,17 @@ Public Class Dlg009aTests
         Assert.Contains(NewLin, Function(l) Math.Abs(l.StartPoint.X - 1040) < 0.001 AndAlso Math.Abs(l.EndPoint.Y - 10) < 0.001)
     End Sub
 
+    <Fact>
+    Public Sub CrvCalcDia_DeltaRadius_SolvesCurve()
+        Using Dlg As New TorneTix.CrvCalcDia
+            Dlg.Show()
+            Dlg.CmdLst.Text = "Delta, Radius"
+            Dlg.DelAng.Text = "90" : Dlg.RadDis.Text = "100"
+            Dlg.CalVal.PerformClick()
+            Assert.Equal(157.07963268, CDbl(Dlg.ArcLen.Text), 6)
+            Assert.Equal(141.42135624, CDbl(Dlg.ChdLen.Text), 6)
+            Assert.Equal(100.0, CDbl(Dlg.TanDis.Text), 6)
+        End Using
+    End Sub
+
 End Class

@@ -9,6 +9,27 @@ Public Class Dlg009cTests
         Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
     End Function
 
+    ' Appends the entity to model space and returns its id.
+    Private Shared Function AddEnt(ByVal NewEnt As Entity) As ObjectId
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(NewEnt)
+            Trn.AddNewlyCreatedDBObject(NewEnt, True)
+            Trn.Commit()
+        End Using
+        Return NewEnt.ObjectId
+    End Function
+
+    ' A straight alignment from 0,Y to Len,Y starting at station 0.
+    Private Shared Function AddAlign(ByVal AliNam As String, ByVal OrgY As Double, ByVal AliLen As Double) As ObjectId
+        Dim VtxLst As New List(Of TorneTix.Vertex3d) From {New TorneTix.Vertex3d(New Point3d(0, OrgY, 0), 0), New TorneTix.Vertex3d(New Point3d(AliLen, OrgY, 0), 0)}
+        Return TorneTix.Alignments.CreateFromPoly(VtxLst, AliNam, 0).HorOid
+    End Function
+
+    ' The entities in the drawing tagged with the application.
+    Private Shared Function Tagged(Of T As Entity)(ByVal AppNam As String) As List(Of T)
+        Return Db.StubObjects().OfType(Of T).Where(Function(e) Not e.IsErased AndAlso e.GetXDataForApplication(AppNam) IsNot Nothing).ToList
+    End Function
+
     ' Adds a block definition holding one line from 0,0 to Wid,Hgt.
     Private Shared Sub AddBlock(ByVal BlkNam As String, ByVal Wid As Double, ByVal Hgt As Double)
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
@@ -32,7 +53,7 @@ Public Class Dlg009cTests
         Using Dlg As New TorneTix.SecInsert
             Dlg.Show()
             Dlg.AliLst.Items.Add("D9C")
-            Dlg.AliLst.SelectedIndex = Dlg.AliLst.Items.Count - 1
+            Dlg.AliLst.SelectedItem = "D9C"
             Assert.Equal(2, Dlg.SecLst.CheckedItems.Count)
             Dlg.InsHor.Text = "1000" : Dlg.InsVer.Text = "2000"
             Dlg.GapDis.Text = "5" : Dlg.MaxDis.Text = "500" : Dlg.DrwLay.Text = "D9CSections"
@@ -53,6 +74,153 @@ Public Class Dlg009cTests
         Assert.Equal(3, FacLst(0))
         Assert.Equal(3, FacLst(4))
         Assert.Equal({0, 1, 2, 3}, FacLst.Where(Function(v, i) i Mod 4 <> 0).Distinct.OrderBy(Function(v) v).ToArray)
+    End Sub
+
+    ' PrjXmlFil: a LandXML point in LL84 (north east elevation) is rewritten in UTM zone 33N.
+    <Fact>
+    Public Sub PrjLandXmlFile_ProjectsCgPoints()
+        Dim SrcFil As String = IO.Path.Combine(IO.Path.GetTempPath(), "d9c_src.xml")
+        Dim TarFil As String = IO.Path.Combine(IO.Path.GetTempPath(), "d9c_tar.xml")
+        IO.File.WriteAllText(SrcFil, "<?xml version='1.0'?><LandXML xmlns='http://www.landxml.org/schema/LandXML-1.2'>" &
+            "<Units><Metric linearUnit='meter'/></Units>" &
+            "<Application name='x' desc='x' version='1' manufacturer='x' manufacturerURL='x' timeStamp='x'/>" &
+            "<CgPoints><CgPoint name='P1'>0 15 12.5</CgPoint></CgPoints></LandXML>")
+        Using Dlg As New TorneTix.PrjLandXmlFile
+            Dlg.Show()
+            Dlg.SrcFil.Text = SrcFil : Dlg.TarFil.Text = TarFil
+            Dlg.SrcCod.Text = "LL84" : Dlg.TarCod.Text = "UTM84-33N"
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim XmlDoc As New Xml.XmlDocument
+        XmlDoc.Load(TarFil)
+        Dim CrdVal = XmlDoc.GetElementsByTagName("CgPoint")(0).InnerText.Split(" "c).Select(Function(v) Double.Parse(v, Globalization.CultureInfo.InvariantCulture)).ToArray
+        Assert.Equal(0, CrdVal(0), 3)
+        Assert.Equal(500000, CrdVal(1), 3)
+        Assert.Equal(12.5, CrdVal(2), 3)
+    End Sub
+
+    ' PrjObjTrn: the selected points are moved from LL84 into UTM zone 33N in place.
+    <Fact>
+    Public Sub PrjObjectTran_TransformsSelectedPoints()
+        Dim PntOne As New DBPoint(New Point3d(15, 0, 0)), PntTwo As New DBPoint(New Point3d(15, 1, 0))
+        AddEnt(PntOne) : AddEnt(PntTwo)
+        Using Dlg As New TorneTix.PrjObjectTran
+            Dlg.Show()
+            Dlg.SrcTxt.Text = "LL84" : Dlg.TarTxt.Text = "UTM84-33N"
+            Dlg.EndNon.Checked = True
+            Console.SetIn(New IO.StringReader(PntOne.Handle.ToString & " " & PntTwo.Handle.ToString & vbLf))
+            Dlg.ObjSel.PerformClick()
+            Dlg.Accept.PerformClick()
+        End Using
+        Assert.Equal(500000, PntOne.Position.X, 3)
+        Assert.Equal(0, PntOne.Position.Y, 3)
+        Assert.Equal(500000, PntTwo.Position.X, 3)
+        ' One degree of latitude on the central meridian: about 110.6 km.
+        Assert.InRange(PntTwo.Position.Y, 110500, 110700)
+    End Sub
+
+    ' SecSmpLin: stations 0, 100, 200 of the alignment get sample lines 10 left and right,
+    ' tagged DSMW_SECSMP with the series.
+    <Fact>
+    Public Sub SecSampleLines_DrawsTaggedSampleLines()
+        AddAlign("D9CSMP", 5000, 200)
+        Using Dlg As New TorneTix.SecSampleLines
+            Dlg.Show()
+            Dlg.AliLst.SelectedItem = "D9CSMP"
+            Dlg.StaInt.Text = "100" : Dlg.MaxLft.Text = "10" : Dlg.MaxRgt.Text = "10"
+            Dlg.SmpBeg.Checked = True : Dlg.SmpEnd.Checked = True : Dlg.SmpPcs.Checked = False
+            Dlg.SmpAdd.PerformClick()
+            Assert.Equal(3, Dlg.SmpGrd.RowCount)
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim SmpLst = Tagged(Of Polyline)("DSMW_SECSMP").Where(Function(p) p.GetPoint3dAt(1).Y = 5000).OrderBy(Function(p) p.GetPoint3dAt(1).X).ToList
+        Assert.Equal({0.0, 100.0, 200.0}, SmpLst.Select(Function(p) Math.Round(p.GetPoint3dAt(1).X, 6)).ToArray)
+        Assert.Equal(20, SmpLst(1).GetPoint3dAt(0).DistanceTo(SmpLst(1).GetPoint3dAt(2)), 6)
+        Assert.Equal("D9CSMP-Samples", CStr(SmpLst(1).GetXDataForApplication("DSMW_SECSMP").AsArray()(3).Value))
+    End Sub
+
+    ' SecGenVue: a section line across the alignment becomes a section view block with the
+    ' station label and the ground line (offset against elevation).
+    <Fact>
+    Public Sub SecGenerate_DrawsSectionView()
+        Dim AliOid As ObjectId = AddAlign("D9CGEN", 6000, 100)
+        Dim SecPly As New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(50, 5990, 101), New Point3d(50, 6000, 103), New Point3d(50, 6010, 102)}), False)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.SupExtDatabase.RegAppAdd(Db, "DSMW_SECSRC")
+            TorneTix.ComSections.SetSectionInfo(SecPly, New TorneTix.ComSections.SectionInfo With {.AliOid = AliOid, .SerNam = "Ground"})
+            Trn.Commit()
+        End Using
+        AddEnt(SecPly)
+        Using Dlg As New TorneTix.SecGenerate
+            Dlg.Show()
+            Dlg.AliLst.SelectedItem = "D9CGEN"
+            Assert.Equal(1, Dlg.SecGrd.RowCount)
+            Assert.Equal(50.0, CDbl(Dlg.SecGrd.Item(1, 0).Value), 3)
+            Assert.Equal(101.0, CDbl(Dlg.SecGrd.Item(5, 0).Value), 3)
+            Assert.Equal(103.0, CDbl(Dlg.SecGrd.Item(6, 0).Value), 3)
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim BlkRec As BlockTableRecord = Nothing
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
+            BlkRec = BlkTbl.Cast(Of ObjectId).Select(Function(i) CType(i.GetObject(OpenMode.ForRead), BlockTableRecord)).First(Function(b) b.Name.StartsWith("D9CGEN "))
+            Dim EntLst = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).ToList
+            Assert.Contains(EntLst.OfType(Of MText), Function(m) m.Contents.Contains("50"))
+            Assert.Contains(EntLst.OfType(Of Polyline), Function(p) p.NumberOfVertices = 3 AndAlso Math.Abs(p.GetPoint3dAt(1).Y - 103) < 0.001)
+            Trn.Commit()
+        End Using
+    End Sub
+
+    ' PrjCnvLat: latitude/longitude lines (decimal degrees) are converted to UTM zone 33N in the
+    ' grid and written to a point file.
+    <Fact>
+    Public Sub PrjCnvLatLon_ConvertsLinesAndWritesFile()
+        Dim PntFil As String = IO.Path.Combine(IO.Path.GetTempPath(), "d9c_cnv.csv")
+        If IO.File.Exists(PntFil) Then IO.File.Delete(PntFil)
+        Using Dlg As New TorneTix.PrjCnvLatLon
+            Dlg.Show()
+            Dlg.SrcTxt.Text = "LL84" : Dlg.TarTxt.Text = "UTM84-33N"
+            Dlg.UseDPD.Checked = True
+            Dlg.RawTxt.Text = "P1,0,15,12.5,TREE OAK" & vbCrLf & "P2,1,15,20.0,POLE POWER"
+            Dlg.PrcDat.PerformClick()
+            Assert.Equal(2, Dlg.ResGrd.RowCount)
+            Assert.Equal(0, CDbl(Dlg.ResGrd.Item(1, 0).Value), 3)
+            Assert.Equal(500000, CDbl(Dlg.ResGrd.Item(2, 0).Value), 3)
+            Dlg.OutFil.Checked = True : Dlg.PntFil.Text = PntFil
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim FilTxt As String = IO.File.ReadAllText(PntFil)
+        Assert.Contains("P1", FilTxt)
+        Assert.Contains("500000", FilTxt)
+        Assert.Contains("POLE", FilTxt)
+    End Sub
+
+    ' ProPolyline: a 3D polyline's profile (distance along against elevation) is drawn as a view
+    ' block and inserted at the picked point.
+    <Fact>
+    Public Sub ProPolyline_InsertsProfileView()
+        Dim PthPly As New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(0, 7000, 10), New Point3d(30, 7000, 14), New Point3d(60, 7040, 12)}), False)
+        AddEnt(PthPly)
+        Dim VewNam As String
+        Using Dlg As New TorneTix.ProPolyline
+            Dlg.Show()
+            Dlg.StaPth.Checked = True : Dlg.VerScl.Text = "1"
+            Console.SetIn(New IO.StringReader(PthPly.Handle.ToString & vbLf & "100,7100" & vbLf))
+            Dlg.PlnSel.PerformClick()
+            VewNam = Dlg.ProNam.Text
+            Assert.Equal("10.00", Dlg.ElvMin.Text)
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim InsRef = Db.StubObjects().OfType(Of BlockReference).Single(Function(r) Not r.IsErased AndAlso r.Name = VewNam)
+        Assert.Equal(New Point3d(100, 7100, 0), InsRef.Position)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkRec As BlockTableRecord = InsRef.BlockTableRecord.GetObject(OpenMode.ForRead)
+            Dim VewPly = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).OfType(Of Polyline).Single(Function(p) p.NumberOfVertices = 3)
+            ' Distances run along the 3D line: 30.27 + 50.04.
+            Assert.Equal(Math.Sqrt(30 ^ 2 + 4 ^ 2) + Math.Sqrt(30 ^ 2 + 40 ^ 2 + 2 ^ 2), VewPly.GetPoint2dAt(2).X, 6)
+            Assert.Equal(12, VewPly.GetPoint2dAt(2).Y, 6)
+            Trn.Commit()
+        End Using
     End Sub
 
 End Class

@@ -128,6 +128,46 @@ Module ComSections
   End Sub
 
   ''' <summary>
+  ''' Reads back what SetSectionInfo wrote (alignment and series). With CalVal the station, offsets,
+  ''' end points and elevation range come from the section's vertices against the alignment; the
+  ''' station and centre are where the offsets change side (else the vertex nearest the alignment).
+  ''' </summary>
+  Function GetSectionInfo(PrcEnt As Entity, CalVal As Boolean) As SectionInfo
+    Dim RetVal As New SectionInfo
+    Dim XtdBuf As ResultBuffer = PrcEnt.GetXDataForApplication("DSMW_SECSRC")
+    If XtdBuf Is Nothing Then Return RetVal
+    Dim RegApp As Array = XtdBuf.AsArray()
+    RetVal.AliOid = ObjMix2Oid(CType(RegApp(2), TypedValue).Value)
+    RetVal.SerNam = CStr(CType(RegApp(3), TypedValue).Value)
+    If CalVal AndAlso TypeOf PrcEnt Is Curve AndAlso RetVal.AliOid.IsValid Then
+      Dim VtxLst As List(Of Point3d) = SupExtCurve.Points(CType(PrcEnt, Curve))
+      Dim StaLst As New List(Of Double), OfsLst As New List(Of Double), PntLst As New List(Of Point3d)
+      For Each CurPnt As Point3d In VtxLst
+        Dim CurSta As Double, CurOfs As Double
+        If Alignments.StationOffset(RetVal.AliOid, CurPnt.Y, CurPnt.X, CurSta, CurOfs) Then
+          StaLst.Add(CurSta) : OfsLst.Add(CurOfs) : PntLst.Add(CurPnt)
+        End If
+      Next
+      If PntLst.Count = 0 Then Return RetVal
+      RetVal.BegOfs = OfsLst(0) : RetVal.EndOfs = OfsLst(OfsLst.Count - 1)
+      RetVal.BegPnt = PntLst(0) : RetVal.EndPnt = PntLst(PntLst.Count - 1)
+      RetVal.MinElv = PntLst.Min(Function(p) p.Z) : RetVal.MaxElv = PntLst.Max(Function(p) p.Z)
+      Dim CenInx As Integer = Enumerable.Range(0, OfsLst.Count).OrderBy(Function(i) Math.Abs(OfsLst(i))).First
+      RetVal.StaVal = StaLst(CenInx) : RetVal.CenPnt = PntLst(CenInx)
+      For CurInx As Integer = 1 To OfsLst.Count - 1
+        If OfsLst(CurInx - 1) * OfsLst(CurInx) < 0 Then
+          ' Offsets -4 and +6 put the centre 0.4 of the way along that segment.
+          Dim CenFac As Double = OfsLst(CurInx - 1) / (OfsLst(CurInx - 1) - OfsLst(CurInx))
+          RetVal.StaVal = StaLst(CurInx - 1) + (StaLst(CurInx) - StaLst(CurInx - 1)) * CenFac
+          RetVal.CenPnt = PntLst(CurInx - 1) + (PntLst(CurInx) - PntLst(CurInx - 1)) * CenFac
+          Exit For
+        End If
+      Next
+    End If
+    Return RetVal
+  End Function
+
+  ''' <summary>
   ''' Names are gathered from every tagged sample in the drawing, whichever alignment it refers to,
   ''' then sorted.
   ''' </summary>

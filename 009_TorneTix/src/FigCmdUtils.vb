@@ -222,6 +222,11 @@ Public NotInheritable Class FigCmdUtils
         End Using
     End Sub
 
+    ''' <summary>The figure's closed flag (one that only ends where it starts is open)</summary>
+    Private Shared Function IsShut(ByVal FigEnt As Entity) As Boolean
+        Return CType(FigEnt, Curve).Closed
+    End Function
+
     Private Shared Sub Echo(ByVal MsgStr As String)
         SupExtEditor.EchoString(ActEdt, "DS> " & MsgStr, True)
     End Sub
@@ -272,7 +277,7 @@ Public NotInheritable Class FigCmdUtils
                              Dim VtxLst As List(Of Vertex3d) = SupExtFigures.GetData(FigEnt)
                              Dim BegIdx As Integer = NearVertex(VtxLst, BegPnt.Value), EndIdx As Integer = NearVertex(VtxLst, EndPnt.Value)
                              ' A closed figure is followed forward round its start; an open one either way.
-                             Dim StpVal As Integer = If(EndIdx >= BegIdx OrElse SupExtEntity.IsClosed(FigEnt), 1, -1)
+                             Dim StpVal As Integer = If(EndIdx >= BegIdx OrElse IsShut(FigEnt), 1, -1)
                              Dim VtxIdx As Integer = BegIdx
                              Do
                                  PntLst.Add(VtxLst(VtxIdx).Point)
@@ -299,7 +304,7 @@ Public NotInheritable Class FigCmdUtils
         If Not SidPnt.HasValue Then Exit Sub
         OnFigure(FigOid, Sub(FigEnt As Entity)
                              Dim VtxLst As List(Of Vertex3d) = SupExtFigures.GetData(FigEnt)
-                             If Not SupExtEntity.IsClosed(FigEnt) OrElse VtxLst.Count < 3 Then Echo("Figure Must Be Closed.") : Exit Sub
+                             If Not IsShut(FigEnt) OrElse VtxLst.Count < 3 Then Echo("Figure Must Be Closed.") : Exit Sub
                              Dim FrcVal As Double
                              Dim SidIdx As Integer = NearSegment(FigEnt, SidPnt.Value, FrcVal)
                              Dim VtxCnt As Integer = VtxLst.Count
@@ -355,11 +360,11 @@ Public NotInheritable Class FigCmdUtils
                 Fnd = False
                 For Each OneOid As ObjectId In FigLst
                     Dim OneEnt As Entity = OneOid.GetObject(OpenMode.ForWrite)
-                    If SupExtEntity.IsClosed(OneEnt) Then Continue For
+                    If IsShut(OneEnt) Then Continue For
                     For Each TwoOid As ObjectId In FigLst
                         If TwoOid = OneOid Then Continue For
                         Dim TwoEnt As Entity = TwoOid.GetObject(OpenMode.ForWrite)
-                        If SupExtEntity.IsClosed(TwoEnt) OrElse TwoEnt.GetType IsNot OneEnt.GetType Then Continue For
+                        If IsShut(TwoEnt) OrElse TwoEnt.GetType IsNot OneEnt.GetType Then Continue For
                         Dim OneLst As List(Of Vertex3d) = SupExtFigures.GetData(OneEnt), TwoLst As List(Of Vertex3d) = SupExtFigures.GetData(TwoEnt)
                         Dim Meets = Function(APnt As Point3d, BPnt As Point3d) SupGenMath.Distance(APnt, BPnt) <= TolVal.Value
                         ' Turn the two so that the first ends where the second begins.
@@ -401,7 +406,7 @@ Public NotInheritable Class FigCmdUtils
         If Not BrkPnt.HasValue Then Exit Sub
         OnFigure(FigOid, Sub(FigEnt As Entity)
                              Dim VtxLst As List(Of Vertex3d) = SupExtFigures.GetData(FigEnt)
-                             Dim IsCls As Boolean = SupExtEntity.IsClosed(FigEnt)
+                             Dim IsCls As Boolean = IsShut(FigEnt)
                              Dim FrcVal As Double
                              Dim SegIdx As Integer = NearSegment(FigEnt, BrkPnt.Value, FrcVal)
                              Dim SegBul As Double = VtxLst(SegIdx).Bulge
@@ -432,7 +437,7 @@ Public NotInheritable Class FigCmdUtils
         Dim OrgPnt As Point3d? = AskPoint("New Origin")
         If Not OrgPnt.HasValue Then Exit Sub
         OnFigure(FigOid, Sub(FigEnt As Entity)
-                             If Not SupExtEntity.IsClosed(FigEnt) Then Echo("Figure Must Be Closed.") : Exit Sub
+                             If Not IsShut(FigEnt) Then Echo("Figure Must Be Closed.") : Exit Sub
                              If TypeOf FigEnt Is Polyline Then
                                  SupExtPolyline.SetOrigin(FigEnt, OrgPnt.Value)
                              Else
@@ -448,7 +453,7 @@ Public NotInheritable Class FigCmdUtils
     ''' </summary>
     Public Shared Sub Close()
         Dim ClsCnt As Integer = ForEachFigure(SelectFigures(), Function(FigEnt As Entity)
-                                                                   If SupExtEntity.IsClosed(FigEnt) Then Return False
+                                                                   If IsShut(FigEnt) Then Return False
                                                                    Dim VtxLst As List(Of Vertex3d) = SupExtFigures.GetData(FigEnt)
                                                                    If VtxLst.Count > 2 AndAlso SupGenMath.Distance(VtxLst(0).Point, VtxLst.Last.Point, True) < 0.000001 Then VtxLst.RemoveAt(VtxLst.Count - 1)
                                                                    If VtxLst.Count < 3 Then Return False
@@ -472,7 +477,7 @@ Public NotInheritable Class FigCmdUtils
         Dim CnvCnt As Integer = ForEachFigure(SelectFigures(), Function(FigEnt As Entity)
                                                                    If (TypeOf FigEnt Is Polyline3d) = To3d Then Return False
                                                                    Dim VtxLst As List(Of Vertex3d) = SupExtFigures.GetData(FigEnt)
-                                                                   Dim IsCls As Boolean = SupExtEntity.IsClosed(FigEnt)
+                                                                   Dim IsCls As Boolean = IsShut(FigEnt)
                                                                    Dim NewLst As New List(Of Vertex3d)
                                                                    For VtxIdx As Integer = 0 To VtxLst.Count - 1
                                                                        Dim CurVtx As Vertex3d = VtxLst(VtxIdx)
@@ -674,7 +679,7 @@ Public NotInheritable Class FigCmdUtils
         If Not ElvVal.HasValue Then Exit Sub
         Dim ChgCnt As Integer = ForEachFigure(SelectFigures(), Function(FigEnt As Entity)
                                                                    Dim VtxLst As List(Of Vertex3d) = SupExtFigures.GetData(FigEnt)
-                                                                   SetData(FigEnt, VtxLst.Select(Function(v) AtElev(v, If(IsRai, v.Point.Z + ElvVal.Value, ElvVal.Value))).ToList, SupExtEntity.IsClosed(FigEnt))
+                                                                   SetData(FigEnt, VtxLst.Select(Function(v) AtElev(v, If(IsRai, v.Point.Z + ElvVal.Value, ElvVal.Value))).ToList, IsShut(FigEnt))
                                                                    Return True
                                                                End Function)
         Echo(ChgCnt & " Figure(s) Changed.")
@@ -692,7 +697,7 @@ Public NotInheritable Class FigCmdUtils
         Dim DupCnt As Integer = 0
         ForEachFigure(FigLst, Function(FigEnt As Entity)
                                   Dim VtxLst As List(Of Vertex3d) = SupExtFigures.GetData(FigEnt)
-                                  Dim IsCls As Boolean = SupExtEntity.IsClosed(FigEnt)
+                                  Dim IsCls As Boolean = IsShut(FigEnt)
                                   Dim NewLst As New List(Of Vertex3d)
                                   For Each CurVtx As Vertex3d In VtxLst
                                       ' A repeated vertex ends a zero-length segment: the earlier one stays.
@@ -724,7 +729,7 @@ Public NotInheritable Class FigCmdUtils
                              Dim GrdVal As Double? = AskDouble("Grade (%)", 0.0)
                              If Not GrdVal.HasValue Then Exit Sub
                              Dim StaLst As List(Of Double) = Stations(VtxLst)
-                             SetData(FigEnt, VtxLst.Select(Function(v, i) AtElev(v, BegElv.Value + StaLst(i) * GrdVal.Value / 100)).ToList, SupExtEntity.IsClosed(FigEnt))
+                             SetData(FigEnt, VtxLst.Select(Function(v, i) AtElev(v, BegElv.Value + StaLst(i) * GrdVal.Value / 100)).ToList, IsShut(FigEnt))
                          End Sub)
     End Sub
 
@@ -799,7 +804,7 @@ Public NotInheritable Class FigCmdUtils
         Dim SvyLst As List(Of SurveyPoint) = Points.GetAll()
         OnFigure(FigOid, Sub(FigEnt As Entity)
                              Dim VtxLst As List(Of Vertex3d) = SupExtFigures.GetData(FigEnt)
-                             Dim IsCls As Boolean = SupExtEntity.IsClosed(FigEnt)
+                             Dim IsCls As Boolean = IsShut(FigEnt)
                              Echo("Figure " & SupExtFigures.GetName(FigEnt))
                              Echo("Vtx  Point        Northing       Easting   Elevation   Azimuth   Distance")
                              For VtxIdx As Integer = 0 To VtxLst.Count - 1
@@ -829,7 +834,7 @@ Public NotInheritable Class FigCmdUtils
                                                                            Dim SurElv As Double = Surfaces.ElevAtPoint(CurVtx.Point, SurInf.SurNam)
                                                                            NewLst.Add(If(SurElv = -32767, CurVtx, AtElev(CurVtx, SurElv)))
                                                                        Next
-                                                                       SetData(FigEnt, NewLst, SupExtEntity.IsClosed(FigEnt))
+                                                                       SetData(FigEnt, NewLst, IsShut(FigEnt))
                                                                        Return True
                                                                    End Function)
         Echo(PrjCnt & " Figure(s) Projected To " & SurInf.SurNam & ".")
@@ -918,7 +923,7 @@ Public NotInheritable Class FigCmdUtils
                              Dim NewLen As Double? = AskDouble("New Length", SupGenMath.Distance(BegPnt, EndPnt), False, False)
                              If Not NewLen.HasValue Then Exit Sub
                              VtxLst(EndIdx) = New Vertex3d(SupGenMath.PntPolar(BegPnt, SupGenMath.Azimuth(BegPnt, EndPnt), NewLen.Value, EndPnt.Z), VtxLst(EndIdx).Bulge)
-                             SetData(FigEnt, VtxLst, SupExtEntity.IsClosed(FigEnt))
+                             SetData(FigEnt, VtxLst, IsShut(FigEnt))
                          End Sub)
     End Sub
 
@@ -995,7 +1000,7 @@ Public NotInheritable Class FigCmdUtils
     ''' </summary>
     Public Shared Sub SetClkWise()
         Dim ClkCnt As Integer = ForEachFigure(SelectFigures(), Function(FigEnt As Entity)
-                                                                   If Not SupExtEntity.IsClosed(FigEnt) Then Return False
+                                                                   If Not IsShut(FigEnt) Then Return False
                                                                    If SignedArea(SupExtFigures.GetData(FigEnt)) <= 0 Then Return False
                                                                    CType(FigEnt, Curve).ReverseCurve()
                                                                    Return True
@@ -1027,7 +1032,7 @@ Public NotInheritable Class FigCmdUtils
                                   If FigSnp = 0 Then Return False
                                   ' A 2D figure keeps its own elevation.
                                   If TypeOf FigEnt Is Polyline Then VtxLst = VtxLst.Select(Function(v) AtElev(v, CType(FigEnt, Polyline).Elevation)).ToList
-                                  SetData(FigEnt, VtxLst, SupExtEntity.IsClosed(FigEnt))
+                                  SetData(FigEnt, VtxLst, IsShut(FigEnt))
                                   SnpCnt += FigSnp
                                   Return True
                               End Function)
@@ -1052,8 +1057,15 @@ Public NotInheritable Class FigCmdUtils
                                  NxtNum += 1
                              Next
                          End Sub)
-        If NewLst.Count > 0 Then Points.Add(NewLst, False)
-        Echo(NewLst.Count & " Point(s) Committed.")
+        Dim AddCnt As Integer = 0
+        If NewLst.Count > 0 Then
+            ' Points.Add posts into the open transaction.
+            Using Trans As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
+                AddCnt = Points.Add(NewLst, False).Count
+                Trans.Commit()
+            End Using
+        End If
+        Echo(AddCnt & " Point(s) Committed.")
     End Sub
 
     ''' <summary>
@@ -1067,7 +1079,7 @@ Public NotInheritable Class FigCmdUtils
             If Not DelPnt.HasValue Then Exit Do
             OnFigure(FigOid, Sub(FigEnt As Entity)
                                  Dim VtxLst As List(Of Vertex3d) = SupExtFigures.GetData(FigEnt)
-                                 Dim IsCls As Boolean = SupExtEntity.IsClosed(FigEnt)
+                                 Dim IsCls As Boolean = IsShut(FigEnt)
                                  If VtxLst.Count <= If(IsCls, 3, 2) Then Echo("Too Few Vertices To Delete.") : Exit Sub
                                  Dim DelIdx As Integer = NearVertex(VtxLst, DelPnt.Value)
                                  Dim PrvIdx As Integer = (DelIdx - 1 + VtxLst.Count) Mod VtxLst.Count
@@ -1091,7 +1103,7 @@ Public NotInheritable Class FigCmdUtils
         Dim AddCnt As Integer = 0
         ForEachFigure(FigLst, Function(FigEnt As Entity)
                                   Dim VtxLst As List(Of Vertex3d) = SupExtFigures.GetData(FigEnt)
-                                  Dim IsCls As Boolean = SupExtEntity.IsClosed(FigEnt)
+                                  Dim IsCls As Boolean = IsShut(FigEnt)
                                   Dim NewLst As New List(Of Vertex3d)
                                   For VtxIdx As Integer = 0 To VtxLst.Count - 1
                                       Dim CurVtx As Vertex3d = VtxLst(VtxIdx)
@@ -1129,7 +1141,7 @@ Public NotInheritable Class FigCmdUtils
                              If Not NewPnt.HasValue Then Exit Sub
                              Dim NewZed As Double = If(TypeOf FigEnt Is Polyline, OldPnt.Z, NewPnt.Value.Z)
                              VtxLst(VtxIdx) = New Vertex3d(New Point3d(NewPnt.Value.X, NewPnt.Value.Y, NewZed), VtxLst(VtxIdx).Bulge)
-                             SetData(FigEnt, VtxLst, SupExtEntity.IsClosed(FigEnt))
+                             SetData(FigEnt, VtxLst, IsShut(FigEnt))
                          End Sub)
     End Sub
 
@@ -1148,7 +1160,7 @@ Public NotInheritable Class FigCmdUtils
         OnFigure(FigOid, Sub(FigEnt As Entity)
                              If Not TypeOf FigEnt Is Polyline Then Echo("Figure Must Be 2D.") : Exit Sub
                              Dim VtxLst As List(Of Vertex3d) = SupExtFigures.GetData(FigEnt)
-                             Dim IsCls As Boolean = SupExtEntity.IsClosed(FigEnt)
+                             Dim IsCls As Boolean = IsShut(FigEnt)
                              Dim VtxCnt As Integer = VtxLst.Count
                              Dim FilIdx As Integer = NearVertex(VtxLst, VtxPnt.Value)
                              If Not IsCls AndAlso (FilIdx = 0 OrElse FilIdx = VtxCnt - 1) Then Echo("End Vertex Cannot Be Filleted.") : Exit Sub
@@ -1189,7 +1201,7 @@ Public NotInheritable Class FigCmdUtils
                                  Dim NewPnt As Point3d = SegPoint(VtxLst(SegIdx).Point, VtxLst((SegIdx + 1) Mod VtxLst.Count).Point, SegBul, FrcVal)
                                  VtxLst(SegIdx) = New Vertex3d(VtxLst(SegIdx).Point, PartBulge(SegBul, FrcVal))
                                  VtxLst.Insert(SegIdx + 1, New Vertex3d(NewPnt, PartBulge(SegBul, 1 - FrcVal)))
-                                 SetData(FigEnt, VtxLst, SupExtEntity.IsClosed(FigEnt))
+                                 SetData(FigEnt, VtxLst, IsShut(FigEnt))
                              End Sub)
         Loop
     End Sub
@@ -1216,7 +1228,7 @@ Public NotInheritable Class FigCmdUtils
                              For VtxIdx As Integer = BegIdx + 1 To EndIdx - 1
                                  VtxLst(VtxIdx) = AtElev(VtxLst(VtxIdx), BegElv + (EndElv - BegElv) * (StaLst(VtxIdx) - StaLst(BegIdx)) / RunLen)
                              Next
-                             SetData(FigEnt, VtxLst, SupExtEntity.IsClosed(FigEnt))
+                             SetData(FigEnt, VtxLst, IsShut(FigEnt))
                              Echo(Math.Max(0, EndIdx - BegIdx - 1) & " Vertices Interpolated.")
                          End Sub)
     End Sub
@@ -1260,7 +1272,7 @@ Public NotInheritable Class FigCmdUtils
         Dim WedCnt As Integer = 0
         ForEachFigure(FigLst, Function(FigEnt As Entity)
                                   Dim VtxLst As List(Of Vertex3d) = SupExtFigures.GetData(FigEnt)
-                                  Dim IsCls As Boolean = SupExtEntity.IsClosed(FigEnt)
+                                  Dim IsCls As Boolean = IsShut(FigEnt)
                                   Dim NewLst As New List(Of Vertex3d) From {VtxLst(0)}
                                   For VtxIdx As Integer = 1 To VtxLst.Count - 2
                                       Dim CurVtx As Vertex3d = VtxLst(VtxIdx)

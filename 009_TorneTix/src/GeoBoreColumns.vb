@@ -66,7 +66,7 @@ Public Class GeoBoreColumns
                     Dim BorOid As ObjectId = WrkDic.Item(CorNam)
                     Dim BorRef As BlockReference = BorOid.GetObject(OpenMode.ForRead)
 
-                    Dim BorHead As DataTable = GetBoreHead(WrkDic.Item(CorNam))
+                    Dim BorHead As Dictionary(Of String, String) = GetBoreHead(WrkDic.Item(CorNam))
                     Dim BorData As DataTable = GetBoreData(WrkDic.Item(CorNam))
 
                     Dim LabSty = IIf(LblFnt.Text.Length > 0, "\f" & LblFnt.Text & ";", "")

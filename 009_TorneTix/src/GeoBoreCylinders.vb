@@ -48,7 +48,7 @@ Public Class GeoBoreCylinders
                     ' Get Header
                     Dim BorHnd As BlockReference = CType(BorBlk.GetObject(OpenMode.ForRead), BlockReference)
                     Dim BorRbf As ResultBuffer = BorHnd.GetXDataForApplication(GeoDatNam)
-                    Dim XInfo As GeoBore = GetBoreHead(WrkDic.Item(CorNam))
+                    Dim XInfo As Dictionary(Of String, String) = GetBoreHead(WrkDic.Item(CorNam))
 
                     ' Get Core
                     Dim ChnCor As DataTable = GetBoreData(WrkDic.Item(CorNam))

@@ -65,7 +65,7 @@ Public Class GeoBoreExport
                     Dim BorID As ObjectId = WrkDic(BorNam)
                     EchoString(ActEdt(), "DS> Processing Borehole [" & BorNam & "]" & StrDup(10, " "), False)
                     Dim HolBic As BlockReference = BorID.GetObject(OpenMode.ForRead)
-                    Dim EedTyp() As TypedValue = HolBic.GetXDataForApplication(GeoBoreSupport.GeoDatNam)
+                    Dim EedTyp() As TypedValue = HolBic.GetXDataForApplication(GeoBoreSupport.GeoDatNam)?.AsArray()
                     Dim HdrDic As Dictionary(Of String, String) = GeoBoreSupport.GetBoreHead(WrkDic(BorNam))
                     Dim HolTbl0 As System.Data.DataTable = GeoBoreSupport.GetBoreData(WrkDic(BorNam))
                     '

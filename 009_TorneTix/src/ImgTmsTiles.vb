@@ -334,7 +334,7 @@ Public Class ImgTmsTiles
     End Sub
     Private Sub TileDrawGrid()
         Using pictbx As Graphics = Graphics.FromImage(VuePic.Image)
-            Using picpen As New Pen(Color.Red, 1)
+            Using picpen As New Pen(System.Drawing.Color.Red, 1)
                 For row = 1 To TilWin.RowCnt
                     Dim yval As Integer = row * 256
                     pictbx.DrawLine(picpen, 0, yval, VuePic.Image.Width, yval)
@@ -361,7 +361,7 @@ Public Class ImgTmsTiles
                 Dim tilzom As String = Format(CSng(ZomLev.Text), "00")
                 Dim imgbmp As New Bitmap(TilWin.ColCnt * 256, TilWin.RowCnt * 256)
                 Using imggph = Graphics.FromImage(imgbmp)
-                    imggph.Clear(Color.Transparent)
+                    imggph.Clear(System.Drawing.Color.Transparent)
                     Dim ypos As Integer = 0
                     ProgressInit(ActEdt, "Assembling: ", TilWin.TotCnt)
                     For row As Long = TilWin.RowMin To TilWin.RowMax

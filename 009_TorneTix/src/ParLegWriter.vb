@@ -35,6 +35,7 @@ Partial Public Class ParLegWriter
         ObjKey = "ParWrtDes"
         VarDic = New Dictionary(Of String, Object)
         LegSet = New LegSetClass
+        DesCol = New List(Of PntDesRec)
         ' The drop-down lists of the grid, so VarDic keeps each choice as its position.
         CasLst = New DesCasCls().GetStandardValues(Nothing).Cast(Of String).ToList
         DesLst = New DesSrcCls().GetStandardValues(Nothing).Cast(Of String).ToList

@@ -92,7 +92,7 @@ Partial Class PrjAltList
         '
         Me.PntGrd.AllowUserToAddRows = False
         Me.PntGrd.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.AutoSize
-        Me.PntGrd.Columns.AddRange(New System.Windows.Forms.DataGridViewColumn() {Me._PntIdn, Me._PntNor, Me._PntEas})
+        Me.PntGrd.Columns.AddRange(New System.Windows.Forms.DataGridViewColumn() {Me._PntIdn, Me._PntNor, Me._PntEas, Me._AltNor, Me._AltEas})
         Me.PntGrd.RowHeadersVisible = False
         Me.PntGrd.Location = New System.Drawing.Point(12, 70)
         Me.PntGrd.Name = "PntGrd"

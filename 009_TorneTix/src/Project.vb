@@ -500,6 +500,7 @@ Public Module Project
     ''' Same as the single-point version, done as one batch transform. If either system has no
     ''' definition the result is an empty list, whereas the single-point overload returns its input.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function FromLatLon(GeoPts As List(Of TGE.Point3d), Optional NumDec As Integer = -1) As List(Of TGE.Point3d)
 
         Dim PrjPts As New List(Of TGE.Point3d)
@@ -743,6 +744,7 @@ Public Module Project
 
     End Function
 
+    <System.Runtime.CompilerServices.Extension>
     Public Function ToLatLon(WldPts As List(Of TGE.Point3d), Optional PrcElv As Boolean = False) As List(Of TGE.Point3d)
 
         Dim LstPts As New List(Of TGE.Point3d)

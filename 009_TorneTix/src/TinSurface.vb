@@ -1038,7 +1038,8 @@ Public Class TinSurface
         ' RETURN VALUE
         Dim ValFlg As Boolean = False
 
-        If FileLen(FilNam) > 200 Then
+        ' Any size: an MST02 file of a small TIN is under 200 bytes; ReadTinFile judges the content.
+        If FileLen(FilNam) > 0 Then
             Dim TmpHdr As New TinSupport.OldHeader
             Dim TinEdg As TinSupport.TinEdge() = Nothing
             Dim TinTri As TinSupport.TinTriangle() = Nothing

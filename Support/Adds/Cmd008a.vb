@@ -4,7 +4,8 @@ Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
 ' Support members the command modules call (Cmd008a): symbol blocks from shape strings
-' (AliCmdUtils, ComPipes, GeoBoreSupport), station leaders (AliCmdUtils), whole numbers (DrwParkMod).
+' (AliCmdUtils, ComPipes, GeoBoreSupport), station leaders (AliCmdUtils), whole numbers (DrwParkMod),
+' point lists in order and turned, points along a curve (DrwCmdUtils).
 
 Partial Public Module SupExtBlockRec
 
@@ -167,6 +168,56 @@ Partial Public Module SupExtColorAcd
     ''' <summary>The colour that follows the layer (index 256).</summary>
     Public Function ByLayerColor() As Teigha.Colors.Color
         Return Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByLayer, 256)
+    End Function
+
+#End Region
+
+End Module
+
+Partial Public Module SupExtPoint3d
+
+#Region "Point Lists"
+
+    ''' <summary>A copy of the points in order of X, then Y (then Z).</summary>
+    <Extension()>
+    Public Function Ordered(ByVal PntLst As List(Of Point3d)) As List(Of Point3d)
+        Dim RetLst As New List(Of Point3d)(PntLst)
+        RetLst.Sort(AddressOf Point3dByXY)
+        Return RetLst
+    End Function
+
+    ''' <summary>
+    ''' A copy of the points turned about a base point by an angle in degrees, clockwise like an
+    ''' azimuth (90 turns north into east); elevations are kept.
+    ''' </summary>
+    <Extension()>
+    Public Function Rotated(ByVal PntLst As List(Of Point3d), ByVal BasPnt As Point3d, ByVal AngDeg As Double) As List(Of Point3d)
+        Dim AngRad As Double = -AngDeg * Math.PI / 180.0
+        Dim BasFlt As New Point3d(BasPnt.X, BasPnt.Y, 0)
+        Dim RetLst As New List(Of Point3d)
+        For Each CurPnt As Point3d In PntLst
+            Dim RotPnt As Point3d = New Point3d(CurPnt.X, CurPnt.Y, 0).RotateBy(AngRad, Vector3d.ZAxis, BasFlt)
+            RetLst.Add(New Point3d(RotPnt.X, RotPnt.Y, CurPnt.Z))
+        Next
+        Return RetLst
+    End Function
+
+#End Region
+
+End Module
+
+Partial Public Module SupExtCurve
+
+#Region "Points Along"
+
+    ''' <summary>The points of a curve at each distance along it from its start, in list order.</summary>
+    <Extension()>
+    Public Function PointsAtDist(ByVal WrkCrv As Curve, ByVal DstLst As List(Of Double)) As List(Of Point3d)
+        Dim RetLst As New List(Of Point3d)
+        For Each CurDst As Double In DstLst
+            RetLst.Add(WrkCrv.GetPointAtDist(CurDst))
+        Next
+        Return RetLst
     End Function
 
 #End Region

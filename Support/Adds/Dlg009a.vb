@@ -92,6 +92,29 @@ Partial Public Module SupExtBlockRec
         NewHat.EvaluateHatch(True)
         Return NewHat
     End Function
+
+    ''' <summary>Adds a hatch of the named pattern, scale and angle (radians) over a closed outline of points.</summary>
+    ''' <remarks>HatAsc marks it associative; HatDbl crosses the pattern (double hatch).</remarks>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function AddHatch(ByVal BlkRec As BlockTableRecord, ByVal PntLst As List(Of Point3d), ByVal PatNam As String, ByVal PatSca As Double, ByVal PatRot As Double, ByVal HatAsc As Boolean, ByVal HatDbl As Boolean) As Hatch
+        Dim BndPts As New Point2dCollection
+        For Each BndPnt As Point3d In PntLst
+            BndPts.Add(New Point2d(BndPnt.X, BndPnt.Y))
+        Next
+        Dim NewHat As New Hatch()
+        NewHat.SetDatabaseDefaults(BlkRec.Database)
+        BlkRec.AppendEntity(NewHat)
+        Dim ActTrn As Transaction = BlkRec.Database.TransactionManager.TopTransaction
+        If ActTrn IsNot Nothing Then ActTrn.AddNewlyCreatedDBObject(NewHat, True)
+        NewHat.SetHatchPattern(HatchPatternType.PreDefined, PatNam)
+        If PatSca > 0 Then NewHat.PatternScale = PatSca
+        NewHat.PatternAngle = PatRot
+        NewHat.PatternDouble = HatDbl
+        NewHat.Associative = HatAsc
+        NewHat.AppendLoop(HatchLoopTypes.Outermost, BndPts, New DoubleCollection(New Double(BndPts.Count - 1) {}))
+        NewHat.EvaluateHatch(True)
+        Return NewHat
+    End Function
 #End Region
 
 End Module
@@ -107,6 +130,183 @@ Partial Public Module SupExtDatabase
             WrkTrn.Commit()
         End Using
     End Sub
+#End Region
+
+End Module
+
+Partial Public Module SupExtDataTable
+
+#Region "Extended Data Fields"
+    ''' <summary>The fields of the objects' extended data (AppNam), in the order first seen: "N" when every value of the field is a number, else "C"; length and decimals from the widest value.</summary>
+    ''' <remarks>Needs an open transaction (the objects are read).</remarks>
+    Public Function ExtendedFields(ByVal OidLst As List(Of ObjectId), Optional ByVal AppNam As String = "DSMW_XDATA") As List(Of DataField)
+        Dim FldLst As New List(Of DataField)
+        Dim FldDic As New Dictionary(Of String, DataField)(StringComparer.OrdinalIgnoreCase)
+        For Each ObjOid As ObjectId In OidLst
+            Dim XdtDic As Dictionary(Of String, String) = SupExtEntity.GetExtended(ObjOid.GetObject(OpenMode.ForRead), AppNam)
+            For Each XdtKvp As KeyValuePair(Of String, String) In XdtDic
+                Dim WrkFld As DataField = Nothing
+                If Not FldDic.TryGetValue(XdtKvp.Key, WrkFld) Then
+                    WrkFld = New DataField With {.FldNam = XdtKvp.Key, .FldTyp = "N"}
+                    FldDic.Add(XdtKvp.Key, WrkFld)
+                    FldLst.Add(WrkFld)
+                End If
+                Dim ValStr As String = If(XdtKvp.Value, "").Trim
+                Dim NumVal As Double
+                If Not Double.TryParse(ValStr, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, NumVal) Then WrkFld.FldTyp = "C"
+                WrkFld.FldLen = Math.Max(WrkFld.FldLen, ValStr.Length)
+                If ValStr.Contains(".") Then WrkFld.FldDec = Math.Max(WrkFld.FldDec, ValStr.Length - ValStr.IndexOf(".") - 1)
+            Next
+        Next
+        Return FldLst
+    End Function
+#End Region
+
+End Module
+
+Partial Public Module SupGenSystem
+
+#Region "Ini Files"
+    ''' <summary>Reads the Key=Value lines of the [SecNam] section of an ini file into IniDic (a key already there is replaced). False when the file or section is missing.</summary>
+    Public Function ReadIniFile(ByVal IniDic As Dictionary(Of String, String), ByVal FilNam As String, ByVal SecNam As String) As Boolean
+        If Not IO.File.Exists(FilNam) Then Return False
+        Dim InSec As Boolean = False, SecFnd As Boolean = False
+        For Each IniLin As String In IO.File.ReadAllLines(FilNam)
+            Dim CurLin As String = IniLin.Trim
+            If CurLin.StartsWith("[") AndAlso CurLin.EndsWith("]") Then
+                InSec = String.Equals(CurLin.Substring(1, CurLin.Length - 2).Trim, SecNam, StringComparison.OrdinalIgnoreCase)
+                SecFnd = SecFnd OrElse InSec
+            ElseIf InSec AndAlso CurLin.Contains("=") AndAlso Not CurLin.StartsWith(";") Then
+                Dim EqlIdx As Integer = CurLin.IndexOf("=")
+                IniDic(CurLin.Substring(0, EqlIdx).Trim) = CurLin.Substring(EqlIdx + 1).Trim
+            End If
+        Next
+        Return SecFnd
+    End Function
+
+    ''' <summary>Writes IniDic as the Key=Value lines of the [SecNam] section of an ini file; the file's other sections are kept.</summary>
+    Public Sub WriteIniFile(ByVal IniDic As Dictionary(Of String, String), ByVal FilNam As String, ByVal SecNam As String)
+        Dim OutLst As New List(Of String)
+        Dim InSec As Boolean = False
+        If IO.File.Exists(FilNam) Then
+            For Each IniLin As String In IO.File.ReadAllLines(FilNam)
+                Dim CurLin As String = IniLin.Trim
+                If CurLin.StartsWith("[") AndAlso CurLin.EndsWith("]") Then
+                    InSec = String.Equals(CurLin.Substring(1, CurLin.Length - 2).Trim, SecNam, StringComparison.OrdinalIgnoreCase)
+                End If
+                If Not InSec Then OutLst.Add(IniLin)
+            Next
+        End If
+        OutLst.Add("[" & SecNam & "]")
+        For Each IniKvp As KeyValuePair(Of String, String) In IniDic
+            OutLst.Add(IniKvp.Key & "=" & IniKvp.Value)
+        Next
+        IO.File.WriteAllLines(FilNam, OutLst)
+    End Sub
+#End Region
+
+#Region "Drawing Files"
+    ''' <summary>Properties of a drawing file read from its header: name, folder, format version, size and dates, one per line.</summary>
+    Public Function DwgInformation(ByVal FilNam As String) As String
+        If Not IO.File.Exists(FilNam) Then Return "File not found: " & FilNam
+        Dim VerCod As String = ""
+        Using DwgStr As New IO.FileStream(FilNam, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
+            Dim VerBuf(5) As Byte
+            Dim BytCnt As Integer = DwgStr.Read(VerBuf, 0, 6)
+            VerCod = System.Text.Encoding.ASCII.GetString(VerBuf, 0, BytCnt)
+        End Using
+        Dim VerNam As String
+        Select Case VerCod
+            Case "AC1012" : VerNam = "R13"
+            Case "AC1014" : VerNam = "R14"
+            Case "AC1015" : VerNam = "2000"
+            Case "AC1018" : VerNam = "2004"
+            Case "AC1021" : VerNam = "2007"
+            Case "AC1024" : VerNam = "2010"
+            Case "AC1027" : VerNam = "2013"
+            Case "AC1032" : VerNam = "2018"
+            Case Else : VerNam = "unknown"
+        End Select
+        Dim FilInf As New IO.FileInfo(FilNam)
+        Return "Name: " & FilInf.Name & vbCrLf &
+               "Folder: " & FilInf.DirectoryName & vbCrLf &
+               "Format: " & VerCod & " (" & VerNam & ")" & vbCrLf &
+               "Size: " & FilInf.Length.ToString("#,##0") & " bytes" & vbCrLf &
+               "Created: " & FilInf.CreationTime.ToString & vbCrLf &
+               "Modified: " & FilInf.LastWriteTime.ToString
+    End Function
+#End Region
+
+End Module
+
+Partial Public Module SupExtImage
+
+#Region "Formats"
+    ''' <summary>The image format that a file's extension names (bmp, gif, jpg/jpeg, png, tif/tiff); PNG for any other.</summary>
+    Public Function FormatByExt(ByVal FilNam As String) As Imaging.ImageFormat
+        Select Case IO.Path.GetExtension(FilNam).ToLower
+            Case ".bmp" : Return Imaging.ImageFormat.Bmp
+            Case ".gif" : Return Imaging.ImageFormat.Gif
+            Case ".jpg", ".jpeg" : Return Imaging.ImageFormat.Jpeg
+            Case ".tif", ".tiff" : Return Imaging.ImageFormat.Tiff
+            Case Else : Return Imaging.ImageFormat.Png
+        End Select
+    End Function
+#End Region
+
+#Region "Drawing Previews"
+    ''' <summary>The preview image stored in a drawing file (R13 and later), scaled by SclFac; Nothing when it holds none.</summary>
+    ''' <remarks>Header byte 13 holds the address of the preview section: a 16-byte sentinel, the section size,
+    ''' the image count, then per image a code (1 header, 2 device-independent bitmap, 3 metafile, 6 PNG), start and size.</remarks>
+    Public Function DwgBitmap(ByVal FilNam As String, ByVal SclFac As Single) As Bitmap
+        Try
+            Dim ImgBmp As Bitmap = Nothing
+            Using DwgStr As New IO.FileStream(FilNam, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
+                Using DwgRed As New IO.BinaryReader(DwgStr)
+                    DwgStr.Seek(13, IO.SeekOrigin.Begin)
+                    Dim PvwAdr As Integer = DwgRed.ReadInt32
+                    If PvwAdr <= 0 OrElse PvwAdr + 21 > DwgStr.Length Then Return Nothing
+                    DwgStr.Seek(PvwAdr + 16 + 4, IO.SeekOrigin.Begin)
+                    Dim ImgCnt As Integer = DwgRed.ReadByte
+                    For ImgIdx As Integer = 1 To ImgCnt
+                        Dim ImgCod As Byte = DwgRed.ReadByte
+                        Dim ImgBeg As Integer = DwgRed.ReadInt32
+                        Dim ImgLen As Integer = DwgRed.ReadInt32
+                        If ImgLen <= 0 OrElse ImgBeg + ImgLen > DwgStr.Length Then Continue For
+                        Dim NxtPos As Long = DwgStr.Position
+                        DwgStr.Seek(ImgBeg, IO.SeekOrigin.Begin)
+                        Dim ImgBuf As Byte() = DwgRed.ReadBytes(ImgLen)
+                        DwgStr.Seek(NxtPos, IO.SeekOrigin.Begin)
+                        If ImgCod = 6 Then
+                            ImgBmp = New Bitmap(New IO.MemoryStream(ImgBuf))
+                        ElseIf ImgCod = 2 Then
+                            ' A DIB: put a 14-byte file header in front, pixels after the info header and palette.
+                            Dim HdrLen As Integer = BitConverter.ToInt32(ImgBuf, 0)
+                            Dim BitCnt As Integer = BitConverter.ToInt16(ImgBuf, 14)
+                            Dim ClrUsd As Integer = BitConverter.ToInt32(ImgBuf, 32)
+                            If ClrUsd = 0 AndAlso BitCnt <= 8 Then ClrUsd = 1 << BitCnt
+                            Dim BmpStr As New IO.MemoryStream
+                            Using BmpWrt As New IO.BinaryWriter(BmpStr, System.Text.Encoding.ASCII, True)
+                                BmpWrt.Write(CUShort(&H4D42))
+                                BmpWrt.Write(14 + ImgBuf.Length)
+                                BmpWrt.Write(0)
+                                BmpWrt.Write(14 + HdrLen + ClrUsd * 4)
+                                BmpWrt.Write(ImgBuf)
+                            End Using
+                            BmpStr.Position = 0
+                            ImgBmp = New Bitmap(BmpStr)
+                        End If
+                        If ImgBmp IsNot Nothing Then Exit For
+                    Next
+                End Using
+            End Using
+            If ImgBmp Is Nothing OrElse SclFac <= 0 OrElse SclFac = 1 Then Return ImgBmp
+            Dim SclWid As Integer = Math.Max(1, CInt(ImgBmp.Width * SclFac)), SclHgt As Integer = Math.Max(1, CInt(ImgBmp.Height * SclFac))
+            Return New Bitmap(ImgBmp, SclWid, SclHgt)
+        Catch ex As Exception
+            Return Nothing
+        End Try
+    End Function
 #End Region
 
 End Module

@@ -86,3 +86,16 @@ Namespace Teigha.DatabaseServices
         End Sub
     End Class
 End Namespace
+
+' Annotative flag (EpaSwmmImport); solid history flag (GeoBoreCylinders); double crosshatch (GeoBoreColumns).
+Namespace Teigha.DatabaseServices
+    Partial Public Class DBObject
+        Public Property Annotative As Boolean
+    End Class
+    Partial Public Class Solid3d
+        Public Property RecordHistory As Boolean
+    End Class
+    Partial Public Class Hatch
+        Public Property PatternDouble As Boolean
+    End Class
+End Namespace

@@ -89,3 +89,14 @@ Namespace Teigha.DatabaseServices
     End Class
 
 End Namespace
+
+Namespace Teigha.DatabaseServices
+
+    Partial Public Class Int32Collection
+        ''' <summary>A collection holding the given values in order.</summary>
+        Public Sub New(values As Integer())
+            MyBase.New(New List(Of Integer)(values))
+        End Sub
+    End Class
+
+End Namespace

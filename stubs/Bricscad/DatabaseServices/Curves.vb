@@ -206,11 +206,15 @@ Namespace Teigha.DatabaseServices
         Public Overridable ReadOnly Property Area As Double
             Get
                 ' Shoelace sum over the chords plus the segments of the arcs.
+                ' An open curve is measured as if closed by the chord from its end to its start.
                 Dim Sum As Double = 0
-                For Each Pce In Pieces()
+                Dim PcsLst = Pieces()
+                For Each Pce In PcsLst
                     Sum += Pce.BegPnt.X * Pce.EndPnt.Y - Pce.EndPnt.X * Pce.BegPnt.Y
                     If Pce.IsArc Then Sum += Pce.Radius * Pce.Radius * (Pce.Sweep - Math.Sin(Pce.Sweep))
                 Next
+                Dim FinPnt = PcsLst(PcsLst.Count - 1).EndPnt, BegPnt = PcsLst(0).BegPnt
+                Sum += FinPnt.X * BegPnt.Y - BegPnt.X * FinPnt.Y
                 Return Math.Abs(Sum / 2)
             End Get
         End Property
