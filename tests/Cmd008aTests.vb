@@ -222,6 +222,132 @@ Public Class Cmd008aTests
 
 #End Region
 
+#Region "Jobs (main commands)"
+
+    ' The attribute values of a point block by tag.
+    Private Shared Function Atts(ByVal BlkHnd As String) As Dictionary(Of String, String)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Return TorneTix.SupExtBlockRef.GetAttributes(TorneTix.SupExtObjectId.ObjMix2Oid(BlkHnd).GetObject(OpenMode.ForRead))
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub PntAverage_RetainedPointMovesToTheMeanAndTheOtherIsErased()
+        Dim HndLst = AddSurPnts(9300, 0, 9302, 4)
+        RunJob(AddressOf TorneTix.PntCmdUtils.Average, "Drawing", String.Join(" ", HndLst), "9300,0")
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim KepRef As BlockReference = TorneTix.SupExtObjectId.ObjMix2Oid(HndLst(0)).GetObject(OpenMode.ForRead, True)
+            Assert.Equal(9301.0, KepRef.Position.X, 6) : Assert.Equal(2.0, KepRef.Position.Y, 6)
+            Assert.True(TorneTix.SupExtObjectId.ObjMix2Oid(HndLst(1)).IsErased)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PntRenumber_SequentialNumbersTheSelectionFromTheStart()
+        Dim HndLst = AddSurPnts(9320, 0, 9322, 0)
+        RunJob(AddressOf TorneTix.PntCmdUtils.Renumber, "Sequential", "Drawing", String.Join(" ", HndLst), "88001")
+        Assert.Equal("88001", Atts(HndLst(0))("POINT"))
+        Assert.Equal("88002", Atts(HndLst(1))("POINT"))
+    End Sub
+
+    <Fact>
+    Public Sub GenScaleXYZ_EachAxisTakesItsOwnFactor()
+        Dim LinHnd = AddEnt(New Line(New Point3d(9400, 0, 0), New Point3d(9410, 10, 0)))
+        RunJob(AddressOf TorneTix.GenCmdUtils.ScaleXYZ, LinHnd, "9400,0", "2", "3", "1")
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim WrkLin As Line = TorneTix.SupExtObjectId.ObjMix2Oid(LinHnd).GetObject(OpenMode.ForRead)
+            Assert.Equal(9400.0, WrkLin.StartPoint.X, 6) : Assert.Equal(0.0, WrkLin.StartPoint.Y, 6)
+            Assert.Equal(9420.0, WrkLin.EndPoint.X, 6) : Assert.Equal(30.0, WrkLin.EndPoint.Y, 6)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Parcels_CreatedParcelIsListedWithItsAreaAndPerimeter()
+        Dim PlnHnd = AddPln(True, 9450, 0, 9470, 0, 9470, 10, 9450, 10)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.True(TorneTix.Parcels.AddByName("C8A-LOT1", "Lot one"))
+            Assert.True(TorneTix.Parcels.ObjectAdd("C8A-LOT1", TorneTix.SupExtObjectId.ObjMix2Oid(PlnHnd)))
+            Trn.Commit()
+        End Using
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.Contains("C8A-LOT1", TorneTix.Parcels.List())
+            Dim ParInf = TorneTix.Parcels.GetData("C8A-LOT1")
+            Assert.True(ParInf.ValPar)
+            Assert.Equal(200.0, ParInf.AreVal, 6)
+            Assert.Equal(60.0, ParInf.PerVal, 6)
+            Assert.Equal("Lot one", ParInf.DesVal)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GenLtypeLegend_PutsOneTaggedTableAtTheCorner()
+        Dim NewIds = RunJob(AddressOf TorneTix.GenLegends.LtypeLegend, "9800,0")
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim LegTab = Db.StubObjects().OfType(Of Table).Where(Function(t) Not t.IsErased AndAlso t.GetXDataForApplication("DSMW_UPDATE") IsNot Nothing).Single()
+            Assert.Equal("LL1", LegTab.GetXDataForApplication("DSMW_UPDATE").AsArray()(1).Value)
+            Assert.Equal(9800.0, LegTab.Position.X, 6)
+            Assert.Contains("Continuous", Enumerable.Range(0, LegTab.Rows.Count).Select(Function(r) CStr(LegTab.Cells(r, 1).Value)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PipDraw3DGeom_ThicknessDrawsTheCylinderDownThePipe()
+        Dim PipHnd As String
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim StrOid As New List(Of ObjectId)
+            For Each StrX In {9600.0, 9640.0}
+                StrOid.Add(TorneTix.ComPipes.AddStructure2D(New TorneTix.NetStructure With {.StrNam = "MH" & StrX, .RimLoc = New Point2d(StrX, 0), .StrDia = 1.2, .TypNam = "Cylinder", .RimElv = 100, .SmpElv = 95}).ObjectId)
+            Next
+            Dim NewPip As New TorneTix.NetPipe With {.PipNam = "P1", .PipSiz = 0.6, .PipThk = 0.1, .TypNam = "Cylinder",
+                .BegPnt = New Point2d(9600, 0), .EndPnt = New Point2d(9640, 0), .BegInv = 96, .EndInv = 93, .BegOid = StrOid(0), .EndOid = StrOid(1)}
+            PipHnd = TorneTix.ComPipes.AddPipe2D(NewPip).Handle.ToString()
+            Trn.Commit()
+        End Using
+        Dim NewCir = Live(Of Circle)(RunJob(AddressOf TorneTix.PipCmdUtils.Draw3DGeom, PipHnd, "Thickness", "No")).Single()
+        Assert.Equal(0.6, NewCir.Radius, 6)
+        Assert.Equal(Math.Sqrt(40 * 40 + 3 * 3), NewCir.Thickness, 6)
+        Assert.Equal(96.5, NewCir.Center.Z, 6)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim XdtVal = NewCir.GetXDataForApplication("DSMW_PIPE3D").AsArray()
+            Assert.Equal("PP3", XdtVal(1).Value)
+            Assert.Equal(PipHnd, XdtVal(2).Value.ToString())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AliLabelStaOfs_BlockModeLabelsThePickedPoint()
+        Dim VtxLst As New List(Of TorneTix.Vertex3d) From {New TorneTix.Vertex3d(New Point3d(9500, 100, 0), 0), New TorneTix.Vertex3d(New Point3d(9600, 100, 0), 0)}
+        Dim AliOid = TorneTix.Alignments.CreateFromPoly(VtxLst, "C8AALI", 0).HorOid
+        TorneTix.SupExtRegistry.RegPutValue("MapWorks", "AliStaOfs", "PrcMod", "Block")
+        Dim NewRef = Live(Of BlockReference)(RunJob(AddressOf TorneTix.AliCmdUtils.LabelStaOfs, AliOid.Handle.ToString(), "9530,97", "")).Single()
+        Assert.Equal(9530.0, NewRef.Position.X, 6)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim AtrDic = TorneTix.SupExtBlockRef.GetAttributes(NewRef)
+            Assert.Equal(30.0, TorneTix.SupExtStrings.ToDouble(AtrDic("STATION").Replace("+", "")), 6)
+            Assert.Equal(3.0, Math.Abs(TorneTix.SupExtStrings.ToDouble(AtrDic("OFFSET"))), 6)
+            Assert.Equal(AliOid.Handle.ToString(), NewRef.GetXDataForApplication("DSMW_UPDATE").AsArray()(2).Value.ToString())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DrwParking_SingleRowIsOneBlockWithAStripePerStall()
+        For Each KeyVal In {({"StaAng", "90"}), ({"StaWid", "9"}), ({"StaLen", "19"}), ({"StrWid", "0"})}
+            TorneTix.SupExtRegistry.RegPutValue("MapWorks", "DrwPrkGeo", KeyVal(0), KeyVal(1))
+        Next
+        Dim NewRef = Live(Of BlockReference)(RunJob(AddressOf TorneTix.DrwParkMod.Parking, "Single", "9700,0", "9736,0")).Single()
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim XdtDic = TorneTix.SupExtEntity.GetExtended(NewRef, "DSMW_XDATA")
+            Assert.Equal("4", XdtDic("Stalls"))
+            Assert.Equal("324.000", XdtDic("Area"))
+            Dim BlkRec As BlockTableRecord = NewRef.BlockTableRecord.GetObject(OpenMode.ForRead)
+            Dim EntLst = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).ToList()
+            Assert.Equal(4, EntLst.OfType(Of Polyline).Count)
+            Assert.Equal({9.0, 18.0, 27.0}, EntLst.OfType(Of DBPoint).Select(Function(p) Math.Round(p.Position.X, 6)).OrderBy(Function(x) x).ToArray())
+        End Using
+    End Sub
+
+#End Region
+
 #Region "Rules"
 
     <Fact>

@@ -131,6 +131,16 @@ Public Class Cmd008bTests
         End Using
     End Sub
 
+    ' GeoInverse: the planar line gives the drawing distance between the two points.
+    <Fact>
+    Public Sub PrjCmdUtilsGeoInverse_PlanarDistanceOfTwoPoints()
+        TorneTix.Project.DwgCodeSet("UTM84-33N")
+        Dim OutTxt = RunJob(AddressOf TorneTix.PrjCmdUtils.GeoInverse, "1000,1000", "1300,1400")
+        Assert.Contains("Spherical Approximation:", OutTxt)
+        Assert.Contains("Planar Coordinate Data:", OutTxt)
+        Assert.Contains("distance of 500.000", OutTxt)
+    End Sub
+
 #End Region
 
 #Region "Rules and error paths"

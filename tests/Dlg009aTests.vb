@@ -82,4 +82,413 @@ Public Class Dlg009aTests
         End Using
     End Sub
 
+    ' A straight alignment from OrgX,OrgY eastwards, starting at station 0; returns its id.
+    Private Shared Function AddAlign(ByVal AliNam As String, ByVal OrgX As Double, ByVal OrgY As Double, ByVal AliLen As Double) As ObjectId
+        Dim VtxLst As New List(Of TorneTix.Vertex3d) From {New TorneTix.Vertex3d(New Point3d(OrgX, OrgY, 0), 0), New TorneTix.Vertex3d(New Point3d(OrgX + AliLen, OrgY, 0), 0)}
+        Return TorneTix.Alignments.CreateFromPoly(VtxLst, AliNam, 0).HorOid
+    End Function
+
+    ' Runs the action; returns the live entities of one type it added to the drawing.
+    Private Shared Function Added(Of T As Entity)(ByVal JobAct As Action) As List(Of T)
+        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
+        JobAct()
+        Return Db.StubObjects().OfType(Of T).Where(Function(e) Not OldIds.Contains(e.ObjectId) AndAlso Not e.IsErased).ToList()
+    End Function
+
+    ' Defines a block holding one short line, with the attribute tags given.
+    Private Shared Sub DefBlock(ByVal BlkNam As String, ByVal ParamArray TagArr() As String)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkTbl As BlockTable = Trn.GetObject(Db.BlockTableId, OpenMode.ForWrite)
+            If Not BlkTbl.Has(BlkNam) Then
+                Dim BlkRec As New BlockTableRecord With {.Name = BlkNam}
+                BlkTbl.Add(BlkRec)
+                Trn.AddNewlyCreatedDBObject(BlkRec, True)
+                For Each NewEnt As Entity In New List(Of Entity) From {New Line(Point3d.Origin, New Point3d(1, 0, 0))}.Concat(TagArr.Select(Function(t) CType(New AttributeDefinition(Point3d.Origin, "", t, t, ObjectId.Null), Entity)))
+                    BlkRec.AppendEntity(NewEnt)
+                    Trn.AddNewlyCreatedDBObject(NewEnt, True)
+                Next
+            End If
+            Trn.Commit()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AliPntAdd_PointsAtEachStationOfTheOffsetAndTheirLine()
+        AddAlign("D9APA", 20000, 0, 50)
+        DefBlock(TorneTix.MapDefault.PntSymNam, "POINT", "DESCRIPTION", "ELEVATION")
+        Dim NewIds As List(Of Entity) = Nothing
+        Using Dlg As New TorneTix.AliPntAdd
+            Dlg.Show()
+            Dlg.AliLst.Text = "D9APA"
+            Dlg.StaInc.Value = 25 : Dlg.PntElv.Text = "12" : Dlg.PntDes.Text = "S:<StaVal>" : Dlg.PntGrp.Text = "" : Dlg.ConOfs.Checked = True
+            Dlg.OfsTxt.Text = "5" : Dlg.OfsAdd.PerformClick()
+            NewIds = Added(Of Entity)(Sub() Dlg.Accept.PerformClick())
+        End Using
+        Dim PntRef = NewIds.OfType(Of BlockReference).OrderBy(Function(b) b.Position.X).ToList()
+        Assert.Equal({20000.0, 20025.0, 20050.0}, PntRef.Select(Function(b) Math.Round(b.Position.X, 6)))
+        Assert.All(PntRef, Sub(b) Assert.Equal(5.0, Math.Abs(b.Position.Y), 6))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.Equal("S:25", TorneTix.Points.Block2Survey(PntRef(1)).RawDescription)
+            Assert.Equal(12.0, PntRef(1).Position.Z, 6)
+        End Using
+        Assert.Equal(3, NewIds.OfType(Of Polyline).Single().NumberOfVertices)
+    End Sub
+
+    <Fact>
+    Public Sub AliProperties_RenamesAndRestationsThePickedAlignment()
+        Dim AliOid = AddAlign("D9APR", 20100, 0, 40)
+        Console.SetIn(New IO.StringReader(AliOid.Handle.ToString() & vbLf))
+        Using Dlg As New TorneTix.AliProperties
+            Dlg.Show()
+            Dlg.AliNam.Text = "D9APR2" : Dlg.AliDes.Text = "Main road" : Dlg.AliBeg.Text = "100"
+            Dlg.Accept.PerformClick()
+        End Using
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim AliInf = TorneTix.Alignments.GetInfo(AliOid)
+            Assert.Equal("D9APR2", AliInf.AliNam)
+            Assert.Equal("Main road", AliInf.AliDes)
+            Assert.Equal(100.0, AliInf.BegSta, 6)
+            Assert.Equal(140.0, AliInf.EndSta, 6)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AliStation_MarksMajorAndMinorStationsTaggedWithTheAlignment()
+        Dim AliOid = AddAlign("D9AST", 20200, 0, 100)
+        DefBlock("AliMajCen", "MAJOR", "MINOR") : DefBlock("AliMinMrk")
+        Dim NewRef As List(Of BlockReference) = Nothing
+        Using Dlg As New TorneTix.AliStation
+            Dlg.Show()
+            Dlg.AliLst.Text = "D9AST"
+            Dlg.CenAli.Checked = True : Dlg.MajInt.Text = "100" : Dlg.MinInt.Text = "50" : Dlg.DrwScl.Text = "1" : Dlg.DelOld.Checked = True
+            NewRef = Added(Of BlockReference)(Sub() Dlg.Accept.PerformClick())
+        End Using
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim MinRef = NewRef.Where(Function(b) b.Name = "AliMinMrk").Single()
+            Assert.Equal(20250.0, MinRef.Position.X, 6)
+            Dim MajRef = NewRef.Where(Function(b) b.Name = "AliMajCen").ToList()
+            Assert.Equal({20200.0, 20300.0}, MajRef.Select(Function(b) Math.Round(b.Position.X, 6)).Distinct().OrderBy(Function(x) x))
+            Assert.Contains(MajRef, Function(b) TorneTix.SupExtBlockRef.GetAttributes(b)("MAJOR") = "1")
+            Assert.All(NewRef, Sub(b) Assert.Equal(AliOid.Handle.ToString(), b.GetXDataForApplication("DSMW_CENLABEL").AsArray()(1).Value.ToString()))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AliPntImport_StationOffsetLinesBecomePoints()
+        AddAlign("D9API", 20400, 0, 100)
+        DefBlock(TorneTix.MapDefault.PntSymNam, "POINT", "DESCRIPTION", "ELEVATION")
+        Dim NewRef As List(Of BlockReference) = Nothing
+        Using Dlg As New TorneTix.AliPntImport
+            Dlg.Show()
+            Dlg.AliLst.Text = "D9API"
+            Dlg.FldDel.Text = "," : Dlg.PntFld.Text = "" : Dlg.StaFld.Text = "1" : Dlg.OfsFld.Text = "2" : Dlg.ElvFld.Text = "3" : Dlg.DesFld.Text = "4" : Dlg.HdrIgn.Text = "1"
+            Dlg.RawTxt.Text = "STA,OFS,ELV,DES" & vbCrLf & "10,-4,101.5,EP" & vbCrLf & "60,0,102,CL"
+            Dlg.TbrCal.PerformClick()
+            Assert.Equal(2, Dlg.WrkGrd.RowCount)
+            NewRef = Added(Of BlockReference)(Sub() Dlg.Accept.PerformClick())
+        End Using
+        Dim PntLst = NewRef.OrderBy(Function(b) b.Position.X).ToList()
+        Assert.Equal(2, PntLst.Count)
+        Assert.Equal(20410.0, PntLst(0).Position.X, 6) : Assert.Equal(4.0, Math.Abs(PntLst(0).Position.Y), 6)
+        Assert.Equal(20460.0, PntLst(1).Position.X, 6) : Assert.Equal(0.0, PntLst(1).Position.Y, 6)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.Equal("EP", TorneTix.Points.Block2Survey(PntLst(0)).RawDescription)
+            Assert.Equal(101.5, PntLst(0).Position.Z, 6)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MapSupport_ImportHeadersAreTheFlaggedFiltersOnly()
+        Assert.Equal({"ESRI Shape File (*.shp)"}, TorneTix.MapSupport.MapImportHeaders())
+        Assert.Contains("LandXML Industry Consortium (*.xml)", TorneTix.MapSupport.MapImportFilters())
+        Assert.Equal(TorneTix.MapSupport.MapExportFilters().OrderBy(Function(s) s, StringComparer.CurrentCulture), TorneTix.MapSupport.MapExportFilters())
+    End Sub
+
+    <Fact>
+    Public Sub MapSetForm_AcceptWritesTheFullDescriptionsToTheDataFolder()
+        Dim OldFol As String = TorneTix.MapDefault.GenDatFol
+        Dim TmpFol As String = IO.Path.Combine(IO.Path.GetTempPath(), "D9AMSF" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(TmpFol)
+        TorneTix.MapDefault.GenDatFol = TmpFol
+        Try
+            Using Dlg As New TorneTix.MapSetForm
+                Dlg.Show()
+                Dlg.DrtGrd.Rows.Add("D9ACL", " Centre Line ")
+                Dlg.Accept.PerformClick()
+            End Using
+            Assert.Equal("Centre Line", TorneTix.Points.DesDic("D9ACL"))
+            Assert.Contains("Centre Line", IO.File.ReadAllText(IO.Path.Combine(TmpFol, "default.drt")))
+        Finally
+            TorneTix.MapDefault.GenDatFol = OldFol
+            IO.Directory.Delete(TmpFol, True)
+        End Try
+    End Sub
+
+    ' Runs the action, answering the file dialog of that title with the file (Mono's dialog form: its file name box and Open button).
+    Private Shared Sub WithFile(ByVal DlgTtl As String, ByVal FilPth As String, ByVal JobAct As Action)
+        Dim Kids As Func(Of Control, IEnumerable(Of Control)) = Nothing
+        Kids = Function(c) c.Controls.Cast(Of Control).SelectMany(Function(k) {k}.Concat(Kids(k)))
+        Dim IdlHnd As EventHandler = Sub(s, e)
+                                         For Each OpnFrm In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Text = DlgTtl).ToArray()
+                                             Kids(OpnFrm).OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = FilPth
+                                             Kids(OpnFrm).OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
+                                         Next
+                                     End Sub
+        AddHandler Application.Idle, IdlHnd
+        Try
+            JobAct()
+        Finally
+            RemoveHandler Application.Idle, IdlHnd
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EpaSwmmImport_ConduitIsDrawnBetweenItsNodes()
+        Dim NewPln As List(Of Polyline) = Nothing
+        Using Dlg As New TorneTix.EpaSwmmImport
+            Dlg.Show()
+            WithFile("Select Input File", IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a", "tiny.inp"), Sub() Dlg.FilSel.PerformClick())
+            Assert.Contains("CONDUITS", Dlg.TblLst.Items.Cast(Of String))
+            NewPln = Added(Of Polyline)(Sub() Dlg.Accept.PerformClick())
+        End Using
+        Dim ConPln = NewPln.Single(Function(p) p.Layer = "EPA-SWMM-CONDUITS")
+        Assert.Equal(22000.0, ConPln.StartPoint.X, 6) : Assert.Equal(22050.0, ConPln.EndPoint.X, 6)
+        Assert.Contains(Db.StubObjects().OfType(Of MText), Function(m) m.Contents = "C1" AndAlso Math.Abs(m.Location.X - 22025) < 0.001)
+    End Sub
+
+    <Fact>
+    Public Sub AppXmlImport_CgPointsBecomeSurveyPoints()
+        DefBlock(TorneTix.MapDefault.PntSymNam, "POINT", "DESCRIPTION", "ELEVATION")
+        Dim NewRef As List(Of BlockReference) = Nothing
+        Using Dlg As New TorneTix.AppXmlImport
+            Dlg.Show()
+            WithFile("Specify Output File", IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a", "tiny.xml"), Sub() Dlg.FilSel.PerformClick())
+            For Each ChkBox In {Dlg.AliTog, Dlg.BndTog, Dlg.BrkTog, Dlg.ConTog, Dlg.DatTog, Dlg.ParTog, Dlg.PipTog, Dlg.SurTog}
+                ChkBox.Checked = False
+            Next
+            Dlg.PntTog.Checked = True
+            NewRef = Added(Of BlockReference)(Sub() Dlg.Accept.PerformClick())
+        End Using
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim SurPnt = NewRef.Select(Function(b) TorneTix.Points.Block2Survey(b)).OrderBy(Function(p) p.Point).ToList()
+            Assert.Equal({"9101", "9102"}, SurPnt.Select(Function(p) p.Point))
+            Assert.Equal(23000.0, SurPnt(0).Easting, 6) : Assert.Equal(500.0, SurPnt(0).Northing, 6) : Assert.Equal(101.25, SurPnt(0).Elevation, 6)
+            Assert.Equal("TP", SurPnt(1).RawDescription)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FigSubdivide_FourCornerFigureIsCutIntoEqualCells()
+        Dim PlnHnd As String
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim NewPln As New Polyline()
+            For Each XyVal In {({24000.0, 0.0}), ({24040.0, 0.0}), ({24040.0, 20.0}), ({24000.0, 20.0})}
+                NewPln.AddVertexAt(NewPln.NumberOfVertices, New Point2d(XyVal(0), XyVal(1)), 0, 0, 0)
+            Next
+            NewPln.Closed = True
+            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(NewPln)
+            Trn.AddNewlyCreatedDBObject(NewPln, True)
+            Trn.Commit()
+            PlnHnd = NewPln.Handle.ToString()
+        End Using
+        Dim NewPln2 As List(Of Polyline) = Nothing
+        Using Dlg As New TorneTix.FigSubdivide
+            Dlg.Show()
+            Dlg.BndPln.Checked = True : Dlg.GenPln.Checked = True : Dlg.NorOri.Checked = True
+            Dlg.NumCol.Text = "2" : Dlg.NumRow.Text = "2"
+            Console.SetIn(New IO.StringReader(PlnHnd & vbLf))
+            Dlg.SelObj.PerformClick()
+            NewPln2 = Added(Of Polyline)(Sub() Dlg.Accept.PerformClick())
+        End Using
+        Assert.Equal(4, NewPln2.Count)
+        Assert.All(NewPln2, Sub(p) Assert.Equal(200.0, Math.Abs(TorneTix.SupExtPoint3d.Area(TorneTix.SupExtEntity.Points(p, 0.0))), 6))
+        Assert.Contains(NewPln2, Function(p) TorneTix.SupExtEntity.Points(p, 0.0).Any(Function(v) Math.Abs(v.X - 24020) < 0.000001 AndAlso Math.Abs(v.Y - 10) < 0.000001))
+    End Sub
+
+    <Fact>
+    Public Sub ExtDataManager_FieldAddPutsTheDefaultOnTheSelection()
+        Dim LinHnd As String = AddLine(New Point3d(24100, 0, 0), New Point3d(24110, 0, 0))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.SupExtDatabase.RegAppAdd(Db, "DSMW_XDATA")
+            TorneTix.SupExtEntity.SetExtended(TorneTix.SupExtObjectId.ObjMix2Oid(LinHnd).GetObject(OpenMode.ForWrite), New Dictionary(Of String, String) From {{"NAME", "L1"}}, "DSMW_XDATA")
+            Trn.Commit()
+        End Using
+        Using Dlg As New TorneTix.ExtDataManager
+            Dlg.Show()
+            Dlg.SelReq.Checked = True
+            Console.SetIn(New IO.StringReader(LinHnd & vbLf))
+            Dlg.ObjSel.PerformClick()
+            Assert.Contains("NAME", Dlg.FldLst.Items.Cast(Of String))
+            Dlg.CmdLst.Text = "Field Add"
+            Dlg.FldOne.Text = "RIM" : Dlg.FldTwo.Text = "100.5"
+            Dlg.CmdPrc.PerformClick()
+        End Using
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim XdtDic = TorneTix.SupExtEntity.GetExtended(TorneTix.SupExtObjectId.ObjMix2Oid(LinHnd).GetObject(OpenMode.ForRead), "DSMW_XDATA")
+            Assert.Equal("L1", XdtDic("NAME"))
+            Assert.Equal("100.5", XdtDic("RIM"))
+        End Using
+    End Sub
+
+    ' Runs ExtDataDraw on the line with one MTEXT rule; returns the MTexts it added.
+    Private Shared Function DrawExtData(ByVal LinHnd As String) As List(Of MText)
+        Using Dlg As New TorneTix.ExtDataDraw
+            Dlg.Show()
+            Dlg.DelOld.Checked = True
+            Console.SetIn(New IO.StringReader(LinHnd & vbLf))
+            Dlg.ObjSel.PerformClick()
+            Dlg.PrcGrd.Rows.Clear() : Dlg.RowAdd.PerformClick()
+            Dim RowIdx As Integer = Dlg.PrcGrd.RowCount - 1
+            For Each ColVal In {({1, "WIDTH > 2"}), ({2, "MTEXT"}), ({3, "[NAME]"}), ({4, "2"}), ({5, "{ANGLE}"}), ({6, "D9AXD"})}
+                Dlg.PrcGrd(CInt(ColVal(0)), RowIdx).Value = ColVal(1)
+            Next
+            Return Added(Of MText)(Sub() Dlg.Accept.PerformClick())
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ExtDataDraw_MatchingRuleLabelsAlongTheLineAndARerunReplacesIt()
+        Dim LinHnd As String = AddLine(New Point3d(24200, 0, 0), New Point3d(24210, 10, 0))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.SupExtDatabase.RegAppAdd(Db, "ZALSANOR_XDATA")
+            TorneTix.SupExtEntity.SetExtended(TorneTix.SupExtObjectId.ObjMix2Oid(LinHnd).GetObject(OpenMode.ForWrite), New Dictionary(Of String, String) From {{"NAME", "MAIN ST"}, {"WIDTH", "3"}}, "ZALSANOR_XDATA")
+            Trn.Commit()
+        End Using
+        Dim FstMtx = DrawExtData(LinHnd).Single()
+        Assert.Equal("MAIN ST", FstMtx.Contents)
+        Assert.Equal(2.0, FstMtx.Height, 6)
+        Assert.Equal(Math.PI / 4, FstMtx.Rotation, 6)
+        Assert.Equal(24205.0, FstMtx.Location.X, 6)
+        DrawExtData(LinHnd).Single()
+        Assert.True(FstMtx.IsErased)
+        Assert.False(TorneTix.SupExtObjectId.ObjMix2Oid(LinHnd).IsErased)
+    End Sub
+
+    <Fact>
+    Public Sub MapExport_BlanklineFileListsEachVertex()
+        Dim LinHnd As String = AddLine(New Point3d(24300, 5, 0), New Point3d(24310, 7, 0))
+        Dim OutFil As String = IO.Path.Combine(IO.Path.GetTempPath(), "D9AMEX" & Guid.NewGuid().ToString("N") & ".bln")
+        Try
+            Using Dlg As New TorneTix.MapExport
+                Dlg.Show()
+                Dlg.OptOth.Checked = True
+                Console.SetIn(New IO.StringReader(LinHnd & vbLf))
+                Dlg.ObjSel.PerformClick()
+                Dlg.TarFil.Text = OutFil
+                Dlg.Accept.PerformClick()
+            End Using
+            Assert.Equal({"2,1", "24300,5", "24310,7"}, IO.File.ReadAllLines(OutFil))
+        Finally
+            IO.File.Delete(OutFil)
+        End Try
+    End Sub
+
+    ' Imports borehole BH9 (tests/data/Dlg009a, header and geology CSV) through GeoBoreImport's Ascii page; returns the inserts added.
+    Private Shared Function ImportBore() As List(Of BlockReference)
+        Dim DatDir As String = IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a")
+        Using Dlg As New TorneTix.GeoBoreImport
+            Dlg.Show()
+            Dlg.TabCon.SelectedTab = Dlg.ImpAsc
+            WithFile("Select Header File", IO.Path.Combine(DatDir, "bhhdr.csv"), Sub() Dlg.AscSe1.PerformClick())
+            WithFile("Select Header File", IO.Path.Combine(DatDir, "bhgeo.csv"), Sub() Dlg.AscSe2.PerformClick())
+            Dlg.AscIds.Text = "BORE_ID" : Dlg.AscCod.Text = "CODE" : Dlg.AscDes.Text = "DESCRIPTION" : Dlg.AscTh1.Text = "THICK" : Dlg.AscCom.Text = "COMMENT"
+            Dlg.AscTh2.SelectedIndex = -1 : Dlg.AscStr.Text = ""
+            Return Added(Of BlockReference)(Sub() Dlg.Accept.PerformClick())
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub GeoBoreImport_AsciiHeaderAndGeologyMakeOneBorehole()
+        Dim BorRef = ImportBore().Single()
+        Assert.Equal(25000.0, BorRef.Position.X, 6) : Assert.Equal(300.0, BorRef.Position.Y, 6) : Assert.Equal(50.0, BorRef.Position.Z, 6)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.Equal("BH9", TorneTix.SupExtBlockRef.GetAttributes(BorRef)("NAME"))
+            Dim BorDat = TorneTix.GeoBoreSupport.GetBoreData(BorRef.ObjectId)
+            Assert.Equal({"TS", "CL"}, BorDat.Rows.Cast(Of Data.DataRow).Select(Function(r) CStr(r("Code"))))
+            Assert.Equal(2.5, CDbl(BorDat.Rows(1)("Depth")), 6)
+            Assert.Equal(47.5, CDbl(BorDat.Rows(1)("Elevation")), 6)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GeoBorePoints_SeparatePointsStepDownEachLayer()
+        ImportBore()
+        Dim NewPnt As List(Of DBPoint) = Nothing
+        Using Dlg As New TorneTix.GeoBorePoints
+            Dlg.Show()
+            Dlg.SepPts.Checked = True
+            Dlg.CorLst.SetSelected(Dlg.CorLst.Items.IndexOf("BH9"), True)
+            NewPnt = Added(Of DBPoint)(Sub() Dlg.Accept.PerformClick())
+        End Using
+        Assert.Equal({"TS_Points", "CL_Points"}, NewPnt.OrderByDescending(Function(p) p.Position.Z).Select(Function(p) p.Layer))
+        Assert.Equal({50.0, 49.5}, NewPnt.Select(Function(p) Math.Round(p.Position.Z, 6)).OrderByDescending(Function(z) z))
+        Assert.All(NewPnt, Sub(p) Assert.Equal(25000.0, p.Position.X, 6))
+    End Sub
+
+#Region "Images"
+
+    ' A copy of the tagged photo (8x8 px; GPS 45°30'36" N, 15° E, 250.5 m; orientation 6) in a new folder.
+    Private Shared Function GeoPhoto() As String
+        Dim WrkDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "Dlg009a_" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(WrkDir)
+        Dim SrcFil As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Dlg009aTests).Assembly.Location), "data", "Dlg009a", "GeoPhoto.jpg")
+        Dim ImgFil As String = IO.Path.Combine(WrkDir, "GeoPhoto.jpg")
+        IO.File.Copy(SrcFil, ImgFil)
+        Return ImgFil
+    End Function
+
+    ' ImgSymPlc: the photo's EXIF position, taken into UTM 33N (15° E is its central meridian), places
+    ' the symbol with the GPS altitude and a link to the photo; a photo without GPS tags is left out.
+    <Fact>
+    Public Sub ImgSymbols_PlacesSymbolAtPhotoPosition()
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.Project.DwgCodeSet("UTM84-33N")
+            Trn.Commit()
+        End Using
+        Dim ImgFil As String = GeoPhoto()
+        Dim BlnFil As String = IO.Path.Combine(IO.Path.GetDirectoryName(ImgFil), "NoGps.jpg")
+        Using BlnBmp As New Drawing.Bitmap(4, 4)
+            BlnBmp.Save(BlnFil, Drawing.Imaging.ImageFormat.Jpeg)
+        End Using
+        Using Dlg As New TorneTix.ImgSymbols
+            Dlg.Show()
+            Dlg.ImgLst.Items.Add(ImgFil) : Dlg.ImgLst.Items.Add(BlnFil)
+            Dlg.BlkLst.Text = "GpsCamera" : Dlg.SymLay.Text = "DLG009A-IMG"
+            Dlg.SymScl.Value = 2D : Dlg.UseElv.Checked = True : Dlg.RelLnk.Checked = False
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim SymLst = Db.StubObjects().OfType(Of BlockReference)().Where(Function(r) Not r.IsErased AndAlso r.Layer = "DLG009A-IMG" AndAlso r.Hyperlinks.Count > 0 AndAlso IO.Path.GetDirectoryName(r.Hyperlinks(0).Name) = IO.Path.GetDirectoryName(ImgFil)).ToList
+        Assert.Single(SymLst)
+        Assert.Equal(ImgFil, SymLst(0).Hyperlinks(0).Name)
+        Assert.Equal(500000.0, SymLst(0).Position.X, 2)
+        Assert.Equal(5039607.476, SymLst(0).Position.Y, 2)
+        Assert.Equal(250.5, SymLst(0).Position.Z, 6)
+        Assert.Equal(2.0, SymLst(0).ScaleFactors.X, 6)
+    End Sub
+
+    ' ImgWldCmd Make: an image placed by world file values writes back the same six values.
+    <Fact>
+    Public Sub ImgWorldMake_WritesWorldFileOfPlacedImage()
+        Dim ImgFil As String = GeoPhoto()
+        Dim WldPrm As New List(Of Double) From {0.5, 0.0, 0.0, -0.5, 1000.25, 2003.75}
+        Dim ImgHnd As String
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkTbl As BlockTable = Trn.GetObject(Db.BlockTableId, OpenMode.ForRead)
+            Dim MdlSpc As BlockTableRecord = Trn.GetObject(BlkTbl(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
+            Dim ImgRef As RasterImage = TorneTix.SupExtBlockRec.AddImage(MdlSpc, TorneTix.SupExtDatabase.ImageLoad(Db, ImgFil), WldPrm)
+            ' 8x8 pixels of 0.5: the upper left pixel's centre lies a quarter in from the corner.
+            Assert.Equal(New Point3d(1000, 2000, 0), ImgRef.Orientation.Origin)
+            Assert.Equal(New Vector3d(4, 0, 0), ImgRef.Orientation.Xaxis)
+            ImgHnd = ImgRef.Handle.ToString()
+            Trn.Commit()
+        End Using
+        Console.SetIn(New IO.StringReader("Make" & vbLf & ImgHnd & vbLf & vbLf))
+        TorneTix.ImgCmdUtils.WorldCommand()
+        Dim WldFil As String = IO.Path.ChangeExtension(ImgFil, ".jgw")
+        Dim WldLin = IO.File.ReadAllLines(WldFil).Select(Function(l) Double.Parse(l, Globalization.CultureInfo.InvariantCulture)).ToList
+        Assert.Equal(WldPrm, WldLin)
+    End Sub
+
+#End Region
+
 End Class

@@ -58,6 +58,56 @@ Public Class Dlg009bTests
         Return PntLst
     End Function
 
+
+    ' Posts survey points (name, easting, northing, elevation, description) into the group.
+    Private Shared Function AddPoints(ByVal GrpNam As String, ByVal ParamArray PntArr As Object()()) As List(Of ObjectId)
+        DefinePointBlock()
+        Dim PntLst As New List(Of TorneTix.SurveyPoint)
+        For Each PntVal In PntArr
+            PntLst.Add(New TorneTix.SurveyPoint With {.Point = PntVal(0), .Easting = PntVal(1), .Northing = PntVal(2), .Elevation = PntVal(3), .RawDescription = PntVal(4)})
+        Next
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            AddPoints = TorneTix.Points.Add(PntLst, True, GrpNam)
+            Trn.Commit()
+        End Using
+    End Function
+
+    ' The new point inserts (not in OldIds) as (name, position, description).
+    Private Shared Function NewPoints(ByVal OldIds As HashSet(Of ObjectId)) As List(Of TorneTix.SurveyPoint)
+        Dim PntLst As New List(Of TorneTix.SurveyPoint)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            For Each BlkRef As BlockReference In Db.StubObjects().OfType(Of BlockReference)()
+                If BlkRef.IsErased OrElse OldIds.Contains(BlkRef.ObjectId) Then Continue For
+                PntLst.Add(TorneTix.Points.Block2Survey(BlkRef))
+            Next
+        End Using
+        Return PntLst
+    End Function
+
+    ' Appends the entity to model space and returns it.
+    Private Shared Function AddEnt(Of T As Entity)(ByVal NewEnt As T) As T
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(NewEnt)
+            Trn.AddNewlyCreatedDBObject(NewEnt, True)
+            Trn.Commit()
+        End Using
+        Return NewEnt
+    End Function
+
+    ' A fresh scratch folder with the named files (name, lines) written in it.
+    Private Shared Function TempFiles(ByVal ParamArray FilArr() As String) As String
+        Dim TmpDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "D9B" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(TmpDir)
+        For FilIdx As Integer = 0 To FilArr.Length - 1 Step 2
+            IO.File.WriteAllText(IO.Path.Combine(TmpDir, FilArr(FilIdx)), FilArr(FilIdx + 1))
+        Next
+        Return TmpDir & IO.Path.DirectorySeparatorChar
+    End Function
+
+    Private Shared Function AllIds() As HashSet(Of ObjectId)
+        Return New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
+    End Function
+
     <Fact>
     Public Sub PlcElevLabel_SelectedPolylineTakesItsElevationLinetype()
         Dim NewPln As Polyline = AddPline(412.3, New Point2d(3000, 0), New Point2d(3100, 0))
@@ -152,6 +202,273 @@ Public Class Dlg009bTests
         End Using
         Assert.Equal("DLG009B-MAJ", MajPln.Layer)
         Assert.Equal("DLG009B-MIN", MinPln.Layer)
+    End Sub
+
+    <Fact>
+    Public Sub PntAddDiff_NewPointsTakeSurfaceMinusPoint()
+        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(20000, 0, 100), New Point3d(20100, 0, 100), New Point3d(20100, 100, 110), New Point3d(20000, 100, 110)}, "D9BDIFF")
+        AddPoints("D9BDIF", New Object() {"D9B1", 20050.0, 50.0, 104.0, "SHOT"})
+        Dim OldIds = AllIds()
+        Using Dlg As New TorneTix.PntAddDiff
+            Dlg.Show()
+            Dlg.SurNam.Text = "D9BDIFF" : Dlg.GrpLst.Text = "D9BDIF" : Dlg.OptSmp.Checked = True
+            Dlg.CalGrd.PerformClick()
+            Assert.Equal(1.0, CDbl(Dlg.WrkGrd.Item("ColDif", 0).Value), 6)
+            Dlg.OutPts.Checked = True
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim NewPnt = NewPoints(OldIds).Single()
+        Assert.Equal("SHOT", NewPnt.RawDescription)
+        Assert.Equal(1.0, NewPnt.Elevation, 6)
+    End Sub
+
+    <Fact>
+    Public Sub PntAddRadial_RingOfPointsAroundHub()
+        AddPoints("", New Object() {"D9BHUB", 21000.0, 0.0, 50.0, "HUB"})
+        Dim OldIds = AllIds()
+        Using Dlg As New TorneTix.PntAddRadial
+            Dlg.Show()
+            Console.SetIn(New IO.StringReader("D9BHUB" & vbLf))
+            Dlg.HubPik.PerformClick()
+            Dlg.HorDis.Text = "10" : Dlg.BegAzi.Text = "0" : Dlg.EndAzi.Text = "90" : Dlg.IncAng.Text = "45"
+            Dlg.OptFix.Checked = True : Dlg.PntElv.Text = "7" : Dlg.PntDes.Text = "RING"
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim NewPts = NewPoints(OldIds)
+        Assert.Equal(3, NewPts.Count)
+        Assert.Contains(NewPts, Function(p) Math.Abs(p.Easting - 21010) < 0.001 AndAlso Math.Abs(p.Northing) < 0.001 AndAlso p.Elevation = 7)
+        Assert.Contains(NewPts, Function(p) Math.Abs(p.Easting - 21000) < 0.001 AndAlso Math.Abs(p.Northing - 10) < 0.001)
+    End Sub
+
+    <Fact>
+    Public Sub PntAddTraverse_AzimuthLegComputesAndPlots()
+        DefinePointBlock()
+        Dim OldIds = AllIds()
+        Using Dlg As New TorneTix.PntAddTraverse
+            Dlg.Show()
+            ' Tag, occupied, code, angle type, back, horizontal, vertical, slope, HI, HR, stored, N, E, Z.
+            Dlg.WrkGrd.Rows.Add(True, "", "SP", "", "", "", "", "", "", "", "D9BTA1", "1000", "22000", "100", "", "", "", "START")
+            Dlg.WrkGrd.Rows.Add(True, "D9BTA1", "TR", "AZ", "", "90", "", "50", "1.5", "1.0", "D9BTA2", "", "", "", "", "", "", "LEG")
+            Dlg.CalCrd.PerformClick()
+            Assert.Equal(22050.0, CDbl(Dlg.WrkGrd.Item("RawEas", 1).Value), 6)
+            Assert.Equal(100.5, CDbl(Dlg.WrkGrd.Item("RawElv", 1).Value), 6)
+            Dlg.TabPag.SelectedTab = Dlg.TabPlt
+            Dlg.PltBeg.PerformClick()
+        End Using
+        Assert.Equal(1, PointsAt(22050, 1000).Count)
+        Dim NewLin = Db.StubObjects().OfType(Of Polyline3d)().Single(Function(p) Not OldIds.Contains(p.ObjectId))
+        Assert.Equal("Traverse", NewLin.Layer)
+    End Sub
+
+    <Fact>
+    Public Sub PntAddObjects_LineEndsBecomeNumberedPoints()
+        DefinePointBlock()
+        Dim NewLin As New Line(New Point3d(23000, 0, 0), New Point3d(23030, 40, 0))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(NewLin)
+            Trn.AddNewlyCreatedDBObject(NewLin, True)
+            Trn.Commit()
+        End Using
+        Using Dlg As New TorneTix.PntAddObjects
+            Dlg.Show()
+            Dlg.PtsAlo.Checked = True : Dlg.PrcEnd.Checked = True
+            Dlg.BegNum.Text = "95001" : Dlg.IntNum.Text = "2" : Dlg.DisDis.Text = "0" : Dlg.PntElv.Text = "3" : Dlg.PntDes.Text = "END"
+            Console.SetIn(New IO.StringReader(NewLin.Handle.ToString() & vbLf))
+            Dlg.ObjSel.PerformClick()
+            Dlg.Accept.PerformClick()
+        End Using
+        Assert.Equal({"95001"}, PointsAt(23000, 0).ToArray)
+        Assert.Equal({"95003"}, PointsAt(23030, 40).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub PntAutoDraw_GenericConnectJoinsCodedPoints()
+        AddPoints("D9BAUTO", New Object() {"96001", 24000.0, 0.0, 10.0, "FNC"}, New Object() {"96002", 24010.0, 0.0, 11.0, "FNC"},
+                  New Object() {"96003", 24010.0, 10.0, 12.0, "FNC"}, New Object() {"96004", 24000.0, 10.0, 13.0, "TREE"})
+        Dim OldIds = AllIds()
+        Using Dlg As New TorneTix.PntAutoDraw
+            Dlg.Show()
+            Dlg.OptGrp.Checked = True : Dlg.GrpLst.Text = "D9BAUTO" : Dlg.PrcMth.Text = "Generic Connect" : Dlg.DelOld.Checked = False
+            Dlg.WrkGrd.Rows.Clear()
+            Dim RowIdx As Integer = Dlg.WrkGrd.Rows.Add()
+            For Each ColVal In {"ColCod|FNC", "ColSym|", "ColScl|1", "ColDrw|2DPoly", "ColCls|Close", "ColLay|D9BFENCE", "ColCol|1", "ColLtp|Continuous", "ColDes|Fence"}
+                Dlg.WrkGrd(ColVal.Split("|"c)(0), RowIdx).Value = ColVal.Split("|"c)(1)
+            Next
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim NewPln = Db.StubObjects().OfType(Of Polyline)().Single(Function(p) Not OldIds.Contains(p.ObjectId))
+        Assert.Equal("D9BFENCE", NewPln.Layer)
+        Assert.True(NewPln.Closed)
+        Assert.Equal(3, NewPln.NumberOfVertices)
+        Assert.True(NewPln.GetPoint2dAt(2).IsEqualTo(New Point2d(24010, 10)))
+        Assert.Equal(10.0, NewPln.Elevation)
+    End Sub
+
+    <Fact>
+    Public Sub PntConvBlock_AttributedInsertBecomesPoint()
+        DefinePointBlock()
+        Dim BlkRef As BlockReference
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkRec As BlockTableRecord = TorneTix.SupExtDatabase.BlockAdd(Db, "D9BMON").GetObject(OpenMode.ForWrite)
+            For Each AtrTag In {"PN", "ELEV", "DESC"}
+                Dim AtrDef As New AttributeDefinition(Point3d.Origin, "", AtrTag, AtrTag, ObjectId.Null)
+                BlkRec.AppendEntity(AtrDef)
+                Trn.AddNewlyCreatedDBObject(AtrDef, True)
+            Next
+            BlkRef = New BlockReference(New Point3d(25000, 0, 0), BlkRec.ObjectId)
+            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(BlkRef)
+            Trn.AddNewlyCreatedDBObject(BlkRef, True)
+            For Each AtrVal In {"PN|D9BCB1", "ELEV|EL 55.5", "DESC|MON"}
+                Dim AtrRef As New AttributeReference(Point3d.Origin, AtrVal.Split("|"c)(1), AtrVal.Split("|"c)(0), ObjectId.Null)
+                BlkRef.AttributeCollection.AppendAttribute(AtrRef)
+                Trn.AddNewlyCreatedDBObject(AtrRef, True)
+            Next
+            Trn.Commit()
+        End Using
+        Using Dlg As New TorneTix.PntConvBlock
+            Dlg.Show()
+            Dlg.BlkObt.Checked = True : Dlg.BlkDel.Checked = True
+            Console.SetIn(New IO.StringReader(BlkRef.Handle.ToString() & vbLf))
+            Dlg.BlkSel.PerformClick()
+            Dlg.Accept.PerformClick()
+        End Using
+        Assert.True(BlkRef.IsErased)
+        Dim NewPnt = TorneTix.Points.GetAll().Single(Function(p) p.Point = "D9BCB1")
+        Assert.Equal("MON", NewPnt.RawDescription)
+        Assert.Equal(55.5, NewPnt.Elevation, 6)
+        Assert.Equal(25000.0, NewPnt.Easting, 6)
+    End Sub
+
+    <Fact>
+    Public Sub PntConvText_NodeTakesNearbyTextAsElevation()
+        DefinePointBlock()
+        Dim NodPnt = AddEnt(New DBPoint(New Point3d(26000, 0, 0)))
+        Dim NodTxt = AddEnt(New DBText() With {.Position = New Point3d(26001, 1, 0), .Height = 1, .TextString = "123.45"})
+        Dim OldIds = AllIds()
+        Using Dlg As New TorneTix.PntConvText
+            Dlg.Show()
+            Dlg.OthNod.Checked = True : Dlg.TxtEl1.Checked = True : Dlg.TxtNot.Checked = True : Dlg.MaxDis.Text = "5"
+            Console.SetIn(New IO.StringReader(NodPnt.Handle.ToString() & " " & NodTxt.Handle.ToString() & vbLf))
+            Dlg.GeoSel.PerformClick()
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim NewPnt = NewPoints(OldIds).Single()
+        Assert.Equal(123.45, NewPnt.Elevation, 6)
+        Assert.Equal(26000.0, NewPnt.Easting, 6)
+        Assert.False(NodTxt.IsErased)
+    End Sub
+
+    <Fact>
+    Public Sub PntFileCombine_LaterFileOverridesSamePoint()
+        Dim TmpDir = TempFiles("a.dat", "1,100,200,10,A1" & vbLf & "2,110,210,11,A2" & vbLf, "b.dat", "2,300,400,20,B2" & vbLf)
+        Using Dlg As New TorneTix.PntFileCombine
+            Dlg.Show()
+            Dlg.PrcGrd.Rows.Add("a.dat", TmpDir) : Dlg.PrcGrd.Rows.Add("b.dat", TmpDir)
+            Dlg.OutFil.Text = TmpDir & "all.dat"
+            Dlg.Accept.PerformClick()
+        End Using
+        Assert.Equal({"1,100,200,10,A1", "2,300,400,20,B2"}, IO.File.ReadAllLines(TmpDir & "all.dat"))
+    End Sub
+
+    <Fact>
+    Public Sub PntFileConvert_DatBecomesCsvBesideIt()
+        Dim TmpDir = TempFiles("pts.dat", "7,100,200,10,IRON" & vbLf)
+        Using Dlg As New TorneTix.PntFileConvert
+            Dlg.Show()
+            Dlg.PrcGrd.Rows.Add("pts.dat", TmpDir)
+            Dlg.ExpFmt.Text = "Comma Separated Ascii (*.csv)"
+            Dlg.Accept.PerformClick()
+        End Using
+        ' The .dat file holds easting first; the csv file writes P,N,E,Z,D.
+        Assert.Equal({"7,200,100,10,IRON"}, IO.File.ReadAllLines(TmpDir & "pts.csv"))
+    End Sub
+
+    <Fact>
+    Public Sub PntFileImport_PostsRenumberedPointsToGroup()
+        Dim TmpDir = TempFiles("imp.dat", "97001,28000,50,10,CP" & vbLf & "X1,28010,60,11,TOP" & vbLf)
+        DefinePointBlock()
+        Using Dlg As New TorneTix.PntFileImport
+            Dlg.Show()
+            Dlg.PrcGrd.Rows.Add("imp.dat", TmpDir)
+            Dlg.GrpFil.Checked = False : Dlg.PntGrp.Text = "D9BIMP" : Dlg.MatApp.Checked = False
+            Dlg.AddNum.Text = "1000" : Dlg.FltElv.Text = "5" : Dlg.ZomRes.Checked = False
+            Dlg.Accept.PerformClick()
+        End Using
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim GrpPts = TorneTix.Points.GetGroup("D9BIMP")
+            Assert.Equal({"98001", "X1"}, GrpPts.Select(Function(p) p.Point).OrderBy(Function(n) n).ToArray)
+            Assert.True(GrpPts.All(Function(p) p.Elevation = 5))
+        End Using
+        Assert.Equal({"98001"}, PointsAt(28000, 50).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub PntFileText_CommaFileSplitsIntoFields()
+        Dim TmpDir = TempFiles("raw.txt", "P1,100,200,5,IRON" & vbCrLf & "P2,110,210,6,PIPE" & vbCrLf)
+        Using Dlg As New TorneTix.PntFileText
+            Dlg.Show()
+            Dlg.PriFil.Text = TmpDir & "raw.txt" : Dlg.HdrIgn.Text = "0"
+            Dlg.Open.PerformClick()
+            Assert.True(Dlg.TypCom.Checked)
+            Dlg.PntFld.Text = "1" : Dlg.NorFld.Text = "2" : Dlg.EasFld.Text = "3" : Dlg.ElvFld.Text = "4" : Dlg.DesFld.Text = "5"
+            Dlg.Process.PerformClick()
+            Assert.Equal(2, Dlg.ResGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Count(Function(r) Not r.IsNewRow))
+            Assert.Equal({"P2", "110", "210", "6", "PIPE"}, Enumerable.Range(0, 5).Select(Function(c) CStr(Dlg.ResGrd.Item(c, 1).Value)).ToArray)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PntInqCompare_ListsPointsWithinRadius()
+        AddPoints("D9BCMP", New Object() {"D9BC1", 29000.0, 0.0, 10.0, "A"}, New Object() {"D9BC2", 29000.3, 0.4, 10.5, "B"}, New Object() {"D9BC3", 29010.0, 0.0, 10.0, "C"})
+        Using Dlg As New TorneTix.PntInqCompare
+            Dlg.Show()
+            Dlg.FndRad.Text = "1.0" : Dlg.FndLik.Text = ""
+            Dlg.GrpLst.Text = "D9BCMP"
+            Dlg.GenRep.PerformClick()
+            Assert.Equal(2, Dlg.WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Count(Function(r) Not r.IsNewRow))
+            Assert.Equal({"0.300", "0.400", "0.500", "0.500"}, {5, 6, 7, 9}.Select(Function(c) CStr(Dlg.WrkGrd.Item(c, 1).Value)).ToArray)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PntInqStakeout_ReportGivesAngleAndDistanceFromOccupy()
+        AddPoints("D9BSTK", New Object() {"D9BS1", 30000.0, 0.0, 10.0, "OCC"}, New Object() {"D9BS2", 30000.0, 100.0, 10.0, "BS"}, New Object() {"D9BS3", 30100.0, 0.0, 12.0, "STAKE"})
+        Using Dlg As New TorneTix.PntInqStakeout
+            Dlg.Show()
+            Dlg.OccNam.Text = "D9BS1" : Dlg.BakNam.Text = "D9BS2" : Dlg.GrpLst.Text = "D9BSTK"
+            Dlg.GenRep.PerformClick()
+            Dim HtmStr As String = GetType(TorneTix.SupExtWebReport).GetMethod("GetDocument", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {Dlg.WebWin})
+            ' One stake row: the occupy and backsight points are left out; 90 degrees right of north.
+            Dim RowLst = HtmStr.Split({"<tr>"}, StringSplitOptions.None).Where(Function(r) r.Contains("&nbsp;D9BS")).ToList
+            Assert.Single(RowLst)
+            Assert.Contains("D9BS3", RowLst(0))
+            Assert.Contains("&nbsp;90&#176;00&#39;00&quot;&nbsp;", RowLst(0))
+            Assert.Contains("&nbsp;100.000&nbsp;", RowLst(0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PntShapeRead_ShapePointsBecomeNamedPoints()
+        Dim TmpDir = TempFiles()
+        Using ShpOut As New TorneTix.ShapeFile
+            ShpOut.Create(TmpDir & "pts.shp", TorneTix.ShapeSupport.ShapeType.Point, True)
+            ShpOut.AddField("PNT", "C", 10) : ShpOut.AddField("DES", "C", 20)
+            ShpOut.WritePoint(New Point3d(31000, 20, 7.5))
+            ShpOut.WriteData(New Dictionary(Of String, String) From {{"PNT", "D9BSH1"}, {"DES", "HYDRANT"}})
+            ShpOut.WriteIndex()
+        End Using
+        DefinePointBlock()
+        Using Dlg As New TorneTix.PntShapeRead
+            Dlg.Show()
+            ' As ShpSel leaves it once the file (with its .dbf) is chosen: the field lists hold the dbf fields.
+            Dlg.ShpFil.Text = TmpDir & "pts.shp" : Dlg.Accept.Enabled = True
+            Dlg.PntFld.Items.AddRange({"PNT", "DES"}) : Dlg.DesFld.Items.AddRange({"PNT", "DES"})
+            Dlg.PntFld.Text = "PNT" : Dlg.DesFld.Text = "DES" : Dlg.GrpLst.Text = "D9BSHP"
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim NewPnt = TorneTix.Points.GetAll().Single(Function(p) p.Point = "D9BSH1")
+        Assert.Equal("HYDRANT", NewPnt.RawDescription)
+        Assert.True(New Point3d(NewPnt.Easting, NewPnt.Northing, NewPnt.Elevation).IsEqualTo(New Point3d(31000, 20, 7.5)))
     End Sub
 
 End Class

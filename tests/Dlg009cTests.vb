@@ -223,4 +223,185 @@ Public Class Dlg009cTests
         End Using
     End Sub
 
+    ' PrjAltSet: Reset gives LL84 with its EPSG alias; Accept stores the templates with "\P"
+    ' line breaks in the session values.
+    <Fact>
+    Public Sub PrjAltSysSet_ResetAndAcceptStoreTemplates()
+        Using Dlg As New TorneTix.PrjAltSysSet
+            Dlg.Show()
+            Dlg.ResPrm.PerformClick()
+            Assert.Equal("4326", Dlg.SysAli.Text)
+            Assert.Equal("<Y>" & vbCrLf & "<X>", Dlg.SphTpl.Text)
+            Dlg.Accept.PerformClick()
+        End Using
+        Assert.Equal("LL84", TorneTix.AppSupport.AppAltSys)
+        Assert.Equal("N:<Y>\PE:<X>", TorneTix.AppSupport.AppAltPln)
+    End Sub
+
+    ' PrjExlPrc: without both rows nothing runs (Excel is not asked) and the dialog stays open;
+    ' the systems are kept for the next opening.
+    <Fact>
+    Public Sub PrjExcelParse_NoRowsStaysOpenAndKeepsSystems()
+        Using Dlg As New TorneTix.PrjExcelParse
+            Dlg.Show()
+            Dlg.SrcTxt.Text = "LL84" : Dlg.TarTxt.Text = "UTM84-33N"
+            Dlg.RowBeg.Text = "" : Dlg.RowEnd.Text = "9"
+            Dlg.Accept.PerformClick()
+            Assert.True(Dlg.Visible)
+            Dlg.Close()
+        End Using
+        Using Dlg As New TorneTix.PrjExcelParse
+            Dlg.Show()
+            Assert.Equal("UTM84-33N", Dlg.TarTxt.Text)
+            Assert.Contains("Zone 33", Dlg.TarDes.Text)
+            Dlg.Close()
+        End Using
+    End Sub
+
+    ' PrjDwgSys: the drawing system is stored and its extents drawn as a closed rectangle.
+    <Fact>
+    Public Sub PrjDwgSysSet_StoresSystemAndDrawsExtents()
+        Using Dlg As New TorneTix.PrjDwgSysSet
+            Dlg.Show()
+            Dlg.SysNam.Text = "UTM84-33N"
+            Dlg.DrwExt.Checked = True : Dlg.ZomExt.Checked = False : Dlg.SetUni.Checked = False
+            Dlg.Accept.PerformClick()
+        End Using
+        Assert.Equal("UTM84-33N", TorneTix.Project.DwgCodeGet())
+        Dim ExtPly = Db.StubObjects().OfType(Of Polyline).Last(Function(p) Not p.IsErased AndAlso p.Closed AndAlso p.NumberOfVertices = 4)
+        Assert.Equal(New Point2d(166021, 0), ExtPly.GetPoint2dAt(0))
+        Assert.Equal(New Point2d(833979, 9329005), ExtPly.GetPoint2dAt(2))
+    End Sub
+
+    ' PrjAltGrd: a picked window in a UTM drawing is rounded out to the 100 m interval and saved
+    ' as a block of grid lines (3 rows, 4 columns) with its settings in XData.
+    <Fact>
+    Public Sub PrjAltGrid_SavesGridBlock()
+        TorneTix.Project.DwgCodeSet("UTM84-33N")
+        Using Dlg As New TorneTix.PrjAltGrid
+            Dlg.Show()
+            Dlg.SysNam.Text = "UTM84-33N"
+            Dlg.SysSel.Focus() : Dlg.SysNam.Focus()
+            Dlg.IntVal.Text = "100"
+            Console.SetIn(New IO.StringReader("1010,2050" & vbLf & "1290,2150" & vbLf))
+            Dlg.CrdPik.PerformClick()
+            Assert.Equal(1000.0, CDbl(Dlg.LowEas.Text))
+            Assert.Equal(2200.0, CDbl(Dlg.HghNor.Text))
+            Dlg.TbrSav.PerformClick()
+            Dlg.Close()
+        End Using
+        Dim GrdRef = Tagged(Of BlockReference)("DSCS_ALTGRID").Last()
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkRec As BlockTableRecord = GrdRef.BlockTableRecord.GetObject(OpenMode.ForRead)
+            Dim PlyLst = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).OfType(Of Polyline).ToList
+            Assert.Equal(7, PlyLst.Count)
+            Assert.Contains(PlyLst, Function(p) p.GetPoint2dAt(0).GetDistanceTo(New Point2d(1000, 2000)) < 0.001 AndAlso p.GetPoint2dAt(p.NumberOfVertices - 1).GetDistanceTo(New Point2d(1300, 2000)) < 0.001)
+            Trn.Commit()
+        End Using
+        Assert.Equal("UTM84-33N", CStr(GrdRef.GetXDataForApplication("DSCS_ALTGRID").AsArray()(2).Value))
+    End Sub
+
+    ' SelVueSel: an inserted section view block (name with "+") is listed with the offset and
+    ' elevation range of its lines.
+    <Fact>
+    Public Sub SecViewSelect_ListsViewWithRanges()
+        AddBlock("V9C 2+050", 40, 12)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
+            Dim NewRef As New BlockReference(New Point3d(9000, 9000, 0), BlkTbl("V9C 2+050"))
+            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(NewRef)
+            Trn.AddNewlyCreatedDBObject(NewRef, True)
+            Trn.Commit()
+        End Using
+        ' The palette as SecVueSel builds it.
+        Dim VuePal As New Bricscad.Windows.PaletteSet("D9CVueSel", Guid.NewGuid())
+        Dim VueSel As New TorneTix.SecViewSelect
+        VuePal.Add("SelVueSel", VueSel)
+        VuePal.Visible = True
+        VueSel.SecLst.SelectedItem = "V9C 2+050"
+        Assert.Equal("0.00", VueSel.OfsMin.Text)
+        Assert.Equal("40.00", VueSel.OfsMax.Text)
+        Assert.Equal("12.00", VueSel.ElvMax.Text)
+        VuePal.Visible = False
+    End Sub
+
+    ' ComWebElev offline: without a key Bing is not asked; one point gives no elevation and a
+    ' list gives no values.
+    <Fact>
+    Public Sub ComWebElev_BingWithoutKeyGivesNoElevations()
+        Dim WebElv As New TorneTix.ComWebElev(TorneTix.ComWebElev.WebProvider.Bing)
+        Assert.Equal(Double.MinValue, WebElv.ElevAtPoint(New Point3d(15, 45, 0)))
+        Assert.Empty(WebElv.ElevAtPoints(New List(Of Point3d) From {New Point3d(15, 45, 0), New Point3d(15.1, 45, 0)}))
+    End Sub
+
+    ' SecSmpLid: ground-class LAS points within the tolerance of a sample line become a 3D
+    ' polyline snapped to the line, ordered along it; other classes and far points are left out.
+    <Fact>
+    Public Sub SecSampleLidar_DrawsSectionFromLasPoints()
+        AddAlign("D9CLID", 8000, 100)
+        Using Dlg As New TorneTix.SecSampleLines
+            Dlg.Show()
+            Dlg.AliLst.SelectedItem = "D9CLID"
+            Dlg.StaInt.Text = "50" : Dlg.MaxLft.Text = "10" : Dlg.MaxRgt.Text = "10"
+            Dlg.SmpBeg.Checked = True : Dlg.SmpEnd.Checked = True : Dlg.SmpPcs.Checked = False
+            Dlg.SmpAdd.PerformClick()
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim LasNam As String = IO.Path.Combine(IO.Path.GetTempPath(), "d9c_smp.las")
+        Dim LasPts As Double(,) = {{50.5, 7995, 101, 2}, {49.8, 8004, 103, 2}, {50, 8000, 200, 5}, {75, 8000, 150, 2}}
+        Dim LasWrt As New LASzip.Net.laszip()
+        LasWrt.header.number_of_point_records = 4
+        LasWrt.open_writer(LasNam, False)
+        For PntIdx = 0 To 3
+            LasWrt.set_coordinates({LasPts(PntIdx, 0), LasPts(PntIdx, 1), LasPts(PntIdx, 2)})
+            LasWrt.point.classification = CByte(LasPts(PntIdx, 3))
+            LasWrt.write_point()
+        Next
+        LasWrt.close_writer()
+        Using Dlg As New TorneTix.SecSampleLidar
+            Dlg.Show()
+            Dlg.AliLst.SelectedItem = "D9CLID"
+            Assert.Equal("D9CLID-Samples", Dlg.SerLst.Text)
+            Dlg.FilNam.Text = LasNam : Dlg.OfsTol.Text = "1" : Dlg.ClsStr.Text = "2"
+            Dlg.DrwLst.Text = "3dPolyline" : Dlg.DrwLay.Text = "D9CLidar"
+            Dlg.SnpLin.Checked = True : Dlg.OrdOfs.Checked = True
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim SecPly = Db.StubObjects().OfType(Of Polyline3d).Single(Function(p) Not p.IsErased AndAlso p.Layer = "D9CLidar")
+        Dim VtxLst As New List(Of Point3d)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            For Each VtxOid As ObjectId In SecPly
+                VtxLst.Add(CType(VtxOid.GetObject(OpenMode.ForRead), PolylineVertex3d).Position)
+            Next
+            Trn.Commit()
+        End Using
+        Assert.Equal(2, VtxLst.Count)
+        Assert.Equal({50.0, 50.0}, VtxLst.Select(Function(v) Math.Round(v.X, 6)).ToArray)
+        Assert.Equal(New Double() {101, 103}, VtxLst.OrderBy(Function(v) v.Y).Select(Function(v) Math.Round(v.Z, 6)).ToArray)
+    End Sub
+
+    ' ProSmpSur: a two-point path across a sloping surface is sampled every 10 units plus its
+    ' end (0, 10, 20, 25); the view block goes in at the picked point.
+    <Fact>
+    Public Sub ProSample_SamplesSurfaceAlongPath()
+        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(30000, 0, 100), New Point3d(30100, 0, 110), New Point3d(30100, 100, 110), New Point3d(30000, 100, 100)}, "D9CPRO")
+        Using Dlg As New TorneTix.ProSample
+            Dlg.Show()
+            For SurIdx = 0 To Dlg.SurLst.Items.Count - 1
+                Dlg.SurLst.SetItemChecked(SurIdx, CStr(Dlg.SurLst.Items(SurIdx)) = "D9CPRO")
+            Next
+            Dlg.SmpDis.Text = "10" : Dlg.HorInt.Text = "10" : Dlg.VerInt.Text = "1"
+            Console.SetIn(New IO.StringReader("30000,50" & vbLf & "30025,50" & vbLf & "0,-5000" & vbLf))
+            Dlg.PikPts.PerformClick()
+            Assert.Equal("100.00", Dlg.ElvMin.Text)
+            Assert.Equal("102.50", Dlg.ElvMax.Text)
+            Assert.Equal("30.00", Dlg.GrdRgt.Text)
+            Assert.Equal("103.00", Dlg.GrdTop.Text)
+            Dlg.ProNam.Text = "D9CPROSMP"
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim InsRef = Db.StubObjects().OfType(Of BlockReference).Single(Function(r) Not r.IsErased AndAlso r.Name = "D9CPROSMP")
+        Assert.Equal(New Point3d(0, -5000, 0), InsRef.Position)
+    End Sub
+
 End Class

@@ -63,7 +63,7 @@ Public Class MisFigTests
     ' the list is answered with the named surface.
     Private Shared Function RunOnSurface(ByVal SurNam As String, ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As List(Of ObjectId)
         Dim IdlHnd As EventHandler = Sub(s, e)
-                                         For Each OpnFrm As Windows.Forms.Form In Windows.Forms.Application.OpenForms
+                                         For Each OpnFrm As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToArray()
                                              If OpnFrm.Text <> "Select Surface" OrElse OpnFrm.DialogResult = Windows.Forms.DialogResult.OK Then Continue For
                                              For Each SurItm As Windows.Forms.ListViewItem In OpnFrm.Controls.OfType(Of Windows.Forms.ListView).First.Items
                                                  SurItm.Selected = SurItm.Text = SurNam
@@ -334,6 +334,26 @@ Public Class MisFigTests
         RunJob(AddressOf FigCmdUtils.Snap, NxtHnd, "0.1")
         AssertPnt(P(1400, 0, 1), Data(NxtHnd)(0).Point)
         AssertPnt(P(1405, 5, 0), Data(NxtHnd)(1).Point)
+    End Sub
+
+    <Fact>
+    Public Sub Labels_KeepsTheChoices_AndDeleteLabelsTurnsThemOff()
+        Dim IdlHnd As EventHandler = Sub(s, e)
+                                         For Each LabDlg In Windows.Forms.Application.OpenForms.OfType(Of FigLabelOpt).ToArray()
+                                             LabDlg.LabPl3.Checked = True : LabDlg.SegDis.Checked = True
+                                             LabDlg.Accept.PerformClick()
+                                         Next
+                                     End Sub
+        AddHandler Windows.Forms.Application.Idle, IdlHnd
+        Try
+            RunJob(AddressOf FigCmdUtils.Labels)
+        Finally
+            RemoveHandler Windows.Forms.Application.Idle, IdlHnd
+        End Try
+        Assert.True(SupExtRegistry.RegGetValue("MapWorks", "FigLabInf", "LabPl3", False))
+        Assert.True(SupExtRegistry.RegGetValue("MapWorks", "FigLabInf", "SegDis", False))
+        RunJob(AddressOf FigCmdUtils.DeleteLabels)
+        Assert.False(SupExtRegistry.RegGetValue("MapWorks", "FigLabInf", "LabPl3", True))
     End Sub
 
 #End Region

@@ -36,6 +36,19 @@ Public Class MisPntTests
         For Idx As Integer = 0 To PntArr.Length - 1 Step 5
             PntLst.Add(New SurveyPoint With {.Point = PntArr(Idx), .Easting = PntArr(Idx + 1), .Northing = PntArr(Idx + 2), .Elevation = PntArr(Idx + 3), .RawDescription = PntArr(Idx + 4)})
         Next
+        ' The point symbol with its attributes, as the symbol library would give it.
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
+            If Not BlkTbl.Has(MapDefault.PntSymNam) Then
+                Dim BlkRec As BlockTableRecord = SupExtDatabase.BlockAdd(Db, MapDefault.PntSymNam).GetObject(OpenMode.ForWrite)
+                For Each AtrTag In {"POINT", "DESCRIPTION", "ELEVATION"}
+                    Dim AtrDef As New AttributeDefinition(Point3d.Origin, "", AtrTag, AtrTag, ObjectId.Null)
+                    BlkRec.AppendEntity(AtrDef)
+                    Trn.AddNewlyCreatedDBObject(AtrDef, True)
+                Next
+            End If
+            Trn.Commit()
+        End Using
         RunJob(Sub()
                    Using Trn As Transaction = Db.TransactionManager.StartTransaction()
                        Points.GroupAdd(GrpNam)
@@ -160,12 +173,18 @@ Public Class MisPntTests
         Using Dlg As New PntGroupMgr
             Dlg.Show()
             Dlg.GrpLst.SelectedItem = GrpNam
+            Assert.Equal(GrpNam, Dlg.GrpNam.Text)
             Assert.Equal("8301-8302", Dlg.GrpRng.Text)
             Dlg.GrpNam.Text = GrpNam & "C"
             Dlg.GrpCpy.PerformClick()
+            Assert.Equal(GrpNam & "C", Dlg.GrpLst.SelectedItem)
+            Assert.Equal(2, GroupPoints(GrpNam & "C").Count)
+            Dlg.GrpDes.Text = "Copied" : Dlg.DesSet.PerformClick()
+            Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+                Assert.Equal("Copied", Points.GroupDescGet(GrpNam & "C"))
+            End Using
             Dlg.GrpNam.Text = GrpNam & "R"
             Dlg.GrpRen.PerformClick()
-            Dlg.GrpDes.Text = "Renamed copy" : Dlg.DesSet.PerformClick()
             Dlg.GrpLst.SelectedItem = GrpNam
             Dlg.GrpDel.PerformClick()
         End Using
@@ -174,9 +193,10 @@ Public Class MisPntTests
             Assert.DoesNotContain(GrpNam, GrpLst)
             Assert.DoesNotContain(GrpNam & "C", GrpLst)
             Assert.Contains(GrpNam & "R", GrpLst)
-            Assert.Equal("Renamed copy", Points.GroupDescGet(GrpNam & "R"))
             Assert.Equal(2, Points.GetGroup(GrpNam & "R").Count)
         End Using
+        ' The original group's points stay in the drawing.
+        Assert.Equal(2, GroupPoints("_All Points").Where(Function(p) p.Point = "8301" OrElse p.Point = "8302").Count)
     End Sub
 
     <Fact>

@@ -225,7 +225,7 @@ Public Class ExtDataDraw
                                         If RulRot.Length > 0 Then
                                             If RulRot = "{ANGLE}" Then
                                                 If ObjPts.Count >= 2 Then
-                                                    ObjMtx.Rotation = Rad2Deg(AngleMath(ObjPts(0), ObjPts(1)))
+                                                    ObjMtx.Rotation = AngleMath(ObjPts(0), ObjPts(1))
                                                 End If
                                             ElseIf RulRot.Length > 2 And RulRot.StartsWith("[") And RulRot.EndsWith("]") Then
                                                 ObjMtx.Rotation = CDbl(ExtDat(Mid(RulRot, 2, Len(RulRot) - 2)))
@@ -263,7 +263,7 @@ Public Class ExtDataDraw
                 XOEBuf.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, AppNam)) : XOEBuf.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, "2.0"))
                 ' Every selected object, matched or not, is stamped with AppNam xdata holding
                 ' "2.0".
-                For Each EntOid As ObjectId In OidLst : CType(EntOid.GetObject(OpenMode.ForWrite), Entity).XData = XOEBuf : Next
+                For Each EntOid As ObjectId In ExtOidLst : CType(EntOid.GetObject(OpenMode.ForWrite), Entity).XData = XOEBuf : Next
             End Using
             If OldOidLst.Count > 0 Then
                 ' SORTENTS 127 turns on every draw-order sorting flag before ModelFloat is applied

@@ -322,6 +322,24 @@ Public Module SupOverloads
     End Function
 #End Region
 
+#Region "ToDouble"
+    Public Function ToDouble(ByVal PrpItm As Imaging.PropertyItem, ByVal BytOff As Integer) As Double
+        Return SupExtImage.ToDouble(PrpItm, BytOff)
+    End Function
+    Public Function ToDouble(ByVal TxtStr As String) As Double
+        Return SupExtStrings.ToDouble(TxtStr)
+    End Function
+    Public Function ToDouble(ByVal IntVal As Integer) As Double
+        Return SupExtStrings.ToDouble(IntVal)
+    End Function
+    Public Function ToDouble(ByVal SngVal As Single) As Double
+        Return SupExtStrings.ToDouble(SngVal)
+    End Function
+    Public Function ToDouble(ByVal DblVal As Double) As Double
+        Return SupExtStrings.ToDouble(DblVal)
+    End Function
+#End Region
+
 #Region "ToInteger"
     Public Function ToInteger(ByVal DblVal As Double) As Integer
         Return SupGenDouble.ToInteger(DblVal)

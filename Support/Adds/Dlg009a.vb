@@ -310,3 +310,169 @@ Partial Public Module SupExtImage
 #End Region
 
 End Module
+
+''' <summary>
+''' Where and how a photo was taken, from its EXIF tags: GPS latitude and longitude in decimal
+''' degrees (south and west negative), altitude (below sea level negative), camera orientation.
+''' </summary>
+Public Class ImageInfo
+    Public LatVal As Double
+    Public LngVal As Double
+    Public AltVal As Double
+    ''' <summary>EXIF orientation: 1 upright, 3 turned 180, 6 turned 90 clockwise, 8 turned 90 counter clockwise; 0 when untagged.</summary>
+    Public CamOri As Integer
+End Class
+
+Partial Public Module SupExtImage
+
+#Region "Exif"
+    ''' <summary>The GPS position and camera orientation a photo's EXIF tags hold; all zero when the file has none or can not be read.</summary>
+    ''' <remarks>Tags: 1/2 latitude reference (N/S) and value, 3/4 longitude reference (E/W) and value,
+    ''' 5/6 altitude reference (0 above, 1 below sea level) and value, 274 orientation.</remarks>
+    Public Function GetGeoInfo(ByVal ImgFil As String) As ImageInfo
+        Dim ImgInf As New ImageInfo
+        Try
+            ' From the file itself: Mono's GDI+ reads no EXIF tags from a stream.
+            Using ImgWrk As Image = Image.FromFile(ImgFil)
+                Dim RefLat As String = "N", RefLng As String = "E", RefAlt As Integer = 0
+                For Each PrpItm As Imaging.PropertyItem In ImgWrk.PropertyItems
+                    Select Case PrpItm.Id
+                        Case 1 : RefLat = System.Text.Encoding.ASCII.GetString(PrpItm.Value).Trim(vbNullChar, " "c).ToUpper
+                        Case 2 : ImgInf.LatVal = DmsDegrees(PrpItm)
+                        Case 3 : RefLng = System.Text.Encoding.ASCII.GetString(PrpItm.Value).Trim(vbNullChar, " "c).ToUpper
+                        Case 4 : ImgInf.LngVal = DmsDegrees(PrpItm)
+                        Case 5 : If PrpItm.Value.Length > 0 Then RefAlt = PrpItm.Value(0)
+                        Case 6 : ImgInf.AltVal = PrpItm.ToDouble(0)
+                        Case 274 : ImgInf.CamOri = CInt(PrpItm.ToDouble(0))
+                    End Select
+                Next
+                If RefLat = "S" Then ImgInf.LatVal = -ImgInf.LatVal
+                If RefLng = "W" Then ImgInf.LngVal = -ImgInf.LngVal
+                If RefAlt = 1 Then ImgInf.AltVal = -ImgInf.AltVal
+            End Using
+        Catch ex As Exception
+            Return New ImageInfo
+        End Try
+        Return ImgInf
+    End Function
+
+    ''' <summary>Decimal degrees of a degrees, minutes, seconds tag (one to three rationals).</summary>
+    Private Function DmsDegrees(ByVal PrpItm As Imaging.PropertyItem) As Double
+        Dim DmsLst As List(Of Double) = PrpItm.ToDoubleList
+        Dim DegVal As Double = 0.0
+        For DmsIdx As Integer = 0 To Math.Min(DmsLst.Count, 3) - 1
+            DegVal += DmsLst(DmsIdx) / 60 ^ DmsIdx
+        Next
+        Return DegVal
+    End Function
+
+    ''' <summary>The tag's value at a byte offset by its type: 3 short, 4 long, 5 rational, 9 signed long,
+    ''' 10 signed rational, 11 float, 12 double; a rational with a zero denominator is 0.</summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function ToDouble(ByVal PrpItm As Imaging.PropertyItem, ByVal BytOff As Integer) As Double
+        Dim ValByt As Byte() = PrpItm.Value
+        Select Case PrpItm.Type
+            Case 3 : Return BitConverter.ToUInt16(ValByt, BytOff)
+            Case 4 : Return BitConverter.ToUInt32(ValByt, BytOff)
+            Case 5
+                Dim DenVal As UInteger = BitConverter.ToUInt32(ValByt, BytOff + 4)
+                Return If(DenVal = 0, 0.0, BitConverter.ToUInt32(ValByt, BytOff) / DenVal)
+            Case 9 : Return BitConverter.ToInt32(ValByt, BytOff)
+            Case 10
+                Dim DenVal As Integer = BitConverter.ToInt32(ValByt, BytOff + 4)
+                Return If(DenVal = 0, 0.0, BitConverter.ToInt32(ValByt, BytOff) / DenVal)
+            Case 11 : Return BitConverter.ToSingle(ValByt, BytOff)
+            Case 12 : Return BitConverter.ToDouble(ValByt, BytOff)
+            Case Else : Return ValByt(BytOff)
+        End Select
+    End Function
+
+    ''' <summary>Saves the image in the format its extension names; a JPEG at the quality given (0-100).</summary>
+    Public Sub SaveAs(ByVal ImgWrk As Image, ByVal FilNam As String, ByVal ImgQlt As Long)
+        Dim ImgFmt As Imaging.ImageFormat = FormatByExt(FilNam)
+        If ImgFmt.Equals(Imaging.ImageFormat.Jpeg) Then
+            Dim JpgEnc As Imaging.ImageCodecInfo = Imaging.ImageCodecInfo.GetImageEncoders.First(Function(EncInf) EncInf.FormatID = ImgFmt.Guid)
+            Using EncPrm As New Imaging.EncoderParameters(1)
+                EncPrm.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.Quality, ImgQlt)
+                ImgWrk.Save(FilNam, JpgEnc, EncPrm)
+            End Using
+        Else
+            ImgWrk.Save(FilNam, ImgFmt)
+        End If
+    End Sub
+
+    ''' <summary>Every value of the tag (see ToDouble for the types).</summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function ToDoubleList(ByVal PrpItm As Imaging.PropertyItem) As List(Of Double)
+        Dim ValLen As Integer
+        Select Case PrpItm.Type
+            Case 3 : ValLen = 2
+            Case 4, 9, 11 : ValLen = 4
+            Case 5, 10, 12 : ValLen = 8
+            Case Else : ValLen = 1
+        End Select
+        Dim ValLst As New List(Of Double)
+        For BytOff As Integer = 0 To PrpItm.Value.Length - ValLen Step ValLen
+            ValLst.Add(PrpItm.ToDouble(BytOff))
+        Next
+        Return ValLst
+    End Function
+#End Region
+
+End Module
+
+Partial Public Module SupGenMath
+
+#Region "Fractions"
+    ''' <summary>The fraction NumVal / DenVal nearest DblVal (continued fractions), the denominator kept to a
+    ''' million and both within 32 bits; 0/1 for zero.</summary>
+    Public Sub RationalEstimate(ByVal DblVal As Double, ByRef NumVal As Integer, ByRef DenVal As Integer)
+        Dim SgnVal As Integer = If(DblVal < 0, -1, 1)
+        Dim AbsVal As Double = Math.Abs(DblVal)
+        ' Convergents h/k: h(n) = a(n) h(n-1) + h(n-2), k the same.
+        Dim NumPrv As Long = 1, NumPpv As Long = 0, DenPrv As Long = 0, DenPpv As Long = 1
+        Dim RemVal As Double = AbsVal
+        NumVal = 0 : DenVal = 1
+        For StpIdx As Integer = 1 To 64
+            Dim TrmVal As Double = Math.Floor(RemVal)
+            If TrmVal > Integer.MaxValue Then Exit For
+            Dim NumNew As Long = CLng(TrmVal) * NumPrv + NumPpv
+            Dim DenNew As Long = CLng(TrmVal) * DenPrv + DenPpv
+            If NumNew > Integer.MaxValue OrElse DenNew > 1000000 Then Exit For
+            NumPpv = NumPrv : NumPrv = NumNew
+            DenPpv = DenPrv : DenPrv = DenNew
+            NumVal = SgnVal * CInt(NumNew) : DenVal = CInt(DenNew)
+            Dim FrcVal As Double = RemVal - TrmVal
+            If Math.Abs(AbsVal - NumNew / DenNew) <= 0.000000001 * Math.Max(1.0, AbsVal) OrElse FrcVal < 0.000000000001 Then Exit For
+            RemVal = 1.0 / FrcVal
+        Next
+    End Sub
+#End Region
+
+End Module
+
+Partial Public Module SupExtBlockRec
+
+#Region "Images"
+    ''' <summary>Places an image with its lower left corner at a point, ImgScl wide and as high as its pixels' ratio gives.</summary>
+    Public Function AddImage(ByVal BlkRec As BlockTableRecord, ByVal ImgDef As RasterImageDef, ByVal InsPnt As Point3d, ByVal ImgScl As Double) As RasterImage
+        Dim HgtRat As Double = If(ImgDef.Size.X > 0, ImgDef.Size.Y / ImgDef.Size.X, 1.0)
+        Return AddImage(BlkRec, ImgDef, InsPnt, ImgScl, ImgScl * HgtRat)
+    End Function
+
+    ''' <summary>Places an image by its world file's six values: X pixel size, the two rotation terms,
+    ''' Y pixel size (negative, rows run down), X and Y of the upper left pixel's centre.</summary>
+    Public Function AddImage(ByVal BlkRec As BlockTableRecord, ByVal ImgDef As RasterImageDef, ByVal WldPrm As List(Of Double)) As RasterImage
+        Dim ColVec As New Vector3d(WldPrm(0), WldPrm(1), 0)
+        Dim RowVec As New Vector3d(WldPrm(2), WldPrm(3), 0)
+        ' Upper left corner half a pixel out from the first pixel's centre; the lower left one the rows below.
+        Dim UplPnt As Point3d = New Point3d(WldPrm(4), WldPrm(5), 0) - ColVec * 0.5 - RowVec * 0.5
+        Dim NewImg As New RasterImage()
+        NewImg.ImageDefId = ImgDef.ObjectId
+        NewImg.Orientation = New CoordinateSystem3d(UplPnt + RowVec * ImgDef.Size.Y, ColVec * ImgDef.Size.X, -RowVec * ImgDef.Size.Y)
+        AddEnt(BlkRec, NewImg)
+        Return NewImg
+    End Function
+#End Region
+
+End Module

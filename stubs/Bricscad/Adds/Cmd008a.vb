@@ -1,7 +1,7 @@
 ' Stand-in for the BricsCAD host: members added for the plug-in's command modules (Cmd008a):
 ' the entity jig (CircleJig), removing ids from a group (Parcels), 2D extents and the text style of the graphics interface (Support.ExtentsBox),
 ' the wipeout of symbol blocks (SupExtBlockRec.AddStrings), entity hyperlinks (PntCmdUtils.HyperLink),
-' multiline styles and 3D solids of pipe networks (ComPipes), the boundary trace around a seed point (DrwCmdUtils).
+' multiline styles and 3D solids of pipe networks (ComPipes), the boundary trace around a seed point (DrwCmdUtils), the MSLTSCALE system variable (GenLegends).
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
@@ -368,5 +368,14 @@ Namespace Bricscad.EditorInput
             RetCol.Add(Pln)
             Return RetCol
         End Function
+    End Class
+End Namespace
+
+Namespace Bricscad.ApplicationServices
+    ' Model space linetype scaling (GenLegends.LtypeLegend reads it): on, as in a new drawing.
+    Partial Public NotInheritable Class Application
+        Shared Sub New()
+            m_SysVar("MSLTSCALE") = 1
+        End Sub
     End Class
 End Namespace

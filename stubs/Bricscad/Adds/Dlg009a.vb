@@ -1,5 +1,6 @@
 ' Stand-in for the BricsCAD host: members added for the plug-in's dialogs (Dlg009a):
-' the drawing's pick-first selection change event (ExtDataEdit palette); ObjectId order (FigSubdivide).
+' the drawing's pick-first selection change event (ExtDataEdit palette); ObjectId order (FigSubdivide);
+' multileader block content, image definition/reference members, drawing extents and save (ImgCmdUtils).
 Namespace Bricscad.ApplicationServices
     Partial Public Class Document
         ''' <summary>Raised when the drawing's pick-first (implied) selection changes.</summary>
@@ -97,5 +98,151 @@ Namespace Teigha.DatabaseServices
     End Class
     Partial Public Class Hatch
         Public Property PatternDouble As Boolean
+    End Class
+End Namespace
+
+' Multileader with block content (ImgCmdUtils.GeoInsert): leaders holding leader lines, a dogleg per
+' leader, the block shown at the text end.
+Namespace Teigha.DatabaseServices
+    Public Enum TextAttachmentType
+        AttachmentTopOfTop = 0
+        AttachmentMiddle = 3
+        AttachmentBottomOfBottom = 6
+    End Enum
+    Public Enum LeaderDirectionType
+        UnknownLeader = 0
+        LeftLeader = 1
+        RightLeader = 2
+    End Enum
+
+    Partial Public Class MLeader
+        Private m_Dog As New List(Of Geometry.Vector3d)
+        Private m_TxtAtt As New Dictionary(Of LeaderDirectionType, TextAttachmentType)
+        Public Property BlockContentId As ObjectId
+        Public Property BlockScale As Geometry.Scale3d = New Geometry.Scale3d(1.0)
+        Public Property LandingGap As Double
+        ''' <summary>Adds a leader (a cluster of leader lines); returns its index.</summary>
+        Public Function AddLeader() As Integer
+            m_Dog.Add(Geometry.Vector3d.XAxis)
+            Return m_Dog.Count - 1
+        End Function
+        ''' <summary>Adds an empty leader line to the leader; returns the line's index.</summary>
+        Public Function AddLeaderLine(leaderIndex As Integer) As Integer
+            If leaderIndex < 0 OrElse leaderIndex >= m_Dog.Count Then Throw New ArgumentOutOfRangeException(NameOf(leaderIndex))
+            m_Lns.Add(New List(Of Geometry.Point3d))
+            Return m_Lns.Count - 1
+        End Function
+        ''' <summary>The leader's dogleg (landing) direction.</summary>
+        Public Sub SetDogleg(leaderIndex As Integer, vector As Geometry.Vector3d)
+            m_Dog(leaderIndex) = vector.GetNormal()
+        End Sub
+        Public Sub SetTextAttachmentType(textAttachmentType As TextAttachmentType, leaderDirection As LeaderDirectionType)
+            m_TxtAtt(leaderDirection) = textAttachmentType
+        End Sub
+        ''' <summary>Puts a vertex in front of the leader line's first one (the arrow end).</summary>
+        Public Sub AddFirstVertex(leaderLineIndex As Integer, point As Geometry.Point3d)
+            m_Lns(leaderLineIndex).Insert(0, point)
+        End Sub
+    End Class
+End Namespace
+
+' Image definitions and references (ImgCmdUtils): the drawing's image dictionary, references to a
+' definition, the file type, the reference's name and its pixel-to-drawing transform.
+Namespace Teigha.DatabaseServices
+    Partial Public Class RasterImageDef
+        ''' <summary>The image dictionary ("ACAD_IMAGE_DICT") of the named objects dictionary; Null when the drawing has none.</summary>
+        Public Shared Function GetImageDictionary(database As Database) As ObjectId
+            Dim NodDic As DBDictionary = database.NamedObjectsDictionaryId.m_Obj
+            If NodDic.Contains("ACAD_IMAGE_DICT") Then Return NodDic.GetAt("ACAD_IMAGE_DICT")
+            Return ObjectId.Null
+        End Function
+        ''' <summary>How many image references (not erased) show this definition; locked tells whether any is on a locked layer.</summary>
+        Public Function GetEntityCount(ByRef locked As Boolean) As Integer
+            locked = False
+            If Database Is Nothing Then Return 0
+            Dim RefCnt As Integer = 0
+            For Each Obj In Database.StubObjects()
+                Dim ImgRef = TryCast(Obj, RasterImage)
+                If ImgRef Is Nothing OrElse ImgRef.IsErased OrElse ImgRef.ImageDefId <> ObjectId Then Continue For
+                RefCnt += 1
+                Dim LayRec = TryCast(ImgRef.LayerId.m_Obj, LayerTableRecord)
+                If LayRec IsNot Nothing AndAlso LayRec.IsLocked Then locked = True
+            Next
+            Return RefCnt
+        End Function
+        ''' <summary>The file's type from its extension: BMP, JPG, TIF, PNG, GIF ...</summary>
+        Public ReadOnly Property FileType As String
+            Get
+                Dim FilExt = IO.Path.GetExtension(SourceFileName).TrimStart("."c).ToUpperInvariant()
+                Select Case FilExt
+                    Case "JPEG" : Return "JPG"
+                    Case "TIFF" : Return "TIF"
+                    Case Else : Return FilExt
+                End Select
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class RasterImage
+        ''' <summary>The name of the definition shown: its key in the image dictionary, else its file name.</summary>
+        Public ReadOnly Property Name As String
+            Get
+                Dim DefObj = TryCast(ImageDefId.m_Obj, RasterImageDef)
+                If DefObj Is Nothing Then Return ""
+                If DefObj.Database IsNot Nothing Then
+                    Dim DicOid = RasterImageDef.GetImageDictionary(DefObj.Database)
+                    If Not DicOid.IsNull Then
+                        For Each DicEnt As System.Collections.DictionaryEntry In DirectCast(DicOid.m_Obj, DBDictionary)
+                            If CType(DicEnt.Value, ObjectId) = ImageDefId Then Return CStr(DicEnt.Key)
+                        Next
+                    End If
+                End If
+                Return IO.Path.GetFileNameWithoutExtension(DefObj.SourceFileName)
+            End Get
+        End Property
+        ''' <summary>Takes pixel (column, row) to the drawing; (0,0) is the centre of the upper left pixel and
+        ''' rows run down (a world file's six values are the X axis, Y axis and origin of this transform).</summary>
+        Public ReadOnly Property PixelToModelTransform As Geometry.Matrix3d
+            Get
+                Dim DefObj = TryCast(ImageDefId.m_Obj, RasterImageDef)
+                Dim PxlWid As Double = If(DefObj Is Nothing OrElse DefObj.Size.X <= 0, 1, DefObj.Size.X)
+                Dim PxlHgt As Double = If(DefObj Is Nothing OrElse DefObj.Size.Y <= 0, 1, DefObj.Size.Y)
+                Dim ColVec = Orientation.Xaxis / PxlWid
+                Dim RowVec = -(Orientation.Yaxis / PxlHgt)
+                Dim OrgPnt = Orientation.Origin + Orientation.Yaxis + ColVec * 0.5 + RowVec * 0.5
+                Dim NrmVec = ColVec.CrossProduct(RowVec)
+                Return New Geometry.Matrix3d(New Double() {ColVec.X, RowVec.X, NrmVec.X, OrgPnt.X,
+                                                          ColVec.Y, RowVec.Y, NrmVec.Y, OrgPnt.Y,
+                                                          ColVec.Z, RowVec.Z, NrmVec.Z, OrgPnt.Z,
+                                                          0, 0, 0, 1})
+            End Get
+        End Property
+    End Class
+End Namespace
+
+' Drawing extents and save (ImgCmdUtils.WorldCommand "Drawings").
+Namespace Teigha.DatabaseServices
+    Public Enum DwgVersion
+        Current = 0
+    End Enum
+
+    Partial Public Class Database
+        ''' <summary>A drawing shown in no window has no view to zoom: its extents are brought up to its model space.</summary>
+        Public Sub ZoomExtents()
+            UpdateExt(True)
+        End Sub
+        ''' <summary>No DWG writer exists here: the file gets a plain text dump of the drawing, one line
+        ''' per object (handle, owner handle, type, geometry), and the drawing takes the file's name.</summary>
+        Public Sub SaveAs(fileName As String, version As DwgVersion)
+            Using DmpWrt As New IO.StreamWriter(fileName, False, System.Text.Encoding.UTF8)
+                DmpWrt.WriteLine("TorneTix stand-in drawing dump (not a DWG file)")
+                DmpWrt.WriteLine("EXTMIN " & Entity.StubFmt(Extmin) & " EXTMAX " & Entity.StubFmt(Extmax))
+                For Each Obj In StubObjects()
+                    If Obj.IsErased Then Continue For
+                    DmpWrt.WriteLine(Obj.Handle.ToString() & vbTab & Obj.OwnerId.Handle.ToString() & vbTab & Obj.GetType().Name & vbTab & Obj.ToString())
+                Next
+            End Using
+            Filename = fileName
+        End Sub
     End Class
 End Namespace

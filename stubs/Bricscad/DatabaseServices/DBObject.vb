@@ -263,9 +263,12 @@ Namespace Teigha.DatabaseServices
     Partial Public Structure Extents3d
         Private m_Min As Point3d
         Private m_Max As Point3d
+        ' False while nothing was added (a zeroed value is empty, so a first point at the origin counts).
+        Private m_Has As Boolean
         Public Sub New(min As Point3d, max As Point3d)
             m_Min = min
             m_Max = max
+            m_Has = True
         End Sub
         Public ReadOnly Property MinPoint As Point3d
             Get
@@ -278,9 +281,10 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
         Public Sub AddPoint(pnt As Point3d)
-            If m_Min = Point3d.Origin AndAlso m_Max = Point3d.Origin Then
+            If Not m_Has Then
                 m_Min = pnt
                 m_Max = pnt
+                m_Has = True
                 Return
             End If
             m_Min = New Point3d(Math.Min(m_Min.X, pnt.X), Math.Min(m_Min.Y, pnt.Y), Math.Min(m_Min.Z, pnt.Z))
@@ -293,6 +297,7 @@ Namespace Teigha.DatabaseServices
         Public Sub [Set](min As Point3d, max As Point3d)
             m_Min = min
             m_Max = max
+            m_Has = True
         End Sub
         Public Sub TransformBy(mat As Matrix3d)
             Dim A = m_Min.TransformBy(mat)

@@ -159,7 +159,17 @@ Namespace Teigha.DatabaseServices
     Partial Public Class LayerTableRecord
         Inherits SymbolTableRecord
         Public Property Color As Teigha.Colors.Color = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByAci, 7)
+        Private m_LtpOid As ObjectId
+        ''' <summary>A layer whose linetype was never set draws Continuous.</summary>
         Public Property LinetypeObjectId As ObjectId
+            Get
+                If m_LtpOid.IsNull AndAlso Database IsNot Nothing Then Return SymbolTable.FindId(Database, Database.LinetypeTableId, "Continuous")
+                Return m_LtpOid
+            End Get
+            Set(value As ObjectId)
+                m_LtpOid = value
+            End Set
+        End Property
         Public Property LineWeight As LineWeight = LineWeight.ByLineWeightDefault
         Public Property IsOff As Boolean
         Public Property IsFrozen As Boolean
