@@ -124,10 +124,10 @@ Public Module SupExtEditor
         End Try
     End Function
 
-    ''' <summary>The linear units setting (LUNITS: 1 scientific, 2 decimal, 3 engineering, 4 architectural, 5 fractional).</summary>
+    ''' <summary>The drawing's units (INSUNITS: 2 feet, 6 metres, ...), as the unit conversions take them.</summary>
     <Extension>
     Public Function Units(ActEdt As Editor) As Integer
-        Return Convert.ToInt32(SysVar("LUNITS", 2))
+        Return Convert.ToInt32(SysVar("INSUNITS", 0))
     End Function
 
     ''' <summary>The decimals shown for linear units (LUPREC).</summary>

@@ -14,6 +14,18 @@ Public Class StartupTests
         Assert.Equal(0, ExiCod)
     End Sub
 
+    <Fact>
+    Public Sub HostKnowsEveryCommandRunsUngatedAndRefusesGated()
+        Dim ExiCod As Integer
+        Dim OutTxt As String = HostRun.Run("DS_UnitConvert" & vbLf & "2" & vbLf & "10" & vbLf & "DrwBufZon" & vbLf, ExiCod)
+        Assert.Contains("321 commands, 1 Lisp functions", OutTxt)
+        ' Feet to the drawing's metres; the converted value goes to the command line.
+        Assert.Contains("Resulting Scale Factor: 0.3048", OutTxt)
+        Assert.Contains("Command: 3.048", OutTxt)
+        Assert.Contains("DS> Module not licensed.", OutTxt)
+        Assert.Equal(0, ExiCod)
+    End Sub
+
     ''' <summary>Initialize runs, as in the host, where no entry assembly is seen.</summary>
     <Fact>
     Public Sub InitializeRegistersAutoloadMenuAndOverrules()
