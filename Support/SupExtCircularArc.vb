@@ -15,6 +15,7 @@ Public Module SupExtCircularArc
     Private Function VecAzi(DirVec As Vector3d) As Double
         Dim AziDeg As Double = Math.Atan2(DirVec.X, DirVec.Y) * 180.0 / Math.PI
         If AziDeg < 0 Then AziDeg += 360.0
+        If AziDeg >= 360.0 Then AziDeg -= 360.0 ' a tiny negative east part gives 360, not 0
         Return AziDeg
     End Function
 

@@ -49,6 +49,17 @@ Public Class Cmd008bTests
         Return Path.Combine(Path.GetTempPath(), "Cmd008b_" & Guid.NewGuid().ToString("N") & ExtStr)
     End Function
 
+    ' The vertices of the 3D polylines on the layer added since the ids were taken.
+    Private Shared Function NewPly3d(ByVal OldIds As HashSet(Of ObjectId), ByVal LayNam As String) As List(Of List(Of Point3d))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Return Db.StubObjects().OfType(Of Polyline3d).Where(Function(p) Not OldIds.Contains(p.ObjectId) AndAlso Not p.IsErased AndAlso p.Layer = LayNam).Select(Function(p) TorneTix.SupExtEntity.Points(p, 0)).ToList()
+        End Using
+    End Function
+
+    Private Shared Function OldIds() As HashSet(Of ObjectId)
+        Return New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
+    End Function
+
 #Region "Jobs"
 
     <Fact>
@@ -139,6 +150,198 @@ Public Class Cmd008bTests
         Assert.Contains("Spherical Approximation:", OutTxt)
         Assert.Contains("Planar Coordinate Data:", OutTxt)
         Assert.Contains("distance of 500.000", OutTxt)
+    End Sub
+
+
+    ' ComDrawing as SecGenerate drives it: grid lines at the exaggerated levels (scale 2 about
+    ' the grid base 100), the level labels unscaled, the station label, the view line scaled.
+    <Fact>
+    Public Sub ComDrawing_GridLabelAndViewAtVerticalScale()
+        Dim VewPts As New List(Of Point2d) From {New Point2d(-10, 100), New Point2d(0, 105), New Point2d(10, 102)}
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.SupExtDatabase.LayerAdd(Db, "D8BGRD", 8)
+            TorneTix.ComDrawing.DrawInit("D8B 0+050", 2.0)
+            TorneTix.ComDrawing.DrawSetParms("D8BGRD", "D8BGRD", 0.5)
+            TorneTix.ComDrawing.DrawGrid("D8B 0+050", New Point3d(-20, 100, 0), New Point3d(20, 110, 0), New Point3d(10, 5, 0))
+            TorneTix.ComDrawing.DrawLabel("D8B 0+050", "0+050", New Point3d(0, 98.25, 0), 1.0, TorneTix.DrawLabelJustification.MiddleCentre)
+            TorneTix.ComDrawing.DrawView("D8B 0+050", VewPts, 3, ObjectId.Null)
+            Trn.Commit()
+        End Using
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkRec As BlockTableRecord = TorneTix.SupExtDatabase.BlockRecByName(Db, "D8B 0+050", OpenMode.ForRead)
+            Assert.EndsWith(",2.00", BlkRec.Comments)
+            Assert.Equal(New Point3d(-20, 100, 0), BlkRec.Origin)
+            Dim EntLst = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).ToList()
+            Dim LinLst = EntLst.OfType(Of Line).ToList()
+            Assert.Equal({-20.0, -10, 0, 10, 20}, LinLst.Where(Function(l) l.StartPoint.X = l.EndPoint.X).Select(Function(l) l.StartPoint.X))
+            Assert.All(LinLst.Where(Function(l) l.StartPoint.X = l.EndPoint.X), Sub(l) Assert.Equal({99.75, 120.0}, {l.StartPoint.Y, l.EndPoint.Y}))
+            Assert.Equal({100.0, 110, 120}, LinLst.Where(Function(l) l.StartPoint.Y = l.EndPoint.Y).Select(Function(l) l.StartPoint.Y))
+            Dim TxtLst = EntLst.OfType(Of MText).Select(Function(m) m.Contents).ToList()
+            Assert.Equal({"-20", "-10", "0", "10", "20", "100", "105", "110", "0+050"}, TxtLst)
+            Dim VewPly = EntLst.OfType(Of Polyline).Single()
+            Assert.Equal({New Point2d(-10, 100), New Point2d(0, 110), New Point2d(10, 104)}, Enumerable.Range(0, 3).Select(Function(i) VewPly.GetPoint2dAt(i)))
+            Trn.Commit()
+        End Using
+    End Sub
+
+
+    ' SurTplDesign: a template (-5..5, centre label CL, 1:2 down rays at both ends) swept every
+    ' 50 along a 100 long path at 110 over ground at 100: each section reaches the ground 20 out
+    ' from the template ends (offset 25); CL, LFT and RGT become lines through the 3 stations.
+    <Fact>
+    Public Sub SurTplDesign_SectionsReachGroundAlongRays()
+        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(40000, 0, 100), New Point3d(40200, 0, 100), New Point3d(40200, 200, 100), New Point3d(40000, 200, 100)}, "D8BTPL")
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.SupExtDatabase.LayerAdd(Db, "D8BTPL", 1)
+            Dim BlkTbl As BlockTable = Trn.GetObject(Db.BlockTableId, OpenMode.ForWrite)
+            Dim BlkRec As New BlockTableRecord With {.Name = "D8BTPLBLK"}
+            BlkTbl.Add(BlkRec)
+            Trn.AddNewlyCreatedDBObject(BlkRec, True)
+            Dim TplPln As New Polyline()
+            For Each TplX In {-5.0, 0.0, 5.0}
+                TplPln.AddVertexAt(TplPln.NumberOfVertices, New Point2d(TplX, 0), 0, 0, 0)
+            Next
+            For Each TplEnt As Entity In {TplPln, New MText With {.Contents = "CL", .Location = Point3d.Origin},
+                    New Ray With {.BasePoint = New Point3d(5, 0, 0), .SecondPoint = New Point3d(7, -1, 0)},
+                    New Ray With {.BasePoint = New Point3d(-5, 0, 0), .SecondPoint = New Point3d(-7, -1, 0)}}
+                BlkRec.AppendEntity(TplEnt)
+                Trn.AddNewlyCreatedDBObject(TplEnt, True)
+            Next
+            Trn.Commit()
+        End Using
+        Dim PthPln = AddPline(110.0, New Point2d(40050, 100), New Point2d(40150, 100))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim PthEnt As Polyline = Trn.GetObject(PthPln.ObjectId, OpenMode.ForWrite)
+            PthEnt.Closed = False : PthEnt.Layer = "D8BTPL"
+            Trn.Commit()
+        End Using
+        Dim PrvIds = OldIds()
+        Using Dlg As New TorneTix.SurTplDesign
+            Dlg.Show()
+            Dlg.SurNam.Text = "D8BTPL" : Dlg.BlkLst.SelectedItem = "D8BTPLBLK"
+            Dlg.TarInt.Value = 50 : Dlg.GrpRes.Checked = False
+            RunJob(Sub() Dlg.Accept.PerformClick(), PthPln.Handle.ToString())
+        End Using
+        Dim PlyLst = NewPly3d(PrvIds, "D8BTPL")
+        Dim SecLst = PlyLst.Where(Function(p) p.Count = 5).OrderBy(Function(p) p(2).X).ToList()
+        Assert.Equal({40050.0, 40100, 40150}, SecLst.Select(Function(p) Math.Round(p(2).X, 6)))
+        Assert.Equal({75.0, 95, 100, 105, 125}, SecLst(1).Select(Function(v) Math.Round(v.Y, 6)).OrderBy(Function(v) v))
+        Assert.Equal({100.0, 110, 110, 110, 100}, SecLst(1).OrderBy(Function(v) v.Y).Select(Function(v) Math.Round(v.Z, 6)))
+        Assert.Equal(3, PlyLst.Where(Function(p) p.Count = 3).Count)
+    End Sub
+
+    ' SurPadDesign with PadBuilder: a 10 x 10 pad at 95 under ground at 100 (cut, 100 %): every
+    ' projected vector meets the ground 5 out from the pad edge; 3 edge rows and 8 corner fan
+    ' vectors per side (44), plus the boundary; the picked outline is replaced.
+    <Fact>
+    Public Sub SurPadDesign_VectorsMeetGroundAtCutSlope()
+        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(41000, 0, 100), New Point3d(41200, 0, 100), New Point3d(41200, 200, 100), New Point3d(41000, 200, 100)}, "D8BPAD")
+        Dim PadPln = AddPline(95.0, New Point2d(41095, 95), New Point2d(41105, 95), New Point2d(41105, 105), New Point2d(41095, 105))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.SupExtDatabase.LayerAdd(Db, "D8BPAD", 1)
+            DirectCast(Trn.GetObject(PadPln.ObjectId, OpenMode.ForWrite), Polyline).Layer = "D8BPAD"
+            Trn.Commit()
+        End Using
+        Dim PrvIds = OldIds()
+        Using Dlg As New TorneTix.SurPadDesign
+            Dlg.Show()
+            Dlg.SurNam.Text = "D8BPAD" : Dlg.UseUni.Text = "Percent" : Dlg.CutSlp.Text = "100" : Dlg.FilSlp.Text = "100"
+            Dlg.VecLen.Text = "50" : Dlg.LinSpc.Text = "5" : Dlg.AngSpc.Text = "10"
+            Dlg.DrwLin.Checked = True : Dlg.IntMod.Checked = False : Dlg.CalVol.Checked = False : Dlg.GrpRes.Checked = False
+            RunJob(Sub() Dlg.Accept.PerformClick(), PadPln.Handle.ToString())
+        End Using
+        Dim VecLst = NewPly3d(PrvIds, "D8BPAD").Where(Function(p) p.Count = 2).ToList()
+        Assert.Equal(44, VecLst.Count)
+        Assert.All(VecLst, Sub(v)
+                               Assert.Equal(100.0, v(1).Z, 6)
+                               Assert.Equal(5.0, New Point2d(v(0).X, v(0).Y).GetDistanceTo(New Point2d(v(1).X, v(1).Y)), 6)
+                           End Sub)
+        Assert.True(PadPln.IsErased)
+    End Sub
+
+
+    ' MapFile.Export MIF: an open three-vertex line goes out as a PLINE and reads back.
+    <Fact>
+    Public Sub MapFileExport_MifPlineReadsBack()
+        Dim SrcPln As New Polyline()
+        For Each SrcPnt In {New Point2d(10, 20), New Point2d(30, 20), New Point2d(30, 40)}
+            SrcPln.AddVertexAt(SrcPln.NumberOfVertices, SrcPnt, 0, 0, 0)
+        Next
+        Dim MifFil = TmpFile(".mif")
+        Dim OutMap As New TorneTix.MapFile With {.Entities = New List(Of Entity) From {SrcPln}}
+        RunJob(Sub() Assert.True(OutMap.Export(MifFil)))
+        Assert.Contains("PLINE 3", File.ReadAllText(MifFil))
+        Dim InpMap As New TorneTix.MapFile
+        RunJob(Sub() InpMap.Import(MifFil))
+        Dim InpEnt As Curve = Assert.IsAssignableFrom(Of Curve)(InpMap.Entities.Single())
+        Assert.Equal({New Point3d(10, 20, 0), New Point3d(30, 20, 0), New Point3d(30, 40, 0)}, TorneTix.SupExtEntity.Points(InpEnt, 0))
+    End Sub
+
+
+    ' FigLinkOffsets: a row 2 right and 0.5 down on a 3D line heading east gives a line 2 south,
+    ' 0.5 lower; the figure keeps the offset and the new line's handle in DSMW_FEALNKOFS.
+    <Fact>
+    Public Sub FigLinkOffsets_SavesOffsetLineAndLinkData()
+        Dim FigPly As New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(0, 9000, 10), New Point3d(100, 9000, 12)}), False)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(FigPly)
+            Trn.AddNewlyCreatedDBObject(FigPly, True)
+            Trn.Commit()
+        End Using
+        Using Dlg As New TorneTix.FigLinkOffsets
+            Dlg.Show()
+            RunJob(Sub() Dlg.FigLod.PerformClick(), FigPly.Handle.ToString())
+            Dlg.FloDir.Text = "Normal"
+            ' Cells filled before the row joins the grid (Mono's Rows.Add(values) raises
+            ' CellValueChanged with the later cells still empty).
+            Dim OfsRow As New Windows.Forms.DataGridViewRow
+            OfsRow.CreateCells(Dlg.WrkGrd, 2.0, -0.5, 0)
+            Dlg.WrkGrd.Rows.Add(OfsRow)
+            RunJob(Sub() Dlg.FigSav.PerformClick())
+            Dlg.Close()
+        End Using
+        Dim XdtArr = FigPly.GetXDataForApplication("DSMW_FEALNKOFS").AsArray()
+        Assert.Equal({"1.0", "N", "1", "2", "-0.5"}, XdtArr.Skip(1).Take(5).Select(Function(v) Convert.ToString(v.Value, Globalization.CultureInfo.InvariantCulture)))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim OfsOid = Db.GetObjectId(False, CType(XdtArr(6).Value, Handle), 0)
+            Dim OfsPly As Polyline3d = OfsOid.GetObject(OpenMode.ForRead)
+            Assert.Equal({New Point3d(0, 8998, 9.5), New Point3d(100, 8998, 11.5)}, TorneTix.SupExtEntity.Points(OfsPly, 0))
+        End Using
+    End Sub
+
+
+    ' SurMassPoints: of four LAS records only the ground-class ones within 90..120 become points,
+    ' on the layer of their class row.
+    <Fact>
+    Public Sub SurMassPoints_LasGroundPointsInElevationRangeAreDrawn()
+        Dim LasNam = TmpFile(".las")
+        Dim LasPts As Double(,) = {{42000, 10, 101, 2}, {42001, 10, 150, 2}, {42002, 10, 105, 5}, {42003, 10, 110, 2}}
+        Dim LasWrt As New LASzip.Net.laszip()
+        LasWrt.header.number_of_point_records = 4
+        LasWrt.open_writer(LasNam, False)
+        For PntIdx = 0 To 3
+            LasWrt.set_coordinates({LasPts(PntIdx, 0), LasPts(PntIdx, 1), LasPts(PntIdx, 2)})
+            LasWrt.point.classification = CByte(LasPts(PntIdx, 3))
+            LasWrt.write_point()
+        Next
+        LasWrt.close_writer()
+        Using Dlg As New TorneTix.SurMassPoints
+            Dlg.Show()
+            Dlg.PrcGrd.Rows.Add()
+            Dlg.PrcGrd("FilNam", 0).Value = Path.GetFileName(LasNam)
+            Dlg.PrcGrd("PthNam", 0).Value = Path.GetDirectoryName(LasNam)
+            Dlg.PrcGrd("CrdSys", 0).Value = ""
+            Dlg.ClaNon.PerformClick()
+            Dlg.ClaGrd(0, 2).Value = True : Dlg.ClaGrd(2, 2).Value = "D8BMASGND"
+            Dlg.BndApp.Checked = False : Dlg.DisApp.Checked = False : Dlg.IntApp.Checked = False : Dlg.FacApp.Checked = False
+            Dlg.ElvApp.Checked = True : Dlg.ElvMin.Value = 90 : Dlg.ElvMax.Value = 120
+            Dlg.OutPts.Checked = True : Dlg.PntLay.Text = "D8BMAS"
+            RunJob(Sub() Dlg.PrcTog.PerformClick())
+            Dlg.Close()
+        End Using
+        Dim PntLst = Db.StubObjects().OfType(Of DBPoint).Where(Function(p) Not p.IsErased AndAlso p.Position.X >= 42000 AndAlso p.Position.X <= 42003).ToList()
+        Assert.Equal({101.0, 110}, PntLst.Select(Function(p) p.Position.Z).OrderBy(Function(z) z))
+        Assert.All(PntLst, Sub(p) Assert.Equal("D8BMASGND", p.Layer))
     End Sub
 
 #End Region

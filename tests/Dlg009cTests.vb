@@ -404,4 +404,37 @@ Public Class Dlg009cTests
         Assert.Equal(New Point3d(0, -5000, 0), InsRef.Position)
     End Sub
 
+    ' ProIntObj: a picked line crossing two contours (100 at 20, 104 at 50) on the checked layer
+    ' gives a profile from distance 0 to 30; the view block goes in at the picked point.
+    <Fact>
+    Public Sub ProObjects_ProfilesFenceCrossings()
+        TorneTix.SupExtDatabase.LayerAdd(Db, "D9CPRO", 3)
+        For Each CntDef In {New Double() {20, 100}, New Double() {50, 104}}
+            Dim CntPly As New Polyline With {.Layer = "D9CPRO", .Elevation = CntDef(1)}
+            CntPly.AddVertexAt(0, New Point2d(CntDef(0), 10000), 0, 0, 0)
+            CntPly.AddVertexAt(1, New Point2d(CntDef(0), 10020), 0, 0, 0)
+            AddEnt(CntPly)
+        Next
+        Using Dlg As New TorneTix.ProObjects
+            Dlg.Show()
+            Dlg.SelNon.PerformClick()
+            Dlg.ProLay.SetItemChecked(Dlg.ProLay.Items.IndexOf("D9CPRO"), True)
+            Console.SetIn(New IO.StringReader("0,10010" & vbLf & "80,10010" & vbLf))
+            Dlg.PikPts.PerformClick()
+            Assert.Equal("100.00", Dlg.ElvMin.Text)
+            Assert.Equal("104.00", Dlg.ElvMax.Text)
+            Dlg.ProNam.Text = "D9CPROOBJ" : Dlg.VerScl.Text = "1"
+            Console.SetIn(New IO.StringReader("500,10500" & vbLf))
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim InsRef = Db.StubObjects().OfType(Of BlockReference).Single(Function(r) Not r.IsErased AndAlso r.Name = "D9CPROOBJ")
+        Assert.Equal(New Point3d(500, 10500, 0), InsRef.Position)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkRec As BlockTableRecord = InsRef.BlockTableRecord.GetObject(OpenMode.ForRead)
+            Dim VewPly = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).OfType(Of Polyline).Single()
+            Assert.Equal({New Point2d(0, 100), New Point2d(30, 104)}, {VewPly.GetPoint2dAt(0), VewPly.GetPoint2dAt(1)})
+            Trn.Commit()
+        End Using
+    End Sub
+
 End Class

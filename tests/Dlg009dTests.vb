@@ -188,4 +188,340 @@ Public Class Dlg009dTests
         Assert.Equal(4, OutLst(0).NumberOfVertices)
     End Sub
 
+    ' Builds a TIN of one square (side SidLen from OrgX, OrgY; corner elevations Z0..Z3) in the
+    ' drawing through the TIN dialog, named SurNam.
+    Private Shared Sub MakeTin(ByVal SurNam As String, ByVal OrgX As Double, ByVal OrgY As Double, ByVal SidLen As Double, ParamArray ElvLst() As Double)
+        Dim SelTxt As String = AddEnts("D9D-TINSRC", New DBPoint(New Point3d(OrgX, OrgY, ElvLst(0))), New DBPoint(New Point3d(OrgX + SidLen, OrgY, ElvLst(1))),
+                                       New DBPoint(New Point3d(OrgX + SidLen, OrgY + SidLen, ElvLst(2))), New DBPoint(New Point3d(OrgX, OrgY + SidLen, ElvLst(3))))
+        Using Dlg As New TorneTix.SurTinCreate
+            Dlg.Show()
+            Dlg.IgnZer.Checked = False : Dlg.AppBrk.Checked = False : Dlg.AppBnd.Checked = False
+            Console.SetIn(New IO.StringReader(SelTxt))
+            Dlg.SrcSel.PerformClick()
+            Dlg.StoEmb.Checked = True : Dlg.EmbNam.Text = SurNam
+            Dlg.Accept.PerformClick()
+        End Using
+    End Sub
+
+    ' Runs the job answering Mono's file dialog of that title with the file (a second after it
+    ' shows, once its folder is read), or the "Select Surface" list with the surface FilPth.
+    Private Shared Sub Answering(ByVal DlgTtl As String, ByVal FilPth As String, ByVal JobAct As Action)
+        Dim Kids As Func(Of Windows.Forms.Control, IEnumerable(Of Windows.Forms.Control)) = Nothing
+        Kids = Function(c) c.Controls.Cast(Of Windows.Forms.Control).SelectMany(Function(k) {k}.Concat(Kids(k)))
+        Dim SeeCnt As Integer = 0
+        Using AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
+            AddHandler AnsTmr.Tick, Sub(s, e)
+                                        For Each OpnFrm In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(f) f.Text = DlgTtl AndAlso f.Visible).ToArray()
+                                            If DlgTtl = "Select Surface" Then
+                                                For Each SurItm As Windows.Forms.ListViewItem In Kids(OpnFrm).OfType(Of Windows.Forms.ListView).First.Items
+                                                    SurItm.Selected = SurItm.Text = FilPth
+                                                Next
+                                                OpnFrm.DialogResult = Windows.Forms.DialogResult.OK
+                                            Else
+                                                SeeCnt += 1
+                                                If SeeCnt < 4 Then Continue For
+                                                SeeCnt = 0
+                                                Kids(OpnFrm).OfType(Of Windows.Forms.ComboBox).First(Function(c) c.GetType() Is GetType(Windows.Forms.ComboBox) AndAlso c.DropDownStyle = Windows.Forms.ComboBoxStyle.DropDown).Text = FilPth
+                                                Kids(OpnFrm).OfType(Of Windows.Forms.Button).First(Function(b) {"Open", "Save"}.Contains(b.Text.Replace("&", ""))).PerformClick()
+                                            End If
+                                        Next
+                                    End Sub
+            AnsTmr.Start()
+            JobAct()
+        End Using
+    End Sub
+
+    ' Defines a block (if new) holding attribute definitions of the tags given.
+    Private Shared Sub DefBlock(ByVal BlkNam As String, ParamArray TagArr() As String)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkTbl As BlockTable = Trn.GetObject(Db.BlockTableId, OpenMode.ForWrite)
+            If Not BlkTbl.Has(BlkNam) Then
+                Dim BlkRec As New BlockTableRecord With {.Name = BlkNam}
+                BlkTbl.Add(BlkRec) : Trn.AddNewlyCreatedDBObject(BlkRec, True)
+                For Each AtrTag In TagArr
+                    Dim AtrDef As New AttributeDefinition(Point3d.Origin, "", AtrTag, AtrTag, ObjectId.Null)
+                    BlkRec.AppendEntity(AtrDef) : Trn.AddNewlyCreatedDBObject(AtrDef, True)
+                Next
+            End If
+            Trn.Commit()
+        End Using
+    End Sub
+
+    Private Shared Function TmpFil(ByVal FilNam As String) As String
+        Dim FilPth As String = IO.Path.Combine(IO.Path.GetTempPath(), FilNam)
+        If IO.File.Exists(FilPth) Then IO.File.Delete(FilPth)
+        Return FilPth
+    End Function
+
+    ' A plane rising from 1 to 9 eastward over 10 units gives one contour, level 5, on the minor
+    ' layer, at its middle.
+    <Fact>
+    Public Sub SurContour_TriangulationGivesLevelFiveAtTheMiddle()
+        Dim SelTxt As String = AddEnts("D9D-CONSRC", Square(10000, 10000, 1, 9, 9, 1))
+        Using Dlg As New TorneTix.SurContour
+            Dlg.Show()
+            Dlg.SrcDwg.Checked = True : Dlg.ConTri.Checked = True
+            Dlg.IgnZer.Checked = False : Dlg.AppBrk.Checked = False : Dlg.AppBnd.Checked = False
+            Dlg.TinDrw.Checked = False : Dlg.DelOld.Checked = False : Dlg.LabMaj.Checked = False : Dlg.LabMin.Checked = False
+            Dlg.LayMaj.Text = "D9D-CMAJ" : Dlg.LayMin.Text = "D9D-CMIN" : Dlg.ConInt.Text = "5"
+            Console.SetIn(New IO.StringReader(SelTxt))
+            Dlg.SelPik.PerformClick()
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim ConPln As Polyline = Db.StubObjects().OfType(Of Polyline)().Single(Function(p) Not p.IsErased AndAlso p.Layer = "D9D-CMIN")
+        Assert.Equal(5.0, ConPln.Elevation, 6)
+        Assert.All(Enumerable.Range(0, ConPln.NumberOfVertices), Sub(i) Assert.Equal(10005.0, ConPln.GetPoint2dAt(i).X, 6))
+        Assert.Equal(10.0, ConPln.Length, 6)
+        Assert.DoesNotContain(Db.StubObjects().OfType(Of Polyline)(), Function(p) Not p.IsErased AndAlso p.Layer = "D9D-CMAJ")
+    End Sub
+
+    ' The form is a frame only: OK stays disabled (nothing enables it), Cancel closes it,
+    ' draws nothing and keeps the splitter width.
+    <Fact>
+    Public Sub SurDisplayBlock_CancelClosesAndSavesSplitter()
+        Dim ObjCnt As Integer = Db.StubObjects().Count()
+        Using Dlg As New TorneTix.SurDisplayBlock
+            Dlg.Show()
+            Dlg.SplCon.SplitterDistance = 123
+            Assert.False(Dlg.Accept.Enabled)
+            Dlg.Cancel.PerformClick()
+            Assert.False(Dlg.Visible)
+        End Using
+        Assert.Equal(ObjCnt, Db.StubObjects().Count())
+        Assert.Equal(123, TorneTix.SupExtRegistry.RegGetValue("MapWorks", "SurDisBlk", "SplCon", 0))
+    End Sub
+
+    <Fact>
+    Public Sub SurFileExport_TinGoesToMapWorksTinFile()
+        MakeTin("D9DEXP", 11000, 11000, 10, 1, 2, 3, 4)
+        Dim FolPth As String = IO.Path.Combine(IO.Path.GetTempPath(), "Dlg009dExp")
+        IO.Directory.CreateDirectory(FolPth)
+        Dim TinFil As String = IO.Path.Combine(FolPth, "D9DEXP.mst")
+        If IO.File.Exists(TinFil) Then IO.File.Delete(TinFil)
+        Using Dlg As New TorneTix.SurFileExport
+            Dlg.Show()
+            Dlg.FolNam.Text = FolPth
+            Dlg.TinLst.SelectedItem = "D9DEXP"
+            Dlg.TinFmt.SelectedItem = "MapWorks Surface Tin (*.mst)"
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim TinHed As TorneTix.TinSupport.OldHeader
+        Dim TinEdg() As TorneTix.TinSupport.TinEdge = Nothing, TinTri() As TorneTix.TinSupport.TinTriangle = Nothing, TinPts() As Point3d = Nothing
+        Assert.True(TorneTix.ComSurFileIO.ReadTinFile(TinFil, TinHed, TinEdg, TinTri, TinPts, False))
+        Assert.Equal(4, TinPts.Length)
+        Assert.Equal(2, TinTri.Length)
+        Assert.Equal(4.0, TinHed.ElvMax, 6)
+    End Sub
+
+    ' On a plane of 20% eastward slope, a 10% path from the middle rises 0.5 per 5-unit step;
+    ' a longest length of 12 stops it after three steps.
+    <Fact>
+    Public Sub SurGradePath_FollowsTenPercentOnAPlane()
+        MakeTin("D9DGRDPTH", 12000, 12000, 100, 0, 20, 20, 0)
+        Using Dlg As New TorneTix.SurGradePath
+            Dlg.Show()
+            Dlg.SurNam.Text = "D9DGRDPTH"
+            Dlg.MthPol.Checked = True : Dlg.PanSwp.Checked = False
+            Dlg.PerGrd.Value = 10 : Dlg.HorVal.Value = 5 : Dlg.TolVal.Value = 0.99D : Dlg.MaxVal.Value = 12
+            Console.SetIn(New IO.StringReader("12050,12050" & vbLf & "12055,12058.66" & vbLf))
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim PthPln As Polyline3d = Db.StubObjects().OfType(Of Polyline3d)().Last(Function(p) Not p.IsErased)
+        Dim VtxLst = PthPln.Cast(Of ObjectId).Select(Function(i) CType(i.GetObject(OpenMode.ForRead), PolylineVertex3d).Position).ToList()
+        Assert.Equal(4, VtxLst.Count)
+        Assert.Equal(10.0, VtxLst(0).Z, 6)
+        Assert.Equal(11.5, VtxLst(3).Z, 1)
+        Assert.True(VtxLst(3).Y > 12050)
+    End Sub
+
+    ' From an anchor on a flat base (z 0) looking east at 50%, the vector meets the flat target
+    ' (z 1) two units on; the line and the anchor's attributes say so.
+    <Fact>
+    Public Sub SurGradeVecs_AnchorVectorMeetsTargetSurface()
+        MakeTin("D9DVECBAS", 13000, 13000, 10, 0, 0, 0, 0)
+        MakeTin("D9DVECTAR", 13000, 13000, 10, 1, 1, 1, 1)
+        Dim BlkNam As String = "D9DANCHOR"
+        Dim SelTxt As String
+        DefBlock(BlkNam, "SLOPE", "LENGTH", "ELEV")
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkRef As BlockReference = TorneTix.SupExtBlockRec.AddInsert(TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite), TorneTix.SupExtDatabase.BlockRecByName(Db, BlkNam, OpenMode.ForRead),
+                                                                             New Point3d(13004, 13005, 7), 1, 0, New Dictionary(Of String, String) From {{"SLOPE", "50"}})
+            SelTxt = BlkRef.Handle.ToString() & vbLf
+            Trn.Commit()
+        End Using
+        Using Dlg As New TorneTix.SurGradeVecs
+            Dlg.Show()
+            Dlg.BlkLst.Text = BlkNam
+            Dlg.PriLst.Text = "D9DVECBAS" : Dlg.TarLst.Text = "D9DVECTAR"
+            Dlg.DrwLst.Text = "Lines" : Dlg.SetElv.Checked = True : Dlg.DelOld.Checked = False
+            Dlg.HndLst.Text = "" : Dlg.NorLst.Text = "" : Dlg.EasLst.Text = ""
+            Console.SetIn(New IO.StringReader(SelTxt))
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim VecLin As Line = Db.StubObjects().OfType(Of Line)().Last(Function(l) Not l.IsErased AndAlso l.StartPoint.X = 13004)
+        Assert.Equal(0.0, VecLin.StartPoint.Z, 6)
+        Assert.Equal(13006.0, VecLin.EndPoint.X, 6) : Assert.Equal(1.0, VecLin.EndPoint.Z, 6)
+        Dim AnkRef As BlockReference = Db.StubObjects().OfType(Of BlockReference)().Single(Function(b) b.Name = BlkNam)
+        Assert.Equal(0.0, AnkRef.Position.Z, 6)
+        Dim AtrDic = TorneTix.SupExtBlockRef.GetAttributes(AnkRef)
+        Assert.Equal("1.000", AtrDic("ELEV"))
+        Assert.Equal(Math.Sqrt(5).ToString("0.000"), AtrDic("LENGTH"))
+    End Sub
+
+    ' Three-node-square grid from a plane 1..9 eastward, cell 5: the middle column is 5.
+    <Fact>
+    Public Sub SurGridCreate_GridFileFromPointsHasPlaneValues()
+        Dim TarFil As String = TmpFil("Dlg009dMak.asc")
+        Dim SelTxt As String = AddEnts("D9D-GRDMAK", Square(14000, 14000, 1, 9, 9, 1))
+        Using Dlg As New TorneTix.SurGridCreate
+            Dlg.Show()
+            Dlg.TabCon.SelectedTab = Dlg.TabCon.TabPages("SngPag")
+            Dlg.SngObj.Checked = True : Dlg.MthTri.Checked = True
+            Dlg.IgnZer.Checked = False : Dlg.AppBrk.Checked = False : Dlg.AppBnd.Checked = False
+            Console.SetIn(New IO.StringReader(SelTxt))
+            Dlg.SrcSel.PerformClick()
+            Dlg.CelSiz.Text = "5"
+            Dlg.SngExt.Checked = True : Dlg.ExtFil.Text = TarFil
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim GrdHdr As New TorneTix.GridSupport.GridHeader
+        Dim GrdDat(,) As Double = Nothing
+        Assert.True(TorneTix.ComSurFileIO.ReadGridFile(TarFil, GrdHdr, GrdDat, False))
+        Assert.Equal(3, GrdDat.GetLength(0)) : Assert.Equal(3, GrdDat.GetLength(1))
+        Assert.Equal(1.0, GrdDat(1, 0), 6) : Assert.Equal(5.0, GrdDat(1, 1), 6) : Assert.Equal(9.0, GrdDat(1, 2), 6)
+    End Sub
+
+    ' Loads a 2x2 grid, adds 10 to the top-left cell (data row 1), saves as .asc.
+    <Fact>
+    Public Sub SurGridEdit_AddToCellIsSaved()
+        Dim SrcFil As String = TmpFil("Dlg009dEdt.asc"), TarFil As String = TmpFil("Dlg009dEdt2.asc")
+        IO.File.WriteAllText(SrcFil, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 100" & vbLf & "yllcorner 200" & vbLf &
+                             "cellsize 5" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
+        Using Dlg As New TorneTix.SurGridEdit
+            Dlg.Show()
+            Answering("Open Source File", SrcFil, Sub() Dlg.FilLod.PerformClick())
+            Assert.Equal(3.0, CDbl(Dlg.WrkGrd.Item(0, 0).Value), 6)
+            Dlg.WrkGrd.ClearSelection() : Dlg.WrkGrd.Item(0, 0).Selected = True
+            Dlg.FacOpt.Text = "Add" : Dlg.FacVal.Text = "10"
+            Dlg.FacPrc.PerformClick()
+            Answering("Specify Target File", TarFil, Sub() Dlg.FilSav.PerformClick())
+        End Using
+        Dim GrdHdr As New TorneTix.GridSupport.GridHeader
+        Dim GrdDat(,) As Double = Nothing
+        Assert.True(TorneTix.ComSurFileIO.ReadGridFile(TarFil, GrdHdr, GrdDat, False))
+        Assert.Equal(13.0, GrdDat(1, 0), 6) : Assert.Equal(1.0, GrdDat(0, 0), 6)
+        Assert.Equal(13.0, GrdHdr.ElvMax, 6)
+    End Sub
+
+    ' A grid file picked in the folder's list shows its header.
+    <Fact(Skip:="The form's ImageList needs its own image stream (ImgLst.ImageStream); with the blank resource set InitializeComponent fails: lead to decide")>
+    Public Sub SurReview_GridHeaderShown()
+        Dim FolPth As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "Dlg009dRev")).FullName
+        IO.File.WriteAllText(IO.Path.Combine(FolPth, "rev.asc"), "ncols 3" & vbLf & "nrows 2" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 5" & vbLf & "3 4 5" & vbLf & "1 2 6" & vbLf)
+        TorneTix.SupExtRegistry.RegPutValue("MapWorks", "SurFilRev", "WrkPth", FolPth)
+        Using Dlg As New TorneTix.SurReview
+            Dlg.Show()
+            Dlg.FilLst.CurrentCell = Dlg.FilLst(0, 0)
+            GetType(Windows.Forms.Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Dlg.FilLst, {EventArgs.Empty})
+            Assert.Contains(Dlg.ResGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow), Function(r) CStr(r.Cells(0).Value) = "MaxElv:" AndAlso CStr(r.Cells(1).Value) = "6.0000")
+        End Using
+    End Sub
+
+    ' A spot picked on a TIN rising eastward gets the elevation there in its ZVALUE attribute.
+    <Fact>
+    Public Sub SurSpotAnno_SpotTakesSurfaceElevation()
+        MakeTin("D9DSPOT", 16000, 16000, 10, 0, 10, 10, 0)
+        DefBlock("SurSptElv", "ZVALUE")
+        Using Dlg As New TorneTix.SurSpotAnno
+            Dlg.Show()
+            Dlg.SurNam.Text = "D9DSPOT" : Dlg.GenSpt.Checked = True : Dlg.MthRnd.Checked = True
+            Dlg.DrwLay.Text = "D9D-SPOT" : Dlg.DelOld.Checked = False
+            Console.SetIn(New IO.StringReader("16004,16005" & vbLf & vbLf))
+            Dlg.PikRnd.PerformClick()
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim SptRef As BlockReference = Db.StubObjects().OfType(Of BlockReference)().Single(Function(b) Not b.IsErased AndAlso b.Layer = "D9D-SPOT")
+        Assert.Equal(4.0, SptRef.Position.Z, 6)
+        Assert.Equal(4.0.ToString(TorneTix.MapDefault.SurSptFmt), TorneTix.SupExtBlockRef.GetAttributes(SptRef)("ZVALUE"))
+    End Sub
+
+    ' Quick make: four points give a new TIN of two triangles.
+    <Fact>
+    Public Sub SurCmdUtils_QuickMakeBuildsTinFromPoints()
+        Dim SelTxt As String = AddEnts("D9D-QUIMAK", Square(17000, 17000, 1, 2, 3, 4))
+        Dim OldNam As List(Of String)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            OldNam = TorneTix.Surfaces.GetNameDict.Keys.ToList()
+        End Using
+        Console.SetIn(New IO.StringReader(SelTxt & "Standard" & vbLf))
+        TorneTix.SurCmdUtils.QuickMake()
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim NewNam As String = TorneTix.Surfaces.GetNameDict.Keys.Except(OldNam).Single()
+            Dim StaDic = TorneTix.Surfaces.GetStatDict(NewNam)
+            Assert.Equal("4", StaDic("NumberOfPoints"))
+            Assert.Equal("2", StaDic("NumberOfTriangles"))
+        End Using
+    End Sub
+
+    ' Contour labels at the ends of a contour at 105.5: two labels whose field shows 105.5.
+    <Fact>
+    Public Sub SurCmdUtils_ContourLabelsAtEnds()
+        Dim ConPln As New Polyline With {.Elevation = 105.5}
+        ConPln.AddVertexAt(0, New Point2d(18000, 18000), 0, 0, 0) : ConPln.AddVertexAt(1, New Point2d(18100, 18000), 0, 0, 0)
+        Dim SelTxt As String = AddEnts("D9D-CONLAB", ConPln)
+        Console.SetIn(New IO.StringReader("Ends" & vbLf & SelTxt))
+        TorneTix.SurCmdUtils.ContourLabels()
+        Dim LabLst = Db.StubObjects().OfType(Of MText)().Where(Function(m) Not m.IsErased AndAlso m.Location.Y = 18000 AndAlso m.Location.X >= 18000 AndAlso m.Location.X <= 18100).OrderBy(Function(m) m.Location.X).ToList()
+        Assert.Equal(2, LabLst.Count)
+        Assert.Equal(105.5, LabLst(0).Location.Z, 6)
+        Assert.Equal(18100.0, LabLst(1).Location.X, 6)
+        Assert.All(LabLst, Sub(m) Assert.Equal("105.5", m.Text))
+    End Sub
+
+    ' Section breaks: each picked point gets the next break name.
+    <Fact>
+    Public Sub SurCmdUtils_SectionBreaksAreNumbered()
+        Console.SetIn(New IO.StringReader("Breaks" & vbLf & "D9DEP#" & vbLf & "19000,19000" & vbLf & "19010,19000" & vbLf & vbLf))
+        TorneTix.SurCmdUtils.SectToPlan()
+        Dim BrkLst = Db.StubObjects().OfType(Of DBText)().Where(Function(t) Not t.IsErased AndAlso t.TextString.StartsWith("D9DEP")).ToList()
+        Assert.Equal({"D9DEP1", "D9DEP2"}, BrkLst.Select(Function(t) t.TextString))
+        Assert.Equal(19010.0, BrkLst(1).AlignmentPoint.X, 6)
+    End Sub
+
+    ' Surface boundary: the outline of a one-square TIN is that square.
+    <Fact>
+    Public Sub SurCmdUtils_DrawBoundaryOutlinesTheTin()
+        MakeTin("D9DBND", 20000, 20000, 10, 1, 2, 3, 4)
+        Answering("Select Surface", "D9DBND", Sub() TorneTix.SurCmdUtils.DrawBoundary())
+        Dim BndPln As Polyline = Db.StubObjects().OfType(Of Polyline)().Single(Function(p) Not p.IsErased AndAlso p.NumberOfVertices > 0 AndAlso p.GetPoint2dAt(0).X >= 20000 AndAlso p.GetPoint2dAt(0).X <= 20010 AndAlso p.GetPoint2dAt(0).Y >= 20000)
+        Assert.Equal(4, BndPln.NumberOfVertices)
+        Assert.Equal(100.0, BndPln.Area, 6)
+    End Sub
+
+    ' LiDAR tiles: a LAS file of three points (two ground, one building) gives its tile outline and label.
+    <Fact>
+    Public Sub SurLidarUtils_DrawTilesOutlinesAndCountsTheFile()
+        Dim LasNam As String = TmpFil("D9DTILE.las")
+        Dim LasWrt As New LASzip.Net.laszip()
+        With LasWrt.header
+            .number_of_point_records = 3 : .min_x = 21000 : .max_x = 21020 : .min_y = 21000 : .max_y = 21010 : .min_z = 1 : .max_z = 3
+        End With
+        LasWrt.open_writer(LasNam, False)
+        For Each LasPnt In {({21000.0, 21000.0, 1.0, 2.0}), ({21020.0, 21010.0, 2.0, 2.0}), ({21010.0, 21005.0, 3.0, 6.0})}
+            LasWrt.set_coordinates({LasPnt(0), LasPnt(1), LasPnt(2)})
+            LasWrt.point.classification = CByte(LasPnt(3))
+            LasWrt.write_point()
+        Next
+        LasWrt.close_writer()
+        Console.SetIn(New IO.StringReader("Yes" & vbLf))
+        Answering("Select Lidar Files", LasNam, Sub() TorneTix.SurLidarUtils.DrawTiles())
+        Dim TilPln As Polyline = Db.StubObjects().OfType(Of Polyline)().Single(Function(p) Not p.IsErased AndAlso p.NumberOfVertices = 4 AndAlso p.GetPoint2dAt(0).X >= 21000 AndAlso p.GetPoint2dAt(0).X <= 21020)
+        Assert.Equal(200.0, TilPln.Area, 6)
+        Assert.Equal(3.0, TilPln.Elevation, 6)
+        Dim TilTxt As MText = Db.StubObjects().OfType(Of MText)().Single(Function(m) Not m.IsErased AndAlso m.Contents.StartsWith("D9DTILE"))
+        Assert.Contains("3 Total Points", TilTxt.Contents)
+        Assert.Contains("2 " & TorneTix.CloudSupport.CldClassString(2) & " (2)", TilTxt.Contents)
+        Assert.Contains("1 " & TorneTix.CloudSupport.CldClassString(6) & " (6)", TilTxt.Contents)
+    End Sub
+
 End Class

@@ -37,8 +37,10 @@ Public Module SegmentList
     ''' <summary>Takes the next unused segment that meets a point; FarPnt is the end it leads to.</summary>
     Private Function NextAt(ByVal SegLst As List(Of Segment), ByVal EndDic As Dictionary(Of Tuple(Of Long, Long), List(Of Integer)), ByVal UseFlg() As Boolean, ByVal AtPnt As Point3d, ByRef FarPnt As Point3d) As Boolean
         Dim AtKey = PntKey(AtPnt)
-        If Not EndDic.ContainsKey(AtKey) Then Return False
-        For Each SegIdx As Integer In EndDic(AtKey)
+        ' The neighbouring cells too: ends within MchTol may fall either side of a cell edge.
+        Dim SegIds = From KeyX In {AtKey.Item1 - 1, AtKey.Item1, AtKey.Item1 + 1} From KeyY In {AtKey.Item2 - 1, AtKey.Item2, AtKey.Item2 + 1}
+                     Where EndDic.ContainsKey(Tuple.Create(KeyX, KeyY)) From SegIdx In EndDic(Tuple.Create(KeyX, KeyY)) Select SegIdx
+        For Each SegIdx As Integer In SegIds.ToList()
             If UseFlg(SegIdx) Then Continue For
             Dim CurSeg As Segment = SegLst(SegIdx)
             If SamPnt(CurSeg.BegPnt, AtPnt) Then

@@ -439,6 +439,11 @@ Namespace Bricscad.EditorInput
         End Function
         Friend Shared Function WildMatch(text As String, pattern As String) As Boolean
             For Each Pat In pattern.Split(","c)
+                ' A leading ~ matches anything but the pattern.
+                If Pat.Trim().StartsWith("~") Then
+                    If Not WildMatch(text, Pat.Trim().Substring(1)) Then Return True
+                    Continue For
+                End If
                 Dim RegStr = "^" & System.Text.RegularExpressions.Regex.Escape(Pat.Trim()).Replace("\*", ".*").Replace("\?", ".") & "$"
                 If System.Text.RegularExpressions.Regex.IsMatch(text, RegStr, System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then Return True
             Next
