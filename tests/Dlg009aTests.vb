@@ -425,6 +425,36 @@ Public Class Dlg009aTests
         Assert.All(NewPnt, Sub(p) Assert.Equal(25000.0, p.Position.X, 6))
     End Sub
 
+    <Fact>
+    Public Sub GeoBoreColumns_ColumnBlockHatchesEachLayerBelowTheCollar()
+        ImportBore()
+        Dim OldCst As String = TorneTix.MapDefault.GeoCstFil
+        TorneTix.MapDefault.GeoCstFil = IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a", "bhstrata.txt")
+        Dim NewRef As List(Of BlockReference) = Nothing
+        Try
+            Using Dlg As New TorneTix.GeoBoreColumns
+                Dlg.Show()
+                Dlg.InsBor.Checked = False : Dlg.ElvBar.Checked = False : Dlg.CorWid.Text = "2" : Dlg.SclFac.Text = "1" : Dlg.InsHor.Text = "26000" : Dlg.InsVer.Text = "0"
+                Dlg.SeqGrd.Rows.Clear() : Dlg.CorLst.ClearSelected() : Dlg.CorLst.SetSelected(Dlg.CorLst.Items.IndexOf("BH9"), True)
+                Dlg.CorAdd.PerformClick()
+                NewRef = Added(Of BlockReference)(Sub() Dlg.Accept.PerformClick())
+            End Using
+        Finally
+            TorneTix.MapDefault.GeoCstFil = OldCst
+        End Try
+        Dim ColRef = NewRef.Single(Function(b) b.Name = "BORE_BH9")
+        Assert.Equal(26000.0, ColRef.Position.X, 6)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkRec As BlockTableRecord = ColRef.BlockTableRecord.GetObject(OpenMode.ForRead)
+            Dim EntLst = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).ToList()
+            ' Rows at the collar (50) and at the foot of each layer (49.5, 47.5).
+            Assert.Equal({47.5, 49.5, 50.0}, EntLst.OfType(Of Line).Where(Function(l) l.StartPoint.Y = l.EndPoint.Y).Select(Function(l) Math.Round(l.StartPoint.Y, 6)).OrderBy(Function(y) y))
+            Dim ClyHat = EntLst.OfType(Of Hatch).Single(Function(h) h.PatternName = "ANSI31")
+            Assert.Equal(47.5, ClyHat.GeometricExtents.MinPoint.Y, 6) : Assert.Equal(49.5, ClyHat.GeometricExtents.MaxPoint.Y, 6)
+            Assert.Equal(4.0, ClyHat.Area, 6)
+        End Using
+    End Sub
+
 #Region "Images"
 
     ' A copy of the tagged photo (8x8 px; GPS 45°30'36" N, 15° E, 250.5 m; orientation 6) in a new folder.

@@ -437,4 +437,63 @@ Public Class Dlg009cTests
         End Using
     End Sub
 
+    ' SecConPts: three points of a group square to the alignment at station 50 (centre, 10 left,
+    ' 10 right) are joined into one section line, ordered left to right. (Without points in the
+    ' chosen group Accept stops at a MsgBox, so the group is filled first.)
+    <Fact>
+    Public Sub SecConnect_JoinsSquarePointsIntoSection()
+        AddAlign("D9CZCON", 11000, 100)
+        Dim PntLst As New List(Of TorneTix.SurveyPoint)
+        For Each PntVal In {New Double() {11000, 100}, New Double() {11010, 101}, New Double() {10990, 99}}
+            PntLst.Add(New TorneTix.SurveyPoint With {.Point = "C" & PntVal(1), .Easting = 50, .Northing = PntVal(0), .Elevation = PntVal(1), .RawDescription = "GND"})
+        Next
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
+            If Not BlkTbl.Has(TorneTix.MapDefault.PntSymNam) Then
+                Dim BlkRec As BlockTableRecord = TorneTix.SupExtDatabase.BlockAdd(Db, TorneTix.MapDefault.PntSymNam).GetObject(OpenMode.ForWrite)
+                For Each AtrTag In {"POINT", "DESCRIPTION", "ELEVATION"}
+                    Dim AtrDef As New AttributeDefinition(Point3d.Origin, "", AtrTag, AtrTag, ObjectId.Null)
+                    BlkRec.AppendEntity(AtrDef)
+                    Trn.AddNewlyCreatedDBObject(AtrDef, True)
+                Next
+            End If
+            TorneTix.Points.Add(PntLst, True, "D9CZCON")
+            Trn.Commit()
+        End Using
+        Using Dlg As New TorneTix.SecConnect
+            Dlg.Show()
+            Dlg.GrpLst.SelectedItem = "D9CZCON" : Dlg.AliLst.SelectedItem = "D9CZCON"
+            Dlg.DrwLay.Text = "D9CZCON" : Dlg.CenTol.Text = "0.5" : Dlg.DefTol.Text = "1"
+            Dlg.MaxLft.Text = "50" : Dlg.MaxRgt.Text = "50" : Dlg.DelOld.Checked = False
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim SecPly = Db.StubObjects().OfType(Of Polyline3d).Single(Function(p) Not p.IsErased AndAlso p.Layer = "D9CZCON")
+        Assert.Equal({New Point3d(50, 11010, 101), New Point3d(50, 11000, 100), New Point3d(50, 10990, 99)}, TorneTix.SupExtEntity.Points(SecPly, 0))
+        Assert.Equal("D9CZCON-Sections", TorneTix.ComSections.GetSectionInfo(SecPly, False).SerNam)
+        EraseSection(SecPly)
+    End Sub
+
+    ' SecPolyProps: a 3D line crossing the alignment at station 40 on its middle vertex is tagged
+    ' DSMW_SECSRC with the series, the station and the lengths back (-10) and forward (15).
+    <Fact>
+    Public Sub SecCmdUtilsPolyProperties_TagsCrossingSection()
+        Dim AliOid As ObjectId = AddAlign("D9CZPP", 12000, 100)
+        Dim SecPly As New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(40, 11990, 1), New Point3d(40, 12000, 2), New Point3d(40, 12015, 3)}), False)
+        AddEnt(SecPly)
+        Console.SetIn(New IO.StringReader(SecPly.Handle.ToString & vbLf & AliOid.Handle.ToString & vbLf & "Ground" & vbLf))
+        TorneTix.SecCmdUtils.PolyProperties()
+        Dim XdtVal = SecPly.GetXDataForApplication("DSMW_SECSRC").AsArray().Select(Function(v) CStr(v.Value)).ToArray
+        Assert.Equal({"1.0", "D9CZPP", "Ground", (40.0).ToString(TorneTix.MapDefault.AliStaFmt), "-10.00", "15.00"}, XdtVal.Skip(1))
+        EraseSection(SecPly)
+    End Sub
+
+    ' SecGenerate lists every tagged section of the drawing (GetAllSectionIds ignores its
+    ' alignment), so sections made here are taken out again.
+    Private Shared Sub EraseSection(ByVal SecEnt As Entity)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Trn.GetObject(SecEnt.ObjectId, OpenMode.ForWrite).Erase()
+            Trn.Commit()
+        End Using
+    End Sub
+
 End Class

@@ -136,7 +136,7 @@ Public Class MisPntTests
 
     <Fact>
     Public Sub PntFileCompare_ListsMovedChangedAndUnmatchedPoints()
-        Dim OneFil As String = TmpFile(".csv"), TwoFil As String = TmpFile(".csv")
+        Dim OneFil As String = TmpFile(".txt"), TwoFil As String = TmpFile(".txt")
         File.WriteAllLines(OneFil, {"1,100,200,10,IP", "2,110,210,11,CURB", "3,120,220,12,TREE", "4,130,230,13,MH"})
         File.WriteAllLines(TwoFil, {"1,100.005,200,10,IP", "2,110.3,210.4,11,CURB", "3,120,220,12,SHRUB", "5,140,240,14,MH"})
         Using Dlg As New PntFileCompare
@@ -153,7 +153,7 @@ Public Class MisPntTests
 
     <Fact>
     Public Sub PntFileView_ShowsFilePointsWithoutPosting()
-        Dim FilNam As String = TmpFile(".csv")
+        Dim FilNam As String = TmpFile(".txt")
         File.WriteAllLines(FilNam, {"71,1000,2000,50,A", "72,1001,2001,51,B", "73,1002,2002,52,C"})
         Dim OldCnt As Integer = Db.StubObjects().Count
         Using Dlg As New PntFileView

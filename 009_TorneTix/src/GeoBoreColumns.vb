@@ -152,8 +152,8 @@ Public Class GeoBoreColumns
 
                             Dim PntLst As New List(Of Point3d)
                             PntLst.Add(New Point3d(MinCol, HilDepth, 0))
-                            PntLst.Add(New Point3d(MinCol, HilDepth + ColMax, 0))
-                            PntLst.Add(New Point3d(MaxCol, HilDepth + ColMax, 0))
+                            PntLst.Add(New Point3d(MinCol, HilDepth - ColMax, 0))
+                            PntLst.Add(New Point3d(MaxCol, HilDepth - ColMax, 0))
                             PntLst.Add(New Point3d(MaxCol, HilDepth, 0))
                             Dim HatEnt As Hatch = AddHatch(BlkRec, PntLst, PatFil, PatSca, PatRot, False, False)
 

@@ -6,11 +6,9 @@ Namespace My.Resources
 
     Friend Module Resources
 
-        Private ReadOnly ImgDic As New Dictionary(Of String, System.Drawing.Bitmap)
-
+        ''' <summary>A new image on each call, as a resource manager gives: a form may dispose it.</summary>
         Private Function Blank(ByVal ImgNam As String) As System.Drawing.Bitmap
-            If Not ImgDic.ContainsKey(ImgNam) Then ImgDic.Add(ImgNam, New System.Drawing.Bitmap(16, 16))
-            Return ImgDic(ImgNam)
+            Return New System.Drawing.Bitmap(16, 16)
         End Function
 
         Friend ReadOnly Property ADD_DK As System.Drawing.Bitmap
