@@ -1,6 +1,8 @@
 #!/bin/bash
-# Restores and builds everything, runs the xunit tests under Mono and Xvfb (one process per test
-# class: Windows Forms under Mono keeps state per process), and ends with "N passed, N failed".
+# Restores and builds everything, runs the xunit tests under Mono and Xvfb, one process per test
+# class (Windows Forms under Mono keeps its state per process), and ends with "N passed, N failed".
+# The results are read from the runner's event stream, so a class whose tests all finished counts
+# even when Mono then stumbles while unloading the forms; a class that stops early counts as failed.
 set -e
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
@@ -9,19 +11,21 @@ runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.cons
 rm -rf tests/results && mkdir -p tests/results
 for cls in $(sed -n 's/^Public Class \([A-Za-z0-9]*Tests\)\b.*/\1/p' tests/*.vb | sort -u); do
   timeout 300 xvfb-run -a mono "$runner" tests/bin/Debug/TorneTix.Tests.dll -noshadow -parallel none \
-    -class "TorneTix.Tests.$cls" -xml "tests/results/$cls.xml" || echo "$cls: runner ended with $?"
-  [ -s "tests/results/$cls.xml" ] || echo "<assemblies><assembly passed=\"0\" failed=\"1\"/></assemblies>" > "tests/results/$cls.xml"
+    -json -class "TorneTix.Tests.$cls" > "tests/results/$cls.log" 2>&1 || true
+  grep -h '"testFailed"' "tests/results/$cls.log" | grep -o '"testName":"[^"]*"' || true
 done
 python3 - <<'PY'
-import glob, sys, xml.etree.ElementTree as ET
+import glob, re, sys
 p = f = s = 0
-for name in glob.glob('tests/results/*.xml'):
-    try:
-        root = ET.parse(name).getroot()
-    except Exception:
-        f += 1; continue
-    for a in root.iter('assembly'):
-        p += int(a.get('passed', 0)); f += int(a.get('failed', 0)) + int(a.get('errors', 0) or 0); s += int(a.get('skipped', 0))
+for name in sorted(glob.glob('tests/results/*.log')):
+    txt = open(name, errors='replace').read()
+    names = re.findall(r'"message":"testStarting"[^\n]*?"testName":"([^"]*)"', txt)
+    cp, cf, cs = (txt.count('"message":"test%s"' % k) for k in ('Passed', 'Failed', 'Skipped'))
+    if '"message":"testCollectionFinished"' not in txt:
+        cf += 1
+        print(name, 'stopped early; last test started:', names[-1] if names else '(none)')
+    p += cp; f += cf; s += cs
+    if cf: print(name, cf, 'failed')
 print(f'{p} passed, {f} failed' + (f', {s} skipped' if s else ''))
 sys.exit(1 if f or not p else 0)
 PY
