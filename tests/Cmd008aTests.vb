@@ -5,10 +5,6 @@ Imports Teigha.Geometry
 ''' <summary>Cmd008a command modules, run behind their licence checks as a licensed user reaches them.</summary>
 Public Class Cmd008aTests
 
-    Private Shared Function Db() As Database
-        Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
-    End Function
-
     ' Runs a job with the prompts answered by the lines; returns the ids it added to the drawing.
     Private Shared Function RunJob(ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As List(Of ObjectId)
         Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
@@ -61,18 +57,7 @@ Public Class Cmd008aTests
 
     ' Posts survey points at the places (east, north) with the drawing's point symbol; returns their handles.
     Private Shared Function AddSurPnts(ByVal ParamArray XyArr() As Double) As List(Of String)
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
-            If Not BlkTbl.Has(TorneTix.MapDefault.PntSymNam) Then
-                Dim BlkRec As BlockTableRecord = TorneTix.SupExtDatabase.BlockAdd(Db, TorneTix.MapDefault.PntSymNam).GetObject(OpenMode.ForWrite)
-                For Each AtrTag In {"POINT", "DESCRIPTION", "ELEVATION"}
-                    Dim AtrDef As New AttributeDefinition(Point3d.Origin, "", AtrTag, AtrTag, ObjectId.Null)
-                    BlkRec.AppendEntity(AtrDef)
-                    Trn.AddNewlyCreatedDBObject(AtrDef, True)
-                Next
-            End If
-            Trn.Commit()
-        End Using
+        DefinePointBlock()
         Dim PntLst As New List(Of SurveyPoint)
         For Idx As Integer = 0 To XyArr.Length - 1 Step 2
             PntLst.Add(New SurveyPoint With {.Point = "<Auto>", .Easting = XyArr(Idx), .Northing = XyArr(Idx + 1), .Elevation = 10, .RawDescription = "DRW"})

@@ -6,24 +6,6 @@ Imports Teigha.Geometry
 ''' <summary>Cmd008b modules (map files, labels, projection tools, boreholes), run behind their licence checks.</summary>
 Public Class Cmd008bTests
 
-    Private Shared Function Db() As Database
-        Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
-    End Function
-
-    ' Runs a job with the prompts answered by the lines; returns what it printed.
-    Private Shared Function RunJob(ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As String
-        Dim OutTxt As New StringWriter()
-        Dim OldOut = Console.Out
-        Console.SetIn(New StringReader(String.Join(vbLf, LinArr) & vbLf))
-        Console.SetOut(OutTxt)
-        Try
-            JobAct()
-        Finally
-            Console.SetOut(OldOut)
-        End Try
-        Return OutTxt.ToString()
-    End Function
-
     ' Adds a closed plan polyline to model space.
     Private Shared Function AddPline(ByVal ParamArray PntArr() As Point2d) As Polyline
         Return AddPline(0.0, PntArr)

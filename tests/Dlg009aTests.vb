@@ -5,10 +5,6 @@ Imports Teigha.Geometry
 ''' <summary>Dlg009a dialogs, run behind their licence checks as a licensed user reaches them.</summary>
 Public Class Dlg009aTests
 
-    Private Shared Function Db() As Database
-        Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
-    End Function
-
     ' Adds a line to model space and returns its handle text.
     Private Shared Function AddLine(ByVal BegPnt As Point3d, ByVal EndPnt As Point3d) As String
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()

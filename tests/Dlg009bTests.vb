@@ -5,10 +5,6 @@ Imports Teigha.Geometry
 ''' <summary>Dlg009b point and polyline dialogs, run behind their licence checks as a licensed user reaches them.</summary>
 Public Class Dlg009bTests
 
-    Private Shared Function Db() As Database
-        Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
-    End Function
-
     ' Adds a lightweight polyline at the elevation to model space and returns it.
     Private Shared Function AddPline(ByVal ElvVal As Double, ByVal ParamArray PntArr() As Point2d) As Polyline
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
@@ -25,23 +21,6 @@ Public Class Dlg009bTests
             Return NewPln
         End Using
     End Function
-
-    ' Points.Add posts inserts of the point block only when the drawing defines it (no point
-    ' block drawing is read here), so the block is defined as a user's drawing holds it.
-    Private Shared Sub DefinePointBlock()
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
-            If Not BlkTbl.Has(TorneTix.MapDefault.PntSymNam) Then
-                Dim BlkRec As BlockTableRecord = TorneTix.SupExtDatabase.BlockAdd(Db, TorneTix.MapDefault.PntSymNam).GetObject(OpenMode.ForWrite)
-                For Each AtrTag In {"POINT", "DESCRIPTION", "ELEVATION"}
-                    Dim AtrDef As New AttributeDefinition(Point3d.Origin, "", AtrTag, AtrTag, ObjectId.Null)
-                    BlkRec.AppendEntity(AtrDef)
-                    Trn.AddNewlyCreatedDBObject(AtrDef, True)
-                Next
-            End If
-            Trn.Commit()
-        End Using
-    End Sub
 
     ' The point inserts at the spot, with their POINT attribute text.
     Private Shared Function PointsAt(ByVal EasVal As Double, ByVal NorVal As Double) As List(Of String)

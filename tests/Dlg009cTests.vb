@@ -5,10 +5,6 @@ Imports Teigha.Geometry
 ''' <summary>Dlg009c projection and section dialogs, run as a licensed user reaches them.</summary>
 Public Class Dlg009cTests
 
-    Private Shared Function Db() As Database
-        Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
-    End Function
-
     ' Appends the entity to model space and returns its id.
     Private Shared Function AddEnt(ByVal NewEnt As Entity) As ObjectId
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
@@ -447,16 +443,8 @@ Public Class Dlg009cTests
         For Each PntVal In {New Double() {11000, 100}, New Double() {11010, 101}, New Double() {10990, 99}}
             PntLst.Add(New TorneTix.SurveyPoint With {.Point = "C" & PntVal(1), .Easting = 50, .Northing = PntVal(0), .Elevation = PntVal(1), .RawDescription = "GND"})
         Next
+        DefinePointBlock()
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
-            If Not BlkTbl.Has(TorneTix.MapDefault.PntSymNam) Then
-                Dim BlkRec As BlockTableRecord = TorneTix.SupExtDatabase.BlockAdd(Db, TorneTix.MapDefault.PntSymNam).GetObject(OpenMode.ForWrite)
-                For Each AtrTag In {"POINT", "DESCRIPTION", "ELEVATION"}
-                    Dim AtrDef As New AttributeDefinition(Point3d.Origin, "", AtrTag, AtrTag, ObjectId.Null)
-                    BlkRec.AppendEntity(AtrDef)
-                    Trn.AddNewlyCreatedDBObject(AtrDef, True)
-                Next
-            End If
             TorneTix.Points.Add(PntLst, True, "D9CZCON")
             Trn.Commit()
         End Using

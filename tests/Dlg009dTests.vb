@@ -6,10 +6,6 @@ Imports TorneTix.ClipEngine
 ''' <summary>Dlg009d surface dialogs and the clip engine, run as a licensed user reaches them.</summary>
 Public Class Dlg009dTests
 
-    Private Shared Function Db() As Database
-        Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
-    End Function
-
     ' Adds points to model space and returns the selection answer: their handles on one line.
     Private Shared Function AddPoints(ParamArray PntLst() As Point3d) As String
         Dim HndLst As New List(Of String)

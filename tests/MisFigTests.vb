@@ -6,10 +6,6 @@ Imports TorneTix
 ''' <summary>MisFig: the figure commands of FigCmdUtils, run behind their licence checks with prompt answers.</summary>
 Public Class MisFigTests
 
-    Private Shared Function Db() As Database
-        Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
-    End Function
-
     ' Runs a job with the prompts answered by the lines; returns the ids it added to the drawing.
     Private Shared Function RunJob(ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As List(Of ObjectId)
         Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
@@ -313,19 +309,7 @@ Public Class MisFigTests
 
     <Fact>
     Public Sub Commit_ThenSnap_PutsVerticesOnThePoints()
-        ' The point symbol, which Points.Add otherwise loads from the points folder.
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
-            If Not BlkTbl.Has(MapDefault.PntSymNam) Then
-                Dim BlkRec As BlockTableRecord = SupExtDatabase.BlockAdd(Db, MapDefault.PntSymNam).GetObject(OpenMode.ForWrite)
-                For Each AtrTag In {"POINT", "DESCRIPTION", "ELEVATION"}
-                    Dim AtrDef As New AttributeDefinition(Point3d.Origin, "", AtrTag, AtrTag, ObjectId.Null)
-                    BlkRec.AppendEntity(AtrDef)
-                    Trn.AddNewlyCreatedDBObject(AtrDef, True)
-                Next
-            End If
-            Trn.Commit()
-        End Using
+        DefinePointBlock()
         Dim FigHnd = AddFig(True, False, {P(1400, 0, 1), P(1410, 0, 2)}, FigNam:="MISFIG-BOC")
         RunJob(AddressOf FigCmdUtils.Commit, FigHnd)
         Dim SvyLst = Points.GetAll().Where(Function(p) p.RawDescription = "MISFIG-BOC").ToList()

@@ -6,24 +6,6 @@ Imports Teigha.Geometry
 ''' <summary>MisMap dialogs and palettes the commands open, run behind their licence checks.</summary>
 Public Class MisMapTests
 
-    Private Shared Function Db() As Database
-        Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
-    End Function
-
-    ' Runs a job with the prompts answered by the lines; returns what it printed.
-    Private Shared Function RunJob(ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As String
-        Dim OutTxt As New StringWriter()
-        Dim OldOut = Console.Out
-        Console.SetIn(New StringReader(String.Join(vbLf, LinArr) & vbLf))
-        Console.SetOut(OutTxt)
-        Try
-            JobAct()
-        Finally
-            Console.SetOut(OldOut)
-        End Try
-        Return OutTxt.ToString()
-    End Function
-
     ' The objects a job adds to the drawing.
     Private Shared Function Added(Of T)(ByVal JobAct As Action) As List(Of T)
         Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
@@ -50,23 +32,6 @@ Public Class MisMapTests
         End Using
         Return NewEnt.ObjectId
     End Function
-
-    ' The drawing's point symbol (SurveyPoint with point, description and elevation attributes),
-    ' which Points.Add otherwise loads from the points folder.
-    Private Shared Sub PntBlock()
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
-            If Not BlkTbl.Has(TorneTix.MapDefault.PntSymNam) Then
-                Dim BlkRec As BlockTableRecord = TorneTix.SupExtDatabase.BlockAdd(Db, TorneTix.MapDefault.PntSymNam).GetObject(OpenMode.ForWrite)
-                For Each AtrTag In {"POINT", "DESCRIPTION", "ELEVATION"}
-                    Dim AtrDef As New AttributeDefinition(Point3d.Origin, "", AtrTag, AtrTag, ObjectId.Null)
-                    BlkRec.AppendEntity(AtrDef)
-                    Trn.AddNewlyCreatedDBObject(AtrDef, True)
-                Next
-            End If
-            Trn.Commit()
-        End Using
-    End Sub
 
     Private Shared Function TmpFile(ByVal ExtStr As String) As String
         Return Path.Combine(Path.GetTempPath(), "MisMap_" & Guid.NewGuid().ToString("N") & ExtStr)
@@ -155,7 +120,7 @@ Public Class MisMapTests
 
     <Fact>
     Public Sub AliSample_FigureCrossingsBecomePointsWithTheFigureElevation()
-        PntBlock()
+        DefinePointBlock()
         Dim AliOid = AddAlign("MMSMP", 100, Vtx(72000, 0), Vtx(72100, 0))
         ' A 3D figure 10 left of the alignment rising from 10 to 20, and one 8 to the right at 5.
         Dim FigOne = AddEnt(New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(72000, 10, 10), New Point3d(72100, 10, 20)}), False))
@@ -273,7 +238,7 @@ Public Class MisMapTests
 
     <Fact>
     Public Sub AppXmlExport_PointsAndAlignmentCurvesGoToLandXml()
-        PntBlock()
+        DefinePointBlock()
         AddAlign("MMXML", 1000, Vtx(76000, 0), Vtx(76100, 0, 1), Vtx(76100, 100))
         RunJob(Sub()
                    Using Trn As Transaction = Db.TransactionManager.StartTransaction()
@@ -393,7 +358,7 @@ Public Class MisMapTests
 
     <Fact>
     Public Sub AliSample_AVertexOnTheSectionIsSampledOnce()
-        PntBlock()
+        DefinePointBlock()
         AddAlign("MMSMV", 0, Vtx(79000, 0), Vtx(79100, 0))
         ' The figure bends exactly at station 50, on the section line.
         Dim FigOid = AddEnt(New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(79040, 20, 1), New Point3d(79050, 5, 2), New Point3d(79040, -20, 3)}), False))

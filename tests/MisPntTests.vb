@@ -7,24 +7,6 @@ Imports TorneTix
 ''' <summary>MisPnt point, parcel and contour dialogs and commands, run behind their licence checks.</summary>
 Public Class MisPntTests
 
-    Private Shared Function Db() As Database
-        Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
-    End Function
-
-    ' Runs a job with the prompts answered by the lines; returns what it printed.
-    Private Shared Function RunJob(ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As String
-        Dim OutTxt As New StringWriter()
-        Dim OldOut = Console.Out
-        Console.SetIn(New StringReader(String.Join(vbLf, LinArr) & vbLf))
-        Console.SetOut(OutTxt)
-        Try
-            JobAct()
-        Finally
-            Console.SetOut(OldOut)
-        End Try
-        Return OutTxt.ToString()
-    End Function
-
     Private Shared Function TmpFile(ByVal ExtStr As String) As String
         Return Path.Combine(Path.GetTempPath(), "MisPnt_" & Guid.NewGuid().ToString("N") & ExtStr)
     End Function
@@ -36,19 +18,7 @@ Public Class MisPntTests
         For Idx As Integer = 0 To PntArr.Length - 1 Step 5
             PntLst.Add(New SurveyPoint With {.Point = PntArr(Idx), .Easting = PntArr(Idx + 1), .Northing = PntArr(Idx + 2), .Elevation = PntArr(Idx + 3), .RawDescription = PntArr(Idx + 4)})
         Next
-        ' The point symbol with its attributes, as the symbol library would give it.
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
-            If Not BlkTbl.Has(MapDefault.PntSymNam) Then
-                Dim BlkRec As BlockTableRecord = SupExtDatabase.BlockAdd(Db, MapDefault.PntSymNam).GetObject(OpenMode.ForWrite)
-                For Each AtrTag In {"POINT", "DESCRIPTION", "ELEVATION"}
-                    Dim AtrDef As New AttributeDefinition(Point3d.Origin, "", AtrTag, AtrTag, ObjectId.Null)
-                    BlkRec.AppendEntity(AtrDef)
-                    Trn.AddNewlyCreatedDBObject(AtrDef, True)
-                Next
-            End If
-            Trn.Commit()
-        End Using
+        DefinePointBlock()
         RunJob(Sub()
                    Using Trn As Transaction = Db.TransactionManager.StartTransaction()
                        Points.GroupAdd(GrpNam)

@@ -6,10 +6,6 @@ Imports TorneTix
 ''' <summary>MisSur: the surface, section and projection dialogs the commands open, run behind their licence checks.</summary>
 Public Class MisSurTests
 
-    Private Shared Function Db() As Database
-        Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
-    End Function
-
     ' A TIN surface through the points, made as SurQuiMak makes one.
     Private Shared Sub MakeTin(ByVal SurNam As String, ByVal ParamArray PntArr() As Point3d)
         Surfaces.QuickMakeTin(New List(Of Point3d)(PntArr), SurNam)

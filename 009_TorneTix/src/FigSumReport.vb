@@ -237,7 +237,7 @@ Public Class FigSumReport
                     Dim FigPro As Dictionary(Of String, Object) = SupExtFigures.GetProperties(FigEnt)
 
                     ' Create Figure Data Table Row
-                    Dim RowNew As DataRow = RepTbl.Rows.Add()
+                    Dim RowNew As DataRow = RepTbl.Rows.Add(FigNam)
 
                     ' Add Figure Data (locate by type)
                     For Idx2 As Integer = 0 To FldGrd.RowCount - 1

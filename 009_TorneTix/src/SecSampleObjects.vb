@@ -74,62 +74,36 @@ Public Class SecSampleObjects
     ''' </summary>
     Private Function SampleAll() As Integer
 
-        Dim SecCnt As Integer = 0
-        Dim IntPnt As New Point3d
-
+        ' The vertices of every selected object, read once.
+        Dim PatLst As New List(Of List(Of Point3d))
         Using ActTrn As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
-
-            Dim AliInf As Alignments.AlignInfo = Alignments.GetInfo(AliLst.Text)
-            If AliInf.HorOid.IsValid Then
-
-                ' The vertices of every selected object, read once.
-                Dim PatLst As New List(Of List(Of Point3d))
-                For Each EntOid As ObjectId In ObjLst
-                    If EntOid.IsErased Then Continue For
-                    Dim CurEnt As Entity = EntOid.GetObject(OpenMode.ForRead)
-                    PatLst.Add(SupExtEntity.Points(CurEnt, 0))
-                Next
-
-                Dim SmpDic As Dictionary(Of Double, ObjectId) = ComSections.GetSampleIds(AliInf.HorOid, SerLst.Text, False)
-                Dim MdlSpc As BlockTableRecord = SupExtDatabase.ModelSpace(SupExtDatabase.ActDbs, OpenMode.ForWrite)
-                Dim LayOid As ObjectId = SupExtDatabase.LayerAdd(SupExtDatabase.ActDbs, DrwLay.Text, -1)
-                SupExtDatabase.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_SECSRC")
-
-                For Each SmpKvp As KeyValuePair(Of Double, ObjectId) In SmpDic
-
-                    Dim SmpPts As List(Of Point3d) = ComSections.GetSamplePoints(SmpKvp.Value, False)
-                    Dim SelPts As New List(Of Point3d)
-
-                    For SmpIdx As Integer = 0 To SmpPts.Count - 2
-                        For Each PatAry As List(Of Point3d) In PatLst
-                            For VerIdx As Integer = 0 To PatAry.Count - 2
-                                ' The crossing is taken on the object's segment (second pair),
-                                ' so its Z is graded between that segment's ends.
-                                If SupGenMath.PntIntDirDir(SmpPts(SmpIdx), SmpPts(SmpIdx + 1), PatAry(VerIdx), PatAry(VerIdx + 1), IntPnt) = 1 Then
-                                    SupExtPoint3d.SetElevOnGrade(IntPnt, PatAry(VerIdx), PatAry(VerIdx + 1))
-                                    SupExtPoint3d.CheckAdd(SelPts, IntPnt)
-                                End If
-                            Next
-                        Next
-                    Next
-
-                    If SelPts.Count > 1 Then
-                        SupExtPoint3d.SortByDist(SelPts, SmpPts(0))
-                        Dim SecPol As Polyline3d = SupExtBlockRec.Add3dPolyline(MdlSpc, SelPts)
-                        SecPol.LayerId = LayOid
-                        ComSections.SetSectionInfo(SecPol, New ComSections.SectionInfo With {.AliOid = AliInf.HorOid, .SerNam = SerLst.Text})
-                        SecCnt += 1
-                    End If
-
-                Next
-
-            End If
-
+            For Each EntOid As ObjectId In ObjLst
+                If EntOid.IsErased Then Continue For
+                Dim CurEnt As Entity = EntOid.GetObject(OpenMode.ForRead)
+                PatLst.Add(SupExtEntity.Points(CurEnt, 0))
+            Next
             ActTrn.Commit()
-
         End Using
 
-        Return SecCnt
+        Return SecSampleSurface.SampleSeries(AliLst.Text, SerLst.Text, DrwLay.Text,
+            Function(SmpPts)
+                Dim SelPts As New List(Of Point3d)
+                Dim IntPnt As New Point3d
+                For SmpIdx As Integer = 0 To SmpPts.Count - 2
+                    For Each PatAry As List(Of Point3d) In PatLst
+                        For VerIdx As Integer = 0 To PatAry.Count - 2
+                            ' The crossing is taken on the object's segment (second pair),
+                            ' so its Z is graded between that segment's ends.
+                            If SupGenMath.PntIntDirDir(SmpPts(SmpIdx), SmpPts(SmpIdx + 1), PatAry(VerIdx), PatAry(VerIdx + 1), IntPnt) = 1 Then
+                                SupExtPoint3d.SetElevOnGrade(IntPnt, PatAry(VerIdx), PatAry(VerIdx + 1))
+                                SupExtPoint3d.CheckAdd(SelPts, IntPnt)
+                            End If
+                        Next
+                    Next
+                Next
+                If SelPts.Count > 1 Then SupExtPoint3d.SortByDist(SelPts, SmpPts(0))
+                Return SelPts
+            End Function)
 
     End Function
 

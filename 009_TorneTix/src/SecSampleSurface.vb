@@ -49,29 +49,36 @@ Public Class SecSampleSurface
     ''' a surface edge between them, at the surface elevation. Returns how many were drawn.
     ''' </summary>
     Private Function SampleAll() As Integer
+        ' A sample line off the surface gets no elevations (-32767), so it is skipped.
+        Return SampleSeries(AliLst.Text, SerLst.Text, DrwLay.Text, Function(SmpPts) Surfaces.Samples(SurNam.Text, SmpPts).FindAll(Function(GndPnt) GndPnt.Z > -32767))
+    End Function
+
+    ''' <summary>
+    ''' One 3D polyline per sample line of the alignment's series, through the points SecPts gives
+    ''' for the sample line's points (fewer than two: none), on the layer and tagged as a section
+    ''' source of the series. Returns how many were drawn.
+    ''' </summary>
+    Friend Shared Function SampleSeries(AliNam As String, SerNam As String, LayNam As String, SecPts As Func(Of List(Of Point3d), List(Of Point3d))) As Integer
 
         Dim SecCnt As Integer = 0
 
         Using ActTrn As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
 
-            Dim AliInf As Alignments.AlignInfo = Alignments.GetInfo(AliLst.Text)
+            Dim AliInf As Alignments.AlignInfo = Alignments.GetInfo(AliNam)
             If AliInf.HorOid.IsValid Then
 
-                Dim SmpDic As Dictionary(Of Double, ObjectId) = ComSections.GetSampleIds(AliInf.HorOid, SerLst.Text, False)
+                Dim SmpDic As Dictionary(Of Double, ObjectId) = ComSections.GetSampleIds(AliInf.HorOid, SerNam, False)
                 Dim MdlSpc As BlockTableRecord = SupExtDatabase.ModelSpace(SupExtDatabase.ActDbs, OpenMode.ForWrite)
-                Dim LayOid As ObjectId = SupExtDatabase.LayerAdd(SupExtDatabase.ActDbs, DrwLay.Text, -1)
+                Dim LayOid As ObjectId = SupExtDatabase.LayerAdd(SupExtDatabase.ActDbs, LayNam, -1)
                 SupExtDatabase.RegAppAdd(SupExtDatabase.ActDbs, "DSMW_SECSRC")
 
                 SupExtEditor.ProgressInit(SupExtEditor.ActEdt, "Sampling: ", SmpDic.Count)
                 For Each SmpKvp As KeyValuePair(Of Double, ObjectId) In SmpDic
-                    Dim SmpPts As List(Of Point3d) = ComSections.GetSamplePoints(SmpKvp.Value, False)
-                    Dim GndPts As List(Of Point3d) = Surfaces.Samples(SurNam.Text, SmpPts)
-                    ' A sample line off the surface gets no elevations (-32767), so it is skipped.
-                    GndPts.RemoveAll(Function(GndPnt) GndPnt.Z <= -32767)
-                    If GndPts.Count > 1 Then
-                        Dim SecPol As Polyline3d = SupExtBlockRec.Add3dPolyline(MdlSpc, GndPts)
+                    Dim PolPts As List(Of Point3d) = SecPts(ComSections.GetSamplePoints(SmpKvp.Value, False))
+                    If PolPts.Count > 1 Then
+                        Dim SecPol As Polyline3d = SupExtBlockRec.Add3dPolyline(MdlSpc, PolPts)
                         SecPol.LayerId = LayOid
-                        ComSections.SetSectionInfo(SecPol, New ComSections.SectionInfo With {.AliOid = AliInf.HorOid, .SerNam = SerLst.Text})
+                        ComSections.SetSectionInfo(SecPol, New ComSections.SectionInfo With {.AliOid = AliInf.HorOid, .SerNam = SerNam})
                         SecCnt += 1
                     End If
                     SupExtEditor.ProgressBump(SupExtEditor.ActEdt)

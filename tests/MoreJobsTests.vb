@@ -1,0 +1,214 @@
+Imports Xunit
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+
+''' <summary>The joined jobs still untested, run behind their licence checks as a licensed user reaches them.</summary>
+Public Class MoreJobsTests
+
+    Private Shared Function Db() As Database
+        Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
+    End Function
+
+    ' Adds a polyline through the points (closed when asked), at the elevation; returns its handle text.
+    Private Shared Function AddPln(ByVal ElvVal As Double, ByVal IsClo As Boolean, ByVal ParamArray PntArr() As Point2d) As String
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkTbl As BlockTable = Trn.GetObject(Db.BlockTableId, OpenMode.ForRead)
+            Dim MdlSpc As BlockTableRecord = Trn.GetObject(BlkTbl(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
+            Dim NewPln As New Polyline
+            For PntIdx As Integer = 0 To PntArr.Length - 1
+                NewPln.AddVertexAt(PntIdx, PntArr(PntIdx), 0, 0, 0)
+            Next
+            NewPln.Closed = IsClo : NewPln.Elevation = ElvVal
+            MdlSpc.AppendEntity(NewPln)
+            Trn.AddNewlyCreatedDBObject(NewPln, True)
+            Trn.Commit()
+            Return NewPln.Handle.ToString()
+        End Using
+    End Function
+
+    ' Entities of type T the action added.
+    Private Shared Function Added(Of T As Entity)(ByVal JobAct As Action) As List(Of T)
+        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
+        JobAct()
+        Return Db.StubObjects().OfType(Of T).Where(Function(e) Not OldIds.Contains(e.ObjectId) AndAlso Not e.IsErased).ToList()
+    End Function
+
+    ' Runs the action, answering the file dialog of that title with the file (Mono's dialog: file name box, Open button).
+    Private Shared Sub WithFile(ByVal DlgTtl As String, ByVal FilPth As String, ByVal JobAct As Action)
+        Dim Kids As Func(Of Control, IEnumerable(Of Control)) = Nothing
+        Kids = Function(c) c.Controls.Cast(Of Control).SelectMany(Function(k) {k}.Concat(Kids(k)))
+        Dim IdlHnd As EventHandler = Sub(s, e)
+                                         For Each OpnFrm In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Text = DlgTtl).ToArray()
+                                             Kids(OpnFrm).OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = FilPth
+                                             Kids(OpnFrm).OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
+                                         Next
+                                     End Sub
+        AddHandler Application.Idle, IdlHnd
+        Try
+            JobAct()
+        Finally
+            RemoveHandler Application.Idle, IdlHnd
+        End Try
+    End Sub
+
+    ' Writes a shapefile of the type through the plug-in's ShapeFile: one field, one record per ring.
+    Private Shared Function WriteShape(ByVal ShpTyp As TorneTix.ShapeSupport.ShapeType, ByVal FldNam As String, ByVal RecLst As List(Of KeyValuePair(Of String, Point3d()))) As String
+        Dim ShpPth As String = IO.Path.Combine(IO.Path.GetTempPath(), "MJT" & Guid.NewGuid().ToString("N").Substring(0, 8) & ".shp")
+        Using ShpFil As New TorneTix.ShapeFile
+            ShpFil.Create(ShpPth, ShpTyp)
+            ShpFil.AddField(FldNam, "C", 16)
+            For Each RecVal In RecLst
+                ShpFil.WritePoints(New List(Of List(Of Point3d)) From {RecVal.Value.ToList()})
+                ShpFil.WriteData(New Dictionary(Of String, String) From {{FldNam, RecVal.Key}})
+            Next
+        End Using
+        Return ShpPth
+    End Function
+
+    <Fact>
+    Public Sub PlcIntermediate_ErasesOnlyPolylinesOffTheMajorInterval()
+        Dim KepHnd As String = AddPln(20.0004, False, New Point2d(30000, 0), New Point2d(30010, 0))
+        Dim DelHnd As String = AddPln(25, False, New Point2d(30000, 5), New Point2d(30010, 5))
+        Using Dlg As New TorneTix.PlcIntermediate
+            Dlg.Show()
+            Dlg.MajInt.Text = "10"
+            Console.SetIn(New IO.StringReader(KepHnd & " " & DelHnd & vbLf))
+            Dlg.SelPol.PerformClick()
+            Dlg.Accept.PerformClick()
+        End Using
+        Assert.False(TorneTix.SupExtObjectId.ObjMix2Oid(KepHnd).IsErased)
+        Assert.True(TorneTix.SupExtObjectId.ObjMix2Oid(DelHnd).IsErased)
+    End Sub
+
+    <Fact>
+    Public Sub PlcShapeRead_ContoursGetTheirElevationAndMajorOrMinorLayer()
+        Dim ShpPth As String = WriteShape(TorneTix.ShapeSupport.ShapeType.Polygon, "ELEV", New List(Of KeyValuePair(Of String, Point3d())) From {
+            New KeyValuePair(Of String, Point3d())("1500", {New Point3d(31000, 0, 0), New Point3d(31010, 0, 0)}),
+            New KeyValuePair(Of String, Point3d())("1550", {New Point3d(31000, 5, 0), New Point3d(31010, 5, 0)})})
+        ' ShapeFile writes no polyline type: its polygon records have the polyline layout, so type 5 becomes 3.
+        Dim ShpByt As Byte() = IO.File.ReadAllBytes(ShpPth)
+        ShpByt(32) = 3
+        Dim RecPos As Integer = 100
+        While RecPos < ShpByt.Length
+            ShpByt(RecPos + 8) = 3
+            RecPos += 8 + 2 * ((CInt(ShpByt(RecPos + 6)) << 8) Or ShpByt(RecPos + 7))
+        End While
+        IO.File.WriteAllBytes(ShpPth, ShpByt)
+        Dim NewPln As List(Of Polyline) = Nothing
+        Using Dlg As New TorneTix.PlcShapeRead
+            Dlg.Show()
+            WithFile("Select Shape File", ShpPth, Sub() Dlg.ShpSel.PerformClick())
+            Assert.Equal("<ELEV>", Dlg.ElvLst.Text)
+            Dlg.LayTog.Checked = True : Dlg.ConInt.Value = 100
+            Dlg.MajLst.Text = "MJT-MAJ" : Dlg.MinLst.Text = "MJT-MIN"
+            NewPln = Added(Of Polyline)(Sub() Dlg.Accept.PerformClick())
+        End Using
+        Assert.Equal(2, NewPln.Count)
+        Assert.Equal("MJT-MAJ", NewPln.Single(Function(p) p.Elevation = 1500).Layer)
+        Assert.Equal("MJT-MIN", NewPln.Single(Function(p) p.Elevation = 1550).Layer)
+        Assert.Equal(31010.0, NewPln(0).EndPoint.X, 6)
+    End Sub
+
+    <Fact>
+    Public Sub ParShapeRead_PolygonRecordBecomesANamedParcelWithItsLabel()
+        Dim ParNam As String = "MJT" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpper()
+        Dim ShpPth As String = WriteShape(TorneTix.ShapeSupport.ShapeType.Polygon, "NAME", New List(Of KeyValuePair(Of String, Point3d())) From {
+            New KeyValuePair(Of String, Point3d())(ParNam, {New Point3d(32000, 0, 0), New Point3d(32000, 10, 0), New Point3d(32020, 10, 0), New Point3d(32020, 0, 0), New Point3d(32000, 0, 0)})})
+        Dim NewMtx As List(Of MText) = Nothing
+        Using Dlg As New TorneTix.ParShapeRead
+            Dlg.Show()
+            WithFile("Select Shape File", ShpPth, Sub() Dlg.ShpSel.PerformClick())
+            Assert.True(Dlg.Accept.Enabled)
+            Dlg.NamLst.Text = "NAME"
+            NewMtx = Added(Of MText)(Sub() Dlg.Accept.PerformClick())
+        End Using
+        Dim ParInf As TorneTix.Parcels.ParcelInfo
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            ParInf = TorneTix.Parcels.GetData(ParNam)
+        End Using
+        Assert.True(ParInf.ValPar)
+        Assert.Equal(200.0, ParInf.AreVal, 6)
+        Dim LabMtx = NewMtx.Single()
+        Assert.StartsWith(ParNam, LabMtx.Contents)
+        Assert.Equal(32010.0, LabMtx.Location.X, 6) : Assert.Equal(5.0, LabMtx.Location.Y, 6)
+    End Sub
+
+    <Fact>
+    Public Sub ParManager_AutoNumberedPolylineBecomesAPaddedParcelWithLabel()
+        Dim PlnHnd As String = AddPln(0, True, New Point2d(33000, 0), New Point2d(33000, 10), New Point2d(33010, 10), New Point2d(33010, 0))
+        Dim ParPre As String = "MJT" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpper() & "-"
+        Dim NewMtx As List(Of MText) = Nothing
+        Using Dlg As New TorneTix.ParManager
+            Dlg.Show()
+            Console.SetIn(New IO.StringReader(PlnHnd & vbLf))
+            Dlg.PlnSel.PerformClick()
+            Dlg.PlnNum.Checked = True : Dlg.PlnPad.Checked = True : Dlg.PlnLbl.Checked = True
+            Dlg.PlnBeg.Text = "7" : Dlg.PlnPre.Text = ParPre
+            NewMtx = Added(Of MText)(Sub() Dlg.PlnPrc.PerformClick())
+            Dim ParRow = Dlg.ParGrd.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells(0).Value) = ParPre & "0007")
+            Assert.Equal("2", CStr(ParRow.Cells(1).Value))
+        End Using
+        Assert.Equal(ParPre & "0007", NewMtx.Single().Contents)
+        Assert.Equal(33005.0, NewMtx.Single().Location.X, 6)
+    End Sub
+
+    ' The report page the dialog's browser holds.
+    Private Shared Function RepDoc(ByVal WebWin As WebBrowser) As String
+        Return GetType(TorneTix.SupExtWebReport).GetMethod("GetDocument", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {WebWin})
+    End Function
+
+    <Fact>
+    Public Sub FigSumReport_PickedFigureRowGivesItsAreaAndLength()
+        Dim FigHnd As String = AddPln(0, True, New Point2d(34000, 0), New Point2d(34000, 10), New Point2d(34020, 10), New Point2d(34020, 0))
+        Using Dlg As New TorneTix.FigSumReport
+            Dlg.Show()
+            Console.SetIn(New IO.StringReader(FigHnd & vbLf))
+            Dlg.FigSel.PerformClick()
+            Assert.Equal({FigHnd}, Dlg.FigLst.SelectedItems.Cast(Of String).ToArray)
+            Dlg.RepGen.PerformClick()
+            Dim RowLst = RepDoc(Dlg.WebWin).Split({"<tr"}, StringSplitOptions.None).Where(Function(r) r.Contains(FigHnd)).ToList
+            Assert.Single(RowLst)
+            Assert.Contains("200.", RowLst(0)) : Assert.Contains("60.", RowLst(0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ParSumReport_ParcelRowGivesItsAreaAndPerimeter()
+        Dim PlnHnd As String = AddPln(0, True, New Point2d(35000, 0), New Point2d(35000, 10), New Point2d(35030, 10), New Point2d(35030, 0))
+        Dim ParNam As String = "MJT" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpper()
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.Parcels.AddByName(ParNam, "LOT")
+            TorneTix.Parcels.ObjectAdd(ParNam, TorneTix.SupExtObjectId.ObjMix2Oid(PlnHnd))
+            Trn.Commit()
+        End Using
+        Using Dlg As New TorneTix.ParSumReport
+            Dlg.Show()
+            Dlg.ParNon.PerformClick()
+            Dlg.ParLst.SelectedItem = ParNam
+            Dlg.ParGen.PerformClick()
+            Dim RowLst = RepDoc(Dlg.WebWin).Split({"<tr"}, StringSplitOptions.None).Where(Function(r) r.Contains(ParNam)).ToList
+            Assert.Single(RowLst)
+            Assert.Contains("300.", RowLst(0)) : Assert.Contains("80.", RowLst(0)) : Assert.Contains("LOT", RowLst(0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GenSymMan_SymbolFolderListsItsDrawingsByName()
+        Dim SymFol As String = IO.Path.Combine(IO.Path.GetTempPath(), "MJTSYM" & Guid.NewGuid().ToString("N").Substring(0, 6))
+        IO.Directory.CreateDirectory(IO.Path.Combine(SymFol, "Trees"))
+        IO.File.WriteAllBytes(IO.Path.Combine(SymFol, "Trees", "Oak.dwg"), New Byte(63) {})
+        TorneTix.SupExtRegistry.RegPutValue("MapWorks", "GenSymMan", "SymFol", SymFol)
+        Try
+            Using Frm As New Form, Pnl As New TorneTix.GenSymMan
+                Frm.Controls.Add(Pnl) : Frm.Show()
+                Assert.Equal({"Trees"}, Pnl.FolLst.Items.Cast(Of String).ToArray)
+                Assert.Equal("Oak", CStr(Pnl.FilGrd.Item(1, 0).Value))
+                Assert.Equal(IO.Path.Combine(SymFol, "Trees", "Oak.dwg"), CStr(Pnl.FilGrd.Item(1, 0).Tag).Replace("\", "/"))
+            End Using
+        Finally
+            TorneTix.SupExtRegistry.RegPutValue("MapWorks", "GenSymMan", "SymFol", "")
+            IO.Directory.Delete(SymFol, True)
+        End Try
+    End Sub
+
+End Class
