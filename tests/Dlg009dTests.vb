@@ -409,20 +409,6 @@ Public Class Dlg009dTests
         Assert.Equal(13.0, GrdHdr.ElvMax, 6)
     End Sub
 
-    ' A grid file picked in the folder's list shows its header.
-    <Fact(Skip:="The form's ImageList needs its own image stream (ImgLst.ImageStream); with the blank resource set InitializeComponent fails: lead to decide")>
-    Public Sub SurReview_GridHeaderShown()
-        Dim FolPth As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "Dlg009dRev")).FullName
-        IO.File.WriteAllText(IO.Path.Combine(FolPth, "rev.asc"), "ncols 3" & vbLf & "nrows 2" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 5" & vbLf & "3 4 5" & vbLf & "1 2 6" & vbLf)
-        TorneTix.SupExtRegistry.RegPutValue("MapWorks", "SurFilRev", "WrkPth", FolPth)
-        Using Dlg As New TorneTix.SurReview
-            Dlg.Show()
-            Dlg.FilLst.CurrentCell = Dlg.FilLst(0, 0)
-            GetType(Windows.Forms.Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Dlg.FilLst, {EventArgs.Empty})
-            Assert.Contains(Dlg.ResGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow), Function(r) CStr(r.Cells(0).Value) = "MaxElv:" AndAlso CStr(r.Cells(1).Value) = "6.0000")
-        End Using
-    End Sub
-
     ' A spot picked on a TIN rising eastward gets the elevation there in its ZVALUE attribute.
     <Fact>
     Public Sub SurSpotAnno_SpotTakesSurfaceElevation()

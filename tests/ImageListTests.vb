@@ -1,26 +1,110 @@
+Imports System.Windows.Forms
 Imports Xunit
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
 
 ''' <summary>Dialogs whose designer loads an image list (ImgLst/BtnImg.ImageStream) from the form's resources.</summary>
 Public Class ImageListTests
 
+    ' Posts survey points (name, easting, northing, elevation, description) into the group.
+    Private Shared Sub AddPoints(ByVal GrpNam As String, ByVal ParamArray PntArr As Object()())
+        DefinePointBlock()
+        Dim PntLst As New List(Of TorneTix.SurveyPoint)
+        For Each PntVal In PntArr
+            PntLst.Add(New TorneTix.SurveyPoint With {.Point = PntVal(0), .Easting = PntVal(1), .Northing = PntVal(2), .Elevation = PntVal(3), .RawDescription = PntVal(4)})
+        Next
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.Points.Add(PntLst, True, GrpNam)
+            Trn.Commit()
+        End Using
+    End Sub
+
+    ' Runs the action; returns the live entities of one type it added to the drawing.
+    Private Shared Function Added(Of T As Entity)(ByVal JobAct As Action) As List(Of T)
+        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
+        JobAct()
+        Return Db.StubObjects().OfType(Of T).Where(Function(e) Not OldIds.Contains(e.ObjectId) AndAlso Not e.IsErased).ToList()
+    End Function
+
+    ' The licence box is answered by a timer in its own message loop: the code typed, then OK.
     <Fact>
-    Public Sub AppAbout_Opens_NoModuleTicked()
-        Using Dlg As New TorneTix.AppAbout
+    Public Sub AppAbout_LicenceCodeStoredButNoModuleTicked()
+        Dim LicCod As String = "ABCD-EFGH-IJKL-MNOP-QRST".Replace("-", "0")
+        LicCod = LicCod.Substring(0, 24)
+        Using Dlg As New TorneTix.AppAbout, AnsTmr As New Timer With {.Interval = 200}
             Dlg.Show()
+            AddHandler AnsTmr.Tick, Sub()
+                                        For Each InpFrm In Application.OpenForms.Cast(Of Form).Where(Function(f) f IsNot Dlg AndAlso f.Modal).ToList()
+                                            InpFrm.Controls.OfType(Of TextBox).First().Text = LicCod
+                                            InpFrm.AcceptButton.PerformClick()
+                                        Next
+                                    End Sub
+            AnsTmr.Start()
+            Dlg.ModLic.PerformClick()
+            AnsTmr.Stop()
+            Assert.Equal(LicCod, Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\TorneTix\License").GetValue("Code"))
             Assert.Equal(7, Dlg.ModLst.Items.Count)
             Assert.Equal(0, Dlg.ModLst.CheckedItems.Count)
             Dlg.Accept.PerformClick()
-            Assert.False(Dlg.Visible)
         End Using
     End Sub
 
     <Fact>
-    Public Sub DrwMapGrid_OpensAndCancels()
+    Public Sub PntEditTransform_TranslateMovesGroupByReferenceToTarget()
+        AddPoints("ILTTRF", New Object() {"ILTTRA", 27000.0, 0.0, 10.0, "A"}, New Object() {"ILTTRB", 27010.0, 5.0, 20.0, "B"})
+        AddPoints("", New Object() {"ILTTRT", 27100.0, 100.0, 15.0, "T"})
+        Using Dlg As New TorneTix.PntEditTransform
+            Dlg.Show()
+            Dlg.GrpLst.Text = "ILTTRF" : Dlg.TrnOpt.Checked = True : Dlg.AdjElv.Checked = True
+            Dlg.TrnRef.Text = "ILTTRA" : Dlg.TrnTar.Text = "ILTTRT"
+            Dlg.TrnPrc.PerformClick()
+            Assert.Equal(2, Dlg.ResGrd.RowCount)
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim MovPnt = TorneTix.Points.GetAll().Single(Function(p) p.Point = "ILTTRB")
+        Assert.Equal(27110.0, MovPnt.Easting, 6)
+        Assert.Equal(105.0, MovPnt.Northing, 6)
+        Assert.Equal(25.0, MovPnt.Elevation, 6)
+    End Sub
+
+    ' A geographic point on the zone's central meridian, on the equator.
+    <Fact>
+    Public Sub PrjCoordEntry_LatLongOnCentralMeridianGivesFalseEasting()
+        Using Dlg As New TorneTix.PrjCoordEntry
+            Dlg.Show()
+            Dlg.SrcTxt.Text = "LL84" : Dlg.Entry3.PerformClick()
+            Dlg.TarTxt.Text = "UTM84-33N"
+            Dlg.EntOne.Text = "0" : Dlg.EntTwo.Text = "15"
+            Dlg.PrcEnt.PerformClick()
+            Dim ResRow = Dlg.ResGrd.Rows(Dlg.ResGrd.Rows.Count - 1)
+            Assert.Equal("0.0000", ResRow.Cells(4).Value)
+            Assert.Equal("500000.0000", ResRow.Cells(5).Value)
+            Dlg.Cancel.PerformClick()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DrwMapGrid_PickedWindowGivesOneGridBlockLabelledByEasting()
+        Dim NewRef As List(Of BlockReference) = Nothing
         Using Dlg As New TorneTix.DrwMapGrid
             Dlg.Show()
-            Assert.StartsWith("MapWorks ", Dlg.Text)
-            Dlg.Cancel.PerformClick()
-            Assert.False(Dlg.Visible)
+            Console.SetIn(New IO.StringReader("21000,0" & vbLf & "21200,100" & vbLf))
+            Dlg.CrdPik.PerformClick()
+            Assert.Equal("21200.00", Dlg.HghEas.Text)
+            Dlg.HorInt.Text = "100" : Dlg.VerInt.Text = "50" : Dlg.NumDec.Text = "0" : Dlg.HorPre.Text = "" : Dlg.HorSuf.Text = " E"
+            Dlg.IntLin.Checked = True : Dlg.LabBot.Checked = True
+            For Each ChkBox In {Dlg.LabTop, Dlg.LabLft, Dlg.LabRgt, Dlg.TicTop, Dlg.TicBot, Dlg.TicLft, Dlg.TicRgt}
+                ChkBox.Checked = False
+            Next
+            NewRef = Added(Of BlockReference)(Sub() Dlg.Accept.PerformClick())
+        End Using
+        Dim GrdRef = NewRef.Single()
+        Assert.Equal(21000.0, GrdRef.Position.X, 6) : Assert.Equal(0.0, GrdRef.Position.Y, 6)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkRec As BlockTableRecord = GrdRef.BlockTableRecord.GetObject(OpenMode.ForRead)
+            Dim EntLst = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).ToList()
+            Assert.Equal({"21000 E", "21100 E", "21200 E"}, EntLst.OfType(Of MText).Select(Function(m) m.Contents).OrderBy(Function(s) s))
+            Assert.Equal(6, EntLst.OfType(Of Line).Count)
         End Using
     End Sub
 

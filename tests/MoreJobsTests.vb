@@ -211,4 +211,30 @@ Public Class MoreJobsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ExtDataEdit_ImpliedSelectionShowsItsExtendedDataFields()
+        Dim EntOid As ObjectId = TorneTix.SupExtObjectId.ObjMix2Oid(AddPln(0, False, New Point2d(36000, 0), New Point2d(36010, 0)))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim XdtDic As New Dictionary(Of String, String) From {{"Owner", "Smith"}, {"Lot", "12"}}
+            Assert.True(TorneTix.SupExtEntity.SetExtended(Trn.GetObject(EntOid, OpenMode.ForWrite), XdtDic, "DSMW_XDATA"))
+            Trn.Commit()
+        End Using
+        Dim ActEdt = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Editor
+        ' The palette never unhooks ImpliedSelectionChanged, so it stays undisposed for later selections.
+        Dim Pnl As New TorneTix.ExtDataEdit
+        Using Frm As New Form
+            Frm.Controls.Add(Pnl) : Frm.Show()
+            Try
+                ActEdt.SetImpliedSelection({EntOid})
+                Dim RowLst = Pnl.WrkGrd.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells(0).Value & "=" & r.Cells(1).Value).ToList()
+                Assert.Equal({"Owner=Smith", "Lot=12"}, RowLst)
+                Assert.Equal("(1) Objects Selected", Pnl.StaLab.Text)
+            Finally
+                ' A command's end would drop the pick-first selection.
+                ActEdt.SetImpliedSelection({})
+                Frm.Controls.Remove(Pnl)
+            End Try
+        End Using
+    End Sub
+
 End Class

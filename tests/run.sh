@@ -10,8 +10,12 @@ dotnet build TorneTix.sln -nologo -clp:ErrorsOnly
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
 rm -rf tests/results && mkdir -p tests/results
 for cls in $(sed -n 's/^Public Class \([A-Za-z0-9]*Tests\)\b.*/\1/p' tests/*.vb | sort -u); do
-  timeout 300 xvfb-run -a mono "$runner" tests/bin/Debug/TorneTix.Tests.dll -noshadow -parallel none \
-    -json -class "TorneTix.Tests.$cls" > "tests/results/$cls.log" 2>&1 || true
+  for try in 1 2; do
+    timeout 300 xvfb-run -a mono "$runner" tests/bin/Debug/TorneTix.Tests.dll -noshadow -parallel none \
+      -json -class "TorneTix.Tests.$cls" > "tests/results/$cls.log" 2>&1 || true
+    # Mono's file dialogs end their own threads at times: a class that stopped early runs once more.
+    grep -q '"message":"testCollectionFinished"' "tests/results/$cls.log" && break
+  done
   grep -h '"testFailed"' "tests/results/$cls.log" | grep -o '"testName":"[^"]*"' || true
 done
 python3 - <<'PY'

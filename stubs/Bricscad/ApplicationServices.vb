@@ -106,6 +106,7 @@ Namespace Bricscad.ApplicationServices
         Public Sub RaiseCommandEnded(globalName As String)
             RaiseEvent CommandEnded(Me, New CommandEventArgs(globalName))
             Application.StubCmdName = ""
+            Editor.ClearImplied()
         End Sub
     End Class
 

@@ -791,10 +791,19 @@ Namespace Bricscad.EditorInput
             If IdLst.Count = 0 Then Return New PromptSelectionResult(PromptStatus.Error, Nothing)
             Return New PromptSelectionResult(PromptStatus.OK, New SelectionSet(IdLst))
         End Function
+        ' The pick-first selection: kept until replaced, emptied or a command ends.
+        Private m_Implied As New List(Of ObjectId)
         Public Function SelectImplied() As PromptSelectionResult
-            Return New PromptSelectionResult(PromptStatus.Error, Nothing)
+            If m_Implied.Count = 0 Then Return New PromptSelectionResult(PromptStatus.Error, Nothing)
+            Return New PromptSelectionResult(PromptStatus.OK, New SelectionSet(m_Implied))
         End Function
         Public Sub SetImpliedSelection(selectedObjects As ObjectId())
+            m_Implied = If(selectedObjects, {}).ToList()
+            m_Doc.OnImpliedSelectionChanged()
+        End Sub
+        ' Stand-in hook: a command's end drops the pick-first selection.
+        Friend Sub ClearImplied()
+            If m_Implied.Count > 0 Then SetImpliedSelection({})
         End Sub
         Public Function SelectWindow(pt1 As Point3d, pt2 As Point3d, filter As SelectionFilter) As PromptSelectionResult
             Return SelectBox(pt1, pt2, filter, False)
