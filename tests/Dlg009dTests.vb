@@ -244,7 +244,8 @@ Public Class Dlg009dTests
     End Sub
 
     Private Shared Function TmpFil(ByVal FilNam As String) As String
-        Dim FilPth As String = IO.Path.Combine(IO.Path.GetTempPath(), FilNam)
+        ' A folder of its own keeps the file dialogs' listing short.
+        Dim FilPth As String = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "TorneTixDlg009d")).FullName, FilNam)
         If IO.File.Exists(FilPth) Then IO.File.Delete(FilPth)
         Return FilPth
     End Function

@@ -53,7 +53,8 @@ Public Class MoreJobsTests
 
     ' Writes a shapefile of the type through the plug-in's ShapeFile: one field, one record per ring.
     Private Shared Function WriteShape(ByVal ShpTyp As TorneTix.ShapeSupport.ShapeType, ByVal FldNam As String, ByVal RecLst As List(Of KeyValuePair(Of String, Point3d()))) As String
-        Dim ShpPth As String = IO.Path.Combine(IO.Path.GetTempPath(), "MJT" & Guid.NewGuid().ToString("N").Substring(0, 8) & ".shp")
+        ' A folder of its own keeps the file dialog's listing short.
+        Dim ShpPth As String = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "TorneTixMoreJobs")).FullName, "MJT" & Guid.NewGuid().ToString("N").Substring(0, 8) & ".shp")
         Using ShpFil As New TorneTix.ShapeFile
             ShpFil.Create(ShpPth, ShpTyp)
             ShpFil.AddField(FldNam, "C", 16)
@@ -166,7 +167,7 @@ Public Class MoreJobsTests
             Dlg.FigSel.PerformClick()
             Assert.Equal({FigHnd}, Dlg.FigLst.SelectedItems.Cast(Of String).ToArray)
             Dlg.RepGen.PerformClick()
-            Dim RowLst = RepDoc(Dlg.WebWin).Split({"<tr"}, StringSplitOptions.None).Where(Function(r) r.Contains(FigHnd)).ToList
+            Dim RowLst = RepDoc(Dlg.WebWin).Split({"<tr"}, StringSplitOptions.None).Where(Function(r) r.Contains(FigHnd) AndAlso Not r.Contains("Date")).ToList
             Assert.Single(RowLst)
             Assert.Contains("200.", RowLst(0)) : Assert.Contains("60.", RowLst(0))
         End Using

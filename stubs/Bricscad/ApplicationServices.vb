@@ -158,7 +158,7 @@ Namespace Bricscad.ApplicationServices
             {"HIGHLIGHT", 1}, {"LOCALE", "ENU"}, {"USERS1", ""}, {"USERS2", ""}, {"USERS3", ""}, {"USERS4", ""}, {"USERS5", ""},
             {"USERI1", 0}, {"USERI2", 0}, {"USERR1", 0.0}, {"USERR2", 0.0}, {"EXTMIN", New Teigha.Geometry.Point3d(0, 0, 0)},
             {"EXTMAX", New Teigha.Geometry.Point3d(0, 0, 0)}, {"LASTPOINT", New Teigha.Geometry.Point3d(0, 0, 0)}, {"UCSXDIR", New Teigha.Geometry.Point3d(1, 0, 0)},
-            {"CGEOCS", ""}, {"SNAPUNIT", New Teigha.Geometry.Point2d(0.5, 0.5)}, {"CECOLOR", "BYLAYER"}, {"CELTYPE", "BYLAYER"}, {"HPNAME", "SOLID"}, {"SHADEMODE", 0}, {"WORLDUCS", 1}, {"PERIMETER", 0.0}, {"AREA", 0.0}, {"FIELDDISPLAY", 1}}
+            {"CGEOCS", ""}, {"SNAPUNIT", New Teigha.Geometry.Point2d(0.5, 0.5)}, {"CECOLOR", "BYLAYER"}, {"CELTYPE", "BYLAYER"}, {"HPNAME", "SOLID"}, {"SHADEMODE", 0}, {"WORLDUCS", 1}, {"PERIMETER", 0.0}, {"AREA", 0.0}, {"FIELDDISPLAY", 1}, {"DELOBJ", 1}, {"OSNAPZ", 0}}
         Friend Shared StubCmdName As String = ""
         Public Shared Event SystemVariableChanged As SystemVariableChangedEventHandler
         Public Shared Event Idle As EventHandler

@@ -1,0 +1,129 @@
+Imports Xunit
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+
+''' <summary>Label jobs of MapLabels and projection jobs of PrjCmdUtils, run behind their licence checks.</summary>
+Public Class CmdJobsLabTests
+
+    ' Adds an open plan polyline to model space.
+    Private Shared Function AddPline(ByVal ParamArray PntArr() As Point2d) As Polyline
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim MdlSpc As BlockTableRecord = Trn.GetObject(TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).ObjectId, OpenMode.ForWrite)
+            Dim NewPln As New Polyline()
+            For PntIdx = 0 To PntArr.Length - 1
+                NewPln.AddVertexAt(PntIdx, PntArr(PntIdx), 0, 0, 0)
+            Next
+            MdlSpc.AppendEntity(NewPln)
+            Trn.AddNewlyCreatedDBObject(NewPln, True)
+            Trn.Commit()
+            Return NewPln
+        End Using
+    End Function
+
+    Private Shared Function OldIds() As HashSet(Of ObjectId)
+        Return New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
+    End Function
+
+    Private Shared Function NewObjs(Of T As DBObject)(ByVal OldSet As HashSet(Of ObjectId)) As List(Of T)
+        Return Db.StubObjects().Where(Function(o) Not OldSet.Contains(o.ObjectId)).OfType(Of T).ToList()
+    End Function
+
+#Region "MapLabels"
+
+    ' LeaderTools("LS1"): a two-point leader with its text at the end, tagged LS1 for updates.
+    <Fact>
+    Public Sub MapLabelsLeaderTools_LeaderWithTextAndUpdateTag()
+        Dim OldSet = OldIds()
+        RunJob(Sub() TorneTix.MapLabels.LeaderTools("LS1"), "5030,5000", "5050,5010")
+        Dim NewLdr = NewObjs(Of Leader)(OldSet).Single()
+        Assert.Equal(New Point3d(5030, 5000, 0), NewLdr.VertexAt(0))
+        Assert.Equal(New Point3d(5050, 5010, 0), NewLdr.VertexAt(1))
+        Dim NewTxt = NewObjs(Of MText)(OldSet).Single()
+        Assert.Equal(AttachmentPoint.MiddleLeft, NewTxt.Attachment)
+        Assert.Equal(NewTxt.ObjectId, NewLdr.Annotation)
+        Assert.Equal("LS1", CStr(NewLdr.GetXDataForApplication("DSMW_UPDATE").AsArray()(1).Value))
+    End Sub
+
+    ' SlopeLabel Points: one aligned dimension at the midpoint, tagged SL1.
+    <Fact>
+    Public Sub MapLabelsSlopeLabel_PointsGiveOneSlopeDimension()
+        Dim OldSet = OldIds()
+        RunJob(AddressOf TorneTix.MapLabels.SlopeLabel, "Points", "600,600,10", "700,600,12", "")
+        Dim NewDim = NewObjs(Of AlignedDimension)(OldSet).Single()
+        Assert.Equal(New Point3d(650, 600, 11), NewDim.TextPosition)
+        Assert.Equal("SL1", CStr(NewDim.GetXDataForApplication("DSMW_UPDATE").AsArray()(1).Value))
+    End Sub
+
+    ' DimPerpOffsets: each vertex of the object gets its offset to the target line.
+    <Fact>
+    Public Sub MapLabelsDimPerpOffsets_OffsetsOfBothEndsToTheTarget()
+        Dim TarPln = AddPline(New Point2d(800, 800), New Point2d(900, 800))
+        Dim ObjPln = AddPline(New Point2d(820, 810), New Point2d(860, 830))
+        Dim OldSet = OldIds()
+        RunJob(AddressOf TorneTix.MapLabels.DimPerpOffsets, TarPln.Handle.ToString(), ObjPln.Handle.ToString())
+        Dim NewDim = NewObjs(Of AlignedDimension)(OldSet)
+        Assert.Equal({New Point3d(820, 800, 0), New Point3d(860, 800, 0)}, NewDim.Select(Function(d) d.XLine2Point).OrderBy(Function(p) p.X))
+        Assert.Equal({10.0, 30.0}, NewDim.Select(Function(d) d.XLine1Point.Y - d.XLine2Point.Y).OrderBy(Function(v) v))
+    End Sub
+
+    ' DirDisTwo: the line label block sits at the midpoint, turned to the line.
+    <Fact>
+    Public Sub MapLabelsDirDisTwo_LineLabelAtTheMidpoint()
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
+            If Not BlkTbl.Has(TorneTix.MapDefault.LblLinBlk) Then TorneTix.SupExtDatabase.BlockAdd(Db, TorneTix.MapDefault.LblLinBlk)
+            Trn.Commit()
+        End Using
+        Dim OldSet = OldIds()
+        RunJob(AddressOf TorneTix.MapLabels.DirDisTwo, "1000,1000", "1000,1100", "")
+        Dim NewRef = NewObjs(Of BlockReference)(OldSet).Single()
+        Assert.Equal(New Point3d(1000, 1050, 0), NewRef.Position)
+        Assert.Equal(Math.PI / 2.0, NewRef.Rotation, 9)
+    End Sub
+
+#End Region
+
+#Region "PrjCmdUtils"
+
+    ' AltLabels: a picked point gets a marker showing its LL84 place (AC1 xdata).
+    <Fact>
+    Public Sub PrjCmdUtilsAltLabels_MarkerAtThePickedPoint()
+        TorneTix.Project.DwgCodeSet("UTM84-33N")
+        TorneTix.SupExtRegistry.RegPutValue("MapWorks", "PrjAltCrd", "AltSys", "LL84")
+        Dim OldSet = OldIds()
+        RunJob(AddressOf TorneTix.PrjCmdUtils.AltLabels, "500000,0", "")
+        Dim NewRef = NewObjs(Of BlockReference)(OldSet).Single()
+        Assert.Equal(New Point3d(500000, 0, 0), NewRef.Position)
+        Dim XdtArr = NewRef.GetXDataForApplication("DSMW_UPDATE").AsArray()
+        Assert.Equal("AC1", CStr(XdtArr(1).Value))
+        Assert.Equal("LL84", CStr(XdtArr(2).Value))
+        Assert.Equal("0°00'00.00"" N\P15°00'00.00"" E", TorneTix.GeoMarker.GetData(NewRef.ObjectId).TxtStr)
+    End Sub
+
+    ' AltPointUdp: an unknown system is refused and no point is asked for.
+    <Fact>
+    Public Sub PrjCmdUtilsAltPointUdp_UnknownSystemIsRefused()
+        Dim OutTxt = RunJob(AddressOf TorneTix.PrjCmdUtils.AltPointUdp, "NOSUCH-SYS", "No")
+        Assert.Contains("invalid", OutTxt)
+        Assert.DoesNotContain("Select Cogo Points", OutTxt)
+    End Sub
+
+    ' AltCrdEntry: an LL84 location on the zone's central meridian is sent on as UTM 33N "X,Y" input.
+    <Fact>
+    Public Sub PrjCmdUtilsAltCrdEntry_LatLongSentAsUtmCoordinates()
+        TorneTix.Project.DwgCodeSet("UTM84-33N")
+        TorneTix.SupExtRegistry.RegPutValue("MapWorks", "PrjAltCrd", "AltSys", "LL84")
+        Dim SndStr As String = Nothing
+        Dim OutTxt = RunJob(Sub()
+                                TorneTix.PrjCmdUtils.AltCrdEntry()
+                                SndStr = Bricscad.EditorInput.Editor.StubReadLine()
+                            End Sub, "0", "15")
+        Assert.Contains("(LL84) to (UTM84-33N)", OutTxt)
+        Dim CrdArr = SndStr.Split(","c).Select(Function(v) CDbl(v)).ToArray()
+        Assert.Equal(500000.0, CrdArr(0), 3)
+        Assert.Equal(0.0, CrdArr(1), 3)
+    End Sub
+
+#End Region
+
+End Class
