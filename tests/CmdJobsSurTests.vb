@@ -35,20 +35,9 @@ Public Class CmdJobsSurTests
 
     ' Runs a job answering the "Select Surface" list (shown when the drawing holds several) with the surface.
     Private Shared Function RunOnSurface(ByVal SurNam As String, ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As String
-        Dim Kids As Func(Of Windows.Forms.Control, IEnumerable(Of Windows.Forms.Control)) = Nothing
-        Kids = Function(c) c.Controls.Cast(Of Windows.Forms.Control).SelectMany(Function(k) {k}.Concat(Kids(k)))
-        Using AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
-            AddHandler AnsTmr.Tick, Sub(s, e)
-                                        For Each OpnFrm In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(f) f.Text = "Select Surface" AndAlso f.Visible).ToArray()
-                                            For Each SurItm As Windows.Forms.ListViewItem In Kids(OpnFrm).OfType(Of Windows.Forms.ListView).First.Items
-                                                SurItm.Selected = SurItm.Text = SurNam
-                                            Next
-                                            OpnFrm.DialogResult = Windows.Forms.DialogResult.OK
-                                        Next
-                                    End Sub
-            AnsTmr.Start()
-            Return RunJob(JobAct, LinArr)
-        End Using
+        Dim OutTxt As String = Nothing
+        Answering("Select Surface", SurNam, Sub() OutTxt = RunJob(JobAct, LinArr))
+        Return OutTxt
     End Function
 
     <Fact>

@@ -220,30 +220,12 @@ Public Class Dlg009aTests
         End Try
     End Sub
 
-    ' Runs the action, answering the file dialog of that title with the file (Mono's dialog form: its file name box and Open button).
-    Private Shared Sub WithFile(ByVal DlgTtl As String, ByVal FilPth As String, ByVal JobAct As Action)
-        Dim Kids As Func(Of Control, IEnumerable(Of Control)) = Nothing
-        Kids = Function(c) c.Controls.Cast(Of Control).SelectMany(Function(k) {k}.Concat(Kids(k)))
-        Dim IdlHnd As EventHandler = Sub(s, e)
-                                         For Each OpnFrm In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Text = DlgTtl).ToArray()
-                                             Kids(OpnFrm).OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = FilPth
-                                             Kids(OpnFrm).OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
-                                         Next
-                                     End Sub
-        AddHandler Application.Idle, IdlHnd
-        Try
-            JobAct()
-        Finally
-            RemoveHandler Application.Idle, IdlHnd
-        End Try
-    End Sub
-
     <Fact>
     Public Sub EpaSwmmImport_ConduitIsDrawnBetweenItsNodes()
         Dim NewPln As List(Of Polyline) = Nothing
         Using Dlg As New TorneTix.EpaSwmmImport
             Dlg.Show()
-            WithFile("Select Input File", IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a", "tiny.inp"), Sub() Dlg.FilSel.PerformClick())
+            Answering("Select Input File", IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a", "tiny.inp"), Sub() Dlg.FilSel.PerformClick())
             Assert.Contains("CONDUITS", Dlg.TblLst.Items.Cast(Of String))
             NewPln = Added(Of Polyline)(Sub() Dlg.Accept.PerformClick())
         End Using
@@ -258,7 +240,7 @@ Public Class Dlg009aTests
         Dim NewRef As List(Of BlockReference) = Nothing
         Using Dlg As New TorneTix.AppXmlImport
             Dlg.Show()
-            WithFile("Specify Output File", IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a", "tiny.xml"), Sub() Dlg.FilSel.PerformClick())
+            Answering("Specify Output File", IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a", "tiny.xml"), Sub() Dlg.FilSel.PerformClick())
             For Each ChkBox In {Dlg.AliTog, Dlg.BndTog, Dlg.BrkTog, Dlg.ConTog, Dlg.DatTog, Dlg.ParTog, Dlg.PipTog, Dlg.SurTog}
                 ChkBox.Checked = False
             Next
@@ -385,8 +367,8 @@ Public Class Dlg009aTests
         Using Dlg As New TorneTix.GeoBoreImport
             Dlg.Show()
             Dlg.TabCon.SelectedTab = Dlg.ImpAsc
-            WithFile("Select Header File", IO.Path.Combine(DatDir, "bhhdr.csv"), Sub() Dlg.AscSe1.PerformClick())
-            WithFile("Select Header File", IO.Path.Combine(DatDir, "bhgeo.csv"), Sub() Dlg.AscSe2.PerformClick())
+            Answering("Select Header File", IO.Path.Combine(DatDir, "bhhdr.csv"), Sub() Dlg.AscSe1.PerformClick())
+            Answering("Select Header File", IO.Path.Combine(DatDir, "bhgeo.csv"), Sub() Dlg.AscSe2.PerformClick())
             Dlg.AscIds.Text = "BORE_ID" : Dlg.AscCod.Text = "CODE" : Dlg.AscDes.Text = "DESCRIPTION" : Dlg.AscTh1.Text = "THICK" : Dlg.AscCom.Text = "COMMENT"
             Dlg.AscTh2.SelectedIndex = -1 : Dlg.AscStr.Text = ""
             Return Added(Of BlockReference)(Sub() Dlg.Accept.PerformClick())

@@ -58,21 +58,9 @@ Public Class MisFigTests
     ' Runs a job whose surface prompt may open the "Select Surface" list (more than one surface):
     ' the list is answered with the named surface.
     Private Shared Function RunOnSurface(ByVal SurNam As String, ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As List(Of ObjectId)
-        Dim IdlHnd As EventHandler = Sub(s, e)
-                                         For Each OpnFrm As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToArray()
-                                             If OpnFrm.Text <> "Select Surface" OrElse OpnFrm.DialogResult = Windows.Forms.DialogResult.OK Then Continue For
-                                             For Each SurItm As Windows.Forms.ListViewItem In OpnFrm.Controls.OfType(Of Windows.Forms.ListView).First.Items
-                                                 SurItm.Selected = SurItm.Text = SurNam
-                                             Next
-                                             OpnFrm.DialogResult = Windows.Forms.DialogResult.OK
-                                         Next
-                                     End Sub
-        AddHandler Windows.Forms.Application.Idle, IdlHnd
-        Try
-            Return RunJob(JobAct, LinArr)
-        Finally
-            RemoveHandler Windows.Forms.Application.Idle, IdlHnd
-        End Try
+        Dim NewIds As List(Of ObjectId) = Nothing
+        Answering("Select Surface", SurNam, Sub() NewIds = RunJob(JobAct, LinArr))
+        Return NewIds
     End Function
 
 #Region "Jobs"

@@ -33,24 +33,6 @@ Public Class MoreJobsTests
         Return Db.StubObjects().OfType(Of T).Where(Function(e) Not OldIds.Contains(e.ObjectId) AndAlso Not e.IsErased).ToList()
     End Function
 
-    ' Runs the action, answering the file dialog of that title with the file (Mono's dialog: file name box, Open button).
-    Private Shared Sub WithFile(ByVal DlgTtl As String, ByVal FilPth As String, ByVal JobAct As Action)
-        Dim Kids As Func(Of Control, IEnumerable(Of Control)) = Nothing
-        Kids = Function(c) c.Controls.Cast(Of Control).SelectMany(Function(k) {k}.Concat(Kids(k)))
-        Dim IdlHnd As EventHandler = Sub(s, e)
-                                         For Each OpnFrm In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Text = DlgTtl).ToArray()
-                                             Kids(OpnFrm).OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = FilPth
-                                             Kids(OpnFrm).OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
-                                         Next
-                                     End Sub
-        AddHandler Application.Idle, IdlHnd
-        Try
-            JobAct()
-        Finally
-            RemoveHandler Application.Idle, IdlHnd
-        End Try
-    End Sub
-
     ' Writes a shapefile of the type through the plug-in's ShapeFile: one field, one record per ring.
     Private Shared Function WriteShape(ByVal ShpTyp As TorneTix.ShapeSupport.ShapeType, ByVal FldNam As String, ByVal RecLst As List(Of KeyValuePair(Of String, Point3d()))) As String
         ' A folder of its own keeps the file dialog's listing short.
@@ -98,7 +80,7 @@ Public Class MoreJobsTests
         Dim NewPln As List(Of Polyline) = Nothing
         Using Dlg As New TorneTix.PlcShapeRead
             Dlg.Show()
-            WithFile("Select Shape File", ShpPth, Sub() Dlg.ShpSel.PerformClick())
+            Answering("Select Shape File", ShpPth, Sub() Dlg.ShpSel.PerformClick())
             Assert.Equal("<ELEV>", Dlg.ElvLst.Text)
             Dlg.LayTog.Checked = True : Dlg.ConInt.Value = 100
             Dlg.MajLst.Text = "MJT-MAJ" : Dlg.MinLst.Text = "MJT-MIN"
@@ -118,7 +100,7 @@ Public Class MoreJobsTests
         Dim NewMtx As List(Of MText) = Nothing
         Using Dlg As New TorneTix.ParShapeRead
             Dlg.Show()
-            WithFile("Select Shape File", ShpPth, Sub() Dlg.ShpSel.PerformClick())
+            Answering("Select Shape File", ShpPth, Sub() Dlg.ShpSel.PerformClick())
             Assert.True(Dlg.Accept.Enabled)
             Dlg.NamLst.Text = "NAME"
             NewMtx = Added(Of MText)(Sub() Dlg.Accept.PerformClick())

@@ -40,4 +40,32 @@ Friend Module TestDrawing
         End Using
     End Sub
 
+    ' Runs the job answering Mono's file dialog of that title with the file (a second after it
+    ' shows, once its folder is read), or the "Select Surface" list with the surface FilPth.
+    Friend Sub Answering(ByVal DlgTtl As String, ByVal FilPth As String, ByVal JobAct As Action)
+        Dim Kids As Func(Of Windows.Forms.Control, IEnumerable(Of Windows.Forms.Control)) = Nothing
+        Kids = Function(c) c.Controls.Cast(Of Windows.Forms.Control).SelectMany(Function(k) {k}.Concat(Kids(k)))
+        Dim SeeCnt As Integer = 0
+        Using AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
+            AddHandler AnsTmr.Tick, Sub(s, e)
+                                        For Each OpnFrm In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(f) f.Text = DlgTtl AndAlso f.Visible).ToArray()
+                                            If DlgTtl = "Select Surface" Then
+                                                For Each SurItm As Windows.Forms.ListViewItem In Kids(OpnFrm).OfType(Of Windows.Forms.ListView).First.Items
+                                                    SurItm.Selected = SurItm.Text = FilPth
+                                                Next
+                                                OpnFrm.DialogResult = Windows.Forms.DialogResult.OK
+                                            Else
+                                                SeeCnt += 1
+                                                If SeeCnt < 4 Then Continue For
+                                                SeeCnt = 0
+                                                Kids(OpnFrm).OfType(Of Windows.Forms.ComboBox).First(Function(c) c.GetType() Is GetType(Windows.Forms.ComboBox) AndAlso c.DropDownStyle = Windows.Forms.ComboBoxStyle.DropDown).Text = FilPth
+                                                Kids(OpnFrm).OfType(Of Windows.Forms.Button).First(Function(b) {"Open", "Save"}.Contains(b.Text.Replace("&", ""))).PerformClick()
+                                            End If
+                                        Next
+                                    End Sub
+            AnsTmr.Start()
+            JobAct()
+        End Using
+    End Sub
+
 End Module
