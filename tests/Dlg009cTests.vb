@@ -269,6 +269,29 @@ Public Class Dlg009cTests
         Assert.Equal(New Point2d(833979, 9329005), ExtPly.GetPoint2dAt(2))
     End Sub
 
+    ' PrjDwgSys's picker (ComSysSelect): the system chosen in the category's grid comes back to the dialog.
+    <Fact>
+    Public Sub ComSysSelect_PickedSystemReturnsToTheDialog()
+        Using Dlg As New TorneTix.PrjDwgSysSet, AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
+            AddHandler AnsTmr.Tick, Sub(s, e)
+                                        For Each SelDlg In Windows.Forms.Application.OpenForms.OfType(Of TorneTix.ComSysSelect).Where(Function(f) f.Visible).ToArray()
+                                            SelDlg.CatLst.Text = TorneTix.Project.FindCategory("UTM84-33N")
+                                            Dim RowIdx = SelDlg.WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).First(Function(r) CStr(r.Cells(0).Value) = "UTM84-33N").Index
+                                            SelDlg.WrkGrd.CurrentCell = SelDlg.WrkGrd(0, RowIdx)
+                                            SelDlg.Accept.PerformClick()
+                                            ' Mono's grid raises SelectionChanged while it is disposed (.NET's does not): emptied first.
+                                            SelDlg.WrkGrd.Rows.Clear()
+                                        Next
+                                    End Sub
+            Dlg.Show()
+            Dlg.SysNam.Text = "LL84"
+            AnsTmr.Start()
+            Dlg.SysSel.PerformClick()
+            Assert.Equal("UTM84-33N", Dlg.SysNam.Text)
+            Dlg.Cancel.PerformClick()
+        End Using
+    End Sub
+
     ' PrjAltGrd: a picked window in a UTM drawing is rounded out to the 100 m interval and saved
     ' as a block of grid lines (3 rows, 4 columns) with its settings in XData.
     <Fact>
