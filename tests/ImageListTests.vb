@@ -108,4 +108,18 @@ Public Class ImageListTests
         End Using
     End Sub
 
+    ' PrjGpsTrk's palette, built as the command builds it; guidance shows direction and distance to the target.
+    ' (The GPS receiver itself is not reachable here: Mono's serial port refuses pseudo-terminals.)
+    <Fact>
+    Public Sub PrjGpsTrack_GuidanceShowsDistanceToTarget()
+        TorneTix.AppCommand.GpsTrk = New Bricscad.Windows.PaletteSet("PrjGpsTrk", Guid.NewGuid())
+        Dim GpsPan As New TorneTix.PrjGpsTrack
+        TorneTix.AppCommand.GpsTrk.Add("PrjGpsTrk", GpsPan)
+        TorneTix.AppCommand.GpsTrk.Visible = True
+        GpsPan.DirDistUpdate(New Point3d(100, 100, 0), New Point3d(130, 140, 0), Point3d.Origin, False)
+        Assert.Equal("50.0", GpsPan.Controls.Find("DisLab", True).Single().Text)
+        Assert.Contains("36", GpsPan.Controls.Find("DirLab", True).Single().Text)
+        TorneTix.AppCommand.GpsTrk.Visible = False
+    End Sub
+
 End Class
