@@ -180,6 +180,7 @@ Public Class ProjectX
     pY(0) = IIf(SrcCRS.IsLatLong, pY(0) * Proj4CSharp.Proj4CSharp.DEG_TO_RAD, pY(0))
 
     SrcCRS.Transform(TarCRS, 1, 1, pX, pY, pZ)
+    If TarCRS.IsLatLong Then pX(0) *= Proj4CSharp.Proj4CSharp.RAD_TO_DEG : pY(0) *= Proj4CSharp.Proj4CSharp.RAD_TO_DEG
     HorVal = pX(0)
     VerVal = pY(0)
     ElvVal *= ElvScl

@@ -88,7 +88,7 @@ Public Module ImgCmdUtils
             Dim BlkTbl As BlockTable = ActDbs.BlockTableId.GetObject(OpenMode.ForWrite)
             Dim BlkTrc As BlockTableRecord = ModelSpace(ActDbs, OpenMode.ForWrite)
 
-            Dim SrcPrj As Integer = DwgCodeGet()
+            Dim SrcPrj As String = DwgCodeGet()
 
             ProgressInit(ActEdt, "Processing: ", ImgDlg.FileNames.Length)
             For Each ImgFil As String In ImgDlg.FileNames
@@ -181,7 +181,7 @@ Public Module ImgCmdUtils
 
         Using DbsTrn As Transaction = ActDbs.TransactionManager.StartTransaction
 
-            Dim SrcPrj As Integer = DwgCodeGet()
+            Dim SrcPrj As String = DwgCodeGet()
 
             For Each ObjIdd As ObjectId In SelRes.Value.GetObjectIds
 
