@@ -274,7 +274,7 @@ Public Class CmdJobsPrjTests
     End Sub
 
     ' ImgChgRes: at 50 % a half-size copy of the picture serves the image, which grows about its corner to keep its ground size.
-    <Fact(Skip:="Support SaveAs writes through libgdiplus, which does not map ""\"" paths under Mono")>
+    <Fact>
     Public Sub ImgChgRes_HalfSizeCopyKeepsTheGroundSize()
         Dim ImgFil = PhotoIn("ChgRes")
         Dim ImgRef = AddImg(ImgFil, 51200, 108)
@@ -351,7 +351,7 @@ Public Class CmdJobsPrjTests
     End Sub
 
     ' ImgTmsTil Insert Image: the joined picture is copied beside the drawing and placed over the tiles.
-    <Fact(Skip:="Stand-in RasterImageDef.Load reads through libgdiplus, which does not map ""\"" paths under Mono")>
+    <Fact>
     Public Sub ImgTmsTil_JoinedPictureIsInserted()
         Dim ReqLst As List(Of String) = Nothing, PicSiz As Drawing.Size
         Dim TilImg = TmsRun(True, ReqLst, PicSiz).Single()

@@ -390,15 +390,18 @@ Partial Public Module SupExtImage
     ''' <summary>Saves the image in the format its extension names; a JPEG at the quality given (0-100).</summary>
     Public Sub SaveAs(ByVal ImgWrk As Image, ByVal FilNam As String, ByVal ImgQlt As Long)
         Dim ImgFmt As Imaging.ImageFormat = FormatByExt(FilNam)
-        If ImgFmt.Equals(Imaging.ImageFormat.Jpeg) Then
-            Dim JpgEnc As Imaging.ImageCodecInfo = Imaging.ImageCodecInfo.GetImageEncoders.First(Function(EncInf) EncInf.FormatID = ImgFmt.Guid)
-            Using EncPrm As New Imaging.EncoderParameters(1)
-                EncPrm.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.Quality, ImgQlt)
-                ImgWrk.Save(FilNam, JpgEnc, EncPrm)
-            End Using
-        Else
-            ImgWrk.Save(FilNam, ImgFmt)
-        End If
+        ' Written through a stream, so the path is read as the file system reads it.
+        Using FilStm As New IO.FileStream(FilNam, IO.FileMode.Create)
+            If ImgFmt.Equals(Imaging.ImageFormat.Jpeg) Then
+                Dim JpgEnc As Imaging.ImageCodecInfo = Imaging.ImageCodecInfo.GetImageEncoders.First(Function(EncInf) EncInf.FormatID = ImgFmt.Guid)
+                Using EncPrm As New Imaging.EncoderParameters(1)
+                    EncPrm.Param(0) = New Imaging.EncoderParameter(Imaging.Encoder.Quality, ImgQlt)
+                    ImgWrk.Save(FilStm, JpgEnc, EncPrm)
+                End Using
+            Else
+                ImgWrk.Save(FilStm, ImgFmt)
+            End If
+        End Using
     End Sub
 
     ''' <summary>Every value of the tag (see ToDouble for the types).</summary>

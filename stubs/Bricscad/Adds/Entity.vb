@@ -487,7 +487,7 @@ Namespace Teigha.DatabaseServices
         Public Sub Load()
             Dim FilNam = If(ActiveFileName <> "", ActiveFileName, SourceFileName)
             If Not IO.File.Exists(FilNam) Then Throw New IO.FileNotFoundException("Image file not found.", FilNam)
-            Using Img = System.Drawing.Image.FromFile(FilNam)
+            Using Img = System.Drawing.Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(FilNam)))
                 Size = New Vector2d(Img.Width, Img.Height)
             End Using
         End Sub
