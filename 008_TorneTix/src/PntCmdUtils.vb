@@ -389,7 +389,7 @@ Public Module PntCmdUtils
       Using ACTTrans As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction()
         For Each ACTOid As ObjectId In EntSele.Value.GetObjectIds
           'Open & Process Entity
-          Dim PntNode As New SurveyPoint
+          Dim PntNode As New SurveyPoint With {.Point = "<Auto>"}
           Dim ACTEnti As Entity = CType(ACTOid.GetObject(OpenMode.ForWrite), Entity)
           ' This matches the exact runtime type name, so only these three classes give a location.
           ' POSITIONMARKER passes the filter but produces no point.
@@ -2567,9 +2567,9 @@ Public Module PntCmdUtils
     End Using
     If SupExtStrings.IsValid(ProRange) Then
       Dim PrjRng As List(Of String) = Points.RangeList(ProRange)
-      ' This takes the last entry of the expanded range as the highest used number. Every number
+      ' This takes the last numeric entry of the expanded range as the highest used number. Every number
       ' from 1 to that value starts as free, and used ones are removed below.
-      Dim LasNum As Integer = CInt(PrjRng(PrjRng.Count - 1))
+      Dim LasNum As Integer = CInt(PrjRng.Where(Function(s) IsNumeric(s)).LastOrDefault())
       Dim PntAll As New List(Of String)(LasNum)
       For NumInd As Integer = +1 To LasNum Step +1
         Call PntAll.Add(NumInd)
