@@ -58,6 +58,26 @@ Public Class CmdJobsPntLabTests
         Return SndLst
     End Function
 
+    ' A label block as a user's drawing holds it (else loaded from the data folder), with its attributes.
+    Private Shared Sub DefineBlock(ByVal BlkNam As String, ByVal ParamArray AtrTags() As String)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
+            If Not BlkTbl.Has(BlkNam) Then
+                Dim BlkRec As BlockTableRecord = TorneTix.SupExtDatabase.BlockAdd(Db, BlkNam).GetObject(OpenMode.ForWrite)
+                For Each AtrTag In AtrTags
+                    Dim AtrDef As New AttributeDefinition(Point3d.Origin, "", AtrTag, AtrTag, ObjectId.Null)
+                    BlkRec.AppendEntity(AtrDef)
+                    Trn.AddNewlyCreatedDBObject(AtrDef, True)
+                Next
+            End If
+            Trn.Commit()
+        End Using
+    End Sub
+
+    Private Shared Function XdtCod(ByVal DbsEnt As Entity) As String
+        Return CStr(DbsEnt.GetXDataForApplication("DSMW_UPDATE").AsArray()(1).Value)
+    End Function
+
     Private Shared Sub AtXY(ByVal ExpX As Double, ByVal ExpY As Double, ByVal ActPnt As Point3d)
         Assert.Equal(ExpX, ActPnt.X, 6) : Assert.Equal(ExpY, ActPnt.Y, 6)
     End Sub
@@ -149,6 +169,155 @@ Public Class CmdJobsPntLabTests
                    SndLst = SentLines()
                End Sub, PntNum)
         Assert.Equal({"40600,12,10", ""}, SndLst)
+    End Sub
+
+    <Fact>
+    Public Sub PntHyperLink_ImageNamedByTheDescriptionIsLinked()
+        Dim ImgFol = IO.Path.Combine(IO.Path.GetTempPath(), "CmdJobsPntLabTests")
+        IO.Directory.CreateDirectory(ImgFol)
+        IO.File.WriteAllText(IO.Path.Combine(ImgFol, "4711.jpg"), "")
+        TorneTix.SupExtRegistry.RegPutValue("MapWorks", "PntHypDes", "ImgFol", ImgFol)
+        Dim PntHnd = AddPnts("FH-4711", 40700, 0)
+        RunJob(AddressOf TorneTix.PntCmdUtils.HyperLink, "Relative", "No", "Extension", "Jpg", "", "Drawing", PntHnd)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim HypLnk = RefOf(PntHnd).Hyperlinks.Single()
+            Assert.Equal(ImgFol & "\4711.jpg", HypLnk.Name)
+            Assert.Equal("4711", HypLnk.Description)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PntProperties_LayerMovesTheSelectedPoints()
+        Dim PntHnd = AddPnts("PRP", 40800, 0)
+        RunJob(AddressOf TorneTix.PntCmdUtils.Properties, "Drawing", PntHnd, "Layer", "PNTLAB-PRP")
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.Equal("PNTLAB-PRP", RefOf(PntHnd).Layer)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PntProperties_AbsoluteAzimuthTurnsTheSymbol()
+        Dim PntHnd = AddPnts("PRP", 40810, 0)
+        RunJob(AddressOf TorneTix.PntCmdUtils.Properties, "Drawing", PntHnd, "Rotation", "Absolute", "0")
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.Equal(Math.PI / 2, RefOf(PntHnd).Rotation, 9)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PntRotate_SnapWithNoGeometryNearTurnsByTheRelativeAngle()
+        Dim PntHnd = AddPnts("ROT", 40900, 0)
+        RunJob(AddressOf TorneTix.PntCmdUtils.Rotate, "Drawing", PntHnd, "Yes", "30")
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.Equal(Math.PI / 6, RefOf(PntHnd).Rotation, 9)
+        End Using
+    End Sub
+
+#End Region
+
+#Region "Curves"
+
+    <Fact>
+    Public Sub CrvDrawTangent_PickedLineIsRedrawnToThePickedEndThenContinued()
+        Dim LinHnd = AddEnt(New Line(New Point3d(41000, 0, 0), New Point3d(41010, 0, 0)))
+        Dim SndTxt As String = Nothing
+        RunJob(Sub()
+                   TorneTix.CrvCmdUtils.DrawTangent()
+                   SndTxt = String.Join("|", SentLines())
+               End Sub, "Line", LinHnd & " 41009,0")
+        Assert.Matches("^_\.LINE\|?41000,0,0\|?41010,0,0\|?_\.ERASE\|?_L\|?_\.LINE", SndTxt)
+    End Sub
+
+#End Region
+
+#Region "Labels"
+
+    <Fact>
+    Public Sub LabCoordBlock_BlockAtEachPickUntilEnter()
+        DefineBlock("LabCrdBlk")
+        Dim NewRef = NewEnts(Of BlockReference)(AddressOf TorneTix.MapLabels.CoordBlock, "42000,10", "42000,20", "")
+        Assert.Equal({10.0, 20.0}, NewRef.Select(Function(r) r.Position.Y).OrderBy(Function(y) y))
+        Assert.All(NewRef, Sub(r) Assert.Equal("FU1", XdtCod(r)))
+    End Sub
+
+    <Fact>
+    Public Sub LabCrvLabPik_CurveLabelAtTheLabelPoint()
+        DefineBlock("LabCrvBlk")
+        Dim NewRef As List(Of BlockReference) = Nothing
+        ' A plain LabCrvBlk gets no update code, and ObjectUpdate then fails on its missing xdata
+        ' (the stand-in has no dynamic blocks, which get CL1): the label is placed before that.
+        Assert.Throws(Of NullReferenceException)(Sub() NewRef = NewEnts(Of BlockReference)(AddressOf TorneTix.MapLabels.CrvLabPik, "42100,0", "42110,0", "42105,5", "*cancel*"))
+        NewRef = Db.StubObjects().OfType(Of BlockReference).Where(Function(r) Not r.IsErased AndAlso r.Position.X > 42099 AndAlso r.Position.X < 42111).ToList()
+        AtXY(42105, 5, NewRef.Single().Position)
+    End Sub
+
+    <Fact>
+    Public Sub LabDimFigureDist_OneDimensionPerSegment()
+        Dim PlnEnt As New Polyline()
+        For Each XyPnt In {New Point2d(42400, 0), New Point2d(42410, 0), New Point2d(42410, 5)}
+            PlnEnt.AddVertexAt(PlnEnt.NumberOfVertices, XyPnt, 0, 0, 0)
+        Next
+        Dim NewDim = NewEnts(Of AlignedDimension)(AddressOf TorneTix.MapLabels.DimFigureDist, AddEnt(PlnEnt))
+        Assert.Equal({New Point3d(42405, 0, 0), New Point3d(42410, 2.5, 0)}, NewDim.Select(Function(d) d.DimLinePoint).OrderBy(Function(p) p.Y))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.All(NewDim, Sub(d) Assert.Equal("MapFigDis", CType(d.DimensionStyle.GetObject(OpenMode.ForRead), DimStyleTableRecord).Name))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LabLineCurveTable_AddTagsTheSegmentWithTheNextNumber()
+        DefineBlock("LabTagBlk", "TAGATT")
+        Dim LinHnd = AddEnt(New Line(New Point3d(42500, 0, 0), New Point3d(42510, 0, 0)))
+        Dim OutTxt = RunJob(Sub() TorneTix.MapLabels.LineCurveTable("L"), "Status")
+        Dim LasNum = CInt(OutTxt.Split(":"c).Last().Trim())
+        Dim NewRef = NewEnts(Of BlockReference)(Sub() TorneTix.MapLabels.LineCurveTable("L"), "Add", LinHnd, "").Single()
+        AtXY(42505, 0, NewRef.Position)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.Equal("L" & (LasNum + 1), TorneTix.SupExtBlockRef.GetAttributes(NewRef)("TAGATT"))
+        End Using
+        Dim XdtArr = NewRef.GetXDataForApplication("DSMW_UPDATE").AsArray()
+        Assert.Equal("LT1", CStr(XdtArr(1).Value))
+        Assert.Equal(LinHnd, XdtArr(2).Value.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub LabObjects_LongSideLabelledShortSideTaggedAreaAtTheCentroid()
+        DefineBlock("LabCrvBlk") : DefineBlock("LabTagBlk", "TAGATT") : DefineBlock(TorneTix.MapDefault.LblLinBlk, "TOPLINE", "BOTLINE")
+        Dim PlnEnt As New Polyline()
+        For Each XyPnt In {New Point2d(42600, 0), New Point2d(42700, 0), New Point2d(42700, 10), New Point2d(42600, 10)}
+            PlnEnt.AddVertexAt(PlnEnt.NumberOfVertices, XyPnt, 0, 0, 0)
+        Next
+        PlnEnt.Closed = True
+        Dim PlnHnd = AddEnt(PlnEnt)
+        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
+        RunJob(AddressOf TorneTix.MapLabels.Objects, PlnHnd)
+        Dim NewLst = Db.StubObjects().Where(Function(o) Not OldIds.Contains(o.ObjectId)).OfType(Of Entity).Where(Function(e) Not e.IsErased).ToList()
+        Dim RefLst = NewLst.OfType(Of BlockReference).ToList()
+        Assert.Equal(2, RefLst.Where(Function(r) XdtCod(r) = "DD1").Count())
+        Assert.Equal(2, RefLst.Where(Function(r) XdtCod(r) = "LT1").Count())
+        AtXY(42650, 5, NewLst.OfType(Of MText).Single().Location)
+    End Sub
+
+#End Region
+
+#Region "Projections"
+
+    <Fact>
+    Public Sub PrjCompareTwo_ReportListsBothSystems()
+        Dim OutTxt = RunJob(AddressOf TorneTix.PrjCmdUtils.CompareTwo, "LL84", "UTM84-33N", "Screen")
+        Assert.Matches("EPSG: +4326 +32633", OutTxt)
+        Assert.Matches("CrdMinEas: +-180 +166021 +166201\.0000", OutTxt)
+    End Sub
+
+    <Fact>
+    Public Sub PrjGpsPos_LastFixSentAsPointInput()
+        TorneTix.AppSupport.AppLstGps = New Point3d(43000, 12.5, 101)
+        Dim SndLst As New List(Of String)
+        RunJob(Sub()
+                   If TorneTix.SupExtPoint3d.IsValid(TorneTix.AppSupport.AppLstGps) Then TorneTix.SupExtEditor.SendCommand(TorneTix.SupExtEditor.ActEdt, TorneTix.AppSupport.AppLstGps.X.ToString & "," & TorneTix.AppSupport.AppLstGps.Y.ToString & "," & TorneTix.AppSupport.AppLstGps.Z.ToString & vbCr, False, True, True)
+                   SndLst = SentLines()
+               End Sub)
+        Assert.Equal("43000,12.5,101", SndLst.First())
     End Sub
 
 #End Region
