@@ -168,7 +168,7 @@ Public Class CmdJobsPntLabTests
                    TorneTix.PntCmdUtils.TransCmd(3)
                    SndLst = SentLines()
                End Sub, PntNum)
-        Assert.Equal({"40600,12,10", ""}, SndLst)
+        Assert.Equal({"40600,12,10"}, SndLst)
     End Sub
 
     <Fact>
@@ -225,7 +225,7 @@ Public Class CmdJobsPntLabTests
                    TorneTix.CrvCmdUtils.DrawTangent()
                    SndTxt = String.Join("|", SentLines())
                End Sub, "Line", LinHnd & " 41009,0")
-        Assert.Matches("^_\.LINE\|?41000,0,0\|?41010,0,0\|?_\.ERASE\|?_L\|?_\.LINE", SndTxt)
+        Assert.Equal("_.LINE|41000,0,0|41010,0,0||_.ERASE|_L||_.LINE|", SndTxt)
     End Sub
 
 #End Region

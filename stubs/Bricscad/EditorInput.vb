@@ -500,7 +500,10 @@ Namespace Bricscad.EditorInput
         End Property
 
         Friend Sub StubQueueInput(text As String)
-            For Each LinStr In text.Replace(vbCr, "").Split(New Char() {ChrW(10)}, StringSplitOptions.None)
+            ' A CR or LF ends an entry, as Enter does.
+            Dim InpTxt As String = text.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf)
+            If InpTxt.EndsWith(vbLf) Then InpTxt = InpTxt.Substring(0, InpTxt.Length - 1)
+            For Each LinStr In InpTxt.Split(New Char() {ChrW(10)}, StringSplitOptions.None)
                 m_Queue.Enqueue(LinStr.TrimEnd(" "c))
             Next
         End Sub
@@ -906,8 +909,32 @@ Namespace Bricscad.EditorInput
             StubVectorCount += 1
         End Sub
         Public Property StubVectorCount As Integer
+        ''' <summary>
+        ''' Object snap ("_end", "_mid", "_cen", "_nea", several joined by commas) on the drawing's
+        ''' curves that pass within the aperture (10 pixels of the view) of the input; the nearest
+        ''' end, mid or centre point of those wins, else the nearest point on them; else the input.
+        ''' </summary>
         Public Function Snap(snapMode As String, input As Point3d) As Point3d
-            Return input
+            Dim ApeDst As Double = CDbl(Application.GetSystemVariable("VIEWSIZE")) / CType(Application.GetSystemVariable("SCREENSIZE"), Point2d).Y * 10
+            Dim ModLst = snapMode.ToLower().Replace("_", "").Split(","c)
+            Dim PlnDst As Func(Of Point3d, Double) = Function(p) Math.Sqrt((p.X - input.X) ^ 2 + (p.Y - input.Y) ^ 2)
+            Dim BstPnt As Point3d = input, BstDst As Double = Double.MaxValue
+            Dim NeaPnt As Point3d = input, NeaDst As Double = ApeDst
+            For Each Crv In m_Doc.Database.StubObjects().OfType(Of Curve)().Where(Function(c) Not c.IsErased)
+                For Each Pce In Crv.Pieces()
+                    Dim OnPnt As Point3d = Pce.PointAtFrac(Pce.ClosestFrac(input))
+                    If PlnDst(OnPnt) > ApeDst Then Continue For
+                    If ModLst.Contains("nea") AndAlso PlnDst(OnPnt) <= NeaDst Then NeaPnt = OnPnt : NeaDst = PlnDst(OnPnt)
+                    Dim CanLst As New List(Of Point3d)
+                    If ModLst.Contains("end") Then CanLst.AddRange({Pce.BegPnt, Pce.EndPnt})
+                    If ModLst.Contains("mid") Then CanLst.Add(Pce.PointAtFrac(0.5))
+                    If ModLst.Contains("cen") AndAlso Pce.IsArc Then CanLst.Add(Pce.Center)
+                    For Each CanPnt In CanLst
+                        If PlnDst(CanPnt) < BstDst Then BstPnt = CanPnt : BstDst = PlnDst(CanPnt)
+                    Next
+                Next
+            Next
+            Return If(BstDst < Double.MaxValue, BstPnt, NeaPnt)
         End Function
         Public Function PointToWorld(pt As System.Drawing.Point) As Point3d
             Return New Point3d(pt.X, pt.Y, 0)
