@@ -571,7 +571,7 @@ Partial Public Class AliStation
         ShowHelp(ActEdt, ObjKey)
     End Sub
     Private Sub TblCpy_Click(sender As System.Object, e As System.EventArgs) Handles TbrCpy.Click
-        RowDelete(WrkGrd)
+        Copy(WrkGrd)
     End Sub
     Private Sub TblExl_Click(sender As System.Object, e As System.EventArgs) Handles TbrExl.Click
         SendToExcel(WrkGrd, False)

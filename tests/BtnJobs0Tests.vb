@@ -1,0 +1,191 @@
+Imports Xunit
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+
+''' <summary>Dialog buttons of group B0, clicked as a licensed user reaches them (drawing region X 70000..74999).</summary>
+Public Class BtnJobs0Tests
+
+    ' A straight alignment from OrgX eastwards on Y 0, starting at station 0; returns its id.
+    Private Shared Function AddAlign(ByVal AliNam As String, ByVal OrgX As Double, ByVal AliLen As Double) As ObjectId
+        Dim VtxLst As New List(Of TorneTix.Vertex3d) From {New TorneTix.Vertex3d(New Point3d(OrgX, 0, 0), 0), New TorneTix.Vertex3d(New Point3d(OrgX + AliLen, 0, 0), 0)}
+        Return TorneTix.Alignments.CreateFromPoly(VtxLst, AliNam, 0).HorOid
+    End Function
+
+    ' Runs the action; returns the live entities of one type it added to the drawing.
+    Private Shared Function Added(Of T As Entity)(ByVal JobAct As Action) As List(Of T)
+        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
+        JobAct()
+        Return Db.StubObjects().OfType(Of T).Where(Function(e) Not OldIds.Contains(e.ObjectId) AndAlso Not e.IsErased).ToList()
+    End Function
+
+    ' Clicks a button with the prompts answered by the lines.
+    Private Shared Function Click(ByVal BtnObj As Object, ByVal ParamArray LinArr() As String) As String
+        Return RunJob(Sub() BtnObj.PerformClick(), LinArr)
+    End Function
+
+#Region "Alignments"
+    ' The newest report page of that title the job left in the temporary folder.
+    Private Shared Function NewPage(ByVal RepTit As String, ByVal AftTim As Date) As String
+        Return IO.File.ReadAllText(IO.Directory.GetFiles(IO.Path.GetTempPath(), RepTit & " *.htm").Where(Function(f) IO.File.GetLastWriteTime(f) >= AftTim.AddSeconds(-1)).OrderBy(Function(f) IO.File.GetLastWriteTime(f)).Last())
+    End Function
+
+    <Fact>
+    Public Sub AliStation_PickThenGridToTableClipboardExcelWordAndPage()
+        Dim AliOid = AddAlign("B0AST", 70000, 80)
+        Using Dlg As New TorneTix.AliStation
+            Dlg.Show()
+            Assert.Contains("DS> Alignment: B0AST (0.00 > 80.00)", Click(Dlg.AliPik, AliOid.Handle.ToString()))
+            Assert.Equal("B0AST", Dlg.AliLst.Text)
+            Assert.Equal("80.00", Dlg.WrkGrd(1, 4).Value)
+            Dim TblEnt = Added(Of Table)(Sub() Click(Dlg.TbrTbl, "70000,-50")).Single()
+            Assert.Equal(70000.0, TblEnt.Position.X, 6)
+            Assert.Equal("B0AST", TblEnt.Cells(2, 1).TextString)
+            ' Copy puts the selected cells on the clipboard and keeps the rows.
+            Dlg.WrkGrd.ClearSelection() : Dlg.WrkGrd(1, 0).Selected = True
+            Dim RowCnt = Dlg.WrkGrd.RowCount
+            Dlg.TbrCpy.PerformClick()
+            Assert.Equal(RowCnt, Dlg.WrkGrd.RowCount)
+            Assert.Equal("B0AST", Windows.Forms.Clipboard.GetText().Trim())
+            Click(Dlg.TbrExl)
+            Assert.Contains(TorneTix.Office.ExcelApplication.Running.ActiveSheet.RowList, Function(r) r.SequenceEqual({"Name:", "B0AST"}))
+            Dim BegTim = Now
+            Click(Dlg.TbrWrd)
+            Assert.Contains(">B0AST<", NewPage(Dlg.Text, BegTim))
+            ' No browser here: the page is kept and its path told.
+            Dim PrtTxt = Click(Dlg.TbrPrt)
+            Assert.Contains("Report Saved As: ", PrtTxt)
+            Assert.Contains(">B0AST<", IO.File.ReadAllText(PrtTxt.Substring(PrtTxt.IndexOf("As: ") + 4).Trim()))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AliPntAdd_PickChoosesTheAlignmentAndOfsNewClearsOffsets()
+        Dim AliOid = AddAlign("B0APA", 70100, 30)
+        Using Dlg As New TorneTix.AliPntAdd
+            Dlg.Show()
+            Click(Dlg.AliPik, AliOid.Handle.ToString())
+            Assert.Equal("B0APA", Dlg.AliLst.Text)
+            Assert.Equal(30D, Dlg.EndSta.Value)
+            Dlg.OfsTxt.Text = "4" : Dlg.OfsAdd.PerformClick()
+            Assert.Equal(1, Dlg.WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Count(Function(r) Not r.IsNewRow))
+            Dlg.OfsNew.PerformClick()
+            Assert.Equal(0, Dlg.WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Count(Function(r) Not r.IsNewRow))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AliPntImport_PickChoosesTheAlignment()
+        Dim AliOid = AddAlign("B0API", 70200, 20)
+        Using Dlg As New TorneTix.AliPntImport
+            Dlg.Show()
+            Assert.Contains("DS> Alignment: B0API (0.00 > 20.00)", Click(Dlg.AliPik, AliOid.Handle.ToString()))
+            Assert.Equal("B0API", Dlg.AliLst.Text)
+        End Using
+    End Sub
+#End Region
+
+#Region "Slope lines, DMS"
+    <Fact>
+    Public Sub DrwSlopeLines_PikLenAndPikSpcTakeDistances()
+        Using Dlg As New TorneTix.DrwSlopeLines
+            Dlg.Show()
+            Click(Dlg.PikLen, "125.456")
+            Click(Dlg.PikSpc, "7.5")
+            Assert.Equal("125.46", Dlg.MaxLen.Text)
+            Assert.Equal("7.50", Dlg.LinSpc.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GenDmsConv_CopyAndPasteFillTheChosenFormat()
+        Using Frm As New Windows.Forms.Form, Pnl As New TorneTix.GenDmsConv
+            Frm.Controls.Add(Pnl) : Frm.Show()
+            Pnl.DmsLad.Value = 45 : Pnl.DmsLam.Value = 30 : Pnl.DmsLas.Value = 0
+            Pnl.DmsLod.Value = -10 : Pnl.DmsLom.Value = 15 : Pnl.DmsLos.Value = 0
+            Pnl.DmsCnv.PerformClick()
+            Pnl.DmsOpt.Text = "Lon(CR)Lat"
+            Pnl.DmsCpy.PerformClick()
+            Assert.Equal("-10.25000000" & vbCrLf & "45.50000000", Windows.Forms.Clipboard.GetText())
+            Pnl.DmsPst.PerformClick()
+            Assert.Equal("-10.25000000", Bricscad.EditorInput.Editor.StubReadLine())
+            Assert.Equal("45.50000000", Bricscad.EditorInput.Editor.StubReadLine())
+            Pnl.TabCon.SelectedTab = CType(Pnl.BotLyo.Parent, Windows.Forms.TabPage)
+            Pnl.DecLad.Value = 45.5D : Pnl.DecLod.Value = -10.25D
+            Pnl.DecCnv.PerformClick()
+            Pnl.DecOpt.Text = "Lat;Lon"
+            Pnl.DecCpy.PerformClick()
+            Assert.Equal(Pnl.DecLat.Text & ";" & Pnl.DecLon.Text, Windows.Forms.Clipboard.GetText())
+            Assert.StartsWith("45°30'00", Pnl.DecLat.Text)
+            Console.SetIn(New IO.StringReader(""))
+            Pnl.DecPst.PerformClick()
+            Assert.Equal(Pnl.DecLat.Text & ";" & Pnl.DecLon.Text, Bricscad.EditorInput.Editor.StubReadLine())
+        End Using
+    End Sub
+#End Region
+
+#Region "Map settings"
+    ' Runs the job with the settings' data folder in a temporary folder of its own.
+    Private Shared Sub InDatFol(ByVal JobAct As Action(Of String))
+        Dim OldFol As String = TorneTix.MapDefault.GenDatFol
+        Dim TmpFol As String = TmpDir("MapSet")
+        TorneTix.MapDefault.GenDatFol = TmpFol
+        Try
+            JobAct(TmpFol)
+        Finally
+            TorneTix.MapDefault.GenDatFol = OldFol
+        End Try
+    End Sub
+
+    ' An empty folder of this class under the temporary folder.
+    Private Shared Function TmpDir(ByVal SubNam As String) As String
+        Dim DirPth = IO.Path.Combine(IO.Path.GetTempPath(), "BtnJobs0Tests", SubNam)
+        If IO.Directory.Exists(DirPth) Then IO.Directory.Delete(DirPth, True)
+        IO.Directory.CreateDirectory(DirPth)
+        Return DirPth
+    End Function
+
+    <Fact>
+    Public Sub MapSetForm_DrtExportImportSortAndClipboard()
+        InDatFol(Sub(TmpFol)
+                     Dim DrtFil = IO.Path.Combine(TmpFol, "b0.drt")
+                     Using Dlg As New TorneTix.MapSetForm
+                         Dlg.Show()
+                         Dlg.TabCon.SelectedTab = Dlg.TabDes
+                         Dlg.DrtGrd.Rows.Clear()
+                         Dlg.DrtGrd.Rows.Add("ZB0", "Zulu") : Dlg.DrtGrd.Rows.Add("AB0", "Alpha")
+                         Answering("Export File", DrtFil, Sub() Dlg.DrtExp.PerformClick())
+                         Dlg.DrtGrd.Rows.Clear()
+                         Answering("Import File", DrtFil, Sub() Dlg.DrtImp.PerformClick())
+                         Assert.Equal({"ZB0", "AB0"}, Dlg.DrtGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells(0).Value)))
+                         Dlg.DrtSrt.PerformClick()
+                         Assert.Equal("AB0", Dlg.DrtGrd(0, 0).Value)
+                         Dlg.DrtCpy.PerformClick()
+                         Assert.Contains("AB0" & vbTab & "Alpha", Windows.Forms.Clipboard.GetText())
+                     End Using
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub MapSetForm_AutExportImportAndSort()
+        InDatFol(Sub(TmpFol)
+                     Dim AutFil = IO.Path.Combine(TmpFol, "b0.aft")
+                     Using Dlg As New TorneTix.MapSetForm
+                         Dlg.Show()
+                         Dlg.TabCon.SelectedTab = Dlg.TabFmt
+                         Dlg.AutGrd.Rows.Clear()
+                         Dlg.AutGrd.Rows.Add("TB0*", "1", "B0INS", "2", "B0PNT", "B0ELV", "B0DES", "1.5", "0")
+                         Dlg.AutGrd.Rows.Add("EB0*", "1", "B0INS", "3", "B0PNT", "B0ELV", "B0DES", "2", "0")
+                         Answering("Export File", AutFil, Sub() Dlg.AutExp.PerformClick())
+                         Dlg.AutGrd.Rows.Clear()
+                         Answering("Import File", AutFil, Sub() Dlg.AutImp.PerformClick())
+                         Assert.Equal(2, Dlg.AutGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Count(Function(r) Not r.IsNewRow))
+                         Assert.Equal("TB0*", Dlg.AutGrd("AutFnd", 0).Value)
+                         Assert.Equal(1.5, CDbl(Dlg.AutGrd("AutScl", 0).Value), 6)
+                         Dlg.AutSrt.PerformClick()
+                         Assert.Equal("EB0*", Dlg.AutGrd("AutFnd", 0).Value)
+                     End Using
+                 End Sub)
+    End Sub
+#End Region
+
+End Class
