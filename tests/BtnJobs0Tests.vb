@@ -112,13 +112,13 @@ Public Class BtnJobs0Tests
             Pnl.TabCon.SelectedTab = CType(Pnl.BotLyo.Parent, Windows.Forms.TabPage)
             Pnl.DecLad.Value = 45.5D : Pnl.DecLod.Value = -10.25D
             Pnl.DecCnv.PerformClick()
-            Pnl.DecOpt.Text = "Lat;Lon"
+            Pnl.DecOpt.Text = "Lat,Lon"
             Pnl.DecCpy.PerformClick()
-            Assert.Equal(Pnl.DecLat.Text & ";" & Pnl.DecLon.Text, Windows.Forms.Clipboard.GetText())
+            Assert.Equal(Pnl.DecLat.Text & "," & Pnl.DecLon.Text, Windows.Forms.Clipboard.GetText())
             Assert.StartsWith("45°30'00", Pnl.DecLat.Text)
             Console.SetIn(New IO.StringReader(""))
             Pnl.DecPst.PerformClick()
-            Assert.Equal(Pnl.DecLat.Text & ";" & Pnl.DecLon.Text, Bricscad.EditorInput.Editor.StubReadLine())
+            Assert.Equal(Pnl.DecLat.Text & "," & Pnl.DecLon.Text, Bricscad.EditorInput.Editor.StubReadLine())
         End Using
     End Sub
 #End Region
