@@ -188,4 +188,128 @@ Public Class BtnJobs0Tests
     End Sub
 #End Region
 
+#Region "Extended data"
+    ' Runs the job typing the text into the input window of that title and pressing OK.
+    Private Shared Sub Typing(ByVal DlgTtl As String, ByVal InpTxt As String, ByVal JobAct As Action)
+        Using AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
+            AddHandler AnsTmr.Tick, Sub(s, e)
+                                        For Each OpnFrm In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(f) f.Text = DlgTtl AndAlso f.Visible).ToArray()
+                                            OpnFrm.Controls.OfType(Of Windows.Forms.TextBox).First().Text = InpTxt
+                                            OpnFrm.DialogResult = Windows.Forms.DialogResult.OK
+                                        Next
+                                    End Sub
+            AnsTmr.Start()
+            JobAct()
+        End Using
+    End Sub
+
+    ' A line at X with the extended data given; returns its id.
+    Private Shared Function XdtLine(ByVal BegX As Double, ByVal RegApp As String, ByVal XdtDic As Dictionary(Of String, String)) As ObjectId
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim NewLin As New Line(New Point3d(BegX, 0, 0), New Point3d(BegX + 10, 0, 0))
+            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(NewLin)
+            Trn.AddNewlyCreatedDBObject(NewLin, True)
+            TorneTix.SupExtDatabase.RegAppAdd(Db, RegApp)
+            TorneTix.SupExtEntity.SetExtended(NewLin, XdtDic, RegApp)
+            Trn.Commit()
+            Return NewLin.ObjectId
+        End Using
+    End Function
+
+    ' The first column's texts of the grid's rows.
+    Private Shared Function ColOne(ByVal WrkGrd As Windows.Forms.DataGridView, ByVal ColIdx As Integer) As String()
+        Return WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells(ColIdx).Value)).ToArray()
+    End Function
+
+    ' Makes the cell current and the only one selected.
+    Private Shared Sub PikCel(ByVal WrkGrd As Windows.Forms.DataGridView, ByVal ColIdx As Integer, ByVal RowIdx As Integer)
+        WrkGrd.CurrentCell = WrkGrd(ColIdx, RowIdx)
+        WrkGrd.ClearSelection() : WrkGrd(ColIdx, RowIdx).Selected = True
+    End Sub
+
+    <Fact>
+    Public Sub ExtDataEdit_RowInsSortMoveDeleteThenSaveWritesTheFields()
+        Dim EntOid = XdtLine(70300, "DSMW_XDATA", New Dictionary(Of String, String) From {{"Owner", "Smith"}, {"Lot", "12"}})
+        Dim ActEdt = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Editor
+        Dim Pnl As New TorneTix.ExtDataEdit
+        Using Frm As New Windows.Forms.Form
+            Frm.Controls.Add(Pnl) : Frm.Show()
+            Try
+                ActEdt.SetImpliedSelection({EntOid})
+                PikCel(Pnl.WrkGrd, 0, 1)
+                Typing("Extended Data", "Zone", Sub() Pnl.RowIns.PerformClick())
+                Pnl.WrkGrd.EndEdit()
+                Assert.Equal({"Owner", "Zone", "Lot"}, ColOne(Pnl.WrkGrd, 0))
+                Pnl.SrtAsc.PerformClick()
+                Assert.Equal({"Lot", "Owner", "Zone"}, ColOne(Pnl.WrkGrd, 0))
+                PikCel(Pnl.WrkGrd, 0, 0) : Pnl.RowDwn.PerformClick()
+                Assert.Equal({"Owner", "Lot", "Zone"}, ColOne(Pnl.WrkGrd, 0))
+                Pnl.RowUpp.PerformClick()
+                Assert.Equal({"Lot", "Owner", "Zone"}, ColOne(Pnl.WrkGrd, 0))
+                PikCel(Pnl.WrkGrd, 0, 2) : Pnl.RowDel.PerformClick()
+                Pnl.WrkGrd(1, 1).Value = "Jones"
+                Pnl.ObjSav.PerformClick()
+            Finally
+                ActEdt.SetImpliedSelection({})
+                Frm.Controls.Remove(Pnl)
+            End Try
+        End Using
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim XdtDic = TorneTix.SupExtEntity.GetExtended(EntOid.GetObject(OpenMode.ForRead), "DSMW_XDATA")
+            Assert.Equal({"Lot=12", "Owner=Jones"}, XdtDic.Select(Function(k) k.Key & "=" & k.Value).OrderBy(Function(s) s))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExtDataDraw_RuleTableEditsSaveAndOpen()
+        Dim XdcFil = IO.Path.Combine(TmpDir("Xdc"), "b0.xdc")
+        Using Dlg As New TorneTix.ExtDataDraw
+            Dlg.Show()
+            Dlg.TblNew.PerformClick()
+            Assert.Empty(ColOne(Dlg.PrcGrd, 1))
+            Dlg.PrcGrd.Rows.Add(True, "R1", "MTEXT", "[NAME]", "2", "", "B0L", "", "", "one")
+            Dlg.PrcGrd.Rows.Add(False, "R2", "MTEXT", "[NAME]", "3", "", "B0L", "", "", "two")
+            PikCel(Dlg.PrcGrd, 1, 1) : Dlg.RowIns.PerformClick()
+            Assert.Equal({"R1", Nothing, "R2"}, ColOne(Dlg.PrcGrd, 1))
+            PikCel(Dlg.PrcGrd, 1, 1) : Dlg.RowDel.PerformClick()
+            Assert.Equal({"R1", "R2"}, ColOne(Dlg.PrcGrd, 1))
+            PikCel(Dlg.PrcGrd, 1, 1) : Dlg.RowUpp.PerformClick()
+            Assert.Equal({"R2", "R1"}, ColOne(Dlg.PrcGrd, 1))
+            Dlg.RowDwn.PerformClick()
+            Assert.Equal({"R1", "R2"}, ColOne(Dlg.PrcGrd, 1))
+            PikCel(Dlg.PrcGrd, 9, 0) : Dlg.ClpCpy.PerformClick()
+            Assert.Equal("one", Windows.Forms.Clipboard.GetText().Trim())
+            PikCel(Dlg.PrcGrd, 9, 1) : Dlg.ClpCut.PerformClick()
+            Assert.Equal("two", Windows.Forms.Clipboard.GetText().Trim())
+            Assert.Null(Dlg.PrcGrd(9, 1).Value)
+            Dlg.ClpPst.PerformClick()
+            Assert.Equal("two", Dlg.PrcGrd(9, 1).Value)
+            Answering("Specify Output File", XdcFil, Sub() Dlg.TblSav.PerformClick())
+            Assert.Equal("AlreMex XDC 2.0", IO.File.ReadLines(XdcFil).First())
+            Assert.EndsWith("[" & XdcFil & "]", Dlg.Text)
+            Dlg.TblNew.PerformClick()
+            Assert.Empty(ColOne(Dlg.PrcGrd, 1))
+            Answering("Select Data File", XdcFil, Sub() Dlg.TblOpn.PerformClick())
+            Assert.Equal({"R1", "R2"}, ColOne(Dlg.PrcGrd, 1))
+            Assert.Equal({True, False}, Dlg.PrcGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CBool(r.Cells(0).Value)))
+            Dlg.TblNew.PerformClick()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExtDataManager_FldSelAndFldClrPickAllOrNoFields()
+        Dim EntOid = XdtLine(70400, "DSMW_XDATA", New Dictionary(Of String, String) From {{"NAME", "L1"}, {"RIM", "9"}})
+        Using Dlg As New TorneTix.ExtDataManager
+            Dlg.Show()
+            Dlg.SelReq.Checked = True
+            Click(Dlg.ObjSel, EntOid.Handle.ToString())
+            Dlg.FldSel.PerformClick()
+            Assert.Equal(Dlg.FldLst.Items.Count, Dlg.FldLst.SelectedItems.Count)
+            Assert.Contains("RIM", Dlg.FldLst.SelectedItems.Cast(Of String))
+            Dlg.FldClr.PerformClick()
+            Assert.Empty(Dlg.FldLst.SelectedItems)
+        End Using
+    End Sub
+#End Region
+
 End Class
