@@ -193,7 +193,7 @@ Public Class BtnJobs0Tests
     Private Shared Sub Typing(ByVal DlgTtl As String, ByVal InpTxt As String, ByVal JobAct As Action)
         Using AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
             AddHandler AnsTmr.Tick, Sub(s, e)
-                                        For Each OpnFrm In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(f) f.Text = DlgTtl AndAlso f.Visible).ToArray()
+                                        For Each OpnFrm In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(f) f.Text = DlgTtl AndAlso f.Visible AndAlso f.Controls.OfType(Of Windows.Forms.TextBox).Any()).ToArray()
                                             OpnFrm.Controls.OfType(Of Windows.Forms.TextBox).First().Text = InpTxt
                                             OpnFrm.DialogResult = Windows.Forms.DialogResult.OK
                                         Next
@@ -308,6 +308,147 @@ Public Class BtnJobs0Tests
             Assert.Contains("RIM", Dlg.FldLst.SelectedItems.Cast(Of String))
             Dlg.FldClr.PerformClick()
             Assert.Empty(Dlg.FldLst.SelectedItems)
+        End Using
+    End Sub
+#End Region
+
+#Region "Boreholes"
+    ' Imports borehole B0BH (tests/data/BtnJobs0Tests) through GeoBoreImport's Ascii page, once; returns its insert.
+    Private Shared BorRef As BlockReference
+    Private Shared Function ImportBore() As BlockReference
+        If BorRef IsNot Nothing Then Return BorRef
+        Dim DatDir As String = IO.Path.Combine(HostRun.OutDir, "data", "BtnJobs0Tests")
+        Using Dlg As New TorneTix.GeoBoreImport
+            Dlg.Show()
+            Dlg.TabCon.SelectedTab = Dlg.ImpAsc
+            Answering("Select Header File", IO.Path.Combine(DatDir, "bhhdr.csv"), Sub() Dlg.AscSe1.PerformClick())
+            Answering("Select Header File", IO.Path.Combine(DatDir, "bhgeo.csv"), Sub() Dlg.AscSe2.PerformClick())
+            Dlg.AscIds.Text = "BORE_ID" : Dlg.AscCod.Text = "CODE" : Dlg.AscDes.Text = "DESCRIPTION" : Dlg.AscTh1.Text = "THICK" : Dlg.AscCom.Text = "COMMENT"
+            Dlg.AscTh2.SelectedIndex = -1 : Dlg.AscStr.Text = ""
+            BorRef = Added(Of BlockReference)(Sub() Dlg.Accept.PerformClick()).Single()
+        End Using
+        Return BorRef
+    End Function
+
+    <Fact>
+    Public Sub GeoBoreColumns_PicksListsAndFieldOrder()
+        Dim BorHnd = ImportBore().Handle.ToString()
+        Using Dlg As New TorneTix.GeoBoreColumns
+            Dlg.Show()
+            Dlg.CorAll.PerformClick()
+            Assert.Equal(Dlg.CorLst.Items.Count, Dlg.CorLst.SelectedItems.Count)
+            Dlg.CorNon.PerformClick()
+            Assert.Empty(Dlg.CorLst.SelectedItems)
+            Click(Dlg.CorSel, BorHnd)
+            Assert.Equal({"B0BH"}, Dlg.CorLst.SelectedItems.Cast(Of String))
+            Dlg.FldAll.PerformClick()
+            Assert.Equal(Dlg.FldLst.Items.Count, Dlg.FldLst.SelectedItems.Count)
+            Dlg.FldNon.PerformClick()
+            Assert.Empty(Dlg.FldLst.SelectedItems)
+            ' FldUpp only: FldDnn inserts above the selected item, which Mono's list does not shift down.
+            Dim FldOne = Dlg.FldLst.Items(0), FldTwo = Dlg.FldLst.Items(1)
+            Dlg.FldLst.SelectedIndex = 1 : Dlg.FldUpp.PerformClick()
+            Assert.Equal({FldTwo, FldOne}, {Dlg.FldLst.Items(0), Dlg.FldLst.Items(1)})
+            Click(Dlg.InsPik, "70600.5,20")
+            Assert.Equal("70600.500", Dlg.InsHor.Text) : Assert.Equal("20.000", Dlg.InsVer.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GeoBoreColumns_SequenceRowsSortMoveSaveAndLoad()
+        ImportBore()
+        Dim CcsFil = IO.Path.Combine(TmpDir("Ccs"), "b0.ccs")
+        Dim PlnHnd As String
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim NewPln As New Polyline()
+            NewPln.AddVertexAt(0, New Point2d(70500, 200), 0, 0, 0) : NewPln.AddVertexAt(1, New Point2d(70600, 200), 0, 0, 0)
+            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(NewPln)
+            Trn.AddNewlyCreatedDBObject(NewPln, True)
+            Trn.Commit()
+            PlnHnd = NewPln.Handle.ToString()
+        End Using
+        Using Dlg As New TorneTix.GeoBoreColumns
+            Dlg.Show()
+            Dlg.SeqNew.PerformClick()
+            Assert.Empty(ColOne(Dlg.SeqGrd, 0))
+            Dlg.SeqGrd.Rows.Add("ZB0", "5.00", "") : Dlg.SeqGrd.Rows.Add("AB0", "10.00", "")
+            Dlg.SrtAsc.PerformClick()
+            Assert.Equal({"AB0", "ZB0"}, ColOne(Dlg.SeqGrd, 0))
+            PikCel(Dlg.SeqGrd, 0, 0) : Dlg.RowDown.PerformClick()
+            Assert.Equal({"ZB0", "AB0"}, ColOne(Dlg.SeqGrd, 0))
+            Dlg.RowUp.PerformClick()
+            Assert.Equal({"AB0", "ZB0"}, ColOne(Dlg.SeqGrd, 0))
+            Answering("Create Data File", CcsFil, Sub() Dlg.SeqSav.PerformClick())
+            PikCel(Dlg.SeqGrd, 0, 1) : Dlg.RowDel.PerformClick()
+            Assert.Equal({"AB0"}, ColOne(Dlg.SeqGrd, 0))
+            Answering("Load Data File", CcsFil, Sub() Dlg.SeqLod.PerformClick())
+            Assert.Equal({"AB0", "ZB0"}, ColOne(Dlg.SeqGrd, 0))
+            Assert.Equal("5.00", Dlg.SeqGrd(1, 1).Value)
+            ' Without an alignment a borehole added gets the next default offset; with one, none.
+            Dlg.CorLst.ClearSelected() : Dlg.CorLst.SetSelected(Dlg.CorLst.Items.IndexOf("B0BH"), True)
+            Click(Dlg.AliPik, PlnHnd)
+            Dlg.CorAdd.PerformClick()
+            Assert.Equal("", Dlg.SeqGrd(1, 2).Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GeoBorePoints_PickListsAndDrawingSelection()
+        Dim BorHnd = ImportBore().Handle.ToString()
+        Using Dlg As New TorneTix.GeoBorePoints
+            Dlg.Show()
+            Dlg.CorAll.PerformClick()
+            Assert.Equal(Dlg.CorLst.Items.Count, Dlg.CorLst.SelectedItems.Count)
+            Dlg.CorNon.PerformClick()
+            Assert.Empty(Dlg.CorLst.SelectedItems)
+            Click(Dlg.SelDwg, BorHnd)
+            Assert.Equal({"B0BH"}, Dlg.CorLst.SelectedItems.Cast(Of String))
+            Dlg.FldAll.PerformClick()
+            Assert.True(Dlg.FldLst.Items.Count > 0)
+            Assert.Equal(Dlg.FldLst.Items.Count, Dlg.FldLst.SelectedItems.Count)
+            Dlg.FldNon.PerformClick()
+            Assert.Empty(Dlg.FldLst.SelectedItems)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GeoBoreImport_HolNewClearsTheHoles()
+        Using Dlg As New TorneTix.GeoBoreImport
+            Dlg.Show()
+            Dlg.HolGrd.Rows.Add()
+            Dlg.HolNew.PerformClick()
+            Assert.Equal(0, Dlg.HolGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Count(Function(r) Not r.IsNewRow))
+        End Using
+    End Sub
+#End Region
+
+#Region "Small pickers"
+    <Fact>
+    Public Sub MapExport_TarSelTakesTheTargetFile()
+        Dim TarFil = IO.Path.Combine(TmpDir("MapExp"), "b0.bln")
+        Using Dlg As New TorneTix.MapExport
+            Dlg.Show()
+            Answering("Specify Target File", TarFil, Sub() Dlg.TarSel.PerformClick())
+            Assert.Equal(TarFil, Dlg.TarFil.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CrvCalcDia_EntDmsTakesDeltaAsDms()
+        Using Dlg As New TorneTix.CrvCalcDia
+            Dlg.Show()
+            Typing(Dlg.Text, "45.3000", Sub() Dlg.EntDms.PerformClick())
+            Assert.Equal(45.5, CDbl(Dlg.DelAng.Text), 8)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EpaSwmmImport_FldInsPutsTheBracedFieldInTheTemplate()
+        Using Dlg As New TorneTix.EpaSwmmImport
+            Dlg.Show()
+            Dlg.FldLst.Items.Add("B0Fld") : Dlg.FldLst.Text = "B0Fld"
+            Dlg.LabTpl.Text = "" : Dlg.FldIns.PerformClick()
+            Assert.Equal("[<B0Fld>]", Dlg.LabTpl.Text)
         End Using
     End Sub
 #End Region
