@@ -453,4 +453,53 @@ Public Class BtnJobs0Tests
     End Sub
 #End Region
 
+#Region "Figure report"
+    <Fact>
+    Public Sub FigSumReport_SelectionFieldOrderAndReportOutputs()
+        Dim FigHnd As String
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim NewPln As New Polyline()
+            For Each XyVal In {({70700.0, 0.0}), ({70700.0, 10.0}), ({70720.0, 10.0}), ({70720.0, 0.0})}
+                NewPln.AddVertexAt(NewPln.NumberOfVertices, New Point2d(XyVal(0), XyVal(1)), 0, 0, 0)
+            Next
+            NewPln.Closed = True
+            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(NewPln)
+            Trn.AddNewlyCreatedDBObject(NewPln, True)
+            Trn.Commit()
+            FigHnd = NewPln.Handle.ToString()
+        End Using
+        Using Dlg As New TorneTix.FigSumReport
+            Dlg.Show()
+            Dlg.FigAll.PerformClick()
+            Assert.Equal(Dlg.FigLst.Items.Count, Dlg.FigLst.SelectedItems.Count)
+            Dlg.FigLst.ClearSelected() : Dlg.FigLst.SetSelected(Dlg.FigLst.Items.IndexOf(FigHnd), True)
+            Assert.Contains("Press ENTER", Click(Dlg.FigSho, ""))
+            Dlg.RepGen.PerformClick()
+            ' Field order: the picked row to the bottom, the top, down one and back up.
+            Dim FldKey = CStr(Dlg.FldGrd(0, 1).Value)
+            PikCel(Dlg.FldGrd, 0, 1) : Dlg.FldBot.PerformClick()
+            Assert.Equal(FldKey, ColOne(Dlg.FldGrd, 0).Last())
+            Dlg.FldTop.PerformClick()
+            Assert.Equal(FldKey, ColOne(Dlg.FldGrd, 0).First())
+            Dlg.FldDnn.PerformClick()
+            Assert.Equal(FldKey, ColOne(Dlg.FldGrd, 0)(1))
+            Dlg.FldUpp.PerformClick()
+            Assert.Equal(FldKey, ColOne(Dlg.FldGrd, 0)(0))
+            ' The report out: clipboard, Excel, Word, browser page, MText, table and file.
+            Dlg.TbrCpy.PerformClick()
+            Assert.Contains(FigHnd, Windows.Forms.Clipboard.GetText())
+            Click(Dlg.TbrExl)
+            Dim ExlBok = TorneTix.Office.ExcelApplication.Running.ActiveWorkbook
+            Assert.Contains(Enumerable.Range(1, ExlBok.Worksheets.Count).SelectMany(Function(i) ExlBok.Worksheets.Item(i).RowList), Function(r) r.Contains(FigHnd))
+            Click(Dlg.TbrWrd)
+            Assert.Contains("Report Saved As: ", Click(Dlg.TbrBro))
+            Assert.Contains(FigHnd, Added(Of MText)(Sub() Click(Dlg.TbrMtx, "70700,-30")).Single().Contents)
+            Assert.Equal(70700.0, Added(Of Table)(Sub() Click(Dlg.TbrTbl, "70700,-60")).Single().Position.X, 6)
+            Dim CsvFil = IO.Path.Combine(TmpDir("FigRep"), "b0.csv")
+            Answering("Save Report", CsvFil, Sub() Dlg.TbrExp.PerformClick())
+            Assert.Contains(FigHnd, IO.File.ReadAllText(CsvFil))
+        End Using
+    End Sub
+#End Region
+
 End Class
