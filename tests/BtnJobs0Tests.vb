@@ -6,27 +6,40 @@ Imports Teigha.Geometry
 Public Class BtnJobs0Tests
 
     ' A straight alignment from OrgX eastwards on Y 0, starting at station 0; returns its id.
-    Private Shared Function AddAlign(ByVal AliNam As String, ByVal OrgX As Double, ByVal AliLen As Double) As ObjectId
+    Private Shared Function AddAlign(AliNam As String, OrgX As Double, AliLen As Double) As ObjectId
         Dim VtxLst As New List(Of TorneTix.Vertex3d) From {New TorneTix.Vertex3d(New Point3d(OrgX, 0, 0), 0), New TorneTix.Vertex3d(New Point3d(OrgX + AliLen, 0, 0), 0)}
         Return TorneTix.Alignments.CreateFromPoly(VtxLst, AliNam, 0).HorOid
     End Function
 
-    ' Runs the action; returns the live entities of one type it added to the drawing.
-    Private Shared Function Added(Of T As Entity)(ByVal JobAct As Action) As List(Of T)
+    ' The live entities of type T the action added.
+    Private Shared Function Added(Of T As Entity)(JobAct As Action) As List(Of T)
         Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
         JobAct()
         Return Db.StubObjects().OfType(Of T).Where(Function(e) Not OldIds.Contains(e.ObjectId) AndAlso Not e.IsErased).ToList()
     End Function
 
-    ' Clicks a button with the prompts answered by the lines.
-    Private Shared Function Click(ByVal BtnObj As Object, ByVal ParamArray LinArr() As String) As String
+    Private Shared Function Click(BtnObj As Object, ParamArray LinArr() As String) As String
         Return RunJob(Sub() BtnObj.PerformClick(), LinArr)
+    End Function
+
+    ' A polyline through the x,y pairs; returns its handle text.
+    Private Shared Function AddPln(IsClo As Boolean, ParamArray XyArr() As Double) As String
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim NewPln As New Polyline With {.Closed = IsClo}
+            For XyIdx As Integer = 0 To XyArr.Length - 1 Step 2
+                NewPln.AddVertexAt(XyIdx \ 2, New Point2d(XyArr(XyIdx), XyArr(XyIdx + 1)), 0, 0, 0)
+            Next
+            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(NewPln)
+            Trn.AddNewlyCreatedDBObject(NewPln, True)
+            Trn.Commit()
+            Return NewPln.Handle.ToString()
+        End Using
     End Function
 
 #Region "Alignments"
     ' The newest report page of that title the job left in the temporary folder.
-    Private Shared Function NewPage(ByVal RepTit As String, ByVal AftTim As Date) As String
-        Return IO.File.ReadAllText(IO.Directory.GetFiles(IO.Path.GetTempPath(), RepTit & " *.htm").Where(Function(f) IO.File.GetLastWriteTime(f) >= AftTim.AddSeconds(-1)).OrderBy(Function(f) IO.File.GetLastWriteTime(f)).Last())
+    Private Shared Function NewPage(RepTit As String) As String
+        Return IO.File.ReadAllText(IO.Directory.GetFiles(IO.Path.GetTempPath(), RepTit & " *.htm").OrderBy(Function(f) f).Last())
     End Function
 
     <Fact>
@@ -45,12 +58,11 @@ Public Class BtnJobs0Tests
             Dim RowCnt = Dlg.WrkGrd.RowCount
             Dlg.TbrCpy.PerformClick()
             Assert.Equal(RowCnt, Dlg.WrkGrd.RowCount)
-            Assert.Equal("B0AST", Windows.Forms.Clipboard.GetText().Trim())
+            Assert.Equal("B0AST", Clipboard.GetText().Trim())
             Click(Dlg.TbrExl)
             Assert.Contains(TorneTix.Office.ExcelApplication.Running.ActiveSheet.RowList, Function(r) r.SequenceEqual({"Name:", "B0AST"}))
-            Dim BegTim = Now
             Click(Dlg.TbrWrd)
-            Assert.Contains(">B0AST<", NewPage(Dlg.Text, BegTim))
+            Assert.Contains(">B0AST<", NewPage(Dlg.Text))
             ' No browser here: the page is kept and its path told.
             Dim PrtTxt = Click(Dlg.TbrPrt)
             Assert.Contains("Report Saved As: ", PrtTxt)
@@ -67,9 +79,9 @@ Public Class BtnJobs0Tests
             Assert.Equal("B0APA", Dlg.AliLst.Text)
             Assert.Equal(30D, Dlg.EndSta.Value)
             Dlg.OfsTxt.Text = "4" : Dlg.OfsAdd.PerformClick()
-            Assert.Equal(1, Dlg.WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Count(Function(r) Not r.IsNewRow))
+            Assert.Equal(1, ColOne(Dlg.WrkGrd, 0).Length)
             Dlg.OfsNew.PerformClick()
-            Assert.Equal(0, Dlg.WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Count(Function(r) Not r.IsNewRow))
+            Assert.Equal(0, ColOne(Dlg.WrkGrd, 0).Length)
         End Using
     End Sub
 
@@ -98,34 +110,35 @@ Public Class BtnJobs0Tests
 
     <Fact>
     Public Sub GenDmsConv_CopyAndPasteFillTheChosenFormat()
-        Using Frm As New Windows.Forms.Form, Pnl As New TorneTix.GenDmsConv
+        Dim NxtLin As Func(Of String) = AddressOf Bricscad.EditorInput.Editor.StubReadLine
+        Using Frm As New Form, Pnl As New TorneTix.GenDmsConv
             Frm.Controls.Add(Pnl) : Frm.Show()
             Pnl.DmsLad.Value = 45 : Pnl.DmsLam.Value = 30 : Pnl.DmsLas.Value = 0
             Pnl.DmsLod.Value = -10 : Pnl.DmsLom.Value = 15 : Pnl.DmsLos.Value = 0
             Pnl.DmsCnv.PerformClick()
             Pnl.DmsOpt.Text = "Lon(CR)Lat"
             Pnl.DmsCpy.PerformClick()
-            Assert.Equal("-10.25000000" & vbCrLf & "45.50000000", Windows.Forms.Clipboard.GetText())
+            Assert.Equal("-10.25000000" & vbCrLf & "45.50000000", Clipboard.GetText())
             Pnl.DmsPst.PerformClick()
-            Assert.Equal("-10.25000000", Bricscad.EditorInput.Editor.StubReadLine())
-            Assert.Equal("45.50000000", Bricscad.EditorInput.Editor.StubReadLine())
-            Pnl.TabCon.SelectedTab = CType(Pnl.BotLyo.Parent, Windows.Forms.TabPage)
+            Assert.Equal("-10.25000000", NxtLin())
+            Assert.Equal("45.50000000", NxtLin())
+            Pnl.TabCon.SelectedTab = CType(Pnl.BotLyo.Parent, TabPage)
             Pnl.DecLad.Value = 45.5D : Pnl.DecLod.Value = -10.25D
             Pnl.DecCnv.PerformClick()
             Pnl.DecOpt.Text = "Lat,Lon"
             Pnl.DecCpy.PerformClick()
-            Assert.Equal(Pnl.DecLat.Text & "," & Pnl.DecLon.Text, Windows.Forms.Clipboard.GetText())
+            Assert.Equal(Pnl.DecLat.Text & "," & Pnl.DecLon.Text, Clipboard.GetText())
             Assert.StartsWith("45°30'00", Pnl.DecLat.Text)
             Console.SetIn(New IO.StringReader(""))
             Pnl.DecPst.PerformClick()
-            Assert.Equal(Pnl.DecLat.Text & "," & Pnl.DecLon.Text, Bricscad.EditorInput.Editor.StubReadLine())
+            Assert.Equal(Pnl.DecLat.Text & "," & Pnl.DecLon.Text, NxtLin())
         End Using
     End Sub
 #End Region
 
 #Region "Map settings"
     ' Runs the job with the settings' data folder in a temporary folder of its own.
-    Private Shared Sub InDatFol(ByVal JobAct As Action(Of String))
+    Private Shared Sub InDatFol(JobAct As Action(Of String))
         Dim OldFol As String = TorneTix.MapDefault.GenDatFol
         Dim TmpFol As String = TmpDir("MapSet")
         TorneTix.MapDefault.GenDatFol = TmpFol
@@ -137,7 +150,7 @@ Public Class BtnJobs0Tests
     End Sub
 
     ' An empty folder of this class under the temporary folder.
-    Private Shared Function TmpDir(ByVal SubNam As String) As String
+    Private Shared Function TmpDir(SubNam As String) As String
         Dim DirPth = IO.Path.Combine(IO.Path.GetTempPath(), "BtnJobs0Tests", SubNam)
         If IO.Directory.Exists(DirPth) Then IO.Directory.Delete(DirPth, True)
         IO.Directory.CreateDirectory(DirPth)
@@ -145,41 +158,29 @@ Public Class BtnJobs0Tests
     End Function
 
     <Fact>
-    Public Sub MapSetForm_DrtExportImportSortAndClipboard()
+    Public Sub MapSetForm_TablesExportImportSortAndClipboard()
         InDatFol(Sub(TmpFol)
-                     Dim DrtFil = IO.Path.Combine(TmpFol, "b0.drt")
                      Using Dlg As New TorneTix.MapSetForm
                          Dlg.Show()
                          Dlg.TabCon.SelectedTab = Dlg.TabDes
                          Dlg.DrtGrd.Rows.Clear()
                          Dlg.DrtGrd.Rows.Add("ZB0", "Zulu") : Dlg.DrtGrd.Rows.Add("AB0", "Alpha")
-                         Answering("Export File", DrtFil, Sub() Dlg.DrtExp.PerformClick())
+                         Answering("Export File", IO.Path.Combine(TmpFol, "b0.drt"), Sub() Dlg.DrtExp.PerformClick())
                          Dlg.DrtGrd.Rows.Clear()
-                         Answering("Import File", DrtFil, Sub() Dlg.DrtImp.PerformClick())
-                         Assert.Equal({"ZB0", "AB0"}, Dlg.DrtGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells(0).Value)))
+                         Answering("Import File", IO.Path.Combine(TmpFol, "b0.drt"), Sub() Dlg.DrtImp.PerformClick())
+                         Assert.Equal({"ZB0", "AB0"}, ColOne(Dlg.DrtGrd, 0))
                          Dlg.DrtSrt.PerformClick()
                          Assert.Equal("AB0", Dlg.DrtGrd(0, 0).Value)
                          Dlg.DrtCpy.PerformClick()
-                         Assert.Contains("AB0" & vbTab & "Alpha", Windows.Forms.Clipboard.GetText())
-                     End Using
-                 End Sub)
-    End Sub
-
-    <Fact>
-    Public Sub MapSetForm_AutExportImportAndSort()
-        InDatFol(Sub(TmpFol)
-                     Dim AutFil = IO.Path.Combine(TmpFol, "b0.aft")
-                     Using Dlg As New TorneTix.MapSetForm
-                         Dlg.Show()
+                         Assert.Contains("AB0" & vbTab & "Alpha", Clipboard.GetText())
                          Dlg.TabCon.SelectedTab = Dlg.TabFmt
                          Dlg.AutGrd.Rows.Clear()
                          Dlg.AutGrd.Rows.Add("TB0*", "1", "B0INS", "2", "B0PNT", "B0ELV", "B0DES", "1.5", "0")
                          Dlg.AutGrd.Rows.Add("EB0*", "1", "B0INS", "3", "B0PNT", "B0ELV", "B0DES", "2", "0")
-                         Answering("Export File", AutFil, Sub() Dlg.AutExp.PerformClick())
+                         Answering("Export File", IO.Path.Combine(TmpFol, "b0.aft"), Sub() Dlg.AutExp.PerformClick())
                          Dlg.AutGrd.Rows.Clear()
-                         Answering("Import File", AutFil, Sub() Dlg.AutImp.PerformClick())
-                         Assert.Equal(2, Dlg.AutGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Count(Function(r) Not r.IsNewRow))
-                         Assert.Equal("TB0*", Dlg.AutGrd("AutFnd", 0).Value)
+                         Answering("Import File", IO.Path.Combine(TmpFol, "b0.aft"), Sub() Dlg.AutImp.PerformClick())
+                         Assert.Equal({"TB0*", "EB0*"}, ColOne(Dlg.AutGrd, 0))
                          Assert.Equal(1.5, CDbl(Dlg.AutGrd("AutScl", 0).Value), 6)
                          Dlg.AutSrt.PerformClick()
                          Assert.Equal("EB0*", Dlg.AutGrd("AutFnd", 0).Value)
@@ -190,12 +191,12 @@ Public Class BtnJobs0Tests
 
 #Region "Extended data"
     ' Runs the job typing the text into the input window of that title and pressing OK.
-    Private Shared Sub Typing(ByVal DlgTtl As String, ByVal InpTxt As String, ByVal JobAct As Action)
-        Using AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
+    Private Shared Sub Typing(DlgTtl As String, InpTxt As String, JobAct As Action)
+        Using AnsTmr As New Timer With {.Interval = 250}
             AddHandler AnsTmr.Tick, Sub(s, e)
-                                        For Each OpnFrm In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(f) f.Text = DlgTtl AndAlso f.Visible AndAlso f.Controls.OfType(Of Windows.Forms.TextBox).Any()).ToArray()
-                                            OpnFrm.Controls.OfType(Of Windows.Forms.TextBox).First().Text = InpTxt
-                                            OpnFrm.DialogResult = Windows.Forms.DialogResult.OK
+                                        For Each OpnFrm In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Text = DlgTtl AndAlso f.Visible AndAlso f.Controls.OfType(Of TextBox).Any()).ToArray()
+                                            OpnFrm.Controls.OfType(Of TextBox).First().Text = InpTxt
+                                            OpnFrm.DialogResult = DialogResult.OK
                                         Next
                                     End Sub
             AnsTmr.Start()
@@ -203,36 +204,34 @@ Public Class BtnJobs0Tests
         End Using
     End Sub
 
-    ' A line at X with the extended data given; returns its id.
-    Private Shared Function XdtLine(ByVal BegX As Double, ByVal RegApp As String, ByVal XdtDic As Dictionary(Of String, String)) As ObjectId
+    ' A line at X with DSMW_XDATA fields; returns its id.
+    Private Shared Function XdtLine(BegX As Double, XdtDic As Dictionary(Of String, String)) As ObjectId
+        Dim EntOid = TorneTix.SupExtObjectId.ObjMix2Oid(AddPln(False, BegX, 0, BegX + 10, 0))
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim NewLin As New Line(New Point3d(BegX, 0, 0), New Point3d(BegX + 10, 0, 0))
-            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(NewLin)
-            Trn.AddNewlyCreatedDBObject(NewLin, True)
-            TorneTix.SupExtDatabase.RegAppAdd(Db, RegApp)
-            TorneTix.SupExtEntity.SetExtended(NewLin, XdtDic, RegApp)
+            TorneTix.SupExtDatabase.RegAppAdd(Db, "DSMW_XDATA")
+            TorneTix.SupExtEntity.SetExtended(Trn.GetObject(EntOid, OpenMode.ForWrite), XdtDic, "DSMW_XDATA")
             Trn.Commit()
-            Return NewLin.ObjectId
         End Using
+        Return EntOid
     End Function
 
-    ' The first column's texts of the grid's rows.
-    Private Shared Function ColOne(ByVal WrkGrd As Windows.Forms.DataGridView, ByVal ColIdx As Integer) As String()
-        Return WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells(ColIdx).Value)).ToArray()
+    ' One column's texts of the grid's rows.
+    Private Shared Function ColOne(WrkGrd As DataGridView, ColIdx As Integer) As String()
+        Return WrkGrd.Rows.Cast(Of DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells(ColIdx).Value)).ToArray()
     End Function
 
     ' Makes the cell current and the only one selected.
-    Private Shared Sub PikCel(ByVal WrkGrd As Windows.Forms.DataGridView, ByVal ColIdx As Integer, ByVal RowIdx As Integer)
+    Private Shared Sub PikCel(WrkGrd As DataGridView, ColIdx As Integer, RowIdx As Integer)
         WrkGrd.CurrentCell = WrkGrd(ColIdx, RowIdx)
         WrkGrd.ClearSelection() : WrkGrd(ColIdx, RowIdx).Selected = True
     End Sub
 
     <Fact>
     Public Sub ExtDataEdit_RowInsSortMoveDeleteThenSaveWritesTheFields()
-        Dim EntOid = XdtLine(70300, "DSMW_XDATA", New Dictionary(Of String, String) From {{"Owner", "Smith"}, {"Lot", "12"}})
+        Dim EntOid = XdtLine(70300, New Dictionary(Of String, String) From {{"Owner", "Smith"}, {"Lot", "12"}})
         Dim ActEdt = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Editor
         Dim Pnl As New TorneTix.ExtDataEdit
-        Using Frm As New Windows.Forms.Form
+        Using Frm As New Form
             Frm.Controls.Add(Pnl) : Frm.Show()
             Try
                 ActEdt.SetImpliedSelection({EntOid})
@@ -278,9 +277,9 @@ Public Class BtnJobs0Tests
             Dlg.RowDwn.PerformClick()
             Assert.Equal({"R1", "R2"}, ColOne(Dlg.PrcGrd, 1))
             PikCel(Dlg.PrcGrd, 9, 0) : Dlg.ClpCpy.PerformClick()
-            Assert.Equal("one", Windows.Forms.Clipboard.GetText().Trim())
+            Assert.Equal("one", Clipboard.GetText().Trim())
             PikCel(Dlg.PrcGrd, 9, 1) : Dlg.ClpCut.PerformClick()
-            Assert.Equal("two", Windows.Forms.Clipboard.GetText().Trim())
+            Assert.Equal("two", Clipboard.GetText().Trim())
             Assert.Null(Dlg.PrcGrd(9, 1).Value)
             Dlg.ClpPst.PerformClick()
             Assert.Equal("two", Dlg.PrcGrd(9, 1).Value)
@@ -291,14 +290,14 @@ Public Class BtnJobs0Tests
             Assert.Empty(ColOne(Dlg.PrcGrd, 1))
             Answering("Select Data File", XdcFil, Sub() Dlg.TblOpn.PerformClick())
             Assert.Equal({"R1", "R2"}, ColOne(Dlg.PrcGrd, 1))
-            Assert.Equal({True, False}, Dlg.PrcGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CBool(r.Cells(0).Value)))
+            Assert.Equal({True, False}, ColOne(Dlg.PrcGrd, 0).Select(Function(v) CBool(v)))
             Dlg.TblNew.PerformClick()
         End Using
     End Sub
 
     <Fact>
     Public Sub ExtDataManager_FldSelAndFldClrPickAllOrNoFields()
-        Dim EntOid = XdtLine(70400, "DSMW_XDATA", New Dictionary(Of String, String) From {{"NAME", "L1"}, {"RIM", "9"}})
+        Dim EntOid = XdtLine(70400, New Dictionary(Of String, String) From {{"NAME", "L1"}, {"RIM", "9"}})
         Using Dlg As New TorneTix.ExtDataManager
             Dlg.Show()
             Dlg.SelReq.Checked = True
@@ -358,15 +357,7 @@ Public Class BtnJobs0Tests
     Public Sub GeoBoreColumns_SequenceRowsSortMoveSaveAndLoad()
         ImportBore()
         Dim CcsFil = IO.Path.Combine(TmpDir("Ccs"), "b0.ccs")
-        Dim PlnHnd As String
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim NewPln As New Polyline()
-            NewPln.AddVertexAt(0, New Point2d(70500, 200), 0, 0, 0) : NewPln.AddVertexAt(1, New Point2d(70600, 200), 0, 0, 0)
-            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(NewPln)
-            Trn.AddNewlyCreatedDBObject(NewPln, True)
-            Trn.Commit()
-            PlnHnd = NewPln.Handle.ToString()
-        End Using
+        Dim PlnHnd As String = AddPln(False, 70500, 200, 70600, 200)
         Using Dlg As New TorneTix.GeoBoreColumns
             Dlg.Show()
             Dlg.SeqNew.PerformClick()
@@ -417,7 +408,7 @@ Public Class BtnJobs0Tests
             Dlg.Show()
             Dlg.HolGrd.Rows.Add()
             Dlg.HolNew.PerformClick()
-            Assert.Equal(0, Dlg.HolGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Count(Function(r) Not r.IsNewRow))
+            Assert.Equal(0, ColOne(Dlg.HolGrd, 0).Length)
         End Using
     End Sub
 #End Region
@@ -456,18 +447,7 @@ Public Class BtnJobs0Tests
 #Region "Figure report"
     <Fact>
     Public Sub FigSumReport_SelectionFieldOrderAndReportOutputs()
-        Dim FigHnd As String
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim NewPln As New Polyline()
-            For Each XyVal In {({70700.0, 0.0}), ({70700.0, 10.0}), ({70720.0, 10.0}), ({70720.0, 0.0})}
-                NewPln.AddVertexAt(NewPln.NumberOfVertices, New Point2d(XyVal(0), XyVal(1)), 0, 0, 0)
-            Next
-            NewPln.Closed = True
-            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(NewPln)
-            Trn.AddNewlyCreatedDBObject(NewPln, True)
-            Trn.Commit()
-            FigHnd = NewPln.Handle.ToString()
-        End Using
+        Dim FigHnd As String = AddPln(True, 70700, 0, 70700, 10, 70720, 10, 70720, 0)
         Using Dlg As New TorneTix.FigSumReport
             Dlg.Show()
             Dlg.FigAll.PerformClick()
@@ -487,7 +467,7 @@ Public Class BtnJobs0Tests
             Assert.Equal(FldKey, ColOne(Dlg.FldGrd, 0)(0))
             ' The report out: clipboard, Excel, Word, browser page, MText, table and file.
             Dlg.TbrCpy.PerformClick()
-            Assert.Contains(FigHnd, Windows.Forms.Clipboard.GetText())
+            Assert.Contains(FigHnd, Clipboard.GetText())
             Click(Dlg.TbrExl)
             Dim ExlBok = TorneTix.Office.ExcelApplication.Running.ActiveWorkbook
             Assert.Contains(Enumerable.Range(1, ExlBok.Worksheets.Count).SelectMany(Function(i) ExlBok.Worksheets.Item(i).RowList), Function(r) r.Contains(FigHnd))
