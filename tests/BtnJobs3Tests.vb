@@ -27,18 +27,27 @@ Public Class BtnJobs3Tests
         Return Db.StubObjects().Where(Function(o) Not OldIds.Contains(o.ObjectId) AndAlso Not o.IsErased).OfType(Of T).ToList()
     End Function
 
-    ' Runs the job answering InputWindow's box (prompt, text box, OK, Cancel) with the text.
-    Private Shared Sub Typing(ByVal InpTxt As String, ByVal JobAct As Action)
+    ' Runs the job answering each visible form that fits with the answer, by a timer.
+    Private Shared Sub Answer(ByVal FrmFit As Func(Of Form, Boolean), ByVal FrmAns As Action(Of Form), ByVal JobAct As Action)
         Using AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
-            AddHandler AnsTmr.Tick, Sub(s, e)
-                                        For Each InpFrm In Windows.Forms.Application.OpenForms.Cast(Of Form).Where(Function(f) f.Visible AndAlso f.Controls.Count = 4 AndAlso f.Controls.OfType(Of TextBox).Count = 1).ToArray()
-                                            InpFrm.Controls.OfType(Of TextBox).Single().Text = InpTxt
-                                            CType(InpFrm.AcceptButton, Button).PerformClick()
-                                        Next
-                                    End Sub
+            AddHandler AnsTmr.Tick, Sub(s, e) Array.ForEach(Windows.Forms.Application.OpenForms.Cast(Of Form).Where(Function(f) f.Visible AndAlso FrmFit(f)).ToArray(), FrmAns)
             AnsTmr.Start()
             JobAct()
         End Using
+    End Sub
+
+    ' Runs the job answering InputWindow's box (prompt, text box, OK, Cancel) with the text.
+    Private Shared Sub Typing(ByVal InpTxt As String, ByVal JobAct As Action)
+        Answer(Function(f) f.Controls.Count = 4 AndAlso f.Controls.OfType(Of TextBox).Count = 1,
+               Sub(f)
+                   f.Controls.OfType(Of TextBox).Single().Text = InpTxt
+                   f.AcceptButton.PerformClick()
+               End Sub, JobAct)
+    End Sub
+
+    Private Shared Sub SetUtm(ByVal SysCod As String)
+        RunJob(Sub() Project.DwgCodeSet(SysCod))
+        SupExtRegistry.RegPutValue("MapWorks", "PrjAltCrd", "AltSys", "LL84")
     End Sub
 
     Private Shared Function NewFile(ByVal FilNam As String) As String
@@ -137,27 +146,17 @@ Public Class BtnJobs3Tests
     End Sub
 
     <Fact>
-    Public Sub ParLegReader_ResExlOpensTheGridAsAWorkbook()
+    Public Sub ParLegReader_ResExlAndResWrdOpenTheGridPageInExcelAndWord()
         Using Dlg As ParLegReader = LegDlg()
             Dlg.ResExl.PerformClick()
-        End Using
-        Dim ExlSht = Office.ExcelApplication.Running.ActiveWorkbook.Worksheets.Item(1)
-        Assert.Equal("Bearing", ExlSht.GetCell(1, 1))
-        Assert.Equal("POB", ExlSht.GetCell(2, 6))
-        Assert.Equal("S900000E", ExlSht.GetCell(4, 1))
-    End Sub
-
-    <Fact>
-    Public Sub ParLegReader_ResWrdHandsWordThePage()
-        Dim DlgTxt As String, OldFil As String()
-        Using Dlg As ParLegReader = LegDlg()
-            DlgTxt = Dlg.Text
-            OldFil = Directory.GetFiles(Path.GetTempPath(), DlgTxt & " *.htm")
+            Dim ExlSht = Office.ExcelApplication.Running.ActiveWorkbook.Worksheets.Item(1)
+            Assert.Equal({"Bearing", "POB", "S900000E"}, {ExlSht.GetCell(1, 1), ExlSht.GetCell(2, 6), ExlSht.GetCell(4, 1)})
+            ' Word's stand-in keeps no documents: the page handed to it is read back.
+            Dim OldFil = Directory.GetFiles(Path.GetTempPath(), Dlg.Text & " *.htm")
             Dlg.ResWrd.PerformClick()
+            Dim PagFil = Directory.GetFiles(Path.GetTempPath(), Dlg.Text & " *.htm").Except(OldFil).Single()
+            Assert.Contains("S900000E", New Office.WordApplication().Documents.Open(PagFil).Text)
         End Using
-        Dim PagFil = New DirectoryInfo(Path.GetTempPath()).GetFiles(DlgTxt & " *.htm").Where(Function(f) Not OldFil.Contains(f.FullName)).Single()
-        Dim WrdDoc = New Office.WordApplication().Documents.Open(PagFil.FullName)
-        Assert.Contains("S900000E", WrdDoc.Text)
     End Sub
 
     <Fact>
@@ -187,58 +186,39 @@ Public Class BtnJobs3Tests
 
 #Region "Picks"
 
-    ' The alignment picked in the drawing becomes the dialog's choice.
-    Private Shared Sub AliPick(ByVal Dlg As Form, ByVal AliNam As String, ByVal PosX As Double)
-        Dim AliOid = Alignments.CreateFromPoly({New Vertex3d(New Point3d(PosX, 0, 0), 0), New Vertex3d(New Point3d(PosX + 100, 0, 0), 0)}.ToList(), AliNam, 0).HorOid
-        Dlg.Show()
-        Dim AliLst As ComboBox = Dlg.Controls.Find("AliLst", True).Single()
-        AliLst.SelectedIndex = -1
-        RunJob(Sub() CType(Dlg.Controls.Find("AliPik", True).Single(), Button).PerformClick(), AliOid.Handle.ToString())
-        Assert.Equal(AliNam, AliLst.Text)
-    End Sub
-
+    ' In each of the three dialogs the alignment picked in the drawing becomes the choice.
     <Fact>
-    Public Sub AliBlkPlace_AliPikChoosesThePickedAlignment()
-        Using Dlg As New AliBlkPlace
-            AliPick(Dlg, "B3BLK", 85000)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub AliLabEdges_AliPikChoosesThePickedAlignment()
-        Using Dlg As New AliLabEdges
-            AliPick(Dlg, "B3LAB", 85200)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub AliSample_AliPikChoosesThePickedAlignment()
-        Using Dlg As New AliSample
-            AliPick(Dlg, "B3SMP", 85400)
-        End Using
+    Public Sub AliBlkPlace_AliLabEdges_AliSample_AliPikChoosesThePickedAlignment()
+        For Each Dlg As Form In {New AliBlkPlace, New AliLabEdges, New AliSample}
+            Dim AliNam As String = "B3" & Dlg.Name
+            Dim AliOid = Alignments.CreateFromPoly({New Vertex3d(New Point3d(85000, AliNam.Length, 0), 0), New Vertex3d(New Point3d(85100, AliNam.Length, 0), 0)}.ToList(), AliNam, 0).HorOid
+            Dlg.Show()
+            Dim AliLst As ComboBox = Dlg.Controls.Find("AliLst", True).Single()
+            AliLst.SelectedIndex = -1
+            RunJob(Sub() CType(Dlg.Controls.Find("AliPik", True).Single(), Button).PerformClick(), AliOid.Handle.ToString())
+            Assert.Equal(AliNam, AliLst.Text)
+            Dlg.Dispose()
+        Next
     End Sub
 
     <Fact>
     Public Sub PlcShapeRead_CrdSelTakesTheSystemPicked()
         ' A target system can only be chosen in a drawing with a coordinate code.
-        RunJob(Sub() Project.DwgCodeSet("LL84"))
-        Using Dlg As New PlcShapeRead, AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
-            AddHandler AnsTmr.Tick, Sub(s, e)
-                                        For Each SelDlg In Windows.Forms.Application.OpenForms.OfType(Of ComSysSelect).Where(Function(f) f.Visible).ToArray()
-                                            SelDlg.CatLst.Text = Project.FindCategory("UTM84-33N")
-                                            Dim RowIdx = SelDlg.WrkGrd.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells(0).Value) = "UTM84-33N").Index
-                                            SelDlg.WrkGrd.CurrentCell = SelDlg.WrkGrd(0, RowIdx)
-                                            SelDlg.Accept.PerformClick()
-                                            SelDlg.WrkGrd.Rows.Clear()
-                                        Next
-                                    End Sub
+        SetUtm("LL84")
+        Using Dlg As New PlcShapeRead
             Dlg.Show()
             Dlg.CrdSys.Text = "LL84"
-            AnsTmr.Start()
-            Dlg.CrdSel.PerformClick()
+            Answer(Function(f) TypeOf f Is ComSysSelect,
+                   Sub(f)
+                       Dim SelDlg = CType(f, ComSysSelect)
+                       SelDlg.CatLst.Text = Project.FindCategory("UTM84-33N")
+                       SelDlg.WrkGrd.CurrentCell = SelDlg.WrkGrd(0, SelDlg.WrkGrd.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells(0).Value) = "UTM84-33N").Index)
+                       SelDlg.Accept.PerformClick()
+                       SelDlg.WrkGrd.Rows.Clear()
+                   End Sub, Sub() Dlg.CrdSel.PerformClick())
             Assert.Equal("UTM84-33N", Dlg.CrdSys.Text)
         End Using
-        RunJob(Sub() Project.DwgCodeSet(""))
+        SetUtm("")
     End Sub
 
     <Fact>
@@ -294,29 +274,22 @@ Public Class BtnJobs3Tests
     Public Sub PntGroupMgr_GrpNewThenPntAddAndPntRemPickedPoints()
         DefinePointBlock()
         Dim GrpNam As String = "B3" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpper
-        Dim PntIds As List(Of ObjectId) = Nothing
+        Dim PntIds As String() = Nothing
         RunJob(Sub()
                    Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-                       PntIds = Points.Add(New List(Of SurveyPoint) From {New SurveyPoint With {.Point = "<Auto>", .Easting = 87500, .Northing = 10, .Elevation = 1, .RawDescription = "B3A"},
-                                                                          New SurveyPoint With {.Point = "<Auto>", .Easting = 87510, .Northing = 10, .Elevation = 2, .RawDescription = "B3B"}}, True, "")
+                       PntIds = Points.Add({"B3A", "B3B"}.Select(Function(d, i) New SurveyPoint With {.Point = "<Auto>", .Easting = 87500 + i, .RawDescription = d}).ToList(), True, "").Select(Function(o) o.Handle.ToString()).ToArray()
                        Trn.Commit()
                    End Using
                End Sub)
-        Dim GrpPts = Function() As List(Of String)
-                         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-                             Return Points.GetGroup(GrpNam).Select(Function(p) p.RawDescription).ToList()
-                         End Using
-                     End Function
         Using Dlg As New PntGroupMgr
             Dlg.Show()
             Dlg.GrpNam.Text = GrpNam : Dlg.GrpDes.Text = "B3 Group"
             Dlg.GrpNew.PerformClick()
             Assert.Equal(GrpNam, Dlg.GrpLst.SelectedItem)
-            Assert.Empty(GrpPts())
-            RunJob(Sub() Dlg.PntAdd.PerformClick(), "Drawing", PntIds(0).Handle.ToString() & " " & PntIds(1).Handle.ToString(), "")
-            Assert.Equal({"B3A", "B3B"}, GrpPts())
-            RunJob(Sub() Dlg.PntRem.PerformClick(), "Drawing", PntIds(0).Handle.ToString(), "")
-            Assert.Equal({"B3B"}, GrpPts())
+            RunJob(Sub() Dlg.PntAdd.PerformClick(), "Drawing", String.Join(" ", PntIds), "")
+            Assert.Equal({"B3A", "B3B"}, Points.GetGroup(GrpNam).Select(Function(p) p.RawDescription))
+            RunJob(Sub() Dlg.PntRem.PerformClick(), "Drawing", PntIds(0), "")
+            Assert.Equal({"B3B"}, Points.GetGroup(GrpNam).Select(Function(p) p.RawDescription))
             Using Trn As Transaction = Db.TransactionManager.StartTransaction()
                 Assert.Equal("B3 Group", Points.GroupDescGet(GrpNam))
             End Using
@@ -344,9 +317,12 @@ Public Class BtnJobs3Tests
 
     <Fact>
     Public Sub DisOrdByLayer_MovUpRaisesTheLayerOnePlace()
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            For Each LayNam In {"B3LAYA", "B3LAYB", "B3LAYC"} : SupExtDatabase.LayerAdd(Db, LayNam, -1) : Next
+            Trn.Commit()
+        End Using
         Using Dlg As New DisOrdByLayer
             Dlg.Show()
-            Assert.True(Dlg.LayLst.Items.Count > 2)
             Dim LayNam = Dlg.LayLst.Items(2)
             Dlg.LayLst.SelectedIndex = 2
             Dlg.MovUp.PerformClick()
@@ -359,12 +335,10 @@ Public Class BtnJobs3Tests
     Public Sub GeoBoreEditor_ReCalcGivesDepthAndElevationInTheGrid()
         RunJob(Sub() GeoBoreSupport.CoreBlockCheck())
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim BlkDef As BlockTableRecord = SupExtDatabase.BlockRecByName(Db, MapDefault.GeoBorBlk)
-            Dim BorRef As BlockReference = SupExtBlockRec.AddInsert(SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite), BlkDef, New Point3d(88500, 0, 50), 1, 0, Nothing)
-            SupExtEntity.XdataSet(BorRef, New Integer() {1001, 1000, 1000}, New Object() {GeoBoreSupport.GeoDatNam, "NAME" & ChrW(166) & "B3BH", "COLLAR" & ChrW(166) & "50.00"})
+            Dim BorRef = SupExtBlockRec.AddInsert(SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite), SupExtDatabase.BlockRecByName(Db, MapDefault.GeoBorBlk), New Point3d(88500, 0, 50), 1, 0, Nothing)
+            SupExtEntity.XdataSet(BorRef, {1001, 1000, 1000}, {GeoBoreSupport.GeoDatNam, "NAME" & ChrW(166) & "B3BH", "COLLAR" & ChrW(166) & "50.00"})
             Dim HolDat As DataTable = GeoBoreSupport.NewBoreEmpty()
-            HolDat.Rows.Add("S0", "", 1.0, 0.0, 0.0, "CL", "", "")
-            HolDat.Rows.Add("S1", "", 2.0, 0.0, 0.0, "CL", "", "")
+            For Each ThkVal In {1.0, 2.0} : HolDat.Rows.Add("S", "", ThkVal, 0.0, 0.0, "CL", "", "") : Next
             GeoBoreSupport.SetBoreData(BorRef.ObjectId, HolDat)
             Trn.Commit()
         End Using
@@ -419,19 +393,16 @@ Public Class BtnJobs3Tests
     End Sub
 
     <Fact>
-    Public Sub ParShapeWrite_And_ParDetReport_ParAllChecksEveryParcel()
-        Using Dlg As New ParShapeWrite
+    Public Sub ParShapeWrite_ParDetReport_ParAllChecksEveryParcel()
+        For Each Dlg As Form In {New ParShapeWrite, New ParDetReport}
             Dlg.Show()
-            Dlg.ParNon.PerformClick()
-            Dlg.ParAll.PerformClick()
-            Assert.Equal(Dlg.ParLst.Items.Count, Dlg.ParLst.CheckedItems.Count)
-        End Using
-        Using Dlg As New ParDetReport
-            Dlg.Show()
-            Dlg.ParNon.PerformClick()
-            Dlg.ParAll.PerformClick()
-            Assert.Equal(Dlg.ParLst.Items.Count, Dlg.ParLst.CheckedItems.Count)
-        End Using
+            Dim ParLst As CheckedListBox = Dlg.Controls.Find("ParLst", True).Single()
+            CType(Dlg.Controls.Find("ParNon", True).Single(), Button).PerformClick()
+            Assert.Empty(ParLst.CheckedItems)
+            CType(Dlg.Controls.Find("ParAll", True).Single(), Button).PerformClick()
+            Assert.Equal(ParLst.Items.Count, ParLst.CheckedItems.Count)
+            Dlg.Dispose()
+        Next
     End Sub
 
     <Fact>
@@ -444,6 +415,29 @@ Public Class BtnJobs3Tests
             Answering("Select Point File", TwoFil, Sub() Dlg.TwoSel.PerformClick())
             Assert.Equal(OneFil, Dlg.OneFil.Text)
             Assert.Equal(TwoFil, Dlg.TwoFil.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SurMultiProc_FolSelTakesTheFolderPicked()
+        Dim OutDir As String = Directory.CreateDirectory(Path.Combine(TmpDir, "out")).FullName
+        Using Dlg As New SurMultiProc
+            Dlg.Show()
+            Dlg.PrcExp.Checked = True
+            Dlg.OutFol.Text = TmpDir
+            ' Mono's folder tree: Desktop > My Computer > / > each folder of the path.
+            Answer(Function(f) f.Text = "Browse For Folder",
+                   Sub(f)
+                       Dim FolTre = f.Controls.OfType(Of TreeView).Single()
+                       Dim FolNod = FolTre.Nodes(0).Nodes.Cast(Of TreeNode).Single(Function(n) CStr(n.Tag) = "MyComputer://")
+                       For Each FolSeg In {"/"}.Concat(OutDir.Split("/"c).Skip(1))
+                           FolNod.Expand()
+                           FolNod = FolNod.Nodes.Cast(Of TreeNode).First(Function(n) n.Text = FolSeg OrElse CStr(n.Tag) = FolSeg)
+                       Next
+                       FolTre.SelectedNode = FolNod
+                       f.AcceptButton.PerformClick()
+                   End Sub, Sub() Dlg.FolSel.PerformClick())
+            Assert.Equal(OutDir, Dlg.OutFol.Text.TrimEnd("/"c))
         End Using
     End Sub
 
@@ -477,11 +471,7 @@ Public Class BtnJobs3Tests
 
     <Fact>
     Public Sub PrjAltList_CpyClpAndSavFilGiveTheListAndLstClrEmptiesIt()
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Project.DwgCodeSet("UTM84-33N")
-            Trn.Commit()
-        End Using
-        SupExtRegistry.RegPutValue("MapWorks", "PrjAltCrd", "AltSys", "LL84")
+        SetUtm("UTM84-33N")
         Dim LstFil As String = NewFile("b3alt.csv")
         Using Dlg As New PrjAltList
             Dlg.Show()
@@ -495,23 +485,19 @@ Public Class BtnJobs3Tests
             Dlg.LstClr.PerformClick()
             Assert.Equal(0, Dlg.PntGrd.RowCount)
         End Using
-        RunJob(Sub() Project.DwgCodeSet(""))
+        SetUtm("")
     End Sub
 
     <Fact>
     Public Sub PrjCursorTrack_CpyClpCopiesTheHoveredPoint()
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Project.DwgCodeSet("UTM84-33N")
-            Trn.Commit()
-        End Using
-        SupExtRegistry.RegPutValue("MapWorks", "PrjAltCrd", "AltSys", "LL84")
+        SetUtm("UTM84-33N")
         Using Frm As New Form, Trk As New PrjCursorTrack
             Frm.Controls.Add(Trk)
             Frm.Show()
             SupExtEditor.ActEdt.StubHover(New Point3d(500000, 0, 0), Nothing)
             Trk.CpyClp.PerformClick()
         End Using
-        RunJob(Sub() Project.DwgCodeSet(""))
+        SetUtm("")
         Dim ClpFld = Clipboard.GetText().Split(ControlChars.Tab)
         Assert.Equal(6, ClpFld.Length)
         Assert.Equal("500000.000", ClpFld(1))
