@@ -342,6 +342,8 @@ Public Module Surfaces
 
         Dim SurExt As New Extents3d
 
+        CheckSetCurrent(SurNam) : SurExt = If(Surfaces.GetNameDict()(SurNam) = "GRID", CurGrd.Extents, CurTin.Extents)
+
         Return SurExt
 
     End Function

@@ -1,0 +1,174 @@
+Imports Xunit
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+
+''' <summary>LiDAR file commands (SurLid*), spill point, point export and import, and the surface review dialogs (AppCommand.5), run as a licensed user reaches them.</summary>
+Public Class CmdJobsLidTests
+
+#Region "Helpers"
+
+    ' A file path in the class's own temp folder (kept short for Mono's file dialog), any old copy removed.
+    Private Shared Function TmpFil(ByVal FilNam As String) As String
+        Dim FilPth As String = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "CmdJobsLidTests")).FullName, FilNam)
+        If IO.File.Exists(FilPth) Then IO.File.Delete(FilPth)
+        Return FilPth
+    End Function
+
+    ' Writes a plain LAS file of points {x, y, z, class}; returns its path.
+    Private Shared Function LasFil(ByVal FilNam As String, ParamArray PntArr()() As Double) As String
+        Dim LasPth As String = TmpFil(FilNam)
+        Dim LasWrt As New LASzip.Net.laszip()
+        With LasWrt.header
+            .number_of_point_records = PntArr.Length
+            .min_x = PntArr.Min(Function(p) p(0)) : .max_x = PntArr.Max(Function(p) p(0))
+            .min_y = PntArr.Min(Function(p) p(1)) : .max_y = PntArr.Max(Function(p) p(1))
+            .min_z = PntArr.Min(Function(p) p(2)) : .max_z = PntArr.Max(Function(p) p(2))
+        End With
+        LasWrt.open_writer(LasPth, False)
+        For Each LasPnt In PntArr
+            LasWrt.set_coordinates({LasPnt(0), LasPnt(1), LasPnt(2)})
+            LasWrt.point.classification = CByte(LasPnt(3))
+            LasWrt.write_point()
+        Next
+        LasWrt.close_writer()
+        Return LasPth
+    End Function
+
+    ' The points {x, y, z, class} of a (plain) LAS file.
+    Private Shared Function LasPts(ByVal LasPth As String) As List(Of Double())
+        Dim RetLst As New List(Of Double())
+        Dim LasRdr As New LASzip.Net.laszip()
+        Assert.Equal(0, LasRdr.open_reader(LasPth, False))
+        Dim CrdArr(2) As Double
+        For PntInd As Long = 1 To LasRdr.header.number_of_point_records
+            LasRdr.read_point() : LasRdr.get_coordinates(CrdArr)
+            RetLst.Add({CrdArr(0), CrdArr(1), CrdArr(2), LasRdr.point.classification})
+        Next
+        LasRdr.close_reader()
+        Return RetLst
+    End Function
+
+    ' Adds an entity to model space; returns its handle.
+    Private Shared Function AddEnt(ByVal NewEnt As Entity) As String
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim MdlSpc As BlockTableRecord = TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite)
+            MdlSpc.AppendEntity(NewEnt)
+            Trn.AddNewlyCreatedDBObject(NewEnt, True)
+            Trn.Commit()
+        End Using
+        Return NewEnt.Handle.ToString()
+    End Function
+
+#End Region
+
+#Region "SurLid"
+
+    ' Ground points on the corners and centre of a 20 x 20 square (a building point inside is not
+    ' ground): its triangles have a side over the minimum length 15, so they unite into its outline.
+    <Fact>
+    Public Sub SurLidPad_LongSidedGroundTrianglesUniteIntoOneOutline()
+        Dim LasPth = LasFil("LidPad.las", {60000, 0, 1, 2}, {60020, 0, 1, 2}, {60020, 20, 1, 2}, {60000, 20, 1, 2}, {60010, 10, 1, 2}, {60005, 5, 9, 6})
+        Answering("Select Lidar File", LasPth, Sub() RunJob(AddressOf TorneTix.SurLidarUtils.BuildingPads, "15", "50"))
+        Dim PadPln = Db.StubObjects().OfType(Of Polyline).Single(Function(p) Not p.IsErased AndAlso p.NumberOfVertices > 0 AndAlso p.GetPoint2dAt(0).X >= 60000 AndAlso p.GetPoint2dAt(0).X <= 60030)
+        Assert.True(PadPln.Closed)
+        Assert.Equal(400.0, PadPln.Area, 3)
+    End Sub
+
+    ' Two 3D lines become a .laz of their four ends, all ground.
+    <Fact>
+    Public Sub SurLidMak_SelectedObjectsExportAsGround()
+        Dim LazPth = TmpFil("LidMak.laz")
+        Dim SelTxt = AddEnt(New Line(New Point3d(61000, 0, 5), New Point3d(61010, 0, 6))) & " " & AddEnt(New Line(New Point3d(61000, 10, 7), New Point3d(61010, 10, 8)))
+        Answering("Output Lidar File", LazPth, Sub() RunJob(AddressOf TorneTix.SurLidarUtils.DrawingMake, "Objects", SelTxt))
+        Dim PntLst = LasPts(LazPth)
+        Assert.Equal(4, PntLst.Count)
+        Assert.All(PntLst, Sub(p) Assert.Equal(2.0, p(3)))
+        Assert.Equal({5.0, 6.0, 7.0, 8.0}, PntLst.Select(Function(p) Math.Round(p(2), 2)).OrderBy(Function(z) z).ToArray())
+    End Sub
+
+    ' A 2 x 2 ASCII grid becomes a .laz of its four nodes, all ground.
+    <Fact>
+    Public Sub SurLidCnv_GridFileBecomesGroundLaz()
+        Dim AscPth = TmpFil("LidCnv.asc")
+        IO.File.WriteAllText(AscPth, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 62000" & vbLf & "yllcorner 0" & vbLf &
+                             "cellsize 10" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
+        Dim LazPth = TmpFil("LidCnv.laz")
+        Answering("Select Surface Files", AscPth, Sub() RunJob(AddressOf TorneTix.SurLidarUtils.ConvertFiles, "1"))
+        Dim PntLst = LasPts(LazPth)
+        Assert.Equal(4, PntLst.Count)
+        Assert.All(PntLst, Sub(p) Assert.Equal(2.0, p(3)))
+        Assert.Equal(10.0, PntLst.Sum(Function(p) p(2)), 2)
+    End Sub
+
+    ' Class counts per file in LidarReport.htm, beside the file; opening it then fails here, as Mono
+    ' has no program for .htm files.
+    <Fact>
+    Public Sub SurLidLst_ReportCountsClasses()
+        Dim LasPth = LasFil("LidLst.las", {63000, 0, 1, 2}, {63010, 0, 1, 2}, {63005, 5, 9, 6})
+        Dim OutTxt As String = Nothing
+        Dim RunErr = Record.Exception(Sub() Answering("Select Lidar Files", LasPth, Sub() OutTxt = RunJob(AddressOf TorneTix.SurLidarUtils.ListReport, "Yes")))
+        Dim HtmTxt = IO.File.ReadAllText(IO.Path.Combine(IO.Path.GetDirectoryName(LasPth), "LidarReport.htm"))
+        Assert.Contains("LidLst.las", HtmTxt)
+        Assert.Contains("2&nbsp;" & TorneTix.CloudSupport.CldClassString(2).Replace(" ", "&nbsp;") & "&nbsp;(2)", HtmTxt)
+        Assert.Contains("1&nbsp;" & TorneTix.CloudSupport.CldClassString(6).Replace(" ", "&nbsp;") & "&nbsp;(6)", HtmTxt)
+        Assert.IsType(Of ComponentModel.Win32Exception)(RunErr)
+    End Sub
+
+#End Region
+
+#Region "SurCmd"
+
+    ' Runs a job answering the "Select Surface" list (shown when the drawing holds several) with the surface.
+    Private Shared Function RunOnSurface(ByVal SurNam As String, ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As String
+        Dim OutTxt As String = Nothing
+        Answering("Select Surface", SurNam, Sub() OutTxt = RunJob(JobAct, LinArr))
+        Return OutTxt
+    End Function
+
+    ' A bowl (floor 90, rim 100) whose rim dips to 96 on its east side: the pond fills to 96,
+    ' where it spills east; its outline is drawn red.
+    <Fact>
+    Public Sub SurPndSpl_BowlSpillsAtItsLowestRimPoint()
+        Dim PntLst As New List(Of Point3d)
+        For XxxInd = 0 To 4
+            For YyyInd = 0 To 4
+                Dim RngInd = Math.Max(Math.Abs(XxxInd - 2), Math.Abs(YyyInd - 2))
+                PntLst.Add(New Point3d(64000 + XxxInd * 10, YyyInd * 10, If(RngInd = 0, 90, If(RngInd = 1, 95, If(XxxInd = 4 AndAlso YyyInd = 2, 96, 100)))))
+            Next
+        Next
+        TorneTix.Surfaces.QuickMakeTin(PntLst, "CJLSPL")
+        Dim OutTxt = RunOnSurface("CJLSPL", AddressOf TorneTix.SurCmdUtils.SpillPoint, "64001,1", "64039,39", "")
+        Assert.Contains("Final Elevation: 96.00", OutTxt)
+        Assert.Contains(Db.StubObjects().OfType(Of Polyline), Function(p) Not p.IsErased AndAlso p.Closed AndAlso p.ColorIndex = 1 AndAlso p.GetPoint2dAt(0).X > 64000 AndAlso p.GetPoint2dAt(0).X < 64040 AndAlso p.Area > 100)
+    End Sub
+
+    ' Two 3D lines: their four ends go to a comma separated file.
+    <Fact>
+    Public Sub SurExpPts_SelectedObjectsWriteCsv()
+        Dim CsvPth = TmpFil("ExpPts.csv")
+        Dim SelTxt = AddEnt(New Line(New Point3d(65000, 0, 5), New Point3d(65010, 0, 6))) & " " & AddEnt(New Line(New Point3d(65000, 10, 7), New Point3d(65010, 10, 8)))
+        Dim OutTxt As String = Nothing
+        Answering("Specify Output File", CsvPth, Sub() OutTxt = RunJob(AddressOf TorneTix.SurCmdUtils.ExportPts, SelTxt))
+        Assert.Equal({"65000,0,5", "65010,0,6", "65000,10,7", "65010,10,8"}.OrderBy(Function(l) l), IO.File.ReadAllLines(CsvPth).OrderBy(Function(l) l))
+        Assert.Contains("(4) Points Extracted", OutTxt)
+    End Sub
+
+    ' An ASCII grid file becomes a grid surface of the file's name.
+    <Fact>
+    Public Sub SurFilImp_GridFileBecomesNamedSurface()
+        Dim AscPth = TmpFil("CJLIMP.asc")
+        IO.File.WriteAllText(AscPth, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 66000" & vbLf & "yllcorner 0" & vbLf &
+                             "cellsize 10" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
+        Answering("Select Surface Files", AscPth, Sub() RunJob(AddressOf TorneTix.SurCmdUtils.Import))
+        Assert.Equal("GRID", TorneTix.Surfaces.GetNameDict()("CJLIMP"))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim SurGrd As New TorneTix.GridSurface
+            SurGrd.LoadGrid(TorneTix.Surfaces.KeyName("CJLIMP"))
+            Assert.Equal(New Point3d(66000, 0, 1), SurGrd.Extents.MinPoint)
+            Assert.Equal(New Point3d(66010, 10, 4), SurGrd.Extents.MaxPoint)
+        End Using
+    End Sub
+
+#End Region
+
+End Class
