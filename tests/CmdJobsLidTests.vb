@@ -171,4 +171,35 @@ Public Class CmdJobsLidTests
 
 #End Region
 
+#Region "Dialogs"
+
+    ' The folder tree is walked by hand to a folder beside the tests (on Linux the dialog's own
+    ' walk to its saved folder splits at "\" and finds no node; /tmp is not walked, as other
+    ' programs' folders come and go there); a click on the grid file shows its header, and Draw
+    ' outlines its extents.
+    <Fact>
+    Public Sub SurFilRev_GridFileHeaderAndExtentsOutline()
+        Dim AscPth = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CmdJobsLidTests")).FullName, "RevGrd.asc")
+        IO.File.WriteAllText(AscPth, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 67000" & vbLf & "yllcorner 0" & vbLf &
+                             "cellsize 10" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
+        Using Dlg As New TorneTix.SurReview
+            Dlg.Show()
+            Dim CurNod = Dlg.DirTre.Nodes(0).Nodes("/")
+            For Each FolNam In IO.Path.GetDirectoryName(AscPth).Split({"/"c}, StringSplitOptions.RemoveEmptyEntries)
+                CurNod.Expand()
+                CurNod = CurNod.Nodes.Cast(Of Windows.Forms.TreeNode).Single(Function(n) n.Text = FolNam)
+            Next
+            Dlg.DirTre.SelectedNode = CurNod
+            Dim FilRow = Dlg.FilLst.Rows.Cast(Of Windows.Forms.DataGridViewRow).Single(Function(r) CStr(r.Cells(0).Value) = "RevGrd.asc")
+            Dlg.FilLst.CurrentCell = FilRow.Cells(0)
+            GetType(Windows.Forms.Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Dlg.FilLst, {EventArgs.Empty})
+            Assert.Contains(Dlg.ResGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow), Function(r) CStr(r.Cells(0).Value) = "URX:" AndAlso CStr(r.Cells(1).Value) = "67010.0000")
+            Dlg.ExtDrw.PerformClick()
+        End Using
+        Dim ExtPln = Db.StubObjects().OfType(Of Polyline).Single(Function(p) Not p.IsErased AndAlso p.NumberOfVertices = 4 AndAlso p.GetPoint2dAt(0).X = 67000)
+        Assert.Equal(100.0, ExtPln.Area, 6)
+    End Sub
+
+#End Region
+
 End Class

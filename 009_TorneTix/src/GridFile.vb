@@ -438,8 +438,8 @@ Public Class GridFile
                                 _ElvDat(I, J) = SupExtStrings.ToDouble(CurStrLst(J))
                             Next
                         Next
-                        _ValSur = True
                     End If
+                    _ValSur = True
                     Rdr.Close()
                 End Using
             Case ".BT"
