@@ -228,6 +228,17 @@ Public Class CmdJobsPntLabTests
         Assert.Equal("_.LINE|41000,0,0|41010,0,0||_.ERASE|_L||_.LINE|", SndTxt)
     End Sub
 
+    ' PntTanTan: the arc through the point touches both picked lines; of the two such arcs (radius
+    ' 25 or 5 here), the one whose tangent point lies nearer the pick is drawn.
+    <Fact>
+    Public Sub CrvPntTanTan_ArcThroughThePointTouchesBothLines()
+        Dim OneHnd = AddEnt(New Line(New Point3d(44020, 0, 0), New Point3d(44100, 0, 0)))
+        Dim TwoHnd = AddEnt(New Line(New Point3d(44000, 20, 0), New Point3d(44000, 100, 0)))
+        Dim NewArc = NewEnts(Of Arc)(AddressOf TorneTix.CrvCmdUtils.PntTanTan, "44010,5", OneHnd & " 44030,0", TwoHnd & " 44000,30").Single()
+        Assert.Equal(25, NewArc.Radius, 6)
+        Assert.Equal(44025, NewArc.Center.X, 6) : Assert.Equal(25, NewArc.Center.Y, 6)
+    End Sub
+
 #End Region
 
 #Region "Labels"
@@ -240,15 +251,44 @@ Public Class CmdJobsPntLabTests
         Assert.All(NewRef, Sub(r) Assert.Equal("FU1", XdtCod(r)))
     End Sub
 
-    <Fact>
-    Public Sub LabCrvLabPik_CurveLabelAtTheLabelPoint()
+    ' The curve label block, dynamic (angle, distance, label point) as the data folder's is.
+    Private Shared Sub DefineCurveLabel()
         DefineBlock("LabCrvBlk")
-        Dim NewRef As List(Of BlockReference) = Nothing
-        ' A plain LabCrvBlk gets no update code, and ObjectUpdate then fails on its missing xdata
-        ' (the stand-in has no dynamic blocks, which get CL1): the label is placed before that.
-        Assert.Throws(Of NullReferenceException)(Sub() NewRef = NewEnts(Of BlockReference)(AddressOf TorneTix.MapLabels.CrvLabPik, "42100,0", "42110,0", "42105,5", "*cancel*"))
-        NewRef = Db.StubObjects().OfType(Of BlockReference).Where(Function(r) Not r.IsErased AndAlso r.Position.X > 42099 AndAlso r.Position.X < 42111).ToList()
-        AtXY(42105, 5, NewRef.Single().Position)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkRec As BlockTableRecord = CType(Db.BlockTableId.GetObject(OpenMode.ForRead), BlockTable)("LabCrvBlk").GetObject(OpenMode.ForWrite)
+            If Not BlkRec.IsDynamicBlock Then
+                For Each PrpNam In {"Angle", "Distance", "LabPnt X", "LabPnt Y"}
+                    BlkRec.StubDynamicProperties.Add(New DynamicBlockReferenceProperty With {.PropertyName = PrpNam, .Value = 0.0})
+                Next
+            End If
+            Trn.Commit()
+        End Using
+    End Sub
+
+    ' A curve label's base, its properties and its CL1 update (texts written into the block).
+    Private Shared Sub IsCurveLabel(ByVal NewRef As BlockReference, ByVal BegX As Double, ByVal BegY As Double, ByVal ChdLen As Double)
+        AtXY(BegX, BegY, NewRef.Position)
+        Assert.Equal("CL1", XdtCod(NewRef))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.Equal(ChdLen, CDbl(TorneTix.SupExtBlockRef.GetProperties(NewRef)("Distance")), 6)
+            Dim BlkRec As BlockTableRecord = NewRef.BlockTableRecord.GetObject(OpenMode.ForRead)
+            Assert.Contains(BlkRec.Cast(Of ObjectId), Function(i) TypeOf i.GetObject(OpenMode.ForRead) Is DBText)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LabCrvLabPik_CurveLabelFromStartToEnd()
+        DefineCurveLabel()
+        IsCurveLabel(NewEnts(Of BlockReference)(AddressOf TorneTix.MapLabels.CrvLabPik, "42100,0", "42110,0", "42105,5", "").Single(), 42100, 0, 10)
+    End Sub
+
+    ' CrvLabOne: the snaps on the picked arc give its far end, its centre and the picked end.
+    <Fact>
+    Public Sub LabCrvLabOne_LabelSpansThePickedArc()
+        DefineCurveLabel()
+        Dim ArcHnd = AddEnt(New Arc(New Point3d(45000, 0, 0), 10, 0, Math.PI / 2))
+        Dim PikPnt As New Point3d(45000 + 10 * Math.Cos(Math.PI / 6), 10 * Math.Sin(Math.PI / 6), 0)
+        IsCurveLabel(NewEnts(Of BlockReference)(AddressOf TorneTix.MapLabels.CrvLabOne, ArcHnd & " " & PikPnt.X & "," & PikPnt.Y, "").Single(), 45000, 10, 10 * Math.Sqrt(2))
     End Sub
 
     <Fact>

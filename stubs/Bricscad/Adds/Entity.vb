@@ -643,10 +643,17 @@ Namespace Teigha.DatabaseServices
 
     Partial Public Class BlockReference
         Private m_DynPrp As DynamicBlockReferencePropertyCollection
-        ''' <summary>The properties of a dynamic block's reference; empty for a plain block.</summary>
+        ''' <summary>The properties of a dynamic block's reference (its own copies of the definition's); empty for a plain block.</summary>
         Public ReadOnly Property DynamicBlockReferencePropertyCollection As DynamicBlockReferencePropertyCollection
             Get
-                If m_DynPrp Is Nothing Then m_DynPrp = New DynamicBlockReferencePropertyCollection()
+                If m_DynPrp Is Nothing Then
+                    m_DynPrp = New DynamicBlockReferencePropertyCollection()
+                    If IsDynamicBlock Then
+                        For Each DefPrp In DirectCast(BlockTableRecord.m_Obj, BlockTableRecord).StubDynamicProperties
+                            m_DynPrp.Add(New DynamicBlockReferenceProperty With {.PropertyName = DefPrp.PropertyName, .Value = DefPrp.Value, .ReadOnly = DefPrp.ReadOnly, .Description = DefPrp.Description})
+                        Next
+                    End If
+                End If
                 Return m_DynPrp
             End Get
         End Property

@@ -451,7 +451,7 @@ Namespace Teigha.DatabaseServices
         End Property
         Public ReadOnly Property IsDynamicBlock As Boolean
             Get
-                Return False
+                Return Not BlockTableRecord.IsNull AndAlso DirectCast(BlockTableRecord.m_Obj, BlockTableRecord).IsDynamicBlock
             End Get
         End Property
         Public ReadOnly Property BlockTransform As Matrix3d

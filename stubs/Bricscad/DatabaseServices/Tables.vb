@@ -116,9 +116,11 @@ Namespace Teigha.DatabaseServices
                 Return False
             End Get
         End Property
+        ''' <summary>Stand-in: the properties a dynamic block definition gives its references (none for a plain block).</summary>
+        Public ReadOnly Property StubDynamicProperties As New List(Of DynamicBlockReferenceProperty)
         Public ReadOnly Property IsDynamicBlock As Boolean
             Get
-                Return False
+                Return StubDynamicProperties.Count > 0
             End Get
         End Property
         Public ReadOnly Property HasAttributeDefinitions As Boolean
