@@ -88,7 +88,8 @@ Public Class CmdJobsSur2Tests
         Using AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
             AddHandler AnsTmr.Tick, Sub(s, e)
                                         For Each BoxFrm In Windows.Forms.Application.OpenForms.OfType(Of Windows.Forms.Form).Where(Function(f) f.Text = BoxTtl AndAlso f.Visible).ToArray()
-                                            BoxFrm.Controls.OfType(Of Windows.Forms.Button).First(Function(b) b.Text.Replace("&", "") = BtnTxt).PerformClick()
+                                            Dim BoxBtn = BoxFrm.Controls.OfType(Of Windows.Forms.Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = BtnTxt)
+                                            If BoxBtn IsNot Nothing Then BoxBtn.PerformClick()
                                         Next
                                     End Sub
             AnsTmr.Start()
@@ -119,6 +120,26 @@ Public Class CmdJobsSur2Tests
         Assert.Equal({CByte(2), CByte(0), CByte(2)}, LasCls(IO.Path.Combine(TmpDir(), "LidGnd (Grounded).laz")))
     End Sub
 
+    ' A point inside a picked building outline stays class 0 though it lies on the web surface.
+    <Fact>
+    Public Sub SurLidGnd_PointInsideBuildingOutlineStaysUnclassed()
+        RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
+        Dim LasPth = LasFil("LidBld.las", {95500, 5000000, 100.2, 2}, {95520, 5000020, 100.2, 6})
+        Dim BldPln As New Polyline()
+        For Each XyPnt In {New Point2d(95495, 4999995), New Point2d(95505, 4999995), New Point2d(95505, 5000005), New Point2d(95495, 5000005)}
+            BldPln.AddVertexAt(BldPln.NumberOfVertices, XyPnt, 0, 0, 0)
+        Next
+        BldPln.Closed = True
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(BldPln)
+            Trn.AddNewlyCreatedDBObject(BldPln, True)
+            Trn.Commit()
+        End Using
+        WithTiles(TorneTix.SupExtExtents3d.ExpandBy(New Extents3d(New Point3d(95500, 5000000, 0), New Point3d(95520, 5000020, 0)), 20), 15,
+                  Sub() Answering("Select Lidar Files", LasPth, Sub() RunJob(AddressOf TorneTix.SurLidarUtils.ClassGround, BldPln.Handle.ToString(), "1")))
+        Assert.Equal({CByte(0), CByte(2)}, LasCls(IO.Path.Combine(TmpDir(), "LidBld (Grounded).laz")))
+    End Sub
+
     ' Class 2 points inside the window are plotted; a class 6 point and one outside are not.
     <Fact>
     Public Sub SurLidPlt_ChosenClassInsideWindowIsPlotted()
@@ -132,6 +153,165 @@ Public Class CmdJobsSur2Tests
     <Fact>
     Public Sub SurLidPlt_NoEndsBeforeFileDialog()
         Dim NewPts = Added(Of DBPoint)(Sub() Clicking("Lidar Tools", "No", Sub() RunJob(AddressOf TorneTix.SurLidarUtils.PlotPoints)))
+        Assert.Empty(NewPts)
+    End Sub
+
+#End Region
+
+#Region "Dialogs"
+
+    ' A 2 x 2 ASCII grid (nodes 1..4) at X; returns its path.
+    Private Shared Function AscFil(ByVal FilNam As String, ByVal EasMin As Integer) As String
+        Dim AscPth = TmpFil(FilNam)
+        IO.File.WriteAllText(AscPth, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner " & EasMin & vbLf & "yllcorner 0" & vbLf &
+                             "cellsize 10" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
+        Return AscPth
+    End Function
+
+    ' A grid drawn as 3D points with a minimum elevation of 2: its nodes but the one at 1.
+    <Fact>
+    Public Sub SurPltAll_GridNodesAboveMinimumPlotAsPoints()
+        Dim AscPth = AscFil("PltAll.asc", 95500)
+        Dim NewPts = Added(Of DBPoint)(Sub()
+                                           Using Dlg As New TorneTix.SurPlotAll
+                                               Dlg.Show()
+                                               Answering("Select Data Source", AscPth, Sub() Dlg.FilSel.PerformClick())
+                                               Dlg.DrwPts.Checked = True : Dlg.DrwInt.Checked = True : Dlg.LimMin.Text = "2"
+                                               Dlg.Accept.PerformClick()
+                                           End Using
+                                       End Sub)
+        Assert.Equal({2.0, 3.0, 4.0}, NewPts.Select(Function(p) p.Position.Z).OrderBy(Function(z) z).ToArray())
+        Assert.All(NewPts, Sub(p) Assert.InRange(p.Position.X, 95500.0, 95510.0))
+    End Sub
+
+    ' Draw outlines the loaded grid's extents.
+    <Fact>
+    Public Sub SurPltAll_ExtentsDrawAsOutline()
+        Dim AscPth = AscFil("PltExt.asc", 95600)
+        Dim NewPln = Added(Of Polyline)(Sub()
+                                            Using Dlg As New TorneTix.SurPlotAll
+                                                Dlg.Show()
+                                                Answering("Select Data Source", AscPth, Sub() Dlg.FilSel.PerformClick())
+                                                Dlg.ExtDrw.PerformClick()
+                                            End Using
+                                        End Sub)
+        Assert.Equal(100.0, NewPln.Single().Area, 6)
+        Assert.Equal(New Point2d(95600, 0), NewPln.Single().GetPoint2dAt(0))
+    End Sub
+
+    ' Point records with an ELEV field become a TIN surface of the file's name.
+    <Fact>
+    Public Sub SurShpRed_PointElevationsBecomeNamedTin()
+        Dim ShpPth = TmpFil("CJS2SHP.shp")
+        Using ShpOut As New TorneTix.ShapeFile
+            ShpOut.Create(ShpPth, TorneTix.ShapeSupport.ShapeType.Point)
+            ShpOut.AddField("ELEV", "N", 10, 2)
+            For Each ShpPnt In {New Point3d(96000, 0, 0), New Point3d(96010, 0, 0), New Point3d(96010, 10, 0), New Point3d(96000, 10, 0)}
+                ShpOut.WritePoint(ShpPnt)
+                ShpOut.WriteData(New Dictionary(Of String, String) From {{"ELEV", CStr(50 + ShpPnt.X - 96000 + ShpPnt.Y)}})
+            Next
+            ShpOut.WriteIndex()
+        End Using
+        Using Dlg As New TorneTix.SurShapeRead
+            Dlg.Show()
+            ' Mono lays the field list out 4 pixels high, where its first selection fails
+            ' (ListBox.GetItemRectangle index out of range): it is given its designed size.
+            Dlg.FldLst.Dock = Windows.Forms.DockStyle.None : Dlg.FldLst.Size = New Drawing.Size(143, 90)
+            Answering("Select Shape File", ShpPth, Sub() Dlg.ShpSel.PerformClick())
+            Assert.Equal("ELEV", Dlg.FldLst.Text)
+            Dlg.Accept.PerformClick()
+        End Using
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim SurTin As New TorneTix.TinSurface
+            Assert.True(SurTin.LoadTin(TorneTix.Surfaces.KeyName("CJS2SHP")))
+            Assert.Equal({50.0, 60.0, 60.0, 70.0}, SurTin.Points.Select(Function(p) p.Z).OrderBy(Function(z) z).ToArray())
+        End Using
+    End Sub
+
+    ' A blank surface name is refused with a message and the form stays open.
+    <Fact>
+    Public Sub SurShpRed_BlankNameIsRefused()
+        Using Dlg As New TorneTix.SurShapeRead
+            Dlg.Show()
+            Dlg.SurNam.Text = "" : Dlg.Accept.Enabled = True
+            Clicking(Dlg.Text, "OK", Sub() Dlg.Accept.PerformClick())
+            Assert.True(Dlg.Visible)
+        End Using
+    End Sub
+
+    ' Tile method over a 30 m window: the tile pixels inside it become points at the tiles' 100.
+    <Fact>
+    Public Sub SurWebElv_CachedTilePixelsInWindowBecomePoints()
+        RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
+        Dim NewPts As List(Of DBPoint) = Nothing
+        WithTiles(New Extents3d(New Point3d(97000, 5000000, 0), New Point3d(97030, 5000030, 0)), 15,
+                  Sub() NewPts = Added(Of DBPoint)(Sub()
+                                                       Using Dlg As New TorneTix.SurWebElev
+                                                           Dlg.Show()
+                                                           Dlg.TilMth.Checked = True : Dlg.TilZom.SelectedItem = "15"
+                                                           Dlg.OutPts.Checked = True : Dlg.PntLay.Text = "CJS2WEB"
+                                                           RunJob(Sub() Dlg.TilPik.PerformClick(), "97000,5000000", "97030,5000030")
+                                                           Dlg.Accept.PerformClick()
+                                                       End Using
+                                                   End Sub))
+        Assert.NotEmpty(NewPts)
+        Assert.All(NewPts, Sub(p)
+                               Assert.Equal(100.0, p.Position.Z, 6)
+                               Assert.Equal("CJS2WEB", p.Layer)
+                               Assert.InRange(p.Position.X, 96990.0, 97040.0)
+                           End Sub)
+    End Sub
+
+    ' File output: the tile points go to the chosen comma separated file, under its X,Y,Z header.
+    <Fact>
+    Public Sub SurWebElv_CachedTilePointsWriteChosenFile()
+        RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
+        Dim CsvPth = TmpFil("WebElv.csv")
+        WithTiles(New Extents3d(New Point3d(97100, 5000000, 0), New Point3d(97120, 5000020, 0)), 15,
+                  Sub()
+                      Using Dlg As New TorneTix.SurWebElev
+                          Dlg.Show()
+                          Dlg.TilMth.Checked = True : Dlg.TilZom.SelectedItem = "15" : Dlg.OutFil.Checked = True
+                          Answering("Specify Output File", CsvPth, Sub() Dlg.ExtSel.PerformClick())
+                          RunJob(Sub() Dlg.TilPik.PerformClick(), "97100,5000000", "97120,5000020")
+                          Dlg.Accept.PerformClick()
+                      End Using
+                  End Sub)
+        Dim CsvLin = IO.File.ReadAllLines(CsvPth).Where(Function(l) l.Trim() <> "").ToArray()
+        Assert.Equal("X,Y,Z", CsvLin(0))
+        Assert.True(CsvLin.Length > 1)
+        Assert.All(CsvLin.Skip(1), Sub(l) Assert.Equal(100.0, CDbl(l.Split(","c)(2)), 3))
+    End Sub
+
+    ' Tile method with no window picked: refused with a message, nothing drawn, the form stays.
+    <Fact>
+    Public Sub SurWebElv_NoTileWindowIsRefused()
+        RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
+        Using Dlg As New TorneTix.SurWebElev
+            Dlg.Show()
+            Dlg.TilMth.Checked = True : Dlg.OutPts.Checked = True
+            Dim NewPts = Added(Of DBPoint)(Sub() Clicking(Dlg.Text, "OK", Sub() Dlg.Accept.PerformClick()))
+            Assert.Empty(NewPts)
+            Assert.True(Dlg.Visible)
+        End Using
+    End Sub
+
+    ' Grid method with no server: the picked grid has 3 x 2 points, but no elevations come back,
+    ' so nothing is drawn.
+    <Fact>
+    Public Sub SurWebElv_GridWithoutServerDrawsNothing()
+        RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
+        Dim OutTxt As String = Nothing
+        Dim NewPts = Added(Of DBPoint)(Sub()
+                                           Using Dlg As New TorneTix.SurWebElev
+                                               Dlg.Show()
+                                               Dlg.GrdMth.Checked = True : Dlg.GrdSrv.SelectedIndex = 0 : Dlg.GrdInt.Value = 30
+                                               Dlg.OutPts.Checked = True
+                                               OutTxt = RunJob(Sub() Dlg.GrdPik.PerformClick(), "98000,5000000", "98060,5000030")
+                                               Dlg.Accept.PerformClick()
+                                           End Using
+                                       End Sub)
+        Assert.Contains("Total of (6) Ortho Grid Points", OutTxt)
         Assert.Empty(NewPts)
     End Sub
 
