@@ -109,12 +109,13 @@ Public Class CmdJobsSur2Tests
 #Region "SurLid"
 
     ' Over flat web tiles (100), a point 0.5 above and one 3 below are ground; one 5 above is not.
+    ' (Tiles cover the file's box widened as ClassGround widens it.)
     <Fact>
     Public Sub SurLidGnd_PointsWithinToleranceOfWebSurfaceBecomeGround()
         RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
         Dim LasPth = LasFil("LidGnd.las", {95000, 5000000, 100.5, 6}, {95010, 5000010, 105, 2}, {95020, 5000020, 97, 6})
         Dim OutTxt As String = Nothing
-        WithTiles(TorneTix.SupExtExtents3d.ExpandBy(New Extents3d(New Point3d(95000, 5000000, 0), New Point3d(95020, 5000020, 0)), 20), 15,
+        WithTiles(TorneTix.SupExtExtents3d.ExpandBy(New Extents3d(New Point3d(95000, 5000000, 0), New Point3d(95020, 5000020, 0)), 20 / TorneTix.SupGenUnits.UnitScale(2, -1)), 15,
                   Sub() Answering("Select Lidar Files", LasPth, Sub() OutTxt = RunJob(AddressOf TorneTix.SurLidarUtils.ClassGround, "", "1")))
         Assert.Contains("Ground: 2, Other: 1", OutTxt)
         Assert.Equal({CByte(2), CByte(0), CByte(2)}, LasCls(IO.Path.Combine(TmpDir(), "LidGnd (Grounded).laz")))
@@ -135,7 +136,7 @@ Public Class CmdJobsSur2Tests
             Trn.AddNewlyCreatedDBObject(BldPln, True)
             Trn.Commit()
         End Using
-        WithTiles(TorneTix.SupExtExtents3d.ExpandBy(New Extents3d(New Point3d(95500, 5000000, 0), New Point3d(95520, 5000020, 0)), 20), 15,
+        WithTiles(TorneTix.SupExtExtents3d.ExpandBy(New Extents3d(New Point3d(95500, 5000000, 0), New Point3d(95520, 5000020, 0)), 20 / TorneTix.SupGenUnits.UnitScale(2, -1)), 15,
                   Sub() Answering("Select Lidar Files", LasPth, Sub() RunJob(AddressOf TorneTix.SurLidarUtils.ClassGround, BldPln.Handle.ToString(), "1")))
         Assert.Equal({CByte(0), CByte(2)}, LasCls(IO.Path.Combine(TmpDir(), "LidBld (Grounded).laz")))
     End Sub
