@@ -236,7 +236,8 @@ Module Alignments
     Dim RetPol As Polyline = Nothing
 
     If AliOid.IsValid Then
-      RetPol = AliOid.GetObject(OpenMode.ForRead)
+      RetPol = CType(AliOid.GetObject(OpenMode.ForRead), Polyline).Clone()
+      RetPol.XData = New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, "DSMW_CENTAG"))
       If Not RetPol.Elevation.Equals(0) Then
         RetPol.Elevation = 0
       End If

@@ -1,0 +1,142 @@
+Imports Xunit
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+
+''' <summary>Alignment, draw, bore, parcel, structure, profile and section command jobs, run behind their licence checks as a licensed user reaches them.</summary>
+Public Class CmdJobsAliTests
+
+    ' Runs a job with the prompts answered by the lines; returns the live entities of one type it added.
+    Private Shared Function NewEnts(Of T As Entity)(ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As List(Of T)
+        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
+        RunJob(JobAct, LinArr)
+        Return Db.StubObjects().Where(Function(o) Not OldIds.Contains(o.ObjectId)).OfType(Of T)().Where(Function(e) Not e.IsErased).ToList()
+    End Function
+
+    ' Adds an entity to model space; returns its handle.
+    Private Shared Function AddEnt(ByVal NewEnt As Entity) As String
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim MdlSpc As BlockTableRecord = TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite)
+            MdlSpc.AppendEntity(NewEnt)
+            Trn.AddNewlyCreatedDBObject(NewEnt, True)
+            Trn.Commit()
+        End Using
+        Return NewEnt.Handle.ToString()
+    End Function
+
+    ' A straight alignment from the first point to the second, starting at station 0; returns its handle.
+    Private Shared Function AddAli(ByVal AliNam As String, ByVal BegX As Double, ByVal BegY As Double, ByVal EndX As Double, ByVal EndY As Double) As String
+        Dim VtxLst As New List(Of TorneTix.Vertex3d) From {New TorneTix.Vertex3d(New Point3d(BegX, BegY, 0), 0), New TorneTix.Vertex3d(New Point3d(EndX, EndY, 0), 0)}
+        Return TorneTix.Alignments.CreateFromPoly(VtxLst, AliNam, 0).HorOid.Handle.ToString()
+    End Function
+
+    ' Posts survey points at the places (east, north); returns their handles joined for a selection.
+    Private Shared Function AddSurPnts(ByVal ParamArray XyArr() As Double) As String
+        DefinePointBlock()
+        Dim PntLst As New List(Of SurveyPoint)
+        For Idx As Integer = 0 To XyArr.Length - 1 Step 2
+            PntLst.Add(New SurveyPoint With {.Point = "<Auto>", .Easting = XyArr(Idx), .Northing = XyArr(Idx + 1), .Elevation = 10, .RawDescription = "CJA"})
+        Next
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim OidLst = TorneTix.Points.Add(PntLst, True, "")
+            Trn.Commit()
+            Return String.Join(" ", OidLst.Select(Function(i) i.Handle.ToString()))
+        End Using
+    End Function
+
+    Private Shared Function EntAt(Of T As DBObject)(ByVal EntHnd As String) As T
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Return CType(TorneTix.SupExtObjectId.ObjMix2Oid(EntHnd).GetObject(OpenMode.ForRead), T)
+        End Using
+    End Function
+
+#Region "Alignments"
+
+    <Fact>
+    Public Sub AliCnvEnt_EachCurveBecomesANumberedAlignment()
+        Dim LinHnd = AddEnt(New Line(New Point3d(30000, 0, 0), New Point3d(30050, 0, 0)))
+        Dim NewPln = NewEnts(Of Polyline)(AddressOf TorneTix.AliCmdUtils.ConvertEnts, "CJACE", "100", LinHnd).Single()
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim AliInf = TorneTix.Alignments.GetInfo(NewPln.ObjectId)
+            Assert.Equal("CJACE-001", AliInf.AliNam)
+            Assert.Equal(100.0, AliInf.BegSta, 6)
+            Assert.Equal(150.0, AliInf.EndSta, 6)
+        End Using
+        Assert.True(TorneTix.SupExtObjectId.ObjMix2Oid(LinHnd).IsErased)
+    End Sub
+
+    <Fact>
+    Public Sub AliMakPol_PolylineAddedForThePickedAlignment()
+        Dim AliHnd = AddAli("CJAMP", 30100, 0, 30140, 0)
+        Dim NewPln = NewEnts(Of Polyline)(AddressOf TorneTix.AliCmdUtils.CreatePolys, AliHnd).Single()
+        Assert.Equal(40.0, NewPln.Length, 6)
+        Assert.Null(NewPln.GetXDataForApplication("DSMW_CENTAG"))
+    End Sub
+
+    <Fact>
+    Public Sub AliPntInv_PrintsStationsOffsetsAndTheirDifference()
+        Dim AliHnd = AddAli("CJAPI", 30200, 0, 30300, 0)
+        Dim OutTxt = RunJob(AddressOf TorneTix.AliCmdUtils.PointInverse, AliHnd, "30210,3", "30240,-4")
+        Assert.Contains("S:10.0000", OutTxt)
+        Assert.Contains("S:40.0000", OutTxt)
+        Assert.Contains("Station Difference: 30.0000", OutTxt)
+    End Sub
+
+    <Fact>
+    Public Sub AliPntRot_PointTurnedToTheAlignmentDirection()
+        Dim AliHnd = AddAli("CJAPR", 30400, 0, 30440, 40)
+        Dim PntHnd = AddSurPnts(30410, 5)
+        RunJob(AddressOf TorneTix.AliCmdUtils.RotatePts, "Drawing", PntHnd, AliHnd)
+        Assert.Equal(Math.PI / 4, EntAt(Of BlockReference)(PntHnd).Rotation, 6)
+    End Sub
+
+    <Fact>
+    Public Sub AliSnpPts_PointMovedToTheOffsetAtItsStation()
+        Dim AliHnd = AddAli("CJASP", 30500, 0, 30560, 0)
+        Dim PntHnd = AddSurPnts(30520, 7)
+        RunJob(AddressOf TorneTix.AliCmdUtils.SnapPoints, AliHnd, "Drawing", PntHnd, "2")
+        Dim PntPos = EntAt(Of BlockReference)(PntHnd).Position
+        Assert.Equal(30520.0, PntPos.X, 6)
+        Assert.Equal(2.0, Math.Abs(PntPos.Y), 6)
+    End Sub
+
+    <Fact>
+    Public Sub SO2_StationOffsetIsTypedAsAPointIntoTheRunningPrompt()
+        Dim AliHnd = AddAli("CJASO", 30600, 0, 30600, 80)
+        Dim PikPnt As Point3d
+        RunJob(Sub()
+                   TorneTix.AliCmdUtils.StaOffTrans(2)
+                   PikPnt = TorneTix.SupExtEditor.ActEdt.GetPoint("Next point:").Value
+               End Sub, AliHnd, "30", "5")
+        Assert.Equal(30.0, PikPnt.Y, 6)
+        Assert.Equal(5.0, Math.Abs(PikPnt.X - 30600), 6)
+    End Sub
+
+    <Fact>
+    Public Sub AliTagRel_AddTagsThePolylineWithNameAndAlignment()
+        Dim AliHnd = AddAli("CJATR", 30700, 0, 30750, 0)
+        Dim PlnHnd = AddEnt(New Line(New Point3d(30700, 5, 0), New Point3d(30750, 5, 0)))
+        Dim FigPln As New Polyline()
+        FigPln.AddVertexAt(0, New Point2d(30700, 5), 0, 0, 0) : FigPln.AddVertexAt(1, New Point2d(30750, 5), 0, 0, 0)
+        PlnHnd = AddEnt(FigPln)
+        RunJob(AddressOf TorneTix.AliCmdUtils.TagRelatives, "Add", AliHnd, PlnHnd, "EOPL", "")
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim RelDic = TorneTix.Alignments.RelatedFigures(TorneTix.SupExtObjectId.ObjMix2Oid(AliHnd))
+            Assert.Equal(PlnHnd, RelDic("eopl").Handle.ToString())
+        End Using
+        RunJob(AddressOf TorneTix.AliCmdUtils.TagRelatives, "Remove", PlnHnd)
+        Assert.Null(EntAt(Of Polyline)(PlnHnd).GetXDataForApplication("DSMW_CENREL"))
+    End Sub
+
+    <Fact>
+    Public Sub AliZomSta_ViewCentredOnTheStationAndOutOfRangeIsRefused()
+        Dim AliHnd = AddAli("CJAZS", 30800, 0, 30900, 0)
+        Dim OutTxt = RunJob(AddressOf TorneTix.AliCmdUtils.ZoomSta, AliHnd, "250", "60", "")
+        Assert.Contains("Station Outside Range (0.00 > 100.00)", OutTxt)
+        Dim CenPnt = TorneTix.SupExtEditor.ActEdt.GetCurrentView().CenterPoint
+        Assert.Equal(30860.0, CenPnt.X, 6)
+        Assert.Equal(0.0, CenPnt.Y, 6)
+    End Sub
+
+#End Region
+
+End Class
