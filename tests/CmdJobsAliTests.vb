@@ -139,4 +139,85 @@ Public Class CmdJobsAliTests
 
 #End Region
 
+#Region "Draw, parcels, structures"
+
+    ' Answers the first open form of type FrmTyp (once shown) with the action, from a timer, while the job runs.
+    Private Shared Sub WithForm(Of FrmTyp As Windows.Forms.Form)(ByVal FrmAct As Action(Of FrmTyp), ByVal JobAct As Action)
+        Using AnsTmr As New Windows.Forms.Timer With {.Interval = 200}
+            AddHandler AnsTmr.Tick, Sub(s, e)
+                                        Dim OpnFrm = Windows.Forms.Application.OpenForms.OfType(Of FrmTyp).FirstOrDefault(Function(f) f.Visible)
+                                        If OpnFrm Is Nothing Then Return
+                                        AnsTmr.Stop()
+                                        FrmAct(OpnFrm)
+                                    End Sub
+            AnsTmr.Start()
+            JobAct()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DrwTxtAlo_OneTextPerLetterAlongTheLine()
+        Dim LinHnd = AddEnt(New Line(New Point3d(31100, 0, 0), New Point3d(31200, 0, 0)))
+        Dim NewRef As BlockReference = Nothing
+        WithForm(Of TorneTix.DrwTxtAlongForm)(Sub(f)
+                                                 f.TxtStr.Text = "AB C"
+                                                 f.Accept.PerformClick()
+                                             End Sub, Sub() NewRef = NewEnts(Of BlockReference)(AddressOf TorneTix.DrwTxtAlong.ObjectText, LinHnd & " 31110,0").Single())
+        Assert.Equal(31110.0, NewRef.Position.X, 6)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.Equal({"TAO", "AB C"}, NewRef.GetXDataForApplication("DSMW_UPDATE").AsArray().Skip(1).Take(2).Select(Function(v) CStr(v.Value)))
+            Dim BlkRec As BlockTableRecord = NewRef.BlockTableRecord.GetObject(OpenMode.ForRead)
+            Dim TxtLst = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).OfType(Of DBText).ToList()
+            Assert.Equal({"A", "B", "C"}, TxtLst.Select(Function(t) t.TextString))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ParBrkAll_CrossingLinesBreakIntoFourAtAMarkedPoint()
+        Dim HndOne = AddEnt(New Line(New Point3d(31300, 0, 0), New Point3d(31310, 0, 0)))
+        Dim HndTwo = AddEnt(New Line(New Point3d(31305, -5, 0), New Point3d(31305, 5, 0)))
+        Dim NewEnt = NewEnts(Of Entity)(AddressOf TorneTix.ParCmdUtils.BreakAll, HndOne & " " & HndTwo)
+        Assert.Equal(New Point3d(31305, 0, 0), NewEnt.OfType(Of DBPoint).Single().Position)
+        Assert.Equal(4, NewEnt.OfType(Of Line).Count)
+        Assert.All(NewEnt.OfType(Of Line), Sub(l) Assert.Equal(5.0, l.Length, 6))
+        Assert.True(TorneTix.SupExtObjectId.ObjMix2Oid(HndOne).IsErased)
+    End Sub
+
+    <Fact>
+    Public Sub ParBrkAll_DuplicateLineKeepsOneCopy()
+        Dim HndOne = AddEnt(New Line(New Point3d(31400, 0, 0), New Point3d(31410, 0, 0)))
+        Dim HndTwo = AddEnt(New Line(New Point3d(31400, 0, 0), New Point3d(31410, 0, 0)))
+        Dim HndThr = AddEnt(New Line(New Point3d(31405, -5, 0), New Point3d(31405, 5, 0)))
+        Dim NewLin = NewEnts(Of Line)(AddressOf TorneTix.ParCmdUtils.BreakAll, HndOne & " " & HndTwo & " " & HndThr)
+        Assert.Equal(2, NewLin.Where(Function(l) l.StartPoint.Y = 0 AndAlso l.EndPoint.Y = 0).Count)
+        Assert.Equal(2, NewLin.Where(Function(l) l.StartPoint.X = 31405 AndAlso l.EndPoint.X = 31405).Count)
+    End Sub
+
+    <Fact>
+    Public Sub ParDedInp_CallsDrawLinesAndEndWritesTheScriptWithClosure()
+        Dim DwgDir = IO.Path.Combine(IO.Path.GetTempPath(), "CmdJobsAliTests")
+        IO.Directory.CreateDirectory(DwgDir)
+        Dim ActDoc = TorneTix.SupExtEditor.ActEdt.Document
+        Dim OldNam = ActDoc.Name
+        ActDoc.Name = IO.Path.Combine(DwgDir, "CJA.dwg")
+        Try
+            Dim NewLin = NewEnts(Of Line)(AddressOf TorneTix.ParCmdUtils.DeedEntry, "CJADED", "31600,0", "190", "100", "100", "100", "End")
+            Assert.Equal(New Point3d(31700, 100, 0), NewLin.Single(Function(l) l.StartPoint.X = 31700).EndPoint)
+            Dim ScrLin = IO.File.ReadAllLines(IO.Path.Combine(DwgDir, "CJADED.scr"))
+            Assert.Equal({"ParDedInp", "CJADED", "31600,0", "190", "100", "100", "100", "E"}, ScrLin.Take(8))
+            Assert.Contains("CloDis: 141.4214", ScrLin(8))
+            Assert.Equal("; TotDis: 200.0000 CloRat: 1/1", ScrLin(9))
+        Finally
+            ActDoc.Name = OldNam
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PipStrRen_NoStructureSelectionEndsWithTheNotice()
+        Dim OutTxt = RunJob(AddressOf TorneTix.StrCmdUtils.Rename)
+        Assert.Contains("DS> Insufficient number of structures selected !!!", OutTxt)
+    End Sub
+
+#End Region
+
 End Class

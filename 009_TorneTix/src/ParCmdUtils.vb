@@ -308,7 +308,7 @@ Module ParCmdUtils
 
                 For Each objId1 As ObjectId In arcLst
                     For Each objId2 As ObjectId In arcLst
-                        If Not objId1.Equals(objId2) Then
+                        If Not objId1.Equals(objId2) AndAlso Not rmvList.Contains(objId1) Then
 
                             'Compare Objects
                             Dim objArc1 As Arc = CType(trans.GetObject(objId1, OpenMode.ForRead), Arc)
@@ -330,7 +330,7 @@ Module ParCmdUtils
 
                 For Each objId1 As ObjectId In linLst
                     For Each objId2 As ObjectId In linLst
-                        If Not objId1.Equals(objId2) Then
+                        If Not objId1.Equals(objId2) AndAlso Not rmvList.Contains(objId1) Then
 
                             'Compare Objects
                             Dim objLin1 As Line = CType(trans.GetObject(objId1, OpenMode.ForRead), Line)
