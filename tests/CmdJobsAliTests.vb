@@ -220,4 +220,98 @@ Public Class CmdJobsAliTests
 
 #End Region
 
+#Region "Profiles and sections"
+
+    Private Shared ReadOnly TmpDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "CmdJobsAliTests")
+
+    ' A plane surface over OrgX..OrgX+100 by 0..100 at Z = (X - OrgX) / 10 + Y / 10, and an alignment
+    ' along Y = 50 from OrgX eastwards (station 0) with one sample line across it at station 50
+    ' (Y 40, 50, 60) in series SerNam; returns the alignment's handle.
+    Private Shared Function AddSecAli(ByVal AliNam As String, ByVal SerNam As String, ByVal OrgX As Double) As String
+        Dim PntLst As New List(Of Point3d)
+        For PntX As Double = 0 To 100 Step 25
+            For PntY As Double = 0 To 100 Step 25
+                PntLst.Add(New Point3d(OrgX + PntX, PntY, PntX / 10 + PntY / 10))
+            Next
+        Next
+        TorneTix.Surfaces.QuickMakeTin(PntLst, AliNam)
+        Dim AliHnd = AddAli(AliNam, OrgX, 50, OrgX + 100, 50)
+        Dim SmpPln As New Polyline()
+        For Each SmpY In {40, 50, 60}
+            SmpPln.AddVertexAt(SmpPln.NumberOfVertices, New Point2d(OrgX + 50, SmpY), 0, 0, 0)
+        Next
+        AddEnt(SmpPln)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.SupExtDatabase.RegAppAdd(Db, "DSMW_SECSMP")
+            TorneTix.ComSections.SetSampleInfo(SmpPln.ObjectId.GetObject(OpenMode.ForWrite), New TorneTix.ComSections.SampleInfo With {.AliOid = TorneTix.SupExtObjectId.ObjMix2Oid(AliHnd), .SerNam = SerNam})
+            Trn.Commit()
+        End Using
+        Return AliHnd
+    End Function
+
+    ' The answer to the series prompt, which is asked only when the drawing holds more than one series.
+    Private Shared Function SerAns(ByVal AliHnd As String, ByVal SerNam As String) As String()
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim SerLst = TorneTix.ComSections.GetSeriesNames(TorneTix.SupExtObjectId.ObjMix2Oid(AliHnd))
+            Return If(SerLst.Count > 1, {(SerLst.IndexOf(SerNam) + 1).ToString()}, {})
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ProLabSlp_PlainPolylineIsNoSectionAndLabelsNothing()
+        Dim NoxPln As New Polyline()
+        NoxPln.AddVertexAt(0, New Point2d(31850, 0), 0, 0, 0) : NoxPln.AddVertexAt(1, New Point2d(31860, 0), 0, 0, 0)
+        Dim PlnHnd = AddEnt(NoxPln)
+        Dim NewEnt = NewEnts(Of Entity)(AddressOf TorneTix.ComDrawing.AddLabels, PlnHnd)
+        Assert.Empty(NewEnt)
+    End Sub
+
+    <Fact>
+    Public Sub SecSmpExp_SurfaceElevationsAtTheAskedOffsetsListed()
+        Dim AliHnd = AddSecAli("CJASX", "CJASXS", 31900)
+        Dim OutTxt As String = Nothing
+        Answering("Select Surface", "CJASX", Sub() OutTxt = RunJob(AddressOf TorneTix.SecCmdUtils.SampleExport, {AliHnd}.Concat(SerAns(AliHnd, "CJASXS")).Concat({"-5,0,5", "Screen"}).ToArray()))
+        Dim RowLst = OutTxt.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.Trim()).ToList()
+        Dim StaIdx = RowLst.IndexOf("50")
+        Assert.True(StaIdx > 0, OutTxt)
+        Dim ElvLst = RowLst.Skip(StaIdx + 1).Take(3).Select(Function(l) l.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)).ToList()
+        Assert.Equal({"-5", "0", "5"}, ElvLst.Select(Function(r) r(0)))
+        Assert.Equal(10.0, CDbl(ElvLst(1)(1)), 6)
+        Assert.Equal({9.5, 10.5}, {CDbl(ElvLst(0)(1)), CDbl(ElvLst(2)(1))}.OrderBy(Function(z) z))
+    End Sub
+
+    <Fact>
+    Public Sub SecHecExp_GeometryFileHoldsReachAndCrossSection()
+        Dim AliHnd = AddSecAli("CJAHE", "CJAHES", 32100)
+        IO.Directory.CreateDirectory(TmpDir)
+        Dim GeoFil = IO.Path.Combine(TmpDir, "CJAHE.geo")
+        IO.File.Delete(GeoFil)
+        Answering("Designate Output File", GeoFil, Sub() Answering("Select Surface", "CJAHE", Sub() RunJob(AddressOf TorneTix.SecCmdUtils.HecRasExport, {AliHnd, ""}.Concat(SerAns(AliHnd, "CJAHES")).ToArray())))
+        Dim GeoLin = IO.File.ReadAllLines(GeoFil).Select(Function(l) l.Trim()).ToList()
+        Assert.Contains("NUMBER OF CROSS-SECTIONS: 1", GeoLin)
+        Assert.Contains("REACH ID: CJAHE", GeoLin)
+        Assert.Contains("STATION: 50.00", GeoLin)
+        Assert.Contains("ENDPOINT: 32100.00, 50.00, 5.00, 1", GeoLin)
+        ' The end lies higher than the start, so the cut line runs flipped, right to left.
+        Assert.Equal({"32150, 60", "32150, 40"}, GeoLin.SkipWhile(Function(l) l <> "CUT LINE:").Skip(1).Take(2))
+    End Sub
+
+    <Fact>
+    Public Sub SecHecImp_LinesOnLayersAndAWaterSurfacePerProfile()
+        IO.Directory.CreateDirectory(TmpDir)
+        Dim SdfFil = IO.Path.Combine(TmpDir, "CJAHR.RASexport.sdf")
+        IO.File.Copy(IO.Path.Combine(HostRun.OutDir, "data", "CmdJobsAliTests", "CJAHR.RASexport.sdf"), SdfFil, True)
+        Dim NewEnt As List(Of Entity) = Nothing
+        Answering("Select Text File", SdfFil, Sub() NewEnt = NewEnts(Of Entity)(AddressOf TorneTix.SecCmdUtils.HecRasImport))
+        Assert.Equal(2, NewEnt.OfType(Of Polyline).Count(Function(p) p.Layer = "CJAHR (CUT LINE)"))
+        Assert.Contains(NewEnt.OfType(Of MText), Function(t) t.Contents = "0+80.00")
+        Assert.Single(NewEnt.OfType(Of Polyline), Function(p) p.Layer = "CJAHR (CENTERLINE)")
+        Assert.True(NewEnt.OfType(Of Polyline).Single(Function(p) p.Layer = "CJAHR (Boundary)").Closed)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.True(TorneTix.Surfaces.GetObjectId("CJAHR (PF 1)").IsValid)
+        End Using
+    End Sub
+
+#End Region
+
 End Class

@@ -726,7 +726,7 @@ Module SecCmdUtils
 
                                 ' The last STREAM ID read names the TINs, the boundary layer and
                                 ' the levee layer.
-                                s_lastdt = SupExtStrings.SplitLast(s_row, ":")
+                                s_lastdt = SupExtStrings.SplitLast(s_row, ":").Trim
                                 Continue For
 
                             ElseIf s_str.StartsWith("STATION:") Then
