@@ -314,4 +314,115 @@ Public Class CmdJobsAliTests
 
 #End Region
 
+#Region "Boreholes"
+
+    ' A borehole block as GeoBorImp leaves it at X, 0, collar ColElv, with layers (code, thickness) on it.
+    Private Shared Function AddBore(ByVal BorNam As String, ByVal BorX As Double, ByVal ColElv As Double, ByVal ParamArray LayArr() As Object) As BlockReference
+        RunJob(Sub() TorneTix.GeoBoreSupport.CoreBlockCheck())
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkDef As BlockTableRecord = TorneTix.SupExtDatabase.BlockRecByName(Db, TorneTix.MapDefault.GeoBorBlk)
+            Dim BorRef As BlockReference = TorneTix.SupExtBlockRec.AddInsert(TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite), BlkDef, New Point3d(BorX, 0, ColElv), 1, 0, Nothing)
+            TorneTix.SupExtEntity.XdataSet(BorRef, New Integer() {1001, 1000, 1000}, New Object() {TorneTix.GeoBoreSupport.GeoDatNam, "NAME" & ChrW(166) & BorNam, "COLLAR" & ChrW(166) & ColElv.ToString("F2")})
+            Dim HolDat As Data.DataTable = TorneTix.GeoBoreSupport.NewBoreEmpty()
+            For Idx As Integer = 0 To LayArr.Length - 1 Step 2
+                HolDat.Rows.Add(LayArr(Idx), "", LayArr(Idx + 1), 0.0, 0.0, "", "", "")
+            Next
+            TorneTix.GeoBoreSupport.SetBoreData(BorRef.ObjectId, HolDat)
+            Trn.Commit()
+            Return BorRef
+        End Using
+    End Function
+
+    Private Shared Sub OnlyPick(ByVal CorLst As Windows.Forms.ListBox, ByVal BorNam As String)
+        CorLst.ClearSelected()
+        CorLst.SetSelected(CorLst.Items.IndexOf(BorNam), True)
+    End Sub
+
+    <Fact>
+    Public Sub GeoBorCyl_OneThickCirclePerLayerDownFromTheCollar()
+        AddBore("CJACYL", 32300, 50, "TS", 0.5, "CL", 2.0)
+        Dim OldCst As String = TorneTix.MapDefault.GeoCstFil
+        TorneTix.MapDefault.GeoCstFil = IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a", "bhstrata.txt")
+        Dim NewCir As List(Of Circle) = Nothing
+        Try
+            Using Dlg As New TorneTix.GeoBoreCylinders
+                Dlg.Show()
+                OnlyPick(Dlg.CorLst, "CJACYL")
+                Dlg.DrwCir.Checked = True : Dlg.DrwRad.Text = "1.5" : Dlg.DrwLay.Text = "CJACYL"
+                NewCir = NewEnts(Of Circle)(Sub() Dlg.Accept.PerformClick())
+            End Using
+        Finally
+            TorneTix.MapDefault.GeoCstFil = OldCst
+        End Try
+        Assert.Equal({47.5, 49.5}, NewCir.Select(Function(c) Math.Round(c.Center.Z, 6)).OrderBy(Function(z) z))
+        Assert.Equal({2.0, 0.5}, NewCir.OrderBy(Function(c) c.Center.Z).Select(Function(c) Math.Round(c.Thickness, 6)))
+        Assert.All(NewCir, Sub(c) Assert.Equal(1.5, c.Radius, 6))
+    End Sub
+
+    <Fact>
+    Public Sub GeoBorExp_CsvFilesHoldTheHeaderAndEachLayer()
+        AddBore("CJAEXP", 32400, 20, "TS", 1.0, "CL", 3.0)
+        Dim ExpDir = IO.Path.Combine(TmpDir, "Exp") & IO.Path.DirectorySeparatorChar
+        IO.Directory.CreateDirectory(ExpDir)
+        Using Dlg As New TorneTix.GeoBoreExport
+            Dlg.Show()
+            OnlyPick(Dlg.CorLst, "CJAEXP")
+            Dlg.OptFil.Checked = True : Dlg.FmtLst.SelectedIndex = 0 : Dlg.FolVal.Text = ExpDir
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim HdrLin = IO.File.ReadAllLines(ExpDir & "header.csv")
+        Assert.Equal(2, HdrLin.Length)
+        Assert.StartsWith("CJAEXP,0,32400,20", HdrLin(1).Replace("""", ""))
+        Dim HolLin = IO.File.ReadAllLines(ExpDir & "borehole.csv").Skip(1).Select(Function(l) l.Replace("""", "")).ToList()
+        Assert.Equal(2, HolLin.Count)
+        Assert.StartsWith("CJAEXP,CL,", HolLin(1))
+    End Sub
+
+    <Fact>
+    Public Sub GeoBorZom_PickingABoreholeCentresTheViewOnIt()
+        AddBore("CJAZOM", 32500, 30, "TS", 1.0)
+        Using Dlg As New TorneTix.GeoBoreZoom
+            Dlg.Show()
+            Dlg.CorLst.SelectedItem = "CJAZOM"
+        End Using
+        Dim CenPnt = TorneTix.SupExtEditor.ActEdt.GetCurrentView().CenterPoint
+        Assert.Equal(32500.0, CenPnt.X, 6)
+        Assert.Equal(0.0, CenPnt.Y, 6)
+    End Sub
+
+#End Region
+
+#Region "Hover point"
+
+    ' HPP: with the pump on (as the command's licensed branch sets it), hovering a survey point in
+    ' a running command types that point in. Runs in a domain of its own, where the start wires the hover.
+    <Fact>
+    Public Sub HPP_HoveredSurveyPointIsTypedIntoTheRunningCommand()
+        Dim CadDom As AppDomain = AppDomain.CreateDomain("CJAHPP", Nothing, New AppDomainSetup With {.ApplicationBase = HostRun.OutDir, .ShadowCopyFiles = "false"})
+        Try
+            CadDom.DoCallBack(AddressOf HoverInDomain)
+            Assert.Equal("32600,5,10", CStr(CadDom.GetData("Typed")))
+        Finally
+            AppDomain.Unload(CadDom)
+        End Try
+    End Sub
+
+    Private Shared Sub HoverInDomain()
+        Console.SetOut(New IO.StringWriter())
+        Dim AppObj As New TorneTix.AppStartup()
+        AppObj.Initialize()
+        Dim PntOid = TorneTix.SupExtObjectId.ObjMix2Oid(AddSurPnts(32600, 5))
+        Dim ActEdt = TorneTix.SupExtEditor.ActEdt
+        TorneTix.AppSupport.AppLstOid = Nothing
+        TorneTix.SupExtEditor.TurnForcedPickOn(ActEdt)
+        TorneTix.AppSupport.AppHovPnt = True
+        ActEdt.Document.RaiseCommandWillStart("LINE")
+        ActEdt.StubHover(New Point3d(32600, 5, 10), {PntOid})
+        Dim PikPnt = ActEdt.GetPoint("Next point:").Value
+        ActEdt.Document.RaiseCommandEnded("LINE")
+        AppDomain.CurrentDomain.SetData("Typed", String.Format(Globalization.CultureInfo.InvariantCulture, "{0},{1},{2}", PikPnt.X, PikPnt.Y, PikPnt.Z))
+    End Sub
+
+#End Region
+
 End Class
