@@ -249,6 +249,16 @@ Public Class CmdJobsAliTests
         Return AliHnd
     End Function
 
+    ' Takes the series' sample lines out again, so other classes' series lists stay as theirs.
+    Private Shared Sub DropSeries(ByVal SerNam As String)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            For Each SmpEnt In Db.StubObjects().OfType(Of Polyline).Where(Function(p) Not p.IsErased AndAlso p.GetXDataForApplication("DSMW_SECSMP") IsNot Nothing).ToList()
+                If CStr(SmpEnt.GetXDataForApplication("DSMW_SECSMP").AsArray()(3).Value) = SerNam Then CType(SmpEnt.ObjectId.GetObject(OpenMode.ForWrite), Entity).Erase()
+            Next
+            Trn.Commit()
+        End Using
+    End Sub
+
     ' The answer to the series prompt, which is asked only when the drawing holds more than one series.
     Private Shared Function SerAns(ByVal AliHnd As String, ByVal SerNam As String) As String()
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
@@ -270,7 +280,11 @@ Public Class CmdJobsAliTests
     Public Sub SecSmpExp_SurfaceElevationsAtTheAskedOffsetsListed()
         Dim AliHnd = AddSecAli("CJASX", "CJASXS", 31900)
         Dim OutTxt As String = Nothing
-        Answering("Select Surface", "CJASX", Sub() OutTxt = RunJob(AddressOf TorneTix.SecCmdUtils.SampleExport, {AliHnd}.Concat(SerAns(AliHnd, "CJASXS")).Concat({"-5,0,5", "Screen"}).ToArray()))
+        Try
+            Answering("Select Surface", "CJASX", Sub() OutTxt = RunJob(AddressOf TorneTix.SecCmdUtils.SampleExport, {AliHnd}.Concat(SerAns(AliHnd, "CJASXS")).Concat({"-5,0,5", "Screen"}).ToArray()))
+        Finally
+            DropSeries("CJASXS")
+        End Try
         Dim RowLst = OutTxt.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.Trim()).ToList()
         Dim StaIdx = RowLst.IndexOf("50")
         Assert.True(StaIdx > 0, OutTxt)
@@ -286,7 +300,11 @@ Public Class CmdJobsAliTests
         IO.Directory.CreateDirectory(TmpDir)
         Dim GeoFil = IO.Path.Combine(TmpDir, "CJAHE.geo")
         IO.File.Delete(GeoFil)
-        Answering("Designate Output File", GeoFil, Sub() Answering("Select Surface", "CJAHE", Sub() RunJob(AddressOf TorneTix.SecCmdUtils.HecRasExport, {AliHnd, ""}.Concat(SerAns(AliHnd, "CJAHES")).ToArray())))
+        Try
+            Answering("Designate Output File", GeoFil, Sub() Answering("Select Surface", "CJAHE", Sub() RunJob(AddressOf TorneTix.SecCmdUtils.HecRasExport, {AliHnd, ""}.Concat(SerAns(AliHnd, "CJAHES")).ToArray())))
+        Finally
+            DropSeries("CJAHES")
+        End Try
         Dim GeoLin = IO.File.ReadAllLines(GeoFil).Select(Function(l) l.Trim()).ToList()
         Assert.Contains("NUMBER OF CROSS-SECTIONS: 1", GeoLin)
         Assert.Contains("REACH ID: CJAHE", GeoLin)
