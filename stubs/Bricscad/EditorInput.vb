@@ -334,12 +334,13 @@ Namespace Bricscad.EditorInput
     End Class
     Partial Public Class PromptNestedEntityResult
         Inherits PromptEntityResult
-        Public ReadOnly Property Transform As Matrix3d = Matrix3d.Identity
+        Public Property Transform As Matrix3d = Matrix3d.Identity
+        Friend Containers As ObjectId() = {}
         Friend Sub New(status As PromptStatus, str As String, id As ObjectId, pnt As Point3d)
             MyBase.New(status, str, id, pnt)
         End Sub
         Public Function GetContainers() As ObjectId()
-            Return New ObjectId() {}
+            Return Containers
         End Function
     End Class
 
@@ -740,7 +741,14 @@ Namespace Bricscad.EditorInput
         End Function
         Public Function GetNestedEntity(options As PromptNestedEntityOptions) As PromptNestedEntityResult
             Dim Res = GetEntity(options)
-            Return New PromptNestedEntityResult(Res.Status, Res.StringResult, Res.ObjectId, Res.PickedPoint)
+            Dim NstRes As New PromptNestedEntityResult(Res.Status, Res.StringResult, Res.ObjectId, Res.PickedPoint)
+            ' An entity of a block definition is picked through the first reference to that block.
+            If Res.Status = PromptStatus.OK Then
+                Dim OwnId As ObjectId = DirectCast(Res.ObjectId.GetObject(OpenMode.ForRead), Entity).OwnerId
+                Dim CntRef = m_Doc.Database.StubObjects().OfType(Of BlockReference)().FirstOrDefault(Function(r) Not r.IsErased AndAlso r.BlockTableRecord = OwnId)
+                If CntRef IsNot Nothing Then NstRes.Containers = {CntRef.ObjectId} : NstRes.Transform = CntRef.BlockTransform
+            End If
+            Return NstRes
         End Function
         Public Function GetNestedEntity(message As String) As PromptNestedEntityResult
             Return GetNestedEntity(New PromptNestedEntityOptions(message))
