@@ -254,6 +254,26 @@ Public Class Dlg009cTests
         End Using
     End Sub
 
+    ' PrjExlPrc on the running Excel: rows and columns are taken from the selected cells, and each
+    ' row's latitude/longitude (B, C) is written back as UTM northing/easting (D, E).
+    <Fact>
+    Public Sub PrjExcelParse_SelectedRowsAndColumnsAreConverted()
+        Dim ExlApp As New TorneTix.Office.ExcelApplication
+        ExlApp.Cells(2, 2).Value = "1" : ExlApp.Cells(2, 3).Value = "15"
+        Using Dlg As New TorneTix.PrjExcelParse
+            Dlg.Show()
+            Dlg.SrcTxt.Text = "LL84" : Dlg.TarTxt.Text = "UTM84-33N"
+            For Each SelBtn In {Dlg.RowBge, Dlg.RowEge, Dlg.SrcNge, Dlg.SrcEge, Dlg.TarNge, Dlg.TarEge}
+                ExlApp.Selection = ExlApp.Cells(2, Array.IndexOf({Dlg.SrcNge, Dlg.SrcEge, Dlg.TarNge, Dlg.TarEge}, SelBtn) + 2)
+                SelBtn.PerformClick()
+            Next
+            Assert.Equal({"2", "2", "B", "C", "D", "E"}, {Dlg.RowBeg.Text, Dlg.RowEnd.Text, Dlg.SrcNor.Text, Dlg.SrcEas.Text, Dlg.TarNor.Text, Dlg.TarEas.Text})
+            Dlg.Accept.PerformClick()
+        End Using
+        Assert.Equal(500000, CDbl(ExlApp.Cells(2, 5).Value), 3)
+        Assert.Equal(110530.16, CDbl(ExlApp.Cells(2, 4).Value), 1)
+    End Sub
+
     ' PrjDwgSys: the drawing system is stored and its extents drawn as a closed rectangle.
     <Fact>
     Public Sub PrjDwgSysSet_StoresSystemAndDrawsExtents()

@@ -2,8 +2,9 @@
 ' report and grid exports start with CreateObject / GetObject and drive by late binding. There is no
 ' COM here: CreateObject makes this class by its ProgId. Only the members the plug-in calls:
 ' Visible, Workbooks.Open (an HTML table page, or tab/comma text, read into cells), Worksheets.Add,
-' Worksheets(name).Activate, ActiveSheet.Paste (clipboard text), Selection.Columns.AutoFit, and
-' a workbook's SaveAs (cells written as tab-delimited text) so that the result can be kept.
+' Worksheets(name).Activate, ActiveSheet.Paste (clipboard text), Selection.Columns.AutoFit,
+' Selection.Row/Column, Cells(row, column).Value, and a workbook's SaveAs (cells written as
+' tab-delimited text) so that the result can be kept.
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports System.Text.RegularExpressions
@@ -23,6 +24,13 @@ Namespace Office
             Workbooks = New ExcelWorkbooks(Me)
             Running = Me
         End Sub
+
+        ''' <summary>One cell of the active sheet.</summary>
+        Public ReadOnly Property Cells(RowIdx As Integer, ColIdx As Integer) As ExcelRange
+            Get
+                Return New ExcelRange(ActiveSheet, RowIdx, ColIdx, RowIdx, ColIdx)
+            End Get
+        End Property
 
         ''' <summary>The sheets of the active workbook (a new workbook when none is open).</summary>
         Public ReadOnly Property Worksheets As ExcelWorksheets
@@ -247,6 +255,26 @@ Namespace Office
             End Get
         End Property
 
+        ''' <summary>The range's top-left cell: its row, its column and its value.</summary>
+        Public ReadOnly Property Row As Integer
+            Get
+                Return BegRow
+            End Get
+        End Property
+        Public ReadOnly Property Column As Integer
+            Get
+                Return BegCol
+            End Get
+        End Property
+        Public Property Value As Object
+            Get
+                Return OwnSht.GetCell(BegRow, BegCol)
+            End Get
+            Set(NewVal As Object)
+                OwnSht.SetCell(BegRow, BegCol, CStr(NewVal))
+            End Set
+        End Property
+
         ''' <summary>Sets each column's width to its longest text within the range.</summary>
         Public Sub AutoFit()
             For ColIdx As Integer = BegCol To EndCol
@@ -260,3 +288,14 @@ Namespace Office
     End Class
 
 End Namespace
+
+''' <summary>
+''' Stand-in for GetObject(, "Excel.Application"), which attaches to a running Excel: here the
+''' running Excel stand-in. With none running, or any other program, it fails as GetObject does.
+''' </summary>
+Public Module OfficeObjects
+    Public Function GetObject(Optional PathName As String = Nothing, Optional [Class] As String = Nothing) As Object
+        If [Class] = "Excel.Application" AndAlso Office.ExcelApplication.Running IsNot Nothing Then Return Office.ExcelApplication.Running
+        Throw New Exception("Cannot create ActiveX component.")
+    End Function
+End Module
