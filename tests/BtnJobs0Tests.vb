@@ -402,6 +402,45 @@ Public Class BtnJobs0Tests
         End Using
     End Sub
 
+    ' The file pickers of the hole, AGS and gINT pages: each chosen file lands in its box or grid
+    ' (the hole grid keeps name and folder apart); gINT's evaluation without a file is refused.
+    <Fact>
+    Public Sub GeoBoreImport_FilePickersTakeTheChosenFiles()
+        Dim DatDir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "BtnJobs0Tests", "Bores")).FullName
+        Dim FilPth As Func(Of String, String) = Function(n)
+                                                     IO.File.WriteAllText(IO.Path.Combine(DatDir, n), "")
+                                                     Return IO.Path.Combine(DatDir, n)
+                                                 End Function
+        Using Dlg As New TorneTix.GeoBoreImport
+            Dlg.Show()
+            Dlg.TabCon.SelectedTab = Dlg.ImpHol
+            Answering("Select Hole Files", FilPth("B0H1.hol"), Sub() Dlg.HolAdd.PerformClick())
+            Assert.Equal("B0H1.hol", CStr(Dlg.HolGrd.Rows(0).Cells(0).Value))
+            Assert.Equal(DatDir & "\", CStr(Dlg.HolGrd.Rows(0).Cells(1).Value))
+            Dlg.TabCon.SelectedTab = Dlg.ImpAgs
+            Answering("Select Project", FilPth("B0P.ags"), Sub() Dlg.AgsSel.PerformClick())
+            Assert.Equal(IO.Path.Combine(DatDir, "B0P.ags"), Dlg.AgsDbs.Text)
+            Dlg.TabCon.SelectedTab = Dlg.ImpGin
+            Dim MsgTxt As String = Nothing
+            Dlg.GinDbs.Text = ""
+            Using AnsTmr As New Timer With {.Interval = 250}
+                AddHandler AnsTmr.Tick, Sub(s, e)
+                                            For Each MsgFrm In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Visible AndAlso f IsNot Dlg AndAlso f.Text = Dlg.Text).ToArray()
+                                                MsgTxt = String.Join("|", MsgFrm.Controls.Cast(Of Control).Select(Function(c) c.Text))
+                                                MsgFrm.Controls.OfType(Of Button).First().PerformClick()
+                                            Next
+                                        End Sub
+                AnsTmr.Start()
+                Dlg.GinEvl.PerformClick()
+            End Using
+            Assert.NotNull(MsgTxt) : Assert.Equal(0, Dlg.GinPts.Items.Count)
+            Answering("Select Database", FilPth("B0G.gpj"), Sub() Dlg.GinSel.PerformClick())
+            Assert.Equal(IO.Path.Combine(DatDir, "B0G.gpj"), Dlg.GinDbs.Text)
+            Answering("Select Table", FilPth("B0S.cst"), Sub() Dlg.GinCss.PerformClick())
+            Assert.Equal(IO.Path.Combine(DatDir, "B0S.cst"), Dlg.GinCst.Text)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub GeoBoreImport_HolNewClearsTheHoles()
         Using Dlg As New TorneTix.GeoBoreImport
