@@ -25,17 +25,6 @@ Public Class Cmd008aTests
         End Using
     End Function
 
-    ' Adds an entity to model space; returns its handle.
-    Private Shared Function AddEnt(ByVal NewEnt As Entity) As String
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim MdlSpc As BlockTableRecord = TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite)
-            MdlSpc.AppendEntity(NewEnt)
-            Trn.AddNewlyCreatedDBObject(NewEnt, True)
-            Trn.Commit()
-        End Using
-        Return NewEnt.Handle.ToString()
-    End Function
-
     ' Adds a polyline through the places (x, y, ...); returns its handle.
     Private Shared Function AddPln(ByVal IsClo As Boolean, ByVal ParamArray XyArr() As Double) As String
         Dim NewPln As New Polyline()

@@ -5,24 +5,6 @@ Imports Teigha.Geometry
 ''' <summary>Alignment, draw, bore, parcel, structure, profile and section command jobs, run behind their licence checks as a licensed user reaches them.</summary>
 Public Class CmdJobsAliTests
 
-    ' Runs a job with the prompts answered by the lines; returns the live entities of one type it added.
-    Private Shared Function NewEnts(Of T As Entity)(ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As List(Of T)
-        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
-        RunJob(JobAct, LinArr)
-        Return Db.StubObjects().Where(Function(o) Not OldIds.Contains(o.ObjectId)).OfType(Of T)().Where(Function(e) Not e.IsErased).ToList()
-    End Function
-
-    ' Adds an entity to model space; returns its handle.
-    Private Shared Function AddEnt(ByVal NewEnt As Entity) As String
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim MdlSpc As BlockTableRecord = TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite)
-            MdlSpc.AppendEntity(NewEnt)
-            Trn.AddNewlyCreatedDBObject(NewEnt, True)
-            Trn.Commit()
-        End Using
-        Return NewEnt.Handle.ToString()
-    End Function
-
     ' A straight alignment from the first point to the second, starting at station 0; returns its handle.
     Private Shared Function AddAli(ByVal AliNam As String, ByVal BegX As Double, ByVal BegY As Double, ByVal EndX As Double, ByVal EndY As Double) As String
         Dim VtxLst As New List(Of TorneTix.Vertex3d) From {New TorneTix.Vertex3d(New Point3d(BegX, BegY, 0), 0), New TorneTix.Vertex3d(New Point3d(EndX, EndY, 0), 0)}

@@ -48,17 +48,6 @@ Public Class CmdJobsLidTests
         Return RetLst
     End Function
 
-    ' Adds an entity to model space; returns its handle.
-    Private Shared Function AddEnt(ByVal NewEnt As Entity) As String
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim MdlSpc As BlockTableRecord = TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite)
-            MdlSpc.AppendEntity(NewEnt)
-            Trn.AddNewlyCreatedDBObject(NewEnt, True)
-            Trn.Commit()
-        End Using
-        Return NewEnt.Handle.ToString()
-    End Function
-
 #End Region
 
 #Region "SurLid"

@@ -5,25 +5,6 @@ Imports Teigha.Geometry
 ''' <summary>Point and curve command jobs of 008 (PntCmdUtils, CrvCmdUtils), run behind their licence checks as a licensed user reaches them.</summary>
 Public Class CmdJobsPntTests
 
-    ' Runs a job with the prompts answered by the lines; returns the live entities of one type it added.
-    Private Shared Function NewEnts(Of T As Entity)(ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As List(Of T)
-        DefinePointBlock()
-        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
-        RunJob(JobAct, LinArr)
-        Return Db.StubObjects().Where(Function(o) Not OldIds.Contains(o.ObjectId)).OfType(Of T)().Where(Function(e) Not e.IsErased).ToList()
-    End Function
-
-    ' Adds an entity to model space; returns its handle.
-    Private Shared Function AddEnt(ByVal NewEnt As Entity) As String
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim MdlSpc As BlockTableRecord = TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite)
-            MdlSpc.AppendEntity(NewEnt)
-            Trn.AddNewlyCreatedDBObject(NewEnt, True)
-            Trn.Commit()
-        End Using
-        Return NewEnt.Handle.ToString()
-    End Function
-
     ' Posts survey points at the places (east, north) with the drawing's point symbol; returns their handles joined for a selection.
     Private Shared Function AddSurPnts(ByVal ParamArray XyArr() As Double) As String
         DefinePointBlock()

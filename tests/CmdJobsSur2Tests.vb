@@ -97,13 +97,6 @@ Public Class CmdJobsSur2Tests
         End Using
     End Sub
 
-    ' The entities of the type that the job adds to the drawing.
-    Private Shared Function Added(Of T As Entity)(ByVal JobAct As Action) As List(Of T)
-        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
-        JobAct()
-        Return Db.StubObjects().OfType(Of T).Where(Function(e) Not OldIds.Contains(e.ObjectId) AndAlso Not e.IsErased).ToList()
-    End Function
-
 #End Region
 
 #Region "SurLid"

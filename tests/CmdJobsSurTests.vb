@@ -5,17 +5,6 @@ Imports Teigha.Geometry
 ''' <summary>Surface tag commands (AppCommand.5), ComSupport's prompts and the DS_* drawing commands, run as a licensed user reaches them.</summary>
 Public Class CmdJobsSurTests
 
-    ' Adds an entity to model space; returns its handle.
-    Private Shared Function AddEnt(ByVal NewEnt As Entity) As String
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim MdlSpc As BlockTableRecord = TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite)
-            MdlSpc.AppendEntity(NewEnt)
-            Trn.AddNewlyCreatedDBObject(NewEnt, True)
-            Trn.Commit()
-        End Using
-        Return NewEnt.Handle.ToString()
-    End Function
-
     ' The line behind a handle, read in its own transaction: start and end point.
     Private Shared Function LinEnds(ByVal LinHnd As String) As Point3d()
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()

@@ -84,13 +84,6 @@ Public Class Dlg009aTests
         Return TorneTix.Alignments.CreateFromPoly(VtxLst, AliNam, 0).HorOid
     End Function
 
-    ' Runs the action; returns the live entities of one type it added to the drawing.
-    Private Shared Function Added(Of T As Entity)(ByVal JobAct As Action) As List(Of T)
-        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
-        JobAct()
-        Return Db.StubObjects().OfType(Of T).Where(Function(e) Not OldIds.Contains(e.ObjectId) AndAlso Not e.IsErased).ToList()
-    End Function
-
     ' Defines a block holding one short line, with the attribute tags given.
     Private Shared Sub DefBlock(ByVal BlkNam As String, ByVal ParamArray TagArr() As String)
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()

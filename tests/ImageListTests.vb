@@ -19,13 +19,6 @@ Public Class ImageListTests
         End Using
     End Sub
 
-    ' Runs the action; returns the live entities of one type it added to the drawing.
-    Private Shared Function Added(Of T As Entity)(ByVal JobAct As Action) As List(Of T)
-        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
-        JobAct()
-        Return Db.StubObjects().OfType(Of T).Where(Function(e) Not OldIds.Contains(e.ObjectId) AndAlso Not e.IsErased).ToList()
-    End Function
-
     ' The licence box is answered by a timer in its own message loop: the code typed, then OK.
     <Fact>
     Public Sub AppAbout_LicenceCodeStoredButNoModuleTicked()

@@ -26,13 +26,6 @@ Public Class MoreJobsTests
         End Using
     End Function
 
-    ' Entities of type T the action added.
-    Private Shared Function Added(Of T As Entity)(ByVal JobAct As Action) As List(Of T)
-        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
-        JobAct()
-        Return Db.StubObjects().OfType(Of T).Where(Function(e) Not OldIds.Contains(e.ObjectId) AndAlso Not e.IsErased).ToList()
-    End Function
-
     ' Writes a shapefile of the type through the plug-in's ShapeFile: one field, one record per ring.
     Private Shared Function WriteShape(ByVal ShpTyp As TorneTix.ShapeSupport.ShapeType, ByVal FldNam As String, ByVal RecLst As List(Of KeyValuePair(Of String, Point3d()))) As String
         ' A folder of its own keeps the file dialog's listing short.

@@ -68,4 +68,30 @@ Friend Module TestDrawing
         End Using
     End Sub
 
+    ' Adds an entity to model space; returns its handle.
+    Friend Function AddEnt(ByVal NewEnt As Entity) As String
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim MdlSpc As BlockTableRecord = TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite)
+            MdlSpc.AppendEntity(NewEnt)
+            Trn.AddNewlyCreatedDBObject(NewEnt, True)
+            Trn.Commit()
+        End Using
+        Return NewEnt.Handle.ToString()
+    End Function
+
+    ' Runs the action; returns the live entities of one type it added to the drawing.
+    Friend Function Added(Of T As Entity)(ByVal JobAct As Action) As List(Of T)
+        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
+        JobAct()
+        Return Db.StubObjects().OfType(Of T).Where(Function(e) Not OldIds.Contains(e.ObjectId) AndAlso Not e.IsErased).ToList()
+    End Function
+
+    ' Runs a job with the prompts answered by the lines; returns the live entities of one type it added.
+    Friend Function NewEnts(Of T As Entity)(ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As List(Of T)
+        DefinePointBlock()
+        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
+        RunJob(JobAct, LinArr)
+        Return Db.StubObjects().Where(Function(o) Not OldIds.Contains(o.ObjectId)).OfType(Of T)().Where(Function(e) Not e.IsErased).ToList()
+    End Function
+
 End Module

@@ -4,6 +4,8 @@
 # The results are read from the runner's event stream, so a class whose tests all finished counts
 # even when Mono then stumbles while unloading the forms; a class that stops early counts as failed.
 set -e
+# One X server (Xvfb) serves every class of the run.
+[ -n "$DISPLAY" ] || exec xvfb-run -a bash "$0" "$@"
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
 dotnet build TorneTix.sln -nologo -clp:ErrorsOnly
@@ -11,7 +13,7 @@ runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.cons
 rm -rf tests/results && mkdir -p tests/results
 for cls in $(sed -n 's/^Public Class \([A-Za-z0-9]*Tests\)\b.*/\1/p' tests/*.vb | sort -u); do
   for try in 1 2; do
-    timeout 300 xvfb-run -a mono "$runner" tests/bin/Debug/TorneTix.Tests.dll -noshadow -parallel none \
+    timeout 300 mono "$runner" tests/bin/Debug/TorneTix.Tests.dll -noshadow -parallel none \
       -json -class "TorneTix.Tests.$cls" > "tests/results/$cls.log" 2>&1 || true
     # Mono's file dialogs end their own threads at times: a class that stopped early runs once more.
     grep -q '"message":"testCollectionFinished"' "tests/results/$cls.log" && break
