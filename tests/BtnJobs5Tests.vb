@@ -1,0 +1,247 @@
+Imports Xunit
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+
+''' <summary>Buttons of the parcel manager, parcel report and point compare/difference dialogs (group B5), clicked as a licensed user reaches them; drawing region X 105000..109999.</summary>
+Public Class BtnJobs5Tests
+
+#Region "Helpers"
+
+    Private Shared Function AddEnt(Of T As Entity)(ByVal NewEnt As T) As T
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(NewEnt)
+            Trn.AddNewlyCreatedDBObject(NewEnt, True)
+            Trn.Commit()
+        End Using
+        Return NewEnt
+    End Function
+
+    ' A closed rectangle polyline from (X, Y) of width W and height H.
+    Private Shared Function AddBox(ByVal OrgX As Double, ByVal OrgY As Double, ByVal BoxWid As Double, ByVal BoxHgt As Double) As Polyline
+        Dim NewPln As New Polyline With {.Closed = True}
+        NewPln.AddVertexAt(0, New Point2d(OrgX, OrgY), 0, 0, 0)
+        NewPln.AddVertexAt(1, New Point2d(OrgX, OrgY + BoxHgt), 0, 0, 0)
+        NewPln.AddVertexAt(2, New Point2d(OrgX + BoxWid, OrgY + BoxHgt), 0, 0, 0)
+        NewPln.AddVertexAt(3, New Point2d(OrgX + BoxWid, OrgY), 0, 0, 0)
+        Return AddEnt(NewPln)
+    End Function
+
+    ' A new parcel of a fresh name holding the objects; returns its name.
+    Private Shared Function NewPar(ByVal ParamArray ObjIds() As ObjectId) As String
+        Dim ParNam As String = "B5" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpper()
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.Parcels.AddByName(ParNam, "B5LOT")
+            For Each ObjId In ObjIds
+                TorneTix.Parcels.ObjectAdd(ParNam, ObjId)
+            Next
+            Trn.Commit()
+        End Using
+        Return ParNam
+    End Function
+
+    ' Runs the parcel job inside a transaction.
+    Private Shared Function InTrn(Of T)(ByVal JobFun As Func(Of T)) As T
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            InTrn = JobFun()
+            Trn.Commit()
+        End Using
+    End Function
+
+    ' The live entities of type T the job added (prompts answered by the lines).
+    Private Shared Function Added(Of T As Entity)(ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As List(Of T)
+        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
+        RunJob(JobAct, LinArr)
+        Return Db.StubObjects().OfType(Of T).Where(Function(e) Not OldIds.Contains(e.ObjectId) AndAlso Not e.IsErased).ToList()
+    End Function
+
+    ' Runs the job answering each visible form that fits, by a timer.
+    Private Shared Sub Answer(ByVal FrmFit As Func(Of Windows.Forms.Form, Boolean), ByVal FrmAns As Action(Of Windows.Forms.Form), ByVal JobAct As Action)
+        Using AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
+            AddHandler AnsTmr.Tick, Sub(s, e) Array.ForEach(Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(f) f.Visible AndAlso FrmFit(f)).ToArray(), FrmAns)
+            AnsTmr.Start()
+            JobAct()
+        End Using
+    End Sub
+
+    ' Runs the job typing the text into the input window of that title and pressing OK.
+    Private Shared Sub Typing(ByVal DlgTtl As String, ByVal InpTxt As String, ByVal JobAct As Action)
+        Answer(Function(f) f.Text = DlgTtl AndAlso f.Controls.OfType(Of Windows.Forms.TextBox).Count = 1,
+               Sub(f)
+                   f.Controls.OfType(Of Windows.Forms.TextBox).Single().Text = InpTxt
+                   f.AcceptButton.PerformClick()
+               End Sub, JobAct)
+    End Sub
+
+    ' Runs the job answering the message box of that title with the button of that text.
+    Private Shared Sub Replying(ByVal DlgTtl As String, ByVal BtnTxt As String, ByVal JobAct As Action)
+        Answer(Function(f) f.Text = DlgTtl AndAlso f.Controls.OfType(Of Windows.Forms.Button).Any(Function(b) b.Text.Replace("&", "") = BtnTxt),
+               Sub(f) f.Controls.OfType(Of Windows.Forms.Button).First(Function(b) b.Text.Replace("&", "") = BtnTxt).PerformClick(), JobAct)
+    End Sub
+
+    ' Makes the parcel's row current and the only one selected.
+    Private Shared Function PikPar(ByVal Dlg As TorneTix.ParManager, ByVal ParNam As String) As Integer
+        PikPar = Dlg.ParGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Single(Function(r) CStr(r.Cells(0).Value) = ParNam).Index
+        Dlg.ParGrd.ClearSelection()
+        Dlg.ParGrd.Rows(PikPar).Selected = True
+        Dlg.ParGrd.CurrentCell = Dlg.ParGrd(0, PikPar)
+        Dlg.ParGrd.ClearSelection()
+        Dlg.ParGrd.Rows(PikPar).Selected = True
+    End Function
+
+    ' A grid's column of cell texts (placeholder row left out).
+    Private Shared Function GrdCol(ByVal WrkGrd As Windows.Forms.DataGridView, ByVal ColIdx As Object) As String()
+        Return WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells(ColIdx).Value)).ToArray
+    End Function
+
+#End Region
+
+#Region "Parcel manager"
+
+    <Fact>
+    Public Sub ParManager_ParCreThenParRenNameTheParcel()
+        Dim ParNam As String = "B5" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpper()
+        Using Dlg As New TorneTix.ParManager
+            Dlg.Show()
+            Typing("Create Parcel", ParNam, Sub() Dlg.ParCre.PerformClick())
+            ' The new row is the one selected, its description cell current.
+            Assert.Equal(ParNam, CStr(Dlg.ParGrd.SelectedRows.Cast(Of Windows.Forms.DataGridViewRow).Single().Cells(0).Value))
+            Assert.Equal(2, Dlg.ParGrd.CurrentCell.ColumnIndex)
+            Typing("Rename Parcel", ParNam & "R", Sub() Dlg.ParRen.PerformClick())
+            Assert.Contains(ParNam & "R", GrdCol(Dlg.ParGrd, 0))
+        End Using
+        Dim ParLst = InTrn(Function() TorneTix.Parcels.List())
+        Assert.Contains(ParNam & "R", ParLst)
+        Assert.DoesNotContain(ParNam, ParLst)
+        InTrn(Function() TorneTix.Parcels.Delete(ParNam & "R"))
+    End Sub
+
+    <Fact>
+    Public Sub ParManager_ParDelYesErasesParcelAndItsObjects()
+        Dim BoxPln = AddBox(105000, 100, 10, 10)
+        Dim ParNam = NewPar(BoxPln.ObjectId)
+        Using Dlg As New TorneTix.ParManager
+            Dlg.Show()
+            PikPar(Dlg, ParNam)
+            Replying(Dlg.Text, "Yes", Sub() Dlg.ParDel.PerformClick())
+            Assert.DoesNotContain(ParNam, GrdCol(Dlg.ParGrd, 0))
+        End Using
+        Assert.DoesNotContain(ParNam, InTrn(Function() TorneTix.Parcels.List()))
+        Assert.True(BoxPln.IsErased)
+    End Sub
+
+    <Fact>
+    Public Sub ParManager_ObjAddThenObjRemPickedLine()
+        Dim NewLin = AddEnt(New Line(New Point3d(105000, 200, 0), New Point3d(105010, 200, 0)))
+        Dim ParNam = NewPar(AddBox(105000, 210, 10, 10).ObjectId)
+        Using Dlg As New TorneTix.ParManager
+            Dlg.Show()
+            Dim RowIdx = PikPar(Dlg, ParNam)
+            RunJob(Sub() Dlg.ObjAdd.PerformClick(), NewLin.Handle.ToString())
+            Assert.Equal(2, CInt(Dlg.ParGrd(1, RowIdx).Value))
+            Assert.Contains("Line", InTrn(Function() TorneTix.Parcels.ObjectList(ParNam)))
+            RunJob(Sub() Dlg.ObjRem.PerformClick(), NewLin.Handle.ToString())
+            Assert.Equal(1, CInt(Dlg.ParGrd(1, RowIdx).Value))
+            Assert.DoesNotContain("Line", InTrn(Function() TorneTix.Parcels.ObjectList(ParNam)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ParManager_ParAudTellsMissingPointerAndFewSegments()
+        Dim NewLin = AddEnt(New Line(New Point3d(105000, 300, 0), New Point3d(105010, 300, 0)))
+        Dim ParNam = NewPar(NewLin.ObjectId)
+        Dim TwoPar = NewPar(AddBox(105000, 310, 10, 10).ObjectId, AddBox(105020, 310, 10, 10).ObjectId)
+        Dim OutTxt As String
+        Try
+            Using Dlg As New TorneTix.ParManager
+                Dlg.Show()
+                PikPar(Dlg, ParNam)
+                Dlg.ParGrd.Rows(PikPar(Dlg, TwoPar)).Selected = True
+                Dlg.ParGrd.Rows(Dlg.ParGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Single(Function(r) CStr(r.Cells(0).Value) = ParNam).Index).Selected = True
+                OutTxt = RunJob(Sub() Dlg.ParAud.PerformClick())
+            End Using
+        Finally
+            InTrn(Function() TorneTix.Parcels.Delete(ParNam))
+        End Try
+        Assert.Contains(ParNam & " has 0 lot pointers in the group!", OutTxt)
+        Assert.Contains(ParNam & " has 1 only segments which could indicate a problem!", OutTxt)
+        Assert.Contains(TwoPar & " has 2 polylines, only one allowed!", OutTxt)
+    End Sub
+
+    <Fact>
+    Public Sub ParManager_ParShoZoomsToTheParcel()
+        Dim ParNam = NewPar(AddBox(105000, 400, 20, 10).ObjectId)
+        Using Dlg As New TorneTix.ParManager
+            Dlg.Show()
+            PikPar(Dlg, ParNam)
+            Assert.Contains("Press ENTER", RunJob(Sub() Dlg.ParSho.PerformClick(), ""))
+            Assert.True(Dlg.Visible)
+        End Using
+        Dim CurViw = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Editor.GetCurrentView()
+        Assert.Equal(105010.0, CurViw.CenterPoint.X, 6) : Assert.Equal(405.0, CurViw.CenterPoint.Y, 6)
+        Assert.Equal(22.0, CurViw.Width, 6)
+    End Sub
+
+    <Fact>
+    Public Sub ParManager_PtrAddPlacesLotPointerAlongPick()
+        Dim ParNam = NewPar(AddBox(105000, 500, 10, 10).ObjectId)
+        Using Dlg As New TorneTix.ParManager
+            Dlg.Show()
+            Dim RowIdx = PikPar(Dlg, ParNam)
+            Dim NewRef = Added(Of BlockReference)(Sub() Dlg.PtrAdd.PerformClick(), "105000,500", "105000,510").Single()
+            Assert.Equal(2, CInt(Dlg.ParGrd(1, RowIdx).Value))
+            Assert.Equal("LOTPOINT", NewRef.Name)
+            Assert.Equal("DEFPOINTS", NewRef.Layer)
+            Assert.True(NewRef.Position.IsEqualTo(New Point3d(105000, 500, 0)))
+            Assert.Equal(Math.PI / 2, NewRef.Rotation, 6)
+        End Using
+        Assert.Contains("LOTPOINT", InTrn(Function() TorneTix.Parcels.ObjectList(ParNam)))
+    End Sub
+
+    <Fact>
+    Public Sub ParManager_PropertiesAddSortDeleteCopyAndSave()
+        Dim ParNam = NewPar(AddBox(105000, 600, 10, 10).ObjectId)
+        Using Dlg As New TorneTix.ParManager
+            Dlg.Show()
+            PikPar(Dlg, ParNam)
+            Dlg.PrpAdd.PerformClick()
+            Dlg.PrpGrd(0, 0).Value = "ZONE" : Dlg.PrpGrd(1, 0).Value = "R1"
+            Dlg.PrpAdd.PerformClick()
+            Dlg.PrpGrd(0, 1).Value = "OWNER" : Dlg.PrpGrd(1, 1).Value = "CITY"
+            Dlg.PrpAdd.PerformClick()
+            Dlg.PrpGrd(0, 2).Value = "AREA" : Dlg.PrpGrd(1, 2).Value = "5"
+            Assert.Equal({"ZONE", "OWNER", "AREA"}, GrdCol(Dlg.PrpGrd, 0))
+            Dlg.PrpSrt.PerformClick()
+            Assert.Equal({"AREA", "OWNER", "ZONE"}, GrdCol(Dlg.PrpGrd, 0))
+            Dlg.PrpGrd.ClearSelection() : Dlg.PrpGrd.CurrentCell = Dlg.PrpGrd(0, 1) : Dlg.PrpGrd(0, 1).Selected = True
+            Dlg.PrpDel.PerformClick()
+            Assert.Equal({"AREA", "ZONE"}, GrdCol(Dlg.PrpGrd, 0))
+            Dlg.PrpCpy.PerformClick()
+            Assert.Contains("ZONE" & vbTab & "R1", Windows.Forms.Clipboard.GetText())
+            Dlg.PrpSav.PerformClick()
+        End Using
+        Dim ExtDic = InTrn(Function() TorneTix.Parcels.GetExtended(ParNam))
+        Assert.Equal({"AREA=5", "ZONE=R1"}, ExtDic.Select(Function(k) k.Key & "=" & k.Value).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub ParManager_SelAllThenSelEmpPicksEmptyParcels()
+        Dim FulPar = NewPar(AddBox(105000, 700, 10, 10).ObjectId)
+        Dim EmpPar = NewPar()
+        Try
+            Using Dlg As New TorneTix.ParManager
+                Dlg.Show()
+                Dlg.SelAll.PerformClick()
+                Assert.Equal(Dlg.ParGrd.RowCount, Dlg.ParGrd.SelectedRows.Count)
+                Dlg.SelEmp.PerformClick()
+                Dim SelNam = Dlg.ParGrd.SelectedRows.Cast(Of Windows.Forms.DataGridViewRow).Select(Function(r) CStr(r.Cells(0).Value)).ToList
+                Assert.Contains(EmpPar, SelNam)
+                Assert.DoesNotContain(FulPar, SelNam)
+            End Using
+        Finally
+            InTrn(Function() TorneTix.Parcels.Delete(EmpPar))
+        End Try
+    End Sub
+
+#End Region
+
+End Class
