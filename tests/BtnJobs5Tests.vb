@@ -93,6 +93,35 @@ Public Class BtnJobs5Tests
         Return WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells(ColIdx).Value)).ToArray
     End Function
 
+    ' A straight alignment from OrgX eastwards on Y 0, starting at station 0; returns its id.
+    Private Shared Function AddAlign(ByVal AliNam As String, ByVal OrgX As Double, ByVal AliLen As Double) As ObjectId
+        Dim VtxLst As New List(Of TorneTix.Vertex3d) From {New TorneTix.Vertex3d(New Point3d(OrgX, 0, 0), 0), New TorneTix.Vertex3d(New Point3d(OrgX + AliLen, 0, 0), 0)}
+        Return TorneTix.Alignments.CreateFromPoly(VtxLst, AliNam, 0).HorOid
+    End Function
+
+    ' Posts survey points (name, easting, northing, elevation, description) into the group.
+    Private Shared Function AddPnts(ByVal GrpNam As String, ByVal ParamArray PntArr As Object()()) As List(Of ObjectId)
+        DefinePointBlock()
+        Dim PntLst As New List(Of TorneTix.SurveyPoint)
+        For Each PntVal In PntArr
+            PntLst.Add(New TorneTix.SurveyPoint With {.Point = PntVal(0), .Easting = PntVal(1), .Northing = PntVal(2), .Elevation = PntVal(3), .RawDescription = PntVal(4)})
+        Next
+        Return InTrn(Function() TorneTix.Points.Add(PntLst, True, GrpNam))
+    End Function
+
+    ' A fresh file path in this class's temp folder.
+    Private Shared Function TmpFil(ByVal FilNam As String) As String
+        Dim TmpDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "BtnJobs5Tests")
+        IO.Directory.CreateDirectory(TmpDir)
+        TmpFil = IO.Path.Combine(TmpDir, FilNam)
+        If IO.File.Exists(TmpFil) Then IO.File.Delete(TmpFil)
+    End Function
+
+    ' The report page the dialog's browser holds.
+    Private Shared Function RepDoc(ByVal WebWin As Windows.Forms.WebBrowser) As String
+        Return GetType(TorneTix.SupExtWebReport).GetMethod("GetDocument", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {WebWin})
+    End Function
+
 #End Region
 
 #Region "Parcel manager"
@@ -113,6 +142,18 @@ Public Class BtnJobs5Tests
         Assert.Contains(ParNam & "R", ParLst)
         Assert.DoesNotContain(ParNam, ParLst)
         InTrn(Function() TorneTix.Parcels.Delete(ParNam & "R"))
+    End Sub
+
+    <Fact>
+    Public Sub ParManager_ParCreRefusesTakenName()
+        Dim ParNam = NewPar(AddBox(105000, 50, 10, 10).ObjectId)
+        Using Dlg As New TorneTix.ParManager
+            Dlg.Show()
+            Dim RowCnt = Dlg.ParGrd.RowCount
+            Typing("Create Parcel", ParNam, Sub() Replying(Dlg.Text, "OK", Sub() Dlg.ParCre.PerformClick()))
+            Assert.Equal(RowCnt, Dlg.ParGrd.RowCount)
+        End Using
+        Assert.Equal("B5LOT", InTrn(Function() TorneTix.Parcels.GetData(ParNam)).DesVal)
     End Sub
 
     <Fact>
@@ -154,9 +195,9 @@ Public Class BtnJobs5Tests
         Try
             Using Dlg As New TorneTix.ParManager
                 Dlg.Show()
-                PikPar(Dlg, ParNam)
-                Dlg.ParGrd.Rows(PikPar(Dlg, TwoPar)).Selected = True
-                Dlg.ParGrd.Rows(Dlg.ParGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Single(Function(r) CStr(r.Cells(0).Value) = ParNam).Index).Selected = True
+                Dim OneIdx = PikPar(Dlg, ParNam)
+                PikPar(Dlg, TwoPar)
+                Dlg.ParGrd.Rows(OneIdx).Selected = True
                 OutTxt = RunJob(Sub() Dlg.ParAud.PerformClick())
             End Using
         Finally
@@ -193,6 +234,9 @@ Public Class BtnJobs5Tests
             Assert.Equal("DEFPOINTS", NewRef.Layer)
             Assert.True(NewRef.Position.IsEqualTo(New Point3d(105000, 500, 0)))
             Assert.Equal(Math.PI / 2, NewRef.Rotation, 6)
+            ' A parcel holds one pointer: a second click only warns.
+            Assert.Empty(Added(Of BlockReference)(Sub() Replying(Dlg.Text, "OK", Sub() Dlg.PtrAdd.PerformClick()), "105000,500", "105000,510"))
+            Assert.Equal(2, CInt(Dlg.ParGrd(1, RowIdx).Value))
         End Using
         Assert.Contains("LOTPOINT", InTrn(Function() TorneTix.Parcels.ObjectList(ParNam)))
     End Sub
@@ -240,6 +284,129 @@ Public Class BtnJobs5Tests
         Finally
             InTrn(Function() TorneTix.Parcels.Delete(EmpPar))
         End Try
+    End Sub
+
+#End Region
+
+#Region "Parcel report"
+
+    ' The report dialog with only the parcel selected, Area and Perimeter fields on.
+    Private Shared Function SumDlg(ByVal ParNam As String) As TorneTix.ParSumReport
+        Dim Dlg As New TorneTix.ParSumReport
+        Dlg.Show()
+        For Each FldRow As Windows.Forms.DataGridViewRow In Dlg.FldGrd.Rows
+            If {"ParTotAre:", "ParTotPer:"}.Contains(CStr(FldRow.Cells(0).Value)) Then FldRow.Cells(1).Value = True
+        Next
+        Dlg.ParLst.ClearSelected()
+        Dlg.ParLst.SelectedItem = ParNam
+        Return Dlg
+    End Function
+
+    ' Where the report's header shows the two columns: True when Perimeter comes before Area.
+    Private Shared Function PerFst(ByVal Dlg As TorneTix.ParSumReport) As Boolean
+        Dim HtmStr = RepDoc(Dlg.WebWin)
+        Return HtmStr.IndexOf("&nbsp;Perimeter&nbsp;") < HtmStr.IndexOf("&nbsp;Area&nbsp;")
+    End Function
+
+    <Fact>
+    Public Sub ParSumReport_ParAllAndFieldMovesRegenerateReport()
+        Dim ParNam = NewPar(AddBox(105000, 800, 30, 10).ObjectId)
+        Using Dlg = SumDlg(ParNam)
+            Dlg.ParAll.PerformClick()
+            Assert.Equal(Dlg.ParLst.Items.Count, Dlg.ParLst.SelectedItems.Count)
+            Dlg.ParLst.ClearSelected() : Dlg.ParLst.SelectedItem = ParNam
+            Dim PerIdx = GrdCol(Dlg.FldGrd, 0).ToList.IndexOf("ParTotPer:")
+            Dlg.FldGrd.CurrentCell = Dlg.FldGrd(0, PerIdx)
+            Dlg.FldTop.PerformClick()
+            Assert.Equal("ParTotPer:", GrdCol(Dlg.FldGrd, 0)(0))
+            Assert.True(PerFst(Dlg))
+            Assert.Contains(ParNam, RepDoc(Dlg.WebWin))
+            Dlg.FldBot.PerformClick()
+            Assert.Equal("ParTotPer:", GrdCol(Dlg.FldGrd, 0).Last)
+            Assert.False(PerFst(Dlg))
+            Dlg.FldUpp.PerformClick()
+            Assert.Equal("ParTotPer:", GrdCol(Dlg.FldGrd, 0).Reverse.Skip(1).First)
+            Dlg.FldDnn.PerformClick()
+            Assert.Equal("ParTotPer:", GrdCol(Dlg.FldGrd, 0).Last)
+            ' Area then Perimeter again, as the header shows.
+            Dlg.FldGrd.CurrentCell = Dlg.FldGrd(0, GrdCol(Dlg.FldGrd, 0).ToList.IndexOf("ParTotAre:"))
+            Dlg.FldTop.PerformClick()
+            Assert.False(PerFst(Dlg))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ParSumReport_TbrExpAndTbrTblOutputReportTable()
+        Dim ParNam = NewPar(AddBox(105000, 900, 30, 10).ObjectId)
+        Dim CsvFil = TmpFil("parsum.csv")
+        Using Dlg = SumDlg(ParNam)
+            Dlg.ParGen.PerformClick()
+            Answering("Save Report", CsvFil, Sub() Dlg.TbrExp.PerformClick())
+            Dim NewTbl = Added(Of Table)(Sub() Dlg.TbrTbl.PerformClick(), "105000,850").Single()
+            Assert.True(NewTbl.Position.IsEqualTo(New Point3d(105000, 850, 0)))
+            Assert.Contains(Enumerable.Range(0, NewTbl.Rows.Count).Select(Function(r) NewTbl.Cells(r, 0).TextString), Function(t) t = ParNam)
+        End Using
+        Dim ParLin = IO.File.ReadAllLines(CsvFil).Single(Function(l) l.Contains(ParNam))
+        Assert.Contains("300", ParLin) : Assert.Contains("80", ParLin)
+    End Sub
+
+#End Region
+
+#Region "Point compare and difference"
+
+    <Fact>
+    Public Sub PntInqCompare_AliPikTurnsColumnsToStationOffset()
+        Dim AliOid = AddAlign("B5CMPALI", 106000, 100)
+        AddPnts("B5CMP", New Object() {"B5C1", 106010.0, 5.0, 10.0, "A"}, New Object() {"B5C2", 106010.3, 5.4, 10.5, "B"})
+        Using Dlg As New TorneTix.PntInqCompare
+            Dlg.Show()
+            Dlg.FndRad.Text = "1.0" : Dlg.FndLik.Text = ""
+            Dlg.GrpLst.Text = "B5CMP"
+            Assert.Equal("Northing", Dlg.WrkGrd.Columns(1).HeaderText)
+            Assert.Contains("DS> Alignment: B5CMPALI (0.00 > 100.00)", RunJob(Sub() Dlg.AliPik.PerformClick(), AliOid.Handle.ToString()))
+            Assert.Equal("B5CMPALI", Dlg.AliLst.Text)
+            Assert.Equal({"Station", "Offset", "StaDiff", "OfsDiff"}, {1, 2, 5, 6}.Select(Function(c) Dlg.WrkGrd.Columns(c).HeaderText).ToArray)
+            Assert.Equal({"10.000", "10.300", "0.300"}, {Dlg.WrkGrd(1, 0).Value, Dlg.WrkGrd(1, 1).Value, Dlg.WrkGrd(5, 1).Value})
+            Assert.Equal(0.4, Math.Abs(CDbl(Dlg.WrkGrd(6, 1).Value)), 6)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PntInqCompare_GrpTmpComparesPickedPoints()
+        Dim PntIds = AddPnts("", New Object() {"B5T1", 106200.0, 0.0, 1.0, "T"}, New Object() {"B5T2", 106200.5, 0.0, 2.0, "T"}, New Object() {"B5T3", 106300.0, 0.0, 2.0, "T"})
+        Using Dlg As New TorneTix.PntInqCompare
+            Dlg.Show()
+            Dlg.FndRad.Text = "1.0" : Dlg.FndLik.Text = ""
+            RunJob(Sub() Dlg.GrpTmp.PerformClick(), String.Join(" ", PntIds.Select(Function(i) i.Handle.ToString())))
+            Assert.Equal("TempPointGroup", Dlg.GrpLst.Text)
+            Assert.Equal({"B5T1", "B5T2"}, GrdCol(Dlg.WrkGrd, 0))
+            Assert.Equal({"0.500", "1.000"}, {CStr(Dlg.WrkGrd(9, 1).Value), CStr(Dlg.WrkGrd(7, 1).Value)})
+        End Using
+    End Sub
+
+    ' The difference dialog with the points' differences from the surface calculated.
+    Private Shared Function DifDlg(ByVal SurNam As String, ByVal GrpNam As String) As TorneTix.PntAddDiff
+        Dim Dlg As New TorneTix.PntAddDiff
+        Dlg.Show()
+        Dlg.SurNam.Text = SurNam : Dlg.GrpLst.Text = GrpNam : Dlg.OptSmp.Checked = True
+        Dlg.CalGrd.PerformClick()
+        Return Dlg
+    End Function
+
+    <Fact>
+    Public Sub PntAddDiff_AliPikShowsStationAndTbrExpWritesDifferences()
+        Dim AliOid = AddAlign("B5DIFALI", 107000, 100)
+        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(107000, -50, 100), New Point3d(107100, -50, 100), New Point3d(107100, 50, 110), New Point3d(107000, 50, 110)}, "B5DIFSUR")
+        AddPnts("B5DIF", New Object() {"B5D1", 107050.0, 0.0, 103.0, "SHOT"})
+        Dim PntFil = TmpFil("diff.csv")
+        Using Dlg = DifDlg("B5DIFSUR", "B5DIF")
+            Assert.Contains("DS> Alignment: B5DIFALI (0.00 > 100.00)", RunJob(Sub() Dlg.AliPik.PerformClick(), AliOid.Handle.ToString()))
+            Assert.Equal("B5DIFALI", Dlg.AliLst.Text)
+            Assert.True(Dlg.ColSta.Visible) : Assert.True(Dlg.ColOfs.Visible)
+            Answering("Save Coordinate File", PntFil, Sub() Dlg.TbrExp.PerformClick())
+            Dlg.GrpFld.Text = "" : Dlg.DesFld.Text = ""
+        End Using
+        Assert.Equal({"B5D1,0,107050,2,SHOT"}, IO.File.ReadAllLines(PntFil))
     End Sub
 
 #End Region
