@@ -350,6 +350,20 @@ Public Class BtnJobs5Tests
         Assert.Contains("300", ParLin) : Assert.Contains("80", ParLin)
     End Sub
 
+    <Fact>
+    Public Sub ParSumReport_PercentGivesShareOfSelectedArea()
+        Dim BigPar = NewPar(AddBox(105100, 800, 30, 10).ObjectId)
+        Dim SmlPar = NewPar(AddBox(105200, 800, 10, 10).ObjectId)
+        Using Dlg = SumDlg(BigPar)
+            Dlg.ParLst.SetSelected(Dlg.ParLst.Items.IndexOf(SmlPar), True)
+            Dlg.FldGrd(1, GrdCol(Dlg.FldGrd, 0).ToList.IndexOf("ParPerAre:")).Value = True
+            Dlg.ParGen.PerformClick()
+            Dim RowLst = RepDoc(Dlg.WebWin).Split({"<tr"}, StringSplitOptions.None)
+            Assert.Contains("&nbsp;75.", RowLst.Single(Function(r) r.Contains(BigPar)))
+            Assert.Contains("&nbsp;25.", RowLst.Single(Function(r) r.Contains(SmlPar)))
+        End Using
+    End Sub
+
 #End Region
 
 #Region "Point compare and difference"
@@ -384,25 +398,21 @@ Public Class BtnJobs5Tests
         End Using
     End Sub
 
-    ' The difference dialog with the points' differences from the surface calculated.
-    Private Shared Function DifDlg(ByVal SurNam As String, ByVal GrpNam As String) As TorneTix.PntAddDiff
-        Dim Dlg As New TorneTix.PntAddDiff
-        Dlg.Show()
-        Dlg.SurNam.Text = SurNam : Dlg.GrpLst.Text = GrpNam : Dlg.OptSmp.Checked = True
-        Dlg.CalGrd.PerformClick()
-        Return Dlg
-    End Function
-
     <Fact>
     Public Sub PntAddDiff_AliPikShowsStationAndTbrExpWritesDifferences()
         Dim AliOid = AddAlign("B5DIFALI", 107000, 100)
         TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(107000, -50, 100), New Point3d(107100, -50, 100), New Point3d(107100, 50, 110), New Point3d(107000, 50, 110)}, "B5DIFSUR")
         AddPnts("B5DIF", New Object() {"B5D1", 107050.0, 0.0, 103.0, "SHOT"})
         Dim PntFil = TmpFil("diff.csv")
-        Using Dlg = DifDlg("B5DIFSUR", "B5DIF")
+        Using Dlg As New TorneTix.PntAddDiff
+            Dlg.Show()
             Assert.Contains("DS> Alignment: B5DIFALI (0.00 > 100.00)", RunJob(Sub() Dlg.AliPik.PerformClick(), AliOid.Handle.ToString()))
             Assert.Equal("B5DIFALI", Dlg.AliLst.Text)
             Assert.True(Dlg.ColSta.Visible) : Assert.True(Dlg.ColOfs.Visible)
+            ' The calculation then gives each point its station and offset on the picked alignment.
+            Dlg.SurNam.Text = "B5DIFSUR" : Dlg.GrpLst.Text = "B5DIF" : Dlg.OptSmp.Checked = True
+            Dlg.CalGrd.PerformClick()
+            Assert.Equal({50.0, 0.0, 2.0}, {"ColSta", "ColOfs", "ColDif"}.Select(Function(c) Math.Round(CDbl(Dlg.WrkGrd.Item(c, 0).Value), 6)).ToArray)
             Answering("Save Coordinate File", PntFil, Sub() Dlg.TbrExp.PerformClick())
             Dlg.GrpFld.Text = "" : Dlg.DesFld.Text = ""
         End Using
