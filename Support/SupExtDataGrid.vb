@@ -248,7 +248,8 @@ Public Module SupExtDataGrid
     End Function
 
     Private Function FirstVisibleColumn(Grd As DataGridView) As Integer
-        Dim VisCol As DataGridViewColumn = Grd.Columns.GetFirstColumn(DataGridViewElementStates.Visible)
+        ' Read from the columns themselves: Mono's GetFirstColumn(Visible) finds none.
+        Dim VisCol As DataGridViewColumn = Grd.Columns.Cast(Of DataGridViewColumn).Where(Function(c) c.Visible).OrderBy(Function(c) c.DisplayIndex).FirstOrDefault
         Return If(VisCol Is Nothing, -1, VisCol.Index)
     End Function
 
