@@ -249,7 +249,7 @@ Public Module SupExtDataGrid
 
     Private Function FirstVisibleColumn(Grd As DataGridView) As Integer
         ' Read from the columns themselves: Mono's GetFirstColumn(Visible) finds none.
-        Dim VisCol As DataGridViewColumn = Grd.Columns.Cast(Of DataGridViewColumn).Where(Function(c) c.Visible).OrderBy(Function(c) c.DisplayIndex).FirstOrDefault
+        Dim VisCol As DataGridViewColumn = VisibleColumns(Grd).FirstOrDefault
         Return If(VisCol Is Nothing, -1, VisCol.Index)
     End Function
 

@@ -67,6 +67,74 @@ Public Class BtnJobs4Tests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PntAddTraverse_RowInsDelMoveAndShoCom()
+        Using Dlg As New TorneTix.PntAddTraverse
+            Dlg.Show()
+            TrvRow(Dlg, "", "SP", "", "", "B4H", "3000", "100000")
+            TrvRow(Dlg, "B4H", "--", "", "", "NOTE")
+            TrvRow(Dlg, "B4H", "TR", "0", "10", "B4I")
+            PikCel(Dlg.WrkGrd, "StoPnt", 1)
+            Dlg.RowIns.PerformClick()
+            Assert.Equal({"B4H", Nothing, "NOTE", "B4I"}, GrdCol(Dlg.WrkGrd, "StoPnt"))
+            Assert.Equal(1, Dlg.WrkGrd.CurrentCell.RowIndex)
+            Dlg.RowDel.PerformClick()
+            Assert.Equal({"B4H", "NOTE", "B4I"}, GrdCol(Dlg.WrkGrd, "StoPnt"))
+            PikCel(Dlg.WrkGrd, "StoPnt", 2)
+            Dlg.RowMup.PerformClick()
+            Assert.Equal({"B4H", "B4I", "NOTE"}, GrdCol(Dlg.WrkGrd, "StoPnt"))
+            Dlg.RowMdn.PerformClick()
+            Assert.Equal({"B4H", "NOTE", "B4I"}, GrdCol(Dlg.WrkGrd, "StoPnt"))
+            ' Comment rows ("--") follow the ShoCom toggle; the others stay shown.
+            PikCel(Dlg.WrkGrd, "StoPnt", 0)
+            Dlg.ShoCom.Checked = False
+            Dlg.ShoCom.PerformClick()
+            Assert.True(Dlg.WrkGrd.Rows(1).Visible)
+            Dlg.ShoCom.PerformClick()
+            Assert.Equal({True, False, True}, {Dlg.WrkGrd.Rows(0).Visible, Dlg.WrkGrd.Rows(1).Visible, Dlg.WrkGrd.Rows(2).Visible})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PntAddTraverse_CutCopyPaste()
+        Using Dlg As New TorneTix.PntAddTraverse
+            Dlg.Show()
+            TrvRow(Dlg, "", "SP", "", "", "B4J", "4000", "100000")
+            TrvRow(Dlg, "B4J", "TR", "0", "10", "B4K")
+            PikCel(Dlg.WrkGrd, "PntDes", 0)
+            Dlg.TbrCut.PerformClick()
+            Assert.Null(Dlg.WrkGrd.Item("PntDes", 0).Value)
+            PikCel(Dlg.WrkGrd, "PntDes", 1)
+            Dlg.TbrPst.PerformClick()
+            Assert.Equal("SP", Dlg.WrkGrd.Item("PntDes", 1).Value)
+            PikCel(Dlg.WrkGrd, "StoPnt", 1)
+            Dlg.TbrCpy.PerformClick()
+            PikCel(Dlg.WrkGrd, "PntDes", 0)
+            Dlg.TbrPst.PerformClick()
+            Assert.Equal({"B4K", "B4K"}, {Dlg.WrkGrd.Item("PntDes", 0).Value, Dlg.WrkGrd.Item("StoPnt", 1).Value})
+        End Using
+    End Sub
+
+    ' A raw data file (the editor's own DRD layout) loads into the grid and names the caption; New empties both.
+    <Fact>
+    Public Sub PntAddTraverse_OpenRawDataThenNew()
+        Dim DrdFil As String = TmpFils("loop.drd", "AlreMex RawData 1.0" & vbCrLf & "2" & vbCrLf &
+                                       "True¦¦SP¦¦¦¦¦¦¦¦B4L¦5000¦100000¦20¦¦¦¦START" & vbCrLf &
+                                       "True¦B4L¦TR¦AZ¦¦90¦¦25.5¦1.5¦1.5¦B4M¦¦¦¦¦¦¦LEG" & vbCrLf) & "loop.drd"
+        Using Dlg As New TorneTix.PntAddTraverse
+            Dlg.Show()
+            Answering("Select Data Source", DrdFil, Sub() Dlg.TbrOpn.PerformClick())
+            Assert.Equal({"B4L", "B4M"}, GrdCol(Dlg.WrkGrd, "StoPnt"))
+            Assert.Equal(25.5, Dlg.WrkGrd.Item("SlpDis", 1).Value)
+            Assert.EndsWith("[" & DrdFil & "]", Dlg.Text)
+            Dlg.CalCrd.PerformClick()
+            Assert.Equal(100025.5, CDbl(Dlg.WrkGrd.Item("RawEas", 1).Value), 6)
+            Dlg.TbrNew.PerformClick()
+            Assert.Empty(GrdCol(Dlg.WrkGrd, "StoPnt"))
+            Assert.DoesNotContain("[", Dlg.Text)
+        End Using
+    End Sub
+
 #End Region
 
 End Class
