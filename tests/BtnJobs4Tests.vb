@@ -137,4 +137,117 @@ Public Class BtnJobs4Tests
 
 #End Region
 
+#Region "Auto draw"
+
+    ' Posts survey points (name, easting, northing, elevation, description) into the group.
+    Private Shared Function AddPnts(ByVal GrpNam As String, ByVal ParamArray PntArr As Object()()) As List(Of ObjectId)
+        DefinePointBlock()
+        Dim PntLst As New List(Of TorneTix.SurveyPoint)
+        For Each PntVal In PntArr
+            PntLst.Add(New TorneTix.SurveyPoint With {.Point = PntVal(0), .Easting = PntVal(1), .Northing = PntVal(2), .Elevation = PntVal(3), .RawDescription = PntVal(4)})
+        Next
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            AddPnts = TorneTix.Points.Add(PntLst, True, GrpNam)
+            Trn.Commit()
+        End Using
+    End Function
+
+    ' One control row: code, connect, close, layer.
+    Private Shared Sub AdcRow(ByVal Dlg As TorneTix.PntAutoDraw, ByVal ColCod As String, Optional ByVal ColLay As String = "0")
+        Dim RowIdx As Integer = Dlg.WrkGrd.Rows.Add()
+        For Each ColVal In {"ColCod|" & ColCod, "ColScl|1", "ColDrw|2DPoly", "ColCls|Open", "ColLay|" & ColLay, "ColCol|1", "ColLtp|Continuous", "ColDes|" & ColCod.ToLower}
+            Dlg.WrkGrd(ColVal.Split("|"c)(0), RowIdx).Value = ColVal.Split("|"c)(1)
+        Next
+    End Sub
+
+    ' The picked inserts form the temporary group, which then is the one drawn from.
+    <Fact>
+    Public Sub PntAutoDraw_GrpTmpGroupsPickedPointsForDrawing()
+        Dim PntIds = AddPnts("", New Object() {"B4P1", 101000.0, 0.0, 5.0, "B4W"}, New Object() {"B4P2", 101010.0, 0.0, 5.0, "B4W"},
+                             New Object() {"B4P3", 101010.0, 10.0, 5.0, "B4W"})
+        Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
+        Using Dlg As New TorneTix.PntAutoDraw
+            Dlg.Show()
+            Dlg.OptGrp.Checked = True : Dlg.PrcMth.Text = "Generic Connect" : Dlg.DelOld.Checked = False
+            RunJob(Sub() Dlg.GrpTmp.PerformClick(), PntIds(0).Handle.ToString() & " " & PntIds(1).Handle.ToString())
+            Assert.Equal("TempPointGroup", Dlg.GrpLst.Text)
+            Assert.True(Dlg.Visible)
+            Dlg.WrkGrd.Rows.Clear()
+            AdcRow(Dlg, "B4W", "B4WIRE")
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim NewPln = Db.StubObjects().OfType(Of Polyline)().Single(Function(p) Not OldIds.Contains(p.ObjectId))
+        Assert.Equal("B4WIRE", NewPln.Layer)
+        Assert.Equal({New Point2d(101000, 0), New Point2d(101010, 0)}, {NewPln.GetPoint2dAt(0), NewPln.GetPoint2dAt(NewPln.NumberOfVertices - 1)})
+        Assert.Equal(2, NewPln.NumberOfVertices)
+    End Sub
+
+    <Fact>
+    Public Sub PntAutoDraw_SvySelNamesCoordinateFile()
+        Dim CsvFil As String = TmpFils("pts.csv", "B4Q1,0,101100,5,B4X" & vbCrLf) & "pts.csv"
+        Using Dlg As New TorneTix.PntAutoDraw
+            Dlg.Show()
+            Dlg.OptFil.Checked = True
+            Answering("Select Coordinate File", CsvFil, Sub() Dlg.SvySel.PerformClick())
+            Assert.Equal(CsvFil, Dlg.SvyFil.Text)
+            Dlg.GrpLst.Text = "" : Dlg.PrcMth.Text = ""
+        End Using
+    End Sub
+
+    ' A control file (AlreMex ADC layout, "Feature" read as 2DPoly) loads into the grid and names AdcFil; New empties the grid.
+    <Fact>
+    Public Sub PntAutoDraw_OpenControlFileThenNew()
+        Dim AdcFil As String = TmpFils("b4.adc", "AlreMex ADC 1.0" & vbCrLf & "2" & vbCrLf & "*¦Code¦Symbol¦Scale¦Connect¦Close¦-¦Layer¦Color¦Linetype¦Description" & vbCrLf &
+                                       "Y¦FNC¦¦1¦Feature¦Close¦N¦B4FNC¦1¦Continuous¦Fence" & vbCrLf & "N¦TRE¦TREE¦2¦(None)¦Open¦Y¦B4TRE¦3¦Continuous¦Tree" & vbCrLf) & "b4.adc"
+        Using Dlg As New TorneTix.PntAutoDraw
+            Dlg.Show()
+            Answering("Select Data File", AdcFil, Sub() Dlg.TbrOpn.PerformClick())
+            Assert.Equal(AdcFil, Dlg.AdcFil.Text)
+            Assert.Equal({"FNC", "TRE"}, GrdCol(Dlg.WrkGrd, "ColCod"))
+            Assert.Equal({"2DPoly", "(None)"}, GrdCol(Dlg.WrkGrd, "ColDrw"))
+            Assert.Equal({True, False}, {Dlg.WrkGrd("ColTog", 0).Value, Dlg.WrkGrd("ColTog", 1).Value})
+            Dlg.TbrNew.PerformClick()
+            Assert.Empty(GrdCol(Dlg.WrkGrd, "ColCod"))
+            Dlg.AdcFil.Text = "" : Dlg.GrpLst.Text = "" : Dlg.PrcMth.Text = ""
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PntAutoDraw_RowButtonsAddSortTickInsertMoveDelete()
+        Using Dlg As New TorneTix.PntAutoDraw
+            Dlg.Show()
+            Dlg.TbrNew.PerformClick()
+            For Each ColCod In {"C", "A", "B"}
+                Dlg.TbrAdd.PerformClick()
+                Dlg.WrkGrd("ColCod", Dlg.WrkGrd.Rows.Count - 2).Value = ColCod
+            Next
+            Assert.Equal({"2DPoly", "2DPoly", "2DPoly"}, GrdCol(Dlg.WrkGrd, "ColDrw"))
+            Dlg.TbrSrt.PerformClick()
+            Assert.Equal({"A", "B", "C"}, GrdCol(Dlg.WrkGrd, "ColCod"))
+            Dlg.TbrNon.PerformClick()
+            Assert.Equal({"False", "False", "False"}, GrdCol(Dlg.WrkGrd, "ColTog"))
+            Dlg.TbrAll.PerformClick()
+            Assert.Equal({"True", "True", "True"}, GrdCol(Dlg.WrkGrd, "ColTog"))
+            PikCel(Dlg.WrkGrd, "ColCod", 1)
+            Dlg.TbrIns.PerformClick()
+            Assert.Equal({"A", Nothing, "B", "C"}, GrdCol(Dlg.WrkGrd, "ColCod"))
+            Dlg.TbrDel.PerformClick()
+            Assert.Equal({"A", "B", "C"}, GrdCol(Dlg.WrkGrd, "ColCod"))
+            PikCel(Dlg.WrkGrd, "ColCod", 2)
+            Dlg.TbrMup.PerformClick()
+            Assert.Equal({"A", "C", "B"}, GrdCol(Dlg.WrkGrd, "ColCod"))
+            Dlg.TbrMdn.PerformClick()
+            Assert.Equal({"A", "B", "C"}, GrdCol(Dlg.WrkGrd, "ColCod"))
+            PikCel(Dlg.WrkGrd, "ColCod", 0)
+            Dlg.TbrCut.PerformClick()
+            Assert.Null(Dlg.WrkGrd("ColCod", 0).Value)
+            PikCel(Dlg.WrkGrd, "ColDes", 2)
+            Dlg.TbrPst.PerformClick()
+            Assert.Equal("A", Dlg.WrkGrd("ColDes", 2).Value)
+            Dlg.GrpLst.Text = "" : Dlg.PrcMth.Text = ""
+        End Using
+    End Sub
+
+#End Region
+
 End Class

@@ -685,7 +685,7 @@ Public Class PntAutoDraw
                                 ' A symbol containing a path separator is a drawing file that must
                                 ' exist, and its file name becomes the block name. Any other value
                                 ' is a block name looked up with FindDrawing.
-                                Dim FeaFil As String = WrkGrd("ColSym", NdxFea).Value.ToString.Replace("/", "\")
+                                Dim FeaFil As String = (WrkGrd("ColSym", NdxFea).Value & "").Replace("/", "\")
                                 If IsValid(FeaFil) Then
                                     Dim BlkFlt As String = IIf(FltAll.Checked, "Y", IIf(WrkGrd("ColFlt", NdxFea).Value = True, "Y", "N"))
                                     Dim BlkLay As String = WrkGrd("ColLay", NdxFea).Value
