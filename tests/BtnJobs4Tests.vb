@@ -54,8 +54,10 @@ Public Class BtnJobs4Tests
             Dlg.CloIns.PerformClick()
             Dlg.CloGrd.CurrentCell.Value = "B4C"
             Assert.Equal({"B4A", "B4B", "B4C", "B4D", "B4E"}, GrdCol(Dlg.CloGrd, 0))
-            Dlg.BegNum.Text = "B4A" : Dlg.EndNum.Text = "B4E" : Dlg.CmpNum.Text = "B4E"
+            ' Angular closure: azimuth B4A-B4B (90) less azimuth B4E-B4D (0).
+            Dlg.BegNum.Text = "B4A" : Dlg.EndNum.Text = "B4E" : Dlg.CmpNum.Text = "B4A" : Dlg.EndFor.Text = "B4D" : Dlg.CmpFor.Text = "B4B"
             Dlg.CloCal.PerformClick()
+            Assert.Equal({"180°00'00""", "90°00'00"""}, {Dlg.CloAzi.Text, Dlg.CloAng.Text})
             Assert.Equal({0.05, 0.0, 0.05, 399.95}, {CDbl(Dlg.CloNor.Text), CDbl(Dlg.CloEas.Text), CDbl(Dlg.CloErr.Text), CDbl(Dlg.CloDis.Text)})
             Assert.Equal("1/7,999", Dlg.CloRat.Text)
             PikCel(Dlg.CloGrd, 0, 2)
