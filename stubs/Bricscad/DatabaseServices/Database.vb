@@ -305,6 +305,7 @@ Namespace Teigha.DatabaseServices
             m_Objs.Remove(obj.HandleValue)
             Dim OwnObj = obj.OwnerId.m_Obj
             If TypeOf OwnObj Is BlockTableRecord Then DirectCast(OwnObj, BlockTableRecord).EntIds.Remove(obj.ObjectId)
+            If TypeOf OwnObj Is SymbolTable Then DirectCast(OwnObj, SymbolTable).Recs.Remove(TryCast(obj, SymbolTableRecord))
         End Sub
 
         Public Function GetObjectId(createIfNotFound As Boolean, objHandle As Handle, xRefId As Integer) As ObjectId
