@@ -297,16 +297,7 @@ Public Class Cmd008bTests
     <Fact>
     Public Sub SurMassPoints_LasGroundPointsInElevationRangeAreDrawn()
         Dim LasNam = TmpFile(".las")
-        Dim LasPts As Double(,) = {{42000, 10, 101, 2}, {42001, 10, 150, 2}, {42002, 10, 105, 5}, {42003, 10, 110, 2}}
-        Dim LasWrt As New LASzip.Net.laszip()
-        LasWrt.header.number_of_point_records = 4
-        LasWrt.open_writer(LasNam, False)
-        For PntIdx = 0 To 3
-            LasWrt.set_coordinates({LasPts(PntIdx, 0), LasPts(PntIdx, 1), LasPts(PntIdx, 2)})
-            LasWrt.point.classification = CByte(LasPts(PntIdx, 3))
-            LasWrt.write_point()
-        Next
-        LasWrt.close_writer()
+        WriteLas(LasNam, {42000, 10, 101, 2}, {42001, 10, 150, 2}, {42002, 10, 105, 5}, {42003, 10, 110, 2})
         Using Dlg As New TorneTix.SurMassPoints
             Dlg.Show()
             Dlg.PrcGrd.Rows.Add()

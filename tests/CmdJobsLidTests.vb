@@ -14,24 +14,9 @@ Public Class CmdJobsLidTests
         Return FilPth
     End Function
 
-    ' Writes a plain LAS file of points {x, y, z, class}; returns its path.
+    ' Writes a plain LAS file of points {x, y, z, class} in the class's temp folder; returns its path.
     Private Shared Function LasFil(ByVal FilNam As String, ParamArray PntArr()() As Double) As String
-        Dim LasPth As String = TmpFil(FilNam)
-        Dim LasWrt As New LASzip.Net.laszip()
-        With LasWrt.header
-            .number_of_point_records = PntArr.Length
-            .min_x = PntArr.Min(Function(p) p(0)) : .max_x = PntArr.Max(Function(p) p(0))
-            .min_y = PntArr.Min(Function(p) p(1)) : .max_y = PntArr.Max(Function(p) p(1))
-            .min_z = PntArr.Min(Function(p) p(2)) : .max_z = PntArr.Max(Function(p) p(2))
-        End With
-        LasWrt.open_writer(LasPth, False)
-        For Each LasPnt In PntArr
-            LasWrt.set_coordinates({LasPnt(0), LasPnt(1), LasPnt(2)})
-            LasWrt.point.classification = CByte(LasPnt(3))
-            LasWrt.write_point()
-        Next
-        LasWrt.close_writer()
-        Return LasPth
+        Return WriteLas(TmpFil(FilNam), PntArr)
     End Function
 
     ' The points {x, y, z, class} of a (plain) LAS file.

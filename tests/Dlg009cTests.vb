@@ -387,16 +387,7 @@ Public Class Dlg009cTests
             Dlg.Accept.PerformClick()
         End Using
         Dim LasNam As String = IO.Path.Combine(IO.Path.GetTempPath(), "d9c_smp.las")
-        Dim LasPts As Double(,) = {{50.5, 7995, 101, 2}, {49.8, 8004, 103, 2}, {50, 8000, 200, 5}, {75, 8000, 150, 2}}
-        Dim LasWrt As New LASzip.Net.laszip()
-        LasWrt.header.number_of_point_records = 4
-        LasWrt.open_writer(LasNam, False)
-        For PntIdx = 0 To 3
-            LasWrt.set_coordinates({LasPts(PntIdx, 0), LasPts(PntIdx, 1), LasPts(PntIdx, 2)})
-            LasWrt.point.classification = CByte(LasPts(PntIdx, 3))
-            LasWrt.write_point()
-        Next
-        LasWrt.close_writer()
+        WriteLas(LasNam, {50.5, 7995, 101, 2}, {49.8, 8004, 103, 2}, {50, 8000, 200, 5}, {75, 8000, 150, 2})
         Using Dlg As New TorneTix.SecSampleLidar
             Dlg.Show()
             Dlg.AliLst.SelectedItem = "D9CLID"

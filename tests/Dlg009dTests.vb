@@ -456,18 +456,7 @@ Public Class Dlg009dTests
     ' LiDAR tiles: a LAS file of three points (two ground, one building) gives its tile outline and label.
     <Fact>
     Public Sub SurLidarUtils_DrawTilesOutlinesAndCountsTheFile()
-        Dim LasNam As String = TmpFil("D9DTILE.las")
-        Dim LasWrt As New LASzip.Net.laszip()
-        With LasWrt.header
-            .number_of_point_records = 3 : .min_x = 21000 : .max_x = 21020 : .min_y = 21000 : .max_y = 21010 : .min_z = 1 : .max_z = 3
-        End With
-        LasWrt.open_writer(LasNam, False)
-        For Each LasPnt In {({21000.0, 21000.0, 1.0, 2.0}), ({21020.0, 21010.0, 2.0, 2.0}), ({21010.0, 21005.0, 3.0, 6.0})}
-            LasWrt.set_coordinates({LasPnt(0), LasPnt(1), LasPnt(2)})
-            LasWrt.point.classification = CByte(LasPnt(3))
-            LasWrt.write_point()
-        Next
-        LasWrt.close_writer()
+        Dim LasNam As String = WriteLas(TmpFil("D9DTILE.las"), {21000, 21000, 1, 2}, {21020, 21010, 2, 2}, {21010, 21005, 3, 6})
         Console.SetIn(New IO.StringReader("Yes" & vbLf))
         Answering("Select Lidar Files", LasNam, Sub() TorneTix.SurLidarUtils.DrawTiles())
         Dim TilPln As Polyline = Db.StubObjects().OfType(Of Polyline)().Single(Function(p) Not p.IsErased AndAlso p.NumberOfVertices = 4 AndAlso p.GetPoint2dAt(0).X >= 21000 AndAlso p.GetPoint2dAt(0).X <= 21020)

@@ -396,16 +396,8 @@ Public Class MisSurTests
     <Fact>
     Public Sub SurLidarEdit_ReclassifiesListedClassesInsideTheWindow()
         Dim SrcFil As String = IO.Path.Combine(IO.Path.GetTempPath, "MisSurLid.las")
-        Dim LasWrt As New LASzip.Net.laszip()
-        LasWrt.header.number_of_point_records = 3
-        LasWrt.open_writer(SrcFil, False)
-        ' (x, y, class): two inside the window, one of them class 1, and one outside.
-        For Each PntVal In {({5.0, 5.0, 1.0}), ({6.0, 6.0, 7.0}), ({50.0, 50.0, 1.0})}
-            LasWrt.set_coordinates(New Double() {PntVal(0), PntVal(1), 1.0})
-            LasWrt.point.classification = CByte(PntVal(2))
-            LasWrt.write_point()
-        Next
-        LasWrt.close_writer()
+        ' Two inside the window, one of them class 1, and one outside.
+        WriteLas(SrcFil, {5, 5, 1, 1}, {6, 6, 1, 7}, {50, 50, 1, 1})
         Dim OutFil As String
         Using Frm As New Form, Edt As New SurLidarEdit
             Frm.Controls.Add(Edt)

@@ -94,4 +94,25 @@ Friend Module TestDrawing
         Return Db.StubObjects().Where(Function(o) Not OldIds.Contains(o.ObjectId)).OfType(Of T)().Where(Function(e) Not e.IsErased).ToList()
     End Function
 
+    ' Writes a plain LAS file of points {x, y, z, class}, all coloured 10,20,30 with intensity 5; returns its path.
+    Friend Function WriteLas(ByVal LasPth As String, ParamArray PntArr()() As Double) As String
+        Dim LasWrt As New LASzip.Net.laszip()
+        With LasWrt.header
+            .number_of_point_records = PntArr.Length
+            .min_x = PntArr.Min(Function(p) p(0)) : .max_x = PntArr.Max(Function(p) p(0))
+            .min_y = PntArr.Min(Function(p) p(1)) : .max_y = PntArr.Max(Function(p) p(1))
+            .min_z = PntArr.Min(Function(p) p(2)) : .max_z = PntArr.Max(Function(p) p(2))
+        End With
+        LasWrt.open_writer(LasPth, False)
+        For Each LasPnt In PntArr
+            LasWrt.set_coordinates({LasPnt(0), LasPnt(1), LasPnt(2)})
+            LasWrt.point.classification = CByte(LasPnt(3))
+            LasWrt.point.intensity = 5
+            LasWrt.point.rgb = New UShort() {10, 20, 30, 0}
+            LasWrt.write_point()
+        Next
+        LasWrt.close_writer()
+        Return LasPth
+    End Function
+
 End Module
