@@ -15,19 +15,6 @@ Public Class BtnJobs2Tests
         Return NewEnt
     End Function
 
-    ' Posts survey points (name, easting, northing, elevation, description) into the group.
-    Private Shared Function AddPnts(ByVal GrpNam As String, ByVal ParamArray PntArr As Object()()) As List(Of ObjectId)
-        DefinePointBlock()
-        Dim PntLst As New List(Of TorneTix.SurveyPoint)
-        For Each PntVal In PntArr
-            PntLst.Add(New TorneTix.SurveyPoint With {.Point = PntVal(0), .Easting = PntVal(1), .Northing = PntVal(2), .Elevation = PntVal(3), .RawDescription = PntVal(4)})
-        Next
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            AddPnts = TorneTix.Points.Add(PntLst, True, GrpNam)
-            Trn.Commit()
-        End Using
-    End Function
-
     ' A fresh folder of this class in the temp folder with the named files (name, text) written in it.
     Private Shared Function TmpFils(ByVal ParamArray FilArr() As String) As String
         Dim TmpDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "BtnJobs2Tests", Guid.NewGuid().ToString("N").Substring(0, 8))

@@ -141,19 +141,6 @@ Public Class BtnJobs4Tests
 
 #Region "Auto draw"
 
-    ' Posts survey points (name, easting, northing, elevation, description) into the group.
-    Private Shared Function AddPnts(ByVal GrpNam As String, ByVal ParamArray PntArr As Object()()) As List(Of ObjectId)
-        DefinePointBlock()
-        Dim PntLst As New List(Of TorneTix.SurveyPoint)
-        For Each PntVal In PntArr
-            PntLst.Add(New TorneTix.SurveyPoint With {.Point = PntVal(0), .Easting = PntVal(1), .Northing = PntVal(2), .Elevation = PntVal(3), .RawDescription = PntVal(4)})
-        Next
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            AddPnts = TorneTix.Points.Add(PntLst, True, GrpNam)
-            Trn.Commit()
-        End Using
-    End Function
-
     ' One control row: code, connect, close, layer.
     Private Shared Sub AdcRow(ByVal Dlg As TorneTix.PntAutoDraw, ByVal ColCod As String, Optional ByVal ColLay As String = "0")
         Dim RowIdx As Integer = Dlg.WrkGrd.Rows.Add()

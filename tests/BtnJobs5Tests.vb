@@ -99,16 +99,6 @@ Public Class BtnJobs5Tests
         Return TorneTix.Alignments.CreateFromPoly(VtxLst, AliNam, 0).HorOid
     End Function
 
-    ' Posts survey points (name, easting, northing, elevation, description) into the group.
-    Private Shared Function AddPnts(ByVal GrpNam As String, ByVal ParamArray PntArr As Object()()) As List(Of ObjectId)
-        DefinePointBlock()
-        Dim PntLst As New List(Of TorneTix.SurveyPoint)
-        For Each PntVal In PntArr
-            PntLst.Add(New TorneTix.SurveyPoint With {.Point = PntVal(0), .Easting = PntVal(1), .Northing = PntVal(2), .Elevation = PntVal(3), .RawDescription = PntVal(4)})
-        Next
-        Return InTrn(Function() TorneTix.Points.Add(PntLst, True, GrpNam))
-    End Function
-
     ' A fresh file path in this class's temp folder.
     Private Shared Function TmpFil(ByVal FilNam As String) As String
         Dim TmpDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "BtnJobs5Tests")

@@ -38,19 +38,6 @@ Public Class Dlg009bTests
     End Function
 
 
-    ' Posts survey points (name, easting, northing, elevation, description) into the group.
-    Private Shared Function AddPoints(ByVal GrpNam As String, ByVal ParamArray PntArr As Object()()) As List(Of ObjectId)
-        DefinePointBlock()
-        Dim PntLst As New List(Of TorneTix.SurveyPoint)
-        For Each PntVal In PntArr
-            PntLst.Add(New TorneTix.SurveyPoint With {.Point = PntVal(0), .Easting = PntVal(1), .Northing = PntVal(2), .Elevation = PntVal(3), .RawDescription = PntVal(4)})
-        Next
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            AddPoints = TorneTix.Points.Add(PntLst, True, GrpNam)
-            Trn.Commit()
-        End Using
-    End Function
-
     ' The new point inserts (not in OldIds) as (name, position, description).
     Private Shared Function NewPoints(ByVal OldIds As HashSet(Of ObjectId)) As List(Of TorneTix.SurveyPoint)
         Dim PntLst As New List(Of TorneTix.SurveyPoint)
@@ -186,7 +173,7 @@ Public Class Dlg009bTests
     <Fact>
     Public Sub PntAddDiff_NewPointsTakeSurfaceMinusPoint()
         TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(20000, 0, 100), New Point3d(20100, 0, 100), New Point3d(20100, 100, 110), New Point3d(20000, 100, 110)}, "D9BDIFF")
-        AddPoints("D9BDIF", New Object() {"D9B1", 20050.0, 50.0, 104.0, "SHOT"})
+        AddPnts("D9BDIF", New Object() {"D9B1", 20050.0, 50.0, 104.0, "SHOT"})
         Dim OldIds = AllIds()
         Using Dlg As New TorneTix.PntAddDiff
             Dlg.Show()
@@ -203,7 +190,7 @@ Public Class Dlg009bTests
 
     <Fact>
     Public Sub PntAddRadial_RingOfPointsAroundHub()
-        AddPoints("", New Object() {"D9BHUB", 21000.0, 0.0, 50.0, "HUB"})
+        AddPnts("", New Object() {"D9BHUB", 21000.0, 0.0, 50.0, "HUB"})
         Dim OldIds = AllIds()
         Using Dlg As New TorneTix.PntAddRadial
             Dlg.Show()
@@ -262,7 +249,7 @@ Public Class Dlg009bTests
 
     <Fact>
     Public Sub PntAutoDraw_GenericConnectJoinsCodedPoints()
-        AddPoints("D9BAUTO", New Object() {"96001", 24000.0, 0.0, 10.0, "FNC"}, New Object() {"96002", 24010.0, 0.0, 11.0, "FNC"},
+        AddPnts("D9BAUTO", New Object() {"96001", 24000.0, 0.0, 10.0, "FNC"}, New Object() {"96002", 24010.0, 0.0, 11.0, "FNC"},
                   New Object() {"96003", 24010.0, 10.0, 12.0, "FNC"}, New Object() {"96004", 24000.0, 10.0, 13.0, "TREE"})
         Dim OldIds = AllIds()
         Using Dlg As New TorneTix.PntAutoDraw
@@ -398,7 +385,7 @@ Public Class Dlg009bTests
 
     <Fact>
     Public Sub PntInqCompare_ListsPointsWithinRadius()
-        AddPoints("D9BCMP", New Object() {"D9BC1", 29000.0, 0.0, 10.0, "A"}, New Object() {"D9BC2", 29000.3, 0.4, 10.5, "B"}, New Object() {"D9BC3", 29010.0, 0.0, 10.0, "C"})
+        AddPnts("D9BCMP", New Object() {"D9BC1", 29000.0, 0.0, 10.0, "A"}, New Object() {"D9BC2", 29000.3, 0.4, 10.5, "B"}, New Object() {"D9BC3", 29010.0, 0.0, 10.0, "C"})
         Using Dlg As New TorneTix.PntInqCompare
             Dlg.Show()
             Dlg.FndRad.Text = "1.0" : Dlg.FndLik.Text = ""
@@ -411,7 +398,7 @@ Public Class Dlg009bTests
 
     <Fact>
     Public Sub PntInqStakeout_ReportGivesAngleAndDistanceFromOccupy()
-        AddPoints("D9BSTK", New Object() {"D9BS1", 30000.0, 0.0, 10.0, "OCC"}, New Object() {"D9BS2", 30000.0, 100.0, 10.0, "BS"}, New Object() {"D9BS3", 30100.0, 0.0, 12.0, "STAKE"})
+        AddPnts("D9BSTK", New Object() {"D9BS1", 30000.0, 0.0, 10.0, "OCC"}, New Object() {"D9BS2", 30000.0, 100.0, 10.0, "BS"}, New Object() {"D9BS3", 30100.0, 0.0, 12.0, "STAKE"})
         Using Dlg As New TorneTix.PntInqStakeout
             Dlg.Show()
             Dlg.OccNam.Text = "D9BS1" : Dlg.BakNam.Text = "D9BS2" : Dlg.GrpLst.Text = "D9BSTK"

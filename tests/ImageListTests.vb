@@ -6,19 +6,6 @@ Imports Teigha.Geometry
 ''' <summary>Dialogs whose designer loads an image list (ImgLst/BtnImg.ImageStream) from the form's resources.</summary>
 Public Class ImageListTests
 
-    ' Posts survey points (name, easting, northing, elevation, description) into the group.
-    Private Shared Sub AddPoints(ByVal GrpNam As String, ByVal ParamArray PntArr As Object()())
-        DefinePointBlock()
-        Dim PntLst As New List(Of TorneTix.SurveyPoint)
-        For Each PntVal In PntArr
-            PntLst.Add(New TorneTix.SurveyPoint With {.Point = PntVal(0), .Easting = PntVal(1), .Northing = PntVal(2), .Elevation = PntVal(3), .RawDescription = PntVal(4)})
-        Next
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            TorneTix.Points.Add(PntLst, True, GrpNam)
-            Trn.Commit()
-        End Using
-    End Sub
-
     ' The licence box is answered by a timer in its own message loop: the code typed, then OK.
     <Fact>
     Public Sub AppAbout_LicenceCodeStoredButNoModuleTicked()
@@ -44,8 +31,8 @@ Public Class ImageListTests
 
     <Fact>
     Public Sub PntEditTransform_TranslateMovesGroupByReferenceToTarget()
-        AddPoints("ILTTRF", New Object() {"ILTTRA", 27000.0, 0.0, 10.0, "A"}, New Object() {"ILTTRB", 27010.0, 5.0, 20.0, "B"})
-        AddPoints("", New Object() {"ILTTRT", 27100.0, 100.0, 15.0, "T"})
+        AddPnts("ILTTRF", New Object() {"ILTTRA", 27000.0, 0.0, 10.0, "A"}, New Object() {"ILTTRB", 27010.0, 5.0, 20.0, "B"})
+        AddPnts("", New Object() {"ILTTRT", 27100.0, 100.0, 15.0, "T"})
         Using Dlg As New TorneTix.PntEditTransform
             Dlg.Show()
             Dlg.GrpLst.Text = "ILTTRF" : Dlg.TrnOpt.Checked = True : Dlg.AdjElv.Checked = True

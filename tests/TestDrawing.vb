@@ -115,4 +115,17 @@ Friend Module TestDrawing
         Return LasPth
     End Function
 
+    ' Posts survey points (name, easting, northing, elevation, description) into the group.
+    Friend Function AddPnts(ByVal GrpNam As String, ByVal ParamArray PntArr As Object()()) As List(Of ObjectId)
+        DefinePointBlock()
+        Dim PntLst As New List(Of TorneTix.SurveyPoint)
+        For Each PntVal In PntArr
+            PntLst.Add(New TorneTix.SurveyPoint With {.Point = PntVal(0), .Easting = PntVal(1), .Northing = PntVal(2), .Elevation = PntVal(3), .RawDescription = PntVal(4)})
+        Next
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            AddPnts = TorneTix.Points.Add(PntLst, True, GrpNam)
+            Trn.Commit()
+        End Using
+    End Function
+
 End Module
