@@ -222,6 +222,21 @@ Public Class CmdJobsPrjTests
         End Try
     End Sub
 
+    ' PrjGooMap Point: the map address of the picked place (latitude, longitude) is printed, then
+    ' handed to the browser, which Mono's Process.Start cannot open on Linux.
+    <Fact>
+    Public Sub PrjGooMap_PointAddressCarriesThePlaceInLatLon()
+        OnUtm()
+        Dim GeoLoc = GeoOf(New Point3d(50500, 5000000, 0))
+        Dim OutTxt = RunJob(Sub()
+                                Try
+                                    PrjCmdUtils.GooMapCmds()
+                                Catch ex As ComponentModel.Win32Exception
+                                End Try
+                            End Sub, "Point", "50500,5000000")
+        Assert.Contains("http://maps.google.com/maps?q=loc:" & GeoLoc.Y & "," & GeoLoc.X, OutTxt)
+    End Sub
+
 #End Region
 
 #Region "Map file, image and figure commands"
