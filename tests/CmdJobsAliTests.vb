@@ -407,15 +407,17 @@ Public Class CmdJobsAliTests
     End Sub
 
     <Fact>
-    Public Sub GeoBorZom_PickingABoreholeCentresTheViewOnIt()
+    Public Sub GeoBorZom_PickingABoreholeCentresTheViewOnItAtTheZoomHeight()
         AddBore("CJAZOM", 32500, 30, "TS", 1.0)
         Using Dlg As New TorneTix.GeoBoreZoom
             Dlg.Show()
+            Dlg.ZomScl.Text = "40"
             Dlg.CorLst.SelectedItem = "CJAZOM"
         End Using
-        Dim CenPnt = TorneTix.SupExtEditor.ActEdt.GetCurrentView().CenterPoint
-        Assert.Equal(32500.0, CenPnt.X, 6)
-        Assert.Equal(0.0, CenPnt.Y, 6)
+        Dim CurViw = TorneTix.SupExtEditor.ActEdt.GetCurrentView()
+        Assert.Equal(32500.0, CurViw.CenterPoint.X, 6)
+        Assert.Equal(0.0, CurViw.CenterPoint.Y, 6)
+        Assert.Equal(40.0, CurViw.Height, 6)
     End Sub
 
 #End Region

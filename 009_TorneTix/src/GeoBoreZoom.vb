@@ -9,7 +9,7 @@ Public Class GeoBoreZoom
                 ' Item throws if the selected text is not a key, so the list must hold only keys
                 ' copied from WrkDic.
                 Dim ActBor As BrxDb.BlockReference = WrkDic.Item(CorLst.Text).GetObject(BrxDb.OpenMode.ForRead)
-                ActEdt.ZoomCenter(ActBor.Position, 0.05)
+                ActEdt.ZoomCenter(ActBor.Position, SupExtStrings.ToDouble(ZomScl.Text))
                 FrmTrs.Commit()
             End Using
         End Using
