@@ -154,6 +154,35 @@ Public Class CmdJobsAliTests
         End Using
     End Sub
 
+    ' Editing a label: the dialog opens on the label's own text style (not the current one), which OK keeps.
+    <Fact>
+    Public Sub DrwTxtAlo_EditKeepsTheLabelsTextStyle()
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim StyTbl As TextStyleTable = Db.TextStyleTableId.GetObject(OpenMode.ForWrite)
+            If Not StyTbl.Has("CJATXS") Then
+                Dim NewSty As New TextStyleTableRecord With {.Name = "CJATXS"}
+                StyTbl.Add(NewSty) : Trn.AddNewlyCreatedDBObject(NewSty, True)
+            End If
+            Trn.Commit()
+        End Using
+        Dim LinHnd = AddEnt(New Line(New Point3d(31100, 20, 0), New Point3d(31200, 20, 0)))
+        Dim NewRef As BlockReference = Nothing
+        WithForm(Of TorneTix.DrwTxtAlongForm)(Sub(f)
+                                                 f.TxtStr.Text = "XY" : f.TxtSty.Text = "CJATXS"
+                                                 f.Accept.PerformClick()
+                                             End Sub, Sub() NewRef = NewEnts(Of BlockReference)(AddressOf TorneTix.DrwTxtAlong.ObjectText, LinHnd & " 31110,20").Single())
+        Dim ShoSty As String = Nothing
+        WithForm(Of TorneTix.DrwTxtAlongForm)(Sub(f)
+                                                 ShoSty = f.TxtSty.Text
+                                                 f.Accept.PerformClick()
+                                             End Sub, Sub() RunJob(AddressOf TorneTix.DrwTxtAlong.ObjectText, NewRef.Handle.ToString() & " 31110,20"))
+        Assert.Equal("CJATXS", ShoSty)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim StyRec As TextStyleTableRecord = TorneTix.SupExtObjectId.ObjMix2Oid(NewRef.GetXDataForApplication("DSMW_UPDATE").AsArray()(6).Value.ToString()).GetObject(OpenMode.ForRead)
+            Assert.Equal("CJATXS", StyRec.Name)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ParBrkAll_CrossingLinesBreakIntoFourAtAMarkedPoint()
         Dim HndOne = AddEnt(New Line(New Point3d(31300, 0, 0), New Point3d(31310, 0, 0)))

@@ -39,7 +39,7 @@ Public Module DrwTxtAlong
                     DlgFrm.SpcFac.Value = CDec(BlkDat(4).Value)
                     DlgFrm.TxtHgt.Value = CDec(BlkDat(5).Value)
                     Dim SyeId As ObjectId = ObjMix2Oid(BlkDat(6).Value.ToString)
-                    Dim TxtSty As TextStyleTableRecord = ActDbs.Textstyle.GetObject(OpenMode.ForRead)
+                    Dim TxtSty As TextStyleTableRecord = SyeId.GetObject(OpenMode.ForRead)
                     DlgFrm.TxtSty.Text = TxtSty.Name
                     DlgFrm.TxtRev.Checked = BlkDat(7).Value
                     DlgFrm.VerOfs.Value = CDec(BlkDat(8).Value)
