@@ -301,16 +301,17 @@ Public Class Dlg009aTests
         End Using
     End Sub
 
-    ' Runs ExtDataDraw on the line with one MTEXT rule; returns the MTexts it added.
+    ' Runs ExtDataDraw on the lines with one MTEXT rule; returns the MTexts it added.
     Private Shared Function DrawExtData(ByVal LinHnd As String) As List(Of MText)
         Using Dlg As New TorneTix.ExtDataDraw
             Dlg.Show()
             Dlg.DelOld.Checked = True
             Console.SetIn(New IO.StringReader(LinHnd & vbLf))
             Dlg.ObjSel.PerformClick()
+            Assert.Equal("(2) Objects Selected", Dlg.ObjRes.Text)
             Dlg.PrcGrd.Rows.Clear() : Dlg.RowAdd.PerformClick()
             Dim RowIdx As Integer = Dlg.PrcGrd.RowCount - 1
-            For Each ColVal In {({1, "WIDTH > 2"}), ({2, "MTEXT"}), ({3, "[NAME]"}), ({4, "2"}), ({5, "{ANGLE}"}), ({6, "D9AXD"})}
+            For Each ColVal In {({1, "LAYER = ROAD"}), ({2, "MTEXT"}), ({3, "[LAYER]"}), ({4, "2"}), ({5, "{ANGLE}"}), ({6, "D9AXD"})}
                 Dlg.PrcGrd(CInt(ColVal(0)), RowIdx).Value = ColVal(1)
             Next
             Return Added(Of MText)(Sub() Dlg.Accept.PerformClick())
@@ -319,20 +320,26 @@ Public Class Dlg009aTests
 
     <Fact>
     Public Sub ExtDataDraw_MatchingRuleLabelsAlongTheLineAndARerunReplacesIt()
-        Dim LinHnd As String = AddLine(New Point3d(24200, 0, 0), New Point3d(24210, 10, 0))
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            TorneTix.SupExtDatabase.RegAppAdd(Db, "ZALSANOR_XDATA")
-            TorneTix.SupExtEntity.SetExtended(TorneTix.SupExtObjectId.ObjMix2Oid(LinHnd).GetObject(OpenMode.ForWrite), New Dictionary(Of String, String) From {{"NAME", "MAIN ST"}, {"WIDTH", "3"}}, "ZALSANOR_XDATA")
-            Trn.Commit()
+        ' The LAYER field as ExtDatMgr's Field Add writes it, on two lines.
+        Dim LinHnd As String = AddLine(New Point3d(24200, 0, 0), New Point3d(24210, 10, 0)) & " " & AddLine(New Point3d(24200, 20, 0), New Point3d(24210, 20, 0))
+        Using Dlg As New TorneTix.ExtDataManager
+            Dlg.Show()
+            Dlg.SelReq.Checked = False
+            Console.SetIn(New IO.StringReader(LinHnd & vbLf))
+            Dlg.ObjSel.PerformClick()
+            Dlg.CmdLst.Text = "Field Add"
+            Dlg.FldOne.Text = "LAYER" : Dlg.FldTwo.Text = "ROAD"
+            Dlg.CmdPrc.PerformClick()
         End Using
-        Dim FstMtx = DrawExtData(LinHnd).Single()
-        Assert.Equal("MAIN ST", FstMtx.Contents)
-        Assert.Equal(2.0, FstMtx.Height, 6)
-        Assert.Equal(Math.PI / 4, FstMtx.Rotation, 6)
-        Assert.Equal(24205.0, FstMtx.Location.X, 6)
-        DrawExtData(LinHnd).Single()
-        Assert.True(FstMtx.IsErased)
-        Assert.False(TorneTix.SupExtObjectId.ObjMix2Oid(LinHnd).IsErased)
+        Dim FstMtx = DrawExtData(LinHnd).OrderBy(Function(m) m.Location.Y).ToList()
+        Assert.Equal(2, FstMtx.Count)
+        Assert.Equal("ROAD", FstMtx(0).Contents)
+        Assert.Equal(2.0, FstMtx(0).Height, 6)
+        Assert.Equal(Math.PI / 4, FstMtx(0).Rotation, 6)
+        Assert.Equal(24205.0, FstMtx(0).Location.X, 6)
+        Assert.Equal(2, DrawExtData(LinHnd).Count)
+        Assert.True(FstMtx(0).IsErased)
+        Assert.False(TorneTix.SupExtObjectId.ObjMix2Oid(LinHnd.Split(" "c)(0)).IsErased)
     End Sub
 
     <Fact>

@@ -140,26 +140,30 @@ Public Class Dlg009cTests
     <Fact>
     Public Sub SecGenerate_DrawsSectionView()
         Dim AliOid As ObjectId = AddAlign("D9CGEN", 6000, 100)
-        Dim SecPly As New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(50, 5990, 101), New Point3d(50, 6000, 103), New Point3d(50, 6010, 102)}), False)
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            TorneTix.SupExtDatabase.RegAppAdd(Db, "DSMW_SECSRC")
-            TorneTix.ComSections.SetSectionInfo(SecPly, New TorneTix.ComSections.SectionInfo With {.AliOid = AliOid, .SerNam = "Ground"})
-            Trn.Commit()
-        End Using
-        AddEnt(SecPly)
+        ' Three sections, made out of station order: the list shows them sorted by station.
+        For Each SecSta In {50, 80, 20}
+            Dim SecPly As New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(SecSta, 5990, 101), New Point3d(SecSta, 6000, 103), New Point3d(SecSta, 6010, 102)}), False)
+            Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+                TorneTix.SupExtDatabase.RegAppAdd(Db, "DSMW_SECSRC")
+                TorneTix.ComSections.SetSectionInfo(SecPly, New TorneTix.ComSections.SectionInfo With {.AliOid = AliOid, .SerNam = "Ground"})
+                Trn.Commit()
+            End Using
+            AddEnt(SecPly)
+        Next
         Using Dlg As New TorneTix.SecGenerate
             Dlg.Show()
             Dlg.AliLst.SelectedItem = "D9CGEN"
-            Assert.Equal(1, Dlg.SecGrd.RowCount)
-            Assert.Equal(50.0, CDbl(Dlg.SecGrd.Item(1, 0).Value), 3)
-            Assert.Equal(101.0, CDbl(Dlg.SecGrd.Item(5, 0).Value), 3)
-            Assert.Equal(103.0, CDbl(Dlg.SecGrd.Item(6, 0).Value), 3)
+            Assert.Equal({20.0, 50.0, 80.0}, Dlg.SecGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Select(Function(r) Math.Round(CDbl(r.Cells(1).Value), 3)).ToArray)
+            Assert.Equal(101.0, CDbl(Dlg.SecGrd.Item(5, 1).Value), 3)
+            Assert.Equal(103.0, CDbl(Dlg.SecGrd.Item(6, 1).Value), 3)
             Dlg.Accept.PerformClick()
         End Using
         Dim BlkRec As BlockTableRecord = Nothing
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
-            BlkRec = BlkTbl.Cast(Of ObjectId).Select(Function(i) CType(i.GetObject(OpenMode.ForRead), BlockTableRecord)).First(Function(b) b.Name.StartsWith("D9CGEN "))
+            Dim BlkLst = BlkTbl.Cast(Of ObjectId).Select(Function(i) CType(i.GetObject(OpenMode.ForRead), BlockTableRecord)).Where(Function(b) b.Name.StartsWith("D9CGEN ")).ToList
+            Assert.Equal(3, BlkLst.Count)
+            BlkRec = BlkLst.First(Function(b) b.Name.Contains("50"))
             Dim EntLst = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).ToList
             Assert.Contains(EntLst.OfType(Of MText), Function(m) m.Contents.Contains("50"))
             Assert.Contains(EntLst.OfType(Of Polyline), Function(p) p.NumberOfVertices = 3 AndAlso Math.Abs(p.GetPoint3dAt(1).Y - 103) < 0.001)

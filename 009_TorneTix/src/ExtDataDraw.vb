@@ -4,7 +4,7 @@ Imports Bricscad.ApplicationServices
 Imports Bricscad.EditorInput
 
 ''' <summary>
-''' This dialog applies a table of rules to objects carrying ZALSANOR_XDATA, drawing hatches, block
+''' This dialog applies a table of rules to objects carrying DSMW_XDATA, drawing hatches, block
 ''' inserts or MText for each match. Rule tables are kept as .xdc control files.
 ''' </summary>
 Public Class ExtDataDraw
@@ -37,8 +37,8 @@ Public Class ExtDataDraw
             ProgressInit(ActEdt, "Processing: ", OidLst.Count)
             For Each ObjOid As ObjectId In OidLst
                 Dim ObjEnt As Entity = ObjOid.GetObject(OpenMode.ForRead)
-                Dim ExtDat As Dictionary(Of String, String) = SupExtEntity.GetExtended(ObjEnt, "ZALSANOR_XDATA")
-                ' Objects with no ZALSANOR_XDATA pairs draw nothing but still advance the progress
+                Dim ExtDat As Dictionary(Of String, String) = SupExtEntity.GetExtended(ObjEnt, "DSMW_XDATA")
+                ' Objects with no DSMW_XDATA pairs draw nothing but still advance the progress
                 ' count.
                 If ExtDat.Count > 0 Then
                     For OptIdx As Integer = 0 To PrcGrd.RowCount - 1
@@ -358,8 +358,8 @@ Public Class ExtDataDraw
     End Sub
     Private Sub ObjSel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ObjSel.Click
         Dim AcdResBuf As List(Of TypedValue) = New List(Of TypedValue)()
-        ' Only objects carrying ZALSANOR_XDATA can be picked.
-        AcdResBuf.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "ZALSANOR_XDATA")) : Dim SelFtr As SelectionFilter = New SelectionFilter(AcdResBuf.ToArray())
+        ' Only objects carrying DSMW_XDATA can be picked.
+        AcdResBuf.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "DSMW_XDATA")) : Dim SelFtr As SelectionFilter = New SelectionFilter(AcdResBuf.ToArray())
         Dim SelStt As PromptSelectionResult = ActEdt.GetSelection(SelFtr)
         If SelStt.Status = PromptStatus.OK Then
             OidLst = New List(Of ObjectId)(SelStt.Value.GetObjectIds()) : ObjRes.Text = "(" & Format(OidLst.Count, "") & ") Objects Selected"

@@ -165,7 +165,8 @@ Public Class SecGenerate
         Accept.Enabled = True
       End If
       TmpTrans.Commit()
-      SecGrd.Sort(SecGrd.Columns(1), System.ComponentModel.ListSortDirection.Ascending)
+      ' Sorted on the station values: Mono's column sort parses the formatted text (0+50.00).
+      SecGrd.Sort(Comparer(Of DataGridViewRow).Create(Function(RowOne, RowTwo) CDbl(RowOne.Cells(1).Value).CompareTo(CDbl(RowTwo.Cells(1).Value))))
       CalcRange()
     End Using
   End Sub
