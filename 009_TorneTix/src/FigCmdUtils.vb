@@ -151,7 +151,7 @@ Public NotInheritable Class FigCmdUtils
     End Function
 
     ''' <summary>Plan length of a segment (arc length for a bulge)</summary>
-    Private Shared Function SegLength(ByVal BegPnt As Point3d, ByVal EndPnt As Point3d, ByVal BulFac As Double) As Double
+    Friend Shared Function SegLength(ByVal BegPnt As Point3d, ByVal EndPnt As Point3d, ByVal BulFac As Double) As Double
         Dim ChdLen As Double = SupGenMath.Distance(BegPnt, EndPnt)
         If BulFac = 0 OrElse ChdLen = 0 Then Return ChdLen
         Dim SwpAng As Double = Math.Abs(4 * Math.Atan(BulFac))
@@ -534,6 +534,8 @@ Public NotInheritable Class FigCmdUtils
         Next
         If AppSupport.AppOvrObj IsNot Nothing Then
             With AppSupport.AppOvrObj
+                SetOverrule(GetType(Arc), .PrcArcObj, False) : SetOverrule(GetType(Face), .PrcFacObj, False) : SetOverrule(GetType(Line), .PrcLinObj, False)
+                SetOverrule(GetType(Polyline), .PrcPlnObj, False) : SetOverrule(GetType(Polyline3d), .PrcPl3Obj OrElse MapDefault.DisPlnLtp, MapDefault.DisPlnLtp)
                 .PrcArcObj = False : .PrcLinObj = False : .PrcFacObj = False
                 .PrcFeaObj = False : .PrcPlnObj = False : .PrcPl3Obj = False
             End With
@@ -759,6 +761,8 @@ Public NotInheritable Class FigCmdUtils
     ''' <summary>Gives the dialog's choices and value colours to the regen overrule</summary>
     Private Shared Sub ApplyLabels(ByVal LabDlg As FigLabelOpt)
         With AppSupport.AppOvrObj
+            SetOverrule(GetType(Arc), .PrcArcObj, LabDlg.LabArc.Checked) : SetOverrule(GetType(Face), .PrcFacObj, LabDlg.LabFac.Checked) : SetOverrule(GetType(Line), .PrcLinObj, LabDlg.LabLin.Checked)
+            SetOverrule(GetType(Polyline), .PrcPlnObj, LabDlg.LabPln.Checked) : SetOverrule(GetType(Polyline3d), .PrcPl3Obj OrElse MapDefault.DisPlnLtp, LabDlg.LabPl3.Checked OrElse MapDefault.DisPlnLtp)
             .PrcArcObj = LabDlg.LabArc.Checked : .PrcLinObj = LabDlg.LabLin.Checked : .PrcFacObj = LabDlg.LabFac.Checked
             .PrcFeaObj = LabDlg.LabFea.Checked : .PrcPlnObj = LabDlg.LabPln.Checked : .PrcPl3Obj = LabDlg.LabPl3.Checked
             .DrwSegCol = LabDlg.DrwCol.Checked : .DrwSegLbl = LabDlg.DrwSeg.Checked : .DrwSegArr = LabDlg.SegArr.Checked
@@ -774,6 +778,15 @@ Public NotInheritable Class FigCmdUtils
             Next
             .DrwSlpDic = SlpDic
         End With
+    End Sub
+
+    ''' <summary>
+    ''' Attaches the regen overrule to a class whose label flag turns on, and takes it off when the
+    ''' flag turns off (AppStartup attaches it at load to the classes flagged then)
+    ''' </summary>
+    Private Shared Sub SetOverrule(ByVal ObjTyp As Type, ByVal WasOn As Boolean, ByVal NowOn As Boolean)
+        If NowOn AndAlso Not WasOn Then Teigha.Runtime.Overrule.AddOverrule(Teigha.Runtime.RXObject.GetClass(ObjTyp), AppSupport.AppOvrObj, False)
+        If WasOn AndAlso Not NowOn Then Teigha.Runtime.Overrule.RemoveOverrule(Teigha.Runtime.RXObject.GetClass(ObjTyp), AppSupport.AppOvrObj)
     End Sub
 
     ''' <summary>

@@ -896,6 +896,7 @@ Namespace Bricscad.EditorInput
         End Function
 
         Public Sub Regen()
+            StubRegen()
         End Sub
         Public Sub UpdateScreen()
         End Sub

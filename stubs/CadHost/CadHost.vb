@@ -1,7 +1,7 @@
 ' Stand-in for BricsCAD's command line: `mono CadHost.exe <plug-in dll>` loads the plug-in as
 ' NETLOAD does, runs its Initialize, then reads lines from standard input: a command name runs
 ' that <CommandMethod>, a line (name args...) calls that <LispFunction>; after each one it prints
-' what was added, changed or erased in the drawing.
+' what was added, changed or erased in the drawing, and what the drawable overrules drew if it regenerated.
 Imports System.Globalization
 Imports System.IO
 Imports System.Reflection
@@ -475,6 +475,11 @@ Public Module HostMain
         Next
         ChgKey.Clear()
         ChgMap.Clear()
+        ' What the drawable overrules drew when the command regenerated the drawing.
+        For Each DrwStr In Bricscad.EditorInput.Editor.StubRegenDrawn
+            Console.WriteLine("drawn " & DrwStr)
+        Next
+        Bricscad.EditorInput.Editor.StubRegenDrawn.Clear()
     End Sub
 
 #End Region

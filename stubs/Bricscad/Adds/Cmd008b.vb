@@ -308,6 +308,7 @@ Namespace Teigha.GraphicsInterface
         Public ReadOnly Lines As New List(Of Point3d())
         Public Function WorldLine(startPoint As Point3d, endPoint As Point3d) As Boolean
             Lines.Add({startPoint, endPoint})
+            StubNote("line", startPoint, endPoint)
             Return True
         End Function
     End Class
