@@ -512,15 +512,14 @@ Public Module SupExtEditor
     Private ReadOnly FrmOpa As New Dictionary(Of Form, Double)
 
     ''' <summary>
-    ''' Hides a form while the user works in the drawing. A modal dialog is made invisible and
-    ''' inactive rather than hidden, as hiding it would end its dialog. UpdScr redraws the screen.
+    ''' Hides a form while the user works in the drawing. A modal dialog is made fully
+    ''' transparent rather than hidden, as hiding it would end its dialog. UpdScr redraws the screen.
     ''' </summary>
     <Extension>
     Public Sub FormHide(ActEdt As Editor, CurFrm As Form, Optional UpdScr As Boolean = False)
         If CurFrm.Modal Then
             If Not FrmOpa.ContainsKey(CurFrm) Then FrmOpa.Add(CurFrm, CurFrm.Opacity)
             CurFrm.Opacity = 0
-            CurFrm.Enabled = False
         Else
             CurFrm.Hide()
         End If
@@ -532,7 +531,6 @@ Public Module SupExtEditor
     Public Sub FormShow(ActEdt As Editor, CurFrm As Form, Optional UpdScr As Boolean = False)
         If FrmOpa.ContainsKey(CurFrm) Then
             CurFrm.Opacity = FrmOpa(CurFrm)
-            CurFrm.Enabled = True
             FrmOpa.Remove(CurFrm)
         ElseIf Not CurFrm.Visible AndAlso Not CurFrm.Modal Then
             CurFrm.Show()

@@ -30,11 +30,14 @@ Public Class FigLinkOffsets
         If LstOfs.Length > 0 Then
             WrkGrd.Rows.Clear()
             LstStr = LstOfs.Split("|"c)
+            ' No preview while a row is being filled.
+            IsInit = True
             For Each NewVal As String In LstStr
                 NewStr = NewVal.Split(","c)
                 ' Recalled rows get handle 0, so saving them creates new lines and erases nothing.
                 WrkGrd.Rows.Add(CDbl(NewStr(0)), CDbl(NewStr(1)), 0)
             Next
+            IsInit = False
             PreviewUpdate()
             RedrawAll(PicPan)
         Else
@@ -111,6 +114,8 @@ Public Class FigLinkOffsets
                                     StrFlo = CStr(CType(ObjVal(2), TypedValue).Value)
                                     ObjCt = CInt(CType(ObjVal(3), TypedValue).Value)
                                     ObjTK = 4
+                                    ' No preview while a row is being filled.
+                                    IsInit = True
                                     For IntI As Integer = 1 To ObjCt
                                         ObjPB = CDbl(CType(ObjVal(ObjTK + 0), TypedValue).Value)
                                         ObjLD = CDbl(CType(ObjVal(ObjTK + 1), TypedValue).Value)
@@ -119,6 +124,7 @@ Public Class FigLinkOffsets
                                         WrkGrd.Rows.Add(ObjPB, ObjLD, EntHnd)
                                         ObjTK += 3
                                     Next
+                                    IsInit = False
                                 End If
                             End If
                         End If

@@ -241,9 +241,8 @@ Partial Public Class MapFile
 
             Case ".FLT"
                 Dim fString As String = File.ReadAllText(FilNam, System.Text.Encoding.ASCII)
-                ' Lines are split on Chr(13) only; the Trim below removes any Chr(10) left at the
-                ' start of a line.
-                Dim LinLst As New List(Of String)(fString.Split(Chr(13)))
+                ' Lines end in CR LF, CR or LF.
+                Dim LinLst As New List(Of String)(fString.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None))
                 If LinLst(0).StartsWith("#") Then
                     LinLst.RemoveAt(0)
                 End If
@@ -1484,9 +1483,8 @@ Partial Public Class MapFile
                         ' --- POLYLINE,0,0,00,
                         Dim LayNum As Integer = 7   ' --- 7=WHITE
                         Dim PntLst As New List(Of Point3d)
-                        ' vbCr is a single character, so the Chr(10) of CRLF endings stays at the
-                        ' start of each piece and is removed below.
-                        Dim WrkArr() As String = WrkStr.Split(vbCr)
+                        ' Lines end in CR LF, CR or LF.
+                        Dim WrkArr() As String = WrkStr.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
                         For k As UInt32 = 0 To WrkArr.Length - 1
                             WrkArr(k) = WrkArr(k).Replace(Chr(10), "")
                             Dim NewRec As Boolean = False

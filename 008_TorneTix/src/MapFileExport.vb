@@ -220,12 +220,10 @@ Partial Public Class MapFile
                             Pos = Pos & String.Format("{0} {1} {2}", Vrts(Idx).X, Vrts(Idx).Y, Vrts(Idx).Z)
                         Next
 
-                        ' The id is the handle value in decimal.
-                        GmlCvs.AppendLine(StrDup(2, vbTab) + "<gml:id='" & CStr(Ent.ObjectId.Handle.Value) & "'>")
-
                         ’ Write out the Multi Curve Property for the line
                         GmlCvs.AppendLine(StrDup(2, vbTab) + "<gml:curveProperty>")
-                        GmlCvs.AppendLine(StrDup(3, vbTab) + "<gml:LineString srsName='EPSG:" & DwgCod & "' srsDimension='3'>")
+                        ' The id is the handle value in decimal.
+                        GmlCvs.AppendLine(StrDup(3, vbTab) + "<gml:LineString gml:id='" & CStr(Ent.ObjectId.Handle.Value) & "' srsName='EPSG:" & DwgCod & "' srsDimension='3'>")
                         GmlCvs.AppendLine(StrDup(4, vbTab) + "<gml:posList>" & Pos.Trim & "</gml:posList>")
                         GmlCvs.AppendLine(StrDup(3, vbTab) + "</gml:LineString>")
                         GmlCvs.AppendLine(StrDup(2, vbTab) + "</gml:curveProperty>")

@@ -208,9 +208,9 @@ Public Class SurFileExport
 
     Private Function FilterExt(FltStr As String) As String
         Dim Index As Integer = FltStr.IndexOf("(")
-        ' Expects filter text of the form "Name (*.abc)" and takes the three characters after
-        ' "(*.". For "Name (*.abc)" the "(" is at 5, so Substring(8, 3) gives "abc".
-        Return FltStr.Substring(Index + 3, 3)
+        ' Expects filter text of the form "Name (*.abc)" and takes what stands between "(*."
+        ' and ")". For "Name (*.abc)" the "(" is at 5, so Substring(8, 3) gives "abc".
+        Return FltStr.Substring(Index + 3, FltStr.IndexOf(")") - Index - 3)
     End Function
 
 End Class

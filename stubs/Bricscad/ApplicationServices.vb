@@ -155,7 +155,7 @@ Namespace Bricscad.ApplicationServices
             {"PRODUCT", "BricsCAD"}, {"_VERNUM", "23.1"}, {"ACADVER", "23.1 BricsCAD"}, {"PROGRAM", "bricscad"},
             {"INSUNITS", 6}, {"ELEVATION", 0.0}, {"THICKNESS", 0.0}, {"FILEDIA", 1}, {"PICKFIRST", 1}, {"ORTHOMODE", 0},
             {"SNAPMODE", 0}, {"GRIDMODE", 0}, {"DIMSCALE", 1.0}, {"LTSCALE", 1.0}, {"MEASUREMENT", 1}, {"PLINEWID", 0.0},
-            {"HIGHLIGHT", 1}, {"LOCALE", "ENU"}, {"USERS1", ""}, {"USERS2", ""}, {"USERS3", ""}, {"USERS4", ""}, {"USERS5", ""},
+            {"HIGHLIGHT", 1}, {"LOCALE", "ENU"}, {"USERS1", ""}, {"USERS2", ""}, {"USERS3", ""}, {"USERS4", ""}, {"USERS5", ""}, {"LOGINNAME", Environment.UserName},
             {"USERI1", 0}, {"USERI2", 0}, {"USERR1", 0.0}, {"USERR2", 0.0}, {"EXTMIN", New Teigha.Geometry.Point3d(0, 0, 0)},
             {"EXTMAX", New Teigha.Geometry.Point3d(0, 0, 0)}, {"LASTPOINT", New Teigha.Geometry.Point3d(0, 0, 0)}, {"UCSXDIR", New Teigha.Geometry.Point3d(1, 0, 0)},
             {"CGEOCS", ""}, {"SNAPUNIT", New Teigha.Geometry.Point2d(0.5, 0.5)}, {"CECOLOR", "BYLAYER"}, {"CELTYPE", "BYLAYER"}, {"HPNAME", "SOLID"}, {"SHADEMODE", 0}, {"WORLDUCS", 1}, {"PERIMETER", 0.0}, {"AREA", 0.0}, {"FIELDDISPLAY", 1}, {"DELOBJ", 1}, {"OSNAPZ", 0}}

@@ -53,6 +53,7 @@ Namespace Teigha.Runtime
                 Case "Solid3d" : Return "3DSOLID"
                 Case "RasterImage" : Return "IMAGE"
                 Case "MLeader" : Return "MULTILEADER"
+                Case "Table" : Return "ACAD_TABLE"
                 Case Else : Return type.Name.ToUpperInvariant()
             End Select
         End Function

@@ -215,17 +215,20 @@ Namespace Teigha.DatabaseServices
         Private m_Pts As New List(Of Point3d)
         Public Sub New()
         End Sub
-        ''' <summary>Sweeps the region's loops along its normal (Z) by the height; taper narrows the top.</summary>
+        ''' <summary>Sweeps the region's loops along its normal by the height; taper narrows the top.</summary>
         Public Sub Extrude(region As Region, height As Double, taperAngle As Double)
             Dim BasPts = region.Loops.SelectMany(Function(l) Enumerable.Range(0, l.NumberOfVertices).Select(Function(i) l.GetPoint3dAt(i))).ToList()
             If BasPts.Count = 0 Then Throw New Teigha.Runtime.Exception(Teigha.Runtime.ErrorStatus.InvalidInput)
             Dim CenPnt = New Point3d(BasPts.Average(Function(p) p.X), BasPts.Average(Function(p) p.Y), BasPts.Average(Function(p) p.Z))
+            ' The flat loops are turned about their centre into the plane of the region's normal.
+            Dim NrmVec = region.Normal.GetNormal()
+            BasPts = BasPts.Select(Function(p) CenPnt + (p - CenPnt).TransformBy(Matrix3d.PlaneToWorld(NrmVec))).ToList()
             Dim TopOfs = height * Math.Tan(taperAngle)
             m_Pts = New List(Of Point3d)(BasPts)
             For Each Pnt In BasPts
                 Dim RadVec = Pnt - CenPnt
                 Dim TopVec = If(RadVec.Length > 0, RadVec * Math.Max(0, (RadVec.Length - TopOfs) / RadVec.Length), RadVec)
-                m_Pts.Add(CenPnt + TopVec + New Vector3d(0, 0, height))
+                m_Pts.Add(CenPnt + TopVec + NrmVec * height)
             Next
         End Sub
         ''' <summary>A frustum on the Z axis, centred on the origin: base radii x and y, top radius in x.</summary>

@@ -369,6 +369,8 @@ Namespace Teigha.DatabaseServices
     Partial Public Class Region
         Inherits Entity
         Friend Loops As New List(Of Polyline)
+        ' The plane's normal (a circle's own); the loops are kept flat about their centre.
+        Friend Normal As Vector3d = Vector3d.ZAxis
         Public Sub New()
         End Sub
         ''' <summary>One region for every closed curve of the set.</summary>
@@ -382,6 +384,7 @@ Namespace Teigha.DatabaseServices
                 Dim Rgn As New Region()
                 Rgn.SetPropertiesFrom(Crv)
                 Rgn.Loops.Add(Pln)
+                If TypeOf Crv Is Circle Then Rgn.Normal = DirectCast(Crv, Circle).Normal
                 RgnCol.Add(Rgn)
             Next
             Return RgnCol
