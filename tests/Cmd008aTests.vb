@@ -262,6 +262,9 @@ Public Class Cmd008aTests
             Assert.Equal(9800.0, LegTab.Position.X, 6)
             Assert.Contains("Continuous", Enumerable.Range(0, LegTab.Rows.Count).Select(Function(r) CStr(LegTab.Cells(r, 1).Value)))
         End Using
+        ' A second run finds the table and updates it.
+        Assert.Contains("Updating Existing Linetype Table ... Done.", TestDrawing.RunJob(AddressOf TorneTix.GenLegends.LtypeLegend, "9900,0"))
+        Assert.Single(Db.StubObjects().OfType(Of Table).Where(Function(t) Not t.IsErased AndAlso t.GetXDataForApplication("DSMW_UPDATE") IsNot Nothing))
     End Sub
 
     <Fact>

@@ -199,10 +199,12 @@ Public Class Cmd008bTests
         End Using
         Dim PrvIds = OldIds()
         Using Dlg As New TorneTix.SurTplDesign
-            Dlg.Show()
-            Dlg.SurNam.Text = "D8BTPL" : Dlg.BlkLst.SelectedItem = "D8BTPLBLK"
-            Dlg.TarInt.Value = 50 : Dlg.GrpRes.Checked = False
-            RunJob(Sub() Dlg.Accept.PerformClick(), PthPln.Handle.ToString())
+            AddHandler Dlg.Shown, Sub()
+                                      Dlg.SurNam.Text = "D8BTPL" : Dlg.BlkLst.SelectedItem = "D8BTPLBLK"
+                                      Dlg.TarInt.Value = 50 : Dlg.GrpRes.Checked = False
+                                      RunJob(Sub() Dlg.Accept.PerformClick(), PthPln.Handle.ToString())
+                                  End Sub
+            Bricscad.ApplicationServices.Application.ShowModalDialog(Dlg)
         End Using
         Dim PlyLst = NewPly3d(PrvIds, "D8BTPL")
         Dim SecLst = PlyLst.Where(Function(p) p.Count = 5).OrderBy(Function(p) p(2).X).ToList()
@@ -226,11 +228,13 @@ Public Class Cmd008bTests
         End Using
         Dim PrvIds = OldIds()
         Using Dlg As New TorneTix.SurPadDesign
-            Dlg.Show()
-            Dlg.SurNam.Text = "D8BPAD" : Dlg.UseUni.Text = "Percent" : Dlg.CutSlp.Text = "100" : Dlg.FilSlp.Text = "100"
-            Dlg.VecLen.Text = "50" : Dlg.LinSpc.Text = "5" : Dlg.AngSpc.Text = "10"
-            Dlg.DrwLin.Checked = True : Dlg.IntMod.Checked = False : Dlg.CalVol.Checked = False : Dlg.GrpRes.Checked = False
-            RunJob(Sub() Dlg.Accept.PerformClick(), PadPln.Handle.ToString())
+            AddHandler Dlg.Shown, Sub()
+                                      Dlg.SurNam.Text = "D8BPAD" : Dlg.UseUni.Text = "Percent" : Dlg.CutSlp.Text = "100" : Dlg.FilSlp.Text = "100"
+                                      Dlg.VecLen.Text = "50" : Dlg.LinSpc.Text = "5" : Dlg.AngSpc.Text = "10"
+                                      Dlg.DrwLin.Checked = True : Dlg.IntMod.Checked = False : Dlg.CalVol.Checked = False : Dlg.GrpRes.Checked = False
+                                      RunJob(Sub() Dlg.Accept.PerformClick(), PadPln.Handle.ToString())
+                                  End Sub
+            Bricscad.ApplicationServices.Application.ShowModalDialog(Dlg)
         End Using
         Dim VecLst = NewPly3d(PrvIds, "D8BPAD").Where(Function(p) p.Count = 2).ToList()
         Assert.Equal(44, VecLst.Count)
@@ -280,6 +284,11 @@ Public Class Cmd008bTests
             OfsRow.CreateCells(Dlg.WrkGrd, 2.0, -0.5, 0)
             Dlg.WrkGrd.Rows.Add(OfsRow)
             RunJob(Sub() Dlg.FigSav.PerformClick())
+            ' Open Figure and Recall Last Offsets fill the grid again.
+            RunJob(Sub() Dlg.FigLod.PerformClick(), FigPly.Handle.ToString())
+            Assert.Equal({2.0, -0.5}, {CDbl(Dlg.WrkGrd(0, 0).Value), CDbl(Dlg.WrkGrd(1, 0).Value)})
+            Dlg.GetLst.PerformClick()
+            Assert.Equal({2.0, -0.5, 0}, {CDbl(Dlg.WrkGrd(0, 0).Value), CDbl(Dlg.WrkGrd(1, 0).Value), CDbl(Dlg.WrkGrd(2, 0).Value)})
             Dlg.Close()
         End Using
         Dim XdtArr = FigPly.GetXDataForApplication("DSMW_FEALNKOFS").AsArray()

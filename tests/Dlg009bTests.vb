@@ -78,10 +78,13 @@ Public Class Dlg009bTests
     Public Sub PlcElevLabel_SelectedPolylineTakesItsElevationLinetype()
         Dim NewPln As Polyline = AddPline(412.3, New Point2d(3000, 0), New Point2d(3100, 0))
         Using Dlg As New TorneTix.PlcElevLabel
-            Dlg.Show()
-            Dlg.NumDec.Text = "2"
-            Console.SetIn(New IO.StringReader(NewPln.Handle.ToString() & vbLf & vbLf))
-            Dlg.SelPol.PerformClick()
+            AddHandler Dlg.Shown, Sub()
+                                      Dlg.NumDec.Text = "2"
+                                      Console.SetIn(New IO.StringReader(NewPln.Handle.ToString() & vbLf & vbLf))
+                                      Dlg.SelPol.PerformClick()
+                                      Dlg.DoExit.PerformClick()
+                                  End Sub
+            Bricscad.ApplicationServices.Application.ShowModalDialog(Dlg)
         End Using
         Assert.Equal("412.30", NewPln.Linetype)
         Dim LtpTbl As LinetypeTable = Db.LinetypeTableId.GetObject(OpenMode.ForRead)
