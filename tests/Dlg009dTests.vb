@@ -281,6 +281,7 @@ Public Class Dlg009dTests
         Assert.Equal(2, TinTri.Length)
         Assert.Equal(4.0, TinHed.ElvMax, 6)
         ' A two-letter extension (GoCAD .ts) names the file whole.
+        If IO.File.Exists(IO.Path.ChangeExtension(TinFil, ".ts")) Then IO.File.Delete(IO.Path.ChangeExtension(TinFil, ".ts"))
         Using Dlg As New TorneTix.SurFileExport
             Dlg.Show()
             Dlg.FolNam.Text = FolPth
@@ -288,7 +289,7 @@ Public Class Dlg009dTests
             Dlg.TinFmt.SelectedItem = "GoCAD Tsurf Format (*.ts)"
             Dlg.Accept.PerformClick()
         End Using
-        Assert.True(IO.File.Exists(IO.Path.Combine(FolPth, "D9DEXP.ts")))
+        Assert.True(IO.File.Exists(IO.Path.ChangeExtension(TinFil, ".ts")))
     End Sub
 
     ' On a plane of 20% eastward slope, a 10% path from the middle rises 0.5 per 5-unit step;
