@@ -198,6 +198,7 @@ Public Class Cmd008bTests
             Trn.Commit()
         End Using
         Dim PrvIds = OldIds()
+        ' Modal, as the command shows it: the dialog hidden for the pick still works and closes.
         Using Dlg As New TorneTix.SurTplDesign
             AddHandler Dlg.Shown, Sub()
                                       Dlg.SurNam.Text = "D8BTPL" : Dlg.BlkLst.SelectedItem = "D8BTPLBLK"
@@ -227,6 +228,7 @@ Public Class Cmd008bTests
             Trn.Commit()
         End Using
         Dim PrvIds = OldIds()
+        ' Modal, as the command shows it: the dialog hidden for the pick still works and closes.
         Using Dlg As New TorneTix.SurPadDesign
             AddHandler Dlg.Shown, Sub()
                                       Dlg.SurNam.Text = "D8BPAD" : Dlg.UseUni.Text = "Percent" : Dlg.CutSlp.Text = "100" : Dlg.FilSlp.Text = "100"

@@ -77,6 +77,7 @@ Public Class Dlg009bTests
     <Fact>
     Public Sub PlcElevLabel_SelectedPolylineTakesItsElevationLinetype()
         Dim NewPln As Polyline = AddPline(412.3, New Point2d(3000, 0), New Point2d(3100, 0))
+        ' Modal, as the command shows it: the dialog hidden for the pick still works and closes.
         Using Dlg As New TorneTix.PlcElevLabel
             AddHandler Dlg.Shown, Sub()
                                       Dlg.NumDec.Text = "2"
