@@ -194,7 +194,7 @@ Public Module HostMain
         Try
             Dim Vals As New List(Of TypedValue)
             For i As Integer = 1 To Itms.Count - 1
-                Vals.Add(ToTypedValue(Itms(i)))
+                AddTyped(Vals, Itms(i))
             Next
             If Vals.Count > 0 Then ArgBuf = New ResultBuffer(Vals.ToArray())
         Catch ex As System.Exception
@@ -315,6 +315,17 @@ Public Module HostMain
         End While
     End Sub
 
+    ' A list that is not a point goes as ListBegin, its items, ListEnd.
+    Private Sub AddTyped(Vals As List(Of TypedValue), Itm As Object)
+        Dim Val As TypedValue = ToTypedValue(Itm)
+        Vals.Add(Val)
+        If Val.TypeCode <> CInt(LispDataType.ListBegin) Then Return
+        For Each SubItm In CType(Itm, List(Of Object))
+            AddTyped(Vals, SubItm)
+        Next
+        Vals.Add(New TypedValue(CInt(LispDataType.ListEnd), Nothing))
+    End Sub
+
     Private Function ToTypedValue(Itm As Object) As TypedValue
         If TypeOf Itm Is String Then Return New TypedValue(CInt(LispDataType.Text), Itm)
         If TypeOf Itm Is Short Then Return New TypedValue(CInt(LispDataType.Int16), Itm)
@@ -331,7 +342,7 @@ Public Module HostMain
             Return New TypedValue(CInt(LispDataType.Point3d), New Teigha.Geometry.Point3d(Crd(0), Crd(1), If(Crd.Length = 3, Crd(2), 0.0)))
         End If
         If Lst IsNot Nothing AndAlso Lst.Count = 0 Then Return New TypedValue(CInt(LispDataType.Nil), Nothing)
-        Throw New FormatException("argument not a string, number or point: " & Itm.ToString())
+        Return New TypedValue(CInt(LispDataType.ListBegin), Nothing)
     End Function
 
     Private Function FormatResult(Ret As Object) As String
