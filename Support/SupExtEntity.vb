@@ -356,12 +356,12 @@ Public Module SupExtEntity
     End Sub
 
     ''' <summary>
-    ''' Extended data of an application as keys and values (each stored as "key¦value")
+    ''' Extended data of an application as keys and values (each stored as "key¦value"; a key is found in any case, as the parking report reads "STYLE" of "Style")
     ''' </summary>
     ''' <returns>Empty when the entity holds no data of the application</returns>
     <Extension()>
     Public Function GetExtended(ByVal WrkEnt As Entity, ByVal AppNam As String) As Dictionary(Of String, String)
-        Dim RetDic As New Dictionary(Of String, String)
+        Dim RetDic As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Dim XdtBuf As ResultBuffer = WrkEnt.GetXDataForApplication(AppNam)
         If XdtBuf Is Nothing Then Return RetDic
         For Each TypVal As TypedValue In XdtBuf

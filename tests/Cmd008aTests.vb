@@ -318,6 +318,9 @@ Public Class Cmd008aTests
             Assert.Equal(4, EntLst.OfType(Of Polyline).Count)
             Assert.Equal({9.0, 18.0, 27.0}, EntLst.OfType(Of DBPoint).Select(Function(p) Math.Round(p.Position.X, 6)).OrderBy(Function(x) x).ToArray())
         End Using
+        ' The report selects the anonymous parking blocks ("`*U*") and lists their stalls and area.
+        Dim RepTxt As String = TestDrawing.RunJob(AddressOf TorneTix.DrwParkMod.Parking, "Report", NewRef.Handle.ToString(), "Screen", "")
+        Assert.Matches("\n\s*4\s+Single\s+19\.0\s+9\.0\s+324\.000", RepTxt)
     End Sub
 
 #End Region

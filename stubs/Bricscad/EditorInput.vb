@@ -445,7 +445,8 @@ Namespace Bricscad.EditorInput
                     If Not WildMatch(text, Pat.Trim().Substring(1)) Then Return True
                     Continue For
                 End If
-                Dim RegStr = "^" & System.Text.RegularExpressions.Regex.Escape(Pat.Trim()).Replace("\*", ".*").Replace("\?", ".") & "$"
+                ' A backquote makes the next character literal.
+                Dim RegStr = "^" & System.Text.RegularExpressions.Regex.Replace(Pat.Trim(), "`(.)|(\*)|(\?)|.", Function(m) If(m.Groups(2).Success, ".*", If(m.Groups(3).Success, ".", System.Text.RegularExpressions.Regex.Escape(If(m.Groups(1).Success, m.Groups(1).Value, m.Value))))) & "$"
                 If System.Text.RegularExpressions.Regex.IsMatch(text, RegStr, System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then Return True
             Next
             Return False
