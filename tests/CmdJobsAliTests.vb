@@ -287,11 +287,12 @@ Public Class CmdJobsAliTests
         Assert.Empty(NewEnt)
     End Sub
 
-    ' ProLabSlp on a profile view (ProPolyline's block): the picked vertices' segments get their
-    ' grades from the 3D source line (30 run, 4 rise; 50 run, 2 fall) as texts in the view block.
+    ' ProLabSlp on a profile view (ProPolyline's block, based at its lowest level): the segment
+    ' between the picked vertices gets its grade from the 3D source line (30 run, 4 rise; not the
+    ' next one, 50 run, 2 fall) as a text in the view block.
     <Fact>
     Public Sub ProLabSlp_SegmentsOfTheProfileGetTheirGrades()
-        Dim PthHnd = AddEnt(New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(33000, 0, 10), New Point3d(33030, 0, 14), New Point3d(33060, 40, 12)}), False))
+        Dim PthHnd = AddEnt(New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(33000, 0, 210), New Point3d(33030, 0, 214), New Point3d(33060, 40, 212)}), False))
         Dim VewNam As String
         Using Dlg As New TorneTix.ProPolyline
             Dlg.Show()
@@ -306,12 +307,12 @@ Public Class CmdJobsAliTests
             Dim BlkRec As BlockTableRecord = InsRef.BlockTableRecord.GetObject(OpenMode.ForRead)
             Dim VewPly = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).OfType(Of Polyline).Single(Function(p) p.NumberOfVertices = 3)
             Dim VtxTxt As Func(Of Integer, String) = Function(i)
-                                                         Dim WldPnt = VewPly.GetPoint3dAt(i).TransformBy(InsRef.BlockTransform)
+                                                         Dim WldPnt = VewPly.GetPoint3dAt(i) + (InsRef.Position - BlkRec.Origin)
                                                          Return WldPnt.X & "," & WldPnt.Y
                                                      End Function
-            RunJob(AddressOf TorneTix.ComDrawing.AddLabels, VewPly.Handle.ToString() & " " & VtxTxt(1), "Slopes", VtxTxt(0), VtxTxt(2), "eXit")
+            RunJob(AddressOf TorneTix.ComDrawing.AddLabels, VewPly.Handle.ToString() & " " & VtxTxt(1), "Slopes", VtxTxt(0), VtxTxt(1), "eXit")
             Dim LabTxt = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).OfType(Of MText).Select(Function(m) m.Contents).ToList()
-            Assert.Contains("13.3%", LabTxt) : Assert.Contains("4.0%", LabTxt)
+            Assert.Contains("13.3%", LabTxt) : Assert.DoesNotContain("4.0%", LabTxt)
         End Using
     End Sub
 

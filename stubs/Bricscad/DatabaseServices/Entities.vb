@@ -291,8 +291,8 @@ Namespace Teigha.DatabaseServices
         Public Sub SetAttributeFromBlock(attDef As AttributeDefinition, blockTransform As Matrix3d)
             Tag = attDef.Tag
             TextString = attDef.TextString
-            Position = attDef.Position.TransformBy(blockTransform)
-            AlignmentPoint = attDef.AlignmentPoint.TransformBy(blockTransform)
+            Position = attDef.Position
+            AlignmentPoint = attDef.AlignmentPoint
             Height = attDef.Height
             Rotation = attDef.Rotation
             HorizontalMode = attDef.HorizontalMode
@@ -300,6 +300,8 @@ Namespace Teigha.DatabaseServices
             Invisible = attDef.Invisible
             Layer = attDef.Layer
             Color = attDef.Color
+            ' Placed, turned and scaled with the block.
+            TransformBy(blockTransform)
         End Sub
         Public Sub SetAttributeFromBlock(blockTransform As Matrix3d)
         End Sub
@@ -456,7 +458,9 @@ Namespace Teigha.DatabaseServices
         End Property
         Public ReadOnly Property BlockTransform As Matrix3d
             Get
-                Return Matrix3d.Displacement(Position.GetAsVector()) * Matrix3d.Rotation(Rotation, Normal, Point3d.Origin) * Matrix3d.Scaling(ScaleFactors.X, Point3d.Origin)
+                ' The definition's base point goes to the insertion point.
+                Dim BlkOrg As Point3d = If(BlockTableRecord.IsNull, Point3d.Origin, DirectCast(BlockTableRecord.m_Obj, BlockTableRecord).Origin)
+                Return Matrix3d.Displacement(Position.GetAsVector()) * Matrix3d.Rotation(Rotation, Normal, Point3d.Origin) * Matrix3d.Scaling(ScaleFactors.X, Point3d.Origin) * Matrix3d.Displacement(Point3d.Origin - BlkOrg)
             End Get
         End Property
         Friend Sub StubAttach()
@@ -480,7 +484,7 @@ Namespace Teigha.DatabaseServices
         Public Overrides Sub Explode(entitySet As DBObjectCollection)
             If BlockTableRecord.IsNull Then Return
             Dim BlkRec As BlockTableRecord = BlockTableRecord.m_Obj
-            Dim BlkMat = BlockTransform * Matrix3d.Displacement(Point3d.Origin - BlkRec.Origin)
+            Dim BlkMat = BlockTransform
             For Each EntOid In BlkRec.EntIds
                 Dim Ent = TryCast(EntOid.m_Obj, Entity)
                 If Ent Is Nothing OrElse TypeOf Ent Is AttributeDefinition Then Continue For
