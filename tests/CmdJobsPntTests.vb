@@ -35,6 +35,11 @@ Public Class CmdJobsPntTests
     Public Sub PntIsect4Points_TwoLinesMeetInTheNewPoint()
         Dim NewRef = NewEnts(Of BlockReference)(AddressOf TorneTix.PntCmdUtils.Isect4Points, "12000,0", "12010,10", "12000,10", "12010,0", "7.5", "ISC").Single()
         AtXY(12005, 5, NewRef.Position)
+        ' The symbol is scaled to the text size, and its attributes with it.
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim AtrRef As AttributeReference = NewRef.AttributeCollection(0).GetObject(OpenMode.ForRead)
+            Assert.Equal(2.5 * Db.Textsize, AtrRef.Height, 6) : AtXY(12005, 5, AtrRef.Position)
+        End Using
     End Sub
 
     <Fact>
