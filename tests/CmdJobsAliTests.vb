@@ -206,21 +206,14 @@ Public Class CmdJobsAliTests
 
     <Fact>
     Public Sub ParDedInp_CallsDrawLinesAndEndWritesTheScriptWithClosure()
-        Dim DwgDir = IO.Path.Combine(IO.Path.GetTempPath(), "CmdJobsAliTests")
-        IO.Directory.CreateDirectory(DwgDir)
-        Dim ActDoc = TorneTix.SupExtEditor.ActEdt.Document
-        Dim OldNam = ActDoc.Name
-        ActDoc.Name = IO.Path.Combine(DwgDir, "CJA.dwg")
-        Try
-            Dim NewLin = NewEnts(Of Line)(AddressOf TorneTix.ParCmdUtils.DeedEntry, "CJADED", "31600,0", "190", "100", "100", "100", "End")
-            Assert.Equal(New Point3d(31700, 100, 0), NewLin.Single(Function(l) l.StartPoint.X = 31700).EndPoint)
-            Dim ScrLin = IO.File.ReadAllLines(IO.Path.Combine(DwgDir, "CJADED.scr"))
-            Assert.Equal({"ParDedInp", "CJADED", "31600,0", "190", "100", "100", "100", "E"}, ScrLin.Take(8))
-            Assert.Contains("CloDis: 141.4214", ScrLin(8))
-            Assert.Equal("; TotDis: 200.0000 CloRat: 1/1", ScrLin(9))
-        Finally
-            ActDoc.Name = OldNam
-        End Try
+        ' The script goes beside the (new, unsaved) drawing.
+        Dim DwgDir = IO.Path.GetDirectoryName(TorneTix.SupExtEditor.ActEdt.Document.Name)
+        Dim NewLin = NewEnts(Of Line)(AddressOf TorneTix.ParCmdUtils.DeedEntry, "CJADED", "31600,0", "190", "100", "100", "100", "End")
+        Assert.Equal(New Point3d(31700, 100, 0), NewLin.Single(Function(l) l.StartPoint.X = 31700).EndPoint)
+        Dim ScrLin = IO.File.ReadAllLines(IO.Path.Combine(DwgDir, "CJADED.scr"))
+        Assert.Equal({"ParDedInp", "CJADED", "31600,0", "190", "100", "100", "100", "E"}, ScrLin.Take(8))
+        Assert.Contains("CloDis: 141.4214", ScrLin(8))
+        Assert.Equal("; TotDis: 200.0000 CloRat: 1/1", ScrLin(9))
     End Sub
 
     <Fact>

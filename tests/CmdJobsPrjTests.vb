@@ -314,7 +314,7 @@ Public Class CmdJobsPrjTests
     ' The tile dialog on a window at zoom 12, tiles from a loopback server; inserts the picture if asked.
     Private Shared Function TmsRun(ByVal DoIns As Boolean, ByRef ReqLst As List(Of String), ByRef PicSiz As Drawing.Size) As List(Of RasterImage)
         OnUtm()
-        Dim TilDir = WrkDir("TmsTil"), OldWeb = MapDefault.GenWebFol, OldFil = Db.Filename
+        Dim TilDir = WrkDir("TmsTil"), OldWeb = MapDefault.GenWebFol
         Dim PngStm As New IO.MemoryStream, PrtNum As Integer = 19000 + New Random().Next(1000)
         Dim SrvLst As New Concurrent.ConcurrentQueue(Of String), GotSiz As Drawing.Size
         Using TilBmp As New Drawing.Bitmap(256, 256)
@@ -334,7 +334,7 @@ Public Class CmdJobsPrjTests
                 End Try
             End While
         End Sub)
-        MapDefault.GenWebFol = TilDir : Db.Filename = IO.Path.Combine(TilDir, "Tms.dwg")
+        MapDefault.GenWebFol = TilDir
         Try
             Return NewEnts(Of RasterImage)(Sub()
                 Using Dlg As New ImgTmsTiles
@@ -349,7 +349,7 @@ Public Class CmdJobsPrjTests
             End Sub)
         Finally
             HttLsn.Close()
-            MapDefault.GenWebFol = OldWeb : Db.Filename = OldFil
+            MapDefault.GenWebFol = OldWeb
             ReqLst = SrvLst.ToList() : PicSiz = GotSiz
         End Try
     End Function
@@ -371,6 +371,10 @@ Public Class CmdJobsPrjTests
         Dim ReqLst As List(Of String) = Nothing, PicSiz As Drawing.Size
         Dim TilImg = TmsRun(True, ReqLst, PicSiz).Single()
         Assert.Equal(CDbl(PicSiz.Width) / PicSiz.Height, TilImg.Width / TilImg.Height, 1)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim ImgPth As String = CType(TilImg.ImageDefId.GetObject(OpenMode.ForRead), RasterImageDef).SourceFileName
+            Assert.Equal(IO.Path.GetDirectoryName(Db.Filename), IO.Path.GetDirectoryName(ImgPth.Replace("\", "/")))
+        End Using
     End Sub
 
     ' ImgTmsTil Save/Load: a server written to a .tms file comes back after New cleared it.

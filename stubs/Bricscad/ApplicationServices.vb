@@ -53,7 +53,9 @@ Namespace Bricscad.ApplicationServices
     Partial Public Class Document
         Public ReadOnly Property Database As Database
         Public ReadOnly Property Editor As Editor
-        Public Property Name As String = "Drawing1.dwg"
+        ' An unsaved new drawing is named Drawing1.dwg in the user's documents folder.
+        Friend Shared ReadOnly NewName As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "Drawing1.dwg")
+        Public Property Name As String = NewName
         Public ReadOnly Property UserData As New Hashtable()
         Public Event CommandWillStart As CommandEventHandler
         Public Event CommandEnded As CommandEventHandler
@@ -61,7 +63,7 @@ Namespace Bricscad.ApplicationServices
         Public Event CommandFailed As CommandEventHandler
         Public Event BeginDocumentClose As EventHandler
         Friend Sub New()
-            Database = New Database(True, False)
+            Database = New Database(True, False) With {.Filename = NewName}
             Editor = New Editor(Me)
         End Sub
         Public ReadOnly Property TransactionManager As Teigha.DatabaseServices.TransactionManager
@@ -151,7 +153,7 @@ Namespace Bricscad.ApplicationServices
             {"CMDNAMES", ""}, {"TEXTSIZE", 2.5}, {"OSMODE", 0}, {"CMDECHO", 1}, {"PDMODE", 0}, {"PDSIZE", 0.0},
             {"LUPREC", 4}, {"AUPREC", 4}, {"LUNITS", 2}, {"AUNITS", 0}, {"ANGBASE", 0.0}, {"ANGDIR", 0},
             {"CLAYER", "0"}, {"CTAB", "Model"}, {"TILEMODE", 1}, {"VIEWCTR", New Teigha.Geometry.Point3d(0, 0, 0)},
-            {"VIEWSIZE", 100.0}, {"SCREENSIZE", New Teigha.Geometry.Point2d(800, 600)}, {"DWGPREFIX", ""}, {"DWGNAME", "Drawing1.dwg"},
+            {"VIEWSIZE", 100.0}, {"SCREENSIZE", New Teigha.Geometry.Point2d(800, 600)}, {"DWGPREFIX", IO.Path.GetDirectoryName(Document.NewName) & IO.Path.DirectorySeparatorChar}, {"DWGNAME", "Drawing1.dwg"},
             {"PRODUCT", "BricsCAD"}, {"_VERNUM", "23.1"}, {"ACADVER", "23.1 BricsCAD"}, {"PROGRAM", "bricscad"},
             {"INSUNITS", 6}, {"ELEVATION", 0.0}, {"THICKNESS", 0.0}, {"FILEDIA", 1}, {"PICKFIRST", 1}, {"ORTHOMODE", 0},
             {"SNAPMODE", 0}, {"GRIDMODE", 0}, {"DIMSCALE", 1.0}, {"LTSCALE", 1.0}, {"MEASUREMENT", 1}, {"PLINEWID", 0.0},
