@@ -259,12 +259,16 @@ Public Class CmdJobsPrjTests
         Assert.Equal(New Point3d(51020, 215, 25), LabTxt.Location)
     End Sub
 
-    ' ImgGeoIns: the photo comes in as a leader from its EXIF place (UTM 33N) holding the picture, scaled by the answer.
+    ' ImgGeoIns: the photo comes in as a leader from its EXIF place (UTM 33N) holding the picture, scaled by the
+    ' answer; two photos at once each get their own (anonymous) picture block.
     <Fact>
     Public Sub ImgGeoIns_PhotoIsLeaderedAtItsGpsPlace()
         OnUtm()
-        Dim ImgFil = PhotoIn("GeoIns")
-        Dim NewMld = NewObjs(Sub() Answering("Select Images", ImgFil, Sub() RunJob(AddressOf ImgCmdUtils.GeoInsert, "2"))).OfType(Of MLeader).Single()
+        Dim ImgFil = PhotoIn("GeoIns"), TwoFil = ImgFil.Replace("GeoIns.jpg", "GeoIns2.jpg")
+        IO.File.Copy(ImgFil, TwoFil)
+        Dim MldLst = NewObjs(Sub() Answering("Select Images", """" & ImgFil & """ """ & TwoFil & """", Sub() RunJob(AddressOf ImgCmdUtils.GeoInsert, "2"))).OfType(Of MLeader).ToList()
+        Assert.Equal(2, MldLst.Select(Function(m) m.BlockContentId).Distinct().Count())
+        Dim NewMld = MldLst.First()
         Assert.Equal(500000.0, NewMld.GetFirstVertex(0).X, 2) : Assert.Equal(5039607.476, NewMld.GetFirstVertex(0).Y, 2)
         Assert.Equal(2.0, NewMld.BlockScale.X)
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()

@@ -40,6 +40,12 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
         Public Function Add(value As SymbolTableRecord) As ObjectId
+            ' An anonymous block ("*U") is numbered: *U1, *U2 ...
+            If TypeOf Me Is BlockTable AndAlso String.Equals(value.Name, "*U", StringComparison.OrdinalIgnoreCase) Then
+                Dim AnoNum As Integer = 1
+                While Has("*U" & AnoNum) : AnoNum += 1 : End While
+                value.Name = "*U" & AnoNum
+            End If
             If Has(value.Name) Then Throw New Teigha.Runtime.Exception(ErrorStatus.DuplicateRecordName)
             Recs.Add(value)
             If Database IsNot Nothing Then Return Database.AddObject(value, ObjectId)
