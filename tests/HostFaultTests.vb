@@ -17,4 +17,30 @@ Public Class HostFaultTests
         Assert.Contains("block LspTin at (0,0,0)", OutTxt)
     End Sub
 
+    ''' <summary>ImgWldCmd in a drawing without images: Insert of a broken picture fails and is rolled back, the
+    ''' next Insert places a good one, and Make writes that one's world file.</summary>
+    <Fact>
+    Public Sub ImgWldCmdAfterARolledBackInsert()
+        Dim ImgDir As String = Path.Combine(Path.GetTempPath(), "HostFaultWld")
+        If Directory.Exists(ImgDir) Then Directory.Delete(ImgDir, True)
+        Directory.CreateDirectory(ImgDir)
+        Dim BadFil = Path.Combine(ImgDir, "Bad.jpg"), ImgFil = Path.Combine(ImgDir, "Good.jpg")
+        File.WriteAllText(BadFil, "no picture")
+        File.Copy(Path.Combine(HostRun.OutDir, "data", "Dlg009a", "GeoPhoto.jpg"), ImgFil)
+        Dim WldTxt = {"0.5", "0", "0", "-0.5", "1000.25", "2003.75"}
+        For Each WldFil In {BadFil, ImgFil}
+            File.WriteAllLines(Path.ChangeExtension(WldFil, ".jgw"), WldTxt)
+        Next
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim NodDic As DBDictionary = Db.NamedObjectsDictionaryId.GetObject(OpenMode.ForWrite)
+            If NodDic.Contains("ACAD_IMAGE_DICT") Then NodDic.Remove("ACAD_IMAGE_DICT")
+            Trn.Commit()
+        End Using
+        Assert.ThrowsAny(Of Exception)(Sub() Answering("Select Image Files", BadFil, Sub() RunJob(AddressOf TorneTix.ImgCmdUtils.WorldCommand, "Insert")))
+        Dim NewImg = Added(Of RasterImage)(Sub() Answering("Select Image Files", ImgFil, Sub() RunJob(AddressOf TorneTix.ImgCmdUtils.WorldCommand, "Insert"))).Single()
+        File.Delete(Path.ChangeExtension(ImgFil, ".jgw"))
+        RunJob(AddressOf TorneTix.ImgCmdUtils.WorldCommand, "Make", NewImg.Handle.ToString(), "")
+        Assert.Equal(WldTxt.Select(AddressOf Double.Parse), File.ReadAllLines(Path.ChangeExtension(ImgFil, ".jgw")).Select(AddressOf Double.Parse))
+    End Sub
+
 End Class

@@ -306,6 +306,7 @@ Namespace Teigha.DatabaseServices
             Dim OwnObj = obj.OwnerId.m_Obj
             If TypeOf OwnObj Is BlockTableRecord Then DirectCast(OwnObj, BlockTableRecord).EntIds.Remove(obj.ObjectId)
             If TypeOf OwnObj Is SymbolTable Then DirectCast(OwnObj, SymbolTable).Recs.Remove(TryCast(obj, SymbolTableRecord))
+            If TypeOf OwnObj Is DBDictionary Then DirectCast(OwnObj, DBDictionary).m_Ent.RemoveAll(Function(e) e.Value = obj.ObjectId)
         End Sub
 
         Public Function GetObjectId(createIfNotFound As Boolean, objHandle As Handle, xRefId As Integer) As ObjectId

@@ -225,7 +225,7 @@ Namespace Teigha.DatabaseServices
     Partial Public Class DBDictionary
         Inherits DBObject
         Implements IEnumerable
-        Private ReadOnly m_Ent As New List(Of KeyValuePair(Of String, ObjectId))
+        Friend ReadOnly m_Ent As New List(Of KeyValuePair(Of String, ObjectId))
         Public Function Contains(entryName As String) As Boolean
             Return m_Ent.Any(Function(e) String.Equals(e.Key, entryName, StringComparison.OrdinalIgnoreCase) AndAlso Not e.Value.IsErased)
         End Function
