@@ -302,7 +302,7 @@ Public Class CmdJobsPrjTests
             Assert.Equal(New Drawing.Size(4, 4), NewBmp.Size)
         End Using
         Assert.Equal(New Point3d(51200, 100, 0), ImgRef.Orientation.Origin)
-        Assert.Equal(16.0, ImgRef.Orientation.Xaxis.Length, 6)
+        Assert.Equal(8.0, ImgRef.Orientation.Xaxis.Length, 6) : Assert.Equal(8.0, ImgRef.Orientation.Yaxis.Length, 6)
     End Sub
 
     ' ImgCmdUtils.Coordinates (public call; no command calls it): the image's pixel size and its corners.

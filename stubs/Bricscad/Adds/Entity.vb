@@ -487,9 +487,15 @@ Namespace Teigha.DatabaseServices
         Public Sub Load()
             Dim FilNam = If(ActiveFileName <> "", ActiveFileName, SourceFileName)
             If Not IO.File.Exists(FilNam) Then Throw New IO.FileNotFoundException("Image file not found.", FilNam)
+            Dim OldSiz = Size
             Using Img = System.Drawing.Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(FilNam)))
                 Size = New Vector2d(Img.Width, Img.Height)
             End Using
+            ' The images keep their vectors per pixel: another pixel size resizes them about their corner.
+            If OldSiz.X <= 0 OrElse OldSiz.Y <= 0 OrElse Database Is Nothing Then Return
+            For Each ImgRef In Database.StubObjects().OfType(Of RasterImage)().Where(Function(r) r.ImageDefId = ObjectId)
+                ImgRef.Orientation = New CoordinateSystem3d(ImgRef.Orientation.Origin, ImgRef.Orientation.Xaxis * (Size.X / OldSiz.X), ImgRef.Orientation.Yaxis * (Size.Y / OldSiz.Y))
+            Next
         End Sub
     End Class
 
