@@ -154,8 +154,8 @@ Public Module SupExtObjectId
                 DirectCast(CurEnt, DBPoint).Position = PntLst(0)
             Case TypeOf CurEnt Is BlockReference
                 Dim CurRef As BlockReference = CurEnt
-                CurRef.Position = PntLst(0)
-                CurRef.ScaleFactors = New Scale3d(CurRef.ScaleFactors.X * SclFac, CurRef.ScaleFactors.Y * SclFac, CurRef.ScaleFactors.Z * SclFac)
+                ' Moved and scaled with its attributes.
+                CurRef.TransformBy(Matrix3d.Scaling(SclFac, PntLst(0)) * Matrix3d.Displacement(PntLst(0) - CurRef.Position))
             Case TypeOf CurEnt Is DBText
                 Dim CurTxt As DBText = CurEnt
                 CurTxt.Position = PntLst(0)

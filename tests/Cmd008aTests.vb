@@ -227,11 +227,16 @@ Public Class Cmd008aTests
     <Fact>
     Public Sub GenScaleXYZ_EachAxisTakesItsOwnFactor()
         Dim LinHnd = AddEnt(New Line(New Point3d(9400, 0, 0), New Point3d(9410, 10, 0)))
-        RunJob(AddressOf TorneTix.GenCmdUtils.ScaleXYZ, LinHnd, "9400,0", "2", "3", "1")
+        Dim PntHnd = AddSurPnts(9405, 5).Single()
+        RunJob(AddressOf TorneTix.GenCmdUtils.ScaleXYZ, LinHnd & " " & PntHnd, "9400,0", "2", "3", "1")
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim WrkLin As Line = TorneTix.SupExtObjectId.ObjMix2Oid(LinHnd).GetObject(OpenMode.ForRead)
             Assert.Equal(9400.0, WrkLin.StartPoint.X, 6) : Assert.Equal(0.0, WrkLin.StartPoint.Y, 6)
             Assert.Equal(9420.0, WrkLin.EndPoint.X, 6) : Assert.Equal(30.0, WrkLin.EndPoint.Y, 6)
+            ' The point symbol's texts go with it.
+            Dim PntRef As BlockReference = TorneTix.SupExtObjectId.ObjMix2Oid(PntHnd).GetObject(OpenMode.ForRead)
+            Dim AtrRef As AttributeReference = PntRef.AttributeCollection(0).GetObject(OpenMode.ForRead)
+            Assert.Equal(9410.0, AtrRef.Position.X, 6) : Assert.Equal(15.0, AtrRef.Position.Y, 6)
         End Using
     End Sub
 
