@@ -43,4 +43,26 @@ Public Class HostFaultTests
         Assert.Equal(WldTxt.Select(AddressOf Double.Parse), File.ReadAllLines(Path.ChangeExtension(ImgFil, ".jgw")).Select(AddressOf Double.Parse))
     End Sub
 
+    ''' <summary>MapFilExp to shapefiles in a drawing with a system (UTM 33N): each layer (points, lines) gets its
+    ''' .prj, the system's WKT; the plain one (LL84) reads as well.</summary>
+    <Fact>
+    Public Sub MapFilExpWritesEachLayersProjection()
+        Dim ShpDir As String = Path.Combine(Path.GetTempPath(), "HostFaultShp")
+        Directory.CreateDirectory(ShpDir)
+        Dim SrcPln As New Polyline()
+        SrcPln.AddVertexAt(0, New Point2d(500000, 5000000), 0, 0, 0) : SrcPln.AddVertexAt(1, New Point2d(500100, 5000000), 0, 0, 0)
+        Dim SrcPnt As New DBPoint(New Point3d(500050, 5000050, 0))
+        AddEnt(SrcPln) : AddEnt(SrcPnt)
+        RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim OutMap As New TorneTix.MapFile With {.Entities = New List(Of Entity) From {SrcPln, SrcPnt}}
+            RunJob(Sub() Assert.True(OutMap.Export(Path.Combine(ShpDir, "Fault.shp"))))
+        End Using
+        For Each LayKey In {"PL", "PT"}
+            Dim PrjSys = ProjNet.IO.CoordinateSystems.CoordinateSystemWktReader.Parse(File.ReadAllText(Path.Combine(ShpDir, "Fault_" & LayKey & ".prj")))
+            Assert.Equal(15.0, CType(PrjSys, ProjNet.CoordinateSystems.ProjectedCoordinateSystem).Projection.GetParameter("central_meridian").Value)
+        Next
+        Assert.IsType(Of ProjNet.CoordinateSystems.GeographicCoordinateSystem)(ProjNet.IO.CoordinateSystems.CoordinateSystemWktReader.Parse(TorneTix.Project.WktInfo("LL84")))
+    End Sub
+
 End Class
