@@ -206,21 +206,14 @@ Public Class CmdJobsAliTests
 
     <Fact>
     Public Sub ParDedInp_CallsDrawLinesAndEndWritesTheScriptWithClosure()
-        Dim DwgDir = IO.Path.Combine(IO.Path.GetTempPath(), "CmdJobsAliTests")
-        IO.Directory.CreateDirectory(DwgDir)
-        Dim ActDoc = TorneTix.SupExtEditor.ActEdt.Document
-        Dim OldNam = ActDoc.Name
-        ActDoc.Name = IO.Path.Combine(DwgDir, "CJA.dwg")
-        Try
-            Dim NewLin = NewEnts(Of Line)(AddressOf TorneTix.ParCmdUtils.DeedEntry, "CJADED", "31600,0", "190", "100", "100", "100", "End")
-            Assert.Equal(New Point3d(31700, 100, 0), NewLin.Single(Function(l) l.StartPoint.X = 31700).EndPoint)
-            Dim ScrLin = IO.File.ReadAllLines(IO.Path.Combine(DwgDir, "CJADED.scr"))
-            Assert.Equal({"ParDedInp", "CJADED", "31600,0", "190", "100", "100", "100", "E"}, ScrLin.Take(8))
-            Assert.Contains("CloDis: 141.4214", ScrLin(8))
-            Assert.Equal("; TotDis: 200.0000 CloRat: 1/1", ScrLin(9))
-        Finally
-            ActDoc.Name = OldNam
-        End Try
+        ' The script goes beside the (new, unsaved) drawing.
+        Dim DwgDir = IO.Path.GetDirectoryName(TorneTix.SupExtEditor.ActEdt.Document.Name)
+        Dim NewLin = NewEnts(Of Line)(AddressOf TorneTix.ParCmdUtils.DeedEntry, "CJADED", "31600,0", "190", "100", "100", "100", "End")
+        Assert.Equal(New Point3d(31700, 100, 0), NewLin.Single(Function(l) l.StartPoint.X = 31700).EndPoint)
+        Dim ScrLin = IO.File.ReadAllLines(IO.Path.Combine(DwgDir, "CJADED.scr"))
+        Assert.Equal({"ParDedInp", "CJADED", "31600,0", "190", "100", "100", "100", "E"}, ScrLin.Take(8))
+        Assert.Contains("CloDis: 141.4214", ScrLin(8))
+        Assert.Equal("; TotDis: 200.0000 CloRat: 1/1", ScrLin(9))
     End Sub
 
     <Fact>
@@ -287,11 +280,12 @@ Public Class CmdJobsAliTests
         Assert.Empty(NewEnt)
     End Sub
 
-    ' ProLabSlp on a profile view (ProPolyline's block): the picked vertices' segments get their
-    ' grades from the 3D source line (30 run, 4 rise; 50 run, 2 fall) as texts in the view block.
+    ' ProLabSlp on a profile view (ProPolyline's block, based at its lowest level): the segment
+    ' between the picked vertices gets its grade from the 3D source line (30 run, 4 rise; not the
+    ' next one, 50 run, 2 fall) as a text in the view block.
     <Fact>
     Public Sub ProLabSlp_SegmentsOfTheProfileGetTheirGrades()
-        Dim PthHnd = AddEnt(New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(33000, 0, 10), New Point3d(33030, 0, 14), New Point3d(33060, 40, 12)}), False))
+        Dim PthHnd = AddEnt(New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(33000, 0, 210), New Point3d(33030, 0, 214), New Point3d(33060, 40, 212)}), False))
         Dim VewNam As String
         Using Dlg As New TorneTix.ProPolyline
             Dlg.Show()
@@ -306,12 +300,12 @@ Public Class CmdJobsAliTests
             Dim BlkRec As BlockTableRecord = InsRef.BlockTableRecord.GetObject(OpenMode.ForRead)
             Dim VewPly = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).OfType(Of Polyline).Single(Function(p) p.NumberOfVertices = 3)
             Dim VtxTxt As Func(Of Integer, String) = Function(i)
-                                                         Dim WldPnt = VewPly.GetPoint3dAt(i).TransformBy(InsRef.BlockTransform)
+                                                         Dim WldPnt = VewPly.GetPoint3dAt(i) + (InsRef.Position - BlkRec.Origin)
                                                          Return WldPnt.X & "," & WldPnt.Y
                                                      End Function
-            RunJob(AddressOf TorneTix.ComDrawing.AddLabels, VewPly.Handle.ToString() & " " & VtxTxt(1), "Slopes", VtxTxt(0), VtxTxt(2), "eXit")
+            RunJob(AddressOf TorneTix.ComDrawing.AddLabels, VewPly.Handle.ToString() & " " & VtxTxt(1), "Slopes", VtxTxt(0), VtxTxt(1), "eXit")
             Dim LabTxt = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).OfType(Of MText).Select(Function(m) m.Contents).ToList()
-            Assert.Contains("13.3%", LabTxt) : Assert.Contains("4.0%", LabTxt)
+            Assert.Contains("13.3%", LabTxt) : Assert.DoesNotContain("4.0%", LabTxt)
         End Using
     End Sub
 

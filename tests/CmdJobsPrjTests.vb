@@ -259,12 +259,16 @@ Public Class CmdJobsPrjTests
         Assert.Equal(New Point3d(51020, 215, 25), LabTxt.Location)
     End Sub
 
-    ' ImgGeoIns: the photo comes in as a leader from its EXIF place (UTM 33N) holding the picture, scaled by the answer.
+    ' ImgGeoIns: the photo comes in as a leader from its EXIF place (UTM 33N) holding the picture, scaled by the
+    ' answer; two photos at once each get their own (anonymous) picture block.
     <Fact>
     Public Sub ImgGeoIns_PhotoIsLeaderedAtItsGpsPlace()
         OnUtm()
-        Dim ImgFil = PhotoIn("GeoIns")
-        Dim NewMld = NewObjs(Sub() Answering("Select Images", ImgFil, Sub() RunJob(AddressOf ImgCmdUtils.GeoInsert, "2"))).OfType(Of MLeader).Single()
+        Dim ImgFil = PhotoIn("GeoIns"), TwoFil = ImgFil.Replace("GeoIns.jpg", "GeoIns2.jpg")
+        IO.File.Copy(ImgFil, TwoFil)
+        Dim MldLst = NewObjs(Sub() Answering("Select Images", """" & ImgFil & """ """ & TwoFil & """", Sub() RunJob(AddressOf ImgCmdUtils.GeoInsert, "2"))).OfType(Of MLeader).ToList()
+        Assert.Equal(2, MldLst.Select(Function(m) m.BlockContentId).Distinct().Count())
+        Dim NewMld = MldLst.First()
         Assert.Equal(500000.0, NewMld.GetFirstVertex(0).X, 2) : Assert.Equal(5039607.476, NewMld.GetFirstVertex(0).Y, 2)
         Assert.Equal(2.0, NewMld.BlockScale.X)
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
@@ -298,7 +302,7 @@ Public Class CmdJobsPrjTests
             Assert.Equal(New Drawing.Size(4, 4), NewBmp.Size)
         End Using
         Assert.Equal(New Point3d(51200, 100, 0), ImgRef.Orientation.Origin)
-        Assert.Equal(16.0, ImgRef.Orientation.Xaxis.Length, 6)
+        Assert.Equal(8.0, ImgRef.Orientation.Xaxis.Length, 6) : Assert.Equal(8.0, ImgRef.Orientation.Yaxis.Length, 6)
     End Sub
 
     ' ImgCmdUtils.Coordinates (public call; no command calls it): the image's pixel size and its corners.
@@ -314,7 +318,7 @@ Public Class CmdJobsPrjTests
     ' The tile dialog on a window at zoom 12, tiles from a loopback server; inserts the picture if asked.
     Private Shared Function TmsRun(ByVal DoIns As Boolean, ByRef ReqLst As List(Of String), ByRef PicSiz As Drawing.Size) As List(Of RasterImage)
         OnUtm()
-        Dim TilDir = WrkDir("TmsTil"), OldWeb = MapDefault.GenWebFol, OldFil = Db.Filename
+        Dim TilDir = WrkDir("TmsTil"), OldWeb = MapDefault.GenWebFol
         Dim PngStm As New IO.MemoryStream, PrtNum As Integer = 19000 + New Random().Next(1000)
         Dim SrvLst As New Concurrent.ConcurrentQueue(Of String), GotSiz As Drawing.Size
         Using TilBmp As New Drawing.Bitmap(256, 256)
@@ -334,7 +338,7 @@ Public Class CmdJobsPrjTests
                 End Try
             End While
         End Sub)
-        MapDefault.GenWebFol = TilDir : Db.Filename = IO.Path.Combine(TilDir, "Tms.dwg")
+        MapDefault.GenWebFol = TilDir
         Try
             Return NewEnts(Of RasterImage)(Sub()
                 Using Dlg As New ImgTmsTiles
@@ -349,7 +353,7 @@ Public Class CmdJobsPrjTests
             End Sub)
         Finally
             HttLsn.Close()
-            MapDefault.GenWebFol = OldWeb : Db.Filename = OldFil
+            MapDefault.GenWebFol = OldWeb
             ReqLst = SrvLst.ToList() : PicSiz = GotSiz
         End Try
     End Function
@@ -371,6 +375,10 @@ Public Class CmdJobsPrjTests
         Dim ReqLst As List(Of String) = Nothing, PicSiz As Drawing.Size
         Dim TilImg = TmsRun(True, ReqLst, PicSiz).Single()
         Assert.Equal(CDbl(PicSiz.Width) / PicSiz.Height, TilImg.Width / TilImg.Height, 1)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim ImgPth As String = CType(TilImg.ImageDefId.GetObject(OpenMode.ForRead), RasterImageDef).SourceFileName
+            Assert.Equal(IO.Path.GetDirectoryName(Db.Filename), IO.Path.GetDirectoryName(ImgPth.Replace("\", "/")))
+        End Using
     End Sub
 
     ' ImgTmsTil Save/Load: a server written to a .tms file comes back after New cleared it.
