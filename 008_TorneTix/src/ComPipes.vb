@@ -258,8 +258,9 @@ Module ComPipes
 
         Dim SelFil As SelectionFilter
         Dim LstFld As New List(Of TypedValue)
-        ' The comma-separated type list matches either entity type.
-        LstFld.Add(New TypedValue(DxfCode.Start, "AECC_PIPE,AECC_GRAPH_PROFILE_NETWORK_PART"))
+        ' Only the multilines that AddPipe2D tags under DSMW_UPDATE can be picked.
+        LstFld.Add(New TypedValue(DxfCode.Start, "MLINE"))
+        LstFld.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "DSMW_UPDATE"))
         SelFil = New SelectionFilter(LstFld.ToArray)
 
         Dim selRes As PromptSelectionResult = ActEdt.GetSelection(SelFil)
@@ -271,6 +272,8 @@ Module ComPipes
                 For Each ObjRes As ObjectId In selRes.Value.GetObjectIds
 
                     Dim EntPrf As Entity = CType(ObjRes.GetObject(OpenMode.ForRead), Entity)
+                    ' The PP2 tag tells the 2D pipes apart from other tagged multilines.
+                    If CStr(EntPrf.GetXDataForApplication("DSMW_UPDATE").AsArray()(1).Value) = Pip2Ds Then LstRes.Add(ObjRes)
 
                 Next
 
@@ -430,6 +433,28 @@ Module ComPipes
     Function SelectStructures(ByVal CurEdt As Editor) As List(Of ObjectId)
 
         Dim LstRes As New List(Of ObjectId)
+
+        Dim LstFld As New List(Of TypedValue)
+        LstFld.Add(New TypedValue(DxfCode.Start, "INSERT"))
+        LstFld.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "DSMW_UPDATE"))
+        Dim selRes As PromptSelectionResult = CurEdt.GetSelection(New SelectionFilter(LstFld.ToArray))
+
+        If selRes.Status = PromptStatus.OK Then
+
+            Using TrnPs2 As Transaction = ActDbs.TransactionManager.StartTransaction()
+
+                ' Only the inserts that AddStructure2D tags PS2 are structures; ids keep the picked order.
+                For Each ObjRes As ObjectId In selRes.Value.GetObjectIds
+                    Dim EntStr As Entity = CType(ObjRes.GetObject(OpenMode.ForRead), Entity)
+                    If CStr(EntStr.GetXDataForApplication("DSMW_UPDATE").AsArray()(1).Value) = Str2Ds Then LstRes.Add(ObjRes)
+                Next
+
+                TrnPs2.Commit()
+
+            End Using
+
+        End If
+
         Return LstRes
 
     End Function

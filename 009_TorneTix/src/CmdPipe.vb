@@ -34,6 +34,24 @@ Public Module StrCmdUtils
             Dim PjsRslt As Bricscad.EditorInput.PromptResult = SupExtEditor.ActEdt.GetKeywords(PjsOpts)
             If (PjsRslt.Status = Bricscad.EditorInput.PromptStatus.OK) Then
                 Using ThisTrans As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction()
+                    Dim StrRefs As List(Of BlockReference) = Shts.Select(Function(S) CType(S.GetObject(OpenMode.ForWrite), BlockReference)).ToList
+                    ' Station orders the structures by their distance from the first one picked,
+                    ' which stands at station zero.
+                    Dim BegPnt As Point3d = StrRefs.Item(0).Position
+                    If PjsRslt.StringResult = "Station" Then StrRefs = StrRefs.OrderBy(Function(R) SupExtPoint3d.To2D(R.Position).GetDistanceTo(SupExtPoint3d.To2D(BegPnt))).ToList
+                    ' The new names go on from the first structure's name: its text, then its number
+                    ' (1 when it has none) counting up, so MH7, MH2, MH9 become MH7, MH8, MH9.
+                    Dim StrNam As String = GetStructInfo(StrRefs.Item(0)).StrNam
+                    Dim NamPre As String = StrNam.TrimEnd("0123456789".ToCharArray)
+                    Dim NamNum As Integer = If(NamPre.Length < StrNam.Length, CInt(StrNam.Substring(NamPre.Length)), 1)
+                    '---------------------------------------------------------------
+                    For S As Integer = 0 To StrRefs.Count - 1
+                        Dim NewNam As String = NamPre & (NamNum + S).ToString
+                        Call SupExtBlockRef.SetAttributes(StrRefs.Item(S), New Dictionary(Of String, String) From {{"NAME", NewNam}})
+                        Dim DicExt As Dictionary(Of String, String) = SupExtEntity.GetExtended(StrRefs.Item(S), "DSMW_XDATA")
+                        DicExt.Item("NAME") = NewNam
+                        Call SupExtEntity.SetExtended(StrRefs.Item(S), DicExt, "DSMW_XDATA")
+                    Next
                     '---------------------------------------------------------------
                     ThisTrans.Commit()
                     '---------------------------------------------------------------
@@ -93,6 +111,7 @@ Partial Public Module PipCmdUtils
                         ' and vertex 1 as its end.
                         Dim PipBeg As Point3d = PipMln.VertexAt(0)
                         Dim PipEnd As Point3d = PipMln.VertexAt(1)
+                        VectList.Add(New Segment(PipBeg, PipEnd, 0.0))
                     Next
                     ' Only the first list returned by JoinVectors is walked. Any points in further
                     ' lists are not used.
@@ -104,8 +123,18 @@ Partial Public Module PipCmdUtils
                         ' the cost grows as segments times pipes.
                         For N As Integer = 0 To PipMlns.Count - 1
                             Dim PipMln As Mline = PipMlns.Item(N).GetObject(OpenMode.ForRead)
-                            Dim PipBeg As Point3d = PipMln.VertexAt(0)
-                            Dim PipEnd As Point3d = PipMln.VertexAt(1)
+                            ' The ends take the chosen elevation: the invert is the inside bottom,
+                            ' PipSiz the outside radius and PipThk the wall, as AddPipe3D draws them.
+                            Dim PipInf As NetPipe = GetPipeInfo(PipMln)
+                            Dim ElvOfs As Double = 0.0
+                            Select Case PjsElev
+                                Case "B" : ElvOfs = -PipInf.PipThk
+                                Case "C" : ElvOfs = PipInf.PipSiz - PipInf.PipThk
+                                Case "O" : ElvOfs = 2 * (PipInf.PipSiz - PipInf.PipThk)
+                                Case "T" : ElvOfs = 2 * PipInf.PipSiz - PipInf.PipThk
+                            End Select
+                            Dim PipBeg As New Point3d(PipMln.VertexAt(0).X, PipMln.VertexAt(0).Y, PipInf.BegInv + ElvOfs)
+                            Dim PipEnd As New Point3d(PipMln.VertexAt(1).X, PipMln.VertexAt(1).Y, PipInf.EndInv + ElvOfs)
                             Dim PipVect As New Segment(PipBeg, PipEnd, 0.0)
                             ' A result of -1 means the pipe runs against the chain. It is reversed
                             ' and then treated like a 1, a same-direction match. Any other value
@@ -134,6 +163,9 @@ Partial Public Module PipCmdUtils
                             End If
                         Next
                     Next
+                    '-------------------------------------------------------------------------
+                    ' The chain is drawn as one 3D polyline at the chosen elevations.
+                    NetElev = SupExtBlockRec.Add3dPolyline(SupExtDatabase.ModelSpace(SupExtDatabase.ActDbs, OpenMode.ForWrite), NetVect.Select(Function(V) V.Point).ToList).ObjectId
                     '-------------------------------------------------------------------------
                     Call ThisTrans.Commit()
                     '-------------------------------------------------------------------------

@@ -227,6 +227,9 @@ Partial Public Module PipCmdUtils
                             If PjsRsld.Status = Bricscad.EditorInput.PromptStatus.OK Then
                                 For Each PipOid As ObjectId In PipMlns
                                     Call SupExtRegistry.RegPutValue("MapWorks", "PipSegPrp", "NewDia", PjsRsld.Value)
+                                    ' The pipe's size is its multiline scale, which GetPipeInfo reads back.
+                                    Dim PipMln As Mline = PipOid.GetObject(OpenMode.ForWrite)
+                                    PipMln.Scale = PjsRsld.Value
                                 Next
                             End If
                         Case Is = "SLOPE"
@@ -254,6 +257,17 @@ Partial Public Module PipCmdUtils
                                     ' The entered slope is divided by 100, so 1.0 becomes 0.01.
                                     Dim PjsRsdr As Double = SupGenDouble.DivideBy(PjsRsld.Value, 100)
                                     For Each PipOid As ObjectId In PipMlns
+                                        ' The fixed end keeps its invert; the other falls from it
+                                        ' by the slope over the pipe's length in plan.
+                                        Dim PipMln As Mline = PipOid.GetObject(OpenMode.ForWrite)
+                                        Dim PipLen As Double = SupExtPoint3d.To2D(PipMln.VertexAt(0)).GetDistanceTo(SupExtPoint3d.To2D(PipMln.VertexAt(1)))
+                                        Dim DicExt As Dictionary(Of String, String) = SupExtEntity.GetExtended(PipMln, "DSMW_XDATA")
+                                        If PjsRslt2.StringResult = "Begin" Then
+                                            DicExt.Item("ENDINV") = (CDbl(DicExt.Item("BEGINV")) - PjsRsdr * PipLen).ToString
+                                        Else
+                                            DicExt.Item("BEGINV") = (CDbl(DicExt.Item("ENDINV")) + PjsRsdr * PipLen).ToString
+                                        End If
+                                        Call SupExtEntity.SetExtended(PipMln, DicExt, "DSMW_XDATA")
                                     Next
                                 End If
                             End If
