@@ -67,4 +67,38 @@ Public Class HollowJobsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PntSetNxt_NumberingGoesOnFromTheNumberSet()
+        Try
+            Assert.Contains("Set Number", RunJob(AddressOf TorneTix.PntCmdUtils.SetNext, "96010"))
+            Assert.Equal(96010, TorneTix.Points.GetNext())
+            Dim PntIds = AddPnts("", {"<Auto>", 96500.0, 0.0, 1.0, "HJN"}, {"<Auto>", 96501.0, 0.0, 1.0, "HJN"})
+            Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+                Assert.Equal({"96010", "96011"}, PntIds.Select(Function(i) TorneTix.Points.Block2Survey(i.GetObject(OpenMode.ForRead)).Point))
+            End Using
+            Assert.Equal(96012, TorneTix.Points.GetNext())
+            TorneTix.SupExtDatabase.ObjectErase(Db, PntIds)
+        Finally
+            TorneTix.Points.SetNext(0)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PntFilCmb_ReverseTurnsTheMergeOrderRound()
+        Dim TmpDir = Path.Combine(Path.GetTempPath(), "HJC" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(TmpDir)
+        File.WriteAllText(TmpDir & "a.dat", "1,100,200,10,A1" & vbLf)
+        File.WriteAllText(TmpDir & "b.dat", "1,300,400,20,B1" & vbLf)
+        Using Dlg As New TorneTix.PntFileCombine
+            Dlg.Show()
+            Dlg.PrcGrd.Rows.Add("a.dat", TmpDir) : Dlg.PrcGrd.Rows.Add("b.dat", TmpDir)
+            Dlg.OrdRev.PerformClick()
+            Assert.Equal("b.dat", Dlg.PrcGrd.Item(0, 0).Value)
+            Dlg.OutFil.Text = TmpDir & "all.dat"
+            Dlg.Accept.PerformClick()
+        End Using
+        ' a.dat is now read last, so its values win.
+        Assert.Equal({"1,100,200,10,A1"}, File.ReadAllLines(TmpDir & "all.dat"))
+    End Sub
+
 End Class

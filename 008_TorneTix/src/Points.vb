@@ -125,6 +125,8 @@ Public Module Points
             ' above the highest. For example, existing names 1, 5, 12 and "CP3" make the first
             ' auto number 13.
             AutNum = IIf(AutNum = 0, 1, AutNum + 1)
+            ' A number reserved by SetNext above that is where the numbering goes on from.
+            AutNum = Math.Max(AutNum, NextReserved())
 
             Dim PrvPrg As Short = 0
             Dim Counter As Integer = 0
@@ -645,7 +647,15 @@ Public Module Points
         Next
         ' With no numeric names the next number is 1.
         RtrInt = MaxNum + 1
-        Return RtrInt
+        Return Math.Max(RtrInt, NextReserved())
+    End Function
+
+    '''<summary>
+    '''Gets the number reserved by SetNext (0 when none is)</summary>
+    Private Function NextReserved() As Integer
+        Dim XrcDat As ResultBuffer = SupExtDatabase.XRecordGet(SupExtDatabase.ActDbs, "MapWorks", "PntNext")
+        If XrcDat Is Nothing Then Return 0
+        Return CInt(XrcDat.AsArray(0).Value)
     End Function
 
     '''<summary>
@@ -991,6 +1001,8 @@ Public Module Points
     '''Reserves a specific number in the database</summary>
     '''<param name="SetVal">Number/s to be set</param>
     Public Sub SetNext(SetVal As Integer)
+        ' Kept in the drawing, as the projection keeps its code, so GetNext and Add go on from it.
+        SupExtDatabase.XRecordSet(SupExtDatabase.ActDbs, "MapWorks", "PntNext", New ResultBuffer(New TypedValue(90, SetVal)))
     End Sub
 
     '''<summary>

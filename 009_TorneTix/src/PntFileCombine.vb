@@ -84,6 +84,15 @@ Public Class PntFileCombine
     End Sub
 
     Private Sub OrdRev_Click(sender As Object, e As EventArgs) Handles OrdRev.Click
+        ' Files are read top to bottom and later ones win, so this turns the precedence round.
+        With PrcGrd
+            Dim RowCnt As Integer = .Rows.Count - If(.AllowUserToAddRows, 1, 0)
+            For I As Integer = 0 To RowCnt - 2
+                Dim CurRow As DataGridViewRow = .Rows(RowCnt - 1)
+                .Rows.Remove(CurRow)
+                .Rows.Insert(I, CurRow)
+            Next I
+        End With
     End Sub
 
     Private Sub OutFil_TextChanged(sender As Object, e As EventArgs) Handles OutFil.TextChanged
