@@ -101,4 +101,26 @@ Public Class HollowJobsTests
         Assert.Equal({"1,100,200,10,A1"}, File.ReadAllLines(TmpDir & "all.dat"))
     End Sub
 
+    <Fact>
+    Public Sub ComSysSelect_XmlShowsTheSystemsEntry()
+        Dim XmlFil = Path.GetTempPath() & "tempfile.xml"
+        File.Delete(XmlFil)
+        Using SelDlg As New TorneTix.ComSysSelect
+            ' As the picker's callers hand it the system to start on.
+            SelDlg.PasVal.Text = "UTM84-33N"
+            SelDlg.Show()
+            SelDlg.WrkGrd.CurrentCell = SelDlg.WrkGrd(0, SelDlg.WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).First(Function(r) CStr(r.Cells(0).Value) = "UTM84-33N").Index)
+            ' The file is written, then handed to Internet Explorer, which is not here.
+            Try
+                SelDlg.XmlSho.PerformClick()
+            Catch ex As ComponentModel.Win32Exception
+            End Try
+            ' Mono's grid raises SelectionChanged while it is disposed (.NET's does not): emptied first.
+            SelDlg.WrkGrd.Rows.Clear()
+        End Using
+        Dim XmlDoc = XDocument.Load(XmlFil)
+        Assert.Equal("UTM84-33N", XmlDoc.Descendants("AutCod").Single().Value)
+        Assert.Contains("+zone=33", XmlDoc.Descendants("PrjStr").Single().Value)
+    End Sub
+
 End Class

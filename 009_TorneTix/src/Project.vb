@@ -978,6 +978,19 @@ Public Module Project
     Public Function XmlInfo(SysNam As String) As String
 
         Dim ChkStr As String = ""
+        Dim SysArr As DataRow()
+
+        Initialize()
+        SysArr = SysTbl.Select("AutCod = '" & SysNam & "'")
+        ' The entry is written as a one-row copy of the systems table.
+        If SysArr.Length > 0 Then
+            Dim XmlTbl As DataTable = SysTbl.Clone()
+            XmlTbl.ImportRow(SysArr(0))
+            Using XmlWrt As New IO.StringWriter
+                XmlTbl.WriteXml(XmlWrt)
+                ChkStr = XmlWrt.ToString
+            End Using
+        End If
 
         Return ChkStr
 
