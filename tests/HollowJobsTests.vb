@@ -123,4 +123,23 @@ Public Class HollowJobsTests
         Assert.Contains("+zone=33", XmlDoc.Descendants("PrjStr").Single().Value)
     End Sub
 
+    ' GMCUI, run where the start has not loaded the menu (no entry assembly is seen, as in the host), then again.
+    <Fact>
+    Public Sub GMCUI_LoadsTheMenuOnce()
+        Dim CadDom As AppDomain = AppDomain.CreateDomain("GMCUI", Nothing, New AppDomainSetup With {.ApplicationBase = HostRun.OutDir, .ShadowCopyFiles = "false"})
+        CadDom.DoCallBack(AddressOf MenuInDomain)
+        Assert.Equal("MapWorks", CStr(CadDom.GetData("Menus")))
+        AppDomain.Unload(CadDom)
+    End Sub
+
+    Private Shared Sub MenuInDomain()
+        TorneTix.AppCommand.GMCUI()
+        TorneTix.AppCommand.GMCUI()
+        Dim MenNam As New List(Of String)
+        For Each MenGrp As Object In Bricscad.ApplicationServices.Application.AcadApplication.MenuGroups
+            MenNam.Add(MenGrp.Name)
+        Next
+        AppDomain.CurrentDomain.SetData("Menus", String.Join(",", MenNam))
+    End Sub
+
 End Class

@@ -140,6 +140,11 @@ Partial Public Class AppCommand
     End Sub
     <CommandMethod("GMCUI")>
     Public Shared Sub GMCUI()
+        ' Loads the menu when its group is not loaded, as the start does.
+        For Each Men As Object In Bricscad.ApplicationServices.Application.AcadApplication.MenuGroups
+            If Men.Name.ToUpper() = "MAPWORKS" Then Exit Sub
+        Next
+        Bricscad.ApplicationServices.Application.AcadApplication.MenuGroups.Load(My.Application.Info.DirectoryPath & "\MapWorks.cui")
     End Sub
     <CommandMethod("GMGETKEY")> _
     Public Shared Sub GMGETKEY()
