@@ -142,4 +142,29 @@ Public Class HollowJobsTests
         AppDomain.CurrentDomain.SetData("Menus", String.Join(",", MenNam))
     End Sub
 
+    <Fact>
+    Public Sub MapFilExp_MifCarriesEachObjectsData()
+        Dim LinHnd As New List(Of String)
+        For Each XdtArr In {({"NAME", "Main St"}), ({"NAME", "B", "KIND", "Lane"})}
+            Dim NewLin As New Line(New Point3d(24400, LinHnd.Count * 10, 0), New Point3d(24420, LinHnd.Count * 10, 0))
+            LinHnd.Add(AddEnt(NewLin))
+            Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+                TorneTix.SupExtEntity.SetExtended(NewLin, Enumerable.Range(0, XdtArr.Length \ 2).ToDictionary(Function(i) XdtArr(2 * i), Function(i) XdtArr(2 * i + 1)), "DSMW_XDATA")
+                Trn.Commit()
+            End Using
+        Next
+        Dim OutFil As String = Path.Combine(Path.GetTempPath(), "HJMIF" & Guid.NewGuid().ToString("N") & ".mif")
+        Using Dlg As New TorneTix.MapExport
+            Dlg.Show()
+            Dlg.OptOth.Checked = True
+            Console.SetIn(New StringReader(String.Join(" ", LinHnd) & vbLf))
+            Dlg.ObjSel.PerformClick()
+            Dlg.TarFil.Text = OutFil
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim MifLin = File.ReadAllLines(OutFil)
+        Assert.Equal({"Columns 2", "  NAME char(7)", "  KIND char(4)"}, MifLin.SkipWhile(Function(l) Not l.StartsWith("Columns")).Take(3))
+        Assert.Equal({"""Main St"",""""", """B"",""Lane"""}, File.ReadAllLines(Path.ChangeExtension(OutFil, ".mid")))
+    End Sub
+
 End Class

@@ -351,6 +351,20 @@ Partial Public Class MapFile
                 Dim Flds As New List(Of String)
                 Dim Cols As New Dictionary(Of String, Integer)
 
+                ' Each object's DSMW_XDATA gives the columns, as wide as their longest value, and
+                ' its row of the .mid, the values quoted in column order.
+                Dim EntAtts As New List(Of Dictionary(Of String, String))
+                For Each Ent As Teigha.DatabaseServices.Entity In _EntLst
+                    Dim Atts = SupExtEntity.GetExtended(Ent, "DSMW_XDATA")
+                    For Each Att In Atts
+                        Cols(Att.Key) = Math.Max(If(Cols.ContainsKey(Att.Key), Cols(Att.Key), 1), Att.Value.Length)
+                    Next
+                    EntAtts.Add(Atts)
+                Next
+                For Each Atts In EntAtts
+                    Flds.Add(String.Join(",", Cols.Keys.Select(Function(Key) If(Atts.ContainsKey(Key), Atts(Key), "").InQuotes(""""))))
+                Next
+
                 ''http://www.manifold.net/doc/mfd8/about_importing_arc_info_coverage_layers.htm
 
                 Dim Extnts = SupExtEditor.Extents(SupExtEditor.ActEdt)
