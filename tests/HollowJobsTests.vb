@@ -167,4 +167,30 @@ Public Class HollowJobsTests
         Assert.Equal({"""Main St"",""""", """B"",""Lane"""}, File.ReadAllLines(Path.ChangeExtension(OutFil, ".mid")))
     End Sub
 
+    ' Contours as SurPndSpl groups them for its report: squares of 100 at 10, 400 at 13 and 900 at 16.
+    <Fact>
+    Public Sub PlcVolCal_TrueVolumeTakesEachLayerAsAFrustum()
+        Dim PlyIds As New List(Of ObjectId)
+        For Each SqrSid In {(10.0, 10.0), (20.0, 13.0), (30.0, 16.0)}
+            Dim SqrPly As New Polyline With {.Closed = True, .Elevation = SqrSid.Item2}
+            For Each VtxPnt In {New Point2d(0, 0), New Point2d(SqrSid.Item1, 0), New Point2d(SqrSid.Item1, SqrSid.Item1), New Point2d(0, SqrSid.Item1)}
+                SqrPly.AddVertexAt(SqrPly.NumberOfVertices, New Point2d(VtxPnt.X + 24600, VtxPnt.Y), 0, 0, 0)
+            Next
+            AddEnt(SqrPly) : PlyIds.Add(SqrPly.ObjectId)
+        Next
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.SupExtGroup.AddObjectIds(TorneTix.SupExtGroup.GroupAdd("DSCG_HJVOL", ""), PlyIds.ToArray())
+            Trn.Commit()
+        End Using
+        Using Dlg As New TorneTix.PlcVolumes With {.UseGrp = "HJVOL"}
+            Dlg.Show()
+            RunJob(Sub() Dlg.TbrMth.Text = "TrueVolume")
+            Dim VolCol = Enumerable.Range(0, 3).Select(Function(r) {CDbl(Dlg.WrkGrd(0, r).Value), CDbl(If(Dlg.WrkGrd(3, r).Value, 0.0)), CDbl(If(Dlg.WrkGrd(4, r).Value, 0.0))}).ToList()
+            Assert.Equal({10.0, 13.0, 16.0}, VolCol.Select(Function(v) v(0)))
+            Assert.Equal({0.0, 700.0, 1900.0}, VolCol.Select(Function(v) Math.Round(v(1), 6)))
+            Assert.Equal(2600.0, VolCol(2)(2), 6)
+            Dlg.Close()
+        End Using
+    End Sub
+
 End Class

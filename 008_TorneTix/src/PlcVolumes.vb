@@ -518,6 +518,25 @@ Public Class PlcVolumes
     'Find Contour Areas on Group.
     If PlyLst.Count > 0 Then
       Dim FrsTim As DateTime = Now
+      Dim EleAre As Dictionary(Of Double, AverageArea) = ElevAreaData(GrpOid, Nothing)
+      Dim CumVol As Double = 0.0#
+      For Idx As Integer = 0 To ElevLst.Count - 1
+        Dim NewRec As New ContVolume
+        NewRec.StaDep = ElevLst.Item(Idx) - ElevLst.Item(0)
+        ' Each layer is the frustum between the contour areas below and above it,
+        ' h/3 x (A1 + A2 + Sqrt(A1 x A2)), nearer the true volume than the average end areas.
+        ' For example, areas 100 and 400 three apart give 700 (the average gives 750).
+        If Idx > 0 Then
+          Dim PrvAre As Double = EleAre.Item(ElevLst.Item(Idx - 1)).RecAre
+          Dim CurAre As Double = EleAre.Item(ElevLst.Item(Idx)).RecAre
+          NewRec.CmpThk = ElevLst.Item(Idx) - ElevLst.Item(Idx - 1)
+          NewRec.RecVol = NewRec.CmpThk / 3 * (PrvAre + CurAre + Math.Sqrt(PrvAre * CurAre))
+          CumVol += NewRec.RecVol
+          NewRec.TotVol = CumVol
+        End If
+        ElevVols.Add(ElevLst.Item(Idx), NewRec)
+      Next
+      SupExtEditor.EchoString(ActEdt, "DS> Volume Processing Time ... " & Now.Subtract(FrsTim).TotalSeconds.ToString("0.0000 Seconds"), True)
     End If
 
     'Return results.
