@@ -193,4 +193,27 @@ Public Class HollowJobsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SurDisBlk_DrawsTheSurfacesPointsFacesBorderAndContours()
+        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(24800, 0, 9), New Point3d(24900, 0, 21), New Point3d(24900, 100, 21), New Point3d(24800, 100, 9)}, "HJSDB")
+        Dim OldLin As New Line(New Point3d(0, 0, 0), New Point3d(1, 1, 0)) With {.Layer = "HJPNT"}
+        TorneTix.SupExtDatabase.LayerAdd(Db, "HJPNT", -1) : AddEnt(OldLin)
+        Dim NewEnt As List(Of Entity)
+        Using Dlg As New TorneTix.SurDisplayBlock
+            Dlg.Show()
+            Dlg.SurLst.SelectedItem = "HJSDB"
+            Dlg.PntTog.Checked = True : Dlg.PntLay.Text = "HJPNT" : Dlg.PntEmp.Checked = True
+            Dlg.FacTog.Checked = True : Dlg.BdrTog.Checked = True
+            Dlg.MajTog.Checked = True : Dlg.MajLay.Text = "HJMAJ" : Dlg.MinTog.Checked = True
+            NewEnt = Added(Of Entity)(Sub() RunJob(AddressOf Dlg.Accept.PerformClick))
+        End Using
+        Assert.True(OldLin.IsErased)
+        Assert.Equal(4, NewEnt.OfType(Of DBPoint).Count(Function(p) p.Layer = "HJPNT"))
+        Assert.Equal(2, NewEnt.OfType(Of Face).Count(Function(f) f.Layer = "HJSDB_TRIANGLES"))
+        Assert.Single(NewEnt.OfType(Of Polyline3d).Where(Function(p) p.Layer = "HJSDB_BOUNDS"))
+        ' Every fifth 2.0 interval is major: 10 and 20; 12 to 18 are minor.
+        Assert.Equal({10.0, 20.0}, NewEnt.OfType(Of Polyline).Where(Function(p) p.Layer = "HJMAJ").Select(Function(p) Math.Round(p.Elevation, 6)).OrderBy(Function(z) z))
+        Assert.Equal({12.0, 14.0, 16.0, 18.0}, NewEnt.OfType(Of Polyline).Where(Function(p) p.Layer = "HJSDB_CONTMIN").Select(Function(p) Math.Round(p.Elevation, 6)).OrderBy(Function(z) z))
+    End Sub
+
 End Class
