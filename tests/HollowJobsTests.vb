@@ -216,4 +216,47 @@ Public Class HollowJobsTests
         Assert.Equal({12.0, 14.0, 16.0, 18.0}, NewEnt.OfType(Of Polyline).Where(Function(p) p.Layer = "HJSDB_CONTMIN").Select(Function(p) Math.Round(p.Elevation, 6)).OrderBy(Function(z) z))
     End Sub
 
+    ' Answers each prompt with its function's line, worked out when the prompt asks (for objects the job makes).
+    Private Class LateLines
+        Inherits TextReader
+        Private ReadOnly LinQue As Queue(Of Func(Of String))
+        Public Sub New(ByVal ParamArray LinFun() As Func(Of String))
+            LinQue = New Queue(Of Func(Of String))(LinFun)
+        End Sub
+        Public Overrides Function ReadLine() As String
+            Return If(LinQue.Count > 0, LinQue.Dequeue()(), Nothing)
+        End Function
+    End Class
+
+    ' Tags on a TIN: the tag at 25000,0 is set to 55. Boundary on a grid: the node at 25200,0 rises 2.5.
+    <Fact>
+    Public Sub SurPntEdt_TagsOnATinAndBoundaryOnAGridAreSaved()
+        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(25000, 0, 50), New Point3d(25100, 0, 50), New Point3d(25100, 100, 50), New Point3d(25000, 100, 50)}, "HJPET")
+        Dim TagHnd As Func(Of String) = Function() Db.StubObjects().OfType(Of MText).Last(Function(t) Not t.IsErased AndAlso t.Location.X = 25000 AndAlso t.Location.Y = 0).Handle.ToString()
+        Console.SetIn(New LateLines(Function() "Tags", Function() "24990,-10", Function() "25110,10", TagHnd, Function() "55", Function() ""))
+        Answering("Select Surface", "HJPET", AddressOf TorneTix.SurCmdUtils.PointEdit)
+        Assert.DoesNotContain(Db.StubObjects().OfType(Of MText), Function(t) Not t.IsErased AndAlso t.Location.X = 25000 AndAlso t.Location.Y = 0)
+        Dim AscPth = Path.Combine(Path.GetTempPath(), "HJPEG.asc")
+        File.WriteAllText(AscPth, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 25200" & vbLf & "yllcorner 0" & vbLf & "cellsize 10" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.Surfaces.Import(AscPth)
+            Trn.Commit()
+        End Using
+        Dim BndPly As New Polyline With {.Closed = True}
+        For Each VtxPnt In {New Point2d(25195, -5), New Point2d(25205, -5), New Point2d(25205, 5), New Point2d(25195, 5)}
+            BndPly.AddVertexAt(BndPly.NumberOfVertices, VtxPnt, 0, 0, 0)
+        Next
+        Dim BndHnd = AddEnt(BndPly)
+        Answering("Select Surface", "HJPEG", Sub() RunJob(AddressOf TorneTix.SurCmdUtils.PointEdit, "Boundary", BndHnd, "Relative", "2.5"))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim SurTin As New TorneTix.TinSurface
+            SurTin.LoadTin(TorneTix.Surfaces.KeyName("HJPET"), False)
+            Assert.Equal({55.0, 50.0, 50.0, 50.0}, SurTin.Points.OrderBy(Function(p) p.Y).ThenBy(Function(p) p.X).Select(Function(p) p.Z))
+            Dim SurGrd As New TorneTix.GridSurface
+            SurGrd.LoadGrid(TorneTix.Surfaces.KeyName("HJPEG"))
+            Assert.Equal(3.5, SurGrd.ElevationAt(New Point3d(25200, 0, 0)), 6)
+            Assert.Equal(2.0, SurGrd.ElevationAt(New Point3d(25210, 0, 0)), 6)
+        End Using
+    End Sub
+
 End Class

@@ -1372,6 +1372,17 @@ Public Module SurCmdUtils
                                             Dim SurGrd As New GridSurface
                                             SurGrd.LoadGrid(SurNam)
 
+                                            ' The grid nodes inside the picked closed object change
+                                            ' as the TIN points do.
+                                            For Each CurPnt As Point3d In SurGrd.GetPoints(CntExts)
+                                                If SupGenMath.PntInPoly(CurPnt, CntExts, CntPnts, False) Then
+                                                    DirVal = IIf(AbsInt = 1, DirRes.Value, CurPnt.Z + DirRes.Value)
+                                                    SurGrd.SetValue(New Point3d(CurPnt.X, CurPnt.Y, DirVal))
+                                                End If
+                                            Next
+
+                                            SurGrd.SaveGrid("")
+
                                             SurGrd = Nothing
 
                                         End If
@@ -1411,6 +1422,9 @@ Public Module SurCmdUtils
                                 Using TrnAct As Transaction = ActDbs.TransactionManager.StartTransaction
 
                                     Dim BlkRec As BlockTableRecord = SupExtDatabase.ModelSpace(ActDbs, OpenMode.ForWrite)
+
+                                    ' One tag per surface point (or grid node) inside the window.
+                                    NewPts = Surfaces.GetPoints(SurInf.SurNam, CncExt)
 
                                     For Each NewPnt As Point3d In NewPts
                                         Using TxtEnt As New MText
@@ -1469,6 +1483,25 @@ Public Module SurCmdUtils
                                 Loop
 
                                 Using TrnDis As Transaction = ActDbs.TransactionManager.StartTransaction
+
+                                    ' Each tag's elevation goes back to the point it was made at,
+                                    ' and the surface is saved, as the Boundary method does.
+                                    Dim TagPts As List(Of Point3d) = TxtCol.Select(Function(T) CType(T.GetObject(OpenMode.ForRead), MText).Location).ToList
+                                    Dim SurNam As String = Surfaces.KeyName(SurInf.SurNam)
+                                    If SurNam.StartsWith("TIN[") = True Then
+                                        Dim SurTin As New TinSurface
+                                        SurTin.LoadTin(SurNam, False)
+                                        For N As Integer = 0 To NewPts.Count - 1
+                                            Dim PntIdx As Integer = SurTin.Points.IndexOf(NewPts(N))
+                                            If PntIdx > -1 Then SurTin.Points(PntIdx) = TagPts(N)
+                                        Next
+                                        SurTin.SaveTin("")
+                                    ElseIf SurNam.StartsWith("GRD[") = True Then
+                                        Dim SurGrd As New GridSurface
+                                        SurGrd.LoadGrid(SurNam)
+                                        TagPts.ForEach(AddressOf SurGrd.SetValue)
+                                        SurGrd.SaveGrid("")
+                                    End If
 
                                     ObjectErase(ActDbs, TxtCol)
 
