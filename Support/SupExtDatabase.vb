@@ -53,8 +53,9 @@ Public Module SupExtDatabase
 
 #Region "Layers"
 
-    ''' <summary>The id of a layer, added with a colour (ACI; -1 or less leaves the default) when missing.</summary>
+    ''' <summary>The id of a layer, added with a colour (ACI; -1 or less leaves the default) when missing; no name gives the current layer.</summary>
     Public Function LayerAdd(ActDbs As Database, LayNam As String, ColIdx As Integer) As ObjectId
+        If String.IsNullOrEmpty(LayNam) Then Return ActDbs.Clayer
         Return InTrans(ActDbs, Function(WrkTrn)
                                    Dim LayTbl As LayerTable = WrkTrn.GetObject(ActDbs.LayerTableId, OpenMode.ForRead)
                                    If LayTbl.Has(LayNam) Then Return LayTbl(LayNam)

@@ -231,17 +231,10 @@ Namespace Teigha.DatabaseServices
         Public Sub ZoomExtents()
             UpdateExt(True)
         End Sub
-        ''' <summary>No DWG writer exists here: the file gets a plain text dump of the drawing, one line
-        ''' per object (handle, owner handle, type, geometry), and the drawing takes the file's name.</summary>
+        ''' <summary>No DWG writer exists here: the file gets the stand-in's own drawing form (DwgFile.vb),
+        ''' which ReadDwgFile reads back, and the drawing takes the file's name.</summary>
         Public Sub SaveAs(fileName As String, version As DwgVersion)
-            Using DmpWrt As New IO.StreamWriter(fileName, False, System.Text.Encoding.UTF8)
-                DmpWrt.WriteLine("TorneTix stand-in drawing dump (not a DWG file)")
-                DmpWrt.WriteLine("EXTMIN " & Entity.StubFmt(Extmin) & " EXTMAX " & Entity.StubFmt(Extmax))
-                For Each Obj In StubObjects()
-                    If Obj.IsErased Then Continue For
-                    DmpWrt.WriteLine(Obj.Handle.ToString() & vbTab & Obj.OwnerId.Handle.ToString() & vbTab & Obj.GetType().Name & vbTab & Obj.ToString())
-                Next
-            End Using
+            StubWriteFile(fileName)
             Filename = fileName
         End Sub
     End Class

@@ -80,8 +80,12 @@ Namespace Teigha.DatabaseServices
         Public Function SetField(propertyName As String, field As Field) As ObjectId
             If m_Fields Is Nothing Then m_Fields = New Dictionary(Of String, Field)(StringComparer.OrdinalIgnoreCase)
             m_Fields(propertyName) = field
-            If Database IsNot Nothing AndAlso field.Database Is Nothing Then Return Database.AddObject(field, ObjectId)
-            Return field.ObjectId
+            If Database Is Nothing Then Return field.ObjectId
+            ' In a drawing the field is kept in the object's extension dictionary, under ACAD_FIELD by its property.
+            CreateExtensionDictionary()
+            Dim ExtDic As DBDictionary = m_ExtDic.m_Obj
+            If Not ExtDic.Contains("ACAD_FIELD") Then ExtDic.SetAt("ACAD_FIELD", New DBDictionary())
+            Return DirectCast(ExtDic.GetAt("ACAD_FIELD").m_Obj, DBDictionary).SetAt(propertyName, field)
         End Function
         Public Function SetField(field As Field) As ObjectId
             Return SetField("TEXT", field)
@@ -665,18 +669,19 @@ Namespace Teigha.DatabaseServices
 
     Partial Public Class Database
         ''' <summary>
-        ''' Reads a drawing file into this database. The stand-in keeps drawings in memory only and
-        ''' has no reader for the DWG format: a missing file raises FileNotFoundException, any other
-        ''' file NotApplicable.
+        ''' Reads a drawing file into this database. The stand-in has no reader for the DWG format: it
+        ''' reads the drawings SaveAs writes in its own form (DwgFile.vb); a missing file raises
+        ''' FileNotFoundException, any other file NotApplicable.
         ''' </summary>
         Public Sub ReadDwgFile(fileName As String, fileSharing As IO.FileShare, allowCPConversion As Boolean, password As String)
             If Not IO.File.Exists(fileName) Then Throw New IO.FileNotFoundException("Drawing file not found.", fileName)
-            Throw New Teigha.Runtime.Exception(ErrorStatus.NotApplicable)
+            StubReadFile(fileName)
         End Sub
 
         ''' <summary>
         ''' Copies the model space of another database into this one as a block definition of the
-        ''' given name (an existing definition of that name is replaced in content).
+        ''' given name (an existing definition of that name is replaced in content), with the fields
+        ''' of its entities and the dynamic properties of that space.
         ''' </summary>
         Public Function Insert(blockName As String, dataBase As Database, preserveSourceDatabase As Boolean) As ObjectId
             Dim BlkTbl As BlockTable = BlockTableId.m_Obj
@@ -693,7 +698,14 @@ Namespace Teigha.DatabaseServices
             Dim SrcTbl As BlockTable = dataBase.BlockTableId.m_Obj
             Dim SrcSpc As BlockTableRecord = SrcTbl(BlockTableRecord.ModelSpace).m_Obj
             For Each SrcOid In SrcSpc.EntIds.Where(Function(i) Not i.IsErased).ToList()
-                BlkRec.AppendEntity(DirectCast(DirectCast(SrcOid.m_Obj, Entity).Clone(), Entity))
+                Dim NewEnt = DirectCast(DirectCast(SrcOid.m_Obj, Entity).Clone(), Entity)
+                BlkRec.AppendEntity(NewEnt)
+                NewEnt.StubCopyFields(SrcOid.m_Obj)
+            Next
+            ' A drawing saved with dynamic properties defines a dynamic block.
+            BlkRec.StubDynamicProperties.Clear()
+            For Each SrcPrp In SrcSpc.StubDynamicProperties
+                BlkRec.StubDynamicProperties.Add(New DynamicBlockReferenceProperty With {.PropertyName = SrcPrp.PropertyName, .Value = SrcPrp.Value, .ReadOnly = SrcPrp.ReadOnly, .Description = SrcPrp.Description})
             Next
             Return BlkRec.ObjectId
         End Function

@@ -236,7 +236,16 @@ Namespace Teigha.DatabaseServices
 
     Partial Public Class DBText
         Inherits Entity
-        Public Property TextString As String = ""
+        Private m_TxtStr As String = ""
+        ''' <summary>Text set to a field code in a drawing gets that field, and shows what it evaluates to (StubFieldText).</summary>
+        Public Property TextString As String
+            Get
+                Return m_TxtStr
+            End Get
+            Set(value As String)
+                m_TxtStr = StubFieldText(value)
+            End Set
+        End Property
         Public Property Position As Point3d
         Public Property AlignmentPoint As Point3d
         Public Property Height As Double = 2.5
