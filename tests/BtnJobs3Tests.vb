@@ -272,7 +272,6 @@ Public Class BtnJobs3Tests
 
     <Fact>
     Public Sub PntGroupMgr_GrpNewThenPntAddAndPntRemPickedPoints()
-        DefinePointBlock()
         Dim GrpNam As String = "B3" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpper
         Dim PntIds As String() = Nothing
         RunJob(Sub()

@@ -46,7 +46,6 @@ Public Class Cmd008aTests
 
     ' Posts survey points at the places (east, north) with the drawing's point symbol; returns their handles.
     Private Shared Function AddSurPnts(ByVal ParamArray XyArr() As Double) As List(Of String)
-        DefinePointBlock()
         Dim PntLst As New List(Of SurveyPoint)
         For Idx As Integer = 0 To XyArr.Length - 1 Step 2
             PntLst.Add(New SurveyPoint With {.Point = "<Auto>", .Easting = XyArr(Idx), .Northing = XyArr(Idx + 1), .Elevation = 10, .RawDescription = "DRW"})

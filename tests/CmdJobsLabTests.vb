@@ -66,19 +66,9 @@ Public Class CmdJobsLabTests
         Assert.Equal({10.0, 30.0}, NewDim.Select(Function(d) d.XLine1Point.Y - d.XLine2Point.Y).OrderBy(Function(v) v))
     End Sub
 
-    ' The line label block, as a user's drawing holds it (else loaded from the data folder).
-    Private Shared Sub DefineLineLabel()
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
-            If Not BlkTbl.Has(TorneTix.MapDefault.LblLinBlk) Then TorneTix.SupExtDatabase.BlockAdd(Db, TorneTix.MapDefault.LblLinBlk)
-            Trn.Commit()
-        End Using
-    End Sub
-
     ' DirDisTwo: the line label block sits at the midpoint, turned to the line.
     <Fact>
     Public Sub MapLabelsDirDisTwo_LineLabelAtTheMidpoint()
-        DefineLineLabel()
         Dim OldSet = OldIds()
         RunJob(AddressOf TorneTix.MapLabels.DirDisTwo, "1000,1000", "1000,1100", "")
         Dim NewRef = NewObjs(Of BlockReference)(OldSet).Single()
@@ -89,7 +79,6 @@ Public Class CmdJobsLabTests
     ' DirDisOne: the picked segment's label spans it from end to end (the snaps find its ends and middle).
     <Fact>
     Public Sub MapLabelsDirDisOne_LabelSpansThePickedSegment()
-        DefineLineLabel()
         Dim SegPln = AddPline(New Point2d(1200, 1000), New Point2d(1200, 1100), New Point2d(1300, 1100))
         Dim OldSet = OldIds()
         RunJob(AddressOf TorneTix.MapLabels.DirDisOne, SegPln.Handle.ToString() & " 1200,1090", "")

@@ -7,7 +7,6 @@ Public Class CmdJobsPntLabTests
 
     ' Posts survey points (east, north) with the description; returns their handles joined for a selection.
     Private Shared Function AddPnts(ByVal RawDes As String, ByVal ParamArray XyArr() As Double) As String
-        DefinePointBlock()
         Dim PntLst As New List(Of SurveyPoint)
         For Idx As Integer = 0 To XyArr.Length - 1 Step 2
             PntLst.Add(New SurveyPoint With {.Point = "<Auto>", .Easting = XyArr(Idx), .Northing = XyArr(Idx + 1), .Elevation = 10, .RawDescription = RawDes})
@@ -38,22 +37,6 @@ Public Class CmdJobsPntLabTests
         End While
         Return SndLst
     End Function
-
-    ' A label block as a user's drawing holds it (else loaded from the data folder), with its attributes.
-    Private Shared Sub DefineBlock(ByVal BlkNam As String, ByVal ParamArray AtrTags() As String)
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
-            If Not BlkTbl.Has(BlkNam) Then
-                Dim BlkRec As BlockTableRecord = TorneTix.SupExtDatabase.BlockAdd(Db, BlkNam).GetObject(OpenMode.ForWrite)
-                For Each AtrTag In AtrTags
-                    Dim AtrDef As New AttributeDefinition(Point3d.Origin, "", AtrTag, AtrTag, ObjectId.Null)
-                    BlkRec.AppendEntity(AtrDef)
-                    Trn.AddNewlyCreatedDBObject(AtrDef, True)
-                Next
-            End If
-            Trn.Commit()
-        End Using
-    End Sub
 
     Private Shared Function XdtCod(ByVal DbsEnt As Entity) As String
         Return CStr(DbsEnt.GetXDataForApplication("DSMW_UPDATE").AsArray()(1).Value)
@@ -226,24 +209,9 @@ Public Class CmdJobsPntLabTests
 
     <Fact>
     Public Sub LabCoordBlock_BlockAtEachPickUntilEnter()
-        DefineBlock("LabCrdBlk")
         Dim NewRef = NewEnts(Of BlockReference)(AddressOf TorneTix.MapLabels.CoordBlock, "42000,10", "42000,20", "")
         Assert.Equal({10.0, 20.0}, NewRef.Select(Function(r) r.Position.Y).OrderBy(Function(y) y))
         Assert.All(NewRef, Sub(r) Assert.Equal("FU1", XdtCod(r)))
-    End Sub
-
-    ' The curve label block, dynamic (angle, distance, label point) as the data folder's is.
-    Private Shared Sub DefineCurveLabel()
-        DefineBlock("LabCrvBlk")
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim BlkRec As BlockTableRecord = CType(Db.BlockTableId.GetObject(OpenMode.ForRead), BlockTable)("LabCrvBlk").GetObject(OpenMode.ForWrite)
-            If Not BlkRec.IsDynamicBlock Then
-                For Each PrpNam In {"Angle", "Distance", "LabPnt X", "LabPnt Y"}
-                    BlkRec.StubDynamicProperties.Add(New DynamicBlockReferenceProperty With {.PropertyName = PrpNam, .Value = 0.0})
-                Next
-            End If
-            Trn.Commit()
-        End Using
     End Sub
 
     ' A curve label's base, its properties and its CL1 update (texts written into the block).
@@ -259,14 +227,12 @@ Public Class CmdJobsPntLabTests
 
     <Fact>
     Public Sub LabCrvLabPik_CurveLabelFromStartToEnd()
-        DefineCurveLabel()
         IsCurveLabel(NewEnts(Of BlockReference)(AddressOf TorneTix.MapLabels.CrvLabPik, "42100,0", "42110,0", "42105,5", "").Single(), 42100, 0, 10)
     End Sub
 
     ' CrvLabOne: the snaps on the picked arc give its far end, its centre and the picked end.
     <Fact>
     Public Sub LabCrvLabOne_LabelSpansThePickedArc()
-        DefineCurveLabel()
         Dim ArcHnd = AddEnt(New Arc(New Point3d(45000, 0, 0), 10, 0, Math.PI / 2))
         Dim PikPnt As New Point3d(45000 + 10 * Math.Cos(Math.PI / 6), 10 * Math.Sin(Math.PI / 6), 0)
         IsCurveLabel(NewEnts(Of BlockReference)(AddressOf TorneTix.MapLabels.CrvLabOne, ArcHnd & " " & PikPnt.X & "," & PikPnt.Y, "").Single(), 45000, 10, 10 * Math.Sqrt(2))
@@ -287,7 +253,6 @@ Public Class CmdJobsPntLabTests
 
     <Fact>
     Public Sub LabLineCurveTable_AddTagsTheSegmentWithTheNextNumber()
-        DefineBlock("LabTagBlk", "TAGATT")
         Dim LinHnd = AddEnt(New Line(New Point3d(42500, 0, 0), New Point3d(42510, 0, 0)))
         Dim OutTxt = RunJob(Sub() TorneTix.MapLabels.LineCurveTable("L"), "Status")
         Dim LasNum = CInt(OutTxt.Split(":"c).Last().Trim())
@@ -303,7 +268,6 @@ Public Class CmdJobsPntLabTests
 
     <Fact>
     Public Sub LabObjects_LongSideLabelledShortSideTaggedAreaAtTheCentroid()
-        DefineBlock("LabCrvBlk") : DefineBlock("LabTagBlk", "TAGATT") : DefineBlock(TorneTix.MapDefault.LblLinBlk, "TOPLINE", "BOTLINE")
         Dim PlnEnt As New Polyline()
         For Each XyPnt In {New Point2d(42600, 0), New Point2d(42700, 0), New Point2d(42700, 10), New Point2d(42600, 10)}
             PlnEnt.AddVertexAt(PlnEnt.NumberOfVertices, XyPnt, 0, 0, 0)

@@ -401,7 +401,6 @@ Public Class CmdJobsPrjTests
     ' FigPntRep: each vertex with the survey point standing on it, its azimuth and distance to the next.
     <Fact>
     Public Sub FigPntRep_VertexRowsNameThePointAndTheCourse()
-        DefinePointBlock()
         Dim PntNum As String
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Points.Add(New List(Of SurveyPoint) From {New SurveyPoint With {.Point = "<Auto>", .Easting = 52100, .Northing = 0, .Elevation = 0, .RawDescription = "FPR"}}, True, "")

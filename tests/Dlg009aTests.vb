@@ -84,27 +84,9 @@ Public Class Dlg009aTests
         Return TorneTix.Alignments.CreateFromPoly(VtxLst, AliNam, 0).HorOid
     End Function
 
-    ' Defines a block holding one short line, with the attribute tags given.
-    Private Shared Sub DefBlock(ByVal BlkNam As String, ByVal ParamArray TagArr() As String)
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim BlkTbl As BlockTable = Trn.GetObject(Db.BlockTableId, OpenMode.ForWrite)
-            If Not BlkTbl.Has(BlkNam) Then
-                Dim BlkRec As New BlockTableRecord With {.Name = BlkNam}
-                BlkTbl.Add(BlkRec)
-                Trn.AddNewlyCreatedDBObject(BlkRec, True)
-                For Each NewEnt As Entity In New List(Of Entity) From {New Line(Point3d.Origin, New Point3d(1, 0, 0))}.Concat(TagArr.Select(Function(t) CType(New AttributeDefinition(Point3d.Origin, "", t, t, ObjectId.Null), Entity)))
-                    BlkRec.AppendEntity(NewEnt)
-                    Trn.AddNewlyCreatedDBObject(NewEnt, True)
-                Next
-            End If
-            Trn.Commit()
-        End Using
-    End Sub
-
     <Fact>
     Public Sub AliPntAdd_PointsAtEachStationOfTheOffsetAndTheirLine()
         AddAlign("D9APA", 20000, 0, 50)
-        DefBlock(TorneTix.MapDefault.PntSymNam, "POINT", "DESCRIPTION", "ELEVATION")
         Dim NewIds As List(Of Entity) = Nothing
         Using Dlg As New TorneTix.AliPntAdd
             Dlg.Show()
@@ -144,7 +126,6 @@ Public Class Dlg009aTests
     <Fact>
     Public Sub AliStation_MarksMajorAndMinorStationsTaggedWithTheAlignment()
         Dim AliOid = AddAlign("D9AST", 20200, 0, 100)
-        DefBlock("AliMajCen", "MAJOR", "MINOR") : DefBlock("AliMinMrk")
         Dim NewRef As List(Of BlockReference) = Nothing
         Using Dlg As New TorneTix.AliStation
             Dlg.Show()
@@ -165,7 +146,6 @@ Public Class Dlg009aTests
     <Fact>
     Public Sub AliPntImport_StationOffsetLinesBecomePoints()
         AddAlign("D9API", 20400, 0, 100)
-        DefBlock(TorneTix.MapDefault.PntSymNam, "POINT", "DESCRIPTION", "ELEVATION")
         Dim NewRef As List(Of BlockReference) = Nothing
         Using Dlg As New TorneTix.AliPntImport
             Dlg.Show()
@@ -195,7 +175,9 @@ Public Class Dlg009aTests
 
     <Fact>
     Public Sub MapSetForm_AcceptWritesTheFullDescriptionsToTheDataFolder()
-        Dim OldFol As String = TorneTix.MapDefault.GenDatFol
+        ' Accept writes every setting: the folders are put back as they were (none when there was none).
+        Dim GenKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\MapWorks\AppGenSet")
+        Dim OldFol = {"DatFol", "PntFol", "SymFol"}.ToDictionary(Function(k) k, Function(k) GenKey.GetValue(k))
         Dim TmpFol As String = IO.Path.Combine(IO.Path.GetTempPath(), "D9AMSF" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(TmpFol)
         TorneTix.MapDefault.GenDatFol = TmpFol
@@ -208,7 +190,9 @@ Public Class Dlg009aTests
             Assert.Equal("Centre Line", TorneTix.Points.DesDic("D9ACL"))
             Assert.Contains("Centre Line", IO.File.ReadAllText(IO.Path.Combine(TmpFol, "default.drt")))
         Finally
-            TorneTix.MapDefault.GenDatFol = OldFol
+            For Each FolPar In OldFol
+                If FolPar.Value Is Nothing Then GenKey.DeleteValue(FolPar.Key, False) Else GenKey.SetValue(FolPar.Key, FolPar.Value)
+            Next
             IO.Directory.Delete(TmpFol, True)
         End Try
     End Sub
@@ -229,7 +213,6 @@ Public Class Dlg009aTests
 
     <Fact>
     Public Sub AppXmlImport_CgPointsBecomeSurveyPoints()
-        DefBlock(TorneTix.MapDefault.PntSymNam, "POINT", "DESCRIPTION", "ELEVATION")
         Dim NewRef As List(Of BlockReference) = Nothing
         Using Dlg As New TorneTix.AppXmlImport
             Dlg.Show()

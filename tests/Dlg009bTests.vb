@@ -127,7 +127,6 @@ Public Class Dlg009bTests
 
     <Fact>
     Public Sub PntAddDialog_ProcessPostsPointAndAdvancesNumber()
-        DefinePointBlock()
         Using Dlg As New TorneTix.PntAddDialog
             Dlg.Show()
             Dlg.PntNum.Text = "9001" : Dlg.PntNor.Text = "7000.5" : Dlg.PntEas.Text = "3000.25"
@@ -140,7 +139,6 @@ Public Class Dlg009bTests
 
     <Fact>
     Public Sub PntAddGrid_PostsOnePointPerGridNode()
-        DefinePointBlock()
         Using Dlg As New TorneTix.PntAddGrid
             Dlg.Show()
             Dlg.LowNor.Text = "8000" : Dlg.HghNor.Text = "8010" : Dlg.IntVer.Text = "5"
@@ -208,7 +206,6 @@ Public Class Dlg009bTests
 
     <Fact>
     Public Sub PntAddTraverse_AzimuthLegComputesAndPlots()
-        DefinePointBlock()
         Dim OldIds = AllIds()
         Using Dlg As New TorneTix.PntAddTraverse
             Dlg.Show()
@@ -228,7 +225,6 @@ Public Class Dlg009bTests
 
     <Fact>
     Public Sub PntAddObjects_LineEndsBecomeNumberedPoints()
-        DefinePointBlock()
         Dim NewLin As New Line(New Point3d(23000, 0, 0), New Point3d(23030, 40, 0))
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(NewLin)
@@ -272,7 +268,6 @@ Public Class Dlg009bTests
 
     <Fact>
     Public Sub PntConvBlock_AttributedInsertBecomesPoint()
-        DefinePointBlock()
         Dim BlkRef As BlockReference
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim BlkRec As BlockTableRecord = TorneTix.SupExtDatabase.BlockAdd(Db, "D9BMON").GetObject(OpenMode.ForWrite)
@@ -307,7 +302,6 @@ Public Class Dlg009bTests
 
     <Fact>
     Public Sub PntConvText_NodeTakesNearbyTextAsElevation()
-        DefinePointBlock()
         Dim NodPnt = AddEnt(New DBPoint(New Point3d(26000, 0, 0)))
         Dim NodTxt = AddEnt(New DBText() With {.Position = New Point3d(26001, 1, 0), .Height = 1, .TextString = "123.45"})
         Dim OldIds = AllIds()
@@ -352,7 +346,6 @@ Public Class Dlg009bTests
     <Fact>
     Public Sub PntFileImport_PostsRenumberedPointsToGroup()
         Dim TmpDir = TempFiles("imp.dat", "97001,28000,50,10,CP" & vbLf & "X1,28010,60,11,TOP" & vbLf)
-        DefinePointBlock()
         Using Dlg As New TorneTix.PntFileImport
             Dlg.Show()
             Dlg.PrcGrd.Rows.Add("imp.dat", TmpDir)
@@ -423,7 +416,6 @@ Public Class Dlg009bTests
             ShpOut.WriteData(New Dictionary(Of String, String) From {{"PNT", "D9BSH1"}, {"DES", "HYDRANT"}})
             ShpOut.WriteIndex()
         End Using
-        DefinePointBlock()
         Using Dlg As New TorneTix.PntShapeRead
             Dlg.Show()
             ' As ShpSel leaves it once the file (with its .dbf) is chosen: the field lists hold the dbf fields.

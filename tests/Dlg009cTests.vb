@@ -477,7 +477,6 @@ Public Class Dlg009cTests
         For Each PntVal In {New Double() {11000, 100}, New Double() {11010, 101}, New Double() {10990, 99}}
             PntLst.Add(New TorneTix.SurveyPoint With {.Point = "C" & PntVal(1), .Easting = 50, .Northing = PntVal(0), .Elevation = PntVal(1), .RawDescription = "GND"})
         Next
-        DefinePointBlock()
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             TorneTix.Points.Add(PntLst, True, "D9CZCON")
             Trn.Commit()

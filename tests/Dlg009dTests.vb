@@ -386,7 +386,6 @@ Public Class Dlg009dTests
     <Fact>
     Public Sub SurSpotAnno_SpotTakesSurfaceElevation()
         MakeTin("D9DSPOT", 16000, 16000, 10, 0, 10, 10, 0)
-        DefBlock("SurSptElv", "ZVALUE")
         Using Dlg As New TorneTix.SurSpotAnno
             Dlg.Show()
             Dlg.SurNam.Text = "D9DSPOT" : Dlg.GenSpt.Checked = True : Dlg.MthRnd.Checked = True

@@ -297,7 +297,6 @@ Public Class MisFigTests
 
     <Fact>
     Public Sub Commit_ThenSnap_PutsVerticesOnThePoints()
-        DefinePointBlock()
         Dim FigHnd = AddFig(True, False, {P(1400, 0, 1), P(1410, 0, 2)}, FigNam:="MISFIG-BOC")
         RunJob(AddressOf FigCmdUtils.Commit, FigHnd)
         Dim SvyLst = Points.GetAll().Where(Function(p) p.RawDescription = "MISFIG-BOC").ToList()

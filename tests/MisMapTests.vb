@@ -120,7 +120,6 @@ Public Class MisMapTests
 
     <Fact>
     Public Sub AliSample_FigureCrossingsBecomePointsWithTheFigureElevation()
-        DefinePointBlock()
         Dim AliOid = AddAlign("MMSMP", 100, Vtx(72000, 0), Vtx(72100, 0))
         ' A 3D figure 10 left of the alignment rising from 10 to 20, and one 8 to the right at 5.
         Dim FigOne = AddEnt(New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(72000, 10, 10), New Point3d(72100, 10, 20)}), False))
@@ -238,7 +237,6 @@ Public Class MisMapTests
 
     <Fact>
     Public Sub AppXmlExport_PointsAndAlignmentCurvesGoToLandXml()
-        DefinePointBlock()
         AddAlign("MMXML", 1000, Vtx(76000, 0), Vtx(76100, 0, 1), Vtx(76100, 100))
         RunJob(Sub()
                    Using Trn As Transaction = Db.TransactionManager.StartTransaction()
@@ -358,7 +356,6 @@ Public Class MisMapTests
 
     <Fact>
     Public Sub AliSample_AVertexOnTheSectionIsSampledOnce()
-        DefinePointBlock()
         AddAlign("MMSMV", 0, Vtx(79000, 0), Vtx(79100, 0))
         ' The figure bends exactly at station 50, on the section line.
         Dim FigOid = AddEnt(New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(79040, 20, 1), New Point3d(79050, 5, 2), New Point3d(79040, -20, 3)}), False))

@@ -18,7 +18,6 @@ Public Class MisPntTests
         For Idx As Integer = 0 To PntArr.Length - 1 Step 5
             PntLst.Add(New SurveyPoint With {.Point = PntArr(Idx), .Easting = PntArr(Idx + 1), .Northing = PntArr(Idx + 2), .Elevation = PntArr(Idx + 3), .RawDescription = PntArr(Idx + 4)})
         Next
-        DefinePointBlock()
         RunJob(Sub()
                    Using Trn As Transaction = Db.TransactionManager.StartTransaction()
                        Points.GroupAdd(GrpNam)

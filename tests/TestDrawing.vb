@@ -2,7 +2,7 @@ Imports System.IO
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>What the test classes share: the stand-in drawing, jobs run with their prompts answered, the point symbol.</summary>
+''' <summary>What the test classes share: the stand-in drawing and jobs run with their prompts answered.</summary>
 Friend Module TestDrawing
 
     Friend Function Db() As Database
@@ -22,23 +22,6 @@ Friend Module TestDrawing
         End Try
         Return OutTxt.ToString()
     End Function
-
-    ' The drawing's point symbol (SurveyPoint with point, description and elevation attributes),
-    ' which Points.Add otherwise loads from the points folder; defined once, as a user's drawing holds it.
-    Friend Sub DefinePointBlock()
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
-            If Not BlkTbl.Has(TorneTix.MapDefault.PntSymNam) Then
-                Dim BlkRec As BlockTableRecord = TorneTix.SupExtDatabase.BlockAdd(Db, TorneTix.MapDefault.PntSymNam).GetObject(OpenMode.ForWrite)
-                For Each AtrTag In {"POINT", "DESCRIPTION", "ELEVATION"}
-                    Dim AtrDef As New AttributeDefinition(Point3d.Origin, "", AtrTag, AtrTag, ObjectId.Null)
-                    BlkRec.AppendEntity(AtrDef)
-                    Trn.AddNewlyCreatedDBObject(AtrDef, True)
-                Next
-            End If
-            Trn.Commit()
-        End Using
-    End Sub
 
     ' Runs the job answering Mono's file dialog of that title with the file (a second after it
     ' shows, once its folder is read), or the "Select Surface" list with the surface FilPth.
@@ -88,7 +71,6 @@ Friend Module TestDrawing
 
     ' Runs a job with the prompts answered by the lines; returns the live entities of one type it added.
     Friend Function NewEnts(Of T As Entity)(ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As List(Of T)
-        DefinePointBlock()
         Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
         RunJob(JobAct, LinArr)
         Return Db.StubObjects().Where(Function(o) Not OldIds.Contains(o.ObjectId)).OfType(Of T)().Where(Function(e) Not e.IsErased).ToList()
@@ -117,7 +99,6 @@ Friend Module TestDrawing
 
     ' Posts survey points (name, easting, northing, elevation, description) into the group.
     Friend Function AddPnts(ByVal GrpNam As String, ByVal ParamArray PntArr As Object()()) As List(Of ObjectId)
-        DefinePointBlock()
         Dim PntLst As New List(Of TorneTix.SurveyPoint)
         For Each PntVal In PntArr
             PntLst.Add(New TorneTix.SurveyPoint With {.Point = PntVal(0), .Easting = PntVal(1), .Northing = PntVal(2), .Elevation = PntVal(3), .RawDescription = PntVal(4)})
