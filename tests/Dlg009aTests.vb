@@ -175,9 +175,7 @@ Public Class Dlg009aTests
 
     <Fact>
     Public Sub MapSetForm_AcceptWritesTheFullDescriptionsToTheDataFolder()
-        ' Accept writes every setting: the folders are put back as they were (none when there was none).
-        Dim GenKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\MapWorks\AppGenSet")
-        Dim OldFol = {"DatFol", "PntFol", "SymFol"}.ToDictionary(Function(k) k, Function(k) GenKey.GetValue(k))
+        Dim OldFol As String = TorneTix.MapDefault.GenDatFol
         Dim TmpFol As String = IO.Path.Combine(IO.Path.GetTempPath(), "D9AMSF" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(TmpFol)
         TorneTix.MapDefault.GenDatFol = TmpFol
@@ -190,9 +188,7 @@ Public Class Dlg009aTests
             Assert.Equal("Centre Line", TorneTix.Points.DesDic("D9ACL"))
             Assert.Contains("Centre Line", IO.File.ReadAllText(IO.Path.Combine(TmpFol, "default.drt")))
         Finally
-            For Each FolPar In OldFol
-                If FolPar.Value Is Nothing Then GenKey.DeleteValue(FolPar.Key, False) Else GenKey.SetValue(FolPar.Key, FolPar.Value)
-            Next
+            TorneTix.MapDefault.GenDatFol = OldFol
             IO.Directory.Delete(TmpFol, True)
         End Try
     End Sub
