@@ -30,4 +30,49 @@ Public Class BlockFileTests
         End Using
     End Sub
 
+    ' LabLinTbl: a tagged line goes into the line table, which comes from the data folder's table block.
+    <Fact>
+    Public Sub LabLinTbl_TableFromTheShippedBlockListsTheTaggedLine()
+        Dim LinHnd = AddEnt(New Line(New Point3d(46000, 0, 0), New Point3d(46010, 0, 0)))
+        Dim TagRef = NewEnts(Of BlockReference)(Sub() TorneTix.MapLabels.LineCurveTable("L"), "Add", LinHnd, "").Single()
+        Dim TagTxt = AtrTxt(TagRef)("TAGATT")
+        ' The table fills the rows of the tags in view, as the user sees them.
+        TorneTix.SupExtEditor.ZoomWindow(Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Editor, New Point3d(46000, -5, 0), New Point3d(46010, 5, 0), 1.5)
+        ' (The block's own table stays in its definition; the one in the drawing carries the LT1 code.)
+        Dim NewTbl = NewEnts(Of Table)(Sub() TorneTix.MapLabels.LineCurveTable("L"), "Table", "46000,-20").Single(Function(t) t.GetXDataForApplication("DSMW_UPDATE") IsNot Nothing)
+        Assert.Equal("LT1", CStr(NewTbl.GetXDataForApplication("DSMW_UPDATE").AsArray()(1).Value))
+        Assert.Equal({"LINE", "BEARING", "DISTANCE"}, Enumerable.Range(0, NewTbl.Columns.Count).Select(Function(c) NewTbl.Cells(1, c).TextString))
+        Dim TagRow = Enumerable.Range(2, NewTbl.Rows.Count - 2).Single(Function(r) NewTbl.Cells(r, 0).TextString = TagTxt)
+        Assert.Equal("10.0000", NewTbl.Cells(TagRow, 2).TextString)
+    End Sub
+
+    ' The host's drawing saved with SaveAs: PntFilHar harvests its points, PrjDwgHar lists it.
+    <Fact>
+    Public Sub SavedDrawing_PointsHarvestedAndDrawingListed()
+        AddPnts("", New Object() {"H9SAV", 47000.0, 500.0, 7.5, "HARVEST ME"})
+        Dim TmpFol = IO.Path.Combine(IO.Path.GetTempPath(), "H9BFT" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(TmpFol)
+        Dim DwgPth = IO.Path.Combine(TmpFol, "Saved.dwg"), OldNam = Db.Filename
+        Try
+            Db.SaveAs(DwgPth, DwgVersion.Current)
+            Db.Filename = OldNam
+            Using Dlg As New TorneTix.PntFileHarvest
+                Dlg.Show()
+                Dlg.SrcTab.SelectedIndex = 1 : Dlg.FilLst.Items.Add(DwgPth)
+                Dlg.TarCsv.Checked = True : Dlg.TarRun.Checked = False : Dlg.TarFil.Text = IO.Path.Combine(TmpFol, "Points.csv")
+                Dlg.Accept.PerformClick()
+            End Using
+            Assert.Contains(IO.File.ReadAllLines(IO.Path.Combine(TmpFol, "Points.csv")), Function(l) l.StartsWith("H9SAV,500,47000,7.5,HARVEST ME"))
+            Using Dlg As New TorneTix.PrjDwgHarvest
+                Dlg.Show()
+                Dlg.OptFil.Checked = True : Dlg.FilLst.Items.Add(DwgPth)
+                Dlg.TarCsv.Checked = True : Dlg.TarRun.Checked = False : Dlg.TarFil.Text = IO.Path.Combine(TmpFol, "Drawings.csv")
+                Dlg.Accept.PerformClick()
+            End Using
+            Assert.StartsWith("""" & DwgPth & """", IO.File.ReadAllLines(IO.Path.Combine(TmpFol, "Drawings.csv"))(1))
+        Finally
+            IO.Directory.Delete(TmpFol, True)
+        End Try
+    End Sub
+
 End Class

@@ -235,7 +235,7 @@ Namespace Teigha.DatabaseServices
         ''' which ReadDwgFile reads back, and the drawing takes the file's name.</summary>
         Public Sub SaveAs(fileName As String, version As DwgVersion)
             StubWriteFile(fileName)
-            Filename = fileName
+            Me.Filename = fileName
         End Sub
     End Class
 End Namespace

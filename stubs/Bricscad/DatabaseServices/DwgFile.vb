@@ -24,7 +24,7 @@ Namespace Teigha.DatabaseServices
             Catch ex As XmlException
                 Throw New Teigha.Runtime.Exception(Teigha.Runtime.ErrorStatus.NotApplicable)
             End Try
-            Filename = fileName
+            Me.Filename = fileName
         End Sub
     End Class
 
