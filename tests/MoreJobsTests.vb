@@ -168,22 +168,31 @@ Public Class MoreJobsTests
         End Using
     End Sub
 
+    ' The symbol folder of the settings (as the user picks it): the shipped symbols are listed by
+    ' name, and the information button opens on the picked one.
     <Fact>
     Public Sub GenSymMan_SymbolFolderListsItsDrawingsByName()
-        Dim SymFol As String = IO.Path.Combine(IO.Path.GetTempPath(), "MJTSYM" & Guid.NewGuid().ToString("N").Substring(0, 6))
-        IO.Directory.CreateDirectory(IO.Path.Combine(SymFol, "Trees"))
-        IO.File.WriteAllBytes(IO.Path.Combine(SymFol, "Trees", "Oak.dwg"), New Byte(63) {})
+        Dim SymFol As String = TorneTix.MapDefault.GenSymFol
         TorneTix.SupExtRegistry.RegPutValue("MapWorks", "GenSymMan", "SymFol", SymFol)
+        Dim InfTtl As String = ""
         Try
-            Using Frm As New Form, Pnl As New TorneTix.GenSymMan
+            Using Frm As New Form, Pnl As New TorneTix.GenSymMan, InfTmr As New Windows.Forms.Timer With {.Interval = 250}
                 Frm.Controls.Add(Pnl) : Frm.Show()
-                Assert.Equal({"Trees"}, Pnl.FolLst.Items.Cast(Of String).ToArray)
-                Assert.Equal("Oak", CStr(Pnl.FilGrd.Item(1, 0).Value))
-                Assert.Equal(IO.Path.Combine(SymFol, "Trees", "Oak.dwg"), CStr(Pnl.FilGrd.Item(1, 0).Tag).Replace("\", "/"))
+                Assert.Equal({"Survey"}, Pnl.FolLst.Items.Cast(Of String).ToArray)
+                Assert.Equal({"Manhole", "Tree"}, Enumerable.Range(0, Pnl.FilGrd.RowCount).Select(Function(r) CStr(Pnl.FilGrd.Item(1, r).Value)).OrderBy(Function(n) n))
+                Assert.True(IO.File.Exists(CStr(Pnl.FilGrd.Item(1, 0).Tag)))
+                AddHandler InfTmr.Tick, Sub(s, e)
+                                            For Each InfFrm In Windows.Forms.Application.OpenForms.Cast(Of Form).Where(Function(f) f.Text = "Drawing Properties").ToArray()
+                                                InfTtl = InfFrm.Text : InfFrm.Close()
+                                            Next
+                                        End Sub
+                InfTmr.Start()
+                Pnl.FilGrd.CurrentCell = Pnl.FilGrd.Item(1, 0)
+                Pnl.SymInf.PerformClick()
             End Using
+            Assert.Equal("Drawing Properties", InfTtl)
         Finally
             TorneTix.SupExtRegistry.RegPutValue("MapWorks", "GenSymMan", "SymFol", "")
-            IO.Directory.Delete(SymFol, True)
         End Try
     End Sub
 
