@@ -235,7 +235,9 @@ Public Class Cmd008aTests
             ' The point symbol's texts go with it.
             Dim PntRef As BlockReference = TorneTix.SupExtObjectId.ObjMix2Oid(PntHnd).GetObject(OpenMode.ForRead)
             Dim AtrRef As AttributeReference = PntRef.AttributeCollection(0).GetObject(OpenMode.ForRead)
-            Assert.Equal(9410.0, AtrRef.Position.X, 6) : Assert.Equal(15.0, AtrRef.Position.Y, 6)
+            ' The shipped symbol holds its POINT text at 0.5,0.25 from the insert.
+            Assert.Equal(9410.0, PntRef.Position.X, 6) : Assert.Equal(15.0, PntRef.Position.Y, 6)
+            Assert.Equal(9410.0 + 0.5 * PntRef.ScaleFactors.X, AtrRef.Position.X, 6) : Assert.Equal(15.0 + 0.25 * PntRef.ScaleFactors.X, AtrRef.Position.Y, 6)
         End Using
     End Sub
 

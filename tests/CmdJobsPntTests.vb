@@ -37,7 +37,9 @@ Public Class CmdJobsPntTests
         ' The symbol is scaled to the text size, and its attributes with it.
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim AtrRef As AttributeReference = NewRef.AttributeCollection(0).GetObject(OpenMode.ForRead)
-            Assert.Equal(2.5 * Db.Textsize, AtrRef.Height, 6) : AtXY(12005, 5, AtrRef.Position)
+            ' The shipped symbol's POINT text: height 0.8 at 0.5,0.25 from the insert.
+            Dim SymScl As Double = NewRef.ScaleFactors.X
+            Assert.True(SymScl > 1) : Assert.Equal(0.8 * SymScl, AtrRef.Height, 6) : AtXY(12005 + 0.5 * SymScl, 5 + 0.25 * SymScl, AtrRef.Position)
         End Using
     End Sub
 

@@ -11,6 +11,8 @@ export MONO_IOMAP=all
 dotnet build TorneTix.sln -nologo -clp:ErrorsOnly
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
 rm -rf tests/results && mkdir -p tests/results
+# Each run starts from a new user's settings: Mono keeps the registry under the home folder.
+export HOME=$(mktemp -d)
 for cls in $(sed -n 's/^Public Class \([A-Za-z0-9]*Tests\)\b.*/\1/p' tests/*.vb | sort -u); do
   for try in 1 2; do
     timeout 300 mono "$runner" tests/bin/Debug/TorneTix.Tests.dll -noshadow -parallel none \
