@@ -79,11 +79,11 @@ Public Module SupExtCurve
     End Function
 
     ''' <summary>
-    ''' Point at a percentage (0 to 100) of the curve's length
+    ''' Point at a fraction (0 to 1) of the curve's length
     ''' </summary>
     Public Function PointAtPerc(ByVal WrkCrv As Curve, ByVal PrcVal As Double, ByVal ExtOut As Boolean) As Point3d
         Dim CrvLen As Double = WrkCrv.GetDistanceAtParameter(WrkCrv.EndParam)
-        Return PointAtDist(WrkCrv, CrvLen * PrcVal / 100.0, ExtOut)
+        Return PointAtDist(WrkCrv, CrvLen * PrcVal, ExtOut)
     End Function
 
 #End Region

@@ -614,7 +614,8 @@ Public Module SupExtEditor
 
     ''' <summary>
     ''' The point an object snap (such as "_nea", "_end", "_mid"; "" for the running OSMODE)
-    ''' finds at PikPnt. When nothing is found, KeepPik True gives PikPnt back and False the null
+    ''' finds at PikPnt (a pick on a curve is its own nearest point). When nothing is found, KeepPik
+    ''' True gives the zero point, which its callers read as "found nothing", and False the null
     ''' point (SupGenNull.Point3d).
     ''' </summary>
     <Extension>
@@ -622,9 +623,9 @@ Public Module SupExtEditor
         If String.IsNullOrEmpty(OsnMod) Then OsnMod = OsmodeString(Convert.ToInt32(SysVar("OSMODE", 0)))
         If OsnMod <> "" Then
             Dim SnpPnt As Point3d = ActEdt.Snap(OsnMod, PikPnt)
-            If Not SnpPnt.IsEqualTo(PikPnt) Then Return SnpPnt
+            If Not SnpPnt.IsEqualTo(PikPnt) OrElse OsnMod.ToLower.Contains("nea") Then Return SnpPnt
         End If
-        Return If(KeepPik, PikPnt, SupGenNull.Point3d)
+        Return If(KeepPik, New Point3d, SupGenNull.Point3d)
     End Function
 
     ' The snap modes of an OSMODE bit code, as "_end,_mid,...".

@@ -361,7 +361,7 @@ Public Module SupExtEntity
     ''' <returns>Empty when the entity holds no data of the application</returns>
     <Extension()>
     Public Function GetExtended(ByVal WrkEnt As Entity, ByVal AppNam As String) As Dictionary(Of String, String)
-        Dim RetDic As New Dictionary(Of String, String)
+        Dim RetDic As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Dim XdtBuf As ResultBuffer = WrkEnt.GetXDataForApplication(AppNam)
         If XdtBuf Is Nothing Then Return RetDic
         For Each TypVal As TypedValue In XdtBuf

@@ -126,16 +126,16 @@ Public Module SupExtStrings
         Return ToDouble(TxtStr) <> 0.0
     End Function
 
-    ''' <summary>Slope text as a ratio of rise to run: "2%" gives 0.02, "4:1" (run:rise) 0.25.</summary>
+    ''' <summary>Slope text as a percent grade: "2%" and "2" give 2, "4:1" (run:rise) 25.</summary>
     <Extension>
     Public Function ToSlope(ByVal TxtStr As String) As Double
         If IsInvalid(TxtStr) Then Return 0.0
         Dim SlpStr As String = TxtStr.Trim
-        If SlpStr.EndsWith("%") Then Return ToDouble(SlpStr.TrimEnd("%"c)) / 100.0
+        If SlpStr.EndsWith("%") Then Return ToDouble(SlpStr.TrimEnd("%"c))
         If SlpStr.Contains(":") Then
             Dim RunVal As Double = ToDouble(SplitFirst(SlpStr, ":"))
             Dim RisVal As Double = ToDouble(SplitLast(SlpStr, ":"))
-            Return If(RunVal = 0.0, 0.0, RisVal / RunVal)
+            Return If(RunVal = 0.0, 0.0, RisVal / RunVal * 100.0)
         End If
         Return ToDouble(SlpStr)
     End Function

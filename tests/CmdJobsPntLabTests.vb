@@ -218,6 +218,9 @@ Public Class CmdJobsPntLabTests
         Dim NewArc = NewEnts(Of Arc)(AddressOf TorneTix.CrvCmdUtils.PntTanTan, "44010,5", OneHnd & " 44030,0", TwoHnd & " 44000,30").Single()
         Assert.Equal(25, NewArc.Radius, 6)
         Assert.Equal(44025, NewArc.Center.X, 6) : Assert.Equal(25, NewArc.Center.Y, 6)
+        ' Counter-clockwise from the tangent point on the second line (180°) to the first (270°),
+        ' through the point (at 233°).
+        Assert.Equal(Math.PI, NewArc.StartAngle, 6) : Assert.Equal(1.5 * Math.PI, NewArc.EndAngle, 6)
     End Sub
 
 #End Region

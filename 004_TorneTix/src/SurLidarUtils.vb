@@ -650,7 +650,7 @@ Public Module SurLidarUtils
 
                     LidarConverter.ProcessFile(LidarFilespec, TargetFilespec)
 
-                ElseIf SupExtStrings.ExtContains(CloudSupport.CldImportHeaders(), IO.Path.GetExtension(LidarFilespec)) = True Then
+                ElseIf SupExtStrings.ExtContains(CloudSupport.CldImportFilters(), IO.Path.GetExtension(LidarFilespec)) = True Then
 
                     Using CloudFile1 As New CloudFile
                         CloudFile1.Import(LidarFilespec, False)

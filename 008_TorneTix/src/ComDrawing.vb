@@ -211,7 +211,7 @@ Module ComDrawing
                                         IndEnd = IndBeg
                                         IndBeg = SwpInd
                                     End If
-                                    For ICnt As Integer = IndBeg To IndEnd - 1
+                                    For ICnt As Integer = IndBeg To IndEnd
                                         GenVertexLabel(ProPln.GetPoint3dAt(ICnt))
                                     Next
                                 End If

@@ -609,9 +609,10 @@ Public Module CrvCmdUtils
                             Using myArc As New Arc
                                 myArc.SetDatabaseDefaults()
                                 myArc.Center = cenpt
-                                ' The arc runs counterclockwise from begpt to endpt.
-                                myArc.StartAngle = AngleMath(cenpt, begpt)
-                                myArc.EndAngle = AngleMath(cenpt, endpt)
+                                ' The sides were set to turn clockwise from begpt to endpt, so
+                                ' the arc runs counterclockwise from endpt to begpt.
+                                myArc.StartAngle = AngleMath(cenpt, endpt)
+                                myArc.EndAngle = AngleMath(cenpt, begpt)
                                 myArc.Radius = optdis
                                 myBTR.AppendEntity(myArc)
                                 myT.AddNewlyCreatedDBObject(myArc, True)

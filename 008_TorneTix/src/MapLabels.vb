@@ -791,6 +791,7 @@ Public Module MapLabels
                                         End If
                                     End If
                                 Next
+                                Ts.Commit()
                             End Using
                         End If
                     End If

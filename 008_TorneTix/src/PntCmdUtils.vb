@@ -2094,13 +2094,15 @@ Public Module PntCmdUtils
               Dim ACTEnti As Entity = CType(ACTPnty.ObjectId.GetObject(OpenMode.ForWrite), Entity)
               If ROTresult.StringResult = "Yes" Then
                 ' The nearest snap gives a point on the geometry, and an endpoint snap from there
-                ' gives its direction. The relative angle in degrees is added before converting to
-                ' radians.
+                ' gives its direction (radians). The relative angle in degrees is converted to
+                ' radians and added.
                 Dim PNTclose As Point3d = SupExtEditor.ActEdt.Snap("_NEA", ACTPnty.Location)
                 Dim PNTpoint As Point3d = SupExtEditor.ActEdt.Snap("_END", PNTclose)
                 Dim PNTangle As Double = SupGenMath.AngleMath(PNTclose, PNTpoint)
-                PNTangle += ROTresul.Value
-                Points.SetRotation(ACTPnty, SupGenDouble.ToRadians(PNTangle))
+                Points.SetRotation(ACTPnty, PNTangle + SupGenDouble.ToRadians(ROTresul.Value))
+              Else
+                ' Without the snap the relative angle turns the point from its current rotation.
+                Points.SetRotation(ACTPnty, CType(ACTEnti, BlockReference).Rotation + SupGenDouble.ToRadians(ROTresul.Value))
               End If
             Next
 
@@ -2648,7 +2650,8 @@ Public Module PntCmdUtils
                 Next
                 SupExtEditor.ZoomWindow(SupExtEditor.ActEdt, SumBox.MinPoint, SumBox.MaxPoint, 0.05F)
               Else
-                Dim PNTTarg As New SurveyPoint
+                ' The target starts invalid, so a number not in the drawing is reported as not found.
+                Dim PNTTarg As New SurveyPoint With {.IsValid = False}
                 For Each ACTPnty As SurveyPoint In AllPnts
                   If ACTPnty.Point.Equals(KYWresult.StringResult) Then
                     PNTTarg = ACTPnty

@@ -1587,8 +1587,8 @@ Public Module SurCmdUtils
                                         ' with 7 neighbours becomes 57.
                                         Case "Add" : LstElv += LstCnt
                                         Case "Subtract" : LstElv -= LstCnt
-                                        Case "Multiply" : LstElv -= LstCnt
-                                        Case "Divide" : LstElv -= LstCnt
+                                        Case "Multiply" : LstElv *= LstCnt
+                                        Case "Divide" : LstElv /= LstCnt
                                         ' None replaces Z with the count, turning the surface into
                                         ' a density map.
                                         Case "None" : LstElv = LstCnt

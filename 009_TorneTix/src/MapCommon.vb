@@ -46,7 +46,7 @@ Module MapCommon
 			RetVal = RetVal.Replace("[SB," & IdxStr & "]", SupGenFormat.FmtBearing(CrvInf.BegAzi, I, 0))
 			RetVal = RetVal.Replace("[SN," & IdxStr & "]", SupGenFormat.FmtDmsAng(CrvInf.BegAzi, I))
 			RetVal = RetVal.Replace("[SP," & IdxStr & "]", CrvInf.BegPnt.ToStringXY(DptFmt))
-			RetVal = RetVal.Replace("[TL," & IdxStr & "]", CrvInf.ArcCot.ToString(DptFmt))
+			RetVal = RetVal.Replace("[TL," & IdxStr & "]", CrvInf.TanLen.ToString(DptFmt))
 		Next
 		Return RetVal
 	End Function

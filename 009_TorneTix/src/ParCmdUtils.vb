@@ -543,7 +543,9 @@ Module ParCmdUtils
                                                     Dim cirObj As Arc = SupExtBlockRec.AddArc(SupExtDatabase.ModelSpace(SupExtDatabase.ActDbs, OpenMode.ForWrite), cirArc)
                                                     entLst.Add(cirObj.ObjectId)
 
-                                                    pobLst.Add(cirObj.EndPoint)
+                                                    ' The drawn arc runs counter-clockwise, so the curve's
+                                                    ' own end (for either turn) is the next course's start.
+                                                    pobLst.Add(cirArc.EndPoint)
 
                                                     Call SupExtEditor.DrawDot(SupExtEditor.ActEdt, pobLst(pobLst.Count - 1), 8)
 
@@ -629,7 +631,13 @@ Module ParCmdUtils
                                 Call SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Removing Segment " & lsvNum & " ... ", False)
                                 Call SupExtEditor.DrawClear(SupExtEditor.ActEdt)
 
-                                'Remove entity from list
+                                'Remove entity from drawing, its length from the total, and from list
+                                Using objTrn As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction()
+                                    Dim rmvCrv As Curve = entLst(entLst.Count - 1).GetObject(OpenMode.ForWrite)
+                                    totDis -= rmvCrv.GetDistanceAtParameter(rmvCrv.EndParam)
+                                    rmvCrv.Erase()
+                                    objTrn.Commit()
+                                End Using
                                 entLst.RemoveAt(entLst.Count - 1)
 
                                 Dim rvmObj As Integer = schLst(schLst.Count - 1)

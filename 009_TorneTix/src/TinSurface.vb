@@ -123,9 +123,10 @@ Public Class TinSurface
                         Next Tr1
                     End If
 
-                    ' SET POINT AND TRIANGLE COUNTS
+                    ' SET POINT AND TRIANGLE COUNTS AND EXTENTS
                     _PntCnt = _PntLst.Count
                     _TriCnt = _TriLst.Count
+                    _ExtBox = _PntLst.Extents
 
                     ' UPDATE EDGES
                     SetEdges()
