@@ -43,7 +43,7 @@ Public Class BtnJobs2Tests
         End Using
     End Sub
 
-    ' The volume grid with one row as CalVol leaves it (label, unadjusted, adjusted; the area column is removed at load).
+    ' The volume grid with one row as CalVol leaves it (label, unadjusted, adjusted; the area column is hidden at load).
     Private Shared Function VolDlg(ByVal GrdTit As String) As TorneTix.SurVolumes
         Dim Dlg As New TorneTix.SurVolumes
         Dlg.Show()

@@ -115,9 +115,7 @@ Public Class Dlg009dTests
         End Using
     End Sub
 
-    ' Skipped for the lead: the dialog removes its area column at load and still adds four values
-    ' a row; .NET drops the surplus value, Mono's DataGridView throws (Column index out of range).
-    <Fact(Skip:="Mono DataGridView throws on the surplus row value that .NET drops; lead to decide")>
+    <Fact>
     Public Sub SurVolumes_FillOfOneUnitOverTenByTen()
         AddEnts("D9D-VOLBAS", Square(7000, 7000, 0, 0, 0, 0))
         AddEnts("D9D-VOLCMP", Square(7000, 7000, 1, 1, 1, 1))

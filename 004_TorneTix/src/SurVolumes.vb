@@ -213,7 +213,8 @@ Public Class SurVolumes
         AppBnd.Checked = False
         AppBrk.Enabled = False
         AppBrk.Checked = False
-        ResGrd.Columns.Remove("ColAre")
+        ' Hidden, not removed: CalVol still fills the area of each row.
+        ResGrd.Columns("ColAre").Visible = False
 
     End Sub
 
