@@ -1,0 +1,109 @@
+Imports Xunit
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+
+''' <summary>Jobs once thrown off by a slip in the plug-in or a Support member read against its callers (issue 11), run as a licensed user reaches them, at X 150000..159999.</summary>
+Public Class SlipJobsTests
+
+    ' A file path in the class's own temp folder, any old copy removed.
+    Private Shared Function TmpFil(ByVal FilNam As String) As String
+        Dim FilPth As String = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "SlipJobsTests")).FullName, FilNam)
+        If IO.File.Exists(FilPth) Then IO.File.Delete(FilPth)
+        Return FilPth
+    End Function
+
+    ' The statistics of the surface a job adds to the drawing.
+    Private Shared Function NewSurStats(ByVal JobAct As Action) As Dictionary(Of String, String)
+        Dim OldNam As List(Of String)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            OldNam = TorneTix.Surfaces.GetNameDict.Keys.ToList()
+        End Using
+        JobAct()
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Return TorneTix.Surfaces.GetStatDict(TorneTix.Surfaces.GetNameDict.Keys.Except(OldNam).Single())
+        End Using
+    End Function
+
+#Region "Surfaces"
+
+    ' SurQuiMak Density: three points at 100, each with two others within 10: Multiply gives
+    ' 100 x 2, Divide 100 / 2.
+    <Fact>
+    Public Sub SurQuiMak_DensityMultipliesAndDivides()
+        Dim SelTxt = String.Join(" ", {New Point3d(150000, 0, 100), New Point3d(150005, 0, 100), New Point3d(150000, 5, 100)}.Select(Function(p) AddEnt(New DBPoint(p))))
+        Dim StaDic = NewSurStats(Sub() RunJob(AddressOf TorneTix.SurCmdUtils.QuickMake, SelTxt, "Density", "10", "Multiply"))
+        Assert.Equal("200.00", StaDic("MaxElevation"))
+        Threading.Thread.Sleep(1100) ' the surface is named by the second
+        StaDic = NewSurStats(Sub() RunJob(AddressOf TorneTix.SurCmdUtils.QuickMake, SelTxt, "Density", "10", "Divide"))
+        Assert.Equal("50.00", StaDic("MaxElevation"))
+    End Sub
+
+    ' SurTinMak with an exterior boundary 30..50 over points 0..95: the statistics' extents are the clipped TIN's.
+    <Fact>
+    Public Sub SurTinMak_BoundaryClipsTheExtents()
+        Dim SelLst As New List(Of String)
+        For XxxInd = 0 To 19
+            For YyyInd = 0 To 19
+                SelLst.Add(AddEnt(New DBPoint(New Point3d(151000 + XxxInd * 5, YyyInd * 5, 1))))
+            Next
+        Next
+        Dim BndPln As New Polyline()
+        For Each BndPnt In {New Point2d(151030, 30), New Point2d(151050, 30), New Point2d(151050, 50), New Point2d(151030, 50)}
+            BndPln.AddVertexAt(BndPln.NumberOfVertices, BndPnt, 0, 0, 0)
+        Next
+        BndPln.Closed = True
+        Dim BndHnd = AddEnt(BndPln)
+        RunJob(Sub() TorneTix.SurCmdUtils.TagFigures("BND"), "Assign", "Exterior", BndHnd, "eXit")
+        Dim StaDic = NewSurStats(Sub()
+                                     Using Dlg As New TorneTix.SurTinCreate
+                                         Dlg.Show()
+                                         Dlg.IgnZer.Checked = False : Dlg.AppBrk.Checked = False : Dlg.AppBnd.Checked = True
+                                         Console.SetIn(New IO.StringReader(String.Join(" ", SelLst) & " " & BndHnd & vbLf))
+                                         Dlg.SrcSel.PerformClick()
+                                         Dlg.StoEmb.Checked = True
+                                         Dlg.EmbNam.Text = "SLPTINBND"
+                                         Dlg.Accept.PerformClick()
+                                     End Using
+                                 End Sub)
+        Assert.Equal({"151030.00", "151050.00", "30.00", "50.00"}, {StaDic("MinEasting"), StaDic("MaxEasting"), StaDic("MinNorthing"), StaDic("MaxNorthing")})
+    End Sub
+
+    ' SurLidCnv on a chosen .xyz (offered by the file dialog): its points go to a .laz beside it.
+    <Fact>
+    Public Sub SurLidCnv_XyzFileBecomesLaz()
+        Dim XyzPth = TmpFil("LidCnv.xyz")
+        IO.File.WriteAllText(XyzPth, "152000,0,5" & vbLf & "152010,0,6" & vbLf & "152010,10,7" & vbLf)
+        Dim LazPth = TmpFil("LidCnv.laz")
+        Answering("Select Surface Files", XyzPth, Sub() RunJob(AddressOf TorneTix.SurLidarUtils.ConvertFiles))
+        Dim LasRdr As New LASzip.Net.laszip()
+        Assert.Equal(0, LasRdr.open_reader(LazPth, False))
+        Assert.Equal(3L, CLng(LasRdr.header.number_of_point_records))
+        LasRdr.close_reader()
+    End Sub
+
+#End Region
+
+#Region "Parcels, profiles and labels"
+
+    ' ParDedInp: a course undone leaves the drawing and the total; after a right curve (delta 90,
+    ' radius 50, from heading east) the next course starts at the curve's end.
+    <Fact>
+    Public Sub ParDedInp_UndoAndRightCurve()
+        Dim ActDoc = TorneTix.SupExtEditor.ActEdt.Document
+        Dim OldNam = ActDoc.Name
+        ActDoc.Name = TmpFil("SLP.dwg")
+        Try
+            Dim OutTxt As String = Nothing
+            Dim NewLin = NewEnts(Of Line)(Sub() OutTxt = RunJob(AddressOf TorneTix.ParCmdUtils.DeedEntry, "SLPDED", "153000,0", "190", "100", "100", "50", "Undo",
+                                                               "Curve", "Right", "DR", "90", "50", "200", "10", "End"))
+            Assert.Equal({"153000,0-153100,0", "153150,-50-153150,-60"}, NewLin.Select(Function(l) Math.Round(l.StartPoint.X, 6) & "," & Math.Round(l.StartPoint.Y, 6) & "-" & Math.Round(l.EndPoint.X, 6) & "," & Math.Round(l.EndPoint.Y, 6)).OrderBy(Function(t) t))
+            ' 100 + 50 x pi / 2 + 10.
+            Assert.Contains("TotDis: " & (110 + 25 * Math.PI).ToString("n4"), OutTxt)
+        Finally
+            ActDoc.Name = OldNam
+        End Try
+    End Sub
+
+#End Region
+
+End Class
