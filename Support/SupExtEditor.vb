@@ -623,7 +623,9 @@ Public Module SupExtEditor
         If String.IsNullOrEmpty(OsnMod) Then OsnMod = OsmodeString(Convert.ToInt32(SysVar("OSMODE", 0)))
         If OsnMod <> "" Then
             Dim SnpPnt As Point3d = ActEdt.Snap(OsnMod, PikPnt)
-            If Not SnpPnt.IsEqualTo(PikPnt) OrElse OsnMod.ToLower.Contains("nea") Then Return SnpPnt
+            ' A snap that gives the pick back found nothing, unless the pick is the snapped spot
+            ' itself (a probe beside it snaps back to it).
+            If Not SnpPnt.IsEqualTo(PikPnt) OrElse OsnMod.ToLower.Contains("nea") OrElse ActEdt.Snap(OsnMod, PikPnt + New Vector3d(0.000001, 0.000001, 0)).IsEqualTo(PikPnt) Then Return SnpPnt
         End If
         Return If(KeepPik, New Point3d, SupGenNull.Point3d)
     End Function

@@ -288,7 +288,8 @@ Public Class CmdJobsAliTests
     End Sub
 
     ' ProLabSlp on a profile view (ProPolyline's block): the picked vertices' segments get their
-    ' grades from the 3D source line (30 run, 4 rise; 50 run, 2 fall) as texts in the view block.
+    ' grades from the 3D source line (30 run, 4 rise; 50 run, 2 fall) as texts in the view block,
+    ' and the vertices their elevations.
     <Fact>
     Public Sub ProLabSlp_SegmentsOfTheProfileGetTheirGrades()
         Dim PthHnd = AddEnt(New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(33000, 0, 10), New Point3d(33030, 0, 14), New Point3d(33060, 40, 12)}), False))
@@ -309,9 +310,10 @@ Public Class CmdJobsAliTests
                                                          Dim WldPnt = VewPly.GetPoint3dAt(i).TransformBy(InsRef.BlockTransform)
                                                          Return WldPnt.X & "," & WldPnt.Y
                                                      End Function
-            RunJob(AddressOf TorneTix.ComDrawing.AddLabels, VewPly.Handle.ToString() & " " & VtxTxt(1), "Slopes", VtxTxt(0), VtxTxt(2), "eXit")
+            RunJob(AddressOf TorneTix.ComDrawing.AddLabels, VewPly.Handle.ToString() & " " & VtxTxt(1), "Slopes", VtxTxt(0), VtxTxt(2), "Vertices", VtxTxt(0), VtxTxt(2), "eXit")
             Dim LabTxt = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).OfType(Of MText).Select(Function(m) m.Contents).ToList()
             Assert.Contains("13.3%", LabTxt) : Assert.Contains("4.0%", LabTxt)
+            Assert.Equal({"10.00", "14.00", "12.00"}, LabTxt.Skip(LabTxt.IndexOf("4.0%") + 1)) ' Vertices: the picked ones and those between
         End Using
     End Sub
 

@@ -135,8 +135,9 @@ Public Class CmdJobsPntLabTests
     <Fact>
     Public Sub PntZoomTo_PointNumberCentresTheView()
         Dim PntNum = PntOf(AddPnts("ZOM", 40500, 30)).Point
-        Dim OutTxt = RunJob(AddressOf TorneTix.PntCmdUtils.ZoomTo, PntNum, "")
+        Dim OutTxt = RunJob(AddressOf TorneTix.PntCmdUtils.ZoomTo, PntNum, "NOSUCH", "")
         Assert.Contains("Point " & PntNum & "  N:30  E:40500", OutTxt)
+        Assert.Contains("DS> Point (NOSUCH) Not Found !!!", OutTxt) : Assert.DoesNotContain("Point NOSUCH", OutTxt)
         Dim CurViw = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Editor.GetCurrentView()
         Assert.Equal(New Point2d(40500, 30), CurViw.CenterPoint)
     End Sub
@@ -302,6 +303,11 @@ Public Class CmdJobsPntLabTests
         Dim XdtArr = NewRef.GetXDataForApplication("DSMW_UPDATE").AsArray()
         Assert.Equal("LT1", CStr(XdtArr(1).Value))
         Assert.Equal(LinHnd, XdtArr(2).Value.ToString())
+        ' Renumber from 7.
+        RunJob(Sub() TorneTix.MapLabels.LineCurveTable("L"), "Renumber", NewRef.Handle.ToString(), "7")
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.Equal("L7", TorneTix.SupExtBlockRef.GetAttributes(NewRef.ObjectId.GetObject(OpenMode.ForRead))("TAGATT"))
+        End Using
     End Sub
 
     <Fact>
