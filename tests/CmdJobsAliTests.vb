@@ -365,7 +365,11 @@ Public Class CmdJobsAliTests
         Assert.Equal(2, NewEnt.OfType(Of Polyline).Count(Function(p) p.Layer = "CJAHR (CUT LINE)"))
         Assert.Contains(NewEnt.OfType(Of MText), Function(t) t.Contents = "0+80.00")
         Assert.Single(NewEnt.OfType(Of Polyline), Function(p) p.Layer = "CJAHR (CENTERLINE)")
-        Assert.True(NewEnt.OfType(Of Polyline).Single(Function(p) p.Layer = "CJAHR (Boundary)").Closed)
+        Dim BndPln = NewEnt.OfType(Of Polyline).Single(Function(p) p.Layer = "CJAHR (Boundary)")
+        Assert.True(BndPln.Closed)
+        ' The first section's banks at 0.25 and 0.75 of its 20 long cut line (40..60).
+        Dim BndVtx = Enumerable.Range(0, BndPln.NumberOfVertices).Select(Function(i) BndPln.GetPoint2dAt(i)).ToList()
+        Assert.Contains(New Point2d(31720, 45), BndVtx) : Assert.Contains(New Point2d(31720, 55), BndVtx)
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Assert.True(TorneTix.Surfaces.GetObjectId("CJAHR (PF 1)").IsValid)
         End Using

@@ -312,7 +312,7 @@ Public Class Dlg009dTests
         DefBlock(BlkNam, "SLOPE", "LENGTH", "ELEV")
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim BlkRef As BlockReference = TorneTix.SupExtBlockRec.AddInsert(TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite), TorneTix.SupExtDatabase.BlockRecByName(Db, BlkNam, OpenMode.ForRead),
-                                                                             New Point3d(13004, 13005, 7), 1, 0, New Dictionary(Of String, String) From {{"SLOPE", "50"}})
+                                                                             New Point3d(13004, 13005, 7), 1, 0, New Dictionary(Of String, String) From {{"SLOPE", "50%"}})
             SelTxt = BlkRef.Handle.ToString() & vbLf
             Trn.Commit()
         End Using

@@ -104,6 +104,87 @@ Public Class SlipJobsTests
         End Try
     End Sub
 
+    ' PntEdtRot: snapped to a north-south line the point turns north (90°) plus the relative angle;
+    ' without the snap the relative angle turns it from where it stands.
+    <Fact>
+    Public Sub PntEdtRot_SnapToGeometryOrTurnByTheAngle()
+        AddEnt(New Line(New Point3d(154000, 0, 0), New Point3d(154000, 100, 0)))
+        Dim PntHnd = AddPnts("", {"<Auto>", 154000, 90, 1, "ROT"}).Single().Handle.ToString()
+        Dim RotOf As Func(Of Double) = Function()
+                                           Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+                                               Return CType(TorneTix.SupExtObjectId.ObjMix2Oid(PntHnd).GetObject(OpenMode.ForRead), BlockReference).Rotation
+                                           End Using
+                                       End Function
+        RunJob(AddressOf TorneTix.PntCmdUtils.Rotate, "Drawing", PntHnd, "Yes", "10")
+        Assert.Equal(Math.PI / 2 + Math.PI / 18, RotOf(), 9)
+        RunJob(AddressOf TorneTix.PntCmdUtils.Rotate, "Drawing", PntHnd, "No", "30")
+        Assert.Equal(Math.PI / 2 + Math.PI / 18 + Math.PI / 6, RotOf(), 9)
+    End Sub
+
+    ' LabSegLea (LS1): on a line the leader shows its bearing and length; on an arc (radius 10,
+    ' 60°) a template's [TL,2] shows the tangent length 10 tan 30°.
+    <Fact>
+    Public Sub LabSegLea_LineTextAndArcTangentLength()
+        AddEnt(New Line(New Point3d(155000, 0, 0), New Point3d(155100, 0, 0)))
+        Dim LinTxt = NewEnts(Of MText)(Sub() TorneTix.MapLabels.LeaderTools("LS1"), "155030,0", "155030,20").Single().Contents
+        Assert.Contains("100.00", LinTxt) : Assert.DoesNotContain("R=", LinTxt)
+        AddEnt(New Arc(New Point3d(155200, 0, 0), 10, 0, Math.PI / 3))
+        Dim OldTpl = TorneTix.MapDefault.LblLeaCrv
+        TorneTix.MapDefault.LblLeaCrv = "T=[TL,2]"
+        Try
+            Dim ArcTxt = NewEnts(Of MText)(Sub() TorneTix.MapLabels.LeaderTools("LS1"), "155209.84807753012,1.7364817766693", "155220,20").Single().Contents
+            Assert.Equal("T=" & (10 * Math.Tan(Math.PI / 6)).ToString("0.00"), ArcTxt)
+        Finally
+            TorneTix.MapDefault.LblLeaCrv = OldTpl
+        End Try
+    End Sub
+
+    ' LabPerOfs: each of a three-point line's vertices gets its offset to the target; the
+    ' perpendiculars only touch the line's own segments at its vertices.
+    <Fact>
+    Public Sub LabPerOfs_EveryVertexOfAThreePointLine()
+        Dim TrgHnd = AddEnt(New Line(New Point3d(156000, 0, 0), New Point3d(156100, 0, 0)))
+        Dim ObjPln As New Polyline()
+        For Each ObjPnt In {New Point2d(156010, 10), New Point2d(156050, 20), New Point2d(156090, 10)}
+            ObjPln.AddVertexAt(ObjPln.NumberOfVertices, ObjPnt, 0, 0, 0)
+        Next
+        Dim NewDim = NewEnts(Of AlignedDimension)(AddressOf TorneTix.MapLabels.DimPerpOffsets, TrgHnd, AddEnt(ObjPln))
+        Assert.Equal({10.0, 10.0, 20.0}, NewDim.Select(Function(d) Math.Round(d.XLine1Point.DistanceTo(d.XLine2Point), 6)).OrderBy(Function(l) l))
+    End Sub
+
+#End Region
+
+#Region "Drawing"
+
+    ' DrwThiPol: the cell edge running due north from (50,80) stops at the boundary (0..100).
+    <Fact>
+    Public Sub DrwThiPol_NorthRayClippedAtTheBoundary()
+        For Each KeyVal In {({"DrwPol", "Yes"}), ({"ExtSeg", "Yes"}), ({"GenRep", "No"}), ({"TrmSeg", "Yes"})}
+            TorneTix.SupExtRegistry.RegPutValue("MapWorks", "DrwThePol", KeyVal(0), KeyVal(1))
+        Next
+        Dim BndPln As New Polyline()
+        For Each BndPnt In {New Point2d(157000, 0), New Point2d(157100, 0), New Point2d(157100, 100), New Point2d(157000, 100)}
+            BndPln.AddVertexAt(BndPln.NumberOfVertices, BndPnt, 0, 0, 0)
+        Next
+        BndPln.Closed = True
+        Dim BndHnd = AddEnt(BndPln)
+        Dim PntHnd = AddPnts("", {"<Auto>", 157025, 90, 1, "THI"}, {"<Auto>", 157075, 90, 1, "THI"}, {"<Auto>", 157050, 50, 1, "THI"}).Select(Function(i) i.Handle.ToString())
+        Dim CelLst = NewEnts(Of Polyline)(AddressOf TorneTix.DrwCmdUtils.ThiessenPolygons, BndHnd, "Drawing", String.Join(" ", PntHnd))
+        Assert.Equal(3, CelLst.Count)
+        Assert.Equal(10000.0, CelLst.Sum(Function(c) c.Area), 3)
+    End Sub
+
+    ' DrwParkMod Report: a single row of 4 stalls lists its style, stall length and width.
+    <Fact>
+    Public Sub DrwParkMod_ReportListsStyleLengthWidth()
+        For Each KeyVal In {({"StaAng", "90"}), ({"StaWid", "9"}), ({"StaLen", "19"}), ({"StrWid", "0"})}
+            TorneTix.SupExtRegistry.RegPutValue("MapWorks", "DrwPrkGeo", KeyVal(0), KeyVal(1))
+        Next
+        Dim NewRef = NewEnts(Of BlockReference)(AddressOf TorneTix.DrwParkMod.Parking, "Single", "158000,0", "158036,0").Single()
+        Dim OutTxt = RunJob(AddressOf TorneTix.DrwParkMod.Parking, "Report", NewRef.Handle.ToString(), "Screen")
+        Assert.Matches("4 +Single +19\.0 +9\.0 +324\.000", OutTxt)
+    End Sub
+
 #End Region
 
 End Class

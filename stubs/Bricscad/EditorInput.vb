@@ -445,7 +445,8 @@ Namespace Bricscad.EditorInput
                     If Not WildMatch(text, Pat.Trim().Substring(1)) Then Return True
                     Continue For
                 End If
-                Dim RegStr = "^" & System.Text.RegularExpressions.Regex.Escape(Pat.Trim()).Replace("\*", ".*").Replace("\?", ".") & "$"
+                ' A backquote makes the next * or ? literal.
+                Dim RegStr = "^" & System.Text.RegularExpressions.Regex.Escape(Pat.Trim()).Replace("`\*", "\u002A").Replace("`\?", "\u003F").Replace("\*", ".*").Replace("\?", ".") & "$"
                 If System.Text.RegularExpressions.Regex.IsMatch(text, RegStr, System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then Return True
             Next
             Return False
