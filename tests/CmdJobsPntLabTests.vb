@@ -303,11 +303,16 @@ Public Class CmdJobsPntLabTests
         Dim XdtArr = NewRef.GetXDataForApplication("DSMW_UPDATE").AsArray()
         Assert.Equal("LT1", CStr(XdtArr(1).Value))
         Assert.Equal(LinHnd, XdtArr(2).Value.ToString())
-        ' Renumber from 7.
-        RunJob(Sub() TorneTix.MapLabels.LineCurveTable("L"), "Renumber", NewRef.Handle.ToString(), "7")
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Assert.Equal("L7", TorneTix.SupExtBlockRef.GetAttributes(NewRef.ObjectId.GetObject(OpenMode.ForRead))("TAGATT"))
-        End Using
+        ' Renumber from 7: the tag's attribute is changed in the drawing (its change committed).
+        Dim ModLst As New List(Of DBObject)
+        Dim ModHdl As ObjectEventHandler = Sub(s, e) ModLst.Add(e.DBObject)
+        AddHandler Db.ObjectModified, ModHdl
+        Try
+            RunJob(Sub() TorneTix.MapLabels.LineCurveTable("L"), "Renumber", NewRef.Handle.ToString(), "7")
+        Finally
+            RemoveHandler Db.ObjectModified, ModHdl
+        End Try
+        Assert.Equal("L7", ModLst.OfType(Of AttributeReference).Single(Function(a) a.OwnerId = NewRef.ObjectId).TextString)
     End Sub
 
     <Fact>

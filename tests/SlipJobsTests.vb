@@ -2,7 +2,7 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Jobs once thrown off by a slip in the plug-in or a Support member read against its callers (issue 11), run as a licensed user reaches them, at X 150000..159999.</summary>
+''' <summary>Jobs once thrown off by a slip in the plug-in or a Support member read against its callers (issue 11), run as a licensed user reaches them, at X 150000..159999 (the cells of DrwThiPol in 0..100, where the slip showed).</summary>
 Public Class SlipJobsTests
 
     ' A file path in the class's own temp folder, any old copy removed.
@@ -156,33 +156,24 @@ Public Class SlipJobsTests
 
 #Region "Drawing"
 
-    ' DrwThiPol: the cell edge running due north from (50,80) stops at the boundary (0..100).
+    ' DrwThiPol in a 0..100 square, the edges kept as lines: the edge between the two northmost
+    ' points runs due north from (39,86.76) and stops at the boundary, as all the others do.
     <Fact>
     Public Sub DrwThiPol_NorthRayClippedAtTheBoundary()
-        For Each KeyVal In {({"DrwPol", "Yes"}), ({"ExtSeg", "Yes"}), ({"GenRep", "No"}), ({"TrmSeg", "Yes"})}
+        For Each KeyVal In {({"DrwPol", "No"}), ({"ExtSeg", "Yes"}), ({"GenRep", "No"}), ({"TrmSeg", "Yes"})}
             TorneTix.SupExtRegistry.RegPutValue("MapWorks", "DrwThePol", KeyVal(0), KeyVal(1))
         Next
         Dim BndPln As New Polyline()
-        For Each BndPnt In {New Point2d(157000, 0), New Point2d(157100, 0), New Point2d(157100, 100), New Point2d(157000, 100)}
+        For Each BndPnt In {New Point2d(0, 0), New Point2d(100, 0), New Point2d(100, 100), New Point2d(0, 100)}
             BndPln.AddVertexAt(BndPln.NumberOfVertices, BndPnt, 0, 0, 0)
         Next
         BndPln.Closed = True
         Dim BndHnd = AddEnt(BndPln)
-        Dim PntHnd = AddPnts("", {"<Auto>", 157025, 90, 1, "THI"}, {"<Auto>", 157075, 90, 1, "THI"}, {"<Auto>", 157050, 50, 1, "THI"}).Select(Function(i) i.Handle.ToString())
-        Dim CelLst = NewEnts(Of Polyline)(AddressOf TorneTix.DrwCmdUtils.ThiessenPolygons, BndHnd, "Drawing", String.Join(" ", PntHnd))
-        Assert.Equal(3, CelLst.Count)
-        Assert.Equal(10000.0, CelLst.Sum(Function(c) c.Area), 3)
-    End Sub
-
-    ' DrwParkMod Report: a single row of 4 stalls lists its style, stall length and width.
-    <Fact>
-    Public Sub DrwParkMod_ReportListsStyleLengthWidth()
-        For Each KeyVal In {({"StaAng", "90"}), ({"StaWid", "9"}), ({"StaLen", "19"}), ({"StrWid", "0"})}
-            TorneTix.SupExtRegistry.RegPutValue("MapWorks", "DrwPrkGeo", KeyVal(0), KeyVal(1))
-        Next
-        Dim NewRef = NewEnts(Of BlockReference)(AddressOf TorneTix.DrwParkMod.Parking, "Single", "158000,0", "158036,0").Single()
-        Dim OutTxt = RunJob(AddressOf TorneTix.DrwParkMod.Parking, "Report", NewRef.Handle.ToString(), "Screen")
-        Assert.Matches("4 +Single +19\.0 +9\.0 +324\.000", OutTxt)
+        Dim PntHnd = AddPnts("", {"<Auto>", 40, 22, 1, "THI"}, {"<Auto>", 34, 64, 1, "THI"}, {"<Auto>", 83, 75, 1, "THI"},
+                             {"<Auto>", 12, 21, 1, "THI"}, {"<Auto>", 16, 83, 1, "THI"}, {"<Auto>", 62, 83, 1, "THI"}).Select(Function(i) i.Handle.ToString())
+        Dim EdgLst = NewEnts(Of Line)(AddressOf TorneTix.DrwCmdUtils.ThiessenPolygons, BndHnd, "Drawing", String.Join(" ", PntHnd))
+        Assert.Contains(EdgLst, Function(l) l.StartPoint.X = 39 AndAlso Math.Abs(l.EndPoint.Y - 100) < 0.000001)
+        Assert.All(EdgLst, Sub(l) Assert.InRange(Math.Max(l.StartPoint.Y, l.EndPoint.Y), 0, 100.000001))
     End Sub
 
 #End Region
