@@ -612,7 +612,8 @@ Public Module SupExtEditor
 
     ''' <summary>
     ''' The point an object snap (such as "_nea", "_end", "_mid"; "" for the running OSMODE)
-    ''' finds at PikPnt. When nothing is found, KeepPik True gives PikPnt back and False the null
+    ''' finds at PikPnt (a pick on a curve is its own nearest point). When nothing is found, KeepPik
+    ''' True gives the zero point, which its callers read as "found nothing", and False the null
     ''' point (SupGenNull.Point3d).
     ''' </summary>
     <Extension>
@@ -620,9 +621,11 @@ Public Module SupExtEditor
         If String.IsNullOrEmpty(OsnMod) Then OsnMod = OsmodeString(Convert.ToInt32(SysVar("OSMODE", 0)))
         If OsnMod <> "" Then
             Dim SnpPnt As Point3d = ActEdt.Snap(OsnMod, PikPnt)
-            If Not SnpPnt.IsEqualTo(PikPnt) Then Return SnpPnt
+            ' A snap that gives the pick back found nothing, unless the pick is the snapped spot
+            ' itself (a probe beside it snaps back to it).
+            If Not SnpPnt.IsEqualTo(PikPnt) OrElse OsnMod.ToLower.Contains("nea") OrElse ActEdt.Snap(OsnMod, PikPnt + New Vector3d(0.000001, 0.000001, 0)).IsEqualTo(PikPnt) Then Return SnpPnt
         End If
-        Return If(KeepPik, PikPnt, SupGenNull.Point3d)
+        Return If(KeepPik, New Point3d, SupGenNull.Point3d)
     End Function
 
     ' The snap modes of an OSMODE bit code, as "_end,_mid,...".

@@ -281,7 +281,8 @@ Public Class CmdJobsAliTests
 
     ' ProLabSlp on a profile view (ProPolyline's block, based at its lowest level): the segment
     ' between the picked vertices gets its grade from the 3D source line (30 run, 4 rise; not the
-    ' next one, 50 run, 2 fall) as a text in the view block.
+    ' next one, 50 run, 2 fall) as a text in the view block, and the picked vertices and those
+    ' between them their elevations.
     <Fact>
     Public Sub ProLabSlp_SegmentsOfTheProfileGetTheirGrades()
         Dim PthHnd = AddEnt(New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(33000, 0, 210), New Point3d(33030, 0, 214), New Point3d(33060, 40, 212)}), False))
@@ -302,9 +303,10 @@ Public Class CmdJobsAliTests
                                                          Dim WldPnt = VewPly.GetPoint3dAt(i) + (InsRef.Position - BlkRec.Origin)
                                                          Return WldPnt.X & "," & WldPnt.Y
                                                      End Function
-            RunJob(AddressOf TorneTix.ComDrawing.AddLabels, VewPly.Handle.ToString() & " " & VtxTxt(1), "Slopes", VtxTxt(0), VtxTxt(1), "eXit")
+            RunJob(AddressOf TorneTix.ComDrawing.AddLabels, VewPly.Handle.ToString() & " " & VtxTxt(1), "Slopes", VtxTxt(0), VtxTxt(1), "Vertices", VtxTxt(0), VtxTxt(2), "eXit")
             Dim LabTxt = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).OfType(Of MText).Select(Function(m) m.Contents).ToList()
             Assert.Contains("13.3%", LabTxt) : Assert.DoesNotContain("4.0%", LabTxt)
+            Assert.Equal({"210.00", "214.00", "212.00"}, LabTxt.Skip(LabTxt.IndexOf("13.3%") + 1))
         End Using
     End Sub
 
@@ -356,7 +358,11 @@ Public Class CmdJobsAliTests
         Assert.Equal(2, NewEnt.OfType(Of Polyline).Count(Function(p) p.Layer = "CJAHR (CUT LINE)"))
         Assert.Contains(NewEnt.OfType(Of MText), Function(t) t.Contents = "0+80.00")
         Assert.Single(NewEnt.OfType(Of Polyline), Function(p) p.Layer = "CJAHR (CENTERLINE)")
-        Assert.True(NewEnt.OfType(Of Polyline).Single(Function(p) p.Layer = "CJAHR (Boundary)").Closed)
+        Dim BndPln = NewEnt.OfType(Of Polyline).Single(Function(p) p.Layer = "CJAHR (Boundary)")
+        Assert.True(BndPln.Closed)
+        ' The first section's banks at 0.25 and 0.75 of its 20 long cut line (40..60).
+        Dim BndVtx = Enumerable.Range(0, BndPln.NumberOfVertices).Select(Function(i) BndPln.GetPoint2dAt(i)).ToList()
+        Assert.Contains(New Point2d(31720, 45), BndVtx) : Assert.Contains(New Point2d(31720, 55), BndVtx)
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Assert.True(TorneTix.Surfaces.GetObjectId("CJAHR (PF 1)").IsValid)
         End Using

@@ -118,8 +118,9 @@ Public Class CmdJobsPntLabTests
     <Fact>
     Public Sub PntZoomTo_PointNumberCentresTheView()
         Dim PntNum = PntOf(AddPnts("ZOM", 40500, 30)).Point
-        Dim OutTxt = RunJob(AddressOf TorneTix.PntCmdUtils.ZoomTo, PntNum, "")
+        Dim OutTxt = RunJob(AddressOf TorneTix.PntCmdUtils.ZoomTo, PntNum, "NOSUCH", "")
         Assert.Contains("Point " & PntNum & "  N:30  E:40500", OutTxt)
+        Assert.Contains("DS> Point (NOSUCH) Not Found !!!", OutTxt) : Assert.DoesNotContain("Point NOSUCH", OutTxt)
         Dim CurViw = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Editor.GetCurrentView()
         Assert.Equal(New Point2d(40500, 30), CurViw.CenterPoint)
     End Sub
@@ -201,6 +202,9 @@ Public Class CmdJobsPntLabTests
         Dim NewArc = NewEnts(Of Arc)(AddressOf TorneTix.CrvCmdUtils.PntTanTan, "44010,5", OneHnd & " 44030,0", TwoHnd & " 44000,30").Single()
         Assert.Equal(25, NewArc.Radius, 6)
         Assert.Equal(44025, NewArc.Center.X, 6) : Assert.Equal(25, NewArc.Center.Y, 6)
+        ' Counter-clockwise from the tangent point on the second line (180°) to the first (270°),
+        ' through the point (at 233°).
+        Assert.Equal(Math.PI, NewArc.StartAngle, 6) : Assert.Equal(1.5 * Math.PI, NewArc.EndAngle, 6)
     End Sub
 
 #End Region
@@ -264,6 +268,16 @@ Public Class CmdJobsPntLabTests
         Dim XdtArr = NewRef.GetXDataForApplication("DSMW_UPDATE").AsArray()
         Assert.Equal("LT1", CStr(XdtArr(1).Value))
         Assert.Equal(LinHnd, XdtArr(2).Value.ToString())
+        ' Renumber from 7: the tag's attribute is changed in the drawing (its change committed).
+        Dim ModLst As New List(Of DBObject)
+        Dim ModHdl As ObjectEventHandler = Sub(s, e) ModLst.Add(e.DBObject)
+        AddHandler Db.ObjectModified, ModHdl
+        Try
+            RunJob(Sub() TorneTix.MapLabels.LineCurveTable("L"), "Renumber", NewRef.Handle.ToString(), "7")
+        Finally
+            RemoveHandler Db.ObjectModified, ModHdl
+        End Try
+        Assert.Equal("L7", ModLst.OfType(Of AttributeReference).Single(Function(a) a.OwnerId = NewRef.ObjectId).TextString)
     End Sub
 
     <Fact>
