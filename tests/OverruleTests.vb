@@ -35,6 +35,8 @@ Public Class OverruleTests
         For Each TxtStr In {"-10.00%", "2.50%", "10.00", "20.00", "0+00.00", "0+10.00", "0+30.00", "10.000", "9.000", "9.500"}
             Assert.Contains(DrwLst, Function(d) d.Contains(": text """ & TxtStr & """ at "))
         Next
+        ' The vertex labels keep the figure's colour, not the last segment's.
+        Assert.DoesNotContain(DrwLst, Function(d) d.Contains("""0+10.00""") AndAlso d.Contains(" colour "))
         ' Two segments, three ticks, two arrows of three strokes.
         Assert.Equal(11, DrwLst.Where(Function(d) d.Contains(": line ")).Count)
         RunJob(AddressOf FigCmdUtils.DeleteLabels)

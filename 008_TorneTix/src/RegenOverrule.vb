@@ -194,12 +194,15 @@ Public Class RegenOverrule
         Dim TxtSty As New TextStyle With {.TextSize = SupExtEditor.TextSize(SupExtEditor.ActEdt())}
         Dim TxtHgt As Double = TxtSty.TextSize
         Dim StaVal As Double = 0
+        Dim EntClr As EntityColor = wd.SubEntityTraits.TrueColor
         For VtxIdx As Integer = 0 To VtxLst.Count - 1
             If SegCnt < 1 Then Exit For
             Dim BegPnt As Point3d = VtxLst(VtxIdx).Point, EndPnt As Point3d = VtxLst((VtxIdx + 1) Mod VtxLst.Count).Point
             ' The last vertex of an open figure takes the direction of the segment ending there.
             Dim SegAzi As Double = If(VtxIdx < SegCnt, SupGenMath.Azimuth(BegPnt, EndPnt), SupGenMath.Azimuth(VtxLst(VtxIdx - 1).Point, BegPnt))
             If VtxLbl Then
+                ' In the figure's own colour, not the last segment's.
+                If UseCol Then wd.SubEntityTraits.TrueColor = EntClr
                 If VtxTic Then wd.Geometry.WorldLine(SupGenMath.PntPolar(BegPnt, SegAzi - 90, TxtHgt / 2), SupGenMath.PntPolar(BegPnt, SegAzi + 90, TxtHgt / 2))
                 If VtxSta Then DrawText(wd, SupGenMath.PntPolar(BegPnt, SegAzi - 90, TxtHgt * 1.5), SegAzi, TxtSty, StaVal.ToString(Alignments.StationFormat(ObjectId.Null)))
                 If VtxElv Then DrawText(wd, SupGenMath.PntPolar(BegPnt, SegAzi + 90, TxtHgt * 1.5), SegAzi, TxtSty, BegPnt.Z.ToString("0.000"))
