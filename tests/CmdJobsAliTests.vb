@@ -205,8 +205,9 @@ Public Class CmdJobsAliTests
 
     <Fact>
     Public Sub ParDedInp_CallsDrawLinesAndEndWritesTheScriptWithClosure()
-        ' The script goes beside the (new, unsaved) drawing.
+        ' The script goes beside the (new, unsaved) drawing, in its folder (not the working folder).
         Dim DwgDir = IO.Path.GetDirectoryName(TorneTix.SupExtEditor.ActEdt.Document.Name)
+        Assert.True(IO.Path.IsPathRooted(DwgDir))
         Dim NewLin = NewEnts(Of Line)(AddressOf TorneTix.ParCmdUtils.DeedEntry, "CJADED", "31600,0", "190", "100", "100", "100", "End")
         Assert.Equal(New Point3d(31700, 100, 0), NewLin.Single(Function(l) l.StartPoint.X = 31700).EndPoint)
         Dim ScrLin = IO.File.ReadAllLines(IO.Path.Combine(DwgDir, "CJADED.scr"))

@@ -74,6 +74,11 @@ Public Class CmdJobsLabTests
         Dim NewRef = NewObjs(Of BlockReference)(OldSet).Single()
         Assert.Equal(New Point3d(1000, 1050, 0), NewRef.Position)
         Assert.Equal(Math.PI / 2.0, NewRef.Rotation, 9)
+        ' Its texts (bearing and distance) turn with it.
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim AtrRot = NewRef.AttributeCollection.Cast(Of ObjectId).Select(Function(i) CType(i.GetObject(OpenMode.ForRead), AttributeReference).Rotation).ToList()
+            Assert.Equal(2, AtrRot.Count) : Assert.All(AtrRot, Sub(r) Assert.Equal(Math.PI / 2.0, r, 9))
+        End Using
     End Sub
 
     ' DirDisOne: the picked segment's label spans it from end to end (the snaps find its ends and middle).
