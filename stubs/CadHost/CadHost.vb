@@ -289,6 +289,10 @@ Public Module HostMain
                 End If
             Loop
             Return Sb.ToString()
+        ElseIf Chr = "'"c Then
+            ' A quoted item is taken as it stands.
+            Pos += 1
+            Return ParseItem(Txt, Pos)
         ElseIf Chr = ")"c Then
             Throw New FormatException("extra right paren on input")
         Else
