@@ -46,7 +46,7 @@ Public Class BlockFileTests
         Assert.Equal("10.0000", NewTbl.Cells(TagRow, 2).TextString)
     End Sub
 
-    ' The host's drawing saved with SaveAs: PntFilHar harvests its points, PrjDwgHar lists it.
+    ' The host's drawing saved with SaveAs: PntFilHar harvests its points, PrjDwgHar lists it with its extents.
     <Fact>
     Public Sub SavedDrawing_PointsHarvestedAndDrawingListed()
         AddPnts("", New Object() {"H9SAV", 47000.0, 500.0, 7.5, "HARVEST ME"})
@@ -69,7 +69,10 @@ Public Class BlockFileTests
                 Dlg.TarCsv.Checked = True : Dlg.TarRun.Checked = False : Dlg.TarFil.Text = IO.Path.Combine(TmpFol, "Drawings.csv")
                 Dlg.Accept.PerformClick()
             End Using
-            Assert.StartsWith("""" & DwgPth & """", IO.File.ReadAllLines(IO.Path.Combine(TmpFol, "Drawings.csv"))(1))
+            Dim DwgRow = IO.File.ReadAllLines(IO.Path.Combine(TmpFol, "Drawings.csv"))(1)
+            Assert.StartsWith("""" & DwgPth & """", DwgRow)
+            ' Its extents (MaxNor, MaxEas) take in the harvested point.
+            Assert.True(CDbl(DwgRow.Split(","c)(5)) >= 500 AndAlso CDbl(DwgRow.Split(","c)(6)) >= 47000, DwgRow)
         Finally
             IO.Directory.Delete(TmpFol, True)
         End Try

@@ -232,8 +232,10 @@ Namespace Teigha.DatabaseServices
             UpdateExt(True)
         End Sub
         ''' <summary>No DWG writer exists here: the file gets the stand-in's own drawing form (DwgFile.vb),
-        ''' which ReadDwgFile reads back, and the drawing takes the file's name.</summary>
+        ''' which ReadDwgFile reads back, and the drawing takes the file's name. The saved extents take
+        ''' in model space, as the host keeps them while the drawing grows.</summary>
         Public Sub SaveAs(fileName As String, version As DwgVersion)
+            UpdateExt(True)
             StubWriteFile(fileName)
             Me.Filename = fileName
         End Sub
