@@ -46,7 +46,7 @@ Public Class BlockFileTests
         Assert.Equal("10.0000", NewTbl.Cells(TagRow, 2).TextString)
     End Sub
 
-    ' The host's drawing saved with SaveAs: PntFilHar harvests its points, PrjDwgHar lists it.
+    ' The host's drawing saved with SaveAs: PntFilHar harvests its points, PrjDwgHar lists it with its extents.
     <Fact>
     Public Sub SavedDrawing_PointsHarvestedAndDrawingListed()
         AddPnts("", New Object() {"H9SAV", 47000.0, 500.0, 7.5, "HARVEST ME"})
@@ -69,10 +69,31 @@ Public Class BlockFileTests
                 Dlg.TarCsv.Checked = True : Dlg.TarRun.Checked = False : Dlg.TarFil.Text = IO.Path.Combine(TmpFol, "Drawings.csv")
                 Dlg.Accept.PerformClick()
             End Using
-            Assert.StartsWith("""" & DwgPth & """", IO.File.ReadAllLines(IO.Path.Combine(TmpFol, "Drawings.csv"))(1))
+            Dim DwgRow = IO.File.ReadAllLines(IO.Path.Combine(TmpFol, "Drawings.csv"))(1)
+            Assert.StartsWith("""" & DwgPth & """", DwgRow)
+            ' Its extents (MaxNor, MaxEas) take in the harvested point.
+            Assert.True(CDbl(DwgRow.Split(","c)(5)) >= 500 AndAlso CDbl(DwgRow.Split(","c)(6)) >= 47000, DwgRow)
         Finally
             IO.Directory.Delete(TmpFol, True)
         End Try
+    End Sub
+
+    ' AliStation: a curve's PI gets the data folder's station-offset mark (its station and external
+    ' distance), 41.42 off the 90 degree arc of radius 100.
+    <Fact>
+    Public Sub AliStation_PiMarkFromTheShippedOffsetBlock()
+        Dim VtxLst As New List(Of TorneTix.Vertex3d) From {New TorneTix.Vertex3d(New Point3d(48000, 0, 0), 0), New TorneTix.Vertex3d(New Point3d(48100, 0, 0), Math.Tan(Math.PI / 8)), New TorneTix.Vertex3d(New Point3d(48200, 100, 0), 0), New TorneTix.Vertex3d(New Point3d(48200, 200, 0), 0)}
+        TorneTix.Alignments.CreateFromPoly(VtxLst, "H9PIP", 0)
+        Dim NewRef As List(Of BlockReference) = Nothing
+        Using Dlg As New TorneTix.AliStation
+            Dlg.Show()
+            Dlg.AliLst.Text = "H9PIP"
+            Dlg.CenAli.Checked = True : Dlg.MajInt.Text = "100" : Dlg.MinInt.Text = "50" : Dlg.DrwScl.Text = "1" : Dlg.LabPip.Checked = True
+            NewRef = Added(Of BlockReference)(Sub() Dlg.Accept.PerformClick())
+        End Using
+        Dim OfsRef = NewRef.Single(Function(b) b.Name = "AliStaOfs")
+        Assert.Equal(48200.0, OfsRef.Position.X, 6) : Assert.Equal(0.0, OfsRef.Position.Y, 6)
+        Assert.Equal("41.42", AtrTxt(OfsRef)("OFFSET"))
     End Sub
 
 End Class
