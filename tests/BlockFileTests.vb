@@ -79,21 +79,23 @@ Public Class BlockFileTests
     End Sub
 
     ' AliStation: a curve's PI gets the data folder's station-offset mark (its station and external
-    ' distance), 41.42 off the 90 degree arc of radius 100.
+    ' distance), 41.42 off the 90 degree arc of radius 100; the alignment ends on the curve, where
+    ' EP holds the station of the PT.
     <Fact>
     Public Sub AliStation_PiMarkFromTheShippedOffsetBlock()
-        Dim VtxLst As New List(Of TorneTix.Vertex3d) From {New TorneTix.Vertex3d(New Point3d(48000, 0, 0), 0), New TorneTix.Vertex3d(New Point3d(48100, 0, 0), Math.Tan(Math.PI / 8)), New TorneTix.Vertex3d(New Point3d(48200, 100, 0), 0), New TorneTix.Vertex3d(New Point3d(48200, 200, 0), 0)}
+        Dim VtxLst As New List(Of TorneTix.Vertex3d) From {New TorneTix.Vertex3d(New Point3d(48000, 0, 0), 0), New TorneTix.Vertex3d(New Point3d(48100, 0, 0), Math.Tan(Math.PI / 8)), New TorneTix.Vertex3d(New Point3d(48200, 100, 0), 0)}
         TorneTix.Alignments.CreateFromPoly(VtxLst, "H9PIP", 0)
         Dim NewRef As List(Of BlockReference) = Nothing
         Using Dlg As New TorneTix.AliStation
             Dlg.Show()
             Dlg.AliLst.Text = "H9PIP"
-            Dlg.CenAli.Checked = True : Dlg.MajInt.Text = "100" : Dlg.MinInt.Text = "50" : Dlg.DrwScl.Text = "1" : Dlg.LabPip.Checked = True
+            Dlg.CenAli.Checked = True : Dlg.MajInt.Text = "100" : Dlg.MinInt.Text = "50" : Dlg.DrwScl.Text = "1" : Dlg.LabPip.Checked = True : Dlg.LabBen.Checked = True : Dlg.LabPct.Checked = True
             NewRef = Added(Of BlockReference)(Sub() Dlg.Accept.PerformClick())
         End Using
         Dim OfsRef = NewRef.Single(Function(b) b.Name = "AliStaOfs")
         Assert.Equal(48200.0, OfsRef.Position.X, 6) : Assert.Equal(0.0, OfsRef.Position.Y, 6)
         Assert.Equal("41.42", AtrTxt(OfsRef)("OFFSET"))
+        Assert.Equal(3, NewRef.Where(Function(b) b.Name = "AliStaLin").Count) ' BP, PC, EP
     End Sub
 
 End Class

@@ -239,8 +239,9 @@ Partial Public Class AliStation
                     If LabPct.Checked Then
                         Dim CrvInf As Dictionary(Of Double, String) = SupExtCurve.CurveInfo(HorCrv)
                         For Each Element As KeyValuePair(Of Double, String) In CrvInf
-                            ' Any curve point not tagged "BC" is labelled PT.
-                            PnoLst.Add(Element.Key, IIf(Element.Value = "BC", "PC", "PT"))
+                            ' Any curve point not tagged "BC" is labelled PT, unless BP or EP
+                            ' already holds that distance.
+                            If Not PnoLst.ContainsKey(Element.Key) Then PnoLst.Add(Element.Key, IIf(Element.Value = "BC", "PC", "PT"))
                         Next
                     End If
                     ' == Add Individual Curve PI Station ==
