@@ -55,8 +55,9 @@ Public Class MoreFaultTests
         Dim PipSol = NewEnts(Of Solid3d)(AddressOf TorneTix.PipCmdUtils.Draw3DGeom, PipHnd, "Solids", "No").Single()
         Dim SolExt = PipSol.GeometricExtents
         Assert.Equal(New Point3d(9720, 0, 94.5), SolExt.MinPoint + (SolExt.MaxPoint - SolExt.MinPoint) / 2)
-        Assert.InRange(SolExt.MaxPoint.X - SolExt.MinPoint.X, 40.0, 40.1)
-        Assert.InRange(SolExt.MaxPoint.Z - SolExt.MinPoint.Z, 3.0, 4.2)
+        ' Its round section (radius 0.6) leans with the 3 in 40 fall: 3 + 1.2 cos, 40 + 1.2 sin.
+        Assert.Equal(40.09, SolExt.MaxPoint.X - SolExt.MinPoint.X, 2)
+        Assert.Equal(4.197, SolExt.MaxPoint.Z - SolExt.MinPoint.Z, 3)
     End Sub
 
 End Class

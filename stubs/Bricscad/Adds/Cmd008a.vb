@@ -217,7 +217,8 @@ Namespace Teigha.DatabaseServices
         End Sub
         ''' <summary>Sweeps the region's loops along its normal by the height; taper narrows the top.</summary>
         Public Sub Extrude(region As Region, height As Double, taperAngle As Double)
-            Dim BasPts = region.Loops.SelectMany(Function(l) Enumerable.Range(0, l.NumberOfVertices).Select(Function(i) l.GetPoint3dAt(i))).ToList()
+            ' The loops' corners, and their arcs by 10-degree steps (a circle is two half arcs).
+            Dim BasPts = region.Loops.SelectMany(Function(l) l.Pieces().SelectMany(Function(p) Enumerable.Range(0, If(p.IsArc, 18, 1)).Select(Function(k) p.PointAtFrac(k / If(p.IsArc, 18, 1))))).ToList()
             If BasPts.Count = 0 Then Throw New Teigha.Runtime.Exception(Teigha.Runtime.ErrorStatus.InvalidInput)
             Dim CenPnt = New Point3d(BasPts.Average(Function(p) p.X), BasPts.Average(Function(p) p.Y), BasPts.Average(Function(p) p.Z))
             ' The flat loops are turned about their centre into the plane of the region's normal.
