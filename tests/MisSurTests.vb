@@ -218,11 +218,13 @@ Public Class MisSurTests
         MakeAlignment("MSALI2", "MSSER2", 2000)
         Dim OidOne As ObjectId = AddEntity(New Line(New Point3d(2040, 45, 3), New Point3d(2060, 45, 3)))
         Dim OidTwo As ObjectId = AddEntity(New Line(New Point3d(2040, 55, 5), New Point3d(2060, 55, 9)))
+        ' A 3D line along the alignment with a vertex on the sample line's own (centre) vertex.
+        Dim OidThr As ObjectId = AddEntity(New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(2040, 50, 2), New Point3d(2050, 50, 4), New Point3d(2060, 50, 2)}), False))
         Using Dlg As New SecSampleObjects
             Dlg.Show()
             Assert.True(Pick(Dlg.AliLst, "MSALI2"))
             Assert.True(Pick(Dlg.SerLst, "MSSER2"))
-            Console.SetIn(New IO.StringReader(OidOne.Handle.ToString & " " & OidTwo.Handle.ToString & vbLf))
+            Console.SetIn(New IO.StringReader(OidOne.Handle.ToString & " " & OidTwo.Handle.ToString & " " & OidThr.Handle.ToString & vbLf))
             Dlg.ObjSel.PerformClick()
             Dlg.DrwLay.Text = "MSSECOBJ"
             Dlg.Accept.PerformClick()
@@ -230,10 +232,11 @@ Public Class MisSurTests
         Dim SecLst As List(Of Polyline3d) = OnLayer(Of Polyline3d)("MSSECOBJ")
         Assert.Single(SecLst)
         Dim SecPts As List(Of Point3d) = SupExtEntity.Points(SecLst(0), 0)
-        Assert.Equal(2, SecPts.Count)
+        Assert.Equal(3, SecPts.Count)
         Assert.Equal(New Point3d(2050, 45, 3), SecPts(0))
+        Assert.Equal(New Point3d(2050, 50, 4), SecPts(1))
         ' Graded half way along the second line: 5 to 9 gives 7.
-        Assert.Equal(New Point3d(2050, 55, 7), SecPts(1))
+        Assert.Equal(New Point3d(2050, 55, 7), SecPts(2))
         ' The review lists the source's offsets from the alignment, left negative.
         Using Rev As New SecReview
             Rev.Show()
@@ -241,9 +244,9 @@ Public Class MisSurTests
             Assert.True(Pick(Rev.SerLst, "MSSER2"))
             Assert.Equal(1, Rev.StaLst.Items.Count)
             Assert.Equal(50.0, CDbl(Rev.StaLst.Items(0)), 6)
-            Assert.Equal(2, Rev.OfsGrd.RowCount)
+            Assert.Equal(3, Rev.OfsGrd.RowCount)
             Assert.Equal({"-5.00", "3.00"}, {CStr(Rev.OfsGrd.Item(1, 0).Value), CStr(Rev.OfsGrd.Item(2, 0).Value)})
-            Assert.Equal({"5.00", "7.00"}, {CStr(Rev.OfsGrd.Item(1, 1).Value), CStr(Rev.OfsGrd.Item(2, 1).Value)})
+            Assert.Equal({"5.00", "7.00"}, {CStr(Rev.OfsGrd.Item(1, 2).Value), CStr(Rev.OfsGrd.Item(2, 2).Value)})
         End Using
     End Sub
 
