@@ -207,7 +207,7 @@ Public Module SupGenMath
     ''' <param name="BegTwo">Second line, first point</param>
     ''' <param name="EndTwo">Second line, second point</param>
     ''' <param name="IntPnt">Receives the intersection; Z is interpolated along the first line</param>
-    ''' <returns>0 parallel or degenerate (IntPnt unchanged), 1 crossing within both segments, 2 crossing on an extension or only at the first line's start on an end of the second</returns>
+    ''' <returns>0 parallel or degenerate (IntPnt unchanged), 1 crossing within both segments, 2 crossing on an extension</returns>
     Public Function PntIntDirDir(ByVal BegOne As Point3d, ByVal EndOne As Point3d, ByVal BegTwo As Point3d, ByVal EndTwo As Point3d, ByRef IntPnt As Point3d) As Integer
         Dim DirOneX As Double = EndOne.X - BegOne.X
         Dim DirOneY As Double = EndOne.Y - BegOne.Y
@@ -223,10 +223,7 @@ Public Module SupGenMath
         Dim ParTwo As Double = (OfsX * DirOneY - OfsY * DirOneX) / DenVal
         IntPnt = New Point3d(BegOne.X + ParOne * DirOneX, BegOne.Y + ParOne * DirOneY, BegOne.Z + ParOne * (EndOne.Z - BegOne.Z))
         Const ParTol As Double = 0.000000001
-        ' A first line drawn from a vertex of the second (it only starts on an end of it) does not
-        ' cross it; segments that meet end to end otherwise do (a sample line through an object's vertex).
-        Dim AtEnd As Func(Of Double, Boolean) = Function(ParVal) Math.Abs(ParVal) <= ParTol OrElse Math.Abs(ParVal - 1.0) <= ParTol
-        If ParOne >= -ParTol AndAlso ParOne <= 1.0 + ParTol AndAlso ParTwo >= -ParTol AndAlso ParTwo <= 1.0 + ParTol AndAlso Not (Math.Abs(ParOne) <= ParTol AndAlso AtEnd(ParTwo)) Then
+        If ParOne >= -ParTol AndAlso ParOne <= 1.0 + ParTol AndAlso ParTwo >= -ParTol AndAlso ParTwo <= 1.0 + ParTol Then
             Return 1
         Else
             Return 2

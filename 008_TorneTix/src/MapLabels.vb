@@ -386,11 +386,12 @@ Public Module MapLabels
                                     'check if measurement crosses
                                     Dim DimCrs As Boolean = False
                                     ' An offset is skipped when PntIntDirDir returns 1 against one
-                                    ' of the object's own segments. Objects with only two points
-                                    ' are not checked.
+                                    ' of the object's own segments, away from the vertex it starts
+                                    ' at. Objects with only two points are not checked.
                                     If ObjLin.Count > 2 Then
                                         For EX As Integer = 0 To (ObjLin.Count - 2)
-                                            If SupGenMath.PntIntDirDir(P3D, PerP3D, ObjLin(EX + 0), ObjLin(EX + 1), Nothing) = 1 Then
+                                            Dim CrsPnt As Point3d
+                                            If SupGenMath.PntIntDirDir(P3D, PerP3D, ObjLin(EX + 0), ObjLin(EX + 1), CrsPnt) = 1 AndAlso Not CrsPnt.IsEqualTo(P3D) Then
                                                 DimCrs = True : Exit For
                                             End If
                                         Next
