@@ -86,7 +86,7 @@ Public Class SlipJobsTests
 #Region "Parcels, profiles and labels"
 
     ' ParDedInp: a course undone leaves the drawing and the total; after a right curve (delta 90,
-    ' radius 50, from heading east) the next course starts at the curve's end.
+    ' radius 50, from heading east) the next course starts at the curve's end; a curve undoes as a course.
     <Fact>
     Public Sub ParDedInp_UndoAndRightCurve()
         Dim ActDoc = TorneTix.SupExtEditor.ActEdt.Document
@@ -99,6 +99,10 @@ Public Class SlipJobsTests
             Assert.Equal({"153000,0-153100,0", "153150,-50-153150,-60"}, NewLin.Select(Function(l) Math.Round(l.StartPoint.X, 6) & "," & Math.Round(l.StartPoint.Y, 6) & "-" & Math.Round(l.EndPoint.X, 6) & "," & Math.Round(l.EndPoint.Y, 6)).OrderBy(Function(t) t))
             ' 100 + 50 x pi / 2 + 10.
             Assert.Contains("TotDis: " & (110 + 25 * Math.PI).ToString("n4"), OutTxt)
+            ' A curve undone, then the course before it: back at the start.
+            NewLin = NewEnts(Of Line)(Sub() OutTxt = RunJob(AddressOf TorneTix.ParCmdUtils.DeedEntry, "SLPDE2", "153500,0", "190", "100", "Curve", "Right", "DR", "90", "50", "Undo", "Undo", "100", "50", "End"))
+            Assert.Equal("153500,50", NewLin.Single().EndPoint.X & "," & NewLin.Single().EndPoint.Y)
+            Assert.Contains("TotDis: " & (50).ToString("n4"), OutTxt)
         Finally
             ActDoc.Name = OldNam
         End Try

@@ -386,8 +386,8 @@ Module ParCmdUtils
         Dim totDis As Double = 0
         Dim uisDis As Double = 0
 
-        ' Holds one entry per straight call, giving how many datLst lines that call added, so Undo
-        ' can remove exactly those.
+        ' Holds one entry per call, giving how many datLst lines that call added (a curve adds
+        ' none), so Undo can remove exactly those.
         Dim schLst As New List(Of Integer)
         ' Index 0 is the point of beginning. Each segment appends its end point, so the last entry
         ' is always the current position.
@@ -557,6 +557,7 @@ Module ParCmdUtils
                                                 ' The arc length, not the chord, goes into the
                                                 ' perimeter used for the closure ratio.
                                                 totDis += SupExtCircularArc.ArcLength2D(cirArc)
+                                                schLst.Add(0)
 
                                             End If
                                         End If
