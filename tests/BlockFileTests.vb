@@ -96,6 +96,8 @@ Public Class BlockFileTests
         Assert.Equal(48200.0, OfsRef.Position.X, 6) : Assert.Equal(0.0, OfsRef.Position.Y, 6)
         Assert.Equal("41.42", AtrTxt(OfsRef)("OFFSET"))
         Assert.Equal(3, NewRef.Where(Function(b) b.Name = "AliStaLin").Count) ' BP, PC, EP
+        ' One major mark at the start station, which is on the interval.
+        Assert.Equal(1, NewRef.Where(Function(b) b.Name = "AliMajCen" AndAlso b.Position.X = 48000.0).Count)
     End Sub
 
 End Class

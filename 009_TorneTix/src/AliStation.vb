@@ -111,7 +111,8 @@ Partial Public Class AliStation
                 Dim StaNow As Double = StaBeg
                 ' == Add Stations to Enumerator ==
                 Do While If(MinInc >= 0, StaNow <= StaEnd, StaNow >= StaEnd)
-                    StaLst.Add(StaNow)
+                    ' An end on the interval is already in the list once.
+                    If StaNow <> AliInf.BegSta AndAlso StaNow <> AliInf.EndSta Then StaLst.Add(StaNow)
                     StaNow += MinInc
                 Loop
                 ' == Add ending Station == 
