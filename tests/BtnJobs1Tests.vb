@@ -135,6 +135,9 @@ Public Class BtnJobs1Tests
             PickSys("UTM84-33N", AddressOf Dlg.TarDia.PerformClick)
             Assert.Equal({"LL84", "UTM84-33N"}, {Dlg.SrcCod.Text, Dlg.TarCod.Text})
             Dim TarFil As String = TmpFil("b1out (UTM84-33N).xml")
+            ' Before a source is chosen the output is picked with no suggested name.
+            Answering("Specify Output File", TarFil, AddressOf Dlg.TarSel.PerformClick)
+            Assert.Equal(TarFil, Dlg.TarFil.Text) : Dlg.TarFil.Text = ""
             Dlg.SrcFil.Text = TmpFil("b1out.xml")
             Answering("Specify Output File", TarFil, AddressOf Dlg.TarSel.PerformClick)
             Assert.Equal(TarFil, Dlg.TarFil.Text) : Dlg.Close()

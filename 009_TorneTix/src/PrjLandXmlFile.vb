@@ -651,9 +651,9 @@ Public Class PrjLandXmlFile
             dia.Filter = "LandXml Files (*.xml)|*.xml"
             dia.Title = "Specify Output File"
             dia.InitialDirectory = DwgPath(ActEdt)
-            If IsValid(TarCod.Text) Then
+            If IsValid(TarCod.Text) AndAlso IsValid(SrcFil.Text) Then
                 ' This suggests a name tagged with the target code, such as "site (CODE).xml" in
-                ' the source's folder. It is skipped when no target code is set.
+                ' the source's folder. It is skipped when no target code or source file is set.
                 dia.FileName = System.IO.Path.GetDirectoryName(SrcFil.Text) & "\" & System.IO.Path.GetFileNameWithoutExtension(SrcFil.Text) & " (" & TarCod.Text & ").xml"
             End If
             If dia.ShowDialog() = DialogResult.OK Then
