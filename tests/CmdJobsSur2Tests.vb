@@ -38,13 +38,14 @@ Public Class CmdJobsSur2Tests
 
     ' Runs the job with the WebFol setting on a cache folder of flat terrarium tiles (elevation 100)
     ' at the zoom over the drawing window, under the name TilePoints reads, so it never downloads.
-    Private Shared Sub WithTiles(ByVal DwgExt As Extents3d, ByVal ZomLev As Integer, ByVal JobAct As Action)
-        Dim CacFol As String = IO.Directory.CreateDirectory(IO.Path.Combine(TmpDir(), "Web")).FullName
+    ' Tiles of TilSiz pixels square (each folder its own size).
+    Private Shared Sub WithTiles(ByVal DwgExt As Extents3d, ByVal ZomLev As Integer, ByVal JobAct As Action, Optional ByVal TilSiz As Integer = 256)
+        Dim CacFol As String = IO.Directory.CreateDirectory(IO.Path.Combine(TmpDir(), "Web" & TilSiz)).FullName
         Dim GeoWin = TorneTix.Project.TileWindow(TorneTix.Project.TransformExtents("UTM84-33N", "LL84", DwgExt), ZomLev)
         For RowNum = GeoWin.RowMin To GeoWin.RowMax
             For ColNum = GeoWin.ColMin To GeoWin.ColMax
                 Dim TilPth As String = CacFol & "\" & "ZEN-" & ZomLev & "-" & ColNum & "-" & RowNum & ".png"
-                Using TilBmp As New Drawing.Bitmap(256, 256)
+                Using TilBmp As New Drawing.Bitmap(TilSiz, TilSiz)
                     Using TilGfx = Drawing.Graphics.FromImage(TilBmp)
                         TilGfx.Clear(Drawing.Color.FromArgb(128, 100, 0))
                     End Using
@@ -87,16 +88,20 @@ Public Class CmdJobsSur2Tests
 #Region "SurLid"
 
     ' Over flat web tiles (100), a point 0.5 above and one 3 below are ground; one 5 above is not.
-    ' (Tiles cover the file's box widened as ClassGround widens it.)
+    ' (Tiles cover the file's box widened as ClassGround widens it.) Over one-pixel tiles there are
+    ' no reference points: the file is skipped, and left closed.
     <Fact>
     Public Sub SurLidGnd_PointsWithinToleranceOfWebSurfaceBecomeGround()
         RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
         Dim LasPth = LasFil("LidGnd.las", {95000, 5000000, 100.5, 6}, {95010, 5000010, 105, 2}, {95020, 5000020, 97, 6})
         Dim OutTxt As String = Nothing
-        WithTiles(TorneTix.SupExtExtents3d.ExpandBy(New Extents3d(New Point3d(95000, 5000000, 0), New Point3d(95020, 5000020, 0)), 20 / TorneTix.SupGenUnits.UnitScale(2, -1)), 15,
-                  Sub() Answering("Select Lidar Files", LasPth, Sub() OutTxt = RunJob(AddressOf TorneTix.SurLidarUtils.ClassGround, "", "1")))
+        Dim GndExt = TorneTix.SupExtExtents3d.ExpandBy(New Extents3d(New Point3d(95000, 5000000, 0), New Point3d(95020, 5000020, 0)), 20 / TorneTix.SupGenUnits.UnitScale(2, -1))
+        WithTiles(GndExt, 15, Sub() Answering("Select Lidar Files", LasPth, Sub() OutTxt = RunJob(AddressOf TorneTix.SurLidarUtils.ClassGround, "", "1")))
         Assert.Contains("Ground: 2, Other: 1", OutTxt)
         Assert.Equal({CByte(2), CByte(0), CByte(2)}, LasCls(IO.Path.Combine(TmpDir(), "LidGnd (Grounded).laz")))
+        WithTiles(GndExt, 15, Sub() Answering("Select Lidar Files", LasPth, Sub() OutTxt = RunJob(AddressOf TorneTix.SurLidarUtils.ClassGround, "", "1")), 1)
+        Assert.Contains("Total of (0) Reference", OutTxt)
+        IO.File.Open(LasPth, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Close()
     End Sub
 
     ' A point inside a picked building outline stays class 0 though it lies on the web surface.

@@ -407,7 +407,6 @@ Public Module SurLidarUtils
                         SupExtEditor.EchoString(SupExtEditor.ActEdt(), "DS> " & "File: [" & IO.Path.GetFileNameWithoutExtension(LidarFilespec) & "] Ground: " & GoundCount & ", Other: " & (PointCount - GoundCount) & ", Min: " & SupGenDouble.Minimum(DiffElvList).ToString("0.00") & ", Max: " & SupGenDouble.Maximum(DiffElvList).ToString("0.00") & ", Avg: " & SupGenDouble.Average(DiffElvList).ToString("0.00") & ", Med: " & SupGenDouble.Median(DiffElvList).ToString("0.00"), True) : SupGenSystem.DoEvents()
 
                     End If
-                    ReaderLZ1.close_reader() : ReaderLZ1 = Nothing
 
                     WriterLZ1.close_writer() : WriterLZ1 = Nothing
 
@@ -420,6 +419,8 @@ Public Module SurLidarUtils
 
                 End Using
             End If
+            ' A skipped file's reader is closed too, so the source is not left open.
+            ReaderLZ1.close_reader() : ReaderLZ1 = Nothing
 
         Next
 
