@@ -218,7 +218,7 @@ Public Class BtnJobs1Tests
         End Using
     End Sub
 
-    ' The view list steps first, last, one on and one back; LstUpd lists a view inserted after opening.
+    ' The view list steps first, last, one on and one back; LstUpd lists a view inserted (twice) after opening, once.
     <Fact>
     Public Sub SecViewSelect_StepsAndUpdatesList()
         AddView("B1V 1+000", 75000) : AddView("B1V 1+020", 75100)
@@ -230,9 +230,9 @@ Public Class BtnJobs1Tests
             NavBtn.PerformClick() : IdxLst.Add(VueSel.SecLst.SelectedIndex)
         Next
         Assert.Equal({LstCnt - 1, 0, 1, 0}, IdxLst)
-        AddView("B1V 1+040", 75200)
+        AddView("B1V 1+040", 75200) : AddView("B1V 1+040", 75300)
         VueSel.LstUpd.PerformClick()
-        Assert.Contains("B1V 1+040", VueSel.SecLst.Items.Cast(Of Object).Select(Function(i) i.ToString))
+        Assert.Single(VueSel.SecLst.Items.Cast(Of Object).Where(Function(i) i.ToString = "B1V 1+040"))
         VuePal.Visible = False
     End Sub
 

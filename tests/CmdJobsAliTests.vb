@@ -263,7 +263,7 @@ Public Class CmdJobsAliTests
         End Using
     End Sub
 
-    ' The answer to the series prompt, which is asked only when the drawing holds more than one series.
+    ' The answer to the series prompt, which is asked only when the alignment has more than one series.
     Private Shared Function SerAns(ByVal AliHnd As String, ByVal SerNam As String) As String()
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim SerLst = TorneTix.ComSections.GetSeriesNames(TorneTix.SupExtObjectId.ObjMix2Oid(AliHnd))
@@ -347,6 +347,8 @@ Public Class CmdJobsAliTests
         Assert.Contains("ENDPOINT: 32100.00, 50.00, 5.00, 1", GeoLin)
         ' The end lies higher than the start, so the cut line runs flipped, right to left.
         Assert.Equal({"32150, 60", "32150, 40"}, GeoLin.SkipWhile(Function(l) l <> "CUT LINE:").Skip(1).Take(2))
+        ' The surface line holds the surface's elevations under the sample line (9, 10, 11), flipped too.
+        Assert.Equal({"32150.00, 60.00, 11.00", "32150.00, 50.00, 10.00", "32150.00, 40.00, 9.00"}, GeoLin.SkipWhile(Function(l) l <> "SURFACE LINE:").Skip(1).Take(3))
     End Sub
 
     <Fact>

@@ -196,9 +196,12 @@ Public Class MisSurTests
     Public Sub SecSampleSurface_DrawsTheGroundAlongTheSampleLine()
         MakePlane("MSSEC", 1000)
         MakeAlignment("MSALI1", "MSSER1", 1000)
+        MakeAlignment("MSALI3", "MSSER3", 3000)
         Using Dlg As New SecSampleSurface
             Dlg.Show()
             Assert.True(Pick(Dlg.AliLst, "MSALI1"))
+            ' Only the picked alignment's series are listed, not MSALI3's.
+            Assert.Equal({"MSSER1"}, Dlg.SerLst.Items.Cast(Of Object).Select(Function(i) i.ToString))
             Assert.True(Pick(Dlg.SerLst, "MSSER1"))
             Assert.True(Pick(Dlg.SurNam, "MSSEC"))
             Dlg.DrwLay.Text = "MSSECSUR"

@@ -186,7 +186,9 @@ Public Class SecViewSelect
 
                             Next
 
-                            NamDic.Add(bRef.Name, idBlk)
+                            ' A view block inserted more than once is listed once, for its last
+                            ' reference.
+                            NamDic(bRef.Name) = idBlk
 
                             ' The reference's own extents, not the line extents, set the zoom
                             ' window.

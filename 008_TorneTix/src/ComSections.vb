@@ -168,8 +168,8 @@ Module ComSections
   End Function
 
   ''' <summary>
-  ''' Names are gathered from every tagged sample in the drawing, whichever alignment it refers to,
-  ''' then sorted.
+  ''' Names are gathered from the tagged samples whose stored handle maps to the alignment, then
+  ''' sorted.
   ''' </summary>
   Function GetSeriesNames(AliOid As ObjectId) As List(Of String)
     Dim RetVal As New List(Of String)
@@ -181,7 +181,7 @@ Module ComSections
       For Each Oid As ObjectId In SltRes.Value.GetObjectIds
         Dim Ent As Entity = Oid.GetObject(OpenMode.ForRead)
         Dim RegApp As Array = Ent.GetXDataForApplication("DSMW_SECSMP").AsArray()
-        If RegApp.Length > 0 Then
+        If RegApp.Length > 0 AndAlso AliOid = ObjMix2Oid(CType(RegApp(2), TypedValue).Value) Then
           SupExtStrings.CheckAdd(RetVal, CStr(CType(RegApp(3), TypedValue).Value))
         End If
       Next

@@ -261,9 +261,11 @@ Module SecCmdUtils
                         For Each oPair As KeyValuePair(Of Double, ObjectId) In oDicStaSam
 
                             ' lsXYZ becomes the cut line and may lose a vertex or its Z. lsXYZprn
-                            ' keeps the full sampled points for the surface line.
+                            ' keeps the full sampled points, at the surface's elevation, for the
+                            ' surface line.
                             Dim lsXYZ As List(Of Point3d) = ComSections.GetSamplePoints(oPair.Value, False)
                             Dim lsXYZprn As New List(Of Point3d)(lsXYZ.ToArray)
+                            Call Surfaces.ElevatePoints(lsXYZprn, oSurInfo.SurNam)
 
                             '-- This logic now handles cutlines that intersect the Alignment more
                             '-- than once, which happen for sections at long tangent intersection points
@@ -291,7 +293,7 @@ Module SecCmdUtils
 
                                             ' The index comes from the unflipped copy and is used
                                             ' on lsXYZ. This works only because both lists still
-                                            ' hold the same points in the same order here.
+                                            ' hold the same points (in plan) in the same order here.
                                             Dim lsInXYZ As New List(Of Point3d)(New Point3d() {lsXYZ(n_index)})
 
                                             lsXYZ = SupExtPoint3d.Flattened(SupExtPoint3d.RemoveInline(lsXYZ, lsInXYZ), 0.0)
