@@ -307,11 +307,20 @@ Public Class MisFigTests
         AssertPnt(P(1405, 5, 0), Data(NxtHnd)(1).Point)
     End Sub
 
+    ' A 3D figure down 1 m over 10 m, then up 0.5 m over 20 m, labelled with everything and coloured
+    ' from 5 % red, below green (the choices kept); DeleteLabels takes the labels off again.
     <Fact>
-    Public Sub Labels_KeepsTheChoices_AndDeleteLabelsTurnsThemOff()
+    Public Sub Labels_DrawnAtTheRegenAsChosen_AndDeleteLabelsTakesThemOff()
+        ' The overrule object and the switch, as AppStartup sets them at load.
+        If AppSupport.AppOvrObj Is Nothing Then AppSupport.AppOvrObj = New RegenOverrule
+        Teigha.Runtime.Overrule.Overruling = True
+        Dim FigHnd As String = AddEnt(New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(900, 0, 10), New Point3d(910, 0, 9), New Point3d(910, 20, 9.5)}), False))
         Dim IdlHnd As EventHandler = Sub(s, e)
                                          For Each LabDlg In Windows.Forms.Application.OpenForms.OfType(Of FigLabelOpt).ToArray()
-                                             LabDlg.LabPl3.Checked = True : LabDlg.SegDis.Checked = True
+                                             For Each ChkBox In {LabDlg.LabPl3, LabDlg.DrwCol, LabDlg.DrwSeg, LabDlg.SegArr, LabDlg.SegGrd, LabDlg.SegDis, LabDlg.DrwVtx, LabDlg.VtxTic, LabDlg.VtxSta, LabDlg.VtxElv}
+                                                 ChkBox.Checked = True
+                                             Next
+                                             LabDlg.WrkGrd.Rows.Add("0", 0, 255, 0) : LabDlg.WrkGrd.Rows.Add("5", 255, 0, 0)
                                              LabDlg.Accept.PerformClick()
                                          Next
                                      End Sub
