@@ -275,17 +275,7 @@ Public Class Cmd008aTests
 
     <Fact>
     Public Sub PipDraw3DGeom_ThicknessDrawsTheCylinderDownThePipe()
-        Dim PipHnd As String
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim StrOid As New List(Of ObjectId)
-            For Each StrX In {9600.0, 9640.0}
-                StrOid.Add(TorneTix.ComPipes.AddStructure2D(New TorneTix.NetStructure With {.StrNam = "MH" & StrX, .RimLoc = New Point2d(StrX, 0), .StrDia = 1.2, .TypNam = "Cylinder", .RimElv = 100, .SmpElv = 95}).ObjectId)
-            Next
-            Dim NewPip As New TorneTix.NetPipe With {.PipNam = "P1", .PipSiz = 0.6, .PipThk = 0.1, .TypNam = "Cylinder",
-                .BegPnt = New Point2d(9600, 0), .EndPnt = New Point2d(9640, 0), .BegInv = 96, .EndInv = 93, .BegOid = StrOid(0), .EndOid = StrOid(1)}
-            PipHnd = TorneTix.ComPipes.AddPipe2D(NewPip).Handle.ToString()
-            Trn.Commit()
-        End Using
+        Dim PipHnd As String = AddNetwork(0, 3, 9600, 9640)(2)
         Dim NewCir = Live(Of Circle)(RunJob(AddressOf TorneTix.PipCmdUtils.Draw3DGeom, PipHnd, "Thickness", "No")).Single()
         Assert.Equal(0.6, NewCir.Radius, 6)
         Assert.Equal(Math.Sqrt(40 * 40 + 3 * 3), NewCir.Thickness, 6)
@@ -295,6 +285,18 @@ Public Class Cmd008aTests
             Assert.Equal("PP3", XdtVal(1).Value)
             Assert.Equal(PipHnd, XdtVal(2).Value.ToString())
         End Using
+    End Sub
+
+    ' PipDrwSol, Solids: a 40 m pipe from invert 96 to 93 becomes a solid along its axis.
+    <Fact>
+    Public Sub PipDraw3DGeom_SolidRunsAlongThePipe()
+        Dim PipHnd As String = AddNetwork(0, 3, 9700, 9740)(2)
+        Dim PipSol = NewEnts(Of Solid3d)(AddressOf TorneTix.PipCmdUtils.Draw3DGeom, PipHnd, "Solids", "No").Single()
+        Dim SolExt = PipSol.GeometricExtents
+        Assert.Equal(New Point3d(9720, 0, 94.5), SolExt.MinPoint + (SolExt.MaxPoint - SolExt.MinPoint) / 2)
+        ' Its round section (radius 0.6) leans with the 3 in 40 fall: 3 + 1.2 cos, 40 + 1.2 sin.
+        Assert.Equal(40.09, SolExt.MaxPoint.X - SolExt.MinPoint.X, 2)
+        Assert.Equal(4.197, SolExt.MaxPoint.Z - SolExt.MinPoint.Z, 3)
     End Sub
 
     <Fact>

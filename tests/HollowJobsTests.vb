@@ -6,23 +6,6 @@ Imports Teigha.Geometry
 ''' <summary>Jobs whose bodies were hollow (pipes, points, projection, surfaces, volumes, map files), run behind their licence checks.</summary>
 Public Class HollowJobsTests
 
-    ' A run of structures at the easts (y = north), joined by pipes of size 0.6 and wall 0.1 whose
-    ' inverts fall 1 from each structure; returns the structures' handles, then the pipes'.
-    Private Shared Function AddNetwork(ByVal NorVal As Double, ByVal ParamArray EasArr() As Double) As List(Of String)
-        Dim StrRef As New List(Of BlockReference), PipMln As New List(Of Mline)
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            For Each StrX In EasArr
-                StrRef.Add(TorneTix.ComPipes.AddStructure2D(New TorneTix.NetStructure With {.StrNam = "MH" & (StrRef.Count + 7), .RimLoc = New Point2d(StrX, NorVal), .StrDia = 1.2, .TypNam = "Cylinder", .RimElv = 100, .SmpElv = 90}))
-            Next
-            For PipIdx = 0 To EasArr.Length - 2
-                PipMln.Add(TorneTix.ComPipes.AddPipe2D(New TorneTix.NetPipe With {.PipNam = "P" & PipIdx, .PipSiz = 0.6, .PipThk = 0.1, .TypNam = "Cylinder",
-                    .BegPnt = New Point2d(EasArr(PipIdx), NorVal), .EndPnt = New Point2d(EasArr(PipIdx + 1), NorVal), .BegInv = 96 - PipIdx, .EndInv = 95 - PipIdx, .BegOid = StrRef(PipIdx).ObjectId, .EndOid = StrRef(PipIdx + 1).ObjectId}))
-            Next
-            Trn.Commit()
-        End Using
-        Return StrRef.Select(Function(r) r.Handle.ToString()).Concat(PipMln.Select(Function(m) m.Handle.ToString())).ToList()
-    End Function
-
     Private Shared Function XdtVal(ByVal EntHnd As String, ByVal XdtKey As String) As String
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Return TorneTix.SupExtEntity.GetExtended(Db.GetObjectId(False, New Handle(Convert.ToInt64(EntHnd, 16)), 0).GetObject(OpenMode.ForRead), "DSMW_XDATA")(XdtKey)
@@ -31,7 +14,7 @@ Public Class HollowJobsTests
 
     <Fact>
     Public Sub PipConFea_DrawsTheChainAtTheTopOfThePipes()
-        Dim NetHnd = AddNetwork(300, 9100, 9140, 9160)
+        Dim NetHnd = AddNetwork(300, 1, 9100, 9140, 9160)
         ' Picked out of order; Top is the invert + 2 x size - wall.
         Dim NewPly = NewEnts(Of Polyline3d)(AddressOf TorneTix.PipCmdUtils.Connect, NetHnd(4) & " " & NetHnd(3), "Top").Single()
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
@@ -43,7 +26,7 @@ Public Class HollowJobsTests
 
     <Fact>
     Public Sub PipSegPrp_SetsTheDiameterThenTheSlopeFromTheEnd()
-        Dim NetHnd = AddNetwork(340, 9100, 9150)
+        Dim NetHnd = AddNetwork(340, 1, 9100, 9150)
         RunJob(AddressOf TorneTix.PipCmdUtils.SegmentProps, NetHnd(2), "Diameter", "0.9")
         RunJob(AddressOf TorneTix.PipCmdUtils.SegmentProps, NetHnd(2), "Slope", "4", "End")
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
@@ -56,7 +39,7 @@ Public Class HollowJobsTests
 
     <Fact>
     Public Sub PipStrRen_NumbersTheStructuresByStation()
-        Dim NetHnd = AddNetwork(380, 9100, 9130, 9120, 9110)
+        Dim NetHnd = AddNetwork(380, 1, 9100, 9130, 9120, 9110)
         ' Picked: MH7 at 9100, MH8 at 9130, MH9 at 9120; by station from the first they go 9100, 9120, 9130.
         Dim OutTxt = RunJob(AddressOf TorneTix.StrCmdUtils.Rename, NetHnd(0) & " " & NetHnd(1) & " " & NetHnd(2), "Station")
         Assert.Contains("[3] structures", OutTxt)

@@ -3,7 +3,7 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Jobs that failed here when tried by use (map files, pipes), run behind their licence checks.</summary>
+''' <summary>Map file jobs that failed here when tried by use, run behind their licence checks.</summary>
 Public Class MoreFaultTests
 
     ' MapFilExp: a 3D line exported by the dialog to OSM (its ways carry the login name when
@@ -36,28 +36,6 @@ Public Class MoreFaultTests
             RunJob(Sub() InpMap.Import(FilBas & FilExt))
             Assert.Equal(VtxLst, TorneTix.SupExtEntity.Points(InpMap.Entities.Single(), 0))
         Next
-    End Sub
-
-    ' PipDrwSol, Solids: a 40 m pipe from invert 96 to 93 becomes a solid along its axis.
-    <Fact>
-    Public Sub PipDraw3DGeom_SolidRunsAlongThePipe()
-        Dim PipHnd As String
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim StrOid As New List(Of ObjectId)
-            For Each StrX In {9700.0, 9740.0}
-                StrOid.Add(TorneTix.ComPipes.AddStructure2D(New TorneTix.NetStructure With {.StrNam = "MF" & StrX, .RimLoc = New Point2d(StrX, 0), .StrDia = 1.2, .TypNam = "Cylinder", .RimElv = 100, .SmpElv = 95}).ObjectId)
-            Next
-            Dim NewPip As New TorneTix.NetPipe With {.PipNam = "P1", .PipSiz = 0.6, .PipThk = 0.1, .TypNam = "Cylinder",
-                .BegPnt = New Point2d(9700, 0), .EndPnt = New Point2d(9740, 0), .BegInv = 96, .EndInv = 93, .BegOid = StrOid(0), .EndOid = StrOid(1)}
-            PipHnd = TorneTix.ComPipes.AddPipe2D(NewPip).Handle.ToString()
-            Trn.Commit()
-        End Using
-        Dim PipSol = NewEnts(Of Solid3d)(AddressOf TorneTix.PipCmdUtils.Draw3DGeom, PipHnd, "Solids", "No").Single()
-        Dim SolExt = PipSol.GeometricExtents
-        Assert.Equal(New Point3d(9720, 0, 94.5), SolExt.MinPoint + (SolExt.MaxPoint - SolExt.MinPoint) / 2)
-        ' Its round section (radius 0.6) leans with the 3 in 40 fall: 3 + 1.2 cos, 40 + 1.2 sin.
-        Assert.Equal(40.09, SolExt.MaxPoint.X - SolExt.MinPoint.X, 2)
-        Assert.Equal(4.197, SolExt.MaxPoint.Z - SolExt.MinPoint.Z, 3)
     End Sub
 
 End Class

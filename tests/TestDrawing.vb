@@ -109,4 +109,21 @@ Friend Module TestDrawing
         End Using
     End Function
 
+    ' A run of structures at the easts (y = north), joined by pipes of size 0.6 and wall 0.1 whose
+    ' inverts fall InvFal from each structure, from 96; returns the structures' handles, then the pipes'.
+    Friend Function AddNetwork(ByVal NorVal As Double, ByVal InvFal As Double, ByVal ParamArray EasArr() As Double) As List(Of String)
+        Dim StrRef As New List(Of BlockReference), PipMln As New List(Of Mline)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            For Each StrX In EasArr
+                StrRef.Add(TorneTix.ComPipes.AddStructure2D(New TorneTix.NetStructure With {.StrNam = "MH" & (StrRef.Count + 7), .RimLoc = New Point2d(StrX, NorVal), .StrDia = 1.2, .TypNam = "Cylinder", .RimElv = 100, .SmpElv = 90}))
+            Next
+            For PipIdx = 0 To EasArr.Length - 2
+                PipMln.Add(TorneTix.ComPipes.AddPipe2D(New TorneTix.NetPipe With {.PipNam = "P" & PipIdx, .PipSiz = 0.6, .PipThk = 0.1, .TypNam = "Cylinder",
+                    .BegPnt = New Point2d(EasArr(PipIdx), NorVal), .EndPnt = New Point2d(EasArr(PipIdx + 1), NorVal), .BegInv = 96 - PipIdx * InvFal, .EndInv = 96 - (PipIdx + 1) * InvFal, .BegOid = StrRef(PipIdx).ObjectId, .EndOid = StrRef(PipIdx + 1).ObjectId}))
+            Next
+            Trn.Commit()
+        End Using
+        Return StrRef.Select(Function(r) r.Handle.ToString()).Concat(PipMln.Select(Function(m) m.Handle.ToString())).ToList()
+    End Function
+
 End Module
