@@ -303,11 +303,9 @@ Namespace Teigha.GraphicsInterface
     Partial Public Class SubEntityTraits
         Public Property Color As Short
     End Class
-    ''' <summary>What a jig draws: the lines are kept, so the last frame can be read back.</summary>
+    ''' <summary>What a jig or an overrule draws: each line is kept in StubDrawn (Regen.vb).</summary>
     Partial Public Class WorldGeometry
-        Public ReadOnly Lines As New List(Of Point3d())
         Public Function WorldLine(startPoint As Point3d, endPoint As Point3d) As Boolean
-            Lines.Add({startPoint, endPoint})
             StubNote("line", startPoint, endPoint)
             Return True
         End Function
