@@ -52,6 +52,13 @@ Public Class CmdJobsLabTests
         Dim NewDim = NewObjs(Of AlignedDimension)(OldSet).Single()
         Assert.Equal(New Point3d(650, 600, 11), NewDim.TextPosition)
         Assert.Equal("SL1", CStr(NewDim.GetXDataForApplication("DSMW_UPDATE").AsArray()(1).Value))
+        ' All, on a figure ending on its start but not flagged closed: one dimension a side, none of zero length.
+        Dim FigPln = AddPline(New Point2d(600, 700), New Point2d(700, 700), New Point2d(700, 710), New Point2d(600, 710), New Point2d(600, 700))
+        OldSet = OldIds()
+        RunJob(AddressOf TorneTix.MapLabels.SlopeLabel, "All", FigPln.Handle.ToString())
+        Dim AllDim = NewObjs(Of AlignedDimension)(OldSet)
+        Assert.Equal(4, AllDim.Count)
+        Assert.DoesNotContain(AllDim, Function(d) d.XLine1Point = d.XLine2Point)
     End Sub
 
     ' DimPerpOffsets: each vertex of the object gets its offset to the target line.

@@ -282,19 +282,25 @@ Public Class CmdJobsPntLabTests
 
     <Fact>
     Public Sub LabObjects_LongSideLabelledShortSideTaggedAreaAtTheCentroid()
-        Dim PlnEnt As New Polyline()
-        For Each XyPnt In {New Point2d(42600, 0), New Point2d(42700, 0), New Point2d(42700, 10), New Point2d(42600, 10)}
-            PlnEnt.AddVertexAt(PlnEnt.NumberOfVertices, XyPnt, 0, 0, 0)
+        ' The first is flagged closed; the second ends on its start unflagged (no tag for a zero-length side).
+        Dim PlnHnd As New List(Of String)
+        For Each OffY In {0, 100}
+            Dim PlnEnt As New Polyline()
+            For Each XyPnt In {New Point2d(42600, OffY), New Point2d(42700, OffY), New Point2d(42700, OffY + 10), New Point2d(42600, OffY + 10), New Point2d(42600, OffY)}.Take(If(OffY = 0, 4, 5))
+                PlnEnt.AddVertexAt(PlnEnt.NumberOfVertices, XyPnt, 0, 0, 0)
+            Next
+            PlnEnt.Closed = (OffY = 0)
+            PlnHnd.Add(AddEnt(PlnEnt))
         Next
-        PlnEnt.Closed = True
-        Dim PlnHnd = AddEnt(PlnEnt)
         Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
-        RunJob(AddressOf TorneTix.MapLabels.Objects, PlnHnd)
+        RunJob(AddressOf TorneTix.MapLabels.Objects, String.Join(" ", PlnHnd))
         Dim NewLst = Db.StubObjects().Where(Function(o) Not OldIds.Contains(o.ObjectId)).OfType(Of Entity).Where(Function(e) Not e.IsErased).ToList()
         Dim RefLst = NewLst.OfType(Of BlockReference).ToList()
-        Assert.Equal(2, RefLst.Where(Function(r) XdtCod(r) = "DD1").Count())
-        Assert.Equal(2, RefLst.Where(Function(r) XdtCod(r) = "LT1").Count())
-        AtXY(42650, 5, NewLst.OfType(Of MText).Single().Location)
+        Assert.Equal(4, RefLst.Where(Function(r) XdtCod(r) = "DD1").Count())
+        Assert.Equal(4, RefLst.Where(Function(r) XdtCod(r) = "LT1").Count())
+        Dim TxtLst = NewLst.OfType(Of MText).ToList()
+        Assert.Equal(2, TxtLst.Count)
+        AtXY(42650, 5, TxtLst(0).Location) : AtXY(42650, 105, TxtLst(1).Location)
     End Sub
 
 #End Region

@@ -927,8 +927,8 @@ Public Module MapLabels
                     Dim CurObj As Entity = ObjId.GetObject(0)
                     Dim EntFig As List(Of Vertex3d) = SupExtFigures.GetData(CurObj)
                     ' Repeating the first vertex makes the segment loop also visit the closing
-                    ' segment of a closed figure.
-                    If SupExtEntity.IsClosed(CurObj) = True Then EntFig.Add(EntFig(0))
+                    ' segment of a closed figure (one ending on its start has it already).
+                    If SupExtEntity.IsClosed(CurObj) = True AndAlso Not Vertex3dList.IsClosed(EntFig) Then EntFig.Add(EntFig(0))
 
                     'loop through object segments
                     For G2D As Integer = 0 To EntFig.Count - 2
@@ -1080,7 +1080,7 @@ Public Module MapLabels
                                 'get closed figures
                                 Dim CurObj As Entity = ObjId.GetObject(0)
                                 Dim EntFig As List(Of Vertex3d) = SupExtFigures.GetData(CurObj)
-                                If SupExtEntity.IsClosed(CurObj) = True Then EntFig.Add(EntFig(0))
+                                If SupExtEntity.IsClosed(CurObj) = True AndAlso Not Vertex3dList.IsClosed(EntFig) Then EntFig.Add(EntFig(0))
 
                                 'loop through object segments
                                 For G2D As Integer = 0 To EntFig.Count - 2
