@@ -233,6 +233,32 @@ Public Class MisMapTests
             RunJob(Sub() Dlg.Accept.PerformClick())
         End Using
         Assert.Equal({"2,1", "75000,0", "75010,0"}, File.ReadAllLines(BlnFil))
+        ' A closed square goes out as a ring that closes, in each format.
+        Dim SqrPln As New Polyline()
+        For Each SqrPnt In {New Point2d(10, 45), New Point2d(11, 45), New Point2d(11, 46), New Point2d(10, 46)}
+            SqrPln.AddVertexAt(SqrPln.NumberOfVertices, SqrPnt, 0, 0, 0)
+        Next
+        SqrPln.Closed = True
+        AddEnt(SqrPln, "MMPUBSQR")
+        RunJob(Sub() TorneTix.Project.DwgCodeSet("LL84"))
+        Dim OutTxt As New Dictionary(Of String, String)
+        For Each ExtStr In {".bln", ".mif", ".geojson", ".osm", ".txt"}
+            Dim OutFil = TmpFile(ExtStr)
+            Using Dlg As New TorneTix.MapPublish
+                Dlg.Show()
+                Dlg.LayNon.PerformClick()
+                Dlg.LayLst.SetItemChecked(Dlg.LayLst.Items.IndexOf("MMPUBSQR"), True)
+                Dlg.TarFil.Text = OutFil
+                RunJob(Sub() Dlg.Accept.PerformClick())
+            End Using
+            OutTxt(ExtStr) = File.ReadAllText(OutFil)
+        Next
+        RunJob(Sub() TorneTix.Project.DwgCodeSet(""))
+        Assert.StartsWith("5,1", OutTxt(".bln"))
+        Assert.Matches("REGION 1\r?\n5\r?\n", OutTxt(".mif"))
+        Assert.Contains("""type"": ""Polygon""", OutTxt(".geojson"))
+        Assert.Equal({"-1", "-2", "-3", "-4", "-1"}, XDocument.Parse(OutTxt(".osm")).Descendants("nd").Select(Function(n) n.Attribute("ref").Value))
+        Assert.Contains("LINESTRING (10 45 0,11 45 0,11 46 0,10 46 0,10 45 0)", OutTxt(".txt"))
     End Sub
 
     <Fact>

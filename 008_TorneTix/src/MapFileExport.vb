@@ -33,7 +33,7 @@ Partial Public Class MapFile
                 Using SavDat As New StreamWriter(FilNam, False, System.Text.Encoding.Default)
 
                     For Each Ent As Teigha.DatabaseServices.Entity In _EntLst
-                        Dim Pnts = SupExtEntity.Points(Ent, 0)
+                        Dim Pnts = ExpPoints(Ent, 0)
                         ' Each entity starts with its vertex count, so a reader knows how many X,Y
                         ' lines follow. Three vertices give "3,1" followed by three lines.
                         SavDat.WriteLine(Pnts.Count.ToString & ",1")
@@ -94,7 +94,7 @@ Partial Public Class MapFile
 
                         For Each Ent As Teigha.DatabaseServices.Entity In _EntLst
 
-                            Dim Vrts = SupExtEntity.Points(Ent, -1)
+                            Dim Vrts = ExpPoints(Ent, -1)
                             ' Clockwise vertex lists are reversed before projection so rings are
                             ' written counter-clockwise. Open lines pass the same test and can be
                             ' reversed too.
@@ -388,7 +388,7 @@ Partial Public Class MapFile
 
                     For Each Ent As Teigha.DatabaseServices.Entity In _EntLst
 
-                        Dim Pnts = SupExtEntity.Points(Ent, 0)
+                        Dim Pnts = ExpPoints(Ent, 0)
 
                         If Pnts.Count = 1 Then
                             SavDat.WriteLine(String.Format("POINT {0} {1}", Pnts(0).X, Pnts(0).Y))
@@ -533,7 +533,7 @@ Partial Public Class MapFile
 
                         For Each Ent As Teigha.DatabaseServices.Entity In _EntLst
 
-                            Dim VrtsOsg = SupExtEntity.Points(Ent, 0)
+                            Dim VrtsOsg = ExpPoints(Ent, 0)
                             Dim VrtsLtLn = Prjn.ToLatLon(VrtsOsg)
 
                             Dim Atts = SupExtEntity.GetExtended(Ent, "DSMW_XDATA")
@@ -549,15 +549,17 @@ Partial Public Class MapFile
                                 XmlCvs.AppendLine(" <way id='" + XmlWay.ToString + "' visible='true' version='1' changeset='-1' timestamp='" + XmlTim +
                                                   "' user='" + XmlUsr + "' uid='-1'>")
 
-                                For Each Vrt In VrtsLtLn
+                                Dim FstNod As Integer = XmlNod
+                                For Each Vrt In VrtsLtLn.Take(VrtsLtLn.Count - If(VrtsLtLn.IsClosed, 1, 0))
                                     XmlCvs.AppendLine("  <nd ref='" + (XmlNod).ToString + "'/>")
-                                    ' Each vertex becomes its own node, so the first and last
-                                    ' vertex of a closed shape, or a vertex shared by two
-                                    ' entities, become separate nodes. Keys never collide because
+                                    ' Each vertex becomes its own node, so a vertex shared by two
+                                    ' entities becomes separate nodes. Keys never collide because
                                     ' XmlNod only decreases.
                                     XmlNodLst.Add(XmlNod, Vrt)
                                     XmlNod = XmlNod - 1
                                 Next
+                                ' A closed shape ends on its first node, which closes the way.
+                                If VrtsLtLn.IsClosed Then XmlCvs.AppendLine("  <nd ref='" + FstNod.ToString + "'/>")
 
                                 If Atts.Count > 0 Then
                                     For Each Att In Atts
@@ -708,7 +710,7 @@ Partial Public Class MapFile
 
                 For Each Ent As Teigha.DatabaseServices.Entity In _EntLst
 
-                    Dim Vrts = SupExtEntity.Points(Ent, 0)
+                    Dim Vrts = ExpPoints(Ent, 0)
 
                     ' A single vertex is a point. Vrts.IsFlat(-1) being False puts a shape in P3
                     ' whether or not it is closed. Flat shapes split into PG or PL by the entity's
@@ -1087,7 +1089,7 @@ Partial Public Class MapFile
 
                     For Each Ent As Teigha.DatabaseServices.Entity In _EntLst
 
-                        Dim Pnts = SupExtEntity.Points(Ent, 0)
+                        Dim Pnts = ExpPoints(Ent, 0)
 
                         ' Output uses WKT-style POINT and LINESTRING with Z. Vertices are
                         ' separated by a comma with no space, as in LINESTRING (0 0 0,1 1 0).
@@ -1129,6 +1131,16 @@ Partial Public Class MapFile
 
         Export = SavOk
 
+    End Function
+
+    ''' <summary>
+    ''' Points of an entity as written out: a closed shape repeats its first point at the end
+    ''' (SupExtEntity.Points does not), so that its ring closes.
+    ''' </summary>
+    Private Shared Function ExpPoints(ByVal Ent As Teigha.DatabaseServices.Entity, ByVal IntDis As Double) As List(Of Point3d)
+        Dim PntLst As List(Of Point3d) = SupExtEntity.Points(Ent, IntDis)
+        If SupExtEntity.IsClosed(Ent) AndAlso PntLst.Count > 2 AndAlso Not SupExtPoint3d.IsClosed(PntLst) Then PntLst.Add(PntLst(0))
+        Return PntLst
     End Function
 
 End Class
