@@ -96,8 +96,13 @@ Public Class BlockFileTests
         Assert.Equal(48200.0, OfsRef.Position.X, 6) : Assert.Equal(0.0, OfsRef.Position.Y, 6)
         Assert.Equal("41.42", AtrTxt(OfsRef)("OFFSET"))
         Assert.Equal(3, NewRef.Where(Function(b) b.Name = "AliStaLin").Count) ' BP, PC, EP
-        ' One major mark at the start station, which is on the interval.
-        Assert.Equal(1, NewRef.Where(Function(b) b.Name = "AliMajCen" AndAlso b.Position.X = 48000.0).Count)
+        ' Each label shows its station once.
+        Assert.All(NewRef.Where(Function(b) b.Name = "AliStaLin"), Sub(b) Assert.Single(AtrTxt(b).Values, Function(t) t.Length > 0))
+        ' One major mark at the start station, which is on the interval; its tick crosses the alignment.
+        Dim MajRef = NewRef.Single(Function(b) b.Name = "AliMajCen" AndAlso b.Position.X = 48000.0)
+        Dim TicSet As New DBObjectCollection : MajRef.Explode(TicSet)
+        Dim TicLin = TicSet.OfType(Of Line).Single()
+        Assert.Equal(0.0, TicLin.EndPoint.X - TicLin.StartPoint.X, 6)
     End Sub
 
 End Class

@@ -139,6 +139,10 @@ Public Class Dlg009bTests
             Assert.Equal("9002", Dlg.PntNum.Text)
         End Using
         Assert.Equal({"9001"}, PointsAt(3000.25, 7000.5).ToArray)
+        ' The group box's "_All Points" is virtual: no such group is stored.
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.False(CType(Db.GroupDictionaryId.GetObject(OpenMode.ForRead), DBDictionary).Contains("DSPG__All Points"))
+        End Using
     End Sub
 
     <Fact>

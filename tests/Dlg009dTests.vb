@@ -405,6 +405,17 @@ Public Class Dlg009dTests
         Dim SptRef As BlockReference = Db.StubObjects().OfType(Of BlockReference)().Single(Function(b) Not b.IsErased AndAlso b.Layer = "D9D-SPOT")
         Assert.Equal(4.0, SptRef.Position.Z, 6)
         Assert.Equal(4.0.ToString(TorneTix.MapDefault.SurSptFmt), TorneTix.SupExtBlockRef.GetAttributes(SptRef)("ZVALUE"))
+        ' A slope arrow there (the shipped SurSlpArr) shows the steepest grade, falling westward.
+        Using Dlg As New TorneTix.SurSpotAnno
+            Dlg.Show()
+            Dlg.SurNam.Text = "D9DSPOT" : Dlg.GenSlp.Checked = True : Dlg.MthRnd.Checked = True
+            Dlg.DrwLay.Text = "D9D-SLOPE" : Dlg.DelOld.Checked = False
+            Console.SetIn(New IO.StringReader("16004,16005" & vbLf & vbLf))
+            Dlg.PikRnd.PerformClick()
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim SlpRef As BlockReference = Db.StubObjects().OfType(Of BlockReference)().Single(Function(b) Not b.IsErased AndAlso b.Layer = "D9D-SLOPE")
+        Assert.Equal("-100.0%", TorneTix.SupExtBlockRef.GetAttributes(SlpRef)("LABEL"))
     End Sub
 
     ' Quick make: four points give a new TIN of two triangles.

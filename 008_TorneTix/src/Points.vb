@@ -354,10 +354,10 @@ Public Module Points
             End If
 
             'This is a point group
-            If PntGrp.Length > 0 Then
+            If PntGrp.Length > 0 AndAlso PntGrp.ToUpper <> "_ALL POINTS" Then
                 ' Point groups are stored in the drawing's group dictionary under the name
                 ' prefixed with "DSPG_". Every group routine adds the same prefix, so the prefix
-                ' must not change in one place only.
+                ' must not change in one place only. The virtual "_All Points" is not stored.
                 Dim GrpNam As String = "DSPG_" & PntGrp
                 Using GrpDic As DBDictionary = Trnsac.GetObject(SupExtDatabase.ActDbs.GroupDictionaryId, OpenMode.ForWrite)
                     Dim ThsGrp As Group = Nothing
