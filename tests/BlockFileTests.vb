@@ -103,6 +103,16 @@ Public Class BlockFileTests
         Dim TicSet As New DBObjectCollection : MajRef.Explode(TicSet)
         Dim TicLin = TicSet.OfType(Of Line).Single()
         Assert.Equal(0.0, TicLin.EndPoint.X - TicLin.StartPoint.X, 6)
+        ' The offset style's major tick (turned a half turn) crosses it too.
+        Using Dlg As New TorneTix.AliStation
+            Dlg.Show()
+            Dlg.AliLst.Text = "H9PIP"
+            Dlg.OfsPar.Checked = True : Dlg.MajInt.Text = "100" : Dlg.MinInt.Text = "50" : Dlg.DrwScl.Text = "1"
+            NewRef = Added(Of BlockReference)(Sub() Dlg.Accept.PerformClick())
+        End Using
+        TicSet.Clear() : NewRef.Single(Function(b) b.Name = "AliMajOfs" AndAlso b.Position.X = 48000.0).Explode(TicSet)
+        TicLin = TicSet.OfType(Of Line).Single()
+        Assert.Equal(0.0, TicLin.EndPoint.X - TicLin.StartPoint.X, 6)
     End Sub
 
 End Class
