@@ -315,7 +315,7 @@ Public Class CmdJobsPrjTests
         Assert.Contains("51308.00,108.00", RowLin)
     End Sub
 
-    ' The tile dialog on a window at zoom 12, tiles from a loopback server; inserts the picture if asked.
+    ' The tile dialog on a window, then zoom 12, tiles from a loopback server; inserts the picture if asked.
     Private Shared Function TmsRun(ByVal DoIns As Boolean, ByRef ReqLst As List(Of String), ByRef PicSiz As Drawing.Size) As List(Of RasterImage)
         OnUtm()
         Dim TilDir = WrkDir("TmsTil"), OldWeb = MapDefault.GenWebFol
@@ -344,8 +344,8 @@ Public Class CmdJobsPrjTests
                 Using Dlg As New ImgTmsTiles
                     Dlg.Show()
                     Dlg.SrvCod.Text = "PRJT" : Dlg.FilExt.Text = "PNG" : Dlg.SrvUrl.Text = "http://localhost:" & PrtNum & "/tms/[z]/[y]/[x].png"
-                    Dlg.ZomLev.SelectedItem = 12
                     RunJob(AddressOf Dlg.WinPik.PerformClick, "53000,5000000", "53100,5000100")
+                    Dlg.ZomLev.SelectedItem = 12
                     Dlg.GenImg.PerformClick()
                     GotSiz = Dlg.VuePic.Image.Size
                     If DoIns Then Dlg.ImgIns.PerformClick()

@@ -211,7 +211,7 @@ Public Class HollowJobsTests
         End Function
     End Class
 
-    ' Tags on a TIN: the tag at 25000,0 is set to 55. Boundary on a grid: the node at 25200,0 rises 2.5.
+    ' Tags on a TIN: the tag at 25000,0 is set to 55, seen by the stored extents and the next job. Boundary on a grid: the node at 25200,0 rises 2.5.
     <Fact>
     Public Sub SurPntEdt_TagsOnATinAndBoundaryOnAGridAreSaved()
         TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(25000, 0, 50), New Point3d(25100, 0, 50), New Point3d(25100, 100, 50), New Point3d(25000, 100, 50)}, "HJPET")
@@ -235,6 +235,8 @@ Public Class HollowJobsTests
             Dim SurTin As New TorneTix.TinSurface
             SurTin.LoadTin(TorneTix.Surfaces.KeyName("HJPET"), False)
             Assert.Equal({55.0, 50.0, 50.0, 50.0}, SurTin.Points.OrderBy(Function(p) p.Y).ThenBy(Function(p) p.X).Select(Function(p) p.Z))
+            Assert.Equal("55.00", SurTin.StatDict(False)("MaxElevation"))
+            Assert.Equal(55.0, TorneTix.Surfaces.ElevAtPoint(New Point3d(25000, 0, 0), "HJPET"), 6)
             Dim SurGrd As New TorneTix.GridSurface
             SurGrd.LoadGrid(TorneTix.Surfaces.KeyName("HJPEG"))
             Assert.Equal(3.5, SurGrd.ElevationAt(New Point3d(25200, 0, 0)), 6)

@@ -210,6 +210,8 @@ Public Class MisSurTests
         Dim SecLst As List(Of Polyline3d) = OnLayer(Of Polyline3d)("MSSECSUR")
         Assert.Single(SecLst)
         Dim SecPts As List(Of Point3d) = SupExtEntity.Points(SecLst(0), 0)
+        ' TIN edges pass through the centre vertex (50), which comes once.
+        Assert.Equal({40.0, 50.0, 60.0}, SecPts.Select(Function(p) Math.Round(p.Y, 6)))
         ' Z = X / 10 + Y / 10 on the plane, local X = 50: 9 at the left end, 11 at the right.
         Assert.Equal(9.0, SecPts.First.Z, 6)
         Assert.Equal(11.0, SecPts.Last.Z, 6)

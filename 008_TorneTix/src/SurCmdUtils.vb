@@ -1362,7 +1362,9 @@ Public Module SurCmdUtils
                                                 End If
                                             Next
 
-                                            SurTin.Points = SurPnt
+                                            ' SetPoints clears the live list before copying, so
+                                            ' it takes a copy; it also recomputes the extents.
+                                            SurTin.SetPoints(SurPnt.ToList)
                                             SurTin.SaveTin("")
 
                                             SurTin = Nothing
@@ -1491,10 +1493,12 @@ Public Module SurCmdUtils
                                     If SurNam.StartsWith("TIN[") = True Then
                                         Dim SurTin As New TinSurface
                                         SurTin.LoadTin(SurNam, False)
+                                        Dim SurPnt As List(Of Point3d) = SurTin.Points.ToList
                                         For N As Integer = 0 To NewPts.Count - 1
-                                            Dim PntIdx As Integer = SurTin.Points.IndexOf(NewPts(N))
-                                            If PntIdx > -1 Then SurTin.Points(PntIdx) = TagPts(N)
+                                            Dim PntIdx As Integer = SurPnt.IndexOf(NewPts(N))
+                                            If PntIdx > -1 Then SurPnt(PntIdx) = TagPts(N)
                                         Next
+                                        SurTin.SetPoints(SurPnt)
                                         SurTin.SaveTin("")
                                     ElseIf SurNam.StartsWith("GRD[") = True Then
                                         Dim SurGrd As New GridSurface
@@ -1517,6 +1521,10 @@ Public Module SurCmdUtils
 
 
                 End Select
+
+                ' The edit was saved through its own surface object, so the module's cached
+                ' surface is dropped and the next job loads the saved one.
+                Surfaces.Deactivate()
 
             End If
 

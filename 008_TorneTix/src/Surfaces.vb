@@ -1078,8 +1078,10 @@ Public Module Surfaces
                     SupExtPoint3d.SortByDist(PntSel, RetLst.Item(RetLst.Count - 1))
 
                     ' PntSel was sorted by distance from the previous sample, so ground vertices
-                    ' are appended in order along the segment.
+                    ' are appended in order along the segment. A crossing on either end of the
+                    ' segment is that sample point, which is added once on its own.
                     For Each InsPnt As Point3d In PntSel
+                        If InsPnt.IsEqualTo(PntLst(PntInd - 1)) OrElse InsPnt.IsEqualTo(PntLst(PntInd)) Then Continue For
                         RetLst.Add(InsPnt)
                     Next
 

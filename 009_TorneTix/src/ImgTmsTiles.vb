@@ -149,8 +149,8 @@ Public Class ImgTmsTiles
         SupExtEditor.FormShow(ActEdt, Me, False)
     End Sub
     Private Sub WindowCalcLatLong()
+        GeoExt = Project.TransformExtents(DwgSys, "LL84", WldExt)
         If IsValid(ZomLev.Text) Then
-            GeoExt = Project.TransformExtents(DwgSys, "LL84", WldExt)
             EchoString(ActEdt, "DS> Lat/Long Window (" & GeoExt.MinPoint.X.ToString("N4") & "," & GeoExt.MinPoint.Y.ToString("N4") & ")-(" & GeoExt.MaxPoint.X.ToString("N4") & "," & GeoExt.MaxPoint.Y.ToString("N4") & ")", True)
             TilWin = Project.TileWindow(GeoExt, CInt(ZomLev.Text))
             WindowViewReset()
