@@ -19,8 +19,8 @@ Public Class CmdJobsLazTests
         Return WriteLas(TmpFil(FilNam), PntArr)
     End Function
 
-    ' The points {x, y, z, class, intensity, R, G, B} of a (plain) LAS file, x rounded to 2 places.
-    Private Shared Function LasPts(ByVal LasPth As String) As List(Of Double())
+    ' The points {x, y, z, class, intensity, R, G, B} of a (plain) LAS file, x, y, z rounded to 2 places (or RndDec).
+    Private Shared Function LasPts(ByVal LasPth As String, Optional ByVal RndDec As Integer = 2) As List(Of Double())
         Dim RetLst As New List(Of Double())
         Dim LasRdr As New LASzip.Net.laszip()
         Assert.Equal(0, LasRdr.open_reader(LasPth, False))
@@ -28,7 +28,7 @@ Public Class CmdJobsLazTests
         For PntInd As Long = 1 To LasRdr.header.number_of_point_records
             LasRdr.read_point() : LasRdr.get_coordinates(CrdArr)
             With LasRdr.point
-                RetLst.Add({Math.Round(CrdArr(0), 2), Math.Round(CrdArr(1), 2), Math.Round(CrdArr(2), 2), .classification, .intensity, .rgb(0), .rgb(1), .rgb(2)})
+                RetLst.Add({Math.Round(CrdArr(0), RndDec), Math.Round(CrdArr(1), RndDec), Math.Round(CrdArr(2), RndDec), .classification, .intensity, .rgb(0), .rgb(1), .rgb(2)})
             End With
         Next
         LasRdr.close_reader()
@@ -103,6 +103,12 @@ Public Class CmdJobsLazTests
         Assert.Equal(500000.0, OutPnt(0), 1)
         Assert.Equal(110530.2, OutPnt(1), 1)
         Assert.Equal(7.0, OutPnt(2), 2)
+        ' Back from two points 10 m apart there: each keeps its own longitude (0.00009 degrees apart).
+        Dim UtmPth = LasFil("LazPrj2 (UTM84-33N).las", {500000, 110530.2, 7, 2}, {500010, 110530.2, 7, 2})
+        Dim LonPth = TmpFil("LazPrj2 (LL84).laz")
+        Answering("Select Lidar Files", UtmPth, Sub() RunJob(AddressOf TorneTix.SurLidarUtils.ProjectTo, "UTM84-33N", "LL84"))
+        Dim LonLst = LasPts(LonPth, 7).Select(Function(p) p(0)).ToList()
+        Assert.Equal(0.00009, LonLst(1) - LonLst(0), 6)
     End Sub
 
     ' 10 x 10 tiles over 90300..90330, 0..10: one file per tile that holds points, named by row and

@@ -55,6 +55,9 @@ Module LasZipCli
                 .min_z = RowLst.Min(Function(r) r(ColIdx("z"c))) : .max_z = RowLst.Max(Function(r) r(ColIdx("z"c)))
                 ' Offsets at the whole thousand below the extents keep the scaled integers small.
                 .x_offset = Math.Floor(.min_x / 1000) * 1000 : .y_offset = Math.Floor(.min_y / 1000) * 1000 : .z_offset = Math.Floor(.min_z / 1000) * 1000
+                ' The finest power of ten at which the rows above the offsets still fit the stored integers keeps the coordinates given.
+                Dim ScaFor = Function(SpnVal As Double) Math.Pow(10, Math.Ceiling(Math.Log10(Math.Max(SpnVal, 1) / Integer.MaxValue)))
+                .x_scale_factor = ScaFor(.max_x - .x_offset) : .y_scale_factor = ScaFor(.max_y - .y_offset) : .z_scale_factor = ScaFor(.max_z - .z_offset)
             End If
         End With
         If LasWrt.open_writer(LasFil, True) <> 0 Then Throw New IOException("cannot write " & LasFil)
