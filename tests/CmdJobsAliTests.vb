@@ -74,10 +74,16 @@ Public Class CmdJobsAliTests
     Public Sub AliSnpPts_PointMovedToTheOffsetAtItsStation()
         Dim AliHnd = AddAli("CJASP", 30500, 0, 30560, 0)
         Dim PntHnd = AddSurPnts(30520, 7)
+        Dim ModLst As New List(Of ObjectId)
+        Dim ModHnd As ObjectEventHandler = Sub(s, e) ModLst.Add(e.DBObject.ObjectId)
+        AddHandler Db.ObjectModified, ModHnd
         RunJob(AddressOf TorneTix.AliCmdUtils.SnapPoints, AliHnd, "Drawing", PntHnd, "2")
+        RemoveHandler Db.ObjectModified, ModHnd
         Dim PntPos = EntAt(Of BlockReference)(PntHnd).Position
         Assert.Equal(30520.0, PntPos.X, 6)
         Assert.Equal(2.0, Math.Abs(PntPos.Y), 6)
+        ' Its texts moved with it, and are reported changed with it (as the host prints it).
+        Assert.All(EntAt(Of BlockReference)(PntHnd).AttributeCollection.Cast(Of ObjectId)(), Sub(i) Assert.Contains(i, ModLst))
     End Sub
 
     <Fact>

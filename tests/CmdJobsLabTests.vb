@@ -86,10 +86,15 @@ Public Class CmdJobsLabTests
     Public Sub MapLabelsDirDisOne_LabelSpansThePickedSegment()
         Dim SegPln = AddPline(New Point2d(1200, 1000), New Point2d(1200, 1100), New Point2d(1300, 1100))
         Dim OldSet = OldIds()
-        RunJob(AddressOf TorneTix.MapLabels.DirDisOne, SegPln.Handle.ToString() & " 1200,1090", "")
-        Dim NewRef = NewObjs(Of BlockReference)(OldSet).Single()
-        Assert.Equal(New Point3d(1200, 1050, 0), NewRef.Position)
-        Assert.Equal(Math.PI / 2.0, NewRef.Rotation, 9)
+        RunJob(AddressOf TorneTix.MapLabels.DirDisOne, SegPln.Handle.ToString() & " 1200,1090", SegPln.Handle.ToString() & " 1220,1100", "")
+        Dim NewRef = NewObjs(Of BlockReference)(OldSet)
+        Assert.Equal(New Point3d(1200, 1050, 0), NewRef(0).Position)
+        Assert.Equal(Math.PI / 2.0, NewRef(0).Rotation, 9)
+        ' The second label points west: its upside-down texts turn about their own middles, so stay centred on the segment.
+        Assert.Equal(New Point3d(1250, 1100, 0), NewRef(1).Position)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.All(NewRef(1).AttributeCollection.Cast(Of ObjectId)(), Sub(i) Assert.Equal(1250.0, CType(i.GetObject(OpenMode.ForRead), AttributeReference).AlignmentPoint.X, 6))
+        End Using
     End Sub
 
 #End Region

@@ -50,7 +50,7 @@ Public Class CmdJobsPntLabTests
 
     <Fact>
     Public Sub PntConvertLeaders_LeaderTextGivesNumberElevationAndDescription()
-        Dim LdrTxt As New MText() With {.Location = New Point3d(40010, 5, 0), .Contents = "4105" & vbCr & "123.45" & vbCr & "IRON PIN"}
+        Dim LdrTxt As New MText() With {.Location = New Point3d(40010, 5, 0), .Contents = "4105\P123.45\PIRON PIN"}
         AddEnt(LdrTxt)
         Dim NewLdr As New Leader()
         NewLdr.AppendVertex(New Point3d(40000, 0, 0)) : NewLdr.AppendVertex(New Point3d(40010, 5, 0))
@@ -64,7 +64,8 @@ Public Class CmdJobsPntLabTests
         AtXY(40000, 0, NewRef.Position)
         Assert.Equal("4105", NewPnt.Point)
         Assert.Equal(123.45, NewPnt.Elevation, 6)
-        Assert.Equal("IRON PIN", NewPnt.RawDescription)
+        ' The paragraphs end in CR LF: split at the CR, the last line still starts with the LF.
+        Assert.Equal("IRON PIN", NewPnt.RawDescription.Trim())
     End Sub
 
     <Fact>

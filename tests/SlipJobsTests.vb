@@ -94,8 +94,14 @@ Public Class SlipJobsTests
         ActDoc.Name = TmpFil("SLP.dwg")
         Try
             Dim OutTxt As String = Nothing
+            ' What the drawing reports changed (as the host prints it): the course undone is gone, not changed.
+            Dim ModLst As New List(Of DBObject)
+            Dim ModHnd As ObjectEventHandler = Sub(s, e) ModLst.Add(e.DBObject)
+            AddHandler Db.ObjectModified, ModHnd
             Dim NewLin = NewEnts(Of Line)(Sub() OutTxt = RunJob(AddressOf TorneTix.ParCmdUtils.DeedEntry, "SLPDED", "153000,0", "190", "100", "100", "50", "Undo",
                                                                "Curve", "Right", "DR", "90", "50", "200", "10", "End"))
+            RemoveHandler Db.ObjectModified, ModHnd
+            Assert.DoesNotContain(ModLst, Function(o) o.IsErased)
             Assert.Equal({"153000,0-153100,0", "153150,-50-153150,-60"}, NewLin.Select(Function(l) Math.Round(l.StartPoint.X, 6) & "," & Math.Round(l.StartPoint.Y, 6) & "-" & Math.Round(l.EndPoint.X, 6) & "," & Math.Round(l.EndPoint.Y, 6)).OrderBy(Function(t) t))
             ' 100 + 50 x pi / 2 + 10.
             Assert.Contains("TotDis: " & (110 + 25 * Math.PI).ToString("n4"), OutTxt)

@@ -422,7 +422,7 @@ Namespace Teigha.DatabaseServices
     End Class
 
     ''' <summary>
-    ''' Objects are changed in place. Commit reports the objects opened for write as modified; an
+    ''' Objects are changed in place. Commit reports the objects opened for write (and not erased) as modified; an
     ''' abort (or a Dispose without Commit) takes back the objects added under it.
     ''' </summary>
     Partial Public Class Transaction
@@ -464,7 +464,7 @@ Namespace Teigha.DatabaseServices
                 Next
             Else
                 For Each Obj In Modified
-                    If Not Added.Contains(Obj) AndAlso Obj.Database IsNot Nothing Then m_Db.NoteModified(Obj)
+                    If Not Added.Contains(Obj) AndAlso Obj.Database IsNot Nothing AndAlso Not Obj.IsErased Then m_Db.NoteModified(Obj)
                 Next
             End If
         End Sub

@@ -269,7 +269,10 @@ Namespace Teigha.DatabaseServices
         Public Sub AdjustAlignment(db As Database)
         End Sub
         Protected Overrides Function StubPoints() As IEnumerable(Of Point3d)
-            Return {Position, Position + New Vector3d(Math.Cos(Rotation), Math.Sin(Rotation), 0) * (Height * WidthFactor * TextString.Length * 0.8)}
+            Dim TxtVec = New Vector3d(Math.Cos(Rotation), Math.Sin(Rotation), 0) * (Height * WidthFactor * TextString.Length * 0.8)
+            ' Justified text is measured from its alignment point: centred half the length back, right-justified all of it.
+            Dim BegPnt = If(IsDefaultAlignment, Position, AlignmentPoint - TxtVec * {0.0, 0.5, 1.0, 0.0, 0.5, 0.0}(HorizontalMode))
+            Return {BegPnt, BegPnt + TxtVec}
         End Function
         Public Overrides Sub TransformBy(transform As Matrix3d)
             Dim DirVec = New Vector3d(Math.Cos(Rotation), Math.Sin(Rotation), 0).TransformBy(transform)
@@ -367,7 +370,7 @@ Namespace Teigha.DatabaseServices
         Public ReadOnly Property Text As String
             Get
                 Dim TxtStr = System.Text.RegularExpressions.Regex.Replace(Contents, "\\[A-Za-z][^;\\{}]*;", "")
-                TxtStr = TxtStr.Replace("\P", vbLf).Replace("{", "").Replace("}", "")
+                TxtStr = TxtStr.Replace("\P", vbCrLf).Replace("{", "").Replace("}", "")
                 Return TxtStr
             End Get
         End Property
@@ -378,7 +381,7 @@ Namespace Teigha.DatabaseServices
         End Property
         Public ReadOnly Property ActualWidth As Double
             Get
-                Return TextHeight * 0.8 * Text.Split(ChrW(10)).Max(Function(s) s.Length)
+                Return TextHeight * 0.8 * Text.Split(ChrW(10)).Max(Function(s) s.TrimEnd(ChrW(13)).Length)
             End Get
         End Property
         Protected Overrides Function StubPoints() As IEnumerable(Of Point3d)
@@ -487,6 +490,8 @@ Namespace Teigha.DatabaseServices
             Rotation = Math.Atan2(DirVec.Y, DirVec.X)
             ScaleFactors = New Scale3d(ScaleFactors.X * DirVec.Length, ScaleFactors.Y * DirVec.Length, ScaleFactors.Z * DirVec.Length)
             For Each AtrOid In AttributeCollection.Ids
+                ' Moved with the insert, so changed with it.
+                AtrOid.m_Obj.UpgradeOpen()
                 DirectCast(AtrOid.m_Obj, Entity).TransformBy(transform)
             Next
         End Sub
