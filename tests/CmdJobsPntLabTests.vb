@@ -64,8 +64,7 @@ Public Class CmdJobsPntLabTests
         AtXY(40000, 0, NewRef.Position)
         Assert.Equal("4105", NewPnt.Point)
         Assert.Equal(123.45, NewPnt.Elevation, 6)
-        ' The paragraphs end in CR LF: split at the CR, the last line still starts with the LF.
-        Assert.Equal("IRON PIN", NewPnt.RawDescription.Trim())
+        Assert.Equal("IRON PIN", NewPnt.RawDescription)
     End Sub
 
     <Fact>

@@ -344,12 +344,13 @@ Public Module PntCmdUtils
                       If ACTItem.Contains(".") Then
                         SupExtPoint3d.SetElevAbsolute(ACTPnty.Location, SupExtStrings.ToDouble(ACTItem))
                       Else
-                        ACTPnty.Point = ACTItem
+                        ACTPnty.Point = ACTItem.Trim
                       End If
                     Else
                       ' Any other line becomes the raw description. A later line overwrites an
-                      ' earlier one, so only the last such line survives.
-                      ACTPnty.RawDescription = ACTItem
+                      ' earlier one, so only the last such line survives. Paragraphs end in CR LF,
+                      ' so a line split at the CR still starts with the LF.
+                      ACTPnty.RawDescription = ACTItem.Trim
                     End If
                   End If
                 Next
