@@ -136,15 +136,17 @@ Public Module SupGenDouble
         Next
     End Sub
 
-    ''' <summary>The list value nearest to the target. With UseDif the difference (value - target)
-    ''' is returned instead of the value.</summary>
+    ''' <summary>The list value nearest to the target. With UseDif the values are azimuths
+    ''' (degrees) and the nearness is their difference either way round the circle, so 359 is
+    ''' nearer 1 than 179 is; the value itself is returned (callers look it up in the list).</summary>
     Public Function Closest(ByVal DblLst As List(Of Double), ByVal TrgVal As Double, ByVal UseDif As Boolean) As Double
-        If DblLst Is Nothing OrElse DblLst.Count = 0 Then Return If(UseDif, 0.0, TrgVal)
+        If DblLst Is Nothing OrElse DblLst.Count = 0 Then Return TrgVal
+        Dim DifOf As Func(Of Double, Double) = Function(CurVal) If(UseDif, 180.0 - Math.Abs(180.0 - Math.Abs(CurVal - TrgVal) Mod 360.0), Math.Abs(CurVal - TrgVal))
         Dim CloVal As Double = DblLst(0)
         For Each CurVal As Double In DblLst
-            If Math.Abs(CurVal - TrgVal) < Math.Abs(CloVal - TrgVal) Then CloVal = CurVal
+            If DifOf(CurVal) < DifOf(CloVal) Then CloVal = CurVal
         Next
-        Return If(UseDif, CloVal - TrgVal, CloVal)
+        Return CloVal
     End Function
 
     Public Function Maximum(ByVal DblLst As List(Of Double)) As Double

@@ -291,7 +291,8 @@ Public Class Dlg009dTests
     End Sub
 
     ' On a plane of 20% eastward slope, a 10% path from the middle rises 0.5 per 5-unit step;
-    ' a longest length of 12 stops it after three steps.
+    ' a longest length of 12 stops it after three steps. The TIN method crosses the diagonal to
+    ' the north edge on grade; after a start off the TIN, a trace on a grid surface still starts.
     <Fact>
     Public Sub SurGradePath_FollowsTenPercentOnAPlane()
         MakeTin("D9DGRDPTH", 12000, 12000, 100, 0, 20, 20, 0)
@@ -309,6 +310,30 @@ Public Class Dlg009dTests
         Assert.Equal(10.0, VtxLst(0).Z, 6)
         Assert.Equal(11.5, VtxLst(3).Z, 1)
         Assert.True(VtxLst(3).Y > 12050)
+        ' The TIN method walks the surface's triangles (the full TIN, not its header).
+        Using Dlg As New TorneTix.SurGradePath
+            Dlg.Show()
+            Dlg.SurNam.Text = "D9DGRDPTH" : Dlg.MthTin.Checked = True : Dlg.PerGrd.Value = 10
+            Console.SetIn(New IO.StringReader("12040,12030" & vbLf & "12045,12038.66" & vbLf))
+            PthPln = Added(Of Polyline3d)(AddressOf Dlg.Accept.PerformClick).Single()
+        End Using
+        VtxLst = PthPln.Cast(Of ObjectId).Select(Function(i) CType(i.GetObject(OpenMode.ForRead), PolylineVertex3d).Position).ToList()
+        Assert.Equal({8.0, 10.2, 16.09}, VtxLst.Select(Function(v) Math.Round(v.Z, 2)))
+        Assert.Equal(12080.4, VtxLst(2).X, 1) : Assert.Equal(12100.0, VtxLst(2).Y, 6)
+        ' A start off the TIN, then a trace on a grid surface (a plane of the same 20% eastward).
+        Dim AscPth As String = TmpFil("D9DGRDPTHG.asc")
+        IO.File.WriteAllText(AscPth, "ncols 5" & vbLf & "nrows 5" & vbLf & "xllcorner 12200" & vbLf & "yllcorner 12000" & vbLf & "cellsize 25" & vbLf & "nodata_value -32767" & vbLf &
+                             String.Concat(Enumerable.Repeat("0 5 10 15 20" & vbLf, 5)))
+        Answering("Select Surface Files", AscPth, Sub() RunJob(AddressOf TorneTix.SurCmdUtils.Import))
+        For Each SurTry In {"D9DGRDPTH,11000,11000", "D9DGRDPTHG,12250,12050"}
+            Using Dlg As New TorneTix.SurGradePath
+                Dlg.Show()
+                Dlg.SurNam.Text = SurTry.Split(","c)(0) : Dlg.MthPol.Checked = True
+                Console.SetIn(New IO.StringReader(SurTry.Substring(SurTry.IndexOf(","c) + 1) & vbLf & "12255,12058.66" & vbLf))
+                PthPln = Added(Of Polyline3d)(AddressOf Dlg.Accept.PerformClick).SingleOrDefault()
+            End Using
+        Next
+        Assert.Equal(12250.0, PthPln.StartPoint.X, 6)
     End Sub
 
     ' From an anchor on a flat base (z 0) looking east at 50%, the vector meets the flat target
@@ -440,7 +465,8 @@ Public Class Dlg009dTests
         Assert.All(LabLst, Sub(m) Assert.Equal("105.5", m.Text))
     End Sub
 
-    ' Section breaks: each picked point gets the next break name.
+    ' Section breaks: each picked point gets the next break name; after Interval 50 the next
+    ' run's tags offer stations 0 and 50.
     <Fact>
     Public Sub SurCmdUtils_SectionBreaksAreNumbered()
         Console.SetIn(New IO.StringReader("Breaks" & vbLf & "D9DEP#" & vbLf & "19000,19000" & vbLf & "19010,19000" & vbLf & vbLf))
@@ -448,6 +474,12 @@ Public Class Dlg009dTests
         Dim BrkLst = Db.StubObjects().OfType(Of DBText)().Where(Function(t) Not t.IsErased AndAlso t.TextString.StartsWith("D9DEP")).ToList()
         Assert.Equal({"D9DEP1", "D9DEP2"}, BrkLst.Select(Function(t) t.TextString))
         Assert.Equal(19010.0, BrkLst(1).AlignmentPoint.X, 6)
+        Console.SetIn(New IO.StringReader("Interval" & vbLf & "50" & vbLf))
+        TorneTix.SurCmdUtils.SectToPlan()
+        Console.SetIn(New IO.StringReader("Tag" & vbLf & "19000,19100" & vbLf & vbLf & "7" & vbLf & "19010,19100" & vbLf & vbLf & vbLf & vbLf))
+        TorneTix.SurCmdUtils.SectToPlan()
+        Dim TagLst = Db.StubObjects().OfType(Of MText)().Where(Function(m) Not m.IsErased AndAlso m.Location.Y = 19100).OrderBy(Function(m) m.Location.X).ToList()
+        Assert.Equal({"0\P7", "50\P7"}, TagLst.Select(Function(m) m.Contents))
     End Sub
 
     ' Surface boundary: the outline of a one-square TIN is that square.

@@ -1690,7 +1690,7 @@ Public Module SurCmdUtils
 
         SetCommandHelp(ActEdt, "")
 
-        Dim SprInt As Double = 100
+        Dim SprInt As Double = RegGetValue("MapWorks", "SurCnvSec", "SprInt", 100.0)
         EchoString(ActEdt, "DS> Current Interval (" & SprInt.ToString("0.00") & ")")
 
         Dim CldPrc As New PromptKeywordOptions(Environment.NewLine & "DS> Option ")
@@ -1778,6 +1778,7 @@ Public Module SurCmdUtils
                     Dim IntRes As PromptDoubleResult = ActEdt.GetDouble(IntPrc)
                     If IntRes.Status = PromptStatus.OK Then
                         SprInt = IntRes.Value
+                        RegPutValue("MapWorks", "SurCnvSec", "SprInt", SprInt)
                     End If
 
                 Case "PROCESS"
@@ -1996,8 +1997,8 @@ Public Module SurCmdUtils
                                     End Using
 
                                     ElvDef = ElvRes.Value
-                                    ' With SprInt at 100 and StaDef starting at 0, successive
-                                    ' default stations are 0, 100, 200. The default elevation is
+                                    ' With SprInt (the last Interval, 100 at first) and StaDef starting at 0,
+                                    ' successive default stations are 0, 100, 200. The default elevation is
                                     ' the last one entered.
                                     StaDef += SprInt
 

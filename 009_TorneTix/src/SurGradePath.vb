@@ -47,7 +47,7 @@ Public Class SurGradePath
                 If MthTin.Checked = True Then
                     Dim SurKey As String = Surfaces.KeyName(SurNam.Text)
                     Dim SURFC As New TinSurface
-                    SURFC.LoadTin(SurKey, True)
+                    SURFC.LoadTin(SurKey, False)
                     TriLst = SURFC.GetTrianglesIndexed
                     ' Maps the TinDec list position to a decimal count. "0.0" at index 0 gives 1
                     ' and "0.00000000" gives 8. With nothing selected, SelectedIndex is -1, which
@@ -348,11 +348,11 @@ Public Class SurGradePath
                                 DoEvents()
                             End If
                         Loop Until ExitFound = True
-                        'Deactivate The Surface  ! ! !
-                        Surfaces.Deactivate()
                     Else
                         EchoString(ActEdt, "DS> Error Obtaining Starting Elevation !!!", True)
                     End If
+                    'Deactivate The Surface  ! ! !
+                    Surfaces.Deactivate()
                 End If
                 EchoString(ActEdt, vbCrLf & vbCrLf, True)
 
