@@ -167,12 +167,13 @@ Public Class Cmd008bTests
     End Sub
 
 
-    ' SurTplDesign: a template (-5..5, centre label CL, 1:2 down rays at both ends) swept every
-    ' 50 along a 100 long path at 110 over ground at 100: each section reaches the ground 20 out
-    ' from the template ends (offset 25); CL, LFT and RGT become lines through the 3 stations.
+    ' SurTplDesign: a template (-5..5, centre label CL, 1:2 down rays at both ends, the left one
+    ' stored first) swept every 40 along an 80 long path at 110 over ground at 100: each section
+    ' reaches the ground 20 out from the template ends (offset 25), the rays running due north
+    ' and south; CL, LFT and RGT become lines through the 3 stations.
     <Fact>
     Public Sub SurTplDesign_SectionsReachGroundAlongRays()
-        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(40000, 0, 100), New Point3d(40200, 0, 100), New Point3d(40200, 200, 100), New Point3d(40000, 200, 100)}, "D8BTPL")
+        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(0, 0, 100), New Point3d(100, 0, 100), New Point3d(100, 100, 100), New Point3d(0, 100, 100)}, "D8BTPL")
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             TorneTix.SupExtDatabase.LayerAdd(Db, "D8BTPL", 1)
             Dim BlkTbl As BlockTable = Trn.GetObject(Db.BlockTableId, OpenMode.ForWrite)
@@ -184,14 +185,14 @@ Public Class Cmd008bTests
                 TplPln.AddVertexAt(TplPln.NumberOfVertices, New Point2d(TplX, 0), 0, 0, 0)
             Next
             For Each TplEnt As Entity In {TplPln, New MText With {.Contents = "CL", .Location = Point3d.Origin},
-                    New Ray With {.BasePoint = New Point3d(5, 0, 0), .SecondPoint = New Point3d(7, -1, 0)},
-                    New Ray With {.BasePoint = New Point3d(-5, 0, 0), .SecondPoint = New Point3d(-7, -1, 0)}}
+                    New Ray With {.BasePoint = New Point3d(-5, 0, 0), .SecondPoint = New Point3d(-7, -1, 0)},
+                    New Ray With {.BasePoint = New Point3d(5, 0, 0), .SecondPoint = New Point3d(7, -1, 0)}}
                 BlkRec.AppendEntity(TplEnt)
                 Trn.AddNewlyCreatedDBObject(TplEnt, True)
             Next
             Trn.Commit()
         End Using
-        Dim PthPln = AddPline(110.0, New Point2d(40050, 100), New Point2d(40150, 100))
+        Dim PthPln = AddPline(110.0, New Point2d(10, 50), New Point2d(90, 50))
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim PthEnt As Polyline = Trn.GetObject(PthPln.ObjectId, OpenMode.ForWrite)
             PthEnt.Closed = False : PthEnt.Layer = "D8BTPL"
@@ -202,15 +203,15 @@ Public Class Cmd008bTests
         Using Dlg As New TorneTix.SurTplDesign
             AddHandler Dlg.Shown, Sub()
                                       Dlg.SurNam.Text = "D8BTPL" : Dlg.BlkLst.SelectedItem = "D8BTPLBLK"
-                                      Dlg.TarInt.Value = 50 : Dlg.GrpRes.Checked = False
+                                      Dlg.TarInt.Value = 40 : Dlg.GrpRes.Checked = False
                                       RunJob(Sub() Dlg.Accept.PerformClick(), PthPln.Handle.ToString())
                                   End Sub
             Bricscad.ApplicationServices.Application.ShowModalDialog(Dlg)
         End Using
         Dim PlyLst = NewPly3d(PrvIds, "D8BTPL")
         Dim SecLst = PlyLst.Where(Function(p) p.Count = 5).OrderBy(Function(p) p(2).X).ToList()
-        Assert.Equal({40050.0, 40100, 40150}, SecLst.Select(Function(p) Math.Round(p(2).X, 6)))
-        Assert.Equal({75.0, 95, 100, 105, 125}, SecLst(1).Select(Function(v) Math.Round(v.Y, 6)).OrderBy(Function(v) v))
+        Assert.Equal({10.0, 50, 90}, SecLst.Select(Function(p) Math.Round(p(2).X, 6)))
+        Assert.All(SecLst, Sub(p) Assert.Equal({25.0, 45, 50, 55, 75}, p.Select(Function(v) Math.Round(v.Y, 6)).OrderBy(Function(v) v)))
         Assert.Equal({100.0, 110, 110, 110, 100}, SecLst(1).OrderBy(Function(v) v.Y).Select(Function(v) Math.Round(v.Z, 6)))
         Assert.Equal(3, PlyLst.Where(Function(p) p.Count = 3).Count)
     End Sub
@@ -220,8 +221,8 @@ Public Class Cmd008bTests
     ' vectors per side (44), plus the boundary; the picked outline is replaced.
     <Fact>
     Public Sub SurPadDesign_VectorsMeetGroundAtCutSlope()
-        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(41000, 0, 100), New Point3d(41200, 0, 100), New Point3d(41200, 200, 100), New Point3d(41000, 200, 100)}, "D8BPAD")
-        Dim PadPln = AddPline(95.0, New Point2d(41095, 95), New Point2d(41105, 95), New Point2d(41105, 105), New Point2d(41095, 105))
+        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(0, 0, 100), New Point3d(100, 0, 100), New Point3d(100, 100, 100), New Point3d(0, 100, 100)}, "D8BPAD")
+        Dim PadPln = AddPline(95.0, New Point2d(45, 40), New Point2d(55, 40), New Point2d(55, 50), New Point2d(45, 50))
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             TorneTix.SupExtDatabase.LayerAdd(Db, "D8BPAD", 1)
             DirectCast(Trn.GetObject(PadPln.ObjectId, OpenMode.ForWrite), Polyline).Layer = "D8BPAD"

@@ -127,6 +127,9 @@ Public Class SurTplDesign
                                 Next
                                 'FINISHED ADDING PNTS, NOW CHECK RAYS:
                                 Dim RayInc As Double = 100.0
+                                ' Left hits are inserted before the template vertices, so later
+                                ' rays find their base that many places further on in PolPnt.
+                                Dim RayOfs As Integer = 0
                                 For Each RayTmp As KeyValuePair(Of Point2d, Point2d) In BtrRay
                                     Dim RayTgt As Point2d = RayTmp.Key
                                     Dim RayMand As Point2d = RayTmp.Value
@@ -146,7 +149,7 @@ Public Class SurTplDesign
                                         RayPos = BtrPnt.LastIndexOf(RayTgt)
                                     End If
                                     If RayPos > -1 Then
-                                        Dim RayBse As Point3d = PolPnt(RayPos)
+                                        Dim RayBse As Point3d = PolPnt(RayPos + RayOfs)
                                         Dim RayElvChg As Double = Surfaces.ElevAtPoint(RayBse, SurNam.Text)
                                         Dim RayDltPrj As Double = RayElvChg - RayBse.Z
                                         Dim RayDltIns As Double = RayMand.Y - RayTgt.Y
@@ -167,6 +170,7 @@ Public Class SurTplDesign
                                             ' LFT/RGT catch line groups.
                                             If RayPos = 0 Then
                                                 PolPnt.Insert(RayPos, RayInt)
+                                                RayOfs += 1
                                                 Dim GrpLeft As String = PolCen & "LFT"
                                                 If PolGrp.ContainsKey(GrpLeft) = False Then
                                                     PolGrp.Add(GrpLeft, New List(Of Point3d) From {RayInt})

@@ -987,18 +987,16 @@ Public Class TinSurface
     End Property
 
     ''' <summary>
-    ''' Returns the hit from the first triangle, in list order, whose intersection lies on the
-    ''' same X side of PriPnt as SecPnt. This is not necessarily the nearest hit. Point3d.Origin
-    ''' is returned when no triangle qualifies. When the two points have the same X, only hits
-    ''' whose X is not above PriPnt.X qualify.
+    ''' Returns the hit from the first triangle, in list order, whose intersection lies ahead of
+    ''' PriPnt on the ray toward SecPnt (in any direction, due north or south too). This is not
+    ''' necessarily the nearest hit. Point3d.Origin is returned when no triangle qualifies.
     ''' </summary>
     Public Function Intersection(ByVal PriPnt As Point3d, ByVal SecPnt As Point3d) As Point3d
         ' TEST EVERY TRIANGLE, FINDS THE FIRST INTERSECTION IN THE GIVEN DIRECTION
         Dim RetPnt As Point3d = Point3d.Origin
         Dim TmpPnt As Point3d
-        Dim PntLef As Boolean = SecPnt.X - PriPnt.X > 0
         For Each TriInf As TinSupport.TinTriangle In _TriLst
-            If RayPlaneIntersect(PriPnt, SecPnt, _PntLst(TriInf.Id1), _PntLst(TriInf.Id2), _PntLst(TriInf.Id3), TmpPnt) = 1 AndAlso (TmpPnt.X - PriPnt.X > 0) = PntLef Then
+            If RayPlaneIntersect(PriPnt, SecPnt, _PntLst(TriInf.Id1), _PntLst(TriInf.Id2), _PntLst(TriInf.Id3), TmpPnt) = 1 AndAlso (TmpPnt - PriPnt).DotProduct(SecPnt - PriPnt) >= 0 Then
                 RetPnt = TmpPnt
                 Exit For
             End If
