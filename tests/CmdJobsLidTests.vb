@@ -150,12 +150,18 @@ Public Class CmdJobsLidTests
     ' The folder tree is walked by hand to a folder beside the tests (on Linux the dialog's own
     ' walk to its saved folder splits at "\" and finds no node; /tmp is not walked, as other
     ' programs' folders come and go there); a click on the grid file shows its header, and Draw
-    ' outlines its extents.
+    ' outlines its extents; a click on a TIN file (exported by SurFilExp) shows its header's counts.
     <Fact>
     Public Sub SurFilRev_GridFileHeaderAndExtentsOutline()
         Dim AscPth = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CmdJobsLidTests")).FullName, "RevGrd.asc")
         IO.File.WriteAllText(AscPth, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 67000" & vbLf & "yllcorner 0" & vbLf &
                              "cellsize 10" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
+        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(67100, 0, 1), New Point3d(67120, 0, 2), New Point3d(67120, 20, 3), New Point3d(67100, 20, 4), New Point3d(67110, 10, 5)}, "RevTin")
+        Using ExpDlg As New TorneTix.SurFileExport
+            ExpDlg.Show()
+            ExpDlg.FolNam.Text = IO.Path.GetDirectoryName(AscPth) : ExpDlg.TinLst.SelectedItem = "RevTin" : ExpDlg.TinFmt.SelectedItem = "MapWorks Surface Tin (*.mst)"
+            ExpDlg.Accept.PerformClick()
+        End Using
         Using Dlg As New TorneTix.SurReview
             Dlg.Show()
             Dim CurNod = Dlg.DirTre.Nodes(0).Nodes("/")
@@ -169,6 +175,13 @@ Public Class CmdJobsLidTests
             GetType(Windows.Forms.Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Dlg.FilLst, {EventArgs.Empty})
             Assert.Contains(Dlg.ResGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow), Function(r) CStr(r.Cells(0).Value) = "URX:" AndAlso CStr(r.Cells(1).Value) = "67010.0000")
             Dlg.ExtDrw.PerformClick()
+            ' The TIN (5 points, 4 triangles) previewed with the default Read File Header Only
+            ' shows the counts of the file's header.
+            Assert.True(Dlg.HdrOnl.Checked)
+            Dlg.FilLst.CurrentCell = Dlg.FilLst.Rows.Cast(Of Windows.Forms.DataGridViewRow).Single(Function(r) CStr(r.Cells(0).Value) = "RevTin.mst").Cells(0)
+            GetType(Windows.Forms.Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Dlg.FilLst, {EventArgs.Empty})
+            Dim RevRow = Dlg.ResGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).ToDictionary(Function(r) CStr(r.Cells(0).Value), Function(r) CStr(r.Cells(1).Value))
+            Assert.Equal({"5", "4"}, {RevRow("Points:"), RevRow("Triangles:")})
         End Using
         Dim ExtPln = Db.StubObjects().OfType(Of Polyline).Single(Function(p) Not p.IsErased AndAlso p.NumberOfVertices = 4 AndAlso p.GetPoint2dAt(0).X = 67000)
         Assert.Equal(100.0, ExtPln.Area, 6)

@@ -48,9 +48,10 @@ Public Module ComSurFileIO
                 TinEdg = TinObj.Edges.ToArray
                 If TinEdg.Length = 0 AndAlso TinTri.Length > 0 Then TinEdgeSet(TinHdr, TinEdg, TinTri)
 
-                TinHdr.NumPts = TinPnt.Length
-                TinHdr.NumTri = TinTri.Length
-                TinHdr.NumEdg = TinEdg.Length
+                ' A header-only read leaves the arrays empty, so the counts are the header's.
+                TinHdr.NumPts = Math.Max(TinPnt.Length, TinObj.HeaderCounts(0))
+                TinHdr.NumTri = Math.Max(TinTri.Length, TinObj.HeaderCounts(1))
+                TinHdr.NumEdg = Math.Max(TinEdg.Length, TinObj.HeaderCounts(2))
 
                 RetVal = True
             End If

@@ -55,6 +55,18 @@ Public Class TinFile
         End Set
     End Property
 
+    Private _HdrCnt As Integer() = {0, 0, 0}
+    ''' <summary>
+    ''' The point, triangle and edge counts the file's header gives, kept by the readers that
+    ''' honour HdrOnl (ITF, MST, TTM), so a header-only read still knows them; 0 where the file
+    ''' holds no such count (ITF and MST02 hold no edges).
+    ''' </summary>
+    Public ReadOnly Property HeaderCounts As Integer()
+        Get
+            Return _HdrCnt
+        End Get
+    End Property
+
     Private _MinEas As Double = Double.MaxValue
     Private _MinElv As Double = Double.MaxValue
     Private _MinNor As Double = Double.MaxValue
@@ -180,6 +192,7 @@ Public Class TinFile
                     Dim HdrStr As String = New String(TinRdr.ReadChars(5))
                     Dim NumPts As Integer = TinRdr.ReadInt32
                     Dim NumTri As Integer = TinRdr.ReadInt32
+                    _HdrCnt = {NumPts, NumTri, 0}
 
                     Dim HedByt As Integer = TinRdr.ReadInt32
                     Dim PrjLen As Integer = TinRdr.ReadInt32
@@ -252,6 +265,8 @@ Public Class TinFile
                         _MaxElv = BinRdr.ReadDouble
 
                         Dim NumPnts As Integer = BinRdr.ReadInt32
+                        ' The triangle count follows the points; a header-only read skips to it.
+                        If HdrOnl Then BinRdr.BaseStream.Seek(CLng(NumPnts) * 24, SeekOrigin.Current) : _HdrCnt = {NumPnts, BinRdr.ReadInt32, 0}
 
                         If Not HdrOnl Then
                             ' A point record here is 24 bytes, three doubles. Triangles below
@@ -289,6 +304,7 @@ Public Class TinFile
                         FileOpen(UseFil, FilNam, Microsoft.VisualBasic.OpenMode.Binary)
                         FileGet(UseFil, UseHed)
                         SetVarsFromHeader(UseHed)
+                        _HdrCnt = {UseHed.NumPts, UseHed.NumTri, UseHed.NumEdg}
 
                         If Not HdrOnl Then
                             Dim CurPnt As Point3d = Nothing
@@ -727,6 +743,7 @@ Public Class TinFile
                     Dim EdgLen As Int16 = TinRdr.ReadInt16
 
                     Dim BrkPos As Integer = TinRdr.ReadInt32 : Dim BrkCnt As Integer = TinRdr.ReadInt32
+                    _HdrCnt = {VerCnt, FacCnt, EdgCnt}
                     Dim BrkLen As Int16 = TinRdr.ReadInt16
 
                     ' The header holds no elevation range, so it is rebuilt from the vertices.
