@@ -168,7 +168,7 @@ Public Class CmdJobsSur2Tests
         Assert.All(NewPts, Sub(p) Assert.InRange(p.Position.X, 95500.0, 95510.0))
     End Sub
 
-    ' Draw outlines the loaded grid's extents.
+    ' Draw outlines the loaded grid's extents; a TIN file's border is drawn closed on its corners.
     <Fact>
     Public Sub SurPltAll_ExtentsDrawAsOutline()
         Dim AscPth = AscFil("PltExt.asc", 95600)
@@ -181,6 +181,25 @@ Public Class CmdJobsSur2Tests
                                         End Sub)
         Assert.Equal(100.0, NewPln.Single().Area, 6)
         Assert.Equal(New Point2d(95600, 0), NewPln.Single().GetPoint2dAt(0))
+        ' A TIN file's border (drawn by Accept) is a closed polyline of its 4 corners, none repeated.
+        Dim TinPth = TmpFil("PltBor.mst")
+        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(95700, 0, 1), New Point3d(95720, 0, 2), New Point3d(95720, 20, 3), New Point3d(95700, 20, 4)}, "PltBor")
+        Using ExpDlg As New TorneTix.SurFileExport
+            ExpDlg.Show()
+            ExpDlg.FolNam.Text = IO.Path.GetDirectoryName(TinPth) : ExpDlg.TinLst.SelectedItem = "PltBor" : ExpDlg.TinFmt.SelectedItem = "MapWorks Surface Tin (*.mst)"
+            ExpDlg.Accept.PerformClick()
+        End Using
+        NewPln = Added(Of Polyline)(Sub()
+                                        Using Dlg As New TorneTix.SurPlotAll
+                                            Dlg.Show()
+                                            Answering("Select Data Source", TinPth, Sub() Dlg.FilSel.PerformClick())
+                                            Dlg.DrwExt.Checked = True
+                                            Dlg.Accept.PerformClick()
+                                        End Using
+                                    End Sub)
+        Dim BorPln = NewPln.Single(Function(p) p.Closed)
+        Assert.Equal(4, BorPln.NumberOfVertices)
+        Assert.Equal(400.0, BorPln.Area, 6)
     End Sub
 
     ' Point records with an ELEV field become a TIN surface of the file's name.

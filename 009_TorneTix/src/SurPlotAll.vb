@@ -1042,7 +1042,9 @@ Public Class SurPlotAll
                 Next PntNum
                 If Status = False Then Exit Do
             Loop
-            PrcPts = BouLst.ToArray
+            ' The chain ends back on its first point; the polyline is drawn Closed, so that
+            ' repeat is dropped.
+            PrcPts = SupExtPoint3d.Closed(BouLst, False).ToArray
         End If
         '
     End Sub
