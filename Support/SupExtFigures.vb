@@ -58,7 +58,7 @@ Public Module SupExtFigures
         Dim PntLst As List(Of Point3d) = VtxLst.Select(Function(v) v.Point).ToList()
         ' Per segment: plan length, slope length and rise.
         Dim RunLst As New List(Of Double), SlpLst As New List(Of Double), RisLst As New List(Of Double)
-        Dim SegCnt As Integer = If(IsCls, PntLst.Count, PntLst.Count - 1)
+        Dim SegCnt As Integer = If(IsCls AndAlso Not Vertex3dList.IsClosed(VtxLst), PntLst.Count, PntLst.Count - 1)
         Dim DblAre As Double = 0
         For SegIdx As Integer = 0 To SegCnt - 1
             Dim BegPnt As Point3d = PntLst(SegIdx), EndPnt As Point3d = PntLst((SegIdx + 1) Mod PntLst.Count)

@@ -315,6 +315,8 @@ Public Class MisFigTests
         If AppSupport.AppOvrObj Is Nothing Then AppSupport.AppOvrObj = New RegenOverrule
         Teigha.Runtime.Overrule.Overruling = True
         Dim FigHnd As String = AddEnt(New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(900, 0, 10), New Point3d(910, 0, 9), New Point3d(910, 20, 9.5)}), False))
+        ' One ending on its start, not flagged closed: four sides labelled, none of zero length.
+        Dim CloHnd As String = AddEnt(New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(1510, 10, 10), New Point3d(1610, 10, 12), New Point3d(1610, 20, 13), New Point3d(1510, 20, 11), New Point3d(1510, 10, 10)}), False))
         Dim IdlHnd As EventHandler = Sub(s, e)
                                          For Each LabDlg In Windows.Forms.Application.OpenForms.OfType(Of FigLabelOpt).ToArray()
                                              For Each ChkBox In {LabDlg.LabPl3, LabDlg.DrwCol, LabDlg.DrwSeg, LabDlg.SegArr, LabDlg.SegGrd, LabDlg.SegDis, LabDlg.DrwVtx, LabDlg.VtxTic, LabDlg.VtxSta, LabDlg.VtxElv}
@@ -332,6 +334,9 @@ Public Class MisFigTests
         End Try
         Assert.True(SupExtRegistry.RegGetValue("MapWorks", "FigLabInf", "LabPl3", False))
         Assert.True(SupExtRegistry.RegGetValue("MapWorks", "FigLabInf", "SegDis", False))
+        Dim CloLst = Bricscad.EditorInput.Editor.StubRegenDrawn.Where(Function(d) d.StartsWith("Polyline3d " & CloHnd & ": text ")).ToList
+        Assert.Equal(4, CloLst.Where(Function(d) d.Contains("%"" at ")).Count)
+        Assert.DoesNotContain(CloLst, Function(d) d.Contains(": text ""0.00"))
         RunJob(AddressOf FigCmdUtils.DeleteLabels)
         Assert.False(SupExtRegistry.RegGetValue("MapWorks", "FigLabInf", "LabPl3", True))
     End Sub

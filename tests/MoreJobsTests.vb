@@ -136,15 +136,35 @@ Public Class MoreJobsTests
     <Fact>
     Public Sub FigSumReport_PickedFigureRowGivesItsAreaAndLength()
         Dim FigHnd As String = AddPln(0, True, New Point2d(34000, 0), New Point2d(34000, 10), New Point2d(34020, 10), New Point2d(34020, 0))
+        ' A 3D figure ending on its start, not flagged closed: sides of 2, 0, -1 and -10 % (no zero-length fifth side).
+        Dim CloHnd As String = AddEnt(New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(34100, 0, 10), New Point3d(34200, 0, 12), New Point3d(34200, 10, 12), New Point3d(34100, 10, 11), New Point3d(34100, 0, 10)}), False))
         Using Dlg As New TorneTix.FigSumReport
             Dlg.Show()
-            Console.SetIn(New IO.StringReader(FigHnd & vbLf))
+            Console.SetIn(New IO.StringReader(FigHnd & " " & CloHnd & vbLf))
             Dlg.FigSel.PerformClick()
-            Assert.Equal({FigHnd}, Dlg.FigLst.SelectedItems.Cast(Of String).ToArray)
+            Assert.Equal({FigHnd, CloHnd}, Dlg.FigLst.SelectedItems.Cast(Of String).ToArray)
             Dlg.RepGen.PerformClick()
             Dim RowLst = RepDoc(Dlg.WebWin).Split({"<tr"}, StringSplitOptions.None).Where(Function(r) r.Contains(FigHnd) AndAlso Not r.Contains("Date")).ToList
             Assert.Single(RowLst)
             Assert.Contains("200.", RowLst(0)) : Assert.Contains("60.", RowLst(0))
+            ' Average grade over its four sides: (2 + 0 - 1 - 10) / 4.
+            Assert.Contains(RepDoc(Dlg.WebWin).Split({"<tr"}, StringSplitOptions.None), Function(r) r.Contains("&nbsp;" & CloHnd & "&nbsp;") AndAlso r.Contains("&nbsp;-2.250&nbsp;"))
+        End Using
+    End Sub
+
+    ' FigDetRep on a figure ending on its start, not flagged closed: four legs, the start listed once more at the end.
+    <Fact>
+    Public Sub FigDetReport_FigureEndingOnItsStartHasNoZeroLengthLeg()
+        Dim FigHnd As String = AddEnt(New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(34310, 10, 10), New Point3d(34410, 10, 12), New Point3d(34410, 20, 12), New Point3d(34310, 20, 11), New Point3d(34310, 10, 10)}), False))
+        Using Dlg As New TorneTix.FigDetReport
+            Dlg.Show()
+            ' Mono's browser has no engine, so IsBusy never clears by itself after the report is written.
+            GetType(Windows.Forms.WebBrowserBase).GetField("documentReady", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(Dlg.WebWin, True)
+            Console.SetIn(New IO.StringReader(FigHnd & vbLf))
+            Dlg.FigSel.PerformClick()
+            Dim FigDat = CType(GetType(TorneTix.FigDetReport).GetField("FigDat", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Dlg), List(Of TorneTix.Vertex3d))
+            Assert.Equal(5, FigDat.Count)
+            Assert.DoesNotContain(Enumerable.Range(1, FigDat.Count - 1), Function(i) FigDat(i).Point = FigDat(i - 1).Point)
         End Using
     End Sub
 

@@ -61,8 +61,9 @@ Public Class FigDetReport
 #End If
             FigDat = SupExtFigures.GetData(Ent)
             ' A closed entity repeats its first vertex at the end so the loop also walks the
-            ' closing leg. The vertex count in the report therefore includes this duplicate.
-            If SupExtEntity.IsClosed(Ent) Then FigDat.Add(FigDat(0))
+            ' closing leg (one ending on its start has it already). The vertex count in the
+            ' report therefore includes this duplicate.
+            If SupExtEntity.IsClosed(Ent) AndAlso Not Vertex3dList.IsClosed(FigDat) Then FigDat.Add(FigDat(0))
             GenReport()
             FigPik = True
         End Using

@@ -190,7 +190,7 @@ Public Class RegenOverrule
         If Not UseCol Then MyBase.WorldDraw(drawable, wd)
         If Not PrcObj Then Return True
         Dim VtxLst As List(Of Vertex3d) = SupExtFigures.GetData(WrkEnt)
-        Dim SegCnt As Integer = If(TypeOf WrkEnt Is Face OrElse SupExtEntity.IsClosed(WrkEnt), VtxLst.Count, VtxLst.Count - 1)
+        Dim SegCnt As Integer = If(TypeOf WrkEnt Is Face OrElse (SupExtEntity.IsClosed(WrkEnt) AndAlso Not Vertex3dList.IsClosed(VtxLst)), VtxLst.Count, VtxLst.Count - 1)
         Dim TxtSty As New TextStyle With {.TextSize = SupExtEditor.TextSize(SupExtEditor.ActEdt())}
         Dim TxtHgt As Double = TxtSty.TextSize
         Dim StaVal As Double = 0
