@@ -334,11 +334,22 @@ Public Class MisFigTests
         End Try
         Assert.True(SupExtRegistry.RegGetValue("MapWorks", "FigLabInf", "LabPl3", False))
         Assert.True(SupExtRegistry.RegGetValue("MapWorks", "FigLabInf", "SegDis", False))
+        Dim DrwLst = Bricscad.EditorInput.Editor.StubRegenDrawn.Where(Function(d) d.StartsWith("Polyline3d " & FigHnd & ": ")).ToList
+        Assert.Contains("Polyline3d " & FigHnd & ": line 900,0,10 - 910,0,9 colour 255,0,0", DrwLst)
+        Assert.Contains("Polyline3d " & FigHnd & ": line 910,0,9 - 910,20,9.5 colour 0,255,0", DrwLst)
+        For Each TxtStr In {"-10.00%", "2.50%", "10.00", "20.00", "0+00.00", "0+10.00", "0+30.00", "10.000", "9.000", "9.500"}
+            Assert.Contains(DrwLst, Function(d) d.Contains(": text """ & TxtStr & """ at "))
+        Next
+        ' The vertex labels keep the figure's colour, not the last segment's.
+        Assert.DoesNotContain(DrwLst, Function(d) d.Contains("""0+10.00""") AndAlso d.Contains(" colour "))
+        ' Two segments, three ticks, two arrows of three strokes.
+        Assert.Equal(11, DrwLst.Where(Function(d) d.Contains(": line ")).Count)
         Dim CloLst = Bricscad.EditorInput.Editor.StubRegenDrawn.Where(Function(d) d.StartsWith("Polyline3d " & CloHnd & ": text ")).ToList
         Assert.Equal(4, CloLst.Where(Function(d) d.Contains("%"" at ")).Count)
         Assert.DoesNotContain(CloLst, Function(d) d.Contains(": text ""0.00"))
         RunJob(AddressOf FigCmdUtils.DeleteLabels)
         Assert.False(SupExtRegistry.RegGetValue("MapWorks", "FigLabInf", "LabPl3", True))
+        Assert.DoesNotContain(Bricscad.EditorInput.Editor.StubRegenDrawn, Function(d) d.StartsWith("Polyline3d " & FigHnd & ": "))
     End Sub
 
 #End Region
