@@ -100,9 +100,10 @@ Public Class DrwSlopeLines
           IntPnt = IntPts.Item(0)
           ' Only a station whose cross line meets the secondary curve exactly once gets here; zero
           ' or several hits draw nothing and leave IntCnt unchanged. Intersections were found on
-          ' flattened copies, so each point is mapped back by parameter onto the original curve.
-          BegPnt = PriCrv.GetPointAtParameter(PriFlt.GetParameterAtPoint(CurOrg))
-          EndPnt = SecCrv.GetPointAtParameter(SecFlt.GetParameterAtPoint(IntPnt))
+          ' flattened copies, so each point is mapped back onto the original curve by its share of
+          ' the parameter range (a Line's parameter is its length, which flattening shortens).
+          BegPnt = PriCrv.GetPointAtParameter(FlatParameter(PriCrv, PriFlt, CurOrg))
+          EndPnt = SecCrv.GetPointAtParameter(FlatParameter(SecCrv, SecFlt, IntPnt))
           If TypEmb.Checked And SupExtInteger.IsOdd(IntCnt) Then EndPnt = SupExtPoint3d.PartWayTo(BegPnt, EndPnt, IncPer)
 
           ' Generate primary point
@@ -200,6 +201,15 @@ Complete:
     Close()
   End Sub
 
+  ''' <summary>
+  ''' The parameter of the curve over a point of its flattened copy: the same share of the
+  ''' parameter range (curves other than lines keep their range when flattened).
+  ''' </summary>
+  Private Function FlatParameter(ByVal OrgCrv As Teigha.DatabaseServices.Curve, ByVal FltCrv As Teigha.DatabaseServices.Curve, ByVal FltPnt As Teigha.Geometry.Point3d) As Double
+    Dim FltShr As Double = (FltCrv.GetParameterAtPoint(FltPnt) - FltCrv.StartParam) / (FltCrv.EndParam - FltCrv.StartParam)
+    Return OrgCrv.StartParam + FltShr * (OrgCrv.EndParam - OrgCrv.StartParam)
+  End Function
+
   Private Sub Cancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Cancel.Click
     Close()
   End Sub
@@ -293,9 +303,10 @@ Complete:
         Dim CrvFil As Teigha.DatabaseServices.Curve = PriCur
         ' This local hides the EndSta control, which is why the control is reached through Me
         ' below.
-        Dim EndSta As Double = CrvFil.GetDistanceAtParameter(CrvFil.EndParam)
+        Dim EndSta As Double = SupExtCurve.Length2D(CrvFil)
         PriTyp.Text = SupExtStrings.SplitLast(PriCur.GetType.ToString, "") & " (" & PriOid.Handle.ToString & ")"
-        ' Picking a primary object resets the ending station to its full length.
+        ' Picking a primary object resets the ending station to its full length in plan, as
+        ' stations run along its flattened copy.
         Me.EndSta.Text = EndSta.ToString("0.00")
 
         Trans.Commit()

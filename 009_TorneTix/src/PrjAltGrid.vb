@@ -608,16 +608,20 @@ Public Class PrjAltGrid
 
         Dim LstNor As New List(Of Double)
         ' Stepping a Double can stop short of the upper bound. For example, 1000 to 1250 by 100
-        ' gives 1000, 1100 and 1200 only, so HghNor is passed to CheckAdd afterwards.
+        ' gives 1000, 1100 and 1200 only, so HghNor is passed to CheckAdd afterwards. Summed
+        ' degree steps may land a rounding short of it instead: that step is dropped for it, or
+        ' the last row would be drawn twice.
         For Interval As Double = LowNor To HghNor Step GrdInt
             LstNor.Add(Interval)
         Next
+        If HghNor - LstNor(LstNor.Count - 1) < GrdInt / 1000.0 Then LstNor.RemoveAt(LstNor.Count - 1)
         CheckAdd(LstNor, HghNor)
 
         Dim LstEas As New List(Of Double)
         For Interval As Double = LowEas To HghEas Step GrdInt
             LstEas.Add(Interval)
         Next
+        If HghEas - LstEas(LstEas.Count - 1) < GrdInt / 1000.0 Then LstEas.RemoveAt(LstEas.Count - 1)
         CheckAdd(LstEas, HghEas)
 
         ' The argument order is the reverse of the one in CrdPik. Nodes are built in the alternate

@@ -154,7 +154,7 @@ Public Class PrjDwgHarvest
                                     tmpStg = tmpStg & CurDrw.MaxPnt.Z & ","
                                     If CurDrw.PrpDat IsNot Nothing Then
                                         For Each KevVal As KeyValuePair(Of String, String) In CurDrw.PrpDat
-                                            tmpStg = tmpStg & KevVal.Key & ":" & KevVal.Value & " "
+                                            tmpStg = tmpStg & KevVal.Key & KevVal.Value & " "
                                         Next
                                     End If
                                     Tsw.WriteLine(tmpStg)
@@ -172,9 +172,10 @@ Public Class PrjDwgHarvest
                                     If IsValid(CurDrw.MinPnt) AndAlso IsValid(CurDrw.MaxPnt) Then
                                         Dim CurExt As New Teigha.DatabaseServices.Extents3d(CurDrw.MinPnt, CurDrw.MaxPnt)
                                         ' Codes are compared without regard to case. Extents are
-                                        ' reprojected only when the source drawing's system
-                                        ' differs from DwgSys.
-                                        If Not CurDrw.CrdSys.ToUpper.Equals(DwgSys.ToUpper) Then
+                                        ' reprojected only when the source drawing has a system
+                                        ' and it differs from DwgSys; a drawing without one is
+                                        ' framed where it lies.
+                                        If IsValid(CurDrw.CrdSys) AndAlso Not CurDrw.CrdSys.ToUpper.Equals(DwgSys.ToUpper) Then
                                             CurExt = Project.TransformExtents(CurDrw.CrdSys, DwgSys, CurExt)
                                         End If
                                         Dim PolPnt As List(Of Point3d) = Points2D(CurExt)
