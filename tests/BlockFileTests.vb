@@ -46,7 +46,9 @@ Public Class BlockFileTests
         Assert.Equal("10.0000", NewTbl.Cells(TagRow, 2).TextString)
     End Sub
 
-    ' The host's drawing saved with SaveAs: PntFilHar harvests its points, PrjDwgHar lists it with its extents.
+    ' The host's drawing saved with SaveAs, without a coordinate system: PntFilHar harvests its
+    ' points, to CSV and, in the UTM system named in the dialog, to KML in lat/long; PrjDwgHar
+    ' lists it with its extents and properties, and frames it where it lies in a UTM drawing.
     <Fact>
     Public Sub SavedDrawing_PointsHarvestedAndDrawingListed()
         AddPnts("", New Object() {"H9SAV", 47000.0, 500.0, 7.5, "HARVEST ME"})
@@ -54,8 +56,15 @@ Public Class BlockFileTests
         IO.Directory.CreateDirectory(TmpFol)
         Dim DwgPth = IO.Path.Combine(TmpFol, "Saved.dwg"), OldNam = Db.Filename
         Try
+            ' (A system set by an earlier job is taken out for the save.)
+            Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+                Dim NodDic As DBDictionary = Trn.GetObject(Db.NamedObjectsDictionaryId, OpenMode.ForRead)
+                If NodDic.Contains("MapWorks") Then CType(Trn.GetObject(NodDic.GetAt("MapWorks"), OpenMode.ForWrite), DBDictionary).Remove("ProjCode")
+                Trn.Commit()
+            End Using
             Db.SaveAs(DwgPth, DwgVersion.Current)
             Db.Filename = OldNam
+            RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
             Using Dlg As New TorneTix.PntFileHarvest
                 Dlg.Show()
                 Dlg.SrcTab.SelectedIndex = 1 : Dlg.FilLst.Items.Add(DwgPth)
@@ -63,6 +72,16 @@ Public Class BlockFileTests
                 Dlg.Accept.PerformClick()
             End Using
             Assert.Contains(IO.File.ReadAllLines(IO.Path.Combine(TmpFol, "Points.csv")), Function(l) l.StartsWith("H9SAV,500,47000,7.5,HARVEST ME"))
+            Using Dlg As New TorneTix.PntFileHarvest
+                Dlg.Show()
+                Dlg.SrcTab.SelectedIndex = 1 : Dlg.FilLst.Items.Add(DwgPth)
+                Dlg.TarKml.Checked = True : Dlg.TarRun.Checked = False : Dlg.TarSys.Text = "UTM84-33N" : Dlg.TarFil.Text = IO.Path.Combine(TmpFol, "Points.kml")
+                Dlg.Accept.PerformClick()
+            End Using
+            ' E 47000, N 500 in UTM zone 33N lies at 10.932447 E, 0.004512 N (KML: longitude first).
+            Dim KmlTxt = IO.File.ReadAllText(IO.Path.Combine(TmpFol, "Points.kml"))
+            Dim KmlCrd = KmlTxt.Substring(KmlTxt.IndexOf("<coordinates>", KmlTxt.IndexOf("<name>H9SAV</name>")) + 13).Split("<"c)(0).Trim().Split(","c)
+            Assert.Equal(10.932447, CDbl(KmlCrd(0)), 6) : Assert.Equal(0.004512, CDbl(KmlCrd(1)), 6)
             Using Dlg As New TorneTix.PrjDwgHarvest
                 Dlg.Show()
                 Dlg.OptFil.Checked = True : Dlg.FilLst.Items.Add(DwgPth)
@@ -70,9 +89,19 @@ Public Class BlockFileTests
                 Dlg.Accept.PerformClick()
             End Using
             Dim DwgRow = IO.File.ReadAllLines(IO.Path.Combine(TmpFol, "Drawings.csv"))(1)
-            Assert.StartsWith("""" & DwgPth & """", DwgRow)
+            Assert.StartsWith("""" & DwgPth & """,""""", DwgRow)
             ' Its extents (MaxNor, MaxEas) take in the harvested point.
             Assert.True(CDbl(DwgRow.Split(","c)(5)) >= 500 AndAlso CDbl(DwgRow.Split(","c)(6)) >= 47000, DwgRow)
+            Assert.Contains(",Title: Subject: Author: ", DwgRow)
+            Dim FrmPly = Added(Of Polyline)(Sub()
+                                                Using Dlg As New TorneTix.PrjDwgHarvest
+                                                    Dlg.Show()
+                                                    Dlg.OptFil.Checked = True : Dlg.FilLst.Items.Add(DwgPth)
+                                                    Dlg.TarDwg.Checked = True
+                                                    Dlg.Accept.PerformClick()
+                                                End Using
+                                            End Sub).Single()
+            Assert.Equal(CDbl(DwgRow.Split(","c)(6)), FrmPly.GetPoint2dAt(2).X, 6) : Assert.Equal(CDbl(DwgRow.Split(","c)(5)), FrmPly.GetPoint2dAt(2).Y, 6)
         Finally
             IO.Directory.Delete(TmpFol, True)
         End Try

@@ -42,10 +42,12 @@ Public Class Dlg009aTests
         End Using
     End Sub
 
+    ' Sloped top and toe lines: stations run in plan to the top's plan length, each line from the
+    ' top to the toe at that station's elevations.
     <Fact>
     Public Sub DrwSlopeLines_DrawsOneLinePerStation()
-        Dim PriHnd As String = AddLine(New Point3d(1000, 0, 0), New Point3d(1050, 0, 0))
-        Dim SecHnd As String = AddLine(New Point3d(1000, 10, 0), New Point3d(1050, 10, 0))
+        Dim PriHnd As String = AddLine(New Point3d(1000, 0, 0), New Point3d(1050, 0, 10))
+        Dim SecHnd As String = AddLine(New Point3d(1000, 10, 0), New Point3d(1050, 10, 5))
         Dim OldCnt As Integer = Db.StubObjects().OfType(Of Line)().Count(Function(l) l.Layer = "DLG009A-SLOPE")
         Using Dlg As New TorneTix.DrwSlopeLines
             Dlg.Show()
@@ -56,13 +58,14 @@ Public Class Dlg009aTests
             Dlg.BegEnd.Checked = True : Dlg.GrpGeo.Checked = False
             Dlg.TypEmb.Checked = False : Dlg.TypSlp.Checked = False
             Dlg.DrwLay.Text = "DLG009A-SLOPE"
-            Dlg.BegSta.Text = "0" : Dlg.EndSta.Text = "50" : Dlg.LinSpc.Text = "20" : Dlg.MaxLen.Text = "100"
+            Dlg.BegSta.Text = "0" : Dlg.LinSpc.Text = "20" : Dlg.MaxLen.Text = "100"
             Dlg.Accept.PerformClick()
         End Using
         ' Stations 0, 20, 40 and 50, each a line from the primary to the secondary line.
         Dim NewLin = Db.StubObjects().OfType(Of Line)().Where(Function(l) l.Layer = "DLG009A-SLOPE").ToList()
         Assert.Equal(4, NewLin.Count - OldCnt)
-        Assert.Contains(NewLin, Function(l) Math.Abs(l.StartPoint.X - 1040) < 0.001 AndAlso Math.Abs(l.EndPoint.Y - 10) < 0.001)
+        Assert.Contains(NewLin, Function(l) l.StartPoint.DistanceTo(New Point3d(1040, 0, 8)) < 0.001 AndAlso l.EndPoint.DistanceTo(New Point3d(1040, 10, 4)) < 0.001)
+        Assert.Contains(NewLin, Function(l) l.StartPoint.DistanceTo(New Point3d(1050, 0, 10)) < 0.001 AndAlso l.EndPoint.DistanceTo(New Point3d(1050, 10, 5)) < 0.001)
     End Sub
 
     <Fact>

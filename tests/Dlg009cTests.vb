@@ -317,7 +317,8 @@ Public Class Dlg009cTests
     End Sub
 
     ' PrjAltGrd: a picked window in a UTM drawing is rounded out to the 100 m interval and saved
-    ' as a block of grid lines (3 rows, 4 columns) with its settings in XData.
+    ' as a block of grid lines (3 rows, 4 columns) with its settings in XData; in lat/long each
+    ' line is drawn once.
     <Fact>
     Public Sub PrjAltGrid_SavesGridBlock()
         TorneTix.Project.DwgCodeSet("UTM84-33N")
@@ -342,6 +343,23 @@ Public Class Dlg009cTests
             Trn.Commit()
         End Using
         Assert.Equal("UTM84-33N", CStr(GrdRef.GetXDataForApplication("DSCS_ALTGRID").AsArray()(2).Value))
+        ' In lat/long by 15" the window is 2 rows by 3 columns; the summed degree steps land a
+        ' rounding short of the last ones, which are still drawn once each.
+        Using Dlg As New TorneTix.PrjAltGrid
+            Dlg.Show()
+            Dlg.SysNam.Text = "LL84"
+            Dlg.SysSel.Focus() : Dlg.SysNam.Focus()
+            Dlg.IntVal.Text = "15"
+            Console.SetIn(New IO.StringReader("1010,2050" & vbLf & "1290,2150" & vbLf))
+            Dlg.CrdPik.PerformClick()
+            Dlg.TbrSav.PerformClick()
+            Dlg.Close()
+        End Using
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkRec As BlockTableRecord = Tagged(Of BlockReference)("DSCS_ALTGRID").Last().BlockTableRecord.GetObject(OpenMode.ForRead)
+            Assert.Equal(5, BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).OfType(Of Polyline).Count)
+            Trn.Commit()
+        End Using
     End Sub
 
     ' SelVueSel: an inserted section view block (name with "+") is listed with the offset and
