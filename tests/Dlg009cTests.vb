@@ -414,8 +414,9 @@ Public Class Dlg009cTests
         Assert.Equal(New Double() {101, 103}, VtxLst.OrderBy(Function(v) v.Y).Select(Function(v) Math.Round(v.Z, 6)).ToArray)
     End Sub
 
-    ' ProSmpSur: a two-point path across a sloping surface is sampled every 12.5 units, its end
-    ' once (0, 12.5, 25); the view block goes in at the picked point, the points in plan.
+    ' ProSmpSur: a two-point path across a sloping surface is sampled every 0.2 units, its end
+    ' once (0, 0.2, ..., 25, the summed steps falling short of 25 by rounding); the view block
+    ' goes in at the picked point, the points in plan.
     <Fact>
     Public Sub ProSample_SamplesSurfaceAlongPath()
         TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(30000, 0, 100), New Point3d(30100, 0, 110), New Point3d(30100, 100, 110), New Point3d(30000, 100, 100)}, "D9CPRO")
@@ -424,7 +425,7 @@ Public Class Dlg009cTests
             For SurIdx = 0 To Dlg.SurLst.Items.Count - 1
                 Dlg.SurLst.SetItemChecked(SurIdx, CStr(Dlg.SurLst.Items(SurIdx)) = "D9CPRO")
             Next
-            Dlg.SmpDis.Text = "12.5" : Dlg.HorInt.Text = "10" : Dlg.VerInt.Text = "1"
+            Dlg.SmpDis.Text = "0.2" : Dlg.HorInt.Text = "10" : Dlg.VerInt.Text = "1"
             Console.SetIn(New IO.StringReader("30000,50" & vbLf & "30025,50" & vbLf & "0,-5000" & vbLf))
             Dlg.PikPts.PerformClick()
             Assert.Equal("100.00", Dlg.ElvMin.Text)
@@ -436,7 +437,7 @@ Public Class Dlg009cTests
         End Using
         Dim InsRef = Db.StubObjects().OfType(Of BlockReference).Single(Function(r) Not r.IsErased AndAlso r.Name = "D9CPROSMP")
         Assert.Equal(New Point3d(0, -5000, 0), InsRef.Position)
-        Assert.Equal({30000.0, 30012.5, 30025.0}, Db.StubObjects().OfType(Of DBPoint).Where(Function(p) Not p.IsErased AndAlso p.Layer = "D9CPRO").Select(Function(p) Math.Round(p.Position.X, 6)))
+        Assert.Equal(Enumerable.Range(0, 126).Select(Function(k) Math.Round(30000 + k * 0.2, 6)), Db.StubObjects().OfType(Of DBPoint).Where(Function(p) Not p.IsErased AndAlso p.Layer = "D9CPRO").Select(Function(p) Math.Round(p.Position.X, 6)))
     End Sub
 
     ' ProIntObj: a picked line crossing two contours (100 at 20, 104 at 50) on the checked layer

@@ -247,13 +247,14 @@ Public Class ProSample
     DisLst.Add(0)
     If PntInc > 0 Then
       ' Stations run 0, PntInc, 2·PntInc and so on up to the path length, then the length itself
-      ' unless the last step reached it. With a length of 25 and a spacing of 10 this gives 0,
-      ' 10, 20, 25. A spacing of zero or less leaves only the two ends.
+      ' unless the last step reached it (to within the rounding of the summed steps, which then
+      ' gives way to the length). With a length of 25 and a spacing of 10 this gives 0, 10, 20,
+      ' 25. A spacing of zero or less leaves only the two ends.
       For PntNdx As Double = PntInc To PlnTmp.Length Step PntInc
         DisLst.Add(PntNdx)
       Next
     End If
-    If DisLst.Contains(PlnTmp.Length) = False Then DisLst.Add(PlnTmp.Length)
+    If PlnTmp.Length - DisLst(DisLst.Count - 1) < 0.000001 Then DisLst(DisLst.Count - 1) = PlnTmp.Length Else DisLst.Add(PlnTmp.Length)
 
     ' Each path vertex is also added as a station, so bends are never cut across. The Contains
     ' check compares exact doubles, so it only drops a vertex that falls exactly on a station
