@@ -248,9 +248,10 @@ Public Class MapFileGdb
                       ' ** Polyline or Polygon
                       IsClosed(DwgEnt)
                       Dim SegLst As List(Of Point3d) = SupExtEntity.Points(DwgEnt, -1)
-                      ' For "PG" tables the last entry of the point list is removed, so it is
-                      ' neither written to _ALLPTS_ nor counted in _CRDEND_.
-                      If SufNam = "PG" Then
+                      ' For "PG" tables the last entry of the point list, the closing repeat of
+                      ' the first, is removed, so it is neither written to _ALLPTS_ nor counted
+                      ' in _CRDEND_ (a shape flagged closed lists no such repeat).
+                      If SufNam = "PG" AndAlso SupExtPoint3d.IsClosed(SegLst) Then
                         SegLst.RemoveAt(SegLst.Count - 1)
                       End If
                       Dim RowNum As Integer = AllPtsTbl.Rows.Count + 1
