@@ -30,12 +30,19 @@ Public Class CmdJobsLabTests
 
 #Region "MapLabels"
 
-    ' LeaderTools("LS1"): a two-point leader with its text at the end, tagged LS1 for updates.
+    ' LeaderTools("LS1"): a two-point leader with its text at the end, tagged LS1 for updates; the host prints it added, and changed by an update.
     <Fact>
     Public Sub MapLabelsLeaderTools_LeaderWithTextAndUpdateTag()
         Dim OldSet = OldIds()
+        ' Watched as the host watches a command: its label update erases the leader and brings it back.
+        Dim HstTyp = GetType(CadHost.HostMain), HstFlg = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+        HstTyp.GetMethod("BeginWatch", HstFlg).Invoke(Nothing, Nothing)
         RunJob(Sub() TorneTix.MapLabels.LeaderTools("LS1"), "5030,5000", "5050,5010")
         Dim NewLdr = NewObjs(Of Leader)(OldSet).Single()
+        Assert.Contains("added Leader " & NewLdr.Handle.ToString(), RunJob(Sub() HstTyp.GetMethod("PrintChanges", HstFlg).Invoke(Nothing, Nothing)))
+        HstTyp.GetMethod("BeginWatch", HstFlg).Invoke(Nothing, Nothing)
+        TorneTix.AppCommand.ObjectUpdate(New List(Of ObjectId) From {NewLdr.ObjectId})
+        Assert.Contains("changed Leader " & NewLdr.Handle.ToString(), RunJob(Sub() HstTyp.GetMethod("PrintChanges", HstFlg).Invoke(Nothing, Nothing)))
         Assert.Equal(New Point3d(5030, 5000, 0), NewLdr.VertexAt(0))
         Assert.Equal(New Point3d(5050, 5010, 0), NewLdr.VertexAt(1))
         Dim NewTxt = NewObjs(Of MText)(OldSet).Single()

@@ -18,7 +18,7 @@ Public Module HostMain
     Private ReadOnly InsMap As New Dictionary(Of Type, Object)
     Private ReadOnly ExtApps As New List(Of IExtensionApplication)
 
-    ' Changes of the running command: key (handle) -> kind ("added", "changed", "erased") and object, in order of first report.
+    ' Changes of the running command: key (handle) -> kind ("added", "changed", "erased"; "gone" made and erased, not printed) and object, in order of first report.
     Private ReadOnly ChgKey As New List(Of String)
     Private ReadOnly ChgMap As New Dictionary(Of String, KeyValuePair(Of String, DBObject))
     Private Watched As Database
@@ -431,7 +431,7 @@ Public Module HostMain
         Dim Old As KeyValuePair(Of String, DBObject) = Nothing
         If Not ChgMap.TryGetValue(Key, Old) Then
             ChgKey.Add(Key)
-            ChgMap(Key) = New KeyValuePair(Of String, DBObject)(Kind, Obj)
+            ChgMap(Key) = New KeyValuePair(Of String, DBObject)(If(Kind = "unerased", "changed", Kind), Obj)
             Return
         End If
         Select Case Kind
@@ -439,13 +439,11 @@ Public Module HostMain
                 ' Added, or erased, stays so; only the object is refreshed.
                 ChgMap(Key) = New KeyValuePair(Of String, DBObject)(Old.Key, Obj)
             Case "erased"
-                If Old.Key = "added" Then
-                    ' Made and erased in the same command: nothing is left in the drawing.
-                    ChgKey.Remove(Key)
-                    ChgMap.Remove(Key)
-                Else
-                    ChgMap(Key) = New KeyValuePair(Of String, DBObject)("erased", Obj)
-                End If
+                ' Made and erased in the same command: nothing is left in the drawing ("gone", not printed).
+                ChgMap(Key) = New KeyValuePair(Of String, DBObject)(If(Old.Key = "added", "gone", "erased"), Obj)
+            Case "unerased"
+                ' Brought back in the same command: as it was before the erase.
+                ChgMap(Key) = New KeyValuePair(Of String, DBObject)(If(Old.Key = "gone", "added", If(Old.Key = "erased", "changed", Old.Key)), Obj)
             Case Else
                 ChgMap(Key) = New KeyValuePair(Of String, DBObject)(Kind, Obj)
         End Select
@@ -460,13 +458,14 @@ Public Module HostMain
     End Sub
 
     Private Sub OnErased(sender As Object, e As ObjectErasedEventArgs)
-        ' An unerase brings the object back: reported as changed.
-        Note(e.DBObject, If(e.Erased, "erased", "changed"))
+        ' An unerase brings the object back: reported as changed (as added when made in the same command).
+        Note(e.DBObject, If(e.Erased, "erased", "unerased"))
     End Sub
 
     Private Sub PrintChanges()
         For Each Key In ChgKey
             Dim Ent As KeyValuePair(Of String, DBObject) = ChgMap(Key)
+            If Ent.Key = "gone" Then Continue For
             Dim Obj As DBObject = Ent.Value
             Dim Lin As New StringBuilder
             Lin.Append(Ent.Key).Append(" "c).Append(Obj.GetType().Name).Append(" "c).Append(Key)
