@@ -292,7 +292,8 @@ Public Class Dlg009dTests
 
     ' On a plane of 20% eastward slope, a 10% path from the middle rises 0.5 per 5-unit step;
     ' a longest length of 12 stops it after three steps. The TIN method crosses the diagonal to
-    ' the north edge on grade; after a start off the TIN, a trace on a grid surface still starts.
+    ' the north edge on grade, and its first pick takes the nearest run across north; after a
+    ' start off the TIN, a trace on a grid surface still starts.
     <Fact>
     Public Sub SurGradePath_FollowsTenPercentOnAPlane()
         MakeTin("D9DGRDPTH", 12000, 12000, 100, 0, 20, 20, 0)
@@ -320,6 +321,17 @@ Public Class Dlg009dTests
         VtxLst = PthPln.Cast(Of ObjectId).Select(Function(i) CType(i.GetObject(OpenMode.ForRead), PolylineVertex3d).Position).ToList()
         Assert.Equal({8.0, 10.2, 16.09}, VtxLst.Select(Function(v) Math.Round(v.Z, 2)))
         Assert.Equal(12080.4, VtxLst(2).X, 1) : Assert.Equal(12100.0, VtxLst(2).Y, 6)
+        ' On a plane rising north-east (28.28%), 16.22% runs at azimuths 350 and 100 (rising) and
+        ' 170 and 280; a pick at azimuth 10 takes 350, the nearest across north.
+        MakeTin("D9DGRDPTHNE", 12400, 12000, 100, 0, 20, 40, 20)
+        Using Dlg As New TorneTix.SurGradePath
+            Dlg.Show()
+            Dlg.SurNam.Text = "D9DGRDPTHNE" : Dlg.MthTin.Checked = True : Dlg.PerGrd.Value = 16.22D
+            Console.SetIn(New IO.StringReader("12440,12030" & vbLf & "12440.868,12034.924" & vbLf))
+            PthPln = Added(Of Polyline3d)(AddressOf Dlg.Accept.PerformClick).Single()
+        End Using
+        VtxLst = PthPln.Cast(Of ObjectId).Select(Function(i) CType(i.GetObject(OpenMode.ForRead), PolylineVertex3d).Position).ToList()
+        Assert.Equal(350.0, TorneTix.SupGenMath.Azimuth(VtxLst(0), VtxLst(1)), 0)
         ' A start off the TIN, then a trace on a grid surface (a plane of the same 20% eastward).
         Dim AscPth As String = TmpFil("D9DGRDPTHG.asc")
         IO.File.WriteAllText(AscPth, "ncols 5" & vbLf & "nrows 5" & vbLf & "xllcorner 12200" & vbLf & "yllcorner 12000" & vbLf & "cellsize 25" & vbLf & "nodata_value -32767" & vbLf &
@@ -477,7 +489,8 @@ Public Class Dlg009dTests
     End Sub
 
     ' Section breaks: each picked point gets the next break name; after Interval 50 the next
-    ' run's tags offer stations 0 and 50.
+    ' run's tags offer stations 0 and 50; Process puts each section at the station of the tag
+    ' nearest it (0 and 50 on a northward alignment).
     <Fact>
     Public Sub SurCmdUtils_SectionBreaksAreNumbered()
         Console.SetIn(New IO.StringReader("Breaks" & vbLf & "D9DEP#" & vbLf & "19000,19000" & vbLf & "19010,19000" & vbLf & vbLf))
@@ -491,6 +504,15 @@ Public Class Dlg009dTests
         TorneTix.SurCmdUtils.SectToPlan()
         Dim TagLst = Db.StubObjects().OfType(Of MText)().Where(Function(m) Not m.IsErased AndAlso m.Location.Y = 19100).OrderBy(Function(m) m.Location.X).ToList()
         Assert.Equal({"0\P7", "50\P7"}, TagLst.Select(Function(m) m.Contents))
+        Dim AliHnd = TorneTix.Alignments.CreateFromPoly(New List(Of TorneTix.Vertex3d) From {New TorneTix.Vertex3d(New Point3d(19500, 0, 0), 0), New TorneTix.Vertex3d(New Point3d(19500, 100, 0), 0)}, "D9DSEC", 0).HorOid.Handle.ToString()
+        Dim SelTxt = String.Join(" ", TagLst.Select(Function(m) m.Handle.ToString()))
+        For Each SecX In {19000.0, 19010.0}
+            Dim SecPln As New Polyline
+            SecPln.AddVertexAt(0, New Point2d(SecX - 3, 19101), 0, 0, 0) : SecPln.AddVertexAt(1, New Point2d(SecX + 1, 19099), 0, 0, 0)
+            SelTxt &= " " & AddEnts("D9D-SEC", SecPln).Trim()
+        Next
+        Dim SecLst = Added(Of Polyline3d)(Sub() RunJob(AddressOf TorneTix.SurCmdUtils.SectToPlan, "Process", AliHnd, SelTxt, "1"))
+        Assert.Equal({0.0, 50.0}, SecLst.Select(Function(p) Math.Round(p.StartPoint.Y, 6)).OrderBy(Function(y) y))
     End Sub
 
     ' Surface boundary: the outline of a one-square TIN is that square.

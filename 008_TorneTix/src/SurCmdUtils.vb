@@ -1870,11 +1870,12 @@ Public Module SurCmdUtils
                                             Dim RefTre As New List(Of Point2d)
                                             CloVal = Double.MaxValue
                                             ' The nearest tag is found by distance from the centre
-                                            ' of the section's extents. EntCnt is then replaced by
-                                            ' that tag's location, so the offsets below are
+                                            ' of the section's extents (each tag measured from it, not
+                                            ' from a nearer tag found on the way). EntCnt is then
+                                            ' replaced by that tag's location, so the offsets below are
                                             ' measured from the tag.
                                             For Each TrePrc As KeyValuePair(Of Point3d, Point2d) In RefPnt
-                                                DisTre = SupGenMath.Distance(EntCnt, TrePrc.Key, False)
+                                                DisTre = SupGenMath.Distance(SupExtExtents3d.Center(SecPln.GeometricExtents), TrePrc.Key, False)
                                                 If DisTre < CloVal Then
                                                     RefPnt2 = TrePrc.Value
                                                     DisPrc = RefPnt2.X

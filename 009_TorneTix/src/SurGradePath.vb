@@ -102,7 +102,7 @@ Public Class SurGradePath
                                 Dim AzimUsr As Double = Azimuth(StaPnt, DirRes.Value)
 
                                 'Find Closest Azimuth.
-                                Dim AziClo As Double = SupGenDouble.Closest(Azimuths, AzimUsr, False)
+                                Dim AziClo As Double = SupGenDouble.Closest(Azimuths, AzimUsr, True)
                                 'Find Point On Closest Azimuth.
                                 Dim IndPnt As Integer = Azimuths.IndexOf(AziClo)
                                 'Set Start Point To Point AT Closest Azimuth.
