@@ -288,6 +288,16 @@ Public Class Dlg009dTests
             Dlg.Accept.PerformClick()
         End Using
         Assert.True(IO.File.Exists(IO.Path.ChangeExtension(TinFil, ".ts")))
+        ' An UnGenTin file reads back with its points and triangles.
+        Using Dlg As New TorneTix.SurFileExport
+            Dlg.Show()
+            Dlg.FolNam.Text = FolPth
+            Dlg.TinLst.SelectedItem = "D9DEXP"
+            Dlg.TinFmt.SelectedItem = "ESRI ArcInfo UnGenTin (*.net)"
+            Dlg.Accept.PerformClick()
+        End Using
+        Assert.True(TorneTix.ComSurFileIO.ReadTinFile(IO.Path.ChangeExtension(TinFil, ".net"), TinHed, TinEdg, TinTri, TinPts, False))
+        Assert.Equal({4, 2}, {TinPts.Length, TinTri.Length})
     End Sub
 
     ' On a plane of 20% eastward slope, a 10% path from the middle rises 0.5 per 5-unit step;

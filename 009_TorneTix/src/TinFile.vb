@@ -1081,7 +1081,7 @@ Public Class TinFile
 
                     NetWtr.WriteLine("EDGES")
                     For EdgIdx As Integer = 0 To _EdgLst.Count - 1
-                        NetWtr.WriteLine(String.Format("{0} {1} {2} {3}", EdgIdx + 1, _EdgLst(EdgIdx).Id1, _EdgLst(EdgIdx).Id2, ToByte(_EdgLst(EdgIdx).Int)))
+                        NetWtr.WriteLine(String.Format("{0} {1} {2} {3}", EdgIdx + 1, _EdgLst(EdgIdx).Id1 + 1, _EdgLst(EdgIdx).Id2 + 1, ToByte(_EdgLst(EdgIdx).Int)))
                     Next
 
                     NetWtr.WriteLine("TRIANGLES")
@@ -1109,7 +1109,8 @@ Public Class TinFile
 
                         ' Every edge is scanned for each triangle, so the cost grows with
                         ' triangles times edges. The last match wins, and an unmatched side
-                        ' stays 0.
+                        ' stays 0. Node and edge references are written 1-based, as the
+                        ' records are numbered and the reader takes them.
                         For EdgIdx As Integer = 0 To _EdgLst.Count - 1
                             If (_EdgLst(EdgIdx).Id1 = Edg1) AndAlso
                                 (_EdgLst(EdgIdx).Id2 = Edg2) Then Idx1 = EdgIdx
@@ -1121,7 +1122,7 @@ Public Class TinFile
                                 (_EdgLst(EdgIdx).Id2 = Edg6) Then Idx3 = EdgIdx
                         Next
 
-                        NetWtr.WriteLine(String.Format("{0} {1} {2} {3}", TriIdx + 1, Idx1, Idx2, Idx3))
+                        NetWtr.WriteLine(String.Format("{0} {1} {2} {3}", TriIdx + 1, Idx1 + 1, Idx2 + 1, Idx3 + 1))
                     Next
                     NetWtr.Close()
                     Retval = True
