@@ -298,6 +298,16 @@ Public Class Dlg009dTests
         End Using
         Assert.True(TorneTix.ComSurFileIO.ReadTinFile(IO.Path.ChangeExtension(TinFil, ".net"), TinHed, TinEdg, TinTri, TinPts, False))
         Assert.Equal({4, 2}, {TinPts.Length, TinTri.Length})
+        ' Comma separated values, an export format only, are written too.
+        If IO.File.Exists(IO.Path.ChangeExtension(TinFil, ".csv")) Then IO.File.Delete(IO.Path.ChangeExtension(TinFil, ".csv"))
+        Using Dlg As New TorneTix.SurFileExport
+            Dlg.Show()
+            Dlg.FolNam.Text = FolPth
+            Dlg.TinLst.SelectedItem = "D9DEXP"
+            Dlg.TinFmt.SelectedItem = "Comma Separated Values (*.csv)"
+            Dlg.Accept.PerformClick()
+        End Using
+        Assert.True(IO.File.Exists(IO.Path.ChangeExtension(TinFil, ".csv")))
     End Sub
 
     ' On a plane of 20% eastward slope, a 10% path from the middle rises 0.5 per 5-unit step;

@@ -310,9 +310,10 @@ Public Module Surfaces
 
             StrKey = Surfaces.KeyName(SurNam)
 
-            ' The output format follows the extension of FilNam. An unknown extension or surface
-            ' name returns False.
-            If FileType(FilNam) = "GRID" Then
+            ' The surface's own type picks the writer (the export formats .csv and .dxf are no
+            ' import extension); the output format follows the extension of FilNam. An unknown
+            ' surface name returns False.
+            If SurDic(SurNam) = "GRID" Then
 
                 Dim SavGrd As New GridSurface
                 SavGrd.LoadGrid(StrKey)
@@ -321,7 +322,7 @@ Public Module Surfaces
 
                 RetVal = True
 
-            ElseIf FileType(FilNam) = "TIN" Then
+            ElseIf SurDic(SurNam) = "TIN" Then
 
                 Dim SavTin As New TinSurface
                 SavTin.LoadTin(StrKey, False)
