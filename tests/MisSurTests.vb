@@ -282,6 +282,25 @@ Public Class MisSurTests
             Dlg.SysFnd.PerformClick()
             Assert.Equal(0, Dlg.SysGrd.RowCount)
         End Using
+        ' In a unitless drawing a lat/long point finds LL84, listed also under its EPSG code 4326;
+        ' the one picked is assigned by its alias.
+        Dim OldUni = Db.Insunits, OldCod = Project.DwgCodeGet()
+        Db.Insunits = UnitsValue.Undefined
+        Try
+            Using Dlg As New PrjFindSystem
+                Dlg.Show()
+                Dlg.PntNor.Text = "45.25"
+                Dlg.PntEas.Text = "15.5"
+                Dlg.SysFnd.PerformClick()
+                Dlg.SysGrd.ClearSelection()
+                Dlg.SysGrd.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells(0).Value) = "4326").Selected = True
+                Dlg.Accept.PerformClick()
+            End Using
+            Assert.Equal("LL84", Project.DwgCodeGet())
+        Finally
+            Db.Insunits = OldUni
+            Project.DwgCodeSet(OldCod)
+        End Try
     End Sub
 
     <Fact>

@@ -23,6 +23,9 @@ Public Class PrjFindSystem
         End If
 
         Dim SysNam As String = CStr(SysGrd.SelectedRows(0).Cells(0).Value)
+        ' A numeric name is taken as an EPSG code and swapped for its alias, as in PrjDwgSys, so
+        ' the lat/long system listed also under 4326 is assigned as LL84.
+        If IsNumeric(SysNam) Then SysNam = Project.FindAliasFromEpsg(CInt(SysNam))
         Using ActTrn As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
             Project.DwgCodeSet(SysNam)
             ActTrn.Commit()
