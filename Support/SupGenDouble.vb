@@ -141,10 +141,10 @@ Public Module SupGenDouble
     ''' nearer 1 than 179 is; the value itself is returned (callers look it up in the list).</summary>
     Public Function Closest(ByVal DblLst As List(Of Double), ByVal TrgVal As Double, ByVal UseDif As Boolean) As Double
         If DblLst Is Nothing OrElse DblLst.Count = 0 Then Return TrgVal
-        Dim DifOf As Func(Of Double, Double) = Function(CurVal) If(UseDif, 180.0 - Math.Abs(180.0 - Math.Abs(CurVal - TrgVal) Mod 360.0), Math.Abs(CurVal - TrgVal))
+        Dim DifVal As Func(Of Double, Double) = Function(CurVal) If(UseDif, 180.0 - Math.Abs(180.0 - Math.Abs(CurVal - TrgVal) Mod 360.0), Math.Abs(CurVal - TrgVal))
         Dim CloVal As Double = DblLst(0)
         For Each CurVal As Double In DblLst
-            If DifOf(CurVal) < DifOf(CloVal) Then CloVal = CurVal
+            If DifVal(CurVal) < DifVal(CloVal) Then CloVal = CurVal
         Next
         Return CloVal
     End Function

@@ -264,14 +264,18 @@ Public Class Dlg009dTests
         Dim FolPth As String = IO.Path.Combine(IO.Path.GetTempPath(), "Dlg009dExp")
         IO.Directory.CreateDirectory(FolPth)
         Dim TinFil As String = IO.Path.Combine(FolPth, "D9DEXP.mst")
-        If IO.File.Exists(TinFil) Then IO.File.Delete(TinFil)
-        Using Dlg As New TorneTix.SurFileExport
-            Dlg.Show()
-            Dlg.FolNam.Text = FolPth
-            Dlg.TinLst.SelectedItem = "D9DEXP"
-            Dlg.TinFmt.SelectedItem = "MapWorks Surface Tin (*.mst)"
-            Dlg.Accept.PerformClick()
-        End Using
+        ' Each format is written by the dialog into a file of its own extension (an old one deleted first).
+        Dim ExpTin As Action(Of String, String) = Sub(FmtNam, FilExt)
+                                                      If IO.File.Exists(IO.Path.ChangeExtension(TinFil, FilExt)) Then IO.File.Delete(IO.Path.ChangeExtension(TinFil, FilExt))
+                                                      Using Dlg As New TorneTix.SurFileExport
+                                                          Dlg.Show()
+                                                          Dlg.FolNam.Text = FolPth
+                                                          Dlg.TinLst.SelectedItem = "D9DEXP"
+                                                          Dlg.TinFmt.SelectedItem = FmtNam
+                                                          Dlg.Accept.PerformClick()
+                                                      End Using
+                                                  End Sub
+        ExpTin("MapWorks Surface Tin (*.mst)", ".mst")
         Dim TinHed As TorneTix.TinSupport.OldHeader
         Dim TinEdg() As TorneTix.TinSupport.TinEdge = Nothing, TinTri() As TorneTix.TinSupport.TinTriangle = Nothing, TinPts() As Point3d = Nothing
         Assert.True(TorneTix.ComSurFileIO.ReadTinFile(TinFil, TinHed, TinEdg, TinTri, TinPts, False))
@@ -279,34 +283,14 @@ Public Class Dlg009dTests
         Assert.Equal(2, TinTri.Length)
         Assert.Equal(4.0, TinHed.ElvMax, 6)
         ' A two-letter extension (GoCAD .ts) names the file whole.
-        If IO.File.Exists(IO.Path.ChangeExtension(TinFil, ".ts")) Then IO.File.Delete(IO.Path.ChangeExtension(TinFil, ".ts"))
-        Using Dlg As New TorneTix.SurFileExport
-            Dlg.Show()
-            Dlg.FolNam.Text = FolPth
-            Dlg.TinLst.SelectedItem = "D9DEXP"
-            Dlg.TinFmt.SelectedItem = "GoCAD Tsurf Format (*.ts)"
-            Dlg.Accept.PerformClick()
-        End Using
+        ExpTin("GoCAD Tsurf Format (*.ts)", ".ts")
         Assert.True(IO.File.Exists(IO.Path.ChangeExtension(TinFil, ".ts")))
         ' An UnGenTin file reads back with its points and triangles.
-        Using Dlg As New TorneTix.SurFileExport
-            Dlg.Show()
-            Dlg.FolNam.Text = FolPth
-            Dlg.TinLst.SelectedItem = "D9DEXP"
-            Dlg.TinFmt.SelectedItem = "ESRI ArcInfo UnGenTin (*.net)"
-            Dlg.Accept.PerformClick()
-        End Using
+        ExpTin("ESRI ArcInfo UnGenTin (*.net)", ".net")
         Assert.True(TorneTix.ComSurFileIO.ReadTinFile(IO.Path.ChangeExtension(TinFil, ".net"), TinHed, TinEdg, TinTri, TinPts, False))
         Assert.Equal({4, 2}, {TinPts.Length, TinTri.Length})
         ' Comma separated values, an export format only, are written too.
-        If IO.File.Exists(IO.Path.ChangeExtension(TinFil, ".csv")) Then IO.File.Delete(IO.Path.ChangeExtension(TinFil, ".csv"))
-        Using Dlg As New TorneTix.SurFileExport
-            Dlg.Show()
-            Dlg.FolNam.Text = FolPth
-            Dlg.TinLst.SelectedItem = "D9DEXP"
-            Dlg.TinFmt.SelectedItem = "Comma Separated Values (*.csv)"
-            Dlg.Accept.PerformClick()
-        End Using
+        ExpTin("Comma Separated Values (*.csv)", ".csv")
         Assert.True(IO.File.Exists(IO.Path.ChangeExtension(TinFil, ".csv")))
     End Sub
 

@@ -1109,8 +1109,8 @@ Public Class TinFile
 
                         ' Every edge is scanned for each triangle, so the cost grows with
                         ' triangles times edges. The last match wins, and an unmatched side
-                        ' stays 0. Node and edge references are written 1-based, as the
-                        ' records are numbered and the reader takes them.
+                        ' stays on the first edge. Node and edge references are written
+                        ' 1-based, as the records are numbered and the reader takes them.
                         For EdgIdx As Integer = 0 To _EdgLst.Count - 1
                             If (_EdgLst(EdgIdx).Id1 = Edg1) AndAlso
                                 (_EdgLst(EdgIdx).Id2 = Edg2) Then Idx1 = EdgIdx
