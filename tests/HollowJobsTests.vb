@@ -231,11 +231,14 @@ Public Class HollowJobsTests
         Next
         Dim BndHnd = AddEnt(BndPly)
         Answering("Select Surface", "HJPEG", Sub() RunJob(AddressOf TorneTix.SurCmdUtils.PointEdit, "Boundary", BndHnd, "Relative", "2.5"))
+        ' A boundary on the TIN raises its corner 25100,100 to 60.
+        BndPly.TransformBy(Matrix3d.Displacement(New Vector3d(-100, 100, 0)))
+        Answering("Select Surface", "HJPET", Sub() RunJob(AddressOf TorneTix.SurCmdUtils.PointEdit, "Boundary", AddEnt(BndPly.Clone()), "Absolute", "60"))
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim SurTin As New TorneTix.TinSurface
             SurTin.LoadTin(TorneTix.Surfaces.KeyName("HJPET"), False)
-            Assert.Equal({55.0, 50.0, 50.0, 50.0}, SurTin.Points.OrderBy(Function(p) p.Y).ThenBy(Function(p) p.X).Select(Function(p) p.Z))
-            Assert.Equal("55.00", SurTin.StatDict(False)("MaxElevation"))
+            Assert.Equal({55.0, 50.0, 50.0, 60.0}, SurTin.Points.OrderBy(Function(p) p.Y).ThenBy(Function(p) p.X).Select(Function(p) p.Z))
+            Assert.Equal("60.00", SurTin.StatDict(False)("MaxElevation"))
             Assert.Equal(55.0, TorneTix.Surfaces.ElevAtPoint(New Point3d(25000, 0, 0), "HJPET"), 6)
             Dim SurGrd As New TorneTix.GridSurface
             SurGrd.LoadGrid(TorneTix.Surfaces.KeyName("HJPEG"))
