@@ -237,11 +237,7 @@ Public Class BtnJobs3Tests
     <Fact>
     Public Sub ParLegWriter_ParPrcDescribesEachSelectedParcel()
         Dim ParNam As String = "B3" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpper
-        Dim BndPln As New Polyline()
-        For Each VtxPnt In {New Point2d(86500, 0), New Point2d(86500, 50), New Point2d(86550, 50), New Point2d(86550, 0)}
-            BndPln.AddVertexAt(BndPln.NumberOfVertices, VtxPnt, 0, 0, 0)
-        Next
-        BndPln.Closed = True
+        Dim BndPln As Polyline = ClosedPln(New Point2d(86500, 0), New Point2d(86500, 50), New Point2d(86550, 50), New Point2d(86550, 0))
         AddEnt(BndPln)
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Parcels.AddByName(ParNam, "Lot " & ParNam)

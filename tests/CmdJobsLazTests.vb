@@ -82,11 +82,7 @@ Public Class CmdJobsLazTests
     <Fact>
     Public Sub SurLidCrp_OnlyPointsInsideBoundaryKept()
         Dim LasPth = LasFil("LazCrp.las", {90205, 5, 1, 2}, {90215, 5, 2, 2}, {90205, 15, 3, 2})
-        Dim BndPln As New Polyline
-        For Each VtxPnt In {New Point2d(90200, 0), New Point2d(90210, 0), New Point2d(90210, 10), New Point2d(90200, 10)}
-            BndPln.AddVertexAt(BndPln.NumberOfVertices, VtxPnt, 0, 0, 0)
-        Next
-        BndPln.Closed = True
+        Dim BndPln As Polyline = ClosedPln(New Point2d(90200, 0), New Point2d(90210, 0), New Point2d(90210, 10), New Point2d(90200, 10))
         Dim BndHnd = AddEnt(BndPln)
         Dim OutPth = TmpFil("LazCrp (Cropped).laz")
         Answering("Select Lidar File", LasPth, Sub() RunJob(AddressOf TorneTix.SurLidarUtils.CropBoundary, BndHnd))

@@ -63,11 +63,7 @@ Public Class CmdJobsPntTests
 
     <Fact>
     Public Sub PntCentroids_ExtentsPutsThePointInTheMiddleOfTheShape()
-        Dim SqrPln As New Polyline()
-        For Each XyPnt In {New Point2d(14000, 0), New Point2d(14010, 0), New Point2d(14010, 10), New Point2d(14000, 10)}
-            SqrPln.AddVertexAt(SqrPln.NumberOfVertices, XyPnt, 0, 0, 0)
-        Next
-        SqrPln.Closed = True
+        Dim SqrPln As Polyline = ClosedPln(New Point2d(14000, 0), New Point2d(14010, 0), New Point2d(14010, 10), New Point2d(14000, 10))
         Dim NewRef = NewEnts(Of BlockReference)(AddressOf TorneTix.PntCmdUtils.Centroids, AddEnt(SqrPln), "Extents").Single()
         AtXY(14005, 5, NewRef.Position)
     End Sub

@@ -109,11 +109,7 @@ Public Class CmdJobsSur2Tests
     Public Sub SurLidGnd_PointInsideBuildingOutlineStaysUnclassed()
         RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
         Dim LasPth = LasFil("LidBld.las", {95500, 5000000, 100.2, 2}, {95520, 5000020, 100.2, 6})
-        Dim BldPln As New Polyline()
-        For Each XyPnt In {New Point2d(95495, 4999995), New Point2d(95505, 4999995), New Point2d(95505, 5000005), New Point2d(95495, 5000005)}
-            BldPln.AddVertexAt(BldPln.NumberOfVertices, XyPnt, 0, 0, 0)
-        Next
-        BldPln.Closed = True
+        Dim BldPln As Polyline = ClosedPln(New Point2d(95495, 4999995), New Point2d(95505, 4999995), New Point2d(95505, 5000005), New Point2d(95495, 5000005))
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(BldPln)
             Trn.AddNewlyCreatedDBObject(BldPln, True)

@@ -58,11 +58,7 @@ Public Class CmdJobsSurTests
     <Fact>
     Public Sub SurPointEdit_AbsoluteSetsTinPointsInsideTheOutline()
         TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(42000, 0, 100), New Point3d(42100, 0, 100), New Point3d(42100, 100, 100), New Point3d(42000, 100, 100), New Point3d(42050, 50, 101)}, "CJSPE")
-        Dim OutPln As New Polyline()
-        For Each XyPnt In {New Point2d(42040, 40), New Point2d(42060, 40), New Point2d(42060, 60), New Point2d(42040, 60)}
-            OutPln.AddVertexAt(OutPln.NumberOfVertices, XyPnt, 0, 0, 0)
-        Next
-        OutPln.Closed = True
+        Dim OutPln As Polyline = ClosedPln(New Point2d(42040, 40), New Point2d(42060, 40), New Point2d(42060, 60), New Point2d(42040, 60))
         Dim PlnHnd = AddEnt(OutPln)
         RunOnSurface("CJSPE", AddressOf TorneTix.SurCmdUtils.PointEdit, "Boundary", PlnHnd, "Absolute", "120")
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()

@@ -435,26 +435,23 @@ Public Class Dlg009dTests
     <Fact>
     Public Sub SurSpotAnno_SpotTakesSurfaceElevation()
         MakeTin("D9DSPOT", 16000, 16000, 10, 0, 10, 10, 0)
-        Using Dlg As New TorneTix.SurSpotAnno
-            Dlg.Show()
-            Dlg.SurNam.Text = "D9DSPOT" : Dlg.GenSpt.Checked = True : Dlg.MthRnd.Checked = True
-            Dlg.DrwLay.Text = "D9D-SPOT" : Dlg.DelOld.Checked = False
-            Console.SetIn(New IO.StringReader("16004,16005" & vbLf & vbLf))
-            Dlg.PikRnd.PerformClick()
-            Dlg.Accept.PerformClick()
-        End Using
+        ' A spot (or a slope arrow) picked at 16004,16005, drawn on its own layer.
+        Dim PikSpt As Action(Of Boolean, String) = Sub(GenSpt, LayNam)
+                                                       Using Dlg As New TorneTix.SurSpotAnno
+                                                           Dlg.Show()
+                                                           Dlg.SurNam.Text = "D9DSPOT" : Dlg.GenSpt.Checked = GenSpt : Dlg.GenSlp.Checked = Not GenSpt : Dlg.MthRnd.Checked = True
+                                                           Dlg.DrwLay.Text = LayNam : Dlg.DelOld.Checked = False
+                                                           Console.SetIn(New IO.StringReader("16004,16005" & vbLf & vbLf))
+                                                           Dlg.PikRnd.PerformClick()
+                                                           Dlg.Accept.PerformClick()
+                                                       End Using
+                                                   End Sub
+        PikSpt(True, "D9D-SPOT")
         Dim SptRef As BlockReference = Db.StubObjects().OfType(Of BlockReference)().Single(Function(b) Not b.IsErased AndAlso b.Layer = "D9D-SPOT")
         Assert.Equal(4.0, SptRef.Position.Z, 6)
         Assert.Equal(4.0.ToString(TorneTix.MapDefault.SurSptFmt), TorneTix.SupExtBlockRef.GetAttributes(SptRef)("ZVALUE"))
         ' A slope arrow there (the shipped SurSlpArr) shows the steepest grade, falling westward.
-        Using Dlg As New TorneTix.SurSpotAnno
-            Dlg.Show()
-            Dlg.SurNam.Text = "D9DSPOT" : Dlg.GenSlp.Checked = True : Dlg.MthRnd.Checked = True
-            Dlg.DrwLay.Text = "D9D-SLOPE" : Dlg.DelOld.Checked = False
-            Console.SetIn(New IO.StringReader("16004,16005" & vbLf & vbLf))
-            Dlg.PikRnd.PerformClick()
-            Dlg.Accept.PerformClick()
-        End Using
+        PikSpt(False, "D9D-SLOPE")
         Dim SlpRef As BlockReference = Db.StubObjects().OfType(Of BlockReference)().Single(Function(b) Not b.IsErased AndAlso b.Layer = "D9D-SLOPE")
         Assert.Equal("-100.0%", TorneTix.SupExtBlockRef.GetAttributes(SlpRef)("LABEL"))
     End Sub

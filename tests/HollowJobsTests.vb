@@ -225,10 +225,7 @@ Public Class HollowJobsTests
             TorneTix.Surfaces.Import(AscPth)
             Trn.Commit()
         End Using
-        Dim BndPly As New Polyline With {.Closed = True}
-        For Each VtxPnt In {New Point2d(25195, -5), New Point2d(25205, -5), New Point2d(25205, 5), New Point2d(25195, 5)}
-            BndPly.AddVertexAt(BndPly.NumberOfVertices, VtxPnt, 0, 0, 0)
-        Next
+        Dim BndPly As Polyline = ClosedPln(New Point2d(25195, -5), New Point2d(25205, -5), New Point2d(25205, 5), New Point2d(25195, 5))
         Dim BndHnd = AddEnt(BndPly)
         Answering("Select Surface", "HJPEG", Sub() RunJob(AddressOf TorneTix.SurCmdUtils.PointEdit, "Boundary", BndHnd, "Relative", "2.5"))
         ' A boundary on the TIN raises its corner 25100,100 to 60.

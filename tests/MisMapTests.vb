@@ -225,32 +225,26 @@ Public Class MisMapTests
         AddEnt(New Line(New Point3d(75000, 0, 0), New Point3d(75010, 0, 0)), "MMPUBYES")
         AddEnt(New Line(New Point3d(75000, 5, 0), New Point3d(75010, 5, 0)), "MMPUBNO")
         Dim BlnFil = TmpFile(".bln")
-        Using Dlg As New TorneTix.MapPublish
-            Dlg.Show()
-            Dlg.LayNon.PerformClick()
-            Dlg.LayLst.SetItemChecked(Dlg.LayLst.Items.IndexOf("MMPUBYES"), True)
-            Dlg.TarFil.Text = BlnFil
-            RunJob(Sub() Dlg.Accept.PerformClick())
-        End Using
+        ' The one layer checked, written to the file.
+        Dim Publish As Action(Of String, String) = Sub(LayNam, OutFil)
+                                                       Using Dlg As New TorneTix.MapPublish
+                                                           Dlg.Show()
+                                                           Dlg.LayNon.PerformClick()
+                                                           Dlg.LayLst.SetItemChecked(Dlg.LayLst.Items.IndexOf(LayNam), True)
+                                                           Dlg.TarFil.Text = OutFil
+                                                           RunJob(Sub() Dlg.Accept.PerformClick())
+                                                       End Using
+                                                   End Sub
+        Publish("MMPUBYES", BlnFil)
         Assert.Equal({"2,1", "75000,0", "75010,0"}, File.ReadAllLines(BlnFil))
         ' A closed square goes out as a ring that closes, in each format.
-        Dim SqrPln As New Polyline()
-        For Each SqrPnt In {New Point2d(10, 45), New Point2d(11, 45), New Point2d(11, 46), New Point2d(10, 46)}
-            SqrPln.AddVertexAt(SqrPln.NumberOfVertices, SqrPnt, 0, 0, 0)
-        Next
-        SqrPln.Closed = True
+        Dim SqrPln As Polyline = ClosedPln(New Point2d(10, 45), New Point2d(11, 45), New Point2d(11, 46), New Point2d(10, 46))
         AddEnt(SqrPln, "MMPUBSQR")
         RunJob(Sub() TorneTix.Project.DwgCodeSet("LL84"))
         Dim OutTxt As New Dictionary(Of String, String)
         For Each ExtStr In {".bln", ".mif", ".geojson", ".osm", ".txt"}
             Dim OutFil = TmpFile(ExtStr)
-            Using Dlg As New TorneTix.MapPublish
-                Dlg.Show()
-                Dlg.LayNon.PerformClick()
-                Dlg.LayLst.SetItemChecked(Dlg.LayLst.Items.IndexOf("MMPUBSQR"), True)
-                Dlg.TarFil.Text = OutFil
-                RunJob(Sub() Dlg.Accept.PerformClick())
-            End Using
+            Publish("MMPUBSQR", OutFil)
             OutTxt(ExtStr) = File.ReadAllText(OutFil)
         Next
         RunJob(Sub() TorneTix.Project.DwgCodeSet(""))

@@ -47,11 +47,7 @@ Public Class SlipJobsTests
                 SelLst.Add(AddEnt(New DBPoint(New Point3d(151000 + XxxInd * 5, YyyInd * 5, 1))))
             Next
         Next
-        Dim BndPln As New Polyline()
-        For Each BndPnt In {New Point2d(151030, 30), New Point2d(151050, 30), New Point2d(151050, 50), New Point2d(151030, 50)}
-            BndPln.AddVertexAt(BndPln.NumberOfVertices, BndPnt, 0, 0, 0)
-        Next
-        BndPln.Closed = True
+        Dim BndPln As Polyline = ClosedPln(New Point2d(151030, 30), New Point2d(151050, 30), New Point2d(151050, 50), New Point2d(151030, 50))
         Dim BndHnd = AddEnt(BndPln)
         RunJob(Sub() TorneTix.SurCmdUtils.TagFigures("BND"), "Assign", "Exterior", BndHnd, "eXit")
         Dim StaDic = NewSurStats(Sub()
@@ -173,11 +169,7 @@ Public Class SlipJobsTests
         For Each KeyVal In {({"DrwPol", "No"}), ({"ExtSeg", "Yes"}), ({"GenRep", "No"}), ({"TrmSeg", "Yes"})}
             TorneTix.SupExtRegistry.RegPutValue("MapWorks", "DrwThePol", KeyVal(0), KeyVal(1))
         Next
-        Dim BndPln As New Polyline()
-        For Each BndPnt In {New Point2d(0, 0), New Point2d(100, 0), New Point2d(100, 100), New Point2d(0, 100)}
-            BndPln.AddVertexAt(BndPln.NumberOfVertices, BndPnt, 0, 0, 0)
-        Next
-        BndPln.Closed = True
+        Dim BndPln As Polyline = ClosedPln(New Point2d(0, 0), New Point2d(100, 0), New Point2d(100, 100), New Point2d(0, 100))
         Dim BndHnd = AddEnt(BndPln)
         Dim PntHnd = AddPnts("", {"<Auto>", 40, 22, 1, "THI"}, {"<Auto>", 34, 64, 1, "THI"}, {"<Auto>", 83, 75, 1, "THI"},
                              {"<Auto>", 12, 21, 1, "THI"}, {"<Auto>", 16, 83, 1, "THI"}, {"<Auto>", 62, 83, 1, "THI"}).Select(Function(i) i.Handle.ToString())

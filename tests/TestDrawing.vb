@@ -62,6 +62,14 @@ Friend Module TestDrawing
         Return NewEnt.Handle.ToString()
     End Function
 
+    ' A closed polyline through the plan points, not yet in the drawing.
+    Friend Function ClosedPln(ByVal ParamArray VtxArr() As Point2d) As Polyline
+        ClosedPln = New Polyline With {.Closed = True}
+        For Each VtxPnt In VtxArr
+            ClosedPln.AddVertexAt(ClosedPln.NumberOfVertices, VtxPnt, 0, 0, 0)
+        Next
+    End Function
+
     ' Runs the action; returns the live entities of one type it added to the drawing.
     Friend Function Added(Of T As Entity)(ByVal JobAct As Action) As List(Of T)
         Dim OldIds As New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
