@@ -316,25 +316,21 @@ Public Class Dlg009dTests
         Assert.Equal(11.5, VtxLst(3).Z, 1)
         Assert.True(VtxLst(3).Y > 12050)
         ' The TIN method walks the surface's triangles (the full TIN, not its header).
-        Using Dlg As New TorneTix.SurGradePath
-            Dlg.Show()
-            Dlg.SurNam.Text = "D9DGRDPTH" : Dlg.MthTin.Checked = True : Dlg.PerGrd.Value = 10
-            Console.SetIn(New IO.StringReader("12040,12030" & vbLf & "12045,12038.66" & vbLf))
-            PthPln = Added(Of Polyline3d)(AddressOf Dlg.Accept.PerformClick).Single()
-        End Using
-        VtxLst = PthPln.Cast(Of ObjectId).Select(Function(i) CType(i.GetObject(OpenMode.ForRead), PolylineVertex3d).Position).ToList()
+        Dim TinPth As Func(Of String, Decimal, String, List(Of Point3d)) = Function(SurNam, PerGrd, PikTxt)
+                                                                                Using Dlg As New TorneTix.SurGradePath
+                                                                                    Dlg.Show()
+                                                                                    Dlg.SurNam.Text = SurNam : Dlg.MthTin.Checked = True : Dlg.PerGrd.Value = PerGrd
+                                                                                    Console.SetIn(New IO.StringReader(PikTxt))
+                                                                                    Return Added(Of Polyline3d)(AddressOf Dlg.Accept.PerformClick).Single().Cast(Of ObjectId).Select(Function(i) CType(i.GetObject(OpenMode.ForRead), PolylineVertex3d).Position).ToList()
+                                                                                End Using
+                                                                            End Function
+        VtxLst = TinPth("D9DGRDPTH", 10, "12040,12030" & vbLf & "12045,12038.66" & vbLf)
         Assert.Equal({8.0, 10.2, 16.09}, VtxLst.Select(Function(v) Math.Round(v.Z, 2)))
         Assert.Equal(12080.4, VtxLst(2).X, 1) : Assert.Equal(12100.0, VtxLst(2).Y, 6)
         ' On a plane rising north-east (28.28%), 16.22% runs at azimuths 350 and 100 (rising) and
         ' 170 and 280; a pick at azimuth 10 takes 350, the nearest across north.
         MakeTin("D9DGRDPTHNE", 12400, 12000, 100, 0, 20, 40, 20)
-        Using Dlg As New TorneTix.SurGradePath
-            Dlg.Show()
-            Dlg.SurNam.Text = "D9DGRDPTHNE" : Dlg.MthTin.Checked = True : Dlg.PerGrd.Value = 16.22D
-            Console.SetIn(New IO.StringReader("12440,12030" & vbLf & "12440.868,12034.924" & vbLf))
-            PthPln = Added(Of Polyline3d)(AddressOf Dlg.Accept.PerformClick).Single()
-        End Using
-        VtxLst = PthPln.Cast(Of ObjectId).Select(Function(i) CType(i.GetObject(OpenMode.ForRead), PolylineVertex3d).Position).ToList()
+        VtxLst = TinPth("D9DGRDPTHNE", 16.22D, "12440,12030" & vbLf & "12440.868,12034.924" & vbLf)
         Assert.Equal(350.0, TorneTix.SupGenMath.Azimuth(VtxLst(0), VtxLst(1)), 0)
         ' A start off the TIN, then a trace on a grid surface (a plane of the same 20% eastward).
         Dim AscPth As String = TmpFil("D9DGRDPTHG.asc")
