@@ -44,18 +44,12 @@ Public Class CmdJobsSur2Tests
         Dim GeoWin = TorneTix.Project.TileWindow(TorneTix.Project.TransformExtents("UTM84-33N", "LL84", DwgExt), ZomLev)
         For RowNum = GeoWin.RowMin To GeoWin.RowMax
             For ColNum = GeoWin.ColMin To GeoWin.ColMax
-                Dim TilPth As String = CacFol & "\" & "ZEN-" & ZomLev & "-" & ColNum & "-" & RowNum & ".png"
+                Dim TilPth As String = IO.Path.Combine(CacFol, "ZEN-" & ZomLev & "-" & ColNum & "-" & RowNum & ".png")
                 Using TilBmp As New Drawing.Bitmap(TilSiz, TilSiz)
                     Using TilGfx = Drawing.Graphics.FromImage(TilBmp)
                         TilGfx.Clear(Drawing.Color.FromArgb(128, 100, 0))
                     End Using
-                    ' Twice: Mono's File.Exists maps the "\" to a folder (MONO_IOMAP), while its Image.FromFile
-                    ' (libgdiplus) takes the name as it stands, one file beside the folder.
                     TilBmp.Save(TilPth, Drawing.Imaging.ImageFormat.Png)
-                    Using PngStm As New IO.MemoryStream
-                        TilBmp.Save(PngStm, Drawing.Imaging.ImageFormat.Png)
-                        IO.File.WriteAllBytes(TilPth, PngStm.ToArray())
-                    End Using
                 End Using
                 Assert.True(IO.File.Exists(TilPth))
             Next

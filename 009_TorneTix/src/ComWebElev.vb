@@ -183,7 +183,7 @@ Public Class ComWebElev
 		Dim RowCol As Project.RowColWind = Project.TileWindow(GeoExt, ZomLev)
 		For FillRow As Integer = RowCol.RowMin To RowCol.RowMax
 			For FillCol As Integer = RowCol.ColMin To RowCol.ColMax
-				Dim StrFil As String = StrFol & "\" & "ZEN-" & CStr(ZomLev) & "-" & CStr(FillCol) & "-" & CStr(FillRow) & ".png"
+				Dim StrFil As String = IO.Path.Combine(StrFol, "ZEN-" & CStr(ZomLev) & "-" & CStr(FillCol) & "-" & CStr(FillRow) & ".png")
 				If Not IO.File.Exists(StrFil) Then
 					Dim ImgTil As Net.HttpWebResponse = CType(CType(Net.WebRequest.Create("http://s3.amazonaws.com/elevation-tiles-prod/terrarium/" & CStr(ZomLev) & "/" & CStr(FillCol) & "/" & CStr(FillRow) & ".png"), Net.HttpWebRequest).GetResponse, Net.HttpWebResponse)
 					Dim ImgElv As Image = Image.FromStream(ImgTil.GetResponseStream)
