@@ -322,18 +322,24 @@ Public Class Dlg009cTests
     <Fact>
     Public Sub PrjAltGrid_SavesGridBlock()
         TorneTix.Project.DwgCodeSet("UTM84-33N")
-        Using Dlg As New TorneTix.PrjAltGrid
-            Dlg.Show()
-            Dlg.SysNam.Text = "UTM84-33N"
-            Dlg.SysSel.Focus() : Dlg.SysNam.Focus()
-            Dlg.IntVal.Text = "100"
-            Console.SetIn(New IO.StringReader("1010,2050" & vbLf & "1290,2150" & vbLf))
-            Dlg.CrdPik.PerformClick()
-            Assert.Equal(1000.0, CDbl(Dlg.LowEas.Text))
-            Assert.Equal(2200.0, CDbl(Dlg.HghNor.Text))
-            Dlg.TbrSav.PerformClick()
-            Dlg.Close()
-        End Using
+        ' The window 1010,2050-1290,2150 picked in the system at the interval, checked, then saved.
+        Dim SaveGrid As Action(Of String, String, Action(Of TorneTix.PrjAltGrid)) = Sub(SysNam, IntVal, PikChk)
+                                                                                       Using Dlg As New TorneTix.PrjAltGrid
+                                                                                           Dlg.Show()
+                                                                                           Dlg.SysNam.Text = SysNam
+                                                                                           Dlg.SysSel.Focus() : Dlg.SysNam.Focus()
+                                                                                           Dlg.IntVal.Text = IntVal
+                                                                                           Console.SetIn(New IO.StringReader("1010,2050" & vbLf & "1290,2150" & vbLf))
+                                                                                           Dlg.CrdPik.PerformClick()
+                                                                                           PikChk(Dlg)
+                                                                                           Dlg.TbrSav.PerformClick()
+                                                                                           Dlg.Close()
+                                                                                       End Using
+                                                                                   End Sub
+        SaveGrid("UTM84-33N", "100", Sub(Dlg)
+                                         Assert.Equal(1000.0, CDbl(Dlg.LowEas.Text))
+                                         Assert.Equal(2200.0, CDbl(Dlg.HghNor.Text))
+                                     End Sub)
         Dim GrdRef = Tagged(Of BlockReference)("DSCS_ALTGRID").Last()
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim BlkRec As BlockTableRecord = GrdRef.BlockTableRecord.GetObject(OpenMode.ForRead)
@@ -345,16 +351,8 @@ Public Class Dlg009cTests
         Assert.Equal("UTM84-33N", CStr(GrdRef.GetXDataForApplication("DSCS_ALTGRID").AsArray()(2).Value))
         ' In lat/long by 15" the window is 2 rows by 3 columns; the summed degree steps land a
         ' rounding short of the last ones, which are still drawn once each.
-        Using Dlg As New TorneTix.PrjAltGrid
-            Dlg.Show()
-            Dlg.SysNam.Text = "LL84"
-            Dlg.SysSel.Focus() : Dlg.SysNam.Focus()
-            Dlg.IntVal.Text = "15"
-            Console.SetIn(New IO.StringReader("1010,2050" & vbLf & "1290,2150" & vbLf))
-            Dlg.CrdPik.PerformClick()
-            Dlg.TbrSav.PerformClick()
-            Dlg.Close()
-        End Using
+        SaveGrid("LL84", "15", Sub(Dlg)
+                               End Sub)
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim BlkRec As BlockTableRecord = Tagged(Of BlockReference)("DSCS_ALTGRID").Last().BlockTableRecord.GetObject(OpenMode.ForRead)
             Assert.Equal(5, BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).OfType(Of Polyline).Count)
