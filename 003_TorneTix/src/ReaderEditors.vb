@@ -677,9 +677,8 @@ End Class
 Public Class PntSymCls : Inherits StringConverter
     Public Overrides Function GetStandardValues(context As ITypeDescriptorContext) As StandardValuesCollection
         ' The folder is read from MapDefault.GenPntFol, not from the object being edited in the
-        ' grid. Directory.GetFiles throws if that folder is Nothing, empty or missing, and the
-        ' exception comes out of the drop-down call.
-        Dim DwgPrv As String() = Directory.GetFiles(MapDefault.GenPntFol, "*.dwg")
+        ' grid. If that folder is Nothing, empty or missing, the list is left empty.
+        Dim DwgPrv As String() = If(Directory.Exists(MapDefault.GenPntFol), Directory.GetFiles(MapDefault.GenPntFol, "*.dwg"), New String() {})
         ' Each full path is replaced in place by its bare file name, so a file named Tree.dwg in
         ' the point folder shows up as "Tree".
         For Ind As Integer = 0 To DwgPrv.Length - 1
