@@ -72,6 +72,9 @@ Public Class ExtDataEdit
     Private Sub MainForm_Disposed(sender As Object, e As EventArgs) Handles MyBase.Disposed
         ' Stops DocumentManager from calling into a disposed control.
         RemoveHandler DocumentManager.DocumentCreated, AddressOf DocCreated
+        For Each Doc As Document In DocumentManager
+            RemoveHandler Doc.ImpliedSelectionChanged, AddressOf SelChanged
+        Next
     End Sub
 
 
@@ -88,9 +91,11 @@ Public Class ExtDataEdit
         AddHandler DocumentManager.DocumentCreated, AddressOf DocCreated
 
         With DocumentManager
-            ' DocumentCreated covers only documents opened later, so the active document is hooked
-            ' here.
-            AddDocEvents(.MdiActiveDocument)
+            ' DocumentCreated covers only documents opened later, so the documents already open are
+            ' hooked here.
+            For Each Doc As Document In DocumentManager
+                AddDocEvents(Doc)
+            Next
         End With
 
         ' Loads the grid for any selection that already exists when the panel opens.
@@ -126,10 +131,12 @@ Public Class ExtDataEdit
                             End If
 
                             ' This clears the red "edited" marking set in CellEndEdit, so the
-                            ' value shows as saved.
+                            ' row shows as saved.
                             If SupExtEditor.DarkTheme(SupExtEditor.ActEdt) Then
+                                WrkGrd.Item(0, I).Style.ForeColor = Color.FromArgb(240, 240, 240)
                                 WrkGrd.Item(1, I).Style.ForeColor = Color.FromArgb(240, 240, 240)
                             Else
+                                WrkGrd.Item(0, I).Style.ForeColor = SystemColors.WindowText
                                 WrkGrd.Item(1, I).Style.ForeColor = SystemColors.WindowText
                             End If
 
@@ -178,9 +185,9 @@ Public Class ExtDataEdit
 
                     End If
 
+                    Trans.Commit()
                 End Using
 
-                Trans.Commit()
             End Using
 
         End If
@@ -252,7 +259,7 @@ Public Class ExtDataEdit
             For I = 0 To WrkGrd.Rows.Count - 1
                 ' The ToUpper comparison matches the save dictionary's case-insensitive rule, so
                 ' names that would collide on save are refused here.
-                If WrkGrd.Item(0, I).Value.ToString.ToUpper = FldNam.ToUpper Then
+                If WrkGrd.Item(0, I).Value.ToString.Trim.ToUpper = FldNam.Trim.ToUpper Then
                     Fnd = I
                     Exit For
                 End If
@@ -293,7 +300,7 @@ Public Class ExtDataEdit
         If SupExtStrings.IsValid(FldNam) Then
             Dim Fnd As Integer = -1
             For I = 0 To WrkGrd.Rows.Count - 1
-                If WrkGrd.Item(0, I).Value.ToString.ToUpper = FldNam.ToUpper Then
+                If WrkGrd.Item(0, I).Value.ToString.Trim.ToUpper = FldNam.Trim.ToUpper Then
                     Fnd = I
                     Exit For
                 End If
