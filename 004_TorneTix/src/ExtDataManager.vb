@@ -67,6 +67,7 @@ Public Class ExtDataManager
 
                     ProgressInit(ActEdt, "Processing: ", OidLst.Count)
                     For Each Oid As ObjectId In OidLst
+                        MssTxt = ""
                         ' Opened for write because the attributes or the extended data are saved
                         ' back through this entity.
                         Dim Ent As Entity = Oid.GetObject(OpenMode.ForWrite)
@@ -109,7 +110,7 @@ Public Class ExtDataManager
                                             End If
                                             CpyDic.Add(NewFld, NewVal)
                                         Next
-                                        If SetAttributes(BlkRef, NewDic) = True Then
+                                        If SetAttributes(BlkRef, CpyDic) = True Then
                                             MssTxt = "Changes to Attributes Saved"
                                         Else
                                             MssTxt = "Error Saving, Layer Locked ???"
@@ -429,10 +430,12 @@ Public Class ExtDataManager
                                         Dim OldVal As String = KvpItm.Value
                                         If FldLst.SelectedItems.Contains(KvpItm.Key) = True Then
                                             If IsNumeric(OldVal) Then
-                                                ' Val reads "." as the decimal point and stops at
-                                                ' the first character it cannot use. For example,
-                                                ' value 10 with "*" and "1.5" gives 15.
-                                                Dim NewNum As Double = Val(OldVal)
+                                                ' The value is read with the current culture, as
+                                                ' IsNumeric does. Val reads the factor with "." as
+                                                ' the decimal point and stops at the first character
+                                                ' it cannot use. For example, value 10 with "*" and
+                                                ' "1.5" gives 15.
+                                                Dim NewNum As Double = CDbl(OldVal)
                                                 FacVal = Val(FldTwo.Text)
                                                 ' Only the operators + - * / change the number. Any
                                                 ' other text in the Factor box leaves the number as
