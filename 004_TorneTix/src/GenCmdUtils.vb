@@ -56,6 +56,7 @@ Public Module GenCmdUtils
         Dim dblNthN As Double, dblMinElv As Double, dblMaxElv As Double
         ' One transaction covers all files, so nothing is drawn unless the loop finishes and
         ' commits.
+        Try
         Using acTrans As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
             'Open Model space Block for Write
             Dim acBlkTblRec As BlockTableRecord
@@ -77,7 +78,7 @@ Public Module GenCmdUtils
                 Select Case sExt
                     Case ".SHP"
                         'Analize ShapeFile Extents
-                        Dim objReader As New BinaryReader(File.Open(sPath, FileMode.Open, FileAccess.Read))
+                        Using objReader As New BinaryReader(File.Open(sPath, FileMode.Open, FileAccess.Read))
                         ' Shapefile headers store the file code big-endian, so it is byte-swapped
                         ' before the check; 9994 marks a shapefile main file.
                         Dim nCode As Integer = SupGenConvert.EndianInteger(objReader.ReadInt32)
@@ -118,6 +119,7 @@ Public Module GenCmdUtils
                             bValid = True
                         End If
                         objReader.Close()
+                        End Using
                 End Select
                 'Draw ShapeFile Extents
                 If bValid Then
@@ -160,8 +162,10 @@ Public Module GenCmdUtils
             'Commit Transaction
             acTrans.Commit()
         End Using
+        Finally
         'Finished Initialize Progress Bar
         SupExtEditor.ProgressStop(SupExtEditor.ActEdt)
+        End Try
 
     End Sub
 
@@ -203,13 +207,13 @@ Public Module GenCmdUtils
                         ' PointImport, so a file written here reads back with the same choice.
                         Select Case objFileDialog.FilterIndex
                             Case 1 'X,Y
-                                acWriter.WriteLine(String.Format("{0},{1},{2}", mpt.X, mpt.Y, mpt.Z))
+                                acWriter.WriteLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0},{1},{2}", mpt.X, mpt.Y, mpt.Z))
                             Case 2 'X Y
-                                acWriter.WriteLine(String.Format("{0} {1} {2}", mpt.X, mpt.Y, mpt.Z))
+                                acWriter.WriteLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0} {1} {2}", mpt.X, mpt.Y, mpt.Z))
                             Case 3 'Y,X
-                                acWriter.WriteLine(String.Format("{0},{1},{2}", mpt.Y, mpt.X, mpt.Z))
+                                acWriter.WriteLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0},{1},{2}", mpt.Y, mpt.X, mpt.Z))
                             Case 4 'Y X
-                                acWriter.WriteLine(String.Format("{0} {1} {2}", mpt.Y, mpt.X, mpt.Z))
+                                acWriter.WriteLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0} {1} {2}", mpt.Y, mpt.X, mpt.Z))
                         End Select
 
                     Next
@@ -853,6 +857,10 @@ Public Module GenCmdUtils
                             Dim acSysClr As System.Drawing.Color = Drawing.ColorTranslator.FromHtml("#" & sHexColor)
                             acNewLayer.Color = SupExtColorAcd.System2Color(acSysClr)
                         End If
+                        Dim acLtTbl As LinetypeTable = SupExtDatabase.ActDbs.LinetypeTableId.GetObject(OpenMode.ForRead)
+                        If acLtTbl.Has(sLntName) Then
+                            acNewLayer.LinetypeObjectId = acLtTbl(sLntName)
+                        End If
                     End If
                     ' This counts every definition read, whether or not a layer was created.
                     nLayers += 1
@@ -886,11 +894,11 @@ Public Module GenCmdUtils
                                         For Each xAtr As Xml.XmlNode In xEnt.ChildNodes
                                             If xAtr.Name = "Location" Then
                                                 ' Z is forced to 0, so symbols are flat.
-                                                vxBasePoint = New Point3d(CType(xAtr.Attributes("X").Value, Double), _
-                                                                          CType(xAtr.Attributes("Y").Value, Double), _
+                                                vxBasePoint = New Point3d(SupExtStrings.ToDouble(xAtr.Attributes("X").Value), _
+                                                                          SupExtStrings.ToDouble(xAtr.Attributes("Y").Value), _
                                                                           0)
                                             ElseIf xAtr.Name = "Radius" Then
-                                                dblRadius = xAtr.FirstChild.Value
+                                                dblRadius = SupExtStrings.ToDouble(xAtr.FirstChild.Value)
                                             ElseIf xAtr.Name = "StartAngle" Then
                                                 dblStartAng = SupExtStrings.ToDouble(xAtr.FirstChild.Value)
                                             ElseIf xAtr.Name = "DeltaAngle" Then
@@ -905,12 +913,13 @@ Public Module GenCmdUtils
                                             Dim acDbCir As Circle = SupExtBlockRec.AddCircle(acBlkRec, vxBasePoint, dblRadius)
                                         Else
                                             ' An end angle of exactly 0 counts as missing. In that
-                                            ' case end becomes start plus delta and the two are
-                                            ' swapped, so start 30 and delta 60 give start 90 and
-                                            ' end 30, in degrees until converted below.
+                                            ' case end becomes start plus delta, and the two are
+                                            ' swapped only for a negative delta, so start 30 and
+                                            ' delta 60 give start 30 and end 90, in degrees until
+                                            ' converted below.
                                             If dblEndAng.Equals(0.0) And (Not dblDltaAng.Equals(0.0)) Then
                                                 dblEndAng = dblStartAng + dblDltaAng
-                                                SupGenShared.SwapWith(Of Double)(dblEndAng, dblStartAng)
+                                                If dblDltaAng < 0 Then SupGenShared.SwapWith(Of Double)(dblEndAng, dblStartAng)
                                             End If
                                             Dim acDbArc As Arc = SupExtBlockRec.AddArc(acBlkRec, vxBasePoint, dblRadius, _
                                                                                        SupGenDouble.ToRadians(dblStartAng), _
@@ -922,11 +931,11 @@ Public Module GenCmdUtils
                                         ' both need X and Y attributes.
                                         Dim xNode1 As Xml.XmlNode = xEnt.FirstChild
                                         Dim xNode2 As Xml.XmlNode = xEnt.LastChild
-                                        Dim vxBeg3d As New Point3d(CType(xNode1.Attributes("X").Value, Double), _
-                                                                   CType(xNode1.Attributes("Y").Value, Double), _
+                                        Dim vxBeg3d As New Point3d(SupExtStrings.ToDouble(xNode1.Attributes("X").Value), _
+                                                                   SupExtStrings.ToDouble(xNode1.Attributes("Y").Value), _
                                                                    0)
-                                        Dim vxEnd3d As New Point3d(CType(xNode2.Attributes("X").Value, Double), _
-                                                                   CType(xNode2.Attributes("Y").Value, Double), _
+                                        Dim vxEnd3d As New Point3d(SupExtStrings.ToDouble(xNode2.Attributes("X").Value), _
+                                                                   SupExtStrings.ToDouble(xNode2.Attributes("Y").Value), _
                                                                    0)
                                         Dim acObjId As ObjectId = _
                                             SupExtBlockRec.AddLine(acBlkRec, vxBeg3d, vxEnd3d)
@@ -980,7 +989,7 @@ Public Module GenCmdUtils
             Dim dblConvert As Double = acDblRes.Value * dblScale
             ' The trailing carriage return submits the value as if typed and followed by Enter.
             ' With a factor of 0.3048, 100 is sent as 30.48.
-            Dim sKeyboard As String = dblConvert.ToString & vbCr
+            Dim sKeyboard As String = dblConvert.ToString(System.Globalization.CultureInfo.InvariantCulture) & vbCr
             'SubClass To Swallow Next Command String
             SupExtEditor.SendCommand(SupExtEditor.ActEdt, sKeyboard, False, True, True)
         End If
