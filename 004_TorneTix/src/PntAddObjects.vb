@@ -58,11 +58,13 @@ Public Class PntAddObjects
               InpPnt.AddRange(ActEnt.Points(0.0).ToArray)
             Else
               If PrcEnd.Checked = True Then
-                ' The entity must be a Curve here, or this conversion throws.
-                Dim Ent2d As Curve = ActEnt
-                'Add start and end only
-                InpPnt.Add(Ent2d.StartPoint)
-                InpPnt.Add(Ent2d.EndPoint)
+                ' Only curves have start and end points; other entities add nothing here.
+                Dim Ent2d As Curve = TryCast(ActEnt, Curve)
+                If Ent2d IsNot Nothing Then
+                  'Add start and end only
+                  InpPnt.Add(Ent2d.StartPoint)
+                  InpPnt.Add(Ent2d.EndPoint)
+                End If
               ElseIf PrcGeo.Checked = True Then
                 'Add geometric center
                 InpPnt.Add(ActEnt.GeometricExtents.Center)
