@@ -140,6 +140,7 @@ Public Class PrjDwgSysSet
                     Else
                         ' Name passed the code check, but no details were found for it.
                         MsgBox(Prompt:="Invalid System Specified", Buttons:=vbOKOnly + vbExclamation)
+                        Exit Sub
                     End If
                 Else
                     MsgBox(Prompt:="Unable to save system", Buttons:=vbOKOnly + vbExclamation, Title:=Me.Text)
@@ -261,12 +262,6 @@ Public Class PrjDwgSysSet
                 Me.SysNum.Text = DatBlk.EpsCod
                 Me.SysDes.Text = DatBlk.DesStr
 
-                'Add case
-                If SysUni.Text.IsValid Then Me.SysDes.Text &= " " & Me.SysUni.Text.ToCase(CaseMethod.Title)
-
-                'Check Case
-                If DatBlk.SysRef.IsValid Then Me.SysDes.Text &= " / " & DatBlk.SysRef
-
                 'Check for projected
                 If DatBlk.SysTyp = "P" Then
 
@@ -289,6 +284,12 @@ Public Class PrjDwgSysSet
                     Me.SysUni.Tag = 0
 
                 End If
+
+                'Add case
+                If SysUni.Text.IsValid Then Me.SysDes.Text &= " " & Me.SysUni.Text.ToCase(CaseMethod.Title)
+
+                'Check Case
+                If DatBlk.SysRef.IsValid Then Me.SysDes.Text &= " / " & DatBlk.SysRef
 
             End If
 
