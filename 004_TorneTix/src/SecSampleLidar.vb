@@ -183,11 +183,11 @@ Partial Public Class SecSampleLidar
                     If Distan < CurDis Then
                         SelInd = IndCnt
                         CurDis = Distan
-                        LstPnt3d = OfsLst(IndCnt).PntLoc
-                        UniLst.Add(UniChk)
                     End If
                 End If
             Next
+            LstPnt3d = OfsLst(SelInd).PntLoc
+            UniLst.Add(SupExtPoint3d.To2D(SupExtPoint3d.Rounded(LstPnt3d, 2)))
             IndLst.Add(SelInd)
             PntSrt.Add(OfsLst(SelInd).PntLoc)
         Loop
