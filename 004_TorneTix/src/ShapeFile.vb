@@ -55,8 +55,9 @@ Public Class ShapeFile : Implements IDisposable
 
         'Set the File Variables
         Select Case ShpTyp
-            ' Only Point and Polygon set a type here, and UseElv picks the Z variant (11 or 15).
+            ' Point, Polyline and Polygon set a type here, and UseElv picks the Z variant (11, 13 or 15).
             Case ShapeSupport.ShapeType.Point : _ShpTyp = IIf(UseElv = True, 11, 1)
+            Case ShapeSupport.ShapeType.Polyline : _ShpTyp = IIf(UseElv = True, 13, 3)
             Case ShapeSupport.ShapeType.Polygon : _ShpTyp = IIf(UseElv = True, 15, 5)
         End Select
 
@@ -104,8 +105,10 @@ Public Class ShapeFile : Implements IDisposable
                     ' they are cleared below.
                     WriteIndex()
                 End If
-                _ShpStr.Close()
-                _ShpStr = Nothing
+                If _ShpStr IsNot Nothing Then
+                    _ShpStr.Close()
+                    _ShpStr = Nothing
+                End If
 
 
                 If _DbfRed IsNot Nothing Then
@@ -476,11 +479,11 @@ Public Class ShapeFile : Implements IDisposable
         'Calculate Length
         Dim SegLen As Integer = 0
         Select Case _ShpTyp
-            ' 44 bytes cover type, box and the two counts. Type 15 adds 32 for the Z and M ranges
+            ' 44 bytes cover type, box and the two counts. Types 13 and 15 add 32 for the Z and M ranges
             ' and 32 per point for XY, Z and M. E.g. a 2-part, 9-point polygon is (44+8+144)/2 =
             ' 98 words. Other types leave 0.
-            Case 5 : SegLen = (44 + PrtLst.Count * 4 + PntLst.Count * 16) / 2
-            Case 15 : SegLen = (76 + PrtLst.Count * 4 + PntLst.Count * 32) / 2
+            Case 3, 5 : SegLen = (44 + PrtLst.Count * 4 + PntLst.Count * 16) / 2
+            Case 13, 15 : SegLen = (76 + PrtLst.Count * 4 + PntLst.Count * 32) / 2
         End Select
 
         'Write Record
@@ -499,7 +502,7 @@ Public Class ShapeFile : Implements IDisposable
             _ShpWrt.Write(PntLst(X).X)             '...Points
             _ShpWrt.Write(PntLst(X).Y)
         Next
-        If _ShpTyp = 15 Then
+        If _ShpTyp = 13 Or _ShpTyp = 15 Then
             WriteDouble(_ShpWrt, PntExt.MinPoint.Z, 1) '...Min Z
             WriteDouble(_ShpWrt, PntExt.MaxPoint.Z, 1) '...Max Z
             For Y = 0 To PntLst.Count - 1
