@@ -34,6 +34,7 @@ Public Class SurContour
         'Set Contour Interval Depending on source Type
         Dim ConLst As New List(Of Double)
         Dim ConInc As Double = ToDouble(ConInt.Text)
+        If (ConInc = 0) Then Exit Sub
         ' Levels run from MinEle to MaxEle in steps of ConInc. ConInc must be greater than zero,
         ' because a zero step never advances the loop. For example, 100 to 102 by 0.5 gives five
         ' levels: 100, 100.5, 101, 101.5, 102.
@@ -145,7 +146,7 @@ Public Class SurContour
                 'Select Labeling Decimal Places based on ConInt
                 Dim LblFmt As String = "0"
                 For Each Con As Double In ConLst
-                    If (CDec(Con) Mod 1 > 0) Then
+                    If (CDec(Con) Mod 1 <> 0) Then
                         ' Decimal places follow the digits typed after the point in ConInt. For
                         ' "0.25", Length 4 - IndexOf 1 - 1 = 2 gives "0.00". Integer levels keep
                         ' "0".
@@ -177,7 +178,7 @@ Public Class SurContour
                     'Extract Contour Elevation
                     Dim ConEle As Double = Math.Round(ConLin.Item(0).Z, 3)
                     Dim EleMod As Double = ConEle Mod TypMod
-                    Dim ConLay As ObjectId = IIf(Math.Abs(EleMod) < 0.0001, MajLay, MinLay)
+                    Dim ConLay As ObjectId = IIf(Math.Abs(EleMod) < 0.0001 OrElse Math.Abs(Math.Abs(EleMod) - TypMod) < 0.0001, MajLay, MinLay)
 
                     'Define Contour Line Type
                     Dim ConLtp As String = "Continuous"
@@ -189,7 +190,7 @@ Public Class SurContour
                     If (LabMin.Checked) Then
                         LabCon = True
                     ElseIf (LabMaj.Checked) Then
-                        If (ConEle Mod TypMod = 0) Then
+                        If (ConLay = MajLay) Then
                             LabCon = True
                         End If
                     End If
@@ -496,7 +497,7 @@ Public Class SurContour
     'Subs
     Private Sub UpdateElevRange()
 
-        If (IsValid(MinPnt) AndAlso IsValid(MaxPnt)) Then
+        If (IsValid(MinPnt) AndAlso IsValid(MaxPnt) AndAlso IsNumeric(ConInt.Text)) Then
             ' CDbl throws if ConInt is not numeric. The count is rounded: 100.0 to 112.5 at 2.5
             ' shows "~5 Levels".
             ConInt.Tag = CDbl(ConInt.Text)
@@ -510,7 +511,7 @@ Public Class SurContour
     Private Sub UpdateGridRange()
 
         If (ConGrd.Checked) Then
-            If (IsValid(MinPnt) AndAlso IsValid(MaxPnt)) Then
+            If (IsValid(MinPnt) AndAlso IsValid(MaxPnt) AndAlso IsNumeric(TarGrd.Text)) Then
                 TarGrd.Tag = CDbl(TarGrd.Text)
                 GrdRng.Text = "W:" & Format(MaxPnt.X - MinPnt.X, "0") & " x H:" & Format(MaxPnt.Y - MinPnt.Y, "0")
                 ' Rows come from the height and columns from the width. With W 500, H 300 and a
