@@ -93,8 +93,8 @@ Public Class SurDrape
       _AvgWid = (_TopWid + _BotWid) * 0.5
       _AvgHgt = (_LftHgt + _RgtHgt) * 0.5
       'Compute row and column count
-      _RowCnt = _AvgHgt \ TarInt
-      _ColCnt = _AvgWid \ TarInt
+      _RowCnt = Math.Max(2, CInt(Math.Floor(_AvgHgt / TarInt)))
+      _ColCnt = Math.Max(2, CInt(Math.Floor(_AvgWid / TarInt)))
       'Compute intervals
       _TopInt = Distance(TopLftPnt, TopRgtPnt, False) / (_ColCnt - 1)
       _BotInt = Distance(BotLftPnt, BotRgtPnt, False) / (_ColCnt - 1)
@@ -268,7 +268,9 @@ Public Class SurDrape
               Dim ImgRef As RasterImage = TmpEnt
               Dim LocPnt As New Point3d(0, 0, 0)
               Dim RotAng As Double = ImgRef.Orientation.Xaxis.GetAngleTo(New Vector3d(1, 0, 0))
-              If FuzzEqual(RotAng, 0, 360.01) Then
+              If ExpLen <= 0 Then
+                ' Meshing is off at a zero interval, so the image is left as it is.
+              ElseIf FuzzEqual(RotAng, 0, 0.0001) Then
                 Dim Boundary As List(Of Point3d) = ImgRef.Corners
                 Dim Draped As New DrapeMesh(Boundary, ExpLen)
                 If Draped.TotalCells < 32767 Then
@@ -314,7 +316,7 @@ Public Class SurDrape
               If OmgPnt.Z <> AlfPnt.Z Then                           'If different
                 Dim LocVec As New Vector3d(0, 0, OmgPnt.Z - AlfPnt.Z)
                 Dim MovMat As Matrix3d = Matrix3d.Displacement(LocVec)
-                TmpEnt.TransformBy(TmpEnt.Ecs.PostMultiplyBy(MovMat))
+                TmpEnt.TransformBy(MovMat)
               End If
           End Select
           ProgressBump(ActEdt)
@@ -336,7 +338,7 @@ Public Class SurDrape
     CurOpt.AllowNegative = False
     Dim CurRes As PromptDoubleResult = ActEdt.GetDistance(CurOpt)
     If CurRes.Status = PromptStatus.OK Then
-      IntVal.Text = CurRes.Value.ToString("n2")
+      IntVal.Text = CurRes.Value.ToString("F2", System.Globalization.CultureInfo.InvariantCulture)
     End If
   End Sub
   Private Sub MainForm_FormClosing(ByVal sender As Object, _
@@ -378,7 +380,7 @@ Public Class SurDrape
     FormHide(ActEdt, Me, False)
     Dim TypLst As New List(Of TypedValue)
     TypLst.Add(New TypedValue(CInt(DxfCode.Start), _
-                              "3DFACE,3DPOLYLINE,ARC,CIRCLE,ELLIPSE,IMAGE,INSERT,LINE,LWPOLYLINE,MLINE,MTEXT,POINT,POLYLINE,SOLID"))
+                              "3DFACE,3DPOLYLINE,ARC,CIRCLE,ELLIPSE,IMAGE,INSERT,LINE,LWPOLYLINE,MLINE,MTEXT,POINT,POLYLINE,SOLID,SPLINE"))
     Dim SelFlt As New SelectionFilter(TypLst.ToArray)
     Dim CurSel As PromptSelectionResult = ActEdt.GetSelection(SelFlt)
     If CurSel.Status = PromptStatus.OK Then
