@@ -291,8 +291,11 @@ Public Module SurLidarUtils
                         WriterLZ1.header.max_y = ReaderLZ1.header.max_y
                         WriterLZ1.header.max_z = ReaderLZ1.header.max_z
 
-                        ' Bounds and offsets are taken from the source so written coordinates are
-                        ' encoded against the same origin.
+                        ' Bounds, scale factors and offsets are taken from the source so written
+                        ' coordinates are encoded against the same origin and precision.
+                        WriterLZ1.header.x_scale_factor = ReaderLZ1.header.x_scale_factor
+                        WriterLZ1.header.y_scale_factor = ReaderLZ1.header.y_scale_factor
+                        WriterLZ1.header.z_scale_factor = ReaderLZ1.header.z_scale_factor
                         WriterLZ1.header.x_offset = ReaderLZ1.header.x_offset
                         WriterLZ1.header.y_offset = ReaderLZ1.header.y_offset
                         WriterLZ1.header.z_offset = ReaderLZ1.header.z_offset
@@ -519,6 +522,7 @@ Public Module SurLidarUtils
                 End Using
             Next
             ' The transaction only reads the image, so committing adds nothing to the drawing.
+            If IMAGE3 IsNot Nothing Then IMAGE3.Dispose()
             IMAGE3 = Nothing : TRANS1.Commit()
         End Using
     End Sub
@@ -1361,14 +1365,14 @@ Public Module SurLidarUtils
                                     If ProcPoint3d(1) <= PointExtents.MaxPoint.Y Then
                                         PointList1.Add(New Point3d(ProcPoint3d(0), ProcPoint3d(1), ProcPoint3d(2)))
                                         Dim ColorInt16s As UShort() = LidarZip1.point.rgb
-                                        ' Channels above 256 are treated as 16-bit and divided by
+                                        ' Channels above 255 are treated as 16-bit and divided by
                                         ' 256 to bring them toward the 0-255 range Color.FromArgb
                                         ' takes, so 51200 becomes 200. The test covers all three
                                         ' channels at once, so either all are scaled or none are.
-                                        If ColorInt16s(0) > 256 Or ColorInt16s(1) > 256 Or ColorInt16s(2) > 256 Then
-                                            ColorInt16s(0) = (ColorInt16s(0) / 256)
-                                            ColorInt16s(1) = (ColorInt16s(1) / 256)
-                                            ColorInt16s(2) = (ColorInt16s(2) / 256)
+                                        If ColorInt16s(0) > 255 Or ColorInt16s(1) > 255 Or ColorInt16s(2) > 255 Then
+                                            ColorInt16s(0) = (ColorInt16s(0) \ 256)
+                                            ColorInt16s(1) = (ColorInt16s(1) \ 256)
+                                            ColorInt16s(2) = (ColorInt16s(2) \ 256)
                                         End If
                                         If (ColorInt16s(0) + ColorInt16s(1) + ColorInt16s(2) + ColorInt16s(3)) > 0 Then
                                             ' Colours are keyed by the point's index in
