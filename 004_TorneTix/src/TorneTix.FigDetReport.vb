@@ -188,6 +188,7 @@ Public Class FigDetReport
         Dim WtgStr As Double
         Dim WtgTot As Double
         Dim WtgRat As Double
+        Dim WtgLen As Double
         ' Every vertex gets a coordinate row when XY or Z is on. Every vertex but the last also
         ' gets a row for the leg to the next vertex.
         For Ctr = 0 To FigDat.Count - 1
@@ -304,7 +305,7 @@ Public Class FigDetReport
                 End If
 
                 ' FigLen uses arc length on curves and horizontal length on straight legs. It is
-                ' the divisor for the weighted averages and the closure ratio.
+                ' the divisor for the closure ratio.
                 FigLen += ChdLen
 
                 If ShoElv.Checked Then
@@ -346,6 +347,7 @@ Public Class FigDetReport
                         WtgStr += SlpDeg * ArcLen2D
                         WtgTot += VrtGrd * ArcLen2D
                         WtgRat += VrtRat * ArcLen2D
+                        WtgLen += ArcLen2D
                     End If
 
                     If SlpTog.Checked Then
@@ -411,20 +413,20 @@ Public Class FigDetReport
             If GrdTog.Checked Then
                 Sb.Append("<tr>")
                 Sb.Append(ChdBg + "Weighted (Grd):" + ChdEn)
-                Sb.Append(ChdBg + SupGenDouble.DivideBy(WtgTot, FigLen).ToString(StrFmt) + "%" + ChdEn)
+                Sb.Append(ChdBg + SupGenDouble.DivideBy(WtgTot, WtgLen).ToString(StrFmt) + "%" + ChdEn)
                 Sb.Append("</tr>")
             End If
             If DegTog.Checked Then
                 Sb.Append("<tr>")
                 Sb.Append(ChdBg + "Weighted (Deg):" + ChdEn)
-                Sb.Append(ChdBg + SupGenDouble.DivideBy(WtgStr, FigLen).ToString(StrFmt) + "°" + ChdEn)
+                Sb.Append(ChdBg + SupGenDouble.DivideBy(WtgStr, WtgLen).ToString(StrFmt) + "°" + ChdEn)
                 Sb.Append("</tr>")
             End If
             If RatTog.Checked Then
                 Sb.Append("<tr>")
                 Sb.Append(ChdBg + "Weighted (Rat):" + ChdEn)
                 ' The weighted ratio is always shown as a whole number.
-                Sb.Append(ChdBg + SupGenDouble.DivideBy(WtgRat, FigLen).ToString("F0") + ":1" + ChdEn)
+                Sb.Append(ChdBg + SupGenDouble.DivideBy(WtgRat, WtgLen).ToString("F0") + ":1" + ChdEn)
                 Sb.Append("</tr>")
             End If
         End If
