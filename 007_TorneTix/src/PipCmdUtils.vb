@@ -61,6 +61,8 @@ Public Module PipCmdUtils
                         ' Only vertices 0 and 1 are read, so each pipe is treated as one straight
                         ' run from its first to its second vertex.
                         Dim endPnt As Point3d = actMln.VertexAt(1)
+                        '' Add the pipe as a segment for the connectivity analysis
+                        segLst.Add(New Segment(strPnt, endPnt, 0.0))
                     Next
                     '' 32: Part II Analyze the connectivity of the segments
                     '' ------------------------------------------------------
