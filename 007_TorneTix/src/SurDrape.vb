@@ -151,7 +151,7 @@ Public Class SurDrape
                         Dim ImgXax As OBJGEO.Vector3d = ImgOrn.Xaxis
                         Dim RotAzm As Double = ImgXax.GetAngleTo(New OBJGEO.Vector3d(1, 0, 0))
 
-                        If FuzzEqual(RotAzm, 0, 360.01) Then
+                        If FuzzEqual(RotAzm, 0, 0.0001) Then
                             Dim ImgPts As List(Of OBJGEO.Point3d) = SupExtRasterRef.Corners(ImgRef)
                             Dim DrpMsh As New DrapeMesh(ImgPts, PrjInt)
                             If DrpMsh.TotalCells < 32767 Then
@@ -195,7 +195,7 @@ Public Class SurDrape
                         Dim PrcPnt As OBJGEO.Point3d = SurfacePoint(OrgPnt)
                         If PrcPnt.Z <> OrgPnt.Z Then
                             Dim OfsMtx As OBJGEO.Matrix3d = OBJGEO.Matrix3d.Displacement(New OBJGEO.Vector3d(0, 0, PrcPnt.Z - OrgPnt.Z))
-                            SrcEnt.TransformBy(SrcEnt.Ecs.PostMultiplyBy(OfsMtx))
+                            SrcEnt.TransformBy(OfsMtx)
                         End If
 
                 End Select
@@ -263,12 +263,12 @@ Public Class SurDrape
             _AvgWid = (_TopWid + _BotWid) * 0.5
             _AvgHgt = (_LftHgt + _RgtHgt) * 0.5
 
-            ' The \ operator rounds both doubles to whole numbers and then divides, so the result
-            ' is a point count, not a cell count. For example, an average width of 100 with
-            ' interval 25 gives 4 columns, spaced 100 / 3 = 33.33 apart, so the actual spacing is
-            ' wider than the interval.
-            _RowCnt = CInt(_AvgHgt \ TarInt)
-            _ColCnt = CInt(_AvgWid \ TarInt)
+            ' The count is the whole number of intervals, at least two, so the result is a point
+            ' count, not a cell count. For example, an average width of 100 with interval 25 gives
+            ' 4 columns, spaced 100 / 3 = 33.33 apart, so the actual spacing is wider than the
+            ' interval.
+            _RowCnt = Math.Max(2, If(TarInt > 0, CInt(Math.Floor(_AvgHgt / TarInt)), 2))
+            _ColCnt = Math.Max(2, If(TarInt > 0, CInt(Math.Floor(_AvgWid / TarInt)), 2))
 
             ' Each edge gets its own spacing so that opposite edges of different lengths still end
             ' exactly on their corners.
@@ -370,7 +370,7 @@ Public Class SurDrape
         Dim GetRes As OBJGEX.PromptDoubleResult = ActEdt.GetDistance(GetDst)
 
         ' The value is written with two decimals for Accept_Click to read back.
-        If GetRes.Status = OBJGEX.PromptStatus.OK Then IntVal.Text = GetRes.Value.ToString("n2")
+        If GetRes.Status = OBJGEX.PromptStatus.OK Then IntVal.Text = GetRes.Value.ToString("F2", System.Globalization.CultureInfo.InvariantCulture)
 
     End Sub
 
@@ -419,7 +419,7 @@ Public Class SurDrape
         FormHide(ActEdt, Me, False)
 
         Dim SelFlt As New List(Of OBJDXF.TypedValue)
-        SelFlt.Add(New OBJDXF.TypedValue(OBJDXF.DxfCode.Start, "3DFACE,3DPOLYLINE,ARC,CIRCLE,ELLIPSE,IMAGE,INSERT,LINE,LWPOLYLINE,MLINE,MTEXT,POINT,POLYLINE,SOLID"))
+        SelFlt.Add(New OBJDXF.TypedValue(OBJDXF.DxfCode.Start, "3DFACE,3DPOLYLINE,ARC,CIRCLE,ELLIPSE,IMAGE,INSERT,LINE,LWPOLYLINE,MLINE,MTEXT,POINT,POLYLINE,SOLID,SPLINE"))
         Dim SelFil As New OBJGEX.SelectionFilter(SelFlt.ToArray)
         Dim SelRes As OBJGEX.PromptSelectionResult = ActEdt.GetSelection(SelFil)
 
