@@ -85,7 +85,7 @@ Module AliCmdUtils
                         Num += 1
                         StrNam = ResStr.StringResult & "-" & Num.ToString("000")
                         ' Collected so the source curves can be erased when DELOBJ is above zero.
-                        CrvOids.Add(TmpEnt.ObjectId)
+                        CrvOids.Add(ObjOid)
                     Finally
                         If TmpEnt IsNot Nothing Then TmpEnt.Dispose()
                     End Try
@@ -297,7 +297,7 @@ Module AliCmdUtils
                                         ' Keys match the STATION and OFFSET attribute tags in the
                                         ' block definition.
                                         NewDic.Add("STATION", StaVal.ToString(AliStaFmt))
-                                        NewDic.Add("OFFSET", OfsVal.ToString(FormatStr(ActDbs.Lunits, False)))
+                                        NewDic.Add("OFFSET", OfsVal.ToString(FormatStr(ActDbs.Luprec, False)))
                                         ' Labels are scaled by the drawing's current text size.
                                         Dim TmpBli As BlockReference = AddInsert(BtrAct, TmpBtr, TmpPnt, ActDbs.Textsize, 0.0, NewDic)
                                         EntLst.Add(TmpBli.ObjectId)
@@ -517,7 +517,7 @@ Module AliCmdUtils
                     Dim CmdStr As String = ""
                     ' Sent as typed point input "X,Y", so easting comes first. Chr(13) acts as
                     ' Enter.
-                    CmdStr = CmdStr & Est.ToString & "," & Nor.ToString
+                    CmdStr = CmdStr & Est.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & Nor.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     CmdStr = CmdStr & Chr(13)
                     Call SendCommand(ActEdt, CmdStr, False, True, True)
                 End If
