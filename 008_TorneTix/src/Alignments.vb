@@ -89,9 +89,11 @@ Module Alignments
         Dummy2 = Nothing
         CenTagEnt = CenTagOid.GetObject(OpenMode.ForRead)
         If XdataGet(CenTagEnt, "DSMW_CENTAG", Dummy1, Dummy2) Then
-          ' SortedDictionary.Add throws on a name that is already present, so two centrelines with
-          ' the same name stop the whole listing.
-          CenTagLst.Add(Dummy2(2), CenTagOid)
+          ' A name that is already present is skipped, so only the first centreline with a given
+          ' name is listed.
+          If Not CenTagLst.ContainsKey(Dummy2(2)) Then
+            CenTagLst.Add(Dummy2(2), CenTagOid)
+          End If
         End If
       Next
     End If
@@ -101,8 +103,10 @@ Module Alignments
     RetDic = New Dictionary(Of String, ObjectId)(System.StringComparer.OrdinalIgnoreCase)
 
     For Each CenTagKVP As KeyValuePair(Of String, ObjectId) In CenTagLst
-      ' The target dictionary ignores case, so names that differ only in case also throw here.
-      RetDic.Add(CenTagKVP.Key, CenTagKVP.Value)
+      ' The target dictionary ignores case, so names that differ only in case are also skipped here.
+      If Not RetDic.ContainsKey(CenTagKVP.Key) Then
+        RetDic.Add(CenTagKVP.Key, CenTagKVP.Value)
+      End If
     Next
 
     Return RetDic
@@ -332,6 +336,7 @@ Module Alignments
           RetRcd.Add(RelTag, FigOid)
         End If
 
+        EntRet.Dispose()
         FigEdt.Dispose()
 
       Next
