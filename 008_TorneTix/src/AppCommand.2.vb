@@ -350,8 +350,9 @@ Partial Public Class AppCommand
                     End If
 
                 Case "FLO"
-                    Dim _OfsXdt As Array = _ObjEnt.GetXDataForApplication("DSMW_FEALNKOFS").AsArray
-                    If Not _OfsXdt Is Nothing Then
+                    Dim _OfsRbf As ResultBuffer = _ObjEnt.GetXDataForApplication("DSMW_FEALNKOFS")
+                    If Not _OfsRbf Is Nothing Then
+                        Dim _OfsXdt As Array = _OfsRbf.AsArray
                         Dim _EdtCrv As Curve = _ObjEnt
                         If CType(_OfsXdt(1), TypedValue).Value = "1.0" Then
                             Dim _IniOfs As String = CType(_OfsXdt(2), TypedValue).Value
@@ -732,7 +733,7 @@ Partial Public Class AppCommand
                         _BlkAtr("LABEL") = Format(_GrdMin, "0.0") & "%"
                     Else
                         _BlkRef.Position = SupExtPoint2d.To3D(SupExtPoint3d.To2D(_BlkRef.Position))
-                        _BlkRef.Rotation = 0
+                        _BlkOri = 0
                         _BlkAtr("LABEL") = "????"
                     End If
 
@@ -815,7 +816,7 @@ Partial Public Class AppCommand
                     If Alignments.StationOffset(_AliOid, _SnpPnt.Y, _SnpPnt.X, _StaNum, _OffStd) Then
 
                         Dim _StaStr As String = _StaNum.ToString(MapDefault.AliStaFmt)
-                        Dim _OfsStr As String = _OffStd.ToString(SupGenFormat.FormatStr(SupExtDatabase.ActDbs.Lunits, False))
+                        Dim _OfsStr As String = _OffStd.ToString(SupGenFormat.FormatStr(SupExtDatabase.ActDbs.Luprec, False))
 
                         If TypeOf _ObjEnt Is BlockReference Then
                             Dim _BlkRef As BlockReference = _ObjEnt
