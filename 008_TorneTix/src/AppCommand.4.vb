@@ -473,7 +473,7 @@ Partial Public Class AppCommand
 	<CommandMethod("LGP", CommandFlags.Transparent)> Public Shared Sub PrjGpsPos()
 		If SysLicValidate(SysLic.Projection) Then
 			If AppLstGps.IsValid Then
-				Call SendCommand(ActEdt, AppLstGps.X.ToString & "," & AppLstGps.Y.ToString & "," & AppLstGps.Z.ToString & vbCr, False, True, True)
+				Call SendCommand(ActEdt, AppLstGps.X.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & AppLstGps.Y.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & AppLstGps.Z.ToString(System.Globalization.CultureInfo.InvariantCulture) & vbCr, False, True, True)
 			End If
 		End If
 	End Sub
