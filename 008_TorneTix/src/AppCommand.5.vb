@@ -685,7 +685,7 @@ Partial Public Class AppCommand
     <CommandMethod("ExtDatEdt")>
     Public Shared Sub ExtDatEdt()
         If AppLicense.SysLicValidate(1) = False Then Exit Sub
-        ' The palette is built and shown only when ExtEdt is still Nothing.
+        ' The palette is built only when ExtEdt is still Nothing, and shown on every run.
         If ExtEdt Is Nothing Then
             ExtEdt = New PaletteSet("ExtDatEdt", New Guid("306D2836-4D7A-4229-BADD-8EF3CE4D5CA0"))
             ' Snappable lets the palette dock to the window edges. The other flags add the
@@ -703,6 +703,7 @@ Partial Public Class AppCommand
             tmpNode.Dock = DockStyle.Fill
             ExtEdt.KeepFocus = True
         End If
+        ExtEdt.Visible = True
     End Sub
 
     <CommandMethod("ExtDatMgr")>
