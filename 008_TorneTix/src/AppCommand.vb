@@ -56,6 +56,7 @@ Partial Public Class AppCommand
                 .StartInfo.WorkingDirectory = IO.Path.GetDirectoryName(Ogr2OgrExe)
                 .StartInfo.FileName = Ogr2OgrExe
                 .Start()
+                .StandardOutput.ReadToEnd()
                 ' This blocks the command until the converter exits, so the elapsed time includes
                 ' the whole conversion.
                 .WaitForExit()
