@@ -47,6 +47,7 @@ Public Class AppStartup
                 Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Editor.WriteMessage(MsgStr)
             End If
         End If
+        LodRef.Close()
 
         '=== Check for menu loaded, if not load it
         Dim TmpStr As String = "MapWorks"
@@ -158,6 +159,7 @@ Public Class AppStartup
             RemoveHandler e.Document.CommandWillStart, AddressOf CmdStarted
             RemoveHandler e.Document.CommandEnded, AddressOf CmdEnded
             RemoveHandler e.Document.Database.ObjectOpenedForModify, AddressOf ObjOpenForMod
+            RemoveHandler e.Document.Editor.PointMonitor, AddressOf HovCallBack
         End If
     End Sub
 
