@@ -166,6 +166,7 @@ Module ComPipes
                     EntApp = ExtSol
 
                 End Using
+                CirSol.Dispose()
 
             ElseIf DrwMod = Draw3dMode.UseThk Then
 
@@ -412,6 +413,7 @@ Module ComPipes
         If DicExt.ContainsKey("INVINN") Then StrObj.InvInn = CDbl(DicExt.Item("INVINN"))
         If DicExt.ContainsKey("INVOUT") Then StrObj.InvOut = CDbl(DicExt.Item("INVOUT"))
         If DicExt.ContainsKey("STRMAT") Then StrObj.StrMat = DicExt.Item("STRMAT")
+        If DicExt.ContainsKey("STRTHK") Then StrObj.StrThk = CDbl(DicExt.Item("STRTHK"))
         If DicExt.ContainsKey("RIMELV") Then StrObj.RimElv = CDbl(DicExt.Item("RIMELV"))
         If DicExt.ContainsKey("SMPELV") Then StrObj.SmpElv = CDbl(DicExt.Item("SMPELV"))
         If DicExt.ContainsKey("TYPNAM") Then StrObj.TypNam = DicExt.Item("TYPNAM")
