@@ -126,7 +126,8 @@ Module ComSupport
                                         Dim DicDat As New Dictionary(Of String, String)
                                         For Each DbfTblCol As DataColumn In DbfTbl.Columns
                                             If DbfTblCol.ColumnName.StartsWith("_") = False AndAlso
-                                                DbfTblCol.ColumnName.EndsWith("_") = False Then
+                                                DbfTblCol.ColumnName.EndsWith("_") = False AndAlso
+                                                IsDBNull(DbfTblRow(DbfTblCol.ColumnName)) = False Then
                                                 DicDat.Add(DbfTblCol.ColumnName, DbfTblRow(DbfTblCol.ColumnName))
                                             End If
                                         Next
