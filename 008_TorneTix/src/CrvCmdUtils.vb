@@ -541,11 +541,11 @@ Public Module CrvCmdUtils
                     End If
 
                     ' Foot of Perpendicular from Guess Center to Tangent 2
-                    pntp = PntPolar(pntt, Azimuth(pntq, pntr) - 90.0, 4.99, Double.[MinValue])
+                    pntp = PntPolar(pntt, Azimuth(pntr, pnts) - 90.0, 4.99, Double.[MinValue])
                     ' pntp only supplies a second point to give a direction; its length plays no
                     ' part. pntf is the foot on tangent 2, so the distance from pntt to pntf is
                     ' the radius of a trial circle on the center line that touches both tangents.
-                    PntIntDirDir(pntr, pntq, pntt, pntp, pntf)
+                    PntIntDirDir(pntr, pnts, pntt, pntp, pntf)
 
                     ' Intersect Line from Tangent Intersection to Passthrough Point with Circle
                     ' Centered on Guess Center, Tangent to Tangent 2
