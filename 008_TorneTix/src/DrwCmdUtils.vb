@@ -520,10 +520,10 @@ Module DrwCmdUtils
 
                                     'Average the X and Y values ...
                                     Dim lstAvg As New List(Of Point3d)
-                                    ' Points are paired by index, so both lists must have the same
-                                    ' count. With a floating step, an extra or missing point near
-                                    ' the end changes that count.
-                                    For i As Integer = 0 To lstPnt1.Count - 1
+                                    ' Points are paired by index up to the shorter list. With a
+                                    ' floating step, an extra or missing point near the end changes
+                                    ' the count of one list.
+                                    For i As Integer = 0 To Math.Min(lstPnt1.Count, lstPnt2.Count) - 1
                                         lstAvg.Add(HalfWayTo(lstPnt1(i), lstPnt2(i)))
                                     Next
 
@@ -620,6 +620,8 @@ Module DrwCmdUtils
 
             'Select Boundary Polyline ...
             Dim EntOpt As New PromptEntityOptions(vbCr & vbLf & "DS> Boundary Polyline: ")
+            EntOpt.SetRejectMessage(vbCr & vbLf & "DS> Select a Polyline.")
+            EntOpt.AddAllowedClass(GetType(Polyline), True)
             EntOpt.Keywords.Add("Extend")
             EntOpt.Keywords.Add("Polygons")
             EntOpt.Keywords.Add("Report")
@@ -854,6 +856,8 @@ Module DrwCmdUtils
                                             tr.AddNewlyCreatedDBObject(pln, True)
                                             lstExts.Add(pln.GeometricExtents)
                                             plBnds.Add(pln.ObjectId)
+                                        Else
+                                            pln.Dispose()
                                         End If
                                     Next
                                 End If
@@ -866,6 +870,7 @@ Module DrwCmdUtils
                                         plBnds.Add(pln.ObjectId)
                                     End If
                                 End If
+                                If ent.ObjectId.IsNull Then ent.Dispose()
                             Next
                         Next
 
@@ -1016,6 +1021,7 @@ Module DrwCmdUtils
                                 Next
                             End Using
                             'Sort by Point Number ...
+                            AddHandler repGrd.SortCompare, AddressOf PointNumSortCompare
                             repGrd.Sort(repGrd.Columns(0), ListSortDirection.Ascending)
                             ' The total rows are added after sorting. Only cells that were given a
                             ' survey point are summed, so unassigned or untraced parts of the
@@ -1035,6 +1041,13 @@ Module DrwCmdUtils
                     End If
                 End If
             End If
+        End If
+    End Sub
+    Private Sub PointNumSortCompare(sender As Object, e As DataGridViewSortCompareEventArgs)
+        ' Numeric point numbers sort before text ones; same-type values use the default order.
+        If (TypeOf e.CellValue1 Is String) Xor (TypeOf e.CellValue2 Is String) Then
+            e.SortResult = If(TypeOf e.CellValue1 Is String, 1, -1)
+            e.Handled = True
         End If
     End Sub
 End Module
