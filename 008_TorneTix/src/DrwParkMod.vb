@@ -66,6 +66,7 @@ Public Module DrwParkMod
               StrWid = .StrWid.Value
             End If
           End With
+          DrwPrkDlg.Dispose()
           DrwPrkDlg = Nothing
         ElseIf Result = "REPORT" Then                 'Report
           ActEdt.WriteMessage(vbLf & "DS> Select Parking Blocks ...")
@@ -202,8 +203,8 @@ Public Module DrwParkMod
                 End If
               Next
               'Parking Block..
-              Dim ParkStalls As Integer = SegLen \ StaWid
-              Dim ParkArea As Double = SegLen * StaWid
+              Dim ParkStalls As Integer = SegLen \ SttStr
+              Dim ParkArea As Double = SegLen * StaLen * Sin(StaAng * PI / 180.0)
               If KeyOptResult.StringResult = "Double" Then
                 ParkStalls *= 2
                 ParkArea *= 2
