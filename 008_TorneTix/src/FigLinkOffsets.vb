@@ -35,7 +35,7 @@ Public Class FigLinkOffsets
             For Each NewVal As String In LstStr
                 NewStr = NewVal.Split(","c)
                 ' Recalled rows get handle 0, so saving them creates new lines and erases nothing.
-                WrkGrd.Rows.Add(CDbl(NewStr(0)), CDbl(NewStr(1)), 0)
+                WrkGrd.Rows.Add(Double.Parse(NewStr(0), Globalization.CultureInfo.InvariantCulture), Double.Parse(NewStr(1), Globalization.CultureInfo.InvariantCulture), 0)
             Next
             IsInit = False
             PreviewUpdate()
@@ -97,7 +97,7 @@ Public Class FigLinkOffsets
                 FigPts = SupExtEntity.Points(FigCrv, 0)
                 ' The pointer at the start of the curve shows its drawing direction, which the
                 ' flow setting is relative to.
-                Dim NxtPnt As Point3d = FigCrv.GetPointAtDist(1)
+                Dim NxtPnt As Point3d = FigCrv.GetPointAtDist(Math.Min(1, FigCrv.GetDistanceAtParameter(FigCrv.EndParam)))
                 Dim NxtAng As Double = Azimuth(FigCrv.StartPoint, NxtPnt)
                 DrawPointer(ActEdt, FigCrv.StartPoint, NxtAng, 10)
                 ActEdt.UpdateScreen()
@@ -241,7 +241,7 @@ Public Class FigLinkOffsets
                 ' give "1.5,-0.2|3,0", which GetLst_Click splits back apart.
                 For IntJ As Integer = 0 To WrkGrd.RowCount - 2
                     LstOfs &= IIf(LstOfs.Length > 0, "|", "")
-                    LstOfs &= WrkGrd(0, IntJ).Value.ToString() & "," & WrkGrd(1, IntJ).Value.ToString()
+                    LstOfs &= CDbl(WrkGrd(0, IntJ).Value).ToString(Globalization.CultureInfo.InvariantCulture) & "," & CDbl(WrkGrd(1, IntJ).Value).ToString(Globalization.CultureInfo.InvariantCulture)
                 Next
             End If
             .UpdateScreen()
