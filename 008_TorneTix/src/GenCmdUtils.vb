@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.IO
 Imports System.Xml
 Imports Bricscad.EditorInput
@@ -28,6 +29,7 @@ Public Module GenCmdUtils
         OFD.Multiselect = True
         If OFD.ShowDialog = DialogResult.OK Then
             ProgressInit(ActEdt, "Processing:", OFD.FileNames.GetUpperBound(0))
+            Try
             Using LckTrn As Transaction = ActDbs.TransactionManager.StartTransaction
                 Dim BtrMod As BlockTableRecord = ModelSpace(ActDbs, OpenMode.ForWrite)
                 Dim BypVal As Boolean
@@ -55,6 +57,7 @@ Public Module GenCmdUtils
                     Select Case Path.GetExtension(LckPth).ToUpper
                         Case ".SHP"
                             BnrFle = New BinaryReader(File.Open(LckPth, FileMode.Open, FileAccess.Read))
+                            Using BnrFle
                             ' The file code is stored big-endian, so it is flipped before the
                             ' comparison with 9994. Files that fail this check, or are 100 bytes
                             ' or shorter, leave BypVal False and are reported as invalid.
@@ -111,6 +114,7 @@ Public Module GenCmdUtils
                                 End If
                             End If 'Shapefile
                             BnrFle.Close()
+                            End Using
                     End Select
                     If BypVal = True Then
                         ' The vertices run Xmin,Ymin to Xmin,Ymax to Xmax,Ymax to Xmax,Ymin, and
@@ -145,7 +149,9 @@ Public Module GenCmdUtils
                 Next
                 LckTrn.Commit()
             End Using
+            Finally
             ProgressStop(ActEdt)
+            End Try
         End If
     End Sub
 
@@ -181,13 +187,13 @@ Public Module GenCmdUtils
                                 ' that is written.
                                 Select Case SfdDlg.FilterIndex
                                     Case 1 'X,Y
-                                        SwrTxt.WriteLine(String.Format("{0},{1},{2}", CurVtx.X, CurVtx.Y, CurVtx.Z))
+                                        SwrTxt.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0},{1},{2}", CurVtx.X, CurVtx.Y, CurVtx.Z))
                                     Case 2 'X Y
-                                        SwrTxt.WriteLine(String.Format("{0} {1} {2}", CurVtx.X, CurVtx.Y, CurVtx.Z))
+                                        SwrTxt.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0} {1} {2}", CurVtx.X, CurVtx.Y, CurVtx.Z))
                                     Case 3 'Y,X
-                                        SwrTxt.WriteLine(String.Format("{0},{1},{2}", CurVtx.Y, CurVtx.X, CurVtx.Z))
+                                        SwrTxt.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0},{1},{2}", CurVtx.Y, CurVtx.X, CurVtx.Z))
                                     Case 4 'Y X
-                                        SwrTxt.WriteLine(String.Format("{0} {1} {2}", CurVtx.Y, CurVtx.X, CurVtx.Z))
+                                        SwrTxt.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0} {1} {2}", CurVtx.Y, CurVtx.X, CurVtx.Z))
                                 End Select
                             Next
                         Next
@@ -763,6 +769,10 @@ Public Module GenCmdUtils
                         ' reported total is definitions read, not layers created.
                         Dim LayOid As ObjectId = LayerAdd(ActDbs, LayNam, -1)
                         LtrRec = LayOid.GetObject(OpenMode.ForWrite)
+                        Dim LtpTbl As LinetypeTable = ActDbs.LinetypeTableId.GetObject(OpenMode.ForRead)
+                        If LtpTbl.Has(LayLtm) Then
+                            LtrRec.LinetypeObjectId = LtpTbl(LayLtm)
+                        End If
                         If IsValid(LayCol) Then
                             ' The colour is stored as hex without the leading #, so "FF8000"
                             ' becomes #FF8000.
@@ -792,9 +802,9 @@ Public Module GenCmdUtils
                                         Dim SymRad As Double = 0.0, SymBeg As Double = 0.0, SymMid As Double = 0.0, SymEnd As Double = 0.0
                                         For Each SymArc As XmlNode In SymItem.ChildNodes
                                             If SymArc.Name = "Location" Then
-                                                SymCen = New Point3d(CDbl(SymArc.Attributes("X").Value), CDbl(SymArc.Attributes("Y").Value), 0.0)
+                                                SymCen = New Point3d(ToDouble(SymArc.Attributes("X").Value), ToDouble(SymArc.Attributes("Y").Value), 0.0)
                                             ElseIf SymArc.Name = "Radius" Then
-                                                SymRad = CDbl(SymArc.FirstChild.Value)
+                                                SymRad = ToDouble(SymArc.FirstChild.Value)
                                             ElseIf SymArc.Name = "StartAngle" Then
                                                 SymBeg = ToDouble(SymArc.FirstChild.Value)
                                             ElseIf SymArc.Name = "DeltaAngle" Then
@@ -809,12 +819,14 @@ Public Module GenCmdUtils
                                             Dim ArcCir As Circle = BtrRec.AddCircle(SymCen, SymRad)
                                         Else
                                             ' When EndAngle is absent (0) but a sweep is given,
-                                            ' the arc is built from start plus delta back to
-                                            ' start. For example, start 90 and delta -45 give an
+                                            ' the arc spans start and start plus delta,
+                                            ' counterclockwise. For example, start 90 and delta -45 give an
                                             ' arc from 45 to 90 degrees.
                                             If SymEnd.Equals(0.0) And SymMid.Equals(0.0) = False Then
                                                 SymEnd = SymBeg + SymMid
-                                                SymEnd.SwapWith(SymBeg)
+                                                If SymMid < 0.0 Then
+                                                    SymEnd.SwapWith(SymBeg)
+                                                End If
                                             End If
                                             ' Angles in the file are degrees, and AddArc receives
                                             ' radians.
@@ -826,8 +838,8 @@ Public Module GenCmdUtils
                                         ' endpoints, and any nodes between them are ignored.
                                         SymBeg = SymItem.FirstChild
                                         SymEnd = SymItem.LastChild
-                                        Dim VtxBeg As Point3d = New Point3d(CDbl(SymBeg.Attributes("X").Value), CDbl(SymBeg.Attributes("Y").Value), 0.0)
-                                        Dim VtxEnd As Point3d = New Point3d(CDbl(SymEnd.Attributes("X").Value), CDbl(SymEnd.Attributes("Y").Value), 0.0)
+                                        Dim VtxBeg As Point3d = New Point3d(ToDouble(SymBeg.Attributes("X").Value), ToDouble(SymBeg.Attributes("Y").Value), 0.0)
+                                        Dim VtxEnd As Point3d = New Point3d(ToDouble(SymEnd.Attributes("X").Value), ToDouble(SymEnd.Attributes("Y").Value), 0.0)
                                         Dim LnkOid As ObjectId = BtrRec.AddLine(VtxBeg, VtxEnd)
                                         Dim LnkLin As Line = LnkOid.GetObject(OpenMode.ForWrite)
                                 End Select
@@ -868,7 +880,7 @@ Public Module GenCmdUtils
                 Dim RstVal As Double = ValRes.Value * AltVal
                 ' The trailing carriage return enters the result, so it can answer a prompt that
                 ' is waiting for a number.
-                Dim TxtVal As String = RstVal.ToString & vbCr
+                Dim TxtVal As String = RstVal.ToString(System.Globalization.CultureInfo.InvariantCulture) & vbCr
                 SendCommand(ActEdt, TxtVal, False, True, True)
             End If
         End If
