@@ -127,7 +127,7 @@ Public Module GenLegends
                         Case "Desc"
                             zlucde = IIf(zlucde = "Yes", "No", "Yes")
                     End Select
-                ElseIf zlupik.Status = PromptStatus.None Then
+                ElseIf zlupik.Status = PromptStatus.None OrElse zlupik.Status = PromptStatus.Cancel Then
                     zludon = True
                 End If
             End While
