@@ -217,6 +217,7 @@ Module GeoBoreSupport
                 End If
                 IdXrc.Dispose()
                 GeoDic.Dispose()
+                Status = True
             End Using
         End Using
         Return Status
@@ -353,7 +354,7 @@ Module GeoBoreSupport
                 Next
                 ' get the string records
                 For j = 1 To Head20.Items
-                    FileGet(1, Rec20)
+                    FileGet(VerNum, Rec20)
                     Dim NewRow As DataRow = HolDat.NewRow
                     NewRow.Item("Code") = Rec20.Tcd.Trim
                     NewRow.Item("Description") = Rec20.Des.Trim
@@ -456,7 +457,7 @@ Module GeoBoreSupport
             For Each HolRow As DataRow In HolDat.Rows
                 Dim RowTex As String = ""
                 For Each RowVal In HolRow.ItemArray
-                    Dim ItmVal As String = RowVal
+                    Dim ItmVal As String = If(IsDBNull(RowVal), "", RowVal)
                     RowTex &= IIf(RowTex.Length > 0, "¦", "")
                     RowTex &= ItmVal
                 Next
@@ -510,7 +511,7 @@ Module GeoBoreSupport
                     ' Scales from CorePro strata files are multiplied by ten, so 0.25 becomes 2.5.
                     ' StrataTablePut writes a different header line, so a rewritten file is not
                     ' scaled again.
-                    If RecHdr.StartsWith("CorePro") Then
+                    If RecHdr.StartsWith("CorePro") AndAlso Not IsDBNull(NewRow.Item("Scale")) Then
                         NewRow.Item("Scale") *= 10.0
                     End If
                     NewTab.Rows.Add(NewRow)
