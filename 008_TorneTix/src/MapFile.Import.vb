@@ -122,7 +122,7 @@ Partial Public Class MapFile
                             Case "WIDTH" : Select Case InsUni
                                     Case GetInsUnits.InUSFeet : PlnObj.ConstantWidth = Val(SubChd.InnerText) * 1.0
                                     Case GetInsUnits.InMeters : PlnObj.ConstantWidth = Val(SubChd.InnerText) * 0.3
-                                    Case GetInsUnits.InYards : PlnObj.ConstantWidth = Val(SubChd.InnerText) * 1.0
+                                    Case GetInsUnits.InYards : PlnObj.ConstantWidth = Val(SubChd.InnerText) * (1.0 / 3.0)
                                 End Select
                             Case "COLOR" : PlnObj.Color = Gei2Color(SubChd.InnerText)
                         End Select
