@@ -594,7 +594,7 @@ Public Class PntSymCls
         ' if the path is empty, Nothing or does not exist. A three-letter extension in the pattern
         ' also matches longer extensions that begin with dwg. The order is whatever the file
         ' system returns; nothing here sorts it.
-        Dim Symbols As String() = Directory.GetFiles(MapDefault.GenPntFol, "*.dwg")
+        Dim Symbols As String() = If(Directory.Exists(MapDefault.GenPntFol), Directory.GetFiles(MapDefault.GenPntFol, "*.dwg"), New String() {})
         For Counter As Integer = 0 To Symbols.Length - 1
             ' The array is overwritten in place with bare names, so C:\Pts\Iron Pin.dwg becomes
             ' Iron Pin. File names in one folder are unique, so the list holds no duplicates.
