@@ -166,7 +166,7 @@ Public Class PadBuilder
                     End If
                 End If
             Next
-            If PntCnt = 2 Then
+            If PntCnt = 2 AndAlso Not WchLst.Contains(CurSeg) Then
                 Dim NewPnt As Point3d = CurSeg.EndPnt.HalfWayTo(ExtSeg.EndPnt)
                 Dim NewSeg As New Segment(CurSeg.BegPnt, NewPnt)
                 CngDic.Add(CntOrg, NewSeg)
@@ -185,7 +185,7 @@ Public Class PadBuilder
 
     Public Function CalcVolumes() As Dictionary(Of String, String)
         Dim RsvDic As New Dictionary(Of String, String)
-        Dim LocSgs As List(Of Segment) = GetVectors()
+        Dim LocSgs As New List(Of Segment)(GetVectors())
         ' When projected vectors cross, no volumes are calculated and an empty dictionary is
         ' returned.
         If Not LocSgs.HasIntersects Then
