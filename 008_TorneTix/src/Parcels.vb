@@ -329,7 +329,7 @@ Public Module Parcels
 
       Dim ParGrp As Group = ParDic(ParFul).GetObject(OpenMode.ForRead)
 
-      If ParGrp.XData IsNot Nothing Then 'has some XData
+      If ParGrp.GetXDataForApplication(DatAid) IsNot Nothing Then 'has some XData
 
         ' XData layout is app name, then the record count, then that many "key¦value" strings.
         Dim ParDat As Array = ParGrp.GetXDataForApplication(DatAid).AsArray()
@@ -426,9 +426,15 @@ Public Module Parcels
       Dim ParGrp As Group = ParTra.GetObject(ParDic(ParFul), OpenMode.ForWrite)
       Dim ObjLst As List(Of ObjectId) = New List(Of ObjectId)(ParGrp.GetAllEntityIds) 'get all ObjectIDs
 
+      Dim FstExt As Boolean = True
       For Each ObjOid As ObjectId In ObjLst
         Dim ObjEnt As Entity = ObjOid.GetObject(OpenMode.ForRead)
-        Extents.AddExtents(ObjEnt.GeometricExtents)
+        If FstExt Then
+          Extents = ObjEnt.GeometricExtents
+          FstExt = False
+        Else
+          Extents.AddExtents(ObjEnt.GeometricExtents)
+        End If
       Next
 
     End If
