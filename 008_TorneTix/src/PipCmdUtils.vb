@@ -40,6 +40,7 @@ Public Module PipCmdUtils
                         Dim PipMln As Mline = PipSel(IdxPip).GetObject(OpenMode.ForRead)
                         Dim PtBeg = PipMln.VertexAt(0)
                         Dim PtEnd = PipMln.VertexAt(1)
+                        AllSeg.Add(New Segment(PtBeg, PtEnd, 0))
                     Next
                     '-------------------------------------------------path
                     Dim CtrPts = SegmentList.JoinVectors(AllSeg)(0)
