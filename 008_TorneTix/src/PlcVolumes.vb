@@ -407,9 +407,9 @@ Public Class PlcVolumes
 
           'Calculate Contour Volume.
           Contvol = 0.0#
-          ' When several curves share one elevation, a curve that encloses at least one other
-          ' curve adds its area, and a curve that encloses none subtracts it. For example, an
-          ' outer 500 around an inner 100 gives 500 - 100 = 400.
+          ' When several curves share one elevation, a curve enclosed by an even number of other
+          ' curves adds its area, and a curve enclosed by an odd number subtracts it. For example,
+          ' an outer 500 around an inner 100 gives 500 - 100 = 400.
           For i As Integer = 0 To CurLst.Count - 1
             'Initialize count of inside curves.
             Dim EncLst As New List(Of Boolean)
@@ -419,13 +419,13 @@ Public Class PlcVolumes
             For ii As Integer = 0 To CurLst.Count - 1
               If Not ii.Equals(i) Then
                 Dim InsCur As Curve = CurLst.Item(ii)
-                Dim Enclusion As Boolean = SupExtCurve.Encloses(CurPol, InsCur)
+                Dim Enclusion As Boolean = SupExtCurve.Encloses(InsCur, CurPol)
                 EncLst.Add(Enclusion)
               End If
             Next
 
             'Add or Substract the area.
-            If SupExtBoolean.AllFalse(EncLst) Then
+            If EncLst.FindAll(Function(Enc) Enc).Count Mod 2 = 1 Then
               'Substract Area.
               Contvol -= CurPol.Area
             Else
@@ -443,8 +443,8 @@ Public Class PlcVolumes
       Dim IdxPnt As Integer = 0
       Dim Elv_AbsVol As New Dictionary(Of Double, Double)
       For Each Row In Elv_Vol
-        ' The signed sum above can come out negative, for instance when two curves side by side
-        ' are both subtracted. Taking the absolute value here keeps every area used below
+        ' The signed sum above could come out negative for curves that overlap without nesting.
+        ' Taking the absolute value here keeps every area used below
         ' non-negative.
         Elv_AbsVol.Add(Row.Key, Math.Abs(Row.Value))
       Next
@@ -544,6 +544,8 @@ Public Class PlcVolumes
   End Function
 
   Public Sub GraphGenerate()
+    If SupExtStrings.ToDouble(ElvInc.Text) = 0 OrElse SupExtStrings.ToDouble(HorDiv.Text) = 0 Then Exit Sub
+
     'Set Editor Status.
     SupExtEditor.FormHide(ActEdt, Me, False)
 
