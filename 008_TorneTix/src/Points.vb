@@ -749,7 +749,7 @@ Public Module Points
 
             SvyPntEnt.Dispose()
         End If
-        Return True
+        Return Relocate
 
 
     End Function
@@ -1127,7 +1127,7 @@ Public Module Points
                     ' description layers, scale factor and rotation. The order must match
                     ' AutoFormatWrite. A line with fewer fields throws on indexing.
                     Dim DatLst As List(Of String) = New List(Of String)(Contents.Split("¦"c))
-                    If Not AutDic.ContainsKey(DatLst(0)) Then
+                    If Not UseDic.ContainsKey(DatLst(0)) Then
                         Dim FrmRec As New PointFormat
                         FrmRec.VisSta = DatLst(1)
                         FrmRec.InsLay = DatLst(2)
@@ -1597,7 +1597,7 @@ Public Module Points
                             If BlkRef.AttributeCollection.Count > 0 Then
                                 Dim AttCol As AttributeCollection = BlkRef.AttributeCollection
                                 For Each AttObj As ObjectId In AttCol
-                                    Dim AttRef As AttributeReference = AttObj.GetObject(OpenMode.ForWrite)
+                                    Dim AttRef As AttributeReference = AttObj.GetObject(OpenMode.ForRead)
                                     If PntAtt.Contains(AttRef.Tag) Then
                                         PntLst.Add(CType(AttRef, DBText).TextString)
                                     End If
@@ -1722,6 +1722,7 @@ Public Module Points
                         FndRey = False
                     End If
                 Else
+                    If FndRey Then RangeString &= "-" & NumNam
                     RangeString &= "," & SurNam
                     FndRey = False
                 End If
@@ -1831,15 +1832,17 @@ Public Module Points
             'Both numbers
             If SupExtStrings.ToInteger(PntOne.Point) < SupExtStrings.ToInteger(PntTwo.Point) Then
                 Return -1
-            Else
+            ElseIf SupExtStrings.ToInteger(PntOne.Point) > SupExtStrings.ToInteger(PntTwo.Point) Then
                 Return 1
+            Else
+                Return 0
             End If
+        ElseIf IsNumeric(PntOne.Point) Then
+            Return -1
+        ElseIf IsNumeric(PntTwo.Point) Then
+            Return 1
         Else
-            If PntOne.Point < PntTwo.Point Then
-                Return -1
-            Else
-                Return 1
-            End If
+            Return String.CompareOrdinal(PntOne.Point, PntTwo.Point)
         End If
     End Function
 End Module
