@@ -54,7 +54,7 @@ Public Module PrjCmdUtils
                     'convert alternative location to current coordinates
                     Dim Crd2d As Point3d = Project.TransformPoint(AltSys, CurSys, Crd3d)
                     'create commandline string for placement
-                    Dim ComStr As String = Crd2d.X.ToString & "," & Crd2d.Y.ToString & vbCr
+                    Dim ComStr As String = Crd2d.X.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & Crd2d.Y.ToString(System.Globalization.CultureInfo.InvariantCulture) & vbCr
                     ' The converted point is sent as typed text "X,Y" followed by a return, so it
                     ' answers whatever point prompt is active on the command line.
                     SendCommand(ActEdt, ComStr, False, True, True)
@@ -383,7 +383,7 @@ Public Module PrjCmdUtils
                             Dim RcvDat() As Byte = RqsStr.DownloadData(OprStr)
 
                             ' build xml data
-                            Dim XmlStr As String = System.Text.Encoding.Default.GetString(RcvDat)
+                            Dim XmlStr As String = System.Text.Encoding.UTF8.GetString(RcvDat)
                             Dim XmlObj As XmlDocument = New XmlDocument
                             ' With no resolver, the parser never fetches external DTDs or entities
                             ' named in the reply.
@@ -452,7 +452,7 @@ Public Module PrjCmdUtils
                             Dim RcvDat() As Byte = RqsStr.DownloadData(OprStr)
 
                             ' build xml data
-                            Dim XmlStr As String = System.Text.Encoding.Default.GetString(RcvDat)
+                            Dim XmlStr As String = System.Text.Encoding.UTF8.GetString(RcvDat)
                             Dim XmlObj As XmlDocument = New XmlDocument
                             XmlObj.XmlResolver = Nothing
                             XmlObj.LoadXml(XmlStr)
@@ -462,7 +462,7 @@ Public Module PrjCmdUtils
                             XmlMng.AddNamespace("osm", XmlObj.DocumentElement.NamespaceURI)
                             ' The first child of the reverse reply is the result element, with the
                             ' service's own lat and lon. These can differ from the picked point.
-                            If XmlRot.HasChildNodes Then
+                            If XmlRot.HasChildNodes AndAlso XmlRot.FirstChild.Attributes IsNot Nothing AndAlso XmlRot.FirstChild.Attributes.GetNamedItem("lon") IsNot Nothing Then
                                 ' Each pick starts from the stored template. Replace returns new
                                 ' strings, so TplStr keeps its placeholders.
                                 Dim AddStr As String = TplStr.Clone
@@ -1183,9 +1183,12 @@ Public Module PrjCmdUtils
                                 ' The whole reply is read into memory and written to a temp file
                                 ' as UTF-8 before being parsed.
                                 Dim ObjReq As HttpWebRequest = WebRequest.Create(UrlSrt)
-                                Dim ObjRes As WebResponse = ObjReq.GetResponse()
-                                Dim ObjStr As StreamReader = New StreamReader(ObjRes.GetResponseStream())
-                                Dim StrDat As String = ObjStr.ReadToEnd : ObjStr.Close()
+                                Dim StrDat As String
+                                Using ObjRes As WebResponse = ObjReq.GetResponse()
+                                    Using ObjStr As StreamReader = New StreamReader(ObjRes.GetResponseStream())
+                                        StrDat = ObjStr.ReadToEnd : ObjStr.Close()
+                                    End Using
+                                End Using
                                 'create temp save file
                                 Dim TmpFil As String = IO.Path.GetTempPath() & "tempfile.osm"
                                 'build file
