@@ -163,10 +163,11 @@ Public Class SurDrape
                         '
                         Dim RasImg As RasterImage = EntObj
                         Dim RotAng As Double = RasImg.Orientation.Xaxis.GetAngleTo(New Vector3d(1, 0, 0))
-                        If SupGenDouble.FuzzEqual(RotAng, 0, 360.01) Then
+                        If SupGenDouble.FuzzEqual(RotAng, 0, 0.0001) Then
                             Dim CrnPts As List(Of Point3d) = SupExtRasterRef.Corners(RasImg)
                             ' Mesh rows and columns follow the image corners found by
                             ' SupExtRasterRef.Corners.
+                            If IntDst > 0 Then
                             Dim RasMsh As New DrapeMesh(CrnPts, IntDst)
                             If RasMsh.TotalCells < 32767 Then
                                 For RowInd As Integer = 0 To RasMsh.RowCnt - 1
@@ -189,6 +190,7 @@ Public Class SurDrape
                                 End If
                             Else
                                 EchoString(ActEdt, "DS> Error, Point Count Exceeds Limits !!!", True)
+                            End If
                             End If
                         Else
                             EchoString(ActEdt, "DS> Rotated Images Currently UnSupported !!!", True)
@@ -221,7 +223,7 @@ Public Class SurDrape
                         If NewPnt.Z <> OldPnt.Z Then
                             Dim MovVec As New Vector3d(0, 0, NewPnt.Z - OldPnt.Z)
                             Dim MovMat As Matrix3d = Matrix3d.Displacement(MovVec)
-                            EntObj.TransformBy(EntObj.Ecs.PostMultiplyBy(MovMat))
+                            EntObj.TransformBy(MovMat)
                         End If
                 End Select
                 ProgressBump(ActEdt)
@@ -264,7 +266,7 @@ Public Class SurDrape
         If DstRes.Status <> PromptStatus.OK Then Exit Sub
         ' The value is stored with two decimals. The same text is written to the registry when the
         ' form closes.
-        IntVal.Text = DstRes.Value.ToString("n2")
+        IntVal.Text = DstRes.Value.ToString("0.00", System.Globalization.CultureInfo.InvariantCulture)
         '
     End Sub
 '
@@ -342,7 +344,7 @@ Public Class SurDrape
         ' RasterImage, LWPOLYLINE to Polyline, and POLYLINE to Polyline2d or Polyline3d. The rest
         ' go to Case Else.
         slcFlr.Add(New TE.TypedValue(DxfCode.Start, "3DFACE,3DPOLYLINE,ARC,CIRCLE,ELLIPSE,IMAGE," & _
-            "INSERT,LINE,LWPOLYLINE,MLINE,MTEXT,POINT,POLYLINE,SOLID"))
+            "INSERT,LINE,LWPOLYLINE,MLINE,MTEXT,POINT,POLYLINE,SOLID,SPLINE"))
         slcFlt = New SelectionFilter(slcFlr.ToArray)
         Dim slcPmt As PromptSelectionResult = ActEdt.GetSelection(slcFlt)
         If slcPmt.Status = PromptStatus.OK Then
@@ -588,8 +590,8 @@ Public Class SurDrape
             _AvgHgt = (_LftHgt + _RgtHgt) * 0.5
             'set sizes
             '--------------------------------
-            _RowCnt = _AvgHgt \ TarInt
-            _ColCnt = _AvgWid \ TarInt
+            _RowCnt = Max(2, CInt(Int(_AvgHgt / TarInt)))
+            _ColCnt = Max(2, CInt(Int(_AvgWid / TarInt)))
             'set intervals
             '---------------------------------
             _TopInt = SupGenMath.Distance(PntD, PntE, False) / (_ColCnt - 1)
