@@ -491,21 +491,22 @@ Public Class SurMassPoints
             ' Row index is taken as the class number. This holds because ClassGridInit and ClaRes
             ' both add exactly 256 rows in order 0 to 255.
             Dim ClaUse As Boolean = CBool(ClaGrd.Item(0, ClaInd).Value)
-            ' Classes 0 to 18 always store their check state; from 19 up only a checked state is
-            ' written.
-            If ClaInd < 19 Or ClaUse Then
+            ' Classes 0 to 18 always store their check state; from 19 up a checked state, or any
+            ' state of a class already stored, is written.
+            If ClaInd < 19 Or ClaUse OrElse CBool(RegGetValue("MapWorks", ObjKey, "Chk" & ClaStr, False)) Then
                 RegPutValue("MapWorks", ObjKey, "Chk" & ClaStr, ClaUse)
             End If
 
             Dim ClaLay As String = CStr(ClaGrd.Item(2, ClaInd).Value)
-            ' A layer is stored only when it differs, ignoring case, from ClassGridLayer's default
-            ' and is not DEFPOINTS, so default layers are rebuilt on each load.
-            If ClaLay.ToUpper <> "DEFPOINTS" AndAlso ClaLay.ToUpper <> ClassGridLayer(ClaInd).ToUpper Then RegPutValue("MapWorks", ObjKey, "Lay" & ClaStr, ClaLay)
+            ' A layer is stored when it differs, ignoring case, from ClassGridLayer's default
+            ' and is not DEFPOINTS, or when it differs from a value already stored, so default
+            ' layers are rebuilt on each load.
+            If (ClaLay.ToUpper <> "DEFPOINTS" AndAlso ClaLay.ToUpper <> ClassGridLayer(ClaInd).ToUpper) OrElse CStr(RegGetValue("MapWorks", ObjKey, "Lay" & ClaStr, ClaLay)) <> ClaLay Then RegPutValue("MapWorks", ObjKey, "Lay" & ClaStr, ClaLay)
 
             Dim ClaCol As String = CStr(ClaGrd.Item(3, ClaInd).Value)
-            ' A colour of 253, ClassGridColor's fallback, is never stored. A class whose default
-            ' is not 253 writes its colour on every close.
-            If ClaCol <> "253" Then RegPutValue("MapWorks", ObjKey, "Col" & ClaStr, ClaCol)
+            ' A colour of 253, ClassGridColor's fallback, is stored only to replace a different
+            ' stored colour. A class whose default is not 253 writes its colour on every close.
+            If ClaCol <> "253" OrElse CStr(RegGetValue("MapWorks", ObjKey, "Col" & ClaStr, ClaCol)) <> ClaCol Then RegPutValue("MapWorks", ObjKey, "Col" & ClaStr, ClaCol)
 
         Next
 
