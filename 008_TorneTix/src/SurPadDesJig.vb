@@ -51,7 +51,7 @@ Public Class SurPadDesJig
         PntOpt.Message = "DS> Drop Point:"
         Dim PntRes As PromptPointResult = JigPmt.AcquirePoint(PntOpt)
         ' Keywords add plus or minus one unit of height to the offset.
-        Dim TmpVec As Vector3d = LstPnt.GetVectorTo(PntRes.Value)
+        Dim TmpVec As Vector3d = If(PntRes.Status = PromptStatus.Keyword, New Vector3d(0, 0, 0), LstPnt.GetVectorTo(PntRes.Value))
         If PntRes.Status = PromptStatus.Keyword Then
             Dim TmpRes As String = PntRes.StringResult
             If TmpRes = "+" Then
@@ -64,11 +64,11 @@ Public Class SurPadDesJig
         If Not TmpVec.IsZeroLength AndAlso Not PrcAct Then
             PrcAct = True
             MsgStr = "Calculating ..."
-            ' The extents are read before the move, so MinElv and MaxElv show the pad's previous
+            BldCls.MovePadBase(TmpVec)
+            ' The extents are read after the move, so MinElv and MaxElv show the pad's current
             ' position.
             Dim LoopPts As List(Of Point3d) = BldCls.GetPadBase
             Dim ClpExt As Extents3d = LoopPts.Extents
-            BldCls.MovePadBase(TmpVec)
             Using PadTr As Transaction = ActDbs.TransactionManager.StartTransaction()
                 ' Each step uses the list the previous step produced.
                 BldCls.BuildVectors()
@@ -91,7 +91,7 @@ Public Class SurPadDesJig
             PrcAct = False
         End If
         ' Finally check and make sure the last point and the current point are not the same.
-        LstPnt = PntRes.Value
+        If PntRes.Status <> PromptStatus.Keyword Then LstPnt = PntRes.Value
         If PntRes.Value = JigPnt Then
             Sampler = SamplerStatus.NoChange
         Else
