@@ -40,6 +40,11 @@ Public Class SurPadDesign
                         BldObj.CutFac = CutSlp.Text / 100
                         BldObj.FilFac = FilSlp.Text / 100
                     Case "Ratio"
+                        If Not CutSlp.Text.Contains(":") OrElse Not FilSlp.Text.Contains(":") Then
+                            EchoString(ActEdt, "DS> Ratio Slope Must Be Written As a:b !!!", True)
+                            Close()
+                            Exit Sub
+                        End If
                         Dim SplLst As New List(Of String)(CutSlp.Text.Split(":"c))
                         ' Ratio text must be written as "a:b", and the factor is b/a. For example,
                         ' "2:1" gives 0.5. Text without a colon has no second part.
