@@ -42,8 +42,10 @@ Public Module Surfaces
             Dim StrKey As String = Surfaces.KeyName(SurNam)
 
             If SurDic(SurNam) = "GRID" Then
+                CurTin = New TinSurface
                 CurGrd.LoadGrid(StrKey)
             ElseIf SurDic(SurNam) = "TIN" Then
+                CurGrd = New GridSurface
                 CurTin.LoadTin(StrKey, False)
             End If
 
@@ -224,8 +226,10 @@ Public Module Surfaces
                 Dim StrKey As String = Surfaces.KeyName(SurNam)
 
                 If SurDic(SurNam) = "GRID" Then
+                    CurTin = New TinSurface
                     CurGrd.LoadGrid(StrKey)
                 ElseIf SurDic(SurNam) = "TIN" Then
+                    CurGrd = New GridSurface
                     CurTin.LoadTin(StrKey, False)
                 End If
 
@@ -262,8 +266,10 @@ Public Module Surfaces
                     Dim StrKey As String = Surfaces.KeyName(SurNam)
 
                     If SurDic(SurNam) = "GRID" Then
+                        CurTin = New TinSurface
                         CurGrd.LoadGrid(StrKey)
                     ElseIf SurDic(SurNam) = "TIN" Then
+                        CurGrd = New GridSurface
                         CurTin.LoadTin(StrKey, False)
                     End If
 
@@ -433,8 +439,9 @@ Public Module Surfaces
 
             Dim SurPtr As ObjectId = NamDic.GetAt("MapWorks")
             ' The dictionary is opened ForWrite because duplicate entries are given a new name
-            ' while it is scanned.
+            ' after it is scanned.
             Dim SurDic2 As DBDictionary = SurPtr.GetObject(OpenMode.ForWrite)
+            Dim RenLst As New List(Of KeyValuePair(Of String, String))
 
             For Each NamEnt As DictionaryEntry In SurDic2
 
@@ -456,8 +463,8 @@ Public Module Surfaces
                         ' Every entry after the first with a given name gets a date-time name in
                         ' place of its bracketed name, so the first one found keeps the original.
                         ChkNam = SupExtDateTime.DateTimeKey(Nothing)
-                        KeyNam = KeyNam.Replace(StrNam, ChkNam)
-                        NamEnt.Key = KeyNam
+                        KeyNam = KeyNam.Substring(0, KeyNam.IndexOf("[") + 1) & ChkNam & KeyNam.Substring(KeyNam.IndexOf("[") + 1 + StrNam.Length)
+                        RenLst.Add(New KeyValuePair(Of String, String)(NamEnt.Key.ToString, KeyNam))
                         StrNam = ChkNam
                         DupNam = True
                     End If
@@ -475,6 +482,10 @@ Public Module Surfaces
 
                 End If
 
+            Next
+
+            For Each RenEnt As KeyValuePair(Of String, String) In RenLst
+                SurDic2.SetName(RenEnt.Key, RenEnt.Value)
             Next
 
         End If
@@ -775,8 +786,10 @@ Public Module Surfaces
                 Dim StrKey As String = Surfaces.KeyName(SurNam)
 
                 If SurDic(SurNam) = "GRID" Then
+                    CurTin = New TinSurface
                     CurGrd.LoadGrid(StrKey)
                 ElseIf SurDic(SurNam) = "TIN" Then
+                    CurGrd = New GridSurface
                     CurTin.LoadTin(StrKey, False)
                 End If
 
@@ -786,10 +799,10 @@ Public Module Surfaces
 
         End If
 
-        If CurTin IsNot Nothing Then
+        If CurTin.IsValid Then
             RetPnt = CurTin.Intersection(PriPnt, SecPnt)
 
-        ElseIf CurGrd IsNot Nothing Then
+        ElseIf CurGrd.IsValid Then
             RetPnt = CurGrd.Intersection(PriPnt, SecPnt)
         End If
 
@@ -934,7 +947,9 @@ Public Module Surfaces
 
                     Dim OldStr As String = DicEnt.Key.ToString
                     Dim CurPtr As ObjectId = DicEnt.Value
-                    Dim NewStr As String = OldStr.Replace(OldNam, NewNam)
+                    Dim BrkPos As Integer = OldStr.IndexOf("[")
+                    Dim NewStr As String = OldStr.Substring(0, BrkPos + 1) & NewNam & _
+                                           OldStr.Substring(BrkPos + 1 + SupExtStrings.Extract(OldStr, "[", "]").Length)
 
                     SurDic.SetName(OldStr, NewStr)
 
@@ -1112,8 +1127,10 @@ Public Module Surfaces
                 Dim StrKey As String = Surfaces.KeyName(SurNam)
 
                 If SurDic(SurNam) = "GRID" Then
+                    CurTin = New TinSurface
                     CurGrd.LoadGrid(StrKey)
                 ElseIf SurDic(SurNam) = "TIN" Then
+                    CurGrd = New GridSurface
                     CurTin.LoadTin(StrKey, False)
                 End If
 
