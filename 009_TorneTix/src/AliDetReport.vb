@@ -88,15 +88,15 @@ Public Class AliDetReport
         If PntRes.Status <> PromptStatus.OK Then Exit Sub
         Dim TmpOid = PntRes.ObjectId
         Using AcTrn = ActDbs.TransactionManager.StartTransaction
-            AliInf = Alignments.GetInfo(TmpOid)
-            If AliInf.HorOid.IsValid Then
+            Dim PikInf = Alignments.GetInfo(TmpOid)
+            If PikInf.HorOid.IsValid Then
                 ' Setting Text selects the listed item with that name, which raises
                 ' SelectedIndexChanged and rebuilds the data and report. If no item has that name,
                 ' the selection stays as it was.
-                AliLst.Text = AliInf.AliNam
-                EchoString(ActEdt, "DS> Alignment: " & AliInf.AliNam _
-                          & " (" & AliInf.BegSta.ToString("0.00") & " > " _
-                          & AliInf.EndSta.ToString("0.00") & ")", True)
+                AliLst.Text = PikInf.AliNam
+                EchoString(ActEdt, "DS> Alignment: " & PikInf.AliNam _
+                          & " (" & PikInf.BegSta.ToString("0.00") & " > " _
+                          & PikInf.EndSta.ToString("0.00") & ")", True)
             End If
         End Using
     End Sub
@@ -106,6 +106,9 @@ Public Class AliDetReport
     Private Sub IncPts_CheckedChanged(sender As Object, e As EventArgs) Handles IncPts.CheckedChanged
         IncLbl.Enabled = IncPts.Checked
         IncLim.Enabled = IncPts.Checked
+        If IncPts.Checked AndAlso Not IsInit AndAlso AliLst.SelectedIndex > -1 Then
+            AliLst_SelectedIndexChanged(AliLst, EventArgs.Empty)
+        End If
     End Sub
     Private Sub MainForm_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         ' These keys must match the RegGetValue reads in Load.
