@@ -100,10 +100,10 @@ Public Class AliPntAdd
         Dim SelOid As ObjectId = EntRes.ObjectId
         ' GET TRANSACTION TO BE USED FOR ALL DATABASE OPERATIONS
         Using Trans As Transaction = ActDbs.TransactionManager.StartTransaction
-            AliInf = Alignments.GetInfo(SelOid)
+            Dim SelInf As Alignments.AlignInfo = Alignments.GetInfo(SelOid)
             ' Setting the text selects the matching list item, which raises SelectedIndexChanged
             ' and reloads the stations.
-            If AliInf.HorOid.IsValid Then AliLst.Text = AliInf.AliNam
+            If SelInf.HorOid.IsValid Then AliInf = SelInf : AliLst.Text = AliInf.AliNam
         End Using
     End Sub
 
