@@ -71,10 +71,11 @@ Public Class AliPntImport
         If AliRes.Status = PromptStatus.OK Then
             AliOid = AliRes.ObjectId
             Using Trans As Transaction = ActDbs.TransactionManager.StartTransaction
-                AliInf = Alignments.GetInfo(AliOid)
+                Dim PikInf As Alignments.AlignInfo = Alignments.GetInfo(AliOid)
                 ' Only a pick that yields a valid horizontal alignment updates the list. Setting
                 ' Text on a drop-down list selects a matching item, which reloads AliInf by name.
-                If AliInf.HorOid.IsValid Then
+                If PikInf.HorOid.IsValid Then
+                    AliInf = PikInf
                     AliLst.Text = AliInf.AliNam
                     EchoString(ActEdt, "DS> Alignment: " & AliInf.AliNam & " (" & AliInf.BegSta.ToString("0.00") & " > " & AliInf.EndSta.ToString("0.00") & ")", True)
                 End If
@@ -164,7 +165,7 @@ Public Class AliPntImport
             Loop ' Until
 
             If RawStr.EndsWith(Environment.NewLine) Then
-                RawStr = RawStr.Substring(0, RawStr.Length - 1)
+                RawStr = RawStr.Substring(0, RawStr.Length - Environment.NewLine.Length)
             End If ' RawStr
 
             RawTxt.SuspendLayout()
@@ -370,6 +371,11 @@ Public Class AliPntImport
                                 ' The delimiter text goes to String.Split, which takes characters,
                                 ' so only its first character separates fields.
                                 Dim RawAry As New List(Of String)(LinStr.Split(FldDel.Text))
+                                ' Short rows are padded with empty fields up to the highest field number.
+                                Dim FldMax As Integer = Math.Max(Math.Max(Math.Max(ToInteger(PntFld.Text), ToInteger(StaFld.Text)), Math.Max(ToInteger(OfsFld.Text), ToInteger(ElvFld.Text))), ToInteger(DesFld.Text))
+                                Do While RawAry.Count < FldMax
+                                    RawAry.Add("")
+                                Loop ' Pad Fields
 
                                 If IsNumeric(PntFld.Text) Then
                                     ' Field numbers are 1-based: field 1 is element 0.
@@ -397,7 +403,7 @@ Public Class AliPntImport
                                 ' Begin/Width span past the end of a short row reads spaces and
                                 ' trims to empty. Mid is 1-based: Begin 20 with Width 10 reads
                                 ' characters 20 to 29.
-                                Dim RawBuf As String = LinStr & StrDup(99 - Len(LinStr), " ")  ' Adding Space to Existing String
+                                Dim RawBuf As String = LinStr & StrDup(Math.Max(0, 99 - Len(LinStr)), " ")  ' Adding Space to Existing String
 
                                 If IsNumeric(PntFld.Text) Then
                                     RawNam = Trim(Mid(RawBuf, CInt(PntBeg.Text), CInt(PntWid.Text)))
