@@ -18,18 +18,19 @@ Public Class AppStartup : Implements IExtensionApplication
         ' so a first start writes the full autoload entry. Later starts only compare the LOADER
         ' path.
         If My.Computer.Registry.GetValue("HKEY_CURRENT_USER\" & AppRoot, "Description", Nothing) = Nothing Then
-            Dim BcEntry As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(AppRoot)
+            Using BcEntry As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(AppRoot)
             BcEntry.SetValue("DESCRIPTION", AppDescr, Microsoft.Win32.RegistryValueKind.String)
             BcEntry.SetValue("LOADER", AppLoadr, Microsoft.Win32.RegistryValueKind.String)
             ' LOADCTRLS 2 asks the host to load the assembly at start-up, and MANAGED 1 marks it
             ' as a .NET assembly rather than an ARX module.
             BcEntry.SetValue("LOADCTRLS", 2, Microsoft.Win32.RegistryValueKind.DWord)
             BcEntry.SetValue("MANAGED", 1, Microsoft.Win32.RegistryValueKind.DWord)
+            End Using
             '
             Dim PrmMsg As String = vbCr & "*** " & AppKey & " Registered for Autoloading ***" & vbCrLf
             Application.DocumentManager.MdiActiveDocument.Editor.WriteMessage(PrmMsg)
         Else
-            Dim BcEntry As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(AppRoot, True)
+            Using BcEntry As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(AppRoot, True)
             Dim OldPath As String = BcEntry.GetValue("LOADER").ToString
             ' Paths are compared without regard to case, as Windows does, so only a real move of
             ' the DLL rewrites LOADER and prints the message.
@@ -38,6 +39,7 @@ Public Class AppStartup : Implements IExtensionApplication
                 Dim UpdMsg As String = vbCr & "*** " & AppKey & " Autoloading Registration Updated ***" & vbCrLf
                 Application.DocumentManager.MdiActiveDocument.Editor.WriteMessage(UpdMsg)
             End If
+            End Using
         End If
 
         '
@@ -166,6 +168,7 @@ Public Class AppStartup : Implements IExtensionApplication
             RemoveHandler e.Document.CommandWillStart, AddressOf CmdStarted
             RemoveHandler e.Document.CommandEnded, AddressOf CmdEnded
             RemoveHandler e.Document.Database.ObjectOpenedForModify, AddressOf ObjOpenForMod
+            RemoveHandler e.Document.Editor.PointMonitor, AddressOf HovCallBack
         End If
     End Sub
 
