@@ -138,6 +138,7 @@ Public Module AppSupport
         '
         Dim RtnVal As String = DbMode.StandardOutput.ReadToEnd
         DbMode.WaitForExit()
+        DbMode.Dispose()
         If IsValid(RtnVal) Then
             'Chomp the last CR off the string
             RtnVal = RtnVal.Substring(0, (RtnVal.Length - 2))
@@ -167,6 +168,7 @@ Public Module AppSupport
         End With
         Dim RtnVal As String = DbMode.StandardOutput.ReadToEnd
         DbMode.WaitForExit()
+        DbMode.Dispose()
         If IsValid(RtnVal) Then
             RtnVal = RtnVal.Substring(0, (RtnVal.Length - 2))
             Dim RtnLns() As String = RtnVal.Split(vbCr) : For Each FldStr As String In RtnLns : RtnLst.Add(FldStr.Replace(vbLf, "")) : Next
