@@ -478,10 +478,10 @@ Public Class AppXmlImport
 
                 '-------------set parcel name-----------------------------------------
                 Dim parNam As String = xPar.Attributes.GetNamedItem("name").Value
-                ' Only the bare parcel name is tested against parNams, which holds existing parcel
+                ' The prefixed parcel name is tested against parNams, which holds existing parcel
                 ' names plus the combined names added below. A match swaps the bare name for a
                 ' DateTimeKey, still prefixed.
-                parNam = parSfx & " " & IIf(parNams.Contains(parNam.ToUpper), SupExtDateTime.DateTimeKey(Nothing), parNam)
+                parNam = parSfx & " " & IIf(parNams.Contains((parSfx & " " & parNam).ToUpper), SupExtDateTime.DateTimeKey(Nothing), parNam)
 
                 Dim parDes As String = SupGenXmlFile.TryFetch(xPar.Attributes, "desc")
                 Parcels.AddByName(parNam, parDes)
@@ -680,9 +680,9 @@ Public Class AppXmlImport
 
                       Dim vrts As New List(Of Point2d)
                       Dim xPnts As XmlNode = xCon.SelectSingleNode(".//lx:PntList2D", nspMgr)
-                      ' Unlike the other coordinate lists, this text is not trimmed before it is
+                      ' Like the other coordinate lists, this text is trimmed before it is
                       ' split on single spaces.
-                      Dim nodLst As New List(Of String)(xPnts.InnerText.Split(" "c))
+                      Dim nodLst As New List(Of String)(xPnts.InnerText.Trim().Split(" "c))
                       ' Two tokens per vertex: "100 200 110 210" gives 2 vertices, each built as
                       ' (easting, northing) from the northing-first pairs.
                       Dim nodCnt As Integer = nodLst.Count / 2
@@ -696,7 +696,7 @@ Public Class AppXmlImport
                       polo.LayerId = cnLayId
                       ' elev is converted from text to Double and sets the plane of the 2D
                       ' polyline. Its vertices carry no Z.
-                      polo.Elevation = xCon.Attributes.Item("elev").Value
+                      polo.Elevation = xCon.Attributes("elev").Value
                       For iVrt = 0 To vrts.Count - 1
                         polo.AddVertexAt(iVrt, vrts.Item(iVrt), 0, 0, 0)
                       Next
