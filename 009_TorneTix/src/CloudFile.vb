@@ -284,7 +284,7 @@ Public Class CloudFile : Implements IDisposable
                                     TmpPnt = _DatLst(CurFil)
                                     TmpPnt.S = 0
                                     _DatLst(CurFil) = TmpPnt
-                                ElseIf (RetInt = 1 And CurDz < 0) Then
+                                ElseIf (RetInt = 1 And CurDz > 0) Then
                                     TmpPnt = _DatLst(SubFil)
                                     TmpPnt.S = 0
                                     _DatLst(SubFil) = TmpPnt
@@ -462,6 +462,7 @@ Public Class CloudFile : Implements IDisposable
                         ' Spaces are turned into commas so that either separator works. Only
                         ' the first three fields are used, as X, Y and Z.
                         CurLin = StripDouble(FilRdr.ReadLine()).Replace(" ", ",")
+                        If CurLin.ToUpper().StartsWith("X,Y,Z") Then Continue While
                         CurLst = New List(Of String)(CurLin.Split(","c))
 
                         CurRec = New CloudPoint
@@ -654,7 +655,7 @@ Public Class CloudFile : Implements IDisposable
                                         CurRec.I = CShort(FilRdr.ReadUInt16)
                                         FilRdr.ReadBytes(2) ' Return & No. of Returns
                                         CurRec.C = ClassValue(FilRdr.ReadByte)
-                                        FilRdr.ReadBytes(PrvLen - 24)
+                                        FilRdr.ReadBytes(PrvLen - 23)
                                         CurRec.R = CByte(FilRdr.ReadUInt16 \ 256)
                                         CurRec.G = CByte(FilRdr.ReadUInt16 \ 256)
                                         CurRec.B = CByte(FilRdr.ReadUInt16 \ 256)
@@ -883,7 +884,7 @@ Public Class CloudFile : Implements IDisposable
                             ' hold only about seven significant digits, so absolute survey
                             ' coordinates would lose precision. With base east 500000, an
                             ' offset of 12.5 gives 500012.5.
-                            While FilRdr.BaseStream.Position <= (FilRdr.BaseStream.Length - 20)
+                            While FilRdr.BaseStream.Position <= (FilRdr.BaseStream.Length - 19)
                                 Dim CurRec As CloudPoint = New CloudPoint
 
                                 CurRec.S = 1
@@ -1002,7 +1003,7 @@ Public Class CloudFile : Implements IDisposable
 
                     While FilRdr.Peek >= 0
                         CurLin = FilRdr.ReadLine()
-                        CurLst = New List(Of String)(CurLin.Split(","c))
+                        CurLst = New List(Of String)(CurLin.Split(New Char() {","c, " "c}, StringSplitOptions.RemoveEmptyEntries))
 
                         CurPnt = New CloudPoint
                         CurPnt.S = 1 : CurPnt.C = 0
@@ -1083,14 +1084,14 @@ Public Class CloudFile : Implements IDisposable
                     WriteUInt32(FilWrt, CUInt(_DatLst.Count), 1) ' Data Count
                     WriteByte(FilWrt, 1, 1)
 
-                    For CurFil As UInteger = 0 To _DatLst.Count - 1
+                    For CurFil As Integer = 0 To _DatLst.Count - 1
                         Dim CurRec As CloudPoint = _DatLst(CurFil)
 
                         WriteDouble(FilWrt, CurRec.X * FacMag, 1)
                         WriteDouble(FilWrt, CurRec.Y * FacMag, 1)
                         WriteDouble(FilWrt, CurRec.Z * FacMag, 1)
 
-                        WriteSingle(FilWrt, CurRec.I, 1)
+                        WriteSingle(FilWrt, CSng(CurRec.I / 100), 1)
 
                         If _HasCol Then
                             WriteByte(FilWrt, CurRec.R, 1)
@@ -1111,7 +1112,7 @@ Public Class CloudFile : Implements IDisposable
                     If Not _HasCls Then
                         FilWrt.WriteLine("X,Y,Z")
 
-                        For CurFil As UInteger = 0 To _DatLst.Count - 1
+                        For CurFil As Integer = 0 To _DatLst.Count - 1
                             Dim CurPnt As CloudPoint = _DatLst(CurFil)
 
                             FilWrt.WriteLine("{0},{1},{2}", CurPnt.X, CurPnt.Y, CurPnt.Z)
@@ -1119,7 +1120,7 @@ Public Class CloudFile : Implements IDisposable
                     Else
                         FilWrt.WriteLine("X,Y,Z,Class")
 
-                        For CurFil As UInteger = 0 To _DatLst.Count - 1
+                        For CurFil As Integer = 0 To _DatLst.Count - 1
                             Dim CurPnt As CloudPoint = _DatLst(CurFil)
 
                             FilWrt.WriteLine("{0},{1},{2},{3}", CurPnt.X, CurPnt.Y, CurPnt.Z, CurPnt.C)
@@ -1186,7 +1187,7 @@ Public Class CloudFile : Implements IDisposable
 
                     HdrEnd = CInt(FilWrt.BaseStream.Position)
 
-                    For CurFil As UInteger = 0 To _DatLst.Count - 1
+                    For CurFil As Integer = 0 To _DatLst.Count - 1
                         Dim CurPnt As CloudPoint = _DatLst(CurFil)
 
                         ' X 501234.567 with minimum 500000 gives CInt(123456.7) = 123457. A
@@ -1219,6 +1220,8 @@ Public Class CloudFile : Implements IDisposable
 
                     FilWrt.Close()
                 End Using
+
+                OutDon = True
             ''================================================================================
             '' LAZ Format
             ''================================================================================
@@ -1250,7 +1253,7 @@ Public Class CloudFile : Implements IDisposable
                     If DllVal = 0 Then
                         Dim CurCoo(2) As Double
 
-                        For CurFil As UInteger = 0 To _DatLst.Count - 1
+                        For CurFil As Integer = 0 To _DatLst.Count - 1
                             Dim CurRec As CloudPoint = _DatLst(CurFil)
 
                             CurCoo(0) = CurRec.X : CurCoo(1) = CurRec.Y : CurCoo(2) = CurRec.Z
@@ -1258,9 +1261,9 @@ Public Class CloudFile : Implements IDisposable
 
                             ZipWrte.point.classification = CByte(CurRec.C)
 
-                            ZipWrte.point.rgb(0) = CurRec.R
-                            ZipWrte.point.rgb(1) = CurRec.G
-                            ZipWrte.point.rgb(2) = CurRec.B
+                            ZipWrte.point.rgb(0) = CUShort(CurRec.R * 256)
+                            ZipWrte.point.rgb(1) = CUShort(CurRec.G * 256)
+                            ZipWrte.point.rgb(2) = CUShort(CurRec.B * 256)
                             ZipWrte.point.rgb(3) = 255
 
                             ' Writing stops at the first non-zero result, and OutDon is true
@@ -1298,7 +1301,7 @@ Public Class CloudFile : Implements IDisposable
                     FilWrt.Write(_MinEas) : FilWrt.Write(_MinNor) : FilWrt.Write(_MinElv)
                     FilWrt.Write(_MaxEas) : FilWrt.Write(_MaxNor) : FilWrt.Write(_MaxElv)
 
-                    For CurFil As UInteger = 0 To _DatLst.Count - 1
+                    For CurFil As Integer = 0 To _DatLst.Count - 1
                         Dim CurPnt As CloudPoint = _DatLst(CurFil)
 
                         WriteDouble(FilWrt, CurPnt.X, 1)
@@ -1315,6 +1318,8 @@ Public Class CloudFile : Implements IDisposable
 
                     FilWrt.Close()
                 End Using
+
+                OutDon = True
             ''================================================================================
             '' PCD Format
             ''================================================================================
@@ -1329,16 +1334,17 @@ Public Class CloudFile : Implements IDisposable
                     FilWrt.WriteLine("WIDTH " & CStr(_MaxEas - _MinEas))
                     FilWrt.WriteLine("HEIGHT " & CStr(_MaxNor - _MinNor))
                     FilWrt.WriteLine("VIEWPOINT 0 0 0 1 0 0 0")
+                    FilWrt.WriteLine("POINTS " & CStr(_DatLst.Count))
                     FilWrt.WriteLine("DATA ascii")
 
                     If Not _HasCol Then
-                        For CurFil As UInteger = 0 To _DatLst.Count - 1
+                        For CurFil As Integer = 0 To _DatLst.Count - 1
                             Dim CurPnt As CloudPoint = _DatLst(CurFil)
 
                             FilWrt.WriteLine("{0} {1} {2}", CurPnt.X, CurPnt.Y, CurPnt.Z)
                         Next
                     Else
-                        For CurFil As UInteger = 0 To _DatLst.Count - 1
+                        For CurFil As Integer = 0 To _DatLst.Count - 1
                             Dim CurPnt As CloudPoint = _DatLst(CurFil)
                             ' Packs colour as red × 65536 + green × 256 + blue: R 10, G 20, B
                             ' 30 gives 660510, the same packing Import unpacks.
@@ -1359,7 +1365,7 @@ Public Class CloudFile : Implements IDisposable
                 Using FilWrt As StreamWriter = New StreamWriter(FilNam, False, System.Text.Encoding.ASCII)
                     FilWrt.WriteLine(_DatLst.Count)
 
-                    For CurFil As UInteger = 0 To _DatLst.Count - 1
+                    For CurFil As Integer = 0 To _DatLst.Count - 1
                         Dim CurPnt As CloudPoint = _DatLst(CurFil)
 
                         ' Class is the fourth field and colour the last three, the layout
@@ -1376,7 +1382,7 @@ Public Class CloudFile : Implements IDisposable
             ''================================================================================
             Case ".XYZ"
                 Using FilWrt As StreamWriter = New StreamWriter(FilNam, False, System.Text.Encoding.ASCII)
-                    For CurFil As UInteger = 0 To _DatLst.Count - 1
+                    For CurFil As Integer = 0 To _DatLst.Count - 1
                         Dim CurPnt As CloudPoint = _DatLst(CurFil)
 
                         FilWrt.WriteLine("{0} {1} {2}", CurPnt.X, CurPnt.Y, CurPnt.Z)
@@ -1391,7 +1397,7 @@ Public Class CloudFile : Implements IDisposable
             ''================================================================================
             Case ".XYZC"
                 Using FilWrt As StreamWriter = New StreamWriter(FilNam, False, System.Text.Encoding.ASCII)
-                    For CurFil As UInteger = 0 To _DatLst.Count - 1
+                    For CurFil As Integer = 0 To _DatLst.Count - 1
                         Dim CurPnt As CloudPoint = _DatLst(CurFil)
 
                         FilWrt.WriteLine("{0} {1} {2} {3}", CurPnt.X, CurPnt.Y, CurPnt.Z, CurPnt.C)
@@ -1406,7 +1412,7 @@ Public Class CloudFile : Implements IDisposable
             ''================================================================================
             Case ".XYZI"
                 Using FilWrt As StreamWriter = New StreamWriter(FilNam, False, System.Text.Encoding.ASCII)
-                    For CurFil As UInteger = 0 To _DatLst.Count - 1
+                    For CurFil As Integer = 0 To _DatLst.Count - 1
                         Dim CurPnt As CloudPoint = _DatLst(CurFil)
 
                         FilWrt.WriteLine("{0} {1} {2} {3}", CurPnt.X, CurPnt.Y, CurPnt.Z, CurPnt.I)
