@@ -135,6 +135,7 @@ Module ComPipes
                     ActTrn.AddNewlyCreatedDBObject(NewSol, True)
                     NewEnt = NewSol
                 End Using
+                NewCir.Dispose()
             ElseIf DrwMod = Draw3dMode.UseCir Then
                 NewCir.Thickness = Distance(CenFrm, CenTo, True)
                 ActSpc.AppendEntity(NewCir)
@@ -156,12 +157,15 @@ Module ComPipes
             Rbf.Add(New TypedValue(1005, PipObj.PipOid.Handle))
             NewEnt.XData = Rbf
         End If
+        If NewEnt Is Nothing Then Return ObjectId.Null
         Return NewEnt.ObjectId
     End Function
 
     Public Function GetPipeInfo(MleObj As Mline) As NetPipe
         Dim OutPut As NetPipe = New NetPipe()
-        Dim rbSup As Array = MleObj.GetXDataForApplication("DSMW_UPDATE").AsArray()
+        Dim RbfSup As ResultBuffer = MleObj.GetXDataForApplication("DSMW_UPDATE")
+        If RbfSup Is Nothing Then Return OutPut
+        Dim rbSup As Array = RbfSup.AsArray()
         ' An Mline not tagged as a 2D pipe returns an empty NetPipe.
         If CStr(CType(rbSup(1), TypedValue).Value) = Pip2Ds Then
             OutPut.PipOid = MleObj.ObjectId
@@ -306,6 +310,7 @@ Module ComPipes
         If NewDic.ContainsKey("INVINN") Then OutPut.InvInn = NewDic.Item("INVINN")
         If NewDic.ContainsKey("INVOUT") Then OutPut.InvOut = NewDic.Item("INVOUT")
         If NewDic.ContainsKey("STRMAT") Then OutPut.StrMat = NewDic.Item("STRMAT")
+        If NewDic.ContainsKey("STRTHK") Then OutPut.StrThk = NewDic.Item("STRTHK")
         ' The stored rim elevation, when present, overrides the insert Z read above.
         If NewDic.ContainsKey("RIMELV") Then OutPut.RimElv = NewDic.Item("RIMELV")
         If NewDic.ContainsKey("SMPELV") Then OutPut.SmpElv = NewDic.Item("SMPELV")
