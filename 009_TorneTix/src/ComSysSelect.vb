@@ -108,7 +108,7 @@ Public Class ComSysSelect
             ' loop below searches.
             CatLst.Text = Project.FindCategory(PasVal.Text)
 
-            For I As Integer = 1 To WrkGrd.RowCount - 1
+            For I As Integer = 0 To WrkGrd.RowCount - 1
                 If WrkGrd.Rows(I).Cells(0).Value = PasVal.Text Then
                     WrkGrd.CurrentCell = WrkGrd(0, I)
                     WrkGrd.Rows(I).Selected = True
