@@ -33,8 +33,8 @@ Public Class ComWebElev
 					' Both web services take latitude before longitude, so Y is placed first; USGS
 					' below takes x and y by name.
 					Dim QryStr As String = "http://dev.virtualearth.net/REST/v1/Elevation/List?points=[y],[x]&output=xml&key=" & Me._ApiKey
-					QryStr = QryStr.Replace("[x]", GeoPnt.X.ToString)
-					QryStr = QryStr.Replace("[y]", GeoPnt.Y.ToString)
+					QryStr = QryStr.Replace("[x]", GeoPnt.X.ToString(System.Globalization.CultureInfo.InvariantCulture))
+					QryStr = QryStr.Replace("[y]", GeoPnt.Y.ToString(System.Globalization.CultureInfo.InvariantCulture))
 					Dim ResStr As String = Me.WebProcess(QryStr)
 					If ResStr.IsValid Then RetVal = ToDouble(Extract(ResStr, "<Elevations><int>", "</int></Elevations>"))
 				End If
@@ -43,14 +43,14 @@ Public Class ComWebElev
 				' Google is queried with or without a key, while Bing is skipped entirely when no
 				' key is set.
 				If Me._ApiKey.IsValid Then QryStr &= "&key=" & Me._ApiKey
-				QryStr = QryStr.Replace("[x]", GeoPnt.X.ToString)
-				QryStr = QryStr.Replace("[y]", GeoPnt.Y.ToString)
+				QryStr = QryStr.Replace("[x]", GeoPnt.X.ToString(System.Globalization.CultureInfo.InvariantCulture))
+				QryStr = QryStr.Replace("[y]", GeoPnt.Y.ToString(System.Globalization.CultureInfo.InvariantCulture))
 				Dim ResStr As String = Me.WebProcess(QryStr)
 				If ResStr.IsValid Then RetVal = ToDouble(Extract(ResStr, "<elevation>", "</elevation>"))
 			Case WebProvider.USGS
 				Dim QryStr As String = "http://nationalmap.gov/epqs/pqs.php?x=[x]&y=[y]&units=Meters&output=xml"
-				QryStr = QryStr.Replace("[x]", GeoPnt.X.ToString)
-				QryStr = QryStr.Replace("[y]", GeoPnt.Y.ToString)
+				QryStr = QryStr.Replace("[x]", GeoPnt.X.ToString(System.Globalization.CultureInfo.InvariantCulture))
+				QryStr = QryStr.Replace("[y]", GeoPnt.Y.ToString(System.Globalization.CultureInfo.InvariantCulture))
 				Dim ResStr As String = Me.WebProcess(QryStr)
 				If ResStr.IsValid Then RetVal = ToDouble(Extract(ResStr, "<Elevation>", "</Elevation>"))
 		End Select
@@ -70,7 +70,7 @@ Public Class ComWebElev
 					Dim MaxQty As Integer = 50
 					Dim StrInt As Integer = 0
 					Dim EndInt As Integer = MaxQty - 1
-					ProgressInit(ActEdt, "Evaluating: ", CLng(GeoPts.Count / MaxQty))
+					ProgressInit(ActEdt, "Evaluating: ", CLng(Math.Ceiling(GeoPts.Count / MaxQty)))
 					Do While StrInt < GeoPts.Count
 						' Clamps the last batch to the final index so the loop never reads past
 						' the list.
@@ -78,7 +78,7 @@ Public Class ComWebElev
 						Dim PntSel As String = ""
 						For I As Integer = StrInt To EndInt
 							PntSel &= IIf(PntSel.Length <> 0, ",", "")
-							PntSel &= GeoPts(I).Y.ToString & "," & GeoPts(I).X.ToString
+							PntSel &= GeoPts(I).Y.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & GeoPts(I).X.ToString(System.Globalization.CultureInfo.InvariantCulture)
 						Next
 						Dim QryStr As String = "http://dev.virtualearth.net/REST/v1/Elevation/List?points=" & PntSel & "&output=xml&key=" & Me._ApiKey
 						Dim ResStr As String = Me.WebProcess(QryStr)
@@ -103,13 +103,13 @@ Public Class ComWebElev
 				Dim MaxQty As Integer = 50
 				Dim StrInt As Integer = 0
 				Dim EndInt As Integer = MaxQty - 1
-				ProgressInit(ActEdt, "Evaluating: ", CLng(GeoPts.Count / MaxQty))
+				ProgressInit(ActEdt, "Evaluating: ", CLng(Math.Ceiling(GeoPts.Count / MaxQty)))
 				Do While StrInt < GeoPts.Count
 					If EndInt > GeoPts.Count - 1 Then EndInt = GeoPts.Count - 1
 					Dim PntSel As String = ""
 					For I As Integer = StrInt To EndInt
 						PntSel &= IIf(PntSel.Length <> 0, "|", "")
-						PntSel &= GeoPts(I).Y.ToString & "," & GeoPts(I).X.ToString
+						PntSel &= GeoPts(I).Y.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & GeoPts(I).X.ToString(System.Globalization.CultureInfo.InvariantCulture)
 					Next
 					Dim QryStr As String = "https://maps.googleapis.com/maps/api/elevation/xml?locations=" & PntSel & "&sensor=false"
 					If Me._ApiKey.IsValid Then QryStr &= "&key=" & Me._ApiKey
@@ -185,13 +185,15 @@ Public Class ComWebElev
 			For FillCol As Integer = RowCol.ColMin To RowCol.ColMax
 				Dim StrFil As String = IO.Path.Combine(StrFol, "ZEN-" & CStr(ZomLev) & "-" & CStr(FillCol) & "-" & CStr(FillRow) & ".png")
 				If Not IO.File.Exists(StrFil) Then
-					Dim ImgTil As Net.HttpWebResponse = CType(CType(Net.WebRequest.Create("http://s3.amazonaws.com/elevation-tiles-prod/terrarium/" & CStr(ZomLev) & "/" & CStr(FillCol) & "/" & CStr(FillRow) & ".png"), Net.HttpWebRequest).GetResponse, Net.HttpWebResponse)
-					Dim ImgElv As Image = Image.FromStream(ImgTil.GetResponseStream)
-					ImgElv.Save(StrFil)
-					ImgTil.Close()
+					Using ImgTil As Net.HttpWebResponse = CType(CType(Net.WebRequest.Create("http://s3.amazonaws.com/elevation-tiles-prod/terrarium/" & CStr(ZomLev) & "/" & CStr(FillCol) & "/" & CStr(FillRow) & ".png"), Net.HttpWebRequest).GetResponse, Net.HttpWebResponse)
+						Using ImgElv As Image = Image.FromStream(ImgTil.GetResponseStream)
+							ImgElv.Save(StrFil)
+						End Using
+						ImgTil.Close()
+					End Using
 				End If
 				If System.IO.File.Exists(StrFil) Then
-					Dim BmpTil As Bitmap = CType(Image.FromFile(StrFil), Bitmap)
+					Using BmpTil As Bitmap = CType(Image.FromFile(StrFil), Bitmap)
 					' Tile (col,row) spans from its own corner to the corner of (col+1,row+1);
 					' rows run north to south, so northing falls as RowNum grows.
 					Dim OrgPnt As Point3d = Project.TileCoordinates(FillCol + 0, FillRow + 0, ZomLev)
@@ -216,6 +218,7 @@ Public Class ComWebElev
 						Next
 						TilNrt -= RowInc
 					Next
+					End Using
 				End If
 			Next
 		Next
