@@ -79,6 +79,7 @@ Public Class DrwMapGrid
             ' interval. For example, 1000 to 1500 step 100 gives six lines at block X 0 to 500,
             ' while 1000 to 1550 stops at 1500. If the end is below the start and the step is
             ' positive, the body runs zero times.
+            If HorDrw.Checked Then
             For dEas As Double = dGrdStaEas To dGrdEndEas Step dGrdIntEas
                 dStaX = dEas - dGrdStaEas
                 dEndX = dEas - dGrdStaEas
@@ -135,7 +136,9 @@ Public Class DrwMapGrid
                     End Using
                 End If 'top
             Next
+            End If
 
+            If VerDrw.Checked Then
             For dNor As Double = dGrdStaNor To dGrdEndNor Step dGrdIntNor
                 dStaY = dNor - dGrdStaNor
                 dEndY = dNor - dGrdStaNor
@@ -189,6 +192,7 @@ Public Class DrwMapGrid
                     End Using
                 End If 'right
             Next
+            End If
 
             ' A border is drawn only in Tics mode. In Lines mode the outer edge comes from the
             ' first and last grid lines, which reach the corner only when the extents are whole
@@ -334,6 +338,7 @@ Public Class DrwMapGrid
         BricscadApp.SetSystemVariable("SNAPMODE", CShort(1))
         ' Snap spacing equals the grid intervals, so the picked corners land on snap points spaced
         ' by the intervals.
+        Dim oSnpUnt As Object = BricscadApp.GetSystemVariable("SNAPUNIT")
         BricscadApp.SetSystemVariable("SNAPUNIT", New Point2d(ToDouble(HorInt.Text), ToDouble(VerInt.Text)))
         EchoString(ActEdt, "Snap Temporarily Set (" & HorInt.Text & "," & VerInt.Text & ")", True)
         Dim FstRes As BrxEd.PromptPointResult
@@ -357,6 +362,7 @@ Public Class DrwMapGrid
             End If
         End If
         BricscadApp.SetSystemVariable("SNAPMODE", fSnp)
+        BricscadApp.SetSystemVariable("SNAPUNIT", oSnpUnt)
         FormShow(ActEdt, Me, False)
 
     End Sub
