@@ -72,6 +72,7 @@ Public Module DrwParkMod
                             StaWid = Convert.ToDouble(MyDlg.StaWid.Value)
                             StrWid = Convert.ToDouble(MyDlg.StrWid.Value)
                         End If
+                        MyDlg.Dispose()
                         MyDlg = Nothing
                     Case "REPORT"
                         SupExtEditor.ActEdt.WriteMessage(vbLf & "DS> Select Parking Blocks ...")
@@ -226,9 +227,9 @@ Public Module DrwParkMod
                                     End If
                                 Next
                                 'Calculate the number of parking spots.
-                                Dim BlkCnt As Integer = (BasDis \ StaWid)
-                                ' Example: 45 × 9 = 405, doubled to 810 for a double row.
-                                Dim BlkAre As Double = BasDis * StaWid
+                                Dim BlkCnt As Integer = (BasDis \ BasOfs)
+                                ' Example at 90°: 45 × 19 = 855, doubled to 1710 for a double row.
+                                Dim BlkAre As Double = BasDis * StaLen * Math.Sin(StaAng * Math.PI / 180.0)
                                 ' Both statements after Then belong to the single-line If, so
                                 ' count and area are doubled together.
                                 If pr1.StringResult = "Double" Then BlkCnt *= 2 : BlkAre *= 2
