@@ -255,8 +255,6 @@ Complete:
     TypSlp.Checked = CBool(RegGetValue("MapWorks", ObjKey, "TypSlp", False))
     Dim PosNam As String = CStr(RegGetValue("MapWorks", ObjKey, "SlpPos", ""))
     Dim NegNam As String = CStr(RegGetValue("MapWorks", ObjKey, "SlpNeg", ""))
-    If SlpNeg.Items.Contains(NegNam) Then SlpNeg.Text = NegNam
-    If SlpPos.Items.Contains(PosNam) Then SlpPos.Text = PosNam
 
     ' Make sure there is only one transaction for combobox load
     Using Trans As Teigha.DatabaseServices.Transaction = ActDbs.TransactionManager.StartTransaction()
@@ -271,6 +269,8 @@ Complete:
       ' Commit now and close transaction
       Trans.Commit()
     End Using
+    If SlpNeg.Items.Contains(NegNam) Then SlpNeg.Text = NegNam
+    If SlpPos.Items.Contains(PosNam) Then SlpPos.Text = PosNam
   End Sub
 
   Private Sub PikLen_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles PikLen.Click
@@ -292,6 +292,7 @@ Complete:
     ' Object Selection
     Dim PeoPnt As New Bricscad.EditorInput.PromptEntityOptions(vbLf & "DS> Primary Object:")
     PeoPnt.SetRejectMessage(vbLf & "DS> Selection Error !")
+    PeoPnt.AddAllowedClass(GetType(Teigha.DatabaseServices.Curve), False)
     Dim PerPnt As Bricscad.EditorInput.PromptEntityResult = ActEdt.GetEntity(PeoPnt)
     If PerPnt.Status = Bricscad.EditorInput.PromptStatus.OK Then
       ' Selected Object
@@ -325,6 +326,7 @@ Complete:
     ' Object Selection
     Dim PeoPnt As New Bricscad.EditorInput.PromptEntityOptions(vbLf & "DS> Secondary Object:")
     PeoPnt.SetRejectMessage(vbLf & "DS> Selection Error !")
+    PeoPnt.AddAllowedClass(GetType(Teigha.DatabaseServices.Curve), False)
     Dim PerPnt As Bricscad.EditorInput.PromptEntityResult = ActEdt.GetEntity(PeoPnt)
     If PerPnt.Status = Bricscad.EditorInput.PromptStatus.OK Then
       ' Selected Object
