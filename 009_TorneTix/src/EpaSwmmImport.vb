@@ -513,7 +513,7 @@ Public Class EpaSwmmImport
                            ' Read and add the data until the next blank record...
 
                            Do
-                              RecStr = StrRdr.ReadLine.Trim.Replace(ControlChars.Tab, " ")
+                              RecStr = If(StrRdr.ReadLine, "").Trim.Replace(ControlChars.Tab, " ")
                               ' Lines starting with ";" are comments and are skipped.
                               If SupExtStrings.IsValid(RecStr) AndAlso Not RecStr.StartsWith(";") Then
 
