@@ -44,6 +44,9 @@ Public Class ExtDataEdit
         ' Detaches from the document manager so a disposed panel no longer receives new-document
         ' events.
         RemoveHandler Application.DocumentManager.DocumentCreated, AddressOf DocCreated
+        For Each PrcDoc As Document In Application.DocumentManager
+            RemoveHandler PrcDoc.ImpliedSelectionChanged, AddressOf SelChanged
+        Next
     End Sub
     Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         If SupExtEditor.DarkTheme(SupExtEditor.ActEdt) Then
@@ -54,7 +57,9 @@ Public Class ExtDataEdit
             Me.Text = "MapWorks " + Me.Text
         End If
         AddHandler Application.DocumentManager.DocumentCreated, AddressOf Me.DocCreated
-        AddDocEvents(Application.DocumentManager.MdiActiveDocument)
+        For Each PrcDoc As Document In Application.DocumentManager
+            AddDocEvents(PrcDoc)
+        Next
         ' Fills the grid from whatever is already selected when the panel opens.
         SelChanged(Nothing, Nothing)
     End Sub
@@ -80,8 +85,10 @@ Public Class ExtDataEdit
                             ' Resetting the colour clears the red mark left by CellEndEdit,
                             ' showing the row is now saved.
                             If SupExtEditor.DarkTheme(SupExtEditor.ActEdt) Then
+                                WrkGrd.Item(0, Idx).Style.ForeColor = Color.FromArgb(240, 240, 240)
                                 WrkGrd.Item(1, Idx).Style.ForeColor = Color.FromArgb(240, 240, 240)
                             Else
+                                WrkGrd.Item(0, Idx).Style.ForeColor = SystemColors.WindowText
                                 WrkGrd.Item(1, Idx).Style.ForeColor = SystemColors.WindowText
                             End If
                             ExtDat.Add(Key, Val)
@@ -111,8 +118,8 @@ Public Class ExtDataEdit
                         ' An empty grid removes the DSMW_XDATA entry from the object altogether.
                         SupExtEntity.XdataDelete(SelEnt, "DSMW_XDATA")
                     End If
+                    Trans.Commit()
                 End Using
-                Trans.Commit()
             End Using
         End If
 
@@ -163,7 +170,7 @@ Public Class ExtDataEdit
         If NewKey.Length > 0 Then
             Dim RowFnd As Integer = -1
             For Idx As Integer = 0 To WrkGrd.Rows.Count - 1
-                If WrkGrd.Item(0, Idx).Value.ToString.ToUpper = NewKey.ToUpper Then
+                If WrkGrd.Item(0, Idx).Value.ToString.Trim.ToUpper = NewKey.Trim.ToUpper Then
                     RowFnd = Idx
                     Exit For
                 End If
@@ -196,7 +203,7 @@ Public Class ExtDataEdit
         If SupExtStrings.IsValid(NewKey) Then
             Dim RowFnd As Integer = -1
             For Idx As Integer = 0 To WrkGrd.Rows.Count - 1
-                If WrkGrd.Item(0, Idx).Value.ToString.ToUpper = NewKey.ToUpper Then
+                If WrkGrd.Item(0, Idx).Value.ToString.Trim.ToUpper = NewKey.Trim.ToUpper Then
                     RowFnd = Idx
                     Exit For
                 End If
