@@ -121,12 +121,14 @@ Public Class ExtDataManager
                                         Next
 
                                         ' .. Make Changes & Message
-                                        If SetAttributes(BlkRef, BlkAtl) Then
+                                        If SetAttributes(BlkRef, NewXdt) Then
                                             MsgLog1 = "Changes to Attributes Saved"
                                         Else
                                             MsgLog1 = "Error Saving, Layer Locked ???"
                                         End If
                                 End Select
+                            Else
+                                MsgLog1 = "BlockReference has no Attributes"
                             End If
                         Else
                             ' Objects that are not block references still get a grid row carrying
@@ -487,7 +489,7 @@ Public Class ExtDataManager
                             Call ProgressStop(ActEdt)
 
                             ' .. Add to FieldList
-                            FldLst.Items(FldLst.SelectedIndex) = FldTwo.Text
+                            If FldLst.Items.IndexOf(FldOne.Text) >= 0 Then FldLst.Items(FldLst.Items.IndexOf(FldOne.Text)) = FldTwo.Text
                         Else
                             MsgBox("Field Name Already Exists", vbExclamation, Text)
                         End If
@@ -582,9 +584,9 @@ Public Class ExtDataManager
                                                 If FldOne.Text = "/" Then
                                                     XdtNum /= TxtNum
                                                 End If
-                                                ' ToString uses the current culture, so the decimal
-                                                ' separator follows the machine settings.
-                                                XdtVal = XdtNum.ToString
+                                                ' ToString uses the invariant culture, so the decimal
+                                                ' separator is always "." and Val reads it back.
+                                                XdtVal = XdtNum.ToString(System.Globalization.CultureInfo.InvariantCulture)
                                             End If
                                         End If
                                         NewXdt.Add(XdtFld, XdtVal)
@@ -606,8 +608,6 @@ Public Class ExtDataManager
                                 ' .. Stop Progress
                                 Call ProgressStop(ActEdt)
 
-                                ' .. Add to FieldList
-                                FldLst.Items(FldLst.SelectedIndex) = FldTwo.Text
                             Else
                                 MsgBox("Field Name Already Exists", vbExclamation, Text)
                             End If
