@@ -25,9 +25,12 @@ Public Class FigLabelOpt
             Dim Elm1 As DataGridViewRow = x
             Dim Elm2 As DataGridViewRow = y
 
-            If Elm1.Cells(0).Value > Elm2.Cells(0).Value Then
+            Dim V1 As Double = CDbl(Elm1.Cells(0).Value)
+            Dim V2 As Double = CDbl(Elm2.Cells(0).Value)
+
+            If V1 > V2 Then
                 Return 1
-            ElseIf Elm1.Cells(0).Value < Elm2.Cells(0).Value Then
+            ElseIf V1 < V2 Then
                 Return -1
             Else
                 Return 0
@@ -136,7 +139,8 @@ Public Class FigLabelOpt
 
         If MinVal.Text.Length > 0 AndAlso MaxVal.Text.Length > 0 Then
 
-            If IsNumeric(MinVal.Text) AndAlso IsNumeric(MaxVal.Text) Then
+            If IsNumeric(MinVal.Text) AndAlso IsNumeric(MaxVal.Text) AndAlso IsNumeric(IntVal.Text) _
+                AndAlso CDbl(IntVal.Text) <> 0 Then
 
                 WrkGrd.Rows.Clear()
 
@@ -161,7 +165,7 @@ Public Class FigLabelOpt
                     ' Fraction of the way from Min to Max for this row. For example, Min 0, Max
                     ' 10, V 5 gives 0.5, so Gray (128) to Silver (192) yields 128 + 64 * 0.5 = 160
                     ' per channel.
-                    Dim RowAdj As Double = (V - MinLvl) / (MaxLvl - MinLvl)
+                    Dim RowAdj As Double = If(MaxLvl = MinLvl, 0, (V - MinLvl) / (MaxLvl - MinLvl))
 
                     'Row
                     WrkGrd(0, RowNdx).Value = V.ToString("f2")
@@ -343,12 +347,20 @@ Public Class FigLabelOpt
         Dim B As String = WrkGrd(3, GrdRow).Value
 
         ' Each channel must convert to 0–255, or FromArgb throws.
+        If Not (IsChannel(R) AndAlso IsChannel(G) AndAlso IsChannel(B)) Then Return
         Dim CurClr As Color = Color.FromArgb(255, R, G, B)
 
         ' The swatch is only a cell background; column 4 holds no value.
         WrkGrd(4, GrdRow).Style.BackColor = CurClr
 
     End Sub
+
+    Private Function IsChannel(V As String) As Boolean
+
+        Dim D As Double
+        Return V Is Nothing OrElse (Double.TryParse(V, D) AndAlso Math.Round(D) >= 0 AndAlso Math.Round(D) <= 255)
+
+    End Function
 
     Private Sub LoadColorTable(FilNam As String)
 
@@ -373,6 +385,7 @@ Public Class FigLabelOpt
 
                         'Split
                         Dim LineEle As New List(Of String)(Line.Split(" "c))
+                        If LineEle.Count < 4 Then Continue Do
 
                         'Add Label
                         WrkGrd.Rows.Add(CDbl(LineEle(0)), LineEle(1), LineEle(2), LineEle(3))
