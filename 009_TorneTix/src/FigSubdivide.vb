@@ -15,6 +15,13 @@ Public Class FigSubdivide
 
     Private Sub Accept_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Accept.Click
         Dim FigCte As Boolean = False
+        Try
+            Dim ChkCol As Short = CShort(NumCol.Text)
+            Dim ChkRow As Short = CShort(NumRow.Text)
+        Catch
+            MsgBox("The number of rows and columns must be numbers.")
+            Exit Sub
+        End Try
         If BndPln.Checked Then
             ProgressInit(ActEdt, "Processing: ", OidLst.Count)
             For Each ObjOid As Oid In OidLst
