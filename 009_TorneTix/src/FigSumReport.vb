@@ -188,7 +188,7 @@ Public Class FigSumReport
             Dim IntLst As New List(Of String) From {"FigVtxCnt:"} ' Integer
             ' Only these keys become String columns. FigVtxCnt becomes Integer and every other key
             ' becomes Double.
-            Dim StrLst As New List(Of String) From {"FigClsFlg:", "FigDesTxt:", "FigVtxDir:"} ' String
+            Dim StrLst As New List(Of String) From {"FigClsFlg:", "FigDesTxt:", "FigVtxClk:"} ' String
 
             ' Create Data Table Column List (for adding Full Report Average, Min, Max, Total Rows)
             For Idx As Integer = 0 To FldGrd.RowCount - 1
@@ -255,7 +255,7 @@ Public Class FigSumReport
                                 Case "FigDesTxt:" ' Description
                                     RowNew.Item(FldGrd.Item(2, Idx2).Value) = FigPro("FigDes").ToString
 
-                                Case "FigVtxDir:" ' Clockwise
+                                Case "FigVtxClk:" ' Clockwise
                                     RowNew.Item(FldGrd.Item(2, Idx2).Value) = FigPro("VtxClk").ToString
 
                                 Case "FigClsFlg:" ' Closed
