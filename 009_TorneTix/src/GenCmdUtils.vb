@@ -49,6 +49,7 @@ Public Module GenCmdUtils
     [fd].Multiselect = True
     If [fd].ShowDialog() = DialogResult.OK Then
       SupExtEditor.ProgressInit(SupExtEditor.ActEdt(), "Processing:", [fd].FileNames.GetUpperBound(0))
+      Try
       Using trx As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
         Dim bt As BlockTableRecord = SupExtDatabase.ModelSpace(SupExtDatabase.ActDbs, OpenMode.ForWrite)
         '----------------------------------------------------------------------
@@ -69,7 +70,7 @@ Public Module GenCmdUtils
             ' min/max and M min/max, of which only the first six are read.
             Case ".SHP"
               'open for read
-              Dim binRead As BinaryReader = New BinaryReader(File.Open(filePath, FileMode.Open, FileAccess.Read))
+              Using binRead As BinaryReader = New BinaryReader(File.Open(filePath, FileMode.Open, FileAccess.Read))
               'check head size to be sure we have something to read
               If SupGenConvert.EndianInteger(binRead.ReadInt32) = 9994 AndAlso binRead.BaseStream.Length > 100 Then
                 'goto shape type
@@ -115,6 +116,7 @@ Public Module GenCmdUtils
               End If
               'close reader
               binRead.Close()
+              End Using
             ' Only .SHP is read. Any other extension offered by the filter leaves boundsValid
             ' False and is reported as an invalid file.
             Case Else
@@ -159,7 +161,9 @@ Public Module GenCmdUtils
         ' One transaction covers all files, so the outlines are committed together after the loop.
         trx.Commit()
       End Using
+      Finally
       SupExtEditor.ProgressStop(SupExtEditor.ActEdt())
+      End Try
     End If
   End Sub
   '==============================================================================
@@ -197,13 +201,13 @@ Public Module GenCmdUtils
             '------------------------------------------------------------
             Select Case [fd].FilterIndex
               Case Is = 1
-                sw.WriteLine(String.Format("{0},{1},{2}", ptCrd.X, ptCrd.Y, ptCrd.Z))
+                sw.WriteLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0},{1},{2}", ptCrd.X, ptCrd.Y, ptCrd.Z))
               Case Is = 2
-                sw.WriteLine(String.Format("{0} {1} {2}", ptCrd.X, ptCrd.Y, ptCrd.Z))
+                sw.WriteLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0} {1} {2}", ptCrd.X, ptCrd.Y, ptCrd.Z))
               Case Is = 3
-                sw.WriteLine(String.Format("{0},{1},{2}", ptCrd.Y, ptCrd.X, ptCrd.Z))
+                sw.WriteLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0},{1},{2}", ptCrd.Y, ptCrd.X, ptCrd.Z))
               Case Is = 4
-                sw.WriteLine(String.Format("{0} {1} {2}", ptCrd.Y, ptCrd.X, ptCrd.Z))
+                sw.WriteLine(String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0} {1} {2}", ptCrd.Y, ptCrd.X, ptCrd.Z))
             End Select
           Next
         Next
@@ -861,6 +865,10 @@ Public Module GenCmdUtils
               ' Layers that already exist keep their current settings.
               ltR.Color = SupExtColorAcd.System2Color(System.Drawing.ColorTranslator.FromHtml("#" & strColor))
             End If
+            Dim ltTable As LinetypeTable = CType(SupExtDatabase.ActDbs.LinetypeTableId.GetObject(OpenMode.ForRead), LinetypeTable)
+            If SupExtStrings.IsValid(strLStyl) AndAlso ltTable.Has(strLStyl) Then
+              ltR.LinetypeObjectId = ltTable(strLStyl)
+            End If
           End If
           'increment
           intLayer += 1
@@ -890,9 +898,9 @@ Public Module GenCmdUtils
                     '----------------------------------------------------------
                     For Each xnTemp As XmlNode In xnDefn.ChildNodes
                       If xnTemp.Name = "Location" Then
-                        ptCntrPos = New Point3d(CType(xnTemp.Attributes("X").Value, Double), CType(xnTemp.Attributes("Y").Value, Double), 0)
+                        ptCntrPos = New Point3d(SupExtStrings.ToDouble(xnTemp.Attributes("X").Value), SupExtStrings.ToDouble(xnTemp.Attributes("Y").Value), 0)
                       ElseIf xnTemp.Name = "Radius" Then
-                        dblRadius = CType(xnTemp.FirstChild.Value, Double)
+                        dblRadius = SupExtStrings.ToDouble(xnTemp.FirstChild.Value)
                       ElseIf xnTemp.Name = "StartAngle" Then
                         dblStrtAng = SupExtStrings.ToDouble(xnTemp.FirstChild.Value)
                       ElseIf xnTemp.Name = "DeltaAngle" Then
@@ -911,7 +919,7 @@ Public Module GenCmdUtils
                         'calculate end
                         dblEndAng = dblStrtAng + dblDeltaAng
                         'swap
-                        Call SupGenShared.SwapWith(Of Double)(dblEndAng, dblStrtAng)
+                        If dblDeltaAng < 0 Then Call SupGenShared.SwapWith(Of Double)(dblEndAng, dblStrtAng)
                       End If
                       'add arc
                       SupExtBlockRec.AddArc(btRec, ptCntrPos, dblRadius, SupGenDouble.ToRadians(dblStrtAng), SupGenDouble.ToRadians(dblEndAng))
@@ -923,9 +931,9 @@ Public Module GenCmdUtils
                     ' single child, both ends are the same point.
                     Dim xmlEnd As XmlNode = xnDefn.LastChild
                     'create point
-                    Dim ptStart As Point3d = New Point3d(CType(xmlStart.Attributes("X").Value, Double), CType(xmlStart.Attributes("Y").Value, Double), 0)
+                    Dim ptStart As Point3d = New Point3d(SupExtStrings.ToDouble(xmlStart.Attributes("X").Value), SupExtStrings.ToDouble(xmlStart.Attributes("Y").Value), 0)
                     'create point
-                    Dim ptFinish As Point3d = New Point3d(CType(xmlEnd.Attributes("X").Value, Double), CType(xmlEnd.Attributes("Y").Value, Double), 0)
+                    Dim ptFinish As Point3d = New Point3d(SupExtStrings.ToDouble(xmlEnd.Attributes("X").Value), SupExtStrings.ToDouble(xmlEnd.Attributes("Y").Value), 0)
                     'lne id
                     Dim idLine As ObjectId = SupExtBlockRec.AddLine(btRec, ptStart, ptFinish)
                     '----------------------------------------------------------
@@ -979,7 +987,7 @@ Public Module GenCmdUtils
       'convert
       Dim dblValue As Double = prMtxVal.Value * dblSclFac
       'create command line
-      Dim strCmd As String = dblValue.ToString & vbCr
+      Dim strCmd As String = dblValue.ToString(System.Globalization.CultureInfo.InvariantCulture) & vbCr
       'send
       SupExtEditor.SendCommand(SupExtEditor.ActEdt(), strCmd, False, True, True)
     End If
