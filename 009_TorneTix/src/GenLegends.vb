@@ -108,7 +108,7 @@ Public Module GenLegends
 
       Dim blnSld As Boolean = False
 
-      ' Each keyword changes one setting and repeats the prompt. Only a picked point or Enter ends
+      ' Each keyword changes one setting and repeats the prompt. Any other result ends
       ' the loop.
       While blnSld = False
 
@@ -310,9 +310,9 @@ Public Module GenLegends
 
           End Select
 
-        ElseIf PPR.Status = PromptStatus.None Then
+        Else
 
-          ' Enter with no point ends the command without creating a table.
+          ' Enter, Escape or any other result ends the command without creating a table.
           blnSld = True
 
         End If
