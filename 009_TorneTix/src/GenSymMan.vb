@@ -16,7 +16,7 @@ Public Class GenSymMan
                     If ProductType(ActEdt) = ProductEnum.IntelliCAD Then
                         'for IntelliCAD we need to do it another way...
                         SymPat = SymPat.Replace("\", "/")
-                        SendCommand(ActEdt, "_-Insert " & SymPat & " ", False, True, True)
+                        SendCommand(ActEdt, "_-Insert """ & SymPat & """ ", False, True, True)
                     Else
                         SendCommand(ActEdt, "_-Insert" & vbCr & SymPat & vbCr, False, True, True)
                     End If
@@ -121,7 +121,12 @@ Public Class GenSymMan
                     Dim DwnTim As DateTime = Now
                     EchoString(ActEdt, "DS> Downloading Library ... ", False)
                     DoEvents()
-                    My.Computer.Network.DownloadFile(WebNam, ZipNam)
+                    Try
+                        My.Computer.Network.DownloadFile(WebNam, ZipNam)
+                    Catch ex As Exception
+                        EchoString(ActEdt, "DS> Unable To Download Library !!!", True)
+                        Exit Sub
+                    End Try
                     EchoString(ActEdt, "DS> Downloading Library ... " & Now.Subtract(DwnTim).TotalSeconds.ToString("0.000 Seconds"), True)
                     DoEvents()
                     If IO.File.Exists(ZipNam) Then
@@ -177,7 +182,7 @@ Public Class GenSymMan
         FolLst.Items.Clear()
         Dim SymDir As String() = Directory.GetDirectories(SymFol, "*.*")
         For Each FolNam As String In SymDir
-            FolLst.Items.Add(FolNam.Substring(SymFol.Length + 1))
+            FolLst.Items.Add(Path.GetFileName(FolNam))
         Next
         IsInit = False
     End Sub
