@@ -58,6 +58,7 @@ Public Class GeoBoreExport
             '
             ProgressInit(ActEdt(), "Processing: ", CorLst.SelectedItems.Count)
             ' Walk every index and test GetSelected so rows come out in the sorted list order.
+            Using ActTrn As Transaction = ActDbs.TransactionManager.StartTransaction
             For I As Integer = 0 To CorLst.Items.Count - 1
                 If CorLst.GetSelected(I) Then
                     Dim BorNam As String = CStr(CorLst.Items(I))
@@ -111,6 +112,8 @@ Public Class GeoBoreExport
                     ProgressBump(ActEdt)
                 End If
             Next
+                ActTrn.Commit()
+            End Using
             ProgressStop(ActEdt)
             '
             '   Export Data
@@ -177,6 +180,7 @@ Public Class GeoBoreExport
     Private Sub CorLst_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CorLst.SelectedIndexChanged
         If Not IsInit Then
             ProgressInit(ActEdt, "Evaluating: ", CorLst.SelectedItems.Count)
+            Using ActTrn As Transaction = ActDbs.TransactionManager.StartTransaction
             For I As Integer = 0 To CorLst.Items.Count - 1
                 If CorLst.GetSelected(I) Then
                     Dim BorNam As String = CStr(CorLst.Items(I))
@@ -197,6 +201,8 @@ Public Class GeoBoreExport
                     ProgressBump(ActEdt)
                 End If
             Next
+                ActTrn.Commit()
+            End Using
             ProgressStop(ActEdt)
             HdrLst.Items.Clear()
             HdrLst.Items.AddRange(HdrFld.ToArray)
@@ -235,7 +241,7 @@ Public Class GeoBoreExport
     Private Sub HdrDnn_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles HdrDnn.Click
         ' Only the first selected item moves. The next item is copied in above it, the selection
         ' shifts down one, and the old copy, now two below the original index, is removed.
-        If HdrLst.SelectedIndex < HdrLst.Items.Count - 1 Then
+        If HdrLst.SelectedIndex >= 0 AndAlso HdrLst.SelectedIndex < HdrLst.Items.Count - 1 Then
             HdrLst.Items.Insert(HdrLst.SelectedIndex, HdrLst.Items(HdrLst.SelectedIndex + 1))
             HdrLst.Items.RemoveAt(HdrLst.SelectedIndex + 1)
         End If
@@ -263,7 +269,7 @@ Public Class GeoBoreExport
     End Sub
 
     Private Sub HolDnn_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles HolDnn.Click
-        If HolLst.SelectedIndex < HolLst.Items.Count - 1 Then
+        If HolLst.SelectedIndex >= 0 AndAlso HolLst.SelectedIndex < HolLst.Items.Count - 1 Then
             HolLst.Items.Insert(HolLst.SelectedIndex, HolLst.Items(HolLst.SelectedIndex + 1))
             HolLst.Items.RemoveAt(HolLst.SelectedIndex + 1)
         End If
