@@ -191,7 +191,7 @@ Partial Public Class GeoBoreImport
         Next
         ' No sort order is given, so segments accumulate in the order Select returns them. Geology
         ' rows must already run top-down.
-        Dim GeoRow As DataRow() = Geol.Select(AscIds.Text & " = '" & HdrRow(AscIds.Text) & "'")
+        Dim GeoRow As DataRow() = Geol.Select(AscIds.Text & " = '" & HdrRow(AscIds.Text).ToString.Replace("'", "''") & "'")
         If GeoRow.Length > 0 Then
           Dim Trk As Double = 0 : Dim Trz As Double = BorZ
           For Itr As Integer = 0 To GeoRow.GetUpperBound(0)
@@ -412,7 +412,7 @@ Partial Public Class GeoBoreImport
           If BorPos.X = 0 Or BorPos.Y = 0 Then SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Borehole [" & BorNam & "] Coordinates Absent !!!", True)
           If BorPos.Z = 0 Then SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Borehole [" & BorNam & "] Elevation Absent !!!", True)
           Dim BreSit As DataTable = GeoBoreSupport.NewBoreEmpty
-          Dim GeoRow As DataRow() = HdrHlg.Select("HOLE_ID = '" & BorNam & "'")
+          Dim GeoRow As DataRow() = HdrHlg.Select("HOLE_ID = '" & BorNam.Replace("'", "''") & "'")
           If GeoRow.Length > 0 Then
             Dim Trk As Double = 0 : Dim Trz As Double = BorPos.Z
             For Itr1 As Integer = 0 To GeoRow.GetUpperBound(0)
@@ -426,7 +426,7 @@ Partial Public Class GeoBoreImport
               BreSgm.Item("Code") = GeoSgm.Item("GEOL_LEG")
               ' The abbreviation description is used only when exactly one ABBR_CODE matches. With
               ' no match or several, GEOL_GEOL is used.
-              Dim GeoDes() As DataRow = HdrHld.Select("ABBR_CODE = '" & GeoSgm("GEOL_LEG") & "'")
+              Dim GeoDes() As DataRow = If(HdrHld.Columns.Contains("ABBR_CODE"), HdrHld.Select("ABBR_CODE = '" & GeoSgm("GEOL_LEG") & "'"), New DataRow() {})
               If GeoDes.Length = 1 Then
                 BreSgm.Item("Description") = GeoDes(0).Item("ABBR_DESC")
               Else
@@ -532,7 +532,7 @@ Partial Public Class GeoBoreImport
                 ' Sample rows are matched by the point table's name field, so that field name must
                 ' also exist in the sample table. Ascending top depth makes the depth and
                 ' elevation totals run downward.
-                Dim GeoFil As String = GinNam.Text & " = '" & BorNam & "'"
+                Dim GeoFil As String = GinNam.Text & " = '" & BorNam.Replace("'", "''") & "'"
                 Dim GeoSrt As String = GinDep.Text & " ASC"
                 Dim GeoRow As DataRow() = BorGeo.Select(GeoFil, GeoSrt)
                 If GeoRow.Length > 0 Then
@@ -547,7 +547,7 @@ Partial Public Class GeoBoreImport
                     If BgnDep.Length > 0 AndAlso EndDep.Length > 0 Then
                       ' Both strings are converted numerically. Depth 2 and Bottom 5.5 give 3.5.
                       SgmThk = EndDep - BgnDep
-                      Dim GeoCod As String = GeoSgm.Item(GinCod.Text) : If GeoCod.Length = 0 Then GeoCod = "???"
+                      Dim GeoCod As String = GeoSgm.Item(GinCod.Text).ToString : If GeoCod.Length = 0 Then GeoCod = "???"
                       Dim GeoStr As String = ""
                       ' The description comes from the chosen field. If none is chosen, it comes
                       ' from the code strata table when exactly one code matches. Otherwise it
@@ -613,6 +613,7 @@ Partial Public Class GeoBoreImport
       If IO.File.Exists(GinDbs.Text) Then
         Cursor = Windows.Forms.Cursors.WaitCursor : SupGenSystem.DoEvents()
         Dim TblLst As List(Of String) = AppSupport.DbGetTableList(GinDbs.Text)
+        GinPts.Items.Clear() : GinSmp.Items.Clear()
         GinPts.Items.AddRange(TblLst.ToArray)
         ' Defaults are chosen only when a table of that name exists.
         If SupGenForms.Includes(GinPts, "POINT") Then GinPts.Text = "POINT"
@@ -633,6 +634,7 @@ Partial Public Class GeoBoreImport
   Private Sub GinPts_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles GinPts.SelectedIndexChanged
     Cursor = Windows.Forms.Cursors.WaitCursor : SupGenSystem.DoEvents()
     Dim PntLst As List(Of String) = AppSupport.DbGetFieldList(GinDbs.Text, GinPts.Text)
+    GinNam.Items.Clear() : GinNor.Items.Clear() : GinEas.Items.Clear() : GinElv.Items.Clear() : GinTot.Items.Clear()
     GinNam.Items.AddRange(PntLst.ToArray)
     GinNor.Items.AddRange(PntLst.ToArray)
     GinEas.Items.AddRange(PntLst.ToArray)
@@ -660,6 +662,7 @@ Partial Public Class GeoBoreImport
   Private Sub GinSmp_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles GinSmp.SelectedIndexChanged
     Cursor = Windows.Forms.Cursors.WaitCursor : SupGenSystem.DoEvents()
     Dim SmpLst As List(Of String) = AppSupport.DbGetFieldList(GinDbs.Text, GinSmp.Text)
+    GinCod.Items.Clear() : GinDes.Items.Clear() : GinDep.Items.Clear() : GinBot.Items.Clear() : GinStr.Items.Clear() : GinCom.Items.Clear()
     GinCod.Items.AddRange(SmpLst.ToArray)
     GinDes.Items.AddRange(SmpLst.ToArray)
     GinDep.Items.AddRange(SmpLst.ToArray)
