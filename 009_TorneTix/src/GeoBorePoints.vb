@@ -138,7 +138,7 @@ Public Class GeoBorePoints
 
                       For NdxVal As Integer = StrKV.Value.BegInd To StrKV.Value.EndInd
 
-                        If NewDat.Rows(NdxVal).Item(FldNam).isvalid Then
+                        If IsNumeric(NewDat.Rows(NdxVal).Item(FldNam)) Then
 
                           DepTot = NewDat.Rows(NdxVal).Item("Thick")
                           VisAvg += DepTot * CDbl(NewDat.Rows(NdxVal).Item(FldNam))
