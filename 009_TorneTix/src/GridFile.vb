@@ -347,13 +347,13 @@ Public Class GridFile
                             While Rdr.BaseStream.Position < Rdr.BaseStream.Length
                                 Dim CurOfs As Integer = ReadInt32(Rdr, True)
                                 Dim CurSiz = ReadInt32(Rdr, True)
-                                If CurSiz > 0 Then TileDct.Add(CurOfs * 2, CurSiz * 2)
+                                TileDct.Add(TileDct.Count, CInt(IIf(CurSiz > 0, CurOfs * 2, -1)))
                             End While
                             Rdr.Close()
                         End Using
                         Dim TilOfsLst As New List(Of Integer)
                         For Each kvp In TileDct
-                            TilOfsLst.Add(kvp.Key)
+                            TilOfsLst.Add(kvp.Value)
                         Next
                         Using Rdr As New BinaryReader(File.Open(FilNam, FileMode.Open, FileAccess.Read))
                             Rdr.BaseStream.Seek(0, SeekOrigin.Begin)
@@ -362,7 +362,7 @@ Public Class GridFile
                             Dim BltCol As Integer = ReadInt32(Rdr, True)
                             Rdr.BaseStream.Seek(72, SeekOrigin.Current)
                             Dim TilNum As Integer = 0
-                            Dim TilColCnt As Integer = CInt(IIf(_NumCol = MapCol, 1, (_NumCol \ MapCol) + 1))
+                            Dim TilColCnt As Integer = (_NumCol + MapCol - 1) \ MapCol
                             Dim TilRowCnt As Integer = TileDct.Count \ TilColCnt
                             Dim ElvVal As Single = 0
                             Call ProgressInit(ActEdt, "Extracting: ", TilRowCnt)
@@ -370,6 +370,7 @@ Public Class GridFile
                                 Dim RowStrInd As Integer = i * MapRow
                                 For j = 0 To TilColCnt - 1
                                     Dim ColStrInd As Integer = j * MapCol
+                                    If TilOfsLst(TilNum) < 0 Then TilNum += 1 : Continue For
                                     Rdr.BaseStream.Seek(TilOfsLst(TilNum) + 2, SeekOrigin.Begin)
                                     For k = 0 To MapRow - 1
                                         Dim CurRow As Integer = RowStrInd + k
@@ -475,11 +476,11 @@ Public Class GridFile
                         End If
                         _NulVal = -32768
                         _PrjCod = CType(IIf(PrjCod > 100, PrjCod, 0), String)
-                        _DesStr = "Horz Units: " & Choose(HrzUni, "Degrees", "Meters", "International Feet", "US Survey Feet")
+                        _DesStr = "Horz Units: " & Choose(HrzUni + 1, "Degrees", "Meters", "International Feet", "US Survey Feet")
+                        _ValSur = True
                     End If
                     Rdr.Close()
                 End Using
-                _ValSur = True
             Case ".DEM"
                 Dim Pnts As New List(Of Point3d)
                 Using Rdr As New BinaryReader(File.Open(FilNam, FileMode.Open, FileAccess.Read))
@@ -544,6 +545,7 @@ Public Class GridFile
                 Next
                 _ValSur = True
             Case ".DT0", ".DT1"
+                FileOpen(1, FilNam, Microsoft.VisualBasic.OpenMode.Binary)
                 Dim TitStr = InputString(1, 3)
                 If TitStr = "UHL" Then
                     Seek(1, 1)
@@ -557,9 +559,9 @@ Public Class GridFile
                     _NumCol = CInt(Mid(TitStr, 286, 4))
                     TitStr = InputString(1, 2700)
                     Select Case IO.Path.GetExtension(FilNam).ToUpper
-                        Case "DT0" : _CelWid = 1000 : _CelHgt = 1000
-                        Case "DT1" : _CelWid = 100 : _CelHgt = 100
-                        Case "DT2" : _CelWid = 30 : _CelHgt = 30
+                        Case ".DT0" : _CelWid = 1000 : _CelHgt = 1000
+                        Case ".DT1" : _CelWid = 100 : _CelHgt = 100
+                        Case ".DT2" : _CelWid = 30 : _CelHgt = 30
                     End Select
                     If Not HdrOnl Then
                         ReDim _ElvDat(_NumRow - 1, _NumCol - 1)
@@ -569,7 +571,7 @@ Public Class GridFile
                             TitStr = InputString(1, 3)
                             FileGet(1, ColVal)
                             FileGet(1, Rec)
-                            For J As Long = 1 To _NumRow
+                            For J As Long = 0 To _NumRow - 1
                                 FileGet(1, GrdVal)
                                 GrdVal = CShort(SupGenConvert.EndianInt32(GrdVal))
                                 _ElvDat(J, I) = GrdVal
@@ -578,6 +580,7 @@ Public Class GridFile
                         Next
                     End If
                 End If
+                FileClose(1)
                 _ValSur = True
             Case ".E00"
                 Dim CurGrd As String = ""
@@ -614,7 +617,7 @@ Public Class GridFile
                                             _ElvDat(LinCnt, ColCnt) = _NulVal
                                         Next
                                     Next
-                                    LinCnt = 1 : ColCnt = 1 : CurGrd = "GRD"
+                                    LinCnt = 0 : ColCnt = 0 : CurGrd = "GRD"
                                 Else
                                     EndGrd = True
                                 End If
@@ -632,7 +635,7 @@ Public Class GridFile
                                             Else
                                                 _ElvDat(LinCnt, ColCnt) = DblVal
                                             End If
-                                            If ColCnt = _NumCol Then ColCnt = 1 : LinCnt += 1 : Exit Do Else ColCnt += 1
+                                            If ColCnt = _NumCol - 1 Then ColCnt = 0 : LinCnt += 1 : Exit Do Else ColCnt += 1
                                         End If
                                         wdth = CShort(wdth + 14) : Iter = CShort(Iter + 1)
                                     Loop Until Iter > 5
@@ -660,7 +663,7 @@ Public Class GridFile
                             End If
                         End While
                         FileClose(1)
-                        Dim StrArr As Array = NumStr.Trim.Split(" ")
+                        Dim StrArr As String() = NumStr.Trim.Split(" ")
                         _MinEas = StrArr(3).ToDouble
                         _MinNor = StrArr(5).ToDouble
                         _MaxEas = StrArr(4).ToDouble
@@ -675,8 +678,8 @@ Public Class GridFile
                         If Not HdrOnl Then
                             Dim ElvNum As Long = 8
                             ReDim _ElvDat(_NumRow - 1, _NumCol - 1)
-                            For I As Long = 1 To _NumRow
-                                For J As Long = 1 To _NumCol
+                            For I As Long = 0 To _NumRow - 1
+                                For J As Long = 0 To _NumCol - 1
                                     ElvNum += 1
                                     Dim ElvVal As Double = StrArr(ElvNum).ToDouble
                                     If ElvVal < _MinElv Or ElvVal > _MaxElv Then
@@ -914,7 +917,7 @@ Public Class GridFile
                 File.Delete(ZipFilNam)
         End Select
         If _ValSur Then
-            If _MaxEas = 0 And _MaxNor = 0 Then
+            If (_MaxEas = 0 Or _MaxEas = Double.MinValue) And (_MaxNor = 0 Or _MaxNor = Double.MinValue) Then
                 _MaxEas = _MinEas + (_CelWid * (_NumCol - 1))
                 _MaxNor = _MinNor + (_CelHgt * (_NumRow - 1))
             End If
