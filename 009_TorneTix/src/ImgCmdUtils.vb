@@ -239,6 +239,7 @@ Public Module ImgCmdUtils
                             ' https://en.wikipedia.org/wiki/Exchangeable_image_file_format
 
                             Dim ImgBmp As New Bitmap(TmpPth)
+                            Try
 
                             ' WMI Coordinate Projection: 0x0000
                             PropItemPost(ImgBmp, 0, 1, 4, "2200", True)
@@ -254,7 +255,7 @@ Public Module ImgCmdUtils
                             PropItemPost(ImgBmp, 4, 5, 24, ObjPnt.X.ToString, True)
                             PropItemPost(ImgBmp, 3, 2, 2, IIf(ObjPnt.X > 0, "E", "W"), True)
                             ' GPS Altitude: 0x0006
-                            PropItemPost(ImgBmp, 6, 5, 8, ObjPnt.Z.ToString, True)
+                            PropItemPost(ImgBmp, 6, 5, 8, Math.Abs(ObjPnt.Z).ToString, True)
                             ' Altitude reference 0 means above sea level and 1 means below. Zero
                             ' altitude gets 1.
                             PropItemPost(ImgBmp, 5, 1, 1, IIf(ObjPnt.Z > 0, "0", "1"), True)
@@ -268,10 +269,12 @@ Public Module ImgCmdUtils
 
                             ' Overwrite existing file with one having correct header
                             ImgBmp.Save(ImgNam)
+                            Finally
                             ' The bitmap must be released before the temporary file can be
                             ' deleted.
                             ImgBmp.Dispose()
                             File.Delete(TmpPth)
+                            End Try
                             ' Only images that were actually rewritten are counted.
                             ImgCnt += 1
 
@@ -505,7 +508,7 @@ Public Module ImgCmdUtils
                         Dim ImgSrc As String = ImgDef.SourceFileName
                         Dim ImgExt As String = Path.GetExtension(ImgSrc)
                         Dim ImgFrt As String = ImgSrc.Replace(ImgExt, "")
-                        Dim Extnon As String = ImgExt.Substring(0, 2) & ImgExt.Substring(3, 1)
+                        Dim Extnon As String = ImgExt.Substring(0, 2) & ImgExt.Substring(ImgExt.Length - 1, 1)
                         Dim ImgWld As String = ImgSrc.Replace(ImgExt, "") & Extnon.ToLower & "w"
 
                         'Write World File
@@ -699,7 +702,7 @@ DrawTile:
                                 ' estimate gives a zero numerator or denominator. For example,
                                 ' zero altitude is never written.
                                 If SetVal <> "NaN" Then
-                                    RationalEstimate(Val(SetVal), NumWrk, DenWrk)
+                                    RationalEstimate(CDbl(SetVal), NumWrk, DenWrk)
                                     Array.Copy(System.BitConverter.GetBytes(CInt32(NumWrk)), 0, ValWrk, 0, 4)
                                     Array.Copy(System.BitConverter.GetBytes(CInt32(DenWrk)), 0, ValWrk, 4, 4)
                                 End If
@@ -721,8 +724,8 @@ DrawTile:
         Dim ImgFrt As String = ImgFil.Replace(ImgExt, "")
         ' The world file extension is built from the first and last letters of the image extension
         ' plus "w", so ".tif" gives ".tfw" and ".jpg" gives ".jgw". The extension must have at
-        ' least four characters, dot included.
-        Dim Extnon As String = ImgExt.Substring(0, 2) & ImgExt.Substring(3, 1)
+        ' least two characters, dot included.
+        Dim Extnon As String = ImgExt.Substring(0, 2) & ImgExt.Substring(ImgExt.Length - 1, 1)
         Dim WrlFil As String = ImgFil.Replace(ImgExt, "") & Extnon.ToLower & "w"
         If File.Exists(WrlFil) Then
 
@@ -745,7 +748,7 @@ DrawTile:
         Else
 
             ' Check for Embedded Information
-            Using FStr As New FileStream(ImgFil, FileMode.Open)
+            Using FStr As New FileStream(ImgFil, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 Using BmpWrk As Bitmap = Image.FromStream(FStr)
 
                     For Each PrpItm As Imaging.PropertyItem In BmpWrk.PropertyItems
