@@ -165,7 +165,9 @@ Public Class ImgTmsTiles
                 MsgBox(ex.ToString)
             End Try
         Else
+            Dim oldimg As Image = VuePic.Image
             VuePic.Image = New Bitmap(VuePan.Width, VuePan.Height)
+            If oldimg IsNot Nothing Then oldimg.Dispose()
             Dim picrct As New System.Drawing.Rectangle(New Point, New Size(VuePan.Width, VuePan.Height))
             Dim pictxt As String = "Confirm configuration and" & vbCrLf & "select desired zoom level !"
             Dim picfnt As New System.Drawing.Font("Arial", 16)
@@ -176,6 +178,7 @@ Public Class ImgTmsTiles
                     picgrh.DrawString(pictxt, picfnt, MsgCol, picrct, pictxr)
                 End Using
             End Using
+            picfnt.Dispose()
             TilLbl.Text = SrvCod.Text & " 0" & " Rows, " & 0 & " Columns, 0 Tiles"
             VuePic.Refresh()
         End If
@@ -326,6 +329,7 @@ Public Class ImgTmsTiles
         ImgIns.Enabled = True
     End Sub
     Private Sub ZomLev_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ZomLev.SelectedIndexChanged
+        ImgIns.Enabled = False
         If Not IsInit AndAlso Not SelChg AndAlso SupExtExtents3d.IsValid(WldExt) Then
             TilWin = Project.TileWindow(GeoExt, CInt(ZomLev.Text))
             WindowViewReset()
@@ -368,7 +372,7 @@ Public Class ImgTmsTiles
                         Dim xpos As Integer = 0
                         For col As Integer = TilWin.ColMin To TilWin.ColMax
                             Dim filpth As String = MapDefault.GenWebFol & "\" & tilcod & "-" & tilzom & "-" & col & "-" & row & "." & FilExt.Text.ToLower
-                            Dim filbmp As New Bitmap(256, 256)
+                            Dim filbmp As Bitmap = Nothing
                             If Not IO.File.Exists(filpth) Then
                                 Dim lognam As String = UsrNam.Text
                                 Dim logpsw As String = PasWrd.Text
@@ -384,20 +388,26 @@ Public Class ImgTmsTiles
                                 End Select
                                 Dim webreq As Net.HttpWebRequest = System.Net.WebRequest.Create(webpth)
                                 If IsValid(lognam) AndAlso IsValid(logpsw) Then webreq.Credentials = New Net.NetworkCredential(lognam, logpsw)
-                                Dim webrsp As Net.HttpWebResponse = webreq.GetResponse
-                                Dim imgstm As IO.Stream = webrsp.GetResponseStream
-                                Dim imgfil As Image = Image.FromStream(imgstm)
-                                filbmp = imgfil.Clone
-                                imgfil.Save(filpth)
-                                webrsp.Close()
+                                Using webrsp As Net.HttpWebResponse = webreq.GetResponse
+                                    Using imgstm As IO.Stream = webrsp.GetResponseStream
+                                        Using imgfil As Image = Image.FromStream(imgstm)
+                                            filbmp = New Bitmap(imgfil)
+                                            imgfil.Save(filpth)
+                                        End Using
+                                    End Using
+                                    webrsp.Close()
+                                End Using
                                 faddlt = faddlt + 1
                             Else
-                                filbmp = Image.FromFile(filpth)
+                                Using cacimg As Image = Image.FromFile(filpth)
+                                    filbmp = New Bitmap(cacimg)
+                                End Using
                             End If
                             Dim drwpnt As New Point(xpos, ypos)
                             Dim drwsiz As New Size(256, 256)
                             Dim drwrct As New Rectangle(drwpnt, drwsiz)
                             imggph.DrawImage(filbmp, drwrct)
+                            filbmp.Dispose()
                             xpos = xpos + 256
                             ProgressBump(ActEdt)
                         Next
@@ -408,8 +418,13 @@ Public Class ImgTmsTiles
                 EchoString(ActEdt, tilmsg & ", " & Format((TilWin.TotCnt - faddlt) / TilWin.TotCnt, "0%") & " Cached.", True)
                 TmpFil = IO.Path.GetTempPath & "tempfile." & FilExt.Text.ToLower
                 imgbmp.Save(TmpFil, FormatByExt(TmpFil))
+                imgbmp.Dispose()
                 Using fs As IO.FileStream = New IO.FileStream(TmpFil, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
-                    VuePic.Image = Image.FromStream(fs)
+                    Using fsimg As Image = Image.FromStream(fs)
+                        Dim oldimg As Image = VuePic.Image
+                        VuePic.Image = New Bitmap(fsimg)
+                        If oldimg IsNot Nothing Then oldimg.Dispose()
+                    End Using
                     fs.Close()
                 End Using
                 TileDrawGrid()
