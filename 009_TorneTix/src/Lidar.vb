@@ -5,6 +5,7 @@ Imports BrxDbo = Teigha.DatabaseServices
 Imports BrxCom = Teigha.Colors
 Imports System.Drawing
 Imports System.IO
+Imports System.Globalization
 #End Region
 
 #Region "LidarTypes Namespace"
@@ -26,6 +27,7 @@ Private Disposed As Boolean = False
 Protected Overridable Sub Dispose(ByVal Disposing As Boolean)
 	If Not Me.Disposed Then
 		If Disposing Then
+			If _LazObj IsNot Nothing Then Close()
 		End If
 	End If
 	Disposed = True
@@ -74,9 +76,9 @@ Public Sub GetPoint()
 		_PntInt = _LazObj.point.intensity
 	End If
 	Dim txClr As UShort() = _LazObj.point.rgb
-	' If any channel is above 256, all three are divided by 256 together so their ratios hold. For
+	' If any channel is above 255, all three are divided by 256 together so their ratios hold. For
 	' example, 65535 \ 256 gives 255.
-	If txClr(0) > 256 OrElse txClr(1) > 256 OrElse txClr(2) > 256 Then
+	If txClr(0) > 255 OrElse txClr(1) > 255 OrElse txClr(2) > 255 Then
 		txClr(0) \= 256
 		txClr(1) \= 256
 		txClr(2) \= 256
@@ -100,7 +102,7 @@ Public Function GetRecord() As CloudSupport.CloudPoint
 	tmpPnt.C = _LazObj.point.classification
 	tmpPnt.I = _LazObj.point.intensity
 	Dim txClr As UShort() = _LazObj.point.rgb
-	If txClr(0) > 256 OrElse txClr(1) > 256 OrElse txClr(2) > 256 Then
+	If txClr(0) > 255 OrElse txClr(1) > 255 OrElse txClr(2) > 255 Then
 		txClr(0) \= 256
 		txClr(1) \= 256
 		txClr(2) \= 256
@@ -167,6 +169,7 @@ Public ReadOnly Property Northing As Double
 End Property
 
 Public Function Open(ByVal LazFil As String) As Boolean
+	If _LazObj IsNot Nothing Then Close()
 	_LazObj = New LASzip.Net.laszip
 	_LazObj.open_reader(LazFil, Nothing)
 	Dim Min3d As New BrxGeo.Point3d(_LazObj.header.min_x, _LazObj.header.min_y, _LazObj.header.min_z)
@@ -217,11 +220,11 @@ Public Class LidarWriter
 	End Sub
 
 	''' <summary>
-	''' Each new writer overwrites the same fixed file name in the temp folder.
+	''' Each new writer uses its own uniquely named file in the temp folder.
 	''' </summary>
 	Public Sub New()
 		_BegTim = Now
-		_TmpFil = Path.GetTempPath() & "tempfile.txt"
+		_TmpFil = Path.GetTempPath() & Guid.NewGuid().ToString("N") & ".txt"
 		_TarStr = New StreamWriter(_TmpFil, False, System.Text.Encoding.Default)
 		If _CmdEch Then
 			SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Storing Lidar Points ... ", False)
@@ -234,6 +237,8 @@ Public Class LidarWriter
 	Protected Overridable Sub Dispose(ByVal Disposing As Boolean)
 		If Not Me.Disposed Then
 			If Disposing Then
+				If _TarStr IsNot Nothing Then _TarStr.Dispose()
+				If _TmpFil <> "" Then File.Delete(_TmpFil)
 			End If
 		End If
 		Disposed = True
@@ -269,11 +274,13 @@ Public Class LidarWriter
 	''' </summary>
 	Public Sub AddPoint()
 		If Not _HasInt AndAlso Not _HasCol Then
-			_TarStr.WriteLine(String.Format("{0},{1},{2},{3}", _PntEas, _PntNor, _PntElv, _PntCla))
+			_TarStr.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0},{1},{2},{3}", _PntEas, _PntNor, _PntElv, _PntCla))
 		ElseIf Not _HasInt AndAlso _HasCol Then
-			_TarStr.WriteLine(String.Format("{0},{1},{2},{3},{4},{5},{6}", _PntEas, _PntNor, _PntElv, _PntCla, _PntCol.R, _PntCol.G, _PntCol.B))
+			_TarStr.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0},{1},{2},{3},{4},{5},{6}", _PntEas, _PntNor, _PntElv, _PntCla, _PntCol.R, _PntCol.G, _PntCol.B))
+		ElseIf _HasInt AndAlso Not _HasCol Then
+			_TarStr.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0},{1},{2},{3},{4}", _PntEas, _PntNor, _PntElv, _PntInt, _PntCla))
 		ElseIf _HasInt AndAlso _HasCol Then
-			_TarStr.WriteLine(String.Format("{0},{1},{2},{3},{4},{5},{6},{7}", _PntEas, _PntNor, _PntElv, _PntInt, _PntCla, _PntCol.R, _PntCol.G, _PntCol.B))
+			_TarStr.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0},{1},{2},{3},{4},{5},{6},{7}", _PntEas, _PntNor, _PntElv, _PntInt, _PntCla, _PntCol.R, _PntCol.G, _PntCol.B))
 		End If
 		_PntCnt += 1
 	End Sub
@@ -363,6 +370,7 @@ Public Class LidarWriter
 				.StartInfo.Arguments = "-i " & SupExtStrings.InQuotes(_TmpFil, Chr(34)) & " -o " & SupExtStrings.InQuotes(LazFil, Chr(34)) & " -iparse " & ColStr
 				.StartInfo.FileName = TxtFil
 				.Start()
+				.StandardOutput.ReadToEnd()
 				' Blocks until the packer exits.
 				.WaitForExit()
 			End With
@@ -403,6 +411,7 @@ Public Module LidarConverter
 				.StartInfo.Arguments = "-i " & SupExtStrings.InQuotes(SrcFil, Chr(34)) & " -compatible -o " & SupExtStrings.InQuotes(TarFil, Chr(34))
 				.StartInfo.FileName = TxtFil
 				.Start()
+				.StandardOutput.ReadToEnd()
 				.WaitForExit()
 			End With
 		End Using
