@@ -101,6 +101,10 @@ Public Class MapSetForm
         ' Assigned after every value is set, so the grid shows the loaded values.
         PrpGrd.SelectedObject = SetObj
 
+        'Read Regex Setting from Registry
+        DesReg.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", "AppPntSet", "DesReg", DesReg.Checked))
+        AutTog.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", "AppPntSet", "PntFmt", AutTog.Checked))
+
         'Full Descriptions
         If Points.DesDic.Count > 0 Then
             For Each kvp As KeyValuePair(Of String, String) In Points.DesDic
@@ -186,15 +190,15 @@ Public Class MapSetForm
                     For Row As Integer = 0 To AutGrd.RowCount - 2
                         ' Keys are trimmed before the duplicate check, so " A" and "A" collide and
                         ' only the first is kept.
-                        Dim Match As String = AutGrd("AutFnd", Row).Value.ToString.Trim
+                        Dim Match As String = Convert.ToString(AutGrd("AutFnd", Row).Value).Trim
                         If Not AutDic.ContainsKey(Match) Then
                             Dim AutFmt As New Points.PointFormat
-                            AutFmt.VisSta = AutGrd("AutVis", Row).Value.ToString.Trim
-                            AutFmt.InsLay = AutGrd("AutIns", Row).Value.ToString.Trim
-                            AutFmt.InsCol = AutGrd("AutCol", Row).Value.ToString.Trim
-                            AutFmt.PntLay = AutGrd("AutPnt", Row).Value.ToString.Trim
-                            AutFmt.ElvLay = AutGrd("AutElv", Row).Value.ToString.Trim
-                            AutFmt.DesLay = AutGrd("AutDes", Row).Value.ToString.Trim
+                            AutFmt.VisSta = Convert.ToString(AutGrd("AutVis", Row).Value).Trim
+                            AutFmt.InsLay = Convert.ToString(AutGrd("AutIns", Row).Value).Trim
+                            AutFmt.InsCol = Convert.ToString(AutGrd("AutCol", Row).Value).Trim
+                            AutFmt.PntLay = Convert.ToString(AutGrd("AutPnt", Row).Value).Trim
+                            AutFmt.ElvLay = Convert.ToString(AutGrd("AutElv", Row).Value).Trim
+                            AutFmt.DesLay = Convert.ToString(AutGrd("AutDes", Row).Value).Trim
                             ' CDbl parses with the current culture's number format.
                             AutFmt.SclFac = CDbl(AutGrd("AutScl", Row).Value.ToString.Trim)
                             AutFmt.RotAng = CDbl(AutGrd("AutRot", Row).Value.ToString.Trim)
@@ -294,8 +298,8 @@ Public Class MapSetForm
                     ' Columns are read by index: 0 is Find and 1 is Replace.
                     For Row As Integer = 0 To DrtGrd.RowCount - 2
                         ' Trimmed keys that repeat keep only the first row.
-                        Dim RawKey As String = DrtGrd(0, Row).Value.ToString.Trim
-                        Dim FulStr As String = DrtGrd(1, Row).Value.ToString.Trim
+                        Dim RawKey As String = Convert.ToString(DrtGrd(0, Row).Value).Trim
+                        Dim FulStr As String = Convert.ToString(DrtGrd(1, Row).Value).Trim
                         If Not FulDes.ContainsKey(RawKey) Then
                             FulDes.Add(RawKey, FulStr)
                         End If
@@ -423,13 +427,13 @@ Public Class MapSetForm
         SupExtRegistry.RegPutValue("MapWorks", "AppPntSet", "PntFmt", AutTog.Checked)
 
         'Write Full Descriptions
-        If DrtGrd.RowCount > 1 Then
+        If DrtGrd.RowCount > 1 OrElse Points.DesDic.Count > 0 Then
             ' The shared dictionary is rebuilt in grid order. When trimmed keys repeat, the first
             ' row wins and later rows are dropped.
             Points.DesDic.Clear()
             For Row As Integer = 0 To DrtGrd.RowCount - 2
-                Dim RawKey As String = DrtGrd(0, Row).Value.ToString.Trim
-                Dim FulStr As String = DrtGrd(1, Row).Value.ToString.Trim
+                Dim RawKey As String = Convert.ToString(DrtGrd(0, Row).Value).Trim
+                Dim FulStr As String = Convert.ToString(DrtGrd(1, Row).Value).Trim
                 If Not Points.DesDic.ContainsKey(RawKey) Then
                     Points.DesDic.Add(RawKey, FulStr)
                 End If
@@ -440,20 +444,20 @@ Public Class MapSetForm
         End If
 
         'Write Automatic Formatting
-        If AutGrd.RowCount > 1 Then
+        If AutGrd.RowCount > 1 OrElse Points.AutDic.Count > 0 Then
             ' Same rebuild as the descriptions table: grid order, trimmed keys, first duplicate
             ' wins.
             Points.AutDic.Clear()
             For Row As Integer = 0 To AutGrd.RowCount - 2
-                Dim Match As String = AutGrd("AutFnd", Row).Value.ToString.Trim
+                Dim Match As String = Convert.ToString(AutGrd("AutFnd", Row).Value).Trim
                 If Not Points.AutDic.ContainsKey(Match) Then
                     Dim AutFmt As New Points.PointFormat
-                    AutFmt.VisSta = AutGrd("AutVis", Row).Value.ToString.Trim
-                    AutFmt.InsLay = AutGrd("AutIns", Row).Value.ToString.Trim
-                    AutFmt.InsCol = AutGrd("AutCol", Row).Value.ToString.Trim
-                    AutFmt.PntLay = AutGrd("AutPnt", Row).Value.ToString.Trim
-                    AutFmt.ElvLay = AutGrd("AutElv", Row).Value.ToString.Trim
-                    AutFmt.DesLay = AutGrd("AutDes", Row).Value.ToString.Trim
+                    AutFmt.VisSta = Convert.ToString(AutGrd("AutVis", Row).Value).Trim
+                    AutFmt.InsLay = Convert.ToString(AutGrd("AutIns", Row).Value).Trim
+                    AutFmt.InsCol = Convert.ToString(AutGrd("AutCol", Row).Value).Trim
+                    AutFmt.PntLay = Convert.ToString(AutGrd("AutPnt", Row).Value).Trim
+                    AutFmt.ElvLay = Convert.ToString(AutGrd("AutElv", Row).Value).Trim
+                    AutFmt.DesLay = Convert.ToString(AutGrd("AutDes", Row).Value).Trim
                     AutFmt.SclFac = CDbl(AutGrd("AutScl", Row).Value.ToString.Trim)
                     AutFmt.RotAng = CDbl(AutGrd("AutRot", Row).Value.ToString.Trim)
                     Points.AutDic.Add(Match, AutFmt)
