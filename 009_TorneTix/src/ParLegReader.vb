@@ -194,6 +194,7 @@ Public Class ParLegReader
             End Select
             Me.Text = DiaCap & " [" & OpnPth & "]"
             PrcTxt.PerformClick()
+            WrkGrd.ResumeLayout()
         End If
 
         DesTxt.Focus()
@@ -352,6 +353,7 @@ Public Class ParLegReader
 
                     Dim PasStr As String = SetLin
                     PasStr = StripDouble(PasStr).Trim
+                    Dim OrgStr As String = PasStr
                     ' Splitting N4 into N 4 makes the quadrant letter a word of its own for
                     ' NorLst.
                     For I As Integer = 0 To 9
@@ -365,18 +367,25 @@ Public Class ParLegReader
                     Dim TxtChr As String
                     Dim TxtWri As New WordIndex
                     Dim TxtWrl As New List(Of WordIndex)
+                    Dim OrgPos As Int32 = 0
+                    Dim ShfCnt As Int32 = 0
                     For CouInd As Int32 = 1 To PasStr.Length
                         TxtChr = PasStr.Substring(CouInd - 1, 1)
+                        If OrgPos >= OrgStr.Length OrElse OrgStr.Substring(OrgPos, 1) = TxtChr Then
+                            OrgPos += 1
+                        Else
+                            ShfCnt += 1
+                        End If
                         If TxtChr = " " Then
                             ' WrdLen counts the word before its semicolons are removed from
                             ' WrdStr.
                             TxtWri.WrdStr = TxtWrd.Replace(";", "")
-                            TxtWri.WrdEnd = CouInd
+                            TxtWri.WrdEnd = CouInd - ShfCnt
                             TxtWri.WrdLen = TxtWrd.Length
                             TxtWrl.Add(TxtWri)
                             ' Add stored a copy of the structure, so resetting TxtWri does not
                             ' alter the stored word.
-                            TxtWri.WrdBeg = CouInd
+                            TxtWri.WrdBeg = CouInd - ShfCnt
                             TxtWri.WrdEnd = 0
                             TxtWrd = ""
                         Else
@@ -459,7 +468,7 @@ Public Class ParLegReader
                                 DesTxt.SetBackColor(BegChr + TxtWrl(ValRad.Item1).WrdBeg, _
                                                     BegChr + TxtWrl(ValRad.Item2).WrdEnd, _
                                                     Color.LightCyan)
-                                Dim BrgAzi As Double = Brg2Az(BrgVal.Substring(1, 2) & "." & BrgVal.Substring(3, 4))
+                                Dim BrgAzi As Double = If(BrgVal.Length > 6, Brg2Az(BrgVal.Substring(1, 2) & "." & BrgVal.Substring(3, 4)), 0.0)
                                 BulVal = New GenCurve("CR", DisVal.ToDouble, RadDis).BulFac.ToString
                                 If ValCur.Item2 > -1 Then
                                     DesTxt.SetBackColor(BegChr + TxtWrl(ValCur.Item1).WrdBeg, _
@@ -517,9 +526,11 @@ Public Class ParLegReader
                                                 BulVal = IIf(ValRig.Item1 > 0, _
                                                              Inverted(CurY4).ToString, _
                                                              CurY4.ToString)
-                                                DesTxt.SetBackColor(BegChr + TxtWrl(ValCur.Item1).WrdBeg, _
-                                                                    BegChr + TxtWrl(ValCur.Item2).WrdEnd, _
-                                                                    Color.PaleGreen)
+                                                If ValCur.Item1 > -1 AndAlso ValCur.Item2 > -1 Then
+                                                    DesTxt.SetBackColor(BegChr + TxtWrl(ValCur.Item1).WrdBeg, _
+                                                                        BegChr + TxtWrl(ValCur.Item2).WrdEnd, _
+                                                                        Color.PaleGreen)
+                                                End If
                                                 DesTxt.SetBackColor(BegChr + TxtWrl(ValRad.Item1).WrdBeg, _
                                                                     BegChr + TxtWrl(ValRad.Item2).WrdEnd, _
                                                                     Color.PaleGreen)
