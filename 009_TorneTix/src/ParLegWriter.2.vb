@@ -29,11 +29,13 @@ Partial Public Class ParLegWriter
             LasPnt = PrcPln.GetPoint3dAt(NumVer - 1)
             CurBlg = PrcPln.GetBulgeAt(NumVer - 1)
             If CurBlg <> 0 Then
-                PrvPnt = PrcPln.GetPoint3dAt(NumVer - 2)
-                CurPnt = PrcPln.GetPoint3dAt(NumVer - 1)
+                PrvPnt = PrcPln.GetPoint3dAt(NumVer - 1)
+                CurPnt = PrcPln.GetPoint3dAt(0)
                 Dim PrvSag As Double = (1 / CurBlg - CurBlg) * 0.5
                 CenX = (PrvPnt.X + CurPnt.X - (CurPnt.Y - PrvPnt.Y) * PrvSag) / 2
                 CenY = (PrvPnt.Y + CurPnt.Y + (CurPnt.X - PrvPnt.X) * PrvSag) / 2
+                PrvCen = New Point3d(CenX, CenY, 0.0)
+                PrvBlg = CurBlg
                 CurFlg = True
             End If
             ' The extra count adds the closing leg from the last vertex back to the first. Its
@@ -64,7 +66,7 @@ Partial Public Class ParLegWriter
         ' If StationOffset fails, the alignment placeholders stay in the text.
         If Me.AliLst.SelectedIndex > -1 AndAlso Alignments.StationOffset(Alignments.GetObjectId(Me.AliLst.Text), FirPnt.Y, FirPnt.X, AliSta, AliOff) Then
             ' A tolerance of zero accepts any offset.
-            Dim Valid As Boolean = CType(IIf(Convert.ToDouble(Me.TolVal.Value) > 0.0 AndAlso AliOff > Convert.ToDouble(Me.TolVal.Value), False, True), Boolean)
+            Dim Valid As Boolean = CType(IIf(Convert.ToDouble(Me.TolVal.Value) > 0.0 AndAlso Math.Abs(AliOff) > Convert.ToDouble(Me.TolVal.Value), False, True), Boolean)
             If Valid Then
                 ' The displayed name is whatever follows "|" and the character after it. For
                 ' example, "Site | Main" gives "Main".
@@ -362,7 +364,7 @@ Partial Public Class ParLegWriter
 
                 Dim NxtSta As Double, NxtOff As Double
                 If Me.AliLst.SelectedIndex > -1 AndAlso Alignments.StationOffset(Alignments.GetObjectId(Me.AliLst.Text), NxtPnt.Y, NxtPnt.X, NxtSta, NxtOff) Then
-                    Dim Valid As Boolean = CType(IIf(Convert.ToDouble(Me.TolVal.Value) > 0.0 AndAlso NxtOff > Convert.ToDouble(Me.TolVal.Value), False, True), Boolean)
+                    Dim Valid As Boolean = CType(IIf(Convert.ToDouble(Me.TolVal.Value) > 0.0 AndAlso Math.Abs(NxtOff) > Convert.ToDouble(Me.TolVal.Value), False, True), Boolean)
                     If Valid Then
                         SegStr = SegStr.Replace("[AliName]", CStr(IIf(Me.AliLst.Text.Contains("|"), Me.AliLst.Text.Substring(Me.AliLst.Text.IndexOf("|") + 2), Me.AliLst.Text)))
                         SegStr = SegStr.Replace("[AliSide]", CStr(IIf(NxtOff < 0.0, "left", "right")))
