@@ -165,7 +165,7 @@ Partial Public Class ParLegWriter
                 Case 1
                     useCnt = dcrPnt.RawDescription.Length
             End Select
-            If dcrPnt.FullDescription.Length > 0 Then
+            If useCnt > 0 Then
                 dcrRec.LocNor = dcrPnt.Northing
                 dcrRec.LocEas = dcrPnt.Easting
                 Select Case VarDic("DesSrc")
@@ -330,7 +330,7 @@ Partial Public Class ParLegWriter
             Try
                 ' Keeps the current selection's style and changes only the face and size. A size
                 ' the Font constructor refuses raises the ArgumentException handled below.
-                Me.RtfBox.Font = New Font(FntNam.Text, FntSiz.Text.ToSingle, RtfBox.SelectionFont.Style)
+                Me.RtfBox.Font = New Font(FntNam.Text, FntSiz.Text.ToSingle, If(RtfBox.SelectionFont Is Nothing, RtfBox.Font.Style, RtfBox.SelectionFont.Style))
             Catch ex As ArgumentException
                 MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Finally
@@ -424,7 +424,9 @@ Partial Public Class ParLegWriter
                 Try
                     ' The image is passed through the clipboard, which replaces whatever the user
                     ' had copied.
-                    Clipboard.SetDataObject(Image.FromFile(CurNam))
+                    Using UseImg As Image = Image.FromFile(CurNam)
+                        Clipboard.SetDataObject(UseImg, True)
+                    End Using
                     Dim ImgFmt As DataFormats.Format = DataFormats.GetFormat(DataFormats.Bitmap)
                     If RtfBox.CanPaste(ImgFmt) Then
                         RtfBox.Paste(ImgFmt)
