@@ -176,7 +176,7 @@ Partial Public Class ParLegWriter
         If Thousan > 0 Then
             FetStr = FetStr & HundredsTensUnits(Thousan) & "Billion "
         End If
-        Thousan = FetInt
+        If FetInt.Length > 0 Then Thousan = FetInt Else Thousan = 0
         If Thousan = 0 And CurStr = "" Then
             FetStr = "Zero "
         End If
@@ -568,6 +568,7 @@ Partial Public Class ParLegWriter
     Private Sub SetUnd_Click(sender As Object, e As EventArgs) Handles SetUnd.Click
         TplTyp.SelectedIndex = -1
         VariablesGet()
+        PrpFieldsSet()
         SetRtb.Clear()
         SetRtb.Modified = False
         TplTyp.SelectedIndex = 0
@@ -584,6 +585,7 @@ Partial Public Class ParLegWriter
     End Sub
 
     Private Sub SetExp_Click(sender As Object, e As EventArgs) Handles SetExp.Click
+        Dim PrvSel As Integer = TplTyp.SelectedIndex
         TplTyp.SelectedIndex = -1
         Using SavFil As New SaveFileDialog
             SavFil.Filter = "AlreMex Legal Description Settings (*.dld)|*.dld"
@@ -597,6 +599,7 @@ Partial Public Class ParLegWriter
                 VariablesExport(SavFil.FileName)
             End If
         End Using
+        TplTyp.SelectedIndex = PrvSel
     End Sub
 
     Private Sub SetSav_Click(sender As Object, e As EventArgs) Handles SetSav.Click
