@@ -63,6 +63,7 @@ Partial Public Class ParLegWriter
     Private Sub MainForm_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles MyBase.FormClosing
 
         RegPutValue("MapWorks", ObjKey, "SplCon", SplCon.Panel1.Width)
+        RegPutValue("MapWorks", ObjKey, "ParMul", ParMul.Checked)
         RegPutValue("MapWorks", ObjKey, "TolVal", TolVal.Value)
         RegPutValue("MapWorks", ObjKey, "FntNam", FntNam.Text)
         RegPutValue("MapWorks", ObjKey, "FntSiz", FntSiz.Text)
@@ -318,7 +319,7 @@ Partial Public Class ParLegWriter
 
                     Using ActTra As Transaction = ActDbs.TransactionManager.StartTransaction
                         BndPln = ToPolyline(BndSet)
-                        If RefSet.Count > 0 Then RefPln = ToPolyline(RefSet)
+                        RefPln = Nothing : If RefSet.Count > 0 Then RefPln = ToPolyline(RefSet)
                     End Using
 
                     ' Rotates the vertex order so the description starts at the picked origin.
