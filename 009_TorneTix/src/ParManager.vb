@@ -911,15 +911,23 @@ Partial Public Class ParManager
 
         Next
 
-        Dim ParKey As String = CStr(ParGrd(0, ParGrd.CurrentCell.RowIndex).Value)
+        If ParGrd.SelectedRows.Count() = 1 AndAlso ParGrd.CurrentCell IsNot Nothing Then
 
-        Using Trans As Transaction = ActDbs.TransactionManager.StartTransaction
+            Dim ParKey As String = CStr(ParGrd(0, ParGrd.CurrentCell.RowIndex).Value)
 
-            Parcels.SetExtended(ParKey, ExtPar, Nothing)
+            Using Trans As Transaction = ActDbs.TransactionManager.StartTransaction
 
-            Trans.Commit()
+                Parcels.SetExtended(ParKey, ExtPar, Nothing)
 
-        End Using
+                Trans.Commit()
+
+            End Using
+
+        Else
+
+            MsgBox("Select Only One Parcel!", MsgBoxStyle.Exclamation, Me.Text)
+
+        End If
 
     End Sub
 
