@@ -178,6 +178,7 @@ Public Class ParShapeRead
           Dim DbfNam As String = Path.ChangeExtension(ShpFil.Text, ".dbf")
           If (IO.File.Exists(DbfNam)) Then
             Dim DbfFlds As List(Of SupExtDataTable.DataField) = SupExtDataTable.DbfFields(DbfNam)
+            SitLst.Items.Clear() : NamLst.Items.Clear() : DesLst.Items.Clear() : FldGrd.Rows.Clear()
             For Each FieLoc As SupExtDataTable.DataField In DbfFlds
               SitLst.Items.Add(FieLoc.FldNam)
               NamLst.Items.Add(FieLoc.FldNam)
@@ -210,7 +211,7 @@ Public Class ParShapeRead
       Dim CrnOpt As PromptCornerOptions = New PromptCornerOptions(vbCrLf & "DS> Other Corner:", PntFst.Value)
       Dim PntSec As PromptPointResult = SupExtEditor.ActEdt.GetCorner(CrnOpt)
       If (PntSec.Status = PromptStatus.OK) Then
-        LocExt.AddPoint(PntFst.Value) : LocExt.AddPoint(PntSec.Value)
+        LocExt = New Extents3d(PntFst.Value, PntFst.Value) : LocExt.AddPoint(PntSec.Value)
         ' Min and max come from the extents, so corners may be picked in any order, e.g. (10,50)
         ' and (30,20) give East 10 to 30 and North 20 to 50.
         NorMin.Text = Format(LocExt.MinPoint.Y, "0.000")
