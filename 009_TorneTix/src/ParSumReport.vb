@@ -251,7 +251,7 @@ Public Class ParSumReport
                                     Dim ChdRad As Double = -1.0
                                     Dim MdpChd As Point3d
                                     For Each CodStr As String In SegStr
-                                        If CodStr.Substring(1, 1) = "=" Then
+                                        If CodStr.Length > 1 AndAlso CodStr.Substring(1, 1) = "=" Then
                                             Dim ValStr As String = CodStr.Substring(2)
                                             If ValStr.EndsWith("'") Then ValStr = ValStr.Substring(0, ValStr.Length - 1)
                                             Select Case CodStr.Substring(0, 1)
@@ -261,7 +261,7 @@ Public Class ParSumReport
                                                     ChdDis = SupExtStrings.ToDouble(ValStr)
                                                 Case "R"
                                                     ChdRad = SupExtStrings.ToDouble(ValStr)
-                                                Case Asc(63)
+                                                Case Chr(63)
                                                     ChdDeg = SupGenMath.Deg2Rad(SupGenConvert.Dms2DD(ValStr))
                                             End Select
                                         End If
@@ -294,10 +294,10 @@ Public Class ParSumReport
                                         BrgAzi = SupGenMath.AzimuthNormal(CurAzi + VtxBrg)
                                         NxtAzi = SupGenMath.AzimuthNormal(BrgAzi + 180.0 + SegAng)
                                     End If
-                                    ' Goes R from SegPt2 to the centre, then R out to the curve
-                                    ' end. The start here is the drawn vertex, not the running
-                                    ' traverse point.
-                                    SegPnt = SupGenMath.PntPolar(SupGenMath.PntPolar(SegPt2, BrgAzi, ChdRad, Double.MinValue), NxtAzi, ChdRad, Double.MinValue)
+                                    ' Goes R from SegPnt to the centre, then R out to the curve
+                                    ' end. The start here is the running traverse point, not the
+                                    ' drawn vertex.
+                                    SegPnt = SupGenMath.PntPolar(SupGenMath.PntPolar(SegPnt, BrgAzi, ChdRad, Double.MinValue), NxtAzi, ChdRad, Double.MinValue)
                                     DirAzi &= vbCrLf & "N:" & SegPnt.Y.ToString("0.000") & " E:" & SegPnt.X.ToString("0.000")
                                     ' The chord toggle decides whether the chord or the arc length
                                     ' counts toward the traversed total.
