@@ -265,7 +265,7 @@ Public Module Parcels
         Dim GrpDic As DBDictionary = SupExtDatabase.ActDbs.GroupDictionaryId.GetObject(OpenMode.ForRead)
         If GrpDic.Contains(GrpNam) Then
             Dim PnLGrp As Teigha.DatabaseServices.Group = GrpDic(GrpNam).GetObject(OpenMode.ForRead)
-            If PnLGrp.XData IsNot Nothing Then
+            If PnLGrp.GetXDataForApplication(DatAid) IsNot Nothing Then
                 ' Layout written by SetExtended: item 0 is the application name, item 1 is the
                 ' entry count, and items 2 to count+1 each hold "key¦value".
                 Dim XData As Array = PnLGrp.GetXDataForApplication(DatAid).AsArray
@@ -330,6 +330,7 @@ Public Module Parcels
     Public Function Extents(ByVal ParNam As String) As Teigha.DatabaseServices.Extents3d
         ' When the parcel is missing or empty, the default Extents3d is returned unchanged.
         Dim ResExs As New Teigha.DatabaseServices.Extents3d
+        Dim HasExs As Boolean = False
 
         Dim GrpNam As String = ParPre & ParNam
         Dim MyTra As Transaction = SupExtDatabase.ActDbs.TransactionManager.TopTransaction
@@ -339,7 +340,12 @@ Public Module Parcels
             Dim Objs As New List(Of ObjectId)(MyGrp.GetAllEntityIds)
             For Each ObjOid As ObjectId In Objs
                 Dim MyEnt As Entity = ObjOid.GetObject(OpenMode.ForRead)
-                ResExs.AddExtents(MyEnt.GeometricExtents)
+                If HasExs Then
+                    ResExs.AddExtents(MyEnt.GeometricExtents)
+                Else
+                    ResExs = MyEnt.GeometricExtents
+                    HasExs = True
+                End If
             Next
         End If
 
