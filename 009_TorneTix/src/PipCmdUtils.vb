@@ -21,6 +21,7 @@ Partial Public Module PipCmdUtils
                 '-----------------------------------------------------------------------------------------------------------
 
                 Dim NetPlnXtnt As New Extents3d
+                Dim NetHasXtnt As Boolean = False
                 ' The file name without its extension names both the new layer and the network.
                 Dim NetFilNam As String = IO.Path.GetFileNameWithoutExtension(NetFile.FileName)
 
@@ -132,7 +133,12 @@ Partial Public Module PipCmdUtils
                             Dim StrOid As BlockReference = AddStructure2D(StrLofo)
                             ' The extents of every structure and pipe are gathered so the view can
                             ' zoom to the whole network after the commit.
-                            Call NetPlnXtnt.AddExtents(StrOid.GeometricExtents)
+                            If NetHasXtnt Then
+                                Call NetPlnXtnt.AddExtents(StrOid.GeometricExtents)
+                            Else
+                                NetPlnXtnt = StrOid.GeometricExtents
+                                NetHasXtnt = True
+                            End If
                             StrOid.LayerId = NetLayr
                             StrLofo.StrOid = StrOid.ObjectId
                             Call AllStrs.Add(StrLofo.StrNam, StrOid.ObjectId)
@@ -147,7 +153,12 @@ Partial Public Module PipCmdUtils
                             PipLofo.BegOid = AllStrs.Item(PipLofo.BegStr)
                             PipLofo.EndOid = AllStrs.Item(PipLofo.EndStr)
                             Dim PipOid As Mline = AddPipe2D(PipLofo)
-                            Call NetPlnXtnt.AddExtents(PipOid.GeometricExtents)
+                            If NetHasXtnt Then
+                                Call NetPlnXtnt.AddExtents(PipOid.GeometricExtents)
+                            Else
+                                NetPlnXtnt = PipOid.GeometricExtents
+                                NetHasXtnt = True
+                            End If
                             PipOid.LayerId = NetLayr
                             PipLofo.PipOid = PipOid.ObjectId
                             Call AllPips.Add(PipLofo.PipNam, PipOid.ObjectId)
