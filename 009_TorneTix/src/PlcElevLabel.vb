@@ -39,6 +39,7 @@ Public Class PlcElevLabel
         If OidLst.Count > 0 Then                         'only when entities are selected
 
             SpcFrm.Enabled = False
+            Try
 
             Dim LabLst As New List(Of String)            'string list of labels
 
@@ -166,8 +167,10 @@ Public Class PlcElevLabel
                 Tx.Commit()
             End Using
 
+            Finally
             ' This clears the re-entrancy guard checked at the top of the method.
             SpcFrm.Enabled = True
+            End Try
         End If
 
         ' The screen is refreshed even when nothing is selected.
