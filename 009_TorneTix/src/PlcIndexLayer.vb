@@ -16,6 +16,11 @@ Public Class PlcIndexLayer
 #Region "Sub and Functions"
     Private Sub Accept_Click(sender As Object, e As EventArgs) Handles Accept.Click
         Dim MajIntVal As Integer = ToInteger(MajInt.Text)
+        If MajIntVal = 0 Then
+            MessageBox.Show("Major interval must be a non-zero number.", Me.Text)
+            MajInt.Focus()
+            Return
+        End If
         Using ActTrn As Transaction = ActDbs.TransactionManager.StartTransaction
             Dim MajLayId As ObjectId = LayerAdd(ActDbs, MajLay.Text, -1)
             Dim MinLayId As ObjectId = LayerAdd(ActDbs, MinLay.Text, -1)
