@@ -17,7 +17,8 @@ Public Class PlcIntermediate
     '
     Private Sub Accept_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Accept.Click
         '
-        Dim MajIntVal As Integer = CLng(MajInt.Text)
+        Dim MajIntVal As Double
+        If Not Double.TryParse(MajInt.Text, MajIntVal) OrElse MajIntVal = 0 Then MajInt.Focus() : Exit Sub
         '
         Dim RetVal As New Dictionary(Of String, String)
         '
