@@ -9,6 +9,11 @@ Public Class PlcShapeRead
 
     Private Sub Accept_Click(sender As Object, e As EventArgs) Handles Accept.Click
         Dim Mssg As String = ""
+        If LayTog.Checked AndAlso ConInt.Value = 0 Then
+            MessageBox.Show("Contour interval must be a non-zero number.", Me.Text)
+            ConInt.Focus()
+            Return
+        End If
         Using Shape As New ShapeFile
             Shape.Open(ShpFil.Text)
 
@@ -59,9 +64,7 @@ Public Class PlcShapeRead
                                 If LayTog.Checked Then
                                     ' Elevation is rounded to 3 decimals so values like 1499.9999
                                     ' still count as major. For example, 1500 Mod 100 = 0 goes to
-                                    ' the major layer, while 1550 goes to the minor one. A zero
-                                    ' interval gives NaN, so every line then goes to the minor
-                                    ' layer.
+                                    ' the major layer, while 1550 goes to the minor one.
                                     If Math.Round(LwPly.Elevation, 3) Mod Convert.ToDouble(ConInt.Value) = 0 Then
                                         MajLay = MajLst.Text
                                         ' A bracketed entry is a field name, so the layer comes
@@ -168,6 +171,17 @@ Public Class PlcShapeRead
                 DbfFil = IO.Path.ChangeExtension(ShpFil.Text, ".dbf")
                 If IO.File.Exists(DbfFil) Then
                     Dim FldLst As List(Of DataField) = DbfFields(DbfFil)
+
+                    ' Field entries from a previously chosen file are removed first.
+                    ElvLst.Items.Clear()
+                    For Idx As Integer = MajLst.Items.Count - 1 To 0 Step -1
+                        Dim Itm As String = MajLst.Items(Idx).ToString
+                        If Itm.StartsWith("<") AndAlso Itm.EndsWith(">") Then MajLst.Items.RemoveAt(Idx)
+                    Next
+                    For Idx As Integer = MinLst.Items.Count - 1 To 0 Step -1
+                        Dim Itm As String = MinLst.Items(Idx).ToString
+                        If Itm.StartsWith("<") AndAlso Itm.EndsWith(">") Then MinLst.Items.RemoveAt(Idx)
+                    Next
 
                     For Each FldInf As DataField In FldLst
                         ElvLst.Items.Add("<" & FldInf.FldNam & ">")
