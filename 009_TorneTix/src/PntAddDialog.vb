@@ -86,7 +86,7 @@ Public Class PntAddDialog
             Using tr As Transaction = ActDbs().TransactionManager.StartTransaction()
                 Dim SrvPnt As New SurveyPoint
                 ' Both coordinates are required; the transaction still commits on the error path.
-                If PntNor.Text.Length > 0 AndAlso PntEas.Text.Length > 0 Then
+                If IsNumeric(PntNor.Text) AndAlso IsNumeric(PntEas.Text) Then
                     SrvPnt.Point = PntNum.Text
                     SrvPnt.Northing = CDbl(PntNor.Text)
                     SrvPnt.Easting = CDbl(PntEas.Text)
@@ -109,7 +109,7 @@ Public Class PntAddDialog
                     ' shortfall shows the error and keeps all fields.
                     If Points.Add(PntLst, True, PntGrp.Text).Count = PntLst.Count Then
                         AddAct = True
-                        If IsNumeric(PntNum.Text) Then
+                        If IsNumeric(PntNum.Text) AndAlso Math.Abs(CDbl(PntNum.Text)) < Long.MaxValue Then
                             ' A numeric number advances by one for the next entry, "1005" becoming
                             ' "1006"; non-numeric text is cleared.
                             PntNum.Text = Format(CLng(PntNum.Text) + 1, "")
