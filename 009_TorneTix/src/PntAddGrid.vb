@@ -13,13 +13,14 @@ Public Class PntAddGrid
     Private Sub Accept_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Accept.Click
 
         Dim Rtn As Boolean = True
-        ' Only blank fields are checked here. Any blank keeps the dialog open.
+        ' Blank fields and zero spacings are checked here. Either keeps the dialog open.
         If LowNor.Text = "" Then Rtn = False
         If LowEas.Text = "" Then Rtn = False
         If HghNor.Text = "" Then Rtn = False
         If HghEas.Text = "" Then Rtn = False
         If IntVer.Text = "" Then Rtn = False
         If IntHor.Text = "" Then Rtn = False
+        If Rtn = True AndAlso (ToDouble(IntVer.Text) = 0 OrElse ToDouble(IntHor.Text) = 0) Then Rtn = False
 
         If Rtn = True Then
 
@@ -82,7 +83,7 @@ Public Class PntAddGrid
 
         Else
 
-            MsgBox("One or more fields are blank", MsgBoxStyle.Exclamation, Text)
+            MsgBox("One or more fields are blank, or a spacing is zero", MsgBoxStyle.Exclamation, Text)
 
         End If
 
@@ -159,7 +160,7 @@ Public Class PntAddGrid
 
                 ' The extents order the corners whatever the pick order. Picks (10,5) then (2,8)
                 ' give a lower left of (2,5) and an upper right of (10,8).
-                Dim ExtPnt As New Extents3d
+                Dim ExtPnt As New Extents3d(Ptd01.Value, Ptd01.Value)
 
                 'add the points
                 ExtPnt.AddPoint(Ptd01.Value)
