@@ -347,15 +347,15 @@ Partial Public Class PntAddTraverse
                     closLoc = LocationOf(TrvPts, EndNum.Text)
                     Dim compLoc As Point3d
                     compLoc = LocationOf(TrvPts, CmpNum.Text)
-                    ' Each delta is the closing point minus the begin point, so a positive CloNor
-                    ' means the traverse ends north of where it began.
-                    CloNor.Text = Format(closLoc.Y - baseLoc.Y, FormatStr(6, False))
-                    CloEas.Text = Format(closLoc.X - baseLoc.X, FormatStr(6, False))
-                    CloElv.Text = Format(closLoc.Z - baseLoc.Z, FormatStr(6, False))
-                    CloAzi.Text = FmtDmsAng(Azimuth(closLoc, baseLoc), 0)
-                    CloErr.Text = Format(Distance(closLoc, baseLoc, False), FormatStr(6, False))
+                    ' Each delta is the closing point minus the compare point, so a positive CloNor
+                    ' means the traverse ends north of the compare point.
+                    CloNor.Text = Format(closLoc.Y - compLoc.Y, FormatStr(6, False))
+                    CloEas.Text = Format(closLoc.X - compLoc.X, FormatStr(6, False))
+                    CloElv.Text = Format(closLoc.Z - compLoc.Z, FormatStr(6, False))
+                    CloAzi.Text = FmtDmsAng(Azimuth(closLoc, compLoc), 0)
+                    CloErr.Text = Format(Distance(closLoc, compLoc, False), FormatStr(6, False))
                     CloDis.Text = Format(myLen, FormatStr(3, False))
-                    Dim myBse As Double = Distance(closLoc, baseLoc, False)
+                    Dim myBse As Double = Distance(closLoc, compLoc, False)
                     ' A zero misclosure would divide by zero, so it is reported as "1/Infinity"
                     ' instead.
                     If myBse > 0.0 Then
