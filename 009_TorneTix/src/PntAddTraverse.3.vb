@@ -372,6 +372,8 @@ Partial Public Class PntAddTraverse
                                                 TrgAzi = LstAzi + 180.0# + LstHrz
                                         End Select
                                     End If
+                                Case Else
+                                    PntTkn = False
                             End Select
 
                             ' Only one 360 is removed. Exactly 360 is kept.
@@ -379,8 +381,9 @@ Partial Public Class PntAddTraverse
                                 TrgAzi = TrgAzi - 360.0#
                             End If
 
-                            ' Rows whose back point was not found stay blank.
-                            If PntTkn Then
+                            ' Rows whose azimuth cannot be found or whose slope distance is blank
+                            ' stay blank.
+                            If PntTkn AndAlso Trim(WrkGrd.Item("SlpDis", Q).Value) <> "" Then
                                 LstVAg = Trim(WrkGrd.Item("VerAng", Q).Value)
                                 ' From here LstHrz holds the zenith angle. A blank vertical angle
                                 ' means level sight (zenith 90).
