@@ -99,7 +99,7 @@ Partial Public Class PntAddTraverse
                         Select Case Paste
                             ' Create the Traverse Main Instruction
                             Case "AD", "F1", "FC1"
-                                Meth = IIf(Meth = "AD", "TR", "SS")
+                                Meth = IIf(Paste = "AD", "TR", "SS")
                                 prdh = Trim(lst1.Item(3))
                                 prdv = Trim(lst1.Item(5))
                                 dist = Trim(lst1.Item(4))
@@ -212,22 +212,27 @@ Partial Public Class PntAddTraverse
                                     ' Inserts a decimal point and keeps four of the last five
                                     ' digits, dropping the final one, e.g. "1234567" becomes
                                     ' "12.3456".
-                                    brg1 = IIf(Valid, Mid(fld4, 1, Len(fld4) - 5) & "." & Mid(fld4, Len(fld4) - 4, 4), "0.0000")
+                                    Dim v21 As String = fld4.PadLeft(6, "0"c)
+                                    brg1 = IIf(Valid, Mid(v21, 1, Len(v21) - 5) & "." & Mid(v21, Len(v21) - 4, 4), "0.0000")
                                 Case "22"                       ' setLine1Dist(Value) Decimal Length	Distance from station to reference mark (or hi/hr point). 0.0 to 99999.999999 feet
-                                    brg2 = Mid(fld4, 1, Len(fld4) - 5) & "." & Mid(fld4, Len(fld4) - 4, 4)
+                                    Dim v22 As String = fld4.PadLeft(6, "0"c)
+                                    brg2 = Mid(v22, 1, Len(v22) - 5) & "." & Mid(v22, Len(v22) - 4, 4)
                                 Case "31"                       ' setAngRef2Dn(Value) Dms/Dec Angle	Vertical reading from ground to reference mark. 0.0 to 90.0 degrees
                                     ' The last three digits become the decimals, e.g. "123456"
                                     ' becomes "123.456".
-                                    brg3 = Mid(fld4, 1, Len(fld4) - 3) & "." & Strings.Right(fld4, 3)
+                                    Dim v31 As String = fld4.PadLeft(4, "0"c)
+                                    brg3 = Mid(v31, 1, Len(v31) - 3) & "." & Strings.Right(v31, 3)
                                 Case "71" To "79"               ' Comments
                                     If Valid Then
                                         prdh &= IIf(prdh.Length > 0, " ", "") : prdh &= fld4
                                     End If
 
                                 Case "81", "84"
-                                    prdv = Mid(fld4, 1, Len(fld4) - 3) & "." & Strings.Right(fld4, 3)
+                                    Dim v81 As String = fld4.PadLeft(4, "0"c)
+                                    prdv = Mid(v81, 1, Len(v81) - 3) & "." & Strings.Right(v81, 3)
                                 Case "82", "85"                 ' setPrismHt(Value) Decimal Length   Height of reflector from ground. 
-                                    Prism = Mid(fld4, 1, Len(fld4) - 3) & "." & Strings.Right(fld4, 3)
+                                    Dim v82 As String = fld4.PadLeft(4, "0"c)
+                                    Prism = Mid(v82, 1, Len(v82) - 3) & "." & Strings.Right(v82, 3)
 
                                 Case "83", "86"
                                     ' ATRDegrees
@@ -235,18 +240,20 @@ Partial Public Class PntAddTraverse
                                         ' Two decimals, e.g. "1234" becomes "12.34".
                                         targHt = Mid(fld4, 1, Len(fld4) - 2) & "." & Strings.Right(fld4, 2)
                                     Else
-                                        ' One or two digits are read as a fraction, e.g. "5"
-                                        ' becomes "0.5".
-                                        targHt = "0." & fld4
+                                        ' One or two digits are read as hundredths, e.g. "5"
+                                        ' becomes "0.05".
+                                        targHt = "0." & fld4.PadLeft(2, "0"c)
                                     End If
                                 Case "87"                   ' setPPM(Value) Integer 	Part per million. 0 to 99999 ppm
                                     If SupExtStrings.IsValid(fld4.Trim) Then
-                                        SZRefN = IIf(Valid, Mid(fld4, 1, Len(fld4) - 3) & "." & Strings.Right(fld4, 3), "0.000")
+                                        Dim v87 As String = fld4.PadLeft(4, "0"c)
+                                        SZRefN = IIf(Valid, Mid(v87, 1, Len(v87) - 3) & "." & Strings.Right(v87, 3), "0.000")
                                     Else
                                         SZRefN = "0.00"
                                     End If
                                 Case "88"                   ' setTempF(Value) Decimal Length	Integer 	Degrees in ‘F. -60 to 199.9 ‘F
-                                    SHRefN = IIf(Valid, Mid(fld4, 1, Len(fld4) - 3) & "." & Strings.Right(fld4, 3), "0.000")
+                                    Dim v88 As String = fld4.PadLeft(4, "0"c)
+                                    SHRefN = IIf(Valid, Mid(v88, 1, Len(v88) - 3) & "." & Strings.Right(v88, 3), "0.000")
                             End Select
                         End If
                     Next
@@ -280,13 +287,14 @@ Partial Public Class PntAddTraverse
                 Meth = "SS"
                 pFld = ""
                 FileOpen(1, FilNam, OpenMode.Input)         '  Open the file for Input
+                Try
                 Do
                     Dim line As String = LineInput(1)
                     ' The record type is the text before the first space; the rest is split on
                     ' commas, with at most 1024 characters read.
                     spcPos = CShort(InStr(line, " "))               ' Get End Location of 1st Variable
                     cFld = Trim(Mid(line, 1, spcPos))               ' Mode Type
-                    Params = Split(Trim(Mid(line, spcPos, 1024)), ",")
+                    Params = Split(Trim(Mid(line, spcPos + 1, 1024)), ",")
                     ' The type match is case-insensitive.
                     Select Case UCase(cFld)
                         Case "BKB"
@@ -354,7 +362,9 @@ Partial Public Class PntAddTraverse
                     ' only produces a row when the line just before it is of the expected type.
                     pFld = cFld
                 Loop Until EOF(1)
-                FileClose(1)
+                Finally
+                    FileClose(1)
+                End Try
 
             Case "LUP" ' LUP Link File Spreadsheet Data        
                 WrkGrd.Rows.Clear()
@@ -494,12 +504,13 @@ Partial Public Class PntAddTraverse
                 Dim llen$ = ""
                 Dim ig$ = ""
                 FileOpen(1, FilNam, OpenMode.Input) ' Open the Prj file for input
+                Try
                 Do
                     Dim line As String = LineInput(1).Trim
                     dtype = UCase(Mid(line, 1, 2))
                     ' The value is everything after the first three characters, e.g. "PN 101"
                     ' gives "101".
-                    drno = Strings.Right(line, Len(line) - 3) ' Get the dr number
+                    drno = Mid(line, 4) ' Get the dr number
                     Select Case dtype
                         ' An AC line closes the record before it: pending values are written under
                         ' the previous type before the new type is read, so a record's fields must
@@ -549,7 +560,9 @@ Partial Public Class PntAddTraverse
                         Case "ZC", "ZZ" : llen = drno
                     End Select
                 Loop Until EOF(1)
-                FileClose(1)
+                Finally
+                    FileClose(1)
+                End Try
 
             Case "RW5"      ' Rich Data Format
                 Dim i As Integer = 0
@@ -698,7 +711,7 @@ Partial Public Class PntAddTraverse
                                         Dim Pnt = Line.Substring(4, 4).Trim
                                         Dim dea = SupGenConvert.Dec2Dms(SupExtStrings.ToDouble(Line.Substring(32, 10).Trim), 0)
                                         Dim dnn = SupGenConvert.Dec2Dms(SupExtStrings.ToDouble(Line.Substring(22, 10).Trim), 0)
-                                        Dim Dam = SupExtStrings.ToDouble(Line.Substring(12, 16).Trim)
+                                        Dim Dam = SupExtStrings.ToDouble(Line.Substring(12, 10).Trim)
                                         Dim Descript = Line.Substring(42).Trim
                                         Dim LnRPts = Line.Substring(8, 4).Trim
 
