@@ -50,6 +50,7 @@ Public Class PntAutoDraw
                                 FstPla = "N"
                                 SndPla = ""
                                 TurArc = ""
+                                BefFlg = False
                                 Dim DrwCod As String = WrkGrd("ColCod", IdxOne).Value.ToString.ToUpper
                                 ' The first letter of the Close column becomes the closure field.
                                 ' With the grid's list items, Open gives O, Close gives C and
@@ -154,7 +155,13 @@ Public Class PntAutoDraw
                                                             ' a curve, a fresh "{prev" token is inserted
                                                             ' instead, because one token cannot carry both
                                                             ' braces.
-                                                            If NewLines(CurKey).EndsWith("}," & ObjLoc) Then NewLines(CurKey) = NewLines(CurKey).Replace(ObjLoc, "{" & CurPrm & "," & ObjLoc) Else NewLines(CurKey) = NewLines(CurKey).Replace(CurPrm, "{" & CurPrm)
+                                                            If NewLines(CurKey).EndsWith("}," & ObjLoc) Then
+                                                                NewLines(CurKey) = NewLines(CurKey).Substring(0, NewLines(CurKey).Length - ObjLoc.Length) & "{" & CurPrm & "," & ObjLoc
+                                                            Else
+                                                                Dim PrvStr As String = NewLines(CurKey)
+                                                                Dim PrvPos As Integer = Math.Max(PrvStr.LastIndexOf("," & CurPrm & ","), PrvStr.LastIndexOf("¦" & CurPrm & ","))
+                                                                If PrvPos > -1 Then NewLines(CurKey) = PrvStr.Insert(PrvPos + 1, "{")
+                                                            End If
                                                             BefFlg = True
                                                         End If
                                                         If PntObj.RawDescription.EndsWith("+") Then
@@ -226,7 +233,7 @@ Public Class PntAutoDraw
                                 End If
                                 For IdxTwo = 0 To WrkGrd.Rows.Count - 2
                                     If WrkGrd("ColTog", IdxTwo).Value = True Then
-                                        CodCls = WrkGrd("ColCls", IdxTwo).Value
+                                        CodCls = WrkGrd("ColCls", IdxTwo).Value.ToString.Substring(0, 1)
                                         Dim DrwCod As String = WrkGrd("ColCod", IdxTwo).Value.ToString.ToUpper
                                         If IsValid(WrkGrd("ColDrw", IdxTwo).Value.ToString.ToUpper) Then
                                             For Each DrwPnt In PntLst
@@ -667,6 +674,7 @@ Public Class PntAutoDraw
                                         Sp1Spl.ColorIndex = String2Index(NewCol)
                                         BlkTrec.AppendEntity(Sp1Spl)
                                         DwgTrans.AddNewlyCreatedDBObject(Sp1Spl, True)
+                                        NewIDs.Add(Sp1Spl.ObjectId)
                                     End Using
                             End Select
                         End If
