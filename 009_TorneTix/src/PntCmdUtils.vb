@@ -166,6 +166,7 @@ SkpPnt:
           DelOid.Add(CurPnt.ObjectId)
         End If
       Next
+      If DelOid.Count >= PntTot Then GoTo SkpCmd
       SupExtDatabase.ObjectErase(SupExtDatabase.ActDbs, DelOid)
       SupExtEditor.DrawClear(SupExtEditor.ActEdt)
 SkpCmd:
@@ -277,9 +278,15 @@ SkpCmd:
       Dim CtrLst As New List(Of Point3d)
       For Each CurGrp As List(Of ObjectId) In TxtGrp
         Dim CurExt As New Extents3d
+        Dim ExtSet As Boolean = False
         For Each CurOid As ObjectId In CurGrp
           Dim NamEnt As Entity = CurOid.GetObject(OpenMode.ForRead)
-          CurExt.AddExtents(NamEnt.GeometricExtents)
+          If ExtSet Then
+            CurExt.AddExtents(NamEnt.GeometricExtents)
+          Else
+            CurExt = NamEnt.GeometricExtents
+            ExtSet = True
+          End If
         Next
         CtrLst.Add(SupExtExtents3d.Center(CurExt))
       Next
@@ -715,7 +722,7 @@ Outta_Here:
               Dim IntChs As PromptIntegerResult = SupExtEditor.ActEdt.GetInteger(IntOpt)
               ' The list is numbered from 1, so the entered number is shifted down by one to index
               ' SurNms.
-              If IntChs.Status = PromptStatus.OK Then SurNam = SurNms(IntChs.Value - 1)
+              If IntChs.Status = PromptStatus.OK AndAlso IntChs.Value >= 1 AndAlso IntChs.Value <= SurNms.Count Then SurNam = SurNms(IntChs.Value - 1)
             Else
               SurNam = SurNms(0)
               SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Only one surface, selection automatic.", True)
@@ -1928,6 +1935,8 @@ SkpCmd:
           Dim PntRot As Double = SupGenMath.AngleMath(PntOne, PntTwo)
           PntRot += DrRot.Value
           Points.SetRotation(CurPnt, SupGenDouble.ToRadians(PntRot))
+        Else
+          Points.SetRotation(CurPnt, CType(SurEnt, BlockReference).Rotation + SupGenDouble.ToRadians(DrRot.Value))
         End If
       Next
 SkpCmd:
@@ -2107,8 +2116,8 @@ SkpCmd:
               ' point is not selected.
               If SurElv > -9999 Then
                 Select Case KwrAbv.StringResult
-                  Case "Above" : SelFnd = (SurElv > CurPnt.Elevation)
-                  Case "Below" : SelFnd = (SurElv < CurPnt.Elevation)
+                  Case "Above" : SelFnd = (CurPnt.Elevation > SurElv)
+                  Case "Below" : SelFnd = (CurPnt.Elevation < SurElv)
                   Case "Equal" : SelFnd = (SupGenDouble.FuzzEqual(SurElv, CurPnt.Elevation, 0.001))
                 End Select
               End If
@@ -2311,7 +2320,7 @@ SkpCmd:
             ' plus ",0.00" for three dimensions. The trailing carriage return ends the input.
             If Alignments.PointLocation(AliInf.HorOid, StaPmr.Value, OfsPmr.Value, StaVal, OfsVal) = True Then
               Dim CurVal As String = ""
-              CurVal &= CStr(OfsVal) & "," & StaVal.ToString
+              CurVal &= OfsVal.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & StaVal.ToString(System.Globalization.CultureInfo.InvariantCulture)
               CurVal &= IIf(NumDim = 3, ",0.00", "")
               CurVal &= vbCr
               SupExtEditor.SendCommand(SupExtEditor.ActEdt, CurVal, False, True, True)
@@ -2381,11 +2390,11 @@ SkpCmd:
         AppActivate(SupExtEditor.Caption(SupExtEditor.ActEdt))
         For Each CurPnt As SurveyPoint In DirLst
           Dim CurVal As String = ""
-          CurVal &= CurPnt.Location.X.ToString & ","
-          CurVal &= CurPnt.Location.Y.ToString & ","
+          CurVal &= CurPnt.Location.X.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+          CurVal &= CurPnt.Location.Y.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
           ' Z is sent only for three dimensions; otherwise 0.00 fills the third place. Each point
           ' ends with a line feed.
-          CurVal &= IIf(NumDim = 3, CurPnt.Location.Z.ToString, "0.00")
+          CurVal &= IIf(NumDim = 3, CurPnt.Location.Z.ToString(System.Globalization.CultureInfo.InvariantCulture), "0.00")
           CurVal &= vbLf
           SupExtEditor.SendCommand(SupExtEditor.ActEdt, CurVal, False, True, False)
         Next
@@ -2418,7 +2427,7 @@ SkpCmd:
             UsrCan = True
           ElseIf StgRes.StringResult = "*" Then
             'Zoom to Extents of All Points in Point Database
-            Dim CurExt As New Extents3d
+            Dim CurExt As New Extents3d(DrwPnt(0).Location, DrwPnt(0).Location)
             For Each CurPnt As SurveyPoint In DrwPnt
               CurExt.AddPoint(CurPnt.Location)
             Next
