@@ -139,10 +139,10 @@ Public Class PntConvText
                 Dim ValLin As New Dictionary(Of TD.ObjectId, CheckVector)
                 For Each TxjObj As TD.ObjectId In GeoObj
                     ' In this mode the selection admits only LINE besides text.
-                    Dim TxjEnt As TD.Line = TR.GetObject(TxjObj, TD.OpenMode.ForRead)
+                    Dim TxjEnt As TD.Line = TryCast(TR.GetObject(TxjObj, TD.OpenMode.ForRead), TD.Line)
                     ' Longer lines are left out of the intersection test but are still queued for
                     ' erasing.
-                    If TxjEnt.Length2D <= LinMax Then
+                    If TxjEnt IsNot Nothing AndAlso TxjEnt.Length2D <= LinMax Then
                         Dim GeoVec As New CheckVector
                         GeoVec.BegPnt = TxjEnt.StartPoint
                         GeoVec.EndPnt = TxjEnt.EndPoint
@@ -261,10 +261,10 @@ Public Class PntConvText
                                         ' An equal distance would collide as a key, so it is
                                         ' nudged by 10^-8 before it is added.
                                         FndNow = FndNow + (10 ^ -8)
-                                        Do Until SrtNow.ContainsKey(FndNow) = True
-                                            SrtNow.Add(FndNow, TxjSet)
-                                            If SrtNow.ContainsKey(FndNow) = False Then FndNow = FndNow + (10 ^ -8)
+                                        Do While SrtNow.ContainsKey(FndNow) = True
+                                            FndNow = FndNow + (10 ^ -8)
                                         Loop
+                                        SrtNow.Add(FndNow, TxjSet)
                                     End If
                                 End If
                                 ' Reset for each text, so every text is ranked by its own nearest
