@@ -99,6 +99,7 @@ Public Class PntEditTransform
             'Get the a list of points using our group name 
             '
             GrpPts = Points.GetGroup(GrpLst.Text)
+            ResGrd.Rows.Clear()
             '
             'Restore cursor back to default
             '
@@ -307,6 +308,8 @@ Public Class PntEditTransform
                 Dim oRefLoc As Point3d = PntPolar(OldBas, CDbl(RefAng.Text), 1.0, Double.MinValue)
                 Dim oTarLoc As Point3d = PntPolar(OldBas, CDbl(TarAng.Text), 1.0, Double.MinValue)
                 UseAng = Angle3P(OldBas, oRefLoc, oTarLoc, True)
+            Else
+                UseAng = Nothing
             End If
             '
             'Assuming rotates to be done about same point
@@ -463,14 +466,14 @@ Public Class PntEditTransform
             'Get angle
             '
             Dim oIntPnt As Point3d = Nothing
-            ' Both baselines are intersected, and the rotation is the angle at that intersection
-            ' from the old primary to the new one. When no intersection is returned the baselines
+            ' Both baselines are intersected, and the rotation is the change in baseline azimuth
+            ' from the source to the target. When no intersection is returned the baselines
             ' are taken as parallel and no rotation is applied.
             If PntIntDirDir(oSrcSec, OldBas, oTarSec, NewBas, oIntPnt) > 0 Then
                 '
                 'Compute the angle to rotate
                 '
-                UseAng = Angle3P(oIntPnt, OldBas, NewBas, True)
+                UseAng = Azimuth(NewBas, oTarSec) - Azimuth(OldBas, oSrcSec)
             Else
                 UseAng = Nothing
             End If
@@ -583,6 +586,7 @@ Public Class PntEditTransform
     End Sub
     '
     Private Sub CalcGrid()
+        If GrpPts Is Nothing Then Exit Sub
         '
         'Clear the table
         '
