@@ -101,7 +101,7 @@ Public Class PntFileCombine
         Dim OutExt As String = IO.Path.GetExtension(OutFil.Text).ToUpper
         With ExpFmt
             For I As Int16 = 0 To .Items.Count - 1
-                If .Items.Item(I).ToString.ToUpper.Contains(OutExt) Then
+                If OutExt.Length > 0 AndAlso .Items.Item(I).ToString.ToUpper.Contains(OutExt) Then
                     .SelectedIndex = I
                     Exit For
                 End If
