@@ -22,6 +22,8 @@ Public Class PntFileConvert
                 ' Takes the three characters before the last one, so format text ending "(*.csv)"
                 ' gives "csv". Text shorter than four characters would throw here.
                 Dim OutExt As String = ExpFmt.Text.Substring(ExpFmt.Text.Length - 4, 3).ToLower
+                Accept.Enabled = False
+                Cancel.Enabled = False
                 For RowIdx As Integer = 0 To PrcGrd.Rows.Count - 1
                     PrcGrd.FirstDisplayedScrollingRowIndex = RowIdx
                     PrcGrd.Rows(RowIdx).Selected = True
