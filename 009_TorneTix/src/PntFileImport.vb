@@ -52,7 +52,7 @@ Public Class PntFileImport
                                             Exit For
                                         End If
                                     Next
-                                    tmf = tms
+                                    tmf = tmf And tms
                                 End If
                                 If (DesLik.Text.Length > 0) Then
                                     ' Points with an empty description are not tested against the
@@ -60,7 +60,7 @@ Public Class PntFileImport
                                     If pnd.RawDescription.ToString.Length > 0 Then 
                                         ' Uses the VB Like operator, so the pattern takes
                                         ' wildcards such as * and ?, e.g. "CURB*".
-                                        tmf = pnd.RawDescription Like DesLik.Text
+                                        tmf = tmf And (pnd.RawDescription Like DesLik.Text)
                                     End If
                                 End If
                             End If
@@ -90,6 +90,7 @@ Public Class PntFileImport
                     If (pts.Count > 0) Then
                         'Post The Points
                         Points.Add(pts, ExiIgn.Checked, pgn)
+                        If exc = 0 Then ext = New Extents3d(pts(0).Location, pts(0).Location)
                         For Each pnt As SurveyPoint In pts
                             ext.AddPoint(pnt.Location)
                         Next
@@ -121,10 +122,10 @@ Public Class PntFileImport
     Private Sub GrpFil_CheckedChanged(sender As Object, e As EventArgs) Handles GrpFil.CheckedChanged
         PntGrp.Enabled = Not GrpFil.Checked
         PntGrp.BackColor = IIf(GrpFil.Checked = True, SystemColors.Control, SystemColors.Window)
-        PntGrp.SelectedIndex = IIf(GrpFil.Checked = True, -1, 0)
+        PntGrp.SelectedIndex = If(GrpFil.Checked = True OrElse PntGrp.Items.Count = 0, -1, 0)
         ' Skipped while loading, since GrpFil is restored before the group list is filled and
         ' Items(0) would not exist yet.
-        If Not IsInit Then PntGrp.Text = IIf(GrpFil.Checked, "", PntGrp.Items.Item(0))
+        If Not IsInit Then PntGrp.Text = If(GrpFil.Checked OrElse PntGrp.Items.Count = 0, "", PntGrp.Items.Item(0))
     End Sub
     Private Sub MainForm_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         ' Options are saved on every close, Cancel included; the filter texts are not saved.
