@@ -223,7 +223,7 @@ Public Class PntFileText
     Private Sub Process_Click(sender As Object, e As EventArgs) Handles Process.Click
 
         Dim Delim As String
-        Dim Count As Short
+        Dim Count As Integer
         Dim Pnt As String
         Dim Nor As String
         Dim Eas As String
@@ -251,7 +251,7 @@ Public Class PntFileText
                 Delim = FldOth.Text
             End If
 
-            ' Count is a Short, so more than 32,767 counted lines overflows. Headers are counted
+            ' Count numbers every non-empty line. Headers are counted
             ' too, so with two header lines the first data line is point 3 when no point column is
             ' given.
             Count = 0
@@ -274,7 +274,7 @@ Public Class PntFileText
                             ' string.
                             Nor = Trim$(Mid$(Ln, CInt(NorBeg.Text), CInt(NorWid.Text)))
                             Eas = Trim$(Mid$(Ln, CInt(EasBeg.Text), CInt(EasWid.Text)))
-                            Elv = IIf(SupExtStrings.IsValid(ElvBeg.Text), Trim$(Mid$(Ln, CInt(ElvBeg.Text), CInt(ElvWid.Text))), Trim$(Mid$(Ln, CInt(ElvBeg.Text), CInt(ElvWid.Text))))
+                            Elv = If(SupExtStrings.IsValid(ElvBeg.Text), Trim$(Mid$(Ln, CInt(ElvBeg.Text), CInt(ElvWid.Text))), "0.00")
                             ' With no description column, the description is left blank.
                             Des = If(SupExtStrings.IsValid(DesBeg.Text), Trim$(Mid$(Ln, CInt(DesBeg.Text), CInt(DesWid.Text))), "")        '<20100930> Default blank for text file converisons (PH-3170)
 
@@ -291,9 +291,9 @@ Public Class PntFileText
                             ' number to convert.
                             Elv = If(SupExtStrings.IsValid(ElvFld.Text), Trim$(lstFld(CInt(ElvFld.Text) - 1)), "0.00")        '<20100930> Default 0.0 for elevations that are blank (PH-3171)
                             Des = ""
-                            ' The description is read only when the line has at least five fields,
-                            ' whatever field number DesFld holds.
-                            If SupExtStrings.IsValid(DesFld.Text) AndAlso lstFld.Length >= 5 Then Des = Trim$(lstFld(CDbl(DesFld.Text) - 1))
+                            ' The description is read only when the line has at least as many fields
+                            ' as the field number DesFld holds.
+                            If SupExtStrings.IsValid(DesFld.Text) AndAlso lstFld.Length >= CInt(DesFld.Text) Then Des = Trim$(lstFld(CDbl(DesFld.Text) - 1))
 
                         End If
 
