@@ -56,7 +56,7 @@ Public Class PntInqCompare
                         Dim DscMtc As Boolean = True
                         ' An empty pattern lets every pair through. Like takes VB wildcards (*, ?,
                         ' #, [list]), and case sensitivity follows Option Compare.
-                        If IsValid(FndLik.Text) AndAlso IsValid(PthPnt.RawDescription) Then
+                        If IsValid(FndLik.Text) AndAlso IsValid(TarPnt.RawDescription) Then
                             DscMtc = TarPnt.RawDescription Like FndLik.Text
                         End If
                         If DscMtc Then
@@ -96,7 +96,8 @@ Public Class PntInqCompare
         Next
         StrLst.Clear()
 
-        ' With no pairs, the grid and its headers keep whatever the last run showed.
+        ' With no pairs, the grid is left empty and its headers keep whatever the last run showed.
+        WrkGrd.Rows.Clear()
         If PntDic.Count > 0 Then
             Dim TupTme As DateTime = Now
             EchoString(ActEdt, "DS> Generating Report, Please Wait ... ", False)
