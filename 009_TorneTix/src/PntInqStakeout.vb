@@ -168,7 +168,7 @@ Public Class PntInqStakeout
 
                             ' Points with the same name as the occupy or backsight point are left
                             ' out of the table.
-                            If Not StkRad.Point = OccNam.Text AndAlso Not StkRad.Point = BakNam.Text Then
+                            If Not StkRad.Point = OccNam.Text AndAlso Not StkRad.Point = BakNam.Text AndAlso Distance(OccRad.Location, StkRad.Location, False) <= MaxDis.Value Then
 
                                 Dim AliStk As Boolean = False
 
