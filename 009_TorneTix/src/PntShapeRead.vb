@@ -151,6 +151,17 @@ Public Class PntShapeRead
                     If IO.File.Exists(DbfFil) Then
                         'Read Fields
                         Dim Dfs As List(Of SupExtDataTable.DataField) = SupExtDataTable.DbfFields(DbfFil)
+                        PntFld.Items.Clear() : PntFld.Items.Add("<Auto>")
+                        NorFld.Items.Clear() : NorFld.Items.Add("<ShapeNorth>")
+                        EasFld.Items.Clear() : EasFld.Items.Add("<ShapeEast>")
+                        ElvFld.Items.Clear() : ElvFld.Items.Add("<ShapeElev>")
+                        DesFld.Items.Clear()
+                        ExtGrd.Rows.Clear()
+                        PntFld.Text = "<Auto>"
+                        NorFld.Text = "<ShapeNorth>"
+                        EasFld.Text = "<ShapeEast>"
+                        ElvFld.Text = "<ShapeElev>"
+                        DesFld.Text = ""
                         For Each Pnt As SupExtDataTable.DataField In Dfs
                             PntFld.Items.Add(Pnt.FldNam)
                             NorFld.Items.Add(Pnt.FldNam)
