@@ -74,7 +74,7 @@ Public Class PrjAltGrid
                     ' The extents are converted from the drawing system into the alternate system.
                     Using PrjTrn As New ProjectX(DwgSys, SysNam.Text)
 
-                        Dim Extent3d As Extents3d = Nothing
+                        Dim Extent3d As New Extents3d(SrcPnt, SrcPnt)
                         Extent3d.AddPoint(SrcPnt)
                         Extent3d.AddPoint(TrgPnt)
 
@@ -131,7 +131,7 @@ Public Class PrjAltGrid
 
             ' For geographic systems the text is in seconds, with an optional "s" removed, and is
             ' converted to degrees. For example, "30" becomes 30 / 3600 = 0.0083333.
-            If Not LatLon Then IntVal.Tag = IntVal.Text.ToDouble Else IntVal.Tag = CDbl(IntVal.Text.Replace("s", "")) / 3600.0
+            If Not LatLon Then IntVal.Tag = IntVal.Text.ToDouble Else IntVal.Tag = IntVal.Text.Replace("s", "").ToDouble / 3600.0
 
         End If
 
@@ -292,8 +292,6 @@ Public Class PrjAltGrid
                 ' The name is normalised to the authority code returned for the system.
                 SysNam.Text = Details.AutCod
                 SysDes.Text = Details.DesStr
-                If SysUni.Text.IsValid Then SysDes.Text &= " " & SysUni.Text.ToCase(SupExtStrings.CaseMethod.Title)
-                If Details.SysRef.IsValid Then SysDes.Text &= " / " & Details.SysRef
 
                 IntVal.Items.Clear()
 
@@ -328,6 +326,9 @@ Public Class PrjAltGrid
                     LatLon = True
 
                 End If
+
+                If SysUni.Text.IsValid Then SysDes.Text &= " " & SysUni.Text.ToCase(SupExtStrings.CaseMethod.Title)
+                If Details.SysRef.IsValid Then SysDes.Text &= " / " & Details.SysRef
 
                 ' The window frame is enabled only once a system resolves. An unresolved name
                 ' leaves the previous description, type and enabled state as they were.
@@ -371,6 +372,8 @@ Public Class PrjAltGrid
         IntVal.Tag = 0.0
         ' Clearing WinPik forces a new pick before the next save.
         WinPik = False
+        BlkOid = ObjectId.Null
+        RefOid = ObjectId.Null
 
     End Sub
 
@@ -394,7 +397,7 @@ Public Class PrjAltGrid
             Using MgrTrn As Transaction = ActDbs.TransactionManager.StartTransaction
                 ' The last argument forces the open on a locked layer.
                 Dim TrgEnt As Entity = EntRes.ObjectId.GetObject(OpenMode.ForWrite, False, True)
-                If TrgEnt.XData IsNot Nothing Then
+                If TrgEnt.GetXDataForApplication(AidNam) IsNot Nothing Then
 
                     BlkRef = CType(TrgEnt, BlockReference)
 
@@ -406,6 +409,7 @@ Public Class PrjAltGrid
                     If XDatArr.Length > 0 Then
 
                         SysNam.Text = CStr(DirectCast(XDatArr(2), TypedValue).Value)
+                        SysNam_Validated(Nothing, Nothing)
 
                         LowNor.Text = CStr(DirectCast(XDatArr(3), TypedValue).Value)
                         LowEas.Text = CStr(DirectCast(XDatArr(4), TypedValue).Value)
@@ -502,6 +506,7 @@ Public Class PrjAltGrid
 
                         CurSpc.AppendEntity(BlkRef)
                         MgrTrn.AddNewlyCreatedDBObject(BlkRef, True)
+                        RefOid = BlkRef.ObjectId
 
                     Else
 
@@ -602,7 +607,7 @@ Public Class PrjAltGrid
             HghNor = CInt(HghNor / MinVal) * MinVal
             HghEas = CInt(HghEas / MinVal) * MinVal
 
-            GrdInt = CInt(GrdInt / MinVal) * MinVal
+            GrdInt = Math.Max(CInt(GrdInt / MinVal), 1) * MinVal
 
         End If
 
