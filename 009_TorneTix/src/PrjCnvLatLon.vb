@@ -196,8 +196,8 @@ Public Class PrjCnvLatLon
         'Search Extension List for Match
         For i = 0 To ExpFmt.Items.Count - 1
             ' GetExtension includes the dot, such as ".CSV", and the first filter containing it
-            ' wins. A name with no extension gives an empty Ext, which matches the first item.
-            If ExpFmt.Items(i).ToString.ToUpper.Contains(Ext) Then
+            ' wins. A name with no extension leaves the selection as it is.
+            If Ext.Length > 0 AndAlso ExpFmt.Items(i).ToString.ToUpper.Contains(Ext) Then
                 ExpFmt.SelectedIndex = i
                 Exit For
             End If
@@ -211,7 +211,7 @@ Public Class PrjCnvLatLon
 
         ' Choosing an existing file gives no overwrite warning.
         Dim SeqFrm As New SaveFileDialog With
-            {.Filter = ExtFilters(PointSupport.PntImportFilters),
+            {.Filter = ExtFilters(PointSupport.PntExportFilters),
              .Title = "Select Output File",
              .OverwritePrompt = False}
         If SeqFrm.ShowDialog() = Windows.Forms.DialogResult.OK Then
@@ -225,7 +225,7 @@ Public Class PrjCnvLatLon
             Handles PrcDat.Click
 
         'Check Source Material Provided
-        If RawTxt.Text.Length > 40 Then
+        If RawTxt.Text.Trim.Length > 0 Then
 
             'Initialize Control
             Call ResGrd.Rows.Clear()
