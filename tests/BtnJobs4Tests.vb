@@ -69,6 +69,28 @@ Public Class BtnJobs4Tests
         End Using
     End Sub
 
+    ' An open traverse from B4N that ends 0.04 west of the control point B4P: the closure is taken against the compare point.
+    <Fact>
+    Public Sub PntAddTraverse_CloCalMeasuresTheEndFromTheComparePoint()
+        Using Dlg As New TorneTix.PntAddTraverse
+            Dlg.Show()
+            TrvRow(Dlg, "", "SP", "", "", "B4N", "6000", "100000")
+            TrvRow(Dlg, "", "SP", "", "", "B4P", "6000", "100200.04")
+            TrvRow(Dlg, "B4N", "TR", "90", "100", "B4O")
+            TrvRow(Dlg, "B4O", "TR", "90", "100", "B4Q")
+            Dlg.CalCrd.PerformClick()
+            Dlg.TabPag.SelectedTab = Dlg.TabClo
+            For Each PntNam In {"B4N", "B4O", "B4Q"}
+                Dlg.CloAdd.PerformClick()
+                Dlg.CloGrd.CurrentCell.Value = PntNam
+            Next
+            Dlg.BegNum.Text = "B4N" : Dlg.EndNum.Text = "B4Q" : Dlg.CmpNum.Text = "B4P"
+            Dlg.CloCal.PerformClick()
+            Assert.Equal({-0.04, 0.04}, {CDbl(Dlg.CloEas.Text), CDbl(Dlg.CloErr.Text)})
+            Assert.Equal("1/5,000", Dlg.CloRat.Text)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub PntAddTraverse_RowInsDelMoveAndShoCom()
         Using Dlg As New TorneTix.PntAddTraverse
