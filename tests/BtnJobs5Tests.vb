@@ -257,6 +257,28 @@ Public Class BtnJobs5Tests
         Assert.Equal({"AREA=5", "ZONE=R1"}, ExtDic.Select(Function(k) k.Key & "=" & k.Value).ToArray)
     End Sub
 
+    ' With a second parcel ctrl-picked, the properties still shown for the first are not saved onto it.
+    <Fact>
+    Public Sub ParManager_PrpSavWithTwoParcelsPickedLeavesTheSecondAlone()
+        Dim FstPar = NewPar(AddBox(105000, 1000, 10, 10).ObjectId)
+        Dim SecPar = NewPar(AddBox(105020, 1000, 10, 10).ObjectId)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.Parcels.SetExtended(FstPar, New Dictionary(Of String, String) From {{"ZONE", "R1"}})
+            Trn.Commit()
+        End Using
+        Using Dlg As New TorneTix.ParManager
+            Dlg.Show()
+            Dim FstIdx = PikPar(Dlg, FstPar)
+            Assert.Equal({"ZONE"}, GrdCol(Dlg.PrpGrd, 0))
+            Dim SecIdx = Dlg.ParGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Single(Function(r) CStr(r.Cells(0).Value) = SecPar).Index
+            Dlg.ParGrd.Rows(SecIdx).Selected = True
+            Dlg.ParGrd.CurrentCell = Dlg.ParGrd(0, SecIdx)
+            Dlg.ParGrd.Rows(FstIdx).Selected = True
+            Replying(Dlg.Text, "OK", Sub() Dlg.PrpSav.PerformClick())
+        End Using
+        Assert.Empty(InTrn(Function() TorneTix.Parcels.GetExtended(SecPar)))
+    End Sub
+
     <Fact>
     Public Sub ParManager_SelAllThenSelEmpPicksEmptyParcels()
         Dim FulPar = NewPar(AddBox(105000, 700, 10, 10).ObjectId)
