@@ -257,6 +257,28 @@ Public Class BtnJobs3Tests
         End Using
     End Sub
 
+    ' A clockwise lot that closes on a quarter arc (radius 10) and starts on a compound quarter arc (radius 20).
+    <Fact>
+    Public Sub ParLegWriter_ParPrcCallsTheFirstCurveCompoundAfterTheClosingArc()
+        Dim ParNam As String = "B3" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpper
+        Dim BndPln As Polyline = ClosedPln(New Point2d(86800, 300), New Point2d(86820, 320), New Point2d(86830, 290), New Point2d(86810, 290))
+        BndPln.SetBulgeAt(0, -Math.Tan(Math.PI / 8)) : BndPln.SetBulgeAt(3, -Math.Tan(Math.PI / 8))
+        AddEnt(BndPln)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Parcels.AddByName(ParNam, "Lot " & ParNam)
+            Parcels.ObjectAdd(ParNam, BndPln.ObjectId)
+            Trn.Commit()
+        End Using
+        Using Dlg As New ParLegWriter
+            Dlg.Show()
+            Dlg.ParMul.Checked = True
+            Dlg.ParLst.ClearSelected()
+            Dlg.ParLst.SetSelected(Dlg.ParLst.Items.IndexOf(ParNam), True)
+            RunJob(Sub() Dlg.ParPrc.PerformClick())
+            Assert.Contains("compound tangent curve turning to the right with a radius of 20.00", Dlg.RtfBox.Text)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ImgWmsBuild_WinPikSetsTheWindowFromTheTwoCorners()
         Using Dlg As New ImgWmsBuild
