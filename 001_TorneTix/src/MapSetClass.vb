@@ -748,12 +748,11 @@ Public Class PntSymCls : Inherits StringConverter
     Public Overloads Overrides Function GetStandardValues(ByVal context As ITypeDescriptorContext) As StandardValuesCollection
         Dim SymFolFilArr() As String
         ' The folder comes from MapDefault.GenPntFol, not from the GenPntFolValue of the instance
-        ' in the grid, so an unsaved edit to Point Folder does not change this list. The path must
-        ' be set and must exist, since Directory.GetFiles throws for a null, empty or missing
-        ' folder. Only the top folder is searched, and names come in whatever order the file
-        ' system returns. With a three-letter extension pattern, .NET also matches longer
-        ' extensions that begin with .dwg.
-        SymFolFilArr = Directory.GetFiles(MapDefault.GenPntFol, "*.dwg")
+        ' in the grid, so an unsaved edit to Point Folder does not change this list. A null, empty
+        ' or missing folder gives an empty list. Only the top folder is searched, and names come
+        ' in whatever order the file system returns. With a three-letter extension pattern, .NET
+        ' also matches longer extensions that begin with .dwg.
+        SymFolFilArr = If(Directory.Exists(MapDefault.GenPntFol), Directory.GetFiles(MapDefault.GenPntFol, "*.dwg"), New String() {})
         ' Entries are overwritten in place. For example, a full path ending in Circle.dwg becomes
         ' Circle, which is the form stored in PntSymNamValue.
         For x As Integer = 0 To SymFolFilArr.Length - 1
