@@ -739,12 +739,11 @@ Public Class PntSymCls
     Inherits System.ComponentModel.StringConverter
     Public Overrides Function GetStandardValues(ByVal context As System.ComponentModel.ITypeDescriptorContext) As System.ComponentModel.TypeConverter.StandardValuesCollection
         ' The list is read from MapDefault.GenPntFol each time the drop-down opens, not from
-        ' GenPntFolValue on the object being edited. Directory.GetFiles throws if that folder is
-        ' Nothing, empty or missing, and the exception reaches the grid when the list is built. An
-        ' empty folder gives an empty list. The "*.dwg" pattern is a three-character extension, so
-        ' on Windows it also matches longer extensions that start with dwg. File order is whatever
-        ' GetFiles returns; it is not sorted here.
-        Dim Lst() As String = Directory.GetFiles(MapDefault.GenPntFol, "*.dwg")
+        ' GenPntFolValue on the object being edited. If that folder is Nothing, empty or missing,
+        ' the list is left empty. An empty folder gives an empty list. The "*.dwg" pattern is a
+        ' three-character extension, so on Windows it also matches longer extensions that start
+        ' with dwg. File order is whatever GetFiles returns; it is not sorted here.
+        Dim Lst() As String = If(Directory.Exists(MapDefault.GenPntFol), Directory.GetFiles(MapDefault.GenPntFol, "*.dwg"), New String() {})
         Dim I As Integer
         For I = 0 To Lst.Length - 1 Step +1
             ' Folder and extension are stripped in place, so C:\Pts\Circle.dwg becomes Circle. The
