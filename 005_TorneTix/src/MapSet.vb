@@ -166,7 +166,7 @@ Public Class PntSymCls
     ' specify standard values - in this case points blocks in the default folder
     Public Overrides Function GetStandardValues(context As ITypeDescriptorContext) As StandardValuesCollection 'override collection of items
         ' get files in default point folder
-        Dim SymFil() As String = IO.Directory.GetFiles(MapDefault.GenPntFol, "*.dwg") 'get array of files
+        Dim SymFil() As String = If(IO.Directory.Exists(MapDefault.GenPntFol), IO.Directory.GetFiles(MapDefault.GenPntFol, "*.dwg"), New String() {}) 'get array of files
         For index As Integer = 0 To SymFil.Length - 1
             ' Stores the bare block name, so "Tree.dwg" in the folder becomes "Tree" in the list
             ' and in PntSymNamValue.
