@@ -350,9 +350,9 @@ Public Class PntSymCls : Inherits StringConverter
         context As ITypeDescriptorContext) As TypeConverter.StandardValuesCollection
         ' Only the top level of the point folder is searched, and it is re-read each time the
         ' dropdown opens, so added or removed drawings show up without reloading the settings. A
-        ' missing folder or an empty path makes GetFiles throw instead of returning an empty list.
+        ' missing folder or an empty path gives an empty list.
         ' File order is not guaranteed to be sorted.
-        Dim strArr As String() = Directory.GetFiles(MapDefault.GenPntFol, "*.dwg")
+        Dim strArr As String() = If(Directory.Exists(MapDefault.GenPntFol), Directory.GetFiles(MapDefault.GenPntFol, "*.dwg"), New String() {})
         For index As Integer = 0 To strArr.Length - 1
             ' The folder and extension are stripped in place, so "C:\Pts\Tri.dwg" becomes "Tri";
             ' the stored setting is a bare block name, not a path.
