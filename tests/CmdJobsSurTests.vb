@@ -93,6 +93,28 @@ Public Class CmdJobsSurTests
         End Using
     End Sub
 
+    ' A null attribute of a line row is left out of its XData, as for points; the line is still drawn.
+    <Fact>
+    Public Sub ComDrawDataSet_NullAttributeOfALineIsSkipped()
+        Dim DatSet As New Data.DataSet
+        Dim PtsTbl = DatSet.Tables.Add("_ALLPTS_")
+        For Each ColNam In {"X", "Y", "Z"} : PtsTbl.Columns.Add(ColNam, GetType(Double)) : Next
+        PtsTbl.Rows.Add(9840.0, 0.0, 0.0) : PtsTbl.Rows.Add(9850.0, 0.0, 0.0)
+        Dim PrjTbl = DatSet.Tables.Add("_ALLPRJ_")
+        For Each ColNam In {"TblNam", "EpsCod", "ShpTyp"} : PrjTbl.Columns.Add(ColNam) : Next
+        PrjTbl.Rows.Add("CJSNUL", "0", "Polyline")
+        Dim PlyTbl = DatSet.Tables.Add("CJSNUL")
+        For Each ColNam In {"NAME", "OWNER", "_CRDBEG_", "_CRDEND_"} : PlyTbl.Columns.Add(ColNam) : Next
+        PlyTbl.Rows.Add("DITCH", DBNull.Value, "0", "1")
+        RunJob(Sub() TorneTix.ComSupport.DrawDataSet(DatSet, New List(Of String), True, False))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim NewPln = Db.StubObjects().OfType(Of Polyline).Single(Function(p) Not p.IsErased AndAlso p.Layer = "CJSNUL")
+            Dim XdtDic = TorneTix.SupExtEntity.GetExtended(NewPln, "DSMW_XDATA")
+            Assert.Equal("DITCH", XdtDic("NAME"))
+            Assert.False(XdtDic.ContainsKey("OWNER"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub GenRotateDwg_TurnsUnlockedModelSpaceFromSourceToTargetAboutTheBase()
         ' Only the test's layer stays open: every other layer is locked for the run, so the rest of
