@@ -196,6 +196,30 @@ Public Class Dlg009aTests
         End Try
     End Sub
 
+    ' OK without touching the two point check boxes keeps their saved values.
+    <Fact>
+    Public Sub MapSetForm_AcceptKeepsTheSavedRegexAndFormatSettings()
+        Dim OldFol As String = TorneTix.MapDefault.GenDatFol
+        Dim TmpFol As String = IO.Path.Combine(IO.Path.GetTempPath(), "D9AMSR" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(TmpFol)
+        TorneTix.MapDefault.GenDatFol = TmpFol
+        TorneTix.SupExtRegistry.RegPutValue("MapWorks", "AppPntSet", "DesReg", True)
+        TorneTix.SupExtRegistry.RegPutValue("MapWorks", "AppPntSet", "PntFmt", True)
+        Try
+            Using Dlg As New TorneTix.MapSetForm
+                Dlg.Show()
+                Dlg.Accept.PerformClick()
+            End Using
+            Assert.True(CBool(TorneTix.SupExtRegistry.RegGetValue("MapWorks", "AppPntSet", "DesReg", False)))
+            Assert.True(CBool(TorneTix.SupExtRegistry.RegGetValue("MapWorks", "AppPntSet", "PntFmt", False)))
+        Finally
+            TorneTix.SupExtRegistry.RegPutValue("MapWorks", "AppPntSet", "DesReg", False)
+            TorneTix.SupExtRegistry.RegPutValue("MapWorks", "AppPntSet", "PntFmt", False)
+            TorneTix.MapDefault.GenDatFol = OldFol
+            IO.Directory.Delete(TmpFol, True)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub EpaSwmmImport_ConduitIsDrawnBetweenItsNodes()
         Dim NewPln As List(Of Polyline) = Nothing
@@ -227,6 +251,23 @@ Public Class Dlg009aTests
             Assert.Equal({"9101", "9102"}, SurPnt.Select(Function(p) p.Point))
             Assert.Equal(23000.0, SurPnt(0).Easting, 6) : Assert.Equal(500.0, SurPnt(0).Northing, 6) : Assert.Equal(101.25, SurPnt(0).Elevation, 6)
             Assert.Equal("TP", SurPnt(1).RawDescription)
+        End Using
+    End Sub
+
+    ' Two parcels of one name in one container come in as two parcels, not one.
+    <Fact>
+    Public Sub AppXmlImport_SameParcelNameTwiceGivesTwoParcels()
+        Using Dlg As New TorneTix.AppXmlImport
+            Dlg.Show()
+            Answering("Specify Output File", IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a", "parcels.xml"), Sub() Dlg.FilSel.PerformClick())
+            For Each ChkBox In {Dlg.AliTog, Dlg.BndTog, Dlg.BrkTog, Dlg.ConTog, Dlg.DatTog, Dlg.PipTog, Dlg.PntTog, Dlg.SurTog}
+                ChkBox.Checked = False
+            Next
+            Dlg.ParTog.Checked = True
+            Dlg.Accept.PerformClick()
+        End Using
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.Equal(2, TorneTix.Parcels.List().Where(Function(n) n.StartsWith("D9APAR ")).Count())
         End Using
     End Sub
 
