@@ -161,7 +161,7 @@ Public Module PntCmdUtils
               Call PtyList.Add(ACTRec.ObjectId)
             End If
           Next
-          Call SupExtDatabase.ObjectErase(SupExtDatabase.ActDbs, PtyList)
+          If PtyList.Count < ACTNum Then Call SupExtDatabase.ObjectErase(SupExtDatabase.ActDbs, PtyList)
         End If
         SupExtEditor.DrawClear(SupExtEditor.ActEdt)
       End If
@@ -270,7 +270,7 @@ Public Module PntCmdUtils
           Dim EntClst As List(Of List(Of ObjectId)) = SupExtText.MultipleClusters(ObjText, BBfDblr.Value)
           Dim BulClst As New List(Of Point3d)
           For Each EntCltr As List(Of ObjectId) In EntClst
-            Dim BBfExtn As Extents3d = Nothing
+            Dim BBfExtn As Extents3d = CType(EntCltr(0).GetObject(OpenMode.ForRead), Entity).GeometricExtents
             For Each EntMemb As ObjectId In EntCltr
               Dim ASLEntt As Entity = CType(EntMemb.GetObject(OpenMode.ForRead), Entity)
               Call BBfExtn.AddExtents(ASLEntt.GeometricExtents)
@@ -736,7 +736,7 @@ Public Module PntCmdUtils
                   Next
                   Dim SuroOptionInteger As New PromptIntegerOptions(vbCrLf + "DS> Surface:")
                   Dim SuroResultInteger As PromptIntegerResult = SupExtEditor.ActEdt.GetInteger(SuroOptionInteger)
-                  If SuroResultInteger.Status = PromptStatus.OK Then
+                  If SuroResultInteger.Status = PromptStatus.OK AndAlso SuroResultInteger.Value >= 1 AndAlso SuroResultInteger.Value <= SurFac.Count Then
                     ' The list is shown numbered from 1, so the typed number is reduced by one to
                     ' index SurFac.
                     SurNam = SurFac(SuroResultInteger.Value - 1)
@@ -2311,8 +2311,8 @@ Public Module PntCmdUtils
                     ' point is not selected.
                     If QueSurv > -9999 Then
                       Select Case SRFresult.StringResult
-                        Case "Above" : MakeSel = QueSurv > ACTPnty.Elevation
-                        Case "Below" : MakeSel = QueSurv < ACTPnty.Elevation
+                        Case "Above" : MakeSel = ACTPnty.Elevation > QueSurv
+                        Case "Below" : MakeSel = ACTPnty.Elevation < QueSurv
                         Case "Equal"
                           'Process Within a Given Tolerance
                           MakeSel = SupGenDouble.FuzzEqual(QueSurv, ACTPnty.Elevation, 0.001)
@@ -2645,7 +2645,7 @@ Public Module PntCmdUtils
               ' "*" zooms to the extents of every point with a 5% margin. Any other text must
               ' equal a point number exactly, including case.
               If KYWresult.StringResult = "*" Then
-                Dim SumBox As New Extents3d
+                Dim SumBox As New Extents3d(AllPnts(0).Location, AllPnts(0).Location)
                 For Each ACTPnty As SurveyPoint In AllPnts
                   SumBox.AddPoint(ACTPnty.Location)
                 Next
