@@ -216,6 +216,14 @@ Public Class Cmd008aTests
     End Sub
 
     <Fact>
+    Public Sub PntAverage_RetainPointOutsideTheSelectionErasesNothing()
+        Dim HndLst = AddSurPnts(9340, 0, 9342, 4, 9346, 0)
+        RunJob(AddressOf TorneTix.PntCmdUtils.Average, "Drawing", HndLst(0) & " " & HndLst(1), "9346,0")
+        Assert.False(TorneTix.SupExtObjectId.ObjMix2Oid(HndLst(0)).IsErased)
+        Assert.False(TorneTix.SupExtObjectId.ObjMix2Oid(HndLst(1)).IsErased)
+    End Sub
+
+    <Fact>
     Public Sub PntRenumber_SequentialNumbersTheSelectionFromTheStart()
         Dim HndLst = AddSurPnts(9320, 0, 9322, 0)
         RunJob(AddressOf TorneTix.PntCmdUtils.Renumber, "Sequential", "Drawing", String.Join(" ", HndLst), "88001")
