@@ -89,6 +89,20 @@ Public Class CmdJobsPntLabTests
     End Sub
 
     <Fact>
+    Public Sub PntGroupCommands_NumbersCloseTheRangeBeforeANamedPoint()
+        Dim HndLst = AddPnts("GRP", 40210, 0, 40215, 0).Split(" "c)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.Points.Add(New List(Of SurveyPoint) From {New SurveyPoint With {.Point = "PLRNG", .Easting = 40220}}, True, "")
+            TorneTix.Points.GroupAdd("PNTRNG")
+            TorneTix.Points.GroupPointsAdd("PNTRNG", HndLst.Select(Function(h) PntOf(h).Point).Concat({"PLRNG"}).ToList())
+            Trn.Commit()
+        End Using
+        Dim OutTxt = RunJob(AddressOf TorneTix.PntCmdUtils.GroupCommands, "Numbers", "PNTR*")
+        Dim NumArr = HndLst.Select(Function(h) CInt(PntOf(h).Point)).ToArray()
+        Assert.Contains("DS> PNTRNG: " & NumArr(0) & "-" & NumArr(1) & ",PLRNG", OutTxt)
+    End Sub
+
+    <Fact>
     Public Sub PntSelects_RawdescMatchBecomesTheImpliedSelection()
         Dim HndLst = AddPnts("SELPL", 40300, 0, 40305, 0)
         Dim OutTxt = RunJob(AddressOf TorneTix.PntCmdUtils.Selects, "Rawdesc", "SELP?")
