@@ -252,6 +252,22 @@ Public Class Dlg009bTests
     End Sub
 
     <Fact>
+    Public Sub PntAddObjects_PointAmongLinesAddsOnlyLineEnds()
+        Dim NewLin = AddEnt(New Line(New Point3d(23100, 0, 0), New Point3d(23130, 40, 0)))
+        Dim NewPnt = AddEnt(New DBPoint(New Point3d(23150, 10, 0)))
+        Using Dlg As New TorneTix.PntAddObjects
+            Dlg.Show()
+            Dlg.PtsAlo.Checked = True : Dlg.PrcEnd.Checked = True
+            Dlg.BegNum.Text = "95101" : Dlg.IntNum.Text = "2" : Dlg.DisDis.Text = "0" : Dlg.PntElv.Text = "3" : Dlg.PntDes.Text = "END"
+            Console.SetIn(New IO.StringReader(NewLin.Handle.ToString() & " " & NewPnt.Handle.ToString() & vbLf))
+            Dlg.ObjSel.PerformClick()
+            Dlg.Accept.PerformClick()
+        End Using
+        Assert.Equal({"95101"}, PointsAt(23100, 0).ToArray)
+        Assert.Equal({"95103"}, PointsAt(23130, 40).ToArray)
+    End Sub
+
+    <Fact>
     Public Sub PntAutoDraw_GenericConnectJoinsCodedPoints()
         AddPnts("D9BAUTO", New Object() {"96001", 24000.0, 0.0, 10.0, "FNC"}, New Object() {"96002", 24010.0, 0.0, 11.0, "FNC"},
                   New Object() {"96003", 24010.0, 10.0, 12.0, "FNC"}, New Object() {"96004", 24000.0, 10.0, 13.0, "TREE"})
