@@ -18,6 +18,10 @@ Public Class DrwTxtAlongForm
         End If
     End Sub
 
+    Private Sub ShoHlp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ShoHlp.Click
+        ShowHelp(ActEdt, "")
+    End Sub
+
     Private Sub MainForm_Shown(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Shown
         DoEvents()
     End Sub
