@@ -331,7 +331,7 @@ Public Class Cmd008aTests
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim XdtDic = TorneTix.SupExtEntity.GetExtended(NewRef, "DSMW_XDATA")
             Assert.Equal("4", XdtDic("Stalls"))
-            Assert.Equal("324.000", XdtDic("Area"))
+            Assert.Equal("684.000", XdtDic("Area"))
             Dim BlkRec As BlockTableRecord = NewRef.BlockTableRecord.GetObject(OpenMode.ForRead)
             Dim EntLst = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).ToList()
             Assert.Equal(4, EntLst.OfType(Of Polyline).Count)
@@ -339,7 +339,7 @@ Public Class Cmd008aTests
         End Using
         ' The report selects the anonymous parking blocks ("`*U*") and lists their stalls and area.
         Dim RepTxt As String = TestDrawing.RunJob(AddressOf TorneTix.DrwParkMod.Parking, "Report", NewRef.Handle.ToString(), "Screen", "")
-        Assert.Matches("\n\s*4\s+Single\s+19\.0\s+9\.0\s+324\.000", RepTxt)
+        Assert.Matches("\n\s*4\s+Single\s+19\.0\s+9\.0\s+684\.000", RepTxt)
     End Sub
 
 #End Region
