@@ -234,6 +234,26 @@ Public Class Dlg009aTests
         Assert.Contains(Db.StubObjects().OfType(Of MText), Function(m) m.Contents = "C1" AndAlso Math.Abs(m.Location.X - 22025) < 0.001)
     End Sub
 
+    ' The conduits section is the last of the file and ends with no blank line after it.
+    <Fact>
+    Public Sub EpaSwmmImport_LastSectionMayEndTheFile()
+        Dim InpFil As String = IO.Path.Combine(IO.Path.GetTempPath(), "D9AEPA" & Guid.NewGuid().ToString("N") & ".inp")
+        IO.File.WriteAllLines(InpFil, {"[JUNCTIONS]", ";;Name Elev", ";;---- ----", "J8 100", "J9 98", "", "[COORDINATES]", ";;Node X Y", "J8 22100 0", "J9 22160 0", "",
+                                       "[CONDUITS]", ";;Name FromNode ToNode Length", ";;---- -------- ------ ------", "C9 J8 J9 60"})
+        Dim NewPln As List(Of Polyline) = Nothing
+        Try
+            Using Dlg As New TorneTix.EpaSwmmImport
+                Dlg.Show()
+                Answering("Select Input File", InpFil, Sub() Dlg.FilSel.PerformClick())
+                NewPln = Added(Of Polyline)(Sub() Dlg.Accept.PerformClick())
+            End Using
+        Finally
+            IO.File.Delete(InpFil)
+        End Try
+        Dim ConPln = NewPln.Single(Function(p) p.Layer = "EPA-SWMM-CONDUITS")
+        Assert.Equal(22100.0, ConPln.StartPoint.X, 6) : Assert.Equal(22160.0, ConPln.EndPoint.X, 6)
+    End Sub
+
     <Fact>
     Public Sub AppXmlImport_CgPointsBecomeSurveyPoints()
         Dim NewRef As List(Of BlockReference) = Nothing
