@@ -443,6 +443,30 @@ Public Class CmdJobsAliTests
         Assert.StartsWith("CJAEXP,CL,", HolLin(1))
     End Sub
 
+    ' Consolidated points: one point per strata, at the thickness-weighted mean of the picked field.
+    <Fact>
+    Public Sub GeoBorPts_ConsolidatedPointIsTheThicknessWeightedMeanOfTheField()
+        Dim BorRef = AddBore("CJAPTS", 32600, 40, "TS", 1.0, "CL", 3.0)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim HolDat As Data.DataTable = TorneTix.GeoBoreSupport.GetBoreData(BorRef.ObjectId)
+            HolDat.Rows(0)("Depth") = 1.0 : HolDat.Rows(1)("Depth") = 4.0
+            HolDat.Rows(0)("Strata") = "CJAS" : HolDat.Rows(1)("Strata") = "CJAS"
+            TorneTix.GeoBoreSupport.SetBoreData(BorRef.ObjectId, HolDat)
+            Trn.Commit()
+        End Using
+        Dim NewPnt As List(Of DBPoint) = Nothing
+        Using Dlg As New TorneTix.GeoBorePoints
+            Dlg.Show()
+            Dlg.ConStr.Checked = True
+            OnlyPick(Dlg.CorLst, "CJAPTS")
+            Dlg.FldLst.SetSelected(Dlg.FldLst.Items.IndexOf("Depth"), True)
+            NewPnt = NewEnts(Of DBPoint)(Sub() Dlg.Accept.PerformClick())
+        End Using
+        ' (1.0 x 1.0 + 3.0 x 4.0) / 4.0 = 3.25
+        Assert.Equal("CJAS_Depth", NewPnt.Single().Layer)
+        Assert.Equal(3.25, NewPnt.Single().Position.Z, 6)
+    End Sub
+
     <Fact>
     Public Sub GeoBorZom_PickingABoreholeCentresTheViewOnItAtTheZoomHeight()
         AddBore("CJAZOM", 32500, 30, "TS", 1.0)
