@@ -62,10 +62,10 @@ Public Class SurDrape
             _AvgWid = (_TopWid + _BotWid) * 0.5
             _AvgHgt = (_LftHgt + _RgtHgt) * 0.5
 
-            ' CLng rounds before the integer division. For example, an average height of 103.7
-            ' with interval 25 gives 104 \ 25 = 4 rows.
-            _RowCnt = CInt(CLng(_AvgHgt) \ CLng(TarInt))
-            _ColCnt = CInt(CLng(_AvgWid) \ CLng(TarInt))
+            ' The count is the whole number of intervals, at least two. For example, an average
+            ' height of 103.7 with interval 25 gives 4 rows.
+            _RowCnt = Math.Max(2, CInt(Math.Floor(_AvgHgt / TarInt)))
+            _ColCnt = Math.Max(2, CInt(Math.Floor(_AvgWid / TarInt)))
 
             ' Each edge is split into count minus one gaps so the first and last nodes land on its
             ' corners. For example, 4 columns on a 100 long top edge gives 33.33 spacing. Opposite
@@ -273,7 +273,9 @@ Public Class SurDrape
 
                         ' Only images passing this orientation test are meshed; others only get a
                         ' message.
-                        If FuzzEqual(RasXax.GetAngleTo(New Vector3d(1, 0, 0)), 0, 360.01) Then
+                        If TarInt = 0 Then
+                            ' Meshing is off at a zero interval, so the image is left as it is.
+                        ElseIf FuzzEqual(RasXax.GetAngleTo(New Vector3d(1, 0, 0)), 0, 0.0001) Then
                             Dim TarCrd As List(Of Point3d) = Corners(ImgEnt)
                             ' The mesh spans the image corners so the planar texture from
                             ' MaterialFromImage covers it. The image itself is not erased.
@@ -321,7 +323,7 @@ Public Class SurDrape
                         ' input, skips the transform.
                         If NewPnt.Z <> PrvPnt.Z Then
                             Dim TrnMtx As Matrix3d = Matrix3d.Displacement(New Vector3d(0, 0, NewPnt.Z - PrvPnt.Z))
-                            TarEnt.TransformBy(TarEnt.Ecs.PostMultiplyBy(TrnMtx))
+                            TarEnt.TransformBy(TrnMtx)
                         End If
 
                 End Select
@@ -350,7 +352,7 @@ Public Class SurDrape
         PntOpt.AllowNegative = False
         Dim PntRes As PromptDoubleResult = ActEdt.GetDistance(PntOpt)
         If PntRes.Status = PromptStatus.OK Then
-            IntVal.Text = PntRes.Value.ToString("n2")
+            IntVal.Text = PntRes.Value.ToString("0.00", Globalization.CultureInfo.InvariantCulture)
         End If
     End Sub
 
@@ -397,7 +399,7 @@ Public Class SurDrape
         FormHide(ActEdt, Me, False)
         Dim FltLst As New List(Of TypedValue)
         ' Group code 0 restricts the selection to these entity type names.
-        FltLst.Add(New TypedValue(0, "3DFACE,3DPOLYLINE,ARC,CIRCLE,ELLIPSE,IMAGE,INSERT,LINE,LWPOLYLINE,MLINE,MTEXT,POINT,POLYLINE,SOLID"))
+        FltLst.Add(New TypedValue(0, "3DFACE,3DPOLYLINE,ARC,CIRCLE,ELLIPSE,IMAGE,INSERT,LINE,LWPOLYLINE,MLINE,MTEXT,POINT,POLYLINE,SOLID,SPLINE"))
         Dim SelFlt As New SelectionFilter(FltLst.ToArray)
 
         Dim PrpRes As PromptSelectionResult = ActEdt.GetSelection(SelFlt)
