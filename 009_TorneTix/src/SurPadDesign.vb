@@ -52,6 +52,11 @@ Public Class SurPadDesign
                         BldObj.CutFac = CDbl(CutSlp.Text) / 100.0
                         BldObj.FilFac = CDbl(FilSlp.Text) / 100.0
                     Case "Ratio"
+                        If Not CutSlp.Text.Contains(":") OrElse Not FilSlp.Text.Contains(":") Then
+                            ActEdt.EchoString("DS> Ratio Slope Must Be Written As a:b !!!", True)
+                            Close()
+                            Exit Sub
+                        End If
                         ' Ratio text must hold a colon. The factor is the second part divided by
                         ' the first, so "2:1" gives 1 / 2 = 0.5.
                         Dim StrLst As New List(Of String)(CutSlp.Text.Split(New Char() {":"c}))
