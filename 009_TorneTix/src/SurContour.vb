@@ -38,6 +38,7 @@ Public Class SurContour
 
         Dim ConVal As New List(Of Double)
         Dim Interv As Double = SupExtStrings.ToDouble(ConInt.Text)
+        If Interv = 0 Then Exit Sub
 
         Dim MinLev As Double = SupGenDouble.RoundBy(MinPnt.Z, -Interv)
         Dim MaxLev As Double = SupGenDouble.RoundBy(MaxPnt.Z, +Interv)
@@ -131,7 +132,7 @@ Public Class SurContour
                 Dim DecFmt As String = "0"
 
                 For Each ConVl As Double In ConVal
-                    If CDec(ConVl) Mod 1 > 0 Then
+                    If CDec(ConVl) Mod 1 <> 0 Then
                         DecFmt = "0." & StrDup(ConInt.Text.Length - ConInt.Text.IndexOf(".") - 1, "0")
                         Exit For
                     End If
@@ -161,7 +162,7 @@ Public Class SurContour
                     ' Mod keeps the sign of a negative level, so the absolute value is tested.
                     ' Every fifth interval is major: with interval 2, levels 0, 10 and -10 go on
                     ' the major layer.
-                    Dim ConLyId As ObjectId = IIf(Math.Abs(ConVl Mod IntMaj) < 0.0001, LayMjrId, LayMnrId)
+                    Dim ConLyId As ObjectId = IIf(Math.Abs(ConVl Mod IntMaj) < 0.0001 OrElse Math.Abs(Math.Abs(ConVl Mod IntMaj) - IntMaj) < 0.0001, LayMjrId, LayMnrId)
                     Dim LtpNam As String = "Continuous"
 
                     Dim LabCon As Boolean = False
@@ -171,7 +172,7 @@ Public Class SurContour
                     If LabMin.Checked Then
                         LabCon = True
                     ElseIf LabMaj.Checked Then
-                        If ConVl Mod IntMaj = 0 Then
+                        If ConLyId = LayMjrId Then
                             LabCon = True
                         End If
                     End If
@@ -688,7 +689,7 @@ Public Class SurContour
 
     Private Sub UpdateElevRange()
 
-        If SupExtPoint3d.IsValid(MinPnt) AndAlso SupExtPoint3d.IsValid(MaxPnt) Then
+        If SupExtPoint3d.IsValid(MinPnt) AndAlso SupExtPoint3d.IsValid(MaxPnt) AndAlso IsNumeric(ConInt.Text) Then
 
             ConInt.Tag = CDbl(ConInt.Text)
 
@@ -705,7 +706,7 @@ Public Class SurContour
 
         If ConGrd.Checked Then
 
-            If SupExtPoint3d.IsValid(MinPnt) AndAlso SupExtPoint3d.IsValid(MaxPnt) Then
+            If SupExtPoint3d.IsValid(MinPnt) AndAlso SupExtPoint3d.IsValid(MaxPnt) AndAlso IsNumeric(TarGrd.Text) Then
 
                 TarGrd.Tag = CDbl(TarGrd.Text)
 
