@@ -1218,19 +1218,19 @@ Public Class SurMassPoints
 
             Dim ClaNum As String = i.ToString("000")
             Dim ClaChk As Boolean = CBool(ClaGrd(0, i).Value)
-            ' Check state is written for classes 0 to 18 always, and for higher classes only when
-            ' checked.
-            If i < 19 Or ClaChk Then SupExtRegistry.RegPutValue("MapWorks", ObjKey, "Chk" & ClaNum, ClaChk)
+            ' Check state is written for classes 0 to 18 always, and for higher classes when
+            ' checked or when a checked state is already stored.
+            If i < 19 Or ClaChk OrElse SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Chk" & ClaNum, False) Then SupExtRegistry.RegPutValue("MapWorks", ObjKey, "Chk" & ClaNum, ClaChk)
 
             Dim ClaLay As String = ClaGrd(2, i).Value
-            ' A layer is stored only when it differs from the default and is not DefPoints,
-            ' ignoring case.
-            If ClaLay.ToUpper <> "DEFPOINTS" AndAlso ClaLay.ToUpper <> ClassGridLayer(i).ToUpper Then SupExtRegistry.RegPutValue("MapWorks", ObjKey, "Lay" & ClaNum, ClaLay)
+            ' A layer is stored when it differs from the default and is not DefPoints, ignoring
+            ' case, or when it differs from a value already stored.
+            If (ClaLay.ToUpper <> "DEFPOINTS" AndAlso ClaLay.ToUpper <> ClassGridLayer(i).ToUpper) OrElse SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Lay" & ClaNum, ClaLay) <> ClaLay Then SupExtRegistry.RegPutValue("MapWorks", ObjKey, "Lay" & ClaNum, ClaLay)
 
             Dim ClaCol As String = ClaGrd(3, i).Value
-            ' Only color 253, the Case Else default of ClassGridColor, is skipped. Classes with
-            ' their own default color always write it.
-            If ClaCol <> "253" Then SupExtRegistry.RegPutValue("MapWorks", ObjKey, "Col" & ClaNum, ClaCol)
+            ' Color 253, the Case Else default of ClassGridColor, is written only to replace a
+            ' different stored color. Classes with their own default color always write it.
+            If ClaCol <> "253" OrElse SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Col" & ClaNum, ClaCol) <> ClaCol Then SupExtRegistry.RegPutValue("MapWorks", ObjKey, "Col" & ClaNum, ClaCol)
 
         Next
 
