@@ -56,6 +56,20 @@ Public Class MoreJobsTests
         Assert.True(TorneTix.SupExtObjectId.ObjMix2Oid(DelHnd).IsErased)
     End Sub
 
+    ' A zero interval gives no remainder to test, so nothing is erased.
+    <Fact>
+    Public Sub PlcIntermediate_ZeroIntervalErasesNothing()
+        Dim KepHnd As String = AddPln(25, False, New Point2d(30020, 0), New Point2d(30030, 0))
+        Using Dlg As New TorneTix.PlcIntermediate
+            Dlg.Show()
+            Dlg.MajInt.Text = "0"
+            Console.SetIn(New IO.StringReader(KepHnd & vbLf))
+            Dlg.SelPol.PerformClick()
+            Dlg.Accept.PerformClick()
+        End Using
+        Assert.False(TorneTix.SupExtObjectId.ObjMix2Oid(KepHnd).IsErased)
+    End Sub
+
     <Fact>
     Public Sub PlcShapeRead_ContoursGetTheirElevationAndMajorOrMinorLayer()
         Dim ShpPth As String = WriteShape(TorneTix.ShapeSupport.ShapeType.Polygon, "ELEV", New List(Of KeyValuePair(Of String, Point3d())) From {
