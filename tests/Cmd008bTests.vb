@@ -112,6 +112,23 @@ Public Class Cmd008bTests
         End Using
     End Sub
 
+    ' At 12 a 400 contour with a 100 island plus a separate 100 contour: area 400 - 100 + 100.
+    <Fact>
+    Public Sub PlcVolumes_IslandAndSeparateContourAtOneElevation()
+        Dim LowPln = AddPline(10.0, New Point2d(350, 300), New Point2d(360, 300), New Point2d(360, 310), New Point2d(350, 310))
+        Dim OutPln = AddPline(12.0, New Point2d(340, 290), New Point2d(360, 290), New Point2d(360, 310), New Point2d(340, 310))
+        Dim IslPln = AddPline(12.0, New Point2d(345, 295), New Point2d(355, 295), New Point2d(355, 305), New Point2d(345, 305))
+        Dim SepPln = AddPline(12.0, New Point2d(380, 300), New Point2d(390, 300), New Point2d(390, 310), New Point2d(380, 310))
+        Using Dlg As New TorneTix.PlcVolumes
+            Dlg.Show()
+            Dlg.TbrMth.Text = "ContourArea"
+            RunJob(Sub() Dlg.SelPol.PerformClick(), String.Join(" ", {LowPln, OutPln, IslPln, SepPln}.Select(Function(p) p.Handle.ToString())))
+            Assert.Equal(250.0, CDbl(Dlg.WrkGrd(2, 1).Value), 6)
+            Assert.Equal(500.0, CDbl(Dlg.WrkGrd(5, 1).Value), 6)
+            Dlg.Close()
+        End Using
+    End Sub
+
     <Fact>
     Public Sub SurDrape_PickedObjectsAreCountedAndAcceptEnabled()
         Dim DrpPln = AddPline(New Point2d(400, 400), New Point2d(410, 400), New Point2d(410, 410))
