@@ -244,4 +244,18 @@ Public Class HollowJobsTests
         End Using
     End Sub
 
+    ' A grid asked for after a TIN over the same ground answers itself, not the TIN.
+    <Fact>
+    Public Sub Surfaces_ElevAtPointOnAGridAfterATin()
+        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(26000, 0, 50), New Point3d(26100, 0, 50), New Point3d(26100, 100, 50), New Point3d(26000, 100, 50)}, "HJEAT")
+        Dim AscPth = Path.Combine(Path.GetTempPath(), "HJEAG.asc")
+        File.WriteAllText(AscPth, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 26000" & vbLf & "yllcorner 0" & vbLf & "cellsize 10" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.Surfaces.Import(AscPth)
+            Assert.Equal(50.0, TorneTix.Surfaces.ElevAtPoint(New Point3d(26000, 0, 0), "HJEAT"), 6)
+            Assert.Equal(1.0, TorneTix.Surfaces.ElevAtPoint(New Point3d(26000, 0, 0), "HJEAG"), 6)
+            Trn.Commit()
+        End Using
+    End Sub
+
 End Class
