@@ -79,6 +79,7 @@ Public Class ShapeFile : Implements IDisposable
 
 		Select Case ShpTyp
 			Case ShapeSupport.ShapeType.Point : _ShpTyp = IIf(UseElv, 11, 1)
+			Case ShapeSupport.ShapeType.Polyline : _ShpTyp = IIf(UseElv, 13, 3)
 			Case ShapeSupport.ShapeType.Polygon : _ShpTyp = IIf(UseElv, 15, 5)
 		End Select
 
@@ -135,8 +136,10 @@ Public Class ShapeFile : Implements IDisposable
 					WriteIndex()
 				End If
 
-				_ShpStr.Close()
-				_ShpStr = Nothing
+				If (_ShpStr IsNot Nothing) Then
+					_ShpStr.Close()
+					_ShpStr = Nothing
+				End If
 
 				If (_DbfRed IsNot Nothing) Then
 					_DbfRed.Close()
@@ -675,8 +678,8 @@ Public Class ShapeFile : Implements IDisposable
 		SupExtBinary.WriteInt32(_ShpWrt, _CurInd, -1)
 
 		Select Case _ShpTyp
-			Case 5 : ConLen = ((44 + PrtArr.Count * 4 + PntArr.Count * 16) / 2)
-			Case 15 : ConLen = ((76 + PrtArr.Count * 4 + PntArr.Count * 32) / 2)
+			Case 3, 5 : ConLen = ((44 + PrtArr.Count * 4 + PntArr.Count * 16) / 2)
+			Case 13, 15 : ConLen = ((76 + PrtArr.Count * 4 + PntArr.Count * 32) / 2)
 		End Select
 
 		SupExtBinary.WriteInt32(_ShpWrt, ConLen, -1)
@@ -697,7 +700,7 @@ Public Class ShapeFile : Implements IDisposable
 			_ShpWrt.Write(PntArr(Ind).Y)
 		Next
 
-		If (_ShpTyp = 15) Then
+		If (_ShpTyp = 13 Or _ShpTyp = 15) Then
 			SupExtBinary.WriteDouble(_ShpWrt, PntExt.MinPoint.Z, 1)
 			SupExtBinary.WriteDouble(_ShpWrt, PntExt.MaxPoint.Z, 1)
 
