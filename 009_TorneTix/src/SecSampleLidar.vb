@@ -374,12 +374,12 @@ Public Class SecSampleLidar
                     If SrtXyz.Contains(TstXyz) = False Then
                         ChnDis = SupGenMath.Distance(StrPnt, TstPnt, True)
                         If ChnDis < MinDis Then
-                            PntVal = Idx : MinDis = ChnDis : StrPnt = TstPnt
-                            SrtXyz.Add(TstXyz)
+                            PntVal = Idx : MinDis = ChnDis
                         End If
                     End If
                 End If
             Next
+            StrPnt = OfsLst.Item(PntVal).PntLoc : SrtXyz.Add(SupExtPoint3d.To2D(SupExtPoint3d.Rounded(StrPnt, 2)))
             SrtIdx.Add(PntVal) : SrtPts.Add(OfsLst.Item(PntVal).PntLoc)
         Loop
         ' ----------------------------------------------------------------------------------------------------------------------------------
