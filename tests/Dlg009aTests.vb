@@ -344,6 +344,36 @@ Public Class Dlg009aTests
         End Using
     End Sub
 
+    ' Attribute Fill: the selected field's value goes into the attribute of the same tag.
+    <Fact>
+    Public Sub ExtDataManager_AttributeFillWritesTheSelectedField()
+        Dim BlkRef As BlockReference
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkRec As BlockTableRecord = TorneTix.SupExtDatabase.BlockAdd(Db, "D9AFIL").GetObject(OpenMode.ForWrite)
+            BlkRef = New BlockReference(New Point3d(24150, 0, 0), BlkRec.ObjectId)
+            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(BlkRef)
+            Trn.AddNewlyCreatedDBObject(BlkRef, True)
+            Dim AtrRef As New AttributeReference(Point3d.Origin, "0", "RIM", ObjectId.Null)
+            BlkRef.AttributeCollection.AppendAttribute(AtrRef)
+            Trn.AddNewlyCreatedDBObject(AtrRef, True)
+            TorneTix.SupExtDatabase.RegAppAdd(Db, "DSMW_XDATA")
+            TorneTix.SupExtEntity.SetExtended(BlkRef, New Dictionary(Of String, String) From {{"RIM", "100.5"}}, "DSMW_XDATA")
+            Trn.Commit()
+        End Using
+        Using Dlg As New TorneTix.ExtDataManager
+            Dlg.Show()
+            Dlg.SelReq.Checked = True
+            Console.SetIn(New IO.StringReader(BlkRef.Handle.ToString() & vbLf))
+            Dlg.ObjSel.PerformClick()
+            Dlg.CmdLst.Text = "Attribute Fill"
+            Dlg.FldLst.SetSelected(Dlg.FldLst.Items.IndexOf("RIM"), True)
+            Dlg.CmdPrc.PerformClick()
+        End Using
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.Equal("100.5", TorneTix.SupExtBlockRef.GetAttributes(BlkRef)("RIM"))
+        End Using
+    End Sub
+
     ' Runs ExtDataDraw on the lines with one MTEXT rule; returns the MTexts it added.
     Private Shared Function DrawExtData(ByVal LinHnd As String) As List(Of MText)
         Using Dlg As New TorneTix.ExtDataDraw
