@@ -453,4 +453,34 @@ Public Class Dlg009bTests
         Assert.True(New Point3d(NewPnt.Easting, NewPnt.Northing, NewPnt.Elevation).IsEqualTo(New Point3d(31000, 20, 7.5)))
     End Sub
 
+    ' A second file picked in the same dialog replaces the first one's fields; the shape's own
+    ' coordinates stay the default.
+    <Fact>
+    Public Sub PntShapeRead_SecondFilePickedReplacesTheFields()
+        Dim TmpDir = TempFiles()
+        Using ShpOut As New TorneTix.ShapeFile
+            ShpOut.Create(TmpDir & "old.shp", TorneTix.ShapeSupport.ShapeType.Point, True)
+            ShpOut.AddField("OLD", "C", 10)
+            ShpOut.WritePoint(New Point3d(31100, 0, 1))
+            ShpOut.WriteData(New Dictionary(Of String, String) From {{"OLD", "X"}})
+            ShpOut.WriteIndex()
+        End Using
+        Using ShpOut As New TorneTix.ShapeFile
+            ShpOut.Create(TmpDir & "new.shp", TorneTix.ShapeSupport.ShapeType.Point, True)
+            ShpOut.AddField("PNT", "C", 10)
+            ShpOut.WritePoint(New Point3d(31110, 20, 7.5))
+            ShpOut.WriteData(New Dictionary(Of String, String) From {{"PNT", "D9BSH2"}})
+            ShpOut.WriteIndex()
+        End Using
+        Using Dlg As New TorneTix.PntShapeRead
+            Dlg.Show()
+            Answering("Select Shape File", TmpDir & "old.shp", Sub() Dlg.ShpSel.PerformClick())
+            Answering("Select Shape File", TmpDir & "new.shp", Sub() Dlg.ShpSel.PerformClick())
+            Dlg.PntFld.Text = "PNT"
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim NewPnt = TorneTix.Points.GetAll().Single(Function(p) p.Point = "D9BSH2")
+        Assert.True(New Point3d(NewPnt.Easting, NewPnt.Northing, NewPnt.Elevation).IsEqualTo(New Point3d(31110, 20, 7.5)))
+    End Sub
+
 End Class
