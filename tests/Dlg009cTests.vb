@@ -430,6 +430,33 @@ Public Class Dlg009cTests
         Assert.Equal(New Double() {101, 103}, VtxLst.OrderBy(Function(v) v.Y).Select(Function(v) Math.Round(v.Z, 6)).ToArray)
     End Sub
 
+    ' SecSmpLid in chain order: from the first point along the line, each next vertex is the
+    ' nearest point not yet taken, whatever the file order; each point is drawn once.
+    <Fact>
+    Public Sub SecSampleLidar_ChainOrderTakesEachNearestPointOnce()
+        AddAlign("D9CCHN", 8200, 100)
+        Using Dlg As New TorneTix.SecSampleLines
+            Dlg.Show()
+            Dlg.AliLst.SelectedItem = "D9CCHN"
+            Dlg.StaInt.Text = "50" : Dlg.MaxLft.Text = "10" : Dlg.MaxRgt.Text = "10"
+            Dlg.SmpBeg.Checked = True : Dlg.SmpEnd.Checked = True : Dlg.SmpPcs.Checked = False
+            Dlg.SmpAdd.PerformClick()
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim LasNam As String = IO.Path.Combine(IO.Path.GetTempPath(), "d9c_chn.las")
+        WriteLas(LasNam, {50, 8192, 101, 2}, {50, 8206, 104, 2}, {50, 8194, 102, 2}, {50, 8198, 103, 2})
+        Dim NewPts As List(Of DBPoint)
+        Using Dlg As New TorneTix.SecSampleLidar
+            Dlg.Show()
+            Dlg.AliLst.SelectedItem = "D9CCHN"
+            Dlg.FilNam.Text = LasNam : Dlg.OfsTol.Text = "1" : Dlg.ClsStr.Text = "2"
+            Dlg.DrwLst.Text = "Points" : Dlg.DrwLay.Text = "D9CChain"
+            Dlg.SnpLin.Checked = True : Dlg.OrdCha.Checked = True
+            NewPts = Added(Of DBPoint)(Sub() Dlg.Accept.PerformClick())
+        End Using
+        Assert.Equal(New Double() {8206, 8198, 8194, 8192}, NewPts.Select(Function(p) Math.Round(p.Position.Y, 6)).ToArray)
+    End Sub
+
     ' ProSmpSur: a two-point path across a sloping surface is sampled every 0.2 units, its end
     ' once (0, 0.2, ..., 25, the summed steps falling short of 25 by rounding); the view block
     ' goes in at the picked point, the points in plan.
