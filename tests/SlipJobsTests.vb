@@ -77,6 +77,20 @@ Public Class SlipJobsTests
         LasRdr.close_reader()
     End Sub
 
+    ' SurLidCnv on a .csv that starts with its X,Y,Z header line: only the point lines become points.
+    <Fact>
+    Public Sub SurLidCnv_CsvWithHeaderLineBecomesLaz()
+        Dim CsvPth = TmpFil("LidCsv.csv")
+        IO.File.WriteAllText(CsvPth, "X,Y,Z" & vbLf & "152100,0,5" & vbLf & "152110,0,6" & vbLf & "152110,10,7" & vbLf)
+        Dim LazPth = TmpFil("LidCsv.laz")
+        Answering("Select Surface Files", CsvPth, Sub() RunJob(AddressOf TorneTix.SurLidarUtils.ConvertFiles))
+        Dim LasRdr As New LASzip.Net.laszip()
+        Assert.Equal(0, LasRdr.open_reader(LazPth, False))
+        Assert.Equal(3L, CLng(LasRdr.header.number_of_point_records))
+        Assert.Equal(152100.0, LasRdr.header.min_x, 6)
+        LasRdr.close_reader()
+    End Sub
+
 #End Region
 
 #Region "Parcels, profiles and labels"
