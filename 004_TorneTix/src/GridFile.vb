@@ -381,16 +381,14 @@ Public Class GridFile
                                 While BinRdr.BaseStream.Position < BinRdr.BaseStream.Length
                                     Dim BndCol As Integer = SupExtBinary.ReadInt32(BinRdr, True)
                                     Dim BndRow As Integer = SupExtBinary.ReadInt32(BinRdr, True)
-                                    If BndRow > 0 Then
-                                        TilPos.Add(BndCol * 2, BndRow * 2)
-                                    End If
+                                    TilPos.Add(TilPos.Count, IIf(BndRow > 0, BndCol * 2, -1))
                                 End While
                                 BinRdr.Close()
                             End Using
 
                             Dim TilPnt As List(Of Integer) = New List(Of Integer)
                             For Each TilKvp As KeyValuePair(Of Integer, Integer) In TilPos
-                                TilPnt.Add(TilKvp.Key)
+                                TilPnt.Add(TilKvp.Value)
                             Next
 
                             Dim ValStr As String
@@ -412,7 +410,7 @@ Public Class GridFile
                                 Dim FilVal As Single
                                 Dim ValBts() As Byte
                                 TilCnt = 0
-                                TilWid = IIf(_NumCol = TilCol, 1, _NumCol \ TilCol + 1)
+                                TilWid = (_NumCol + TilCol - 1) \ TilCol
                                 TilHgt = TilPos.Count \ TilWid
                                 FilVal = 0.0F
                                 SupExtEditor.ProgressInit(SupExtEditor.ActEdt, "Extracting: ", TilHgt)
@@ -420,6 +418,7 @@ Public Class GridFile
                                     RowBas = TilBsl * TilRow
                                     For TilVrt As Integer = 0 To TilWid - 1
                                         ColBas = TilVrt * TilCol
+                                        If TilPnt(TilCnt) < 0 Then TilCnt += 1 : Continue For
                                         BrnRdr.BaseStream.Seek(TilPnt(TilCnt) + 2, SeekOrigin.Begin)
                                         For RowInd As Integer = 0 To TilRow - 1
                                             RowPos = RowBas + RowInd
@@ -556,11 +555,11 @@ Public Class GridFile
                         End If
                         _NulVal = -32768
                         _PrjCod = IIf(NulVal > 100, NulVal, 0)
-                        _DesStr = "Horz Units: " & Choose(PlnUni, "Degrees", "Meters", "International Feet", "US Survey Feet")
+                        _DesStr = "Horz Units: " & Choose(PlnUni + 1, "Degrees", "Meters", "International Feet", "US Survey Feet")
+                        _ValSur = True
                     End If
                     BinRdr.Close()
                 End Using
-                _ValSur = True
 
 #Region "DEM"
             Case ".DEM"
@@ -652,6 +651,7 @@ Public Class GridFile
 #End Region
 
             Case ".DT0", ".DT1"
+                FileOpen(1, FilNam, OpenMode.Binary)
                 Dim StrBrn As String = InputString(1, 3)
                 If StrBrn = "UHL" Then
                     Seek(1, 1)
@@ -670,9 +670,9 @@ Public Class GridFile
 
                     StrBrn = InputString(1, 2700)
                     Select Case Path.GetExtension(FilNam).ToUpper
-                        Case "DT0" : _CelWid = 1000 : _CelHgt = 1000
-                        Case "DT1" : _CelWid = 100 : _CelHgt = 100
-                        Case "DT2" : _CelWid = 30 : _CelHgt = 30
+                        Case ".DT0" : _CelWid = 1000 : _CelHgt = 1000
+                        Case ".DT1" : _CelWid = 100 : _CelHgt = 100
+                        Case ".DT2" : _CelWid = 30 : _CelHgt = 30
                     End Select
                     If Not HdrOnl Then
                         Dim Cck As String
@@ -689,7 +689,7 @@ Public Class GridFile
                             FileGet(1, LonCnt)
                             FileGet(1, LatCnt)
 
-                            For CurRow As Long = 1 To _NumRow
+                            For CurRow As Long = 0 To _NumRow - 1
                                 FileGet(1, Elv)
                                 Elv = SupGenConvert.EndianInt32(Elv)
                                 _ElvDat(CurRow, CurCol) = Elv
@@ -699,6 +699,7 @@ Public Class GridFile
                     End If
 
                 End If
+                FileClose(1)
                 _ValSur = True
 
             Case ".E00"
@@ -740,8 +741,8 @@ Public Class GridFile
                                             _ElvDat(CurRow, CurCol) = _NulVal
                                         Next
                                     Next
-                                    CurRow = 1
-                                    CurCol = 1
+                                    CurRow = 0
+                                    CurCol = 0
                                     LasRec = "GRD"
                                 Else
                                     BlnEof = True
@@ -761,8 +762,8 @@ Public Class GridFile
                                                 Else
                                                     _ElvDat(CurRow, CurCol) = CurElv
                                                 End If
-                                                If CurCol = _NumCol Then
-                                                    CurCol = 1
+                                                If CurCol = _NumCol - 1 Then
+                                                    CurCol = 0
                                                     CurRow += 1
                                                     Exit For
                                                 Else
@@ -1126,7 +1127,7 @@ Public Class GridFile
 
         'Set any undefined grid limits to MIN & MAX...
         If _ValSur Then
-            If _MaxEas = 0 And _MaxNor = 0 Then
+            If (_MaxEas = 0 Or _MaxEas = Double.MinValue) And (_MaxNor = 0 Or _MaxNor = Double.MinValue) Then
                 _MaxEas = _MinEas + (_CelWid * (_NumCol - 1))
                 _MaxNor = _MinNor + (_CelHgt * (_NumRow - 1))
             End If
