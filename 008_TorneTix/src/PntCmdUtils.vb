@@ -2543,7 +2543,7 @@ Public Module PntCmdUtils
               Dim ACTvals As String = ""
               ' This builds "direction,location" and adds ",0.00" in 3D. Enter is appended so the
               ' text answers the prompt that is currently active.
-              ACTvals = ACTvals & CStr(AMSdir) & "," & AMSloc.ToString
+              ACTvals = ACTvals & AMSdir.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & AMSloc.ToString(System.Globalization.CultureInfo.InvariantCulture)
               ACTvals = ACTvals & CStr(IIf(NumDim = 3, ",0.00", ""))
               ACTvals = ACTvals & vbCr
               Call SupExtEditor.SendCommand(SupExtEditor.ActEdt, ACTvals, False, True, True)
@@ -2610,11 +2610,11 @@ Public Module PntCmdUtils
           'Process the File
           For Each ACTPnty As SurveyPoint In ACTList
             Dim ACTVals As String = ""
-            ACTVals = ACTVals & ACTPnty.Location.X.ToString & ","
-            ACTVals = ACTVals & ACTPnty.Location.Y.ToString & ","
+            ACTVals = ACTVals & ACTPnty.Location.X.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
+            ACTVals = ACTVals & ACTPnty.Location.Y.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
             ' In 2D the Z is always sent as 0.00. Each point is followed by a line feed so it
             ' answers one prompt.
-            ACTVals = ACTVals & CStr(IIf(NumDim = 3, ACTPnty.Location.Z.ToString, "0.00"))
+            ACTVals = ACTVals & CStr(IIf(NumDim = 3, ACTPnty.Location.Z.ToString(System.Globalization.CultureInfo.InvariantCulture), "0.00"))
             ACTVals = ACTVals & vbLf
             Call SupExtEditor.SendCommand(SupExtEditor.ActEdt, ACTVals, False, True, False)
           Next
