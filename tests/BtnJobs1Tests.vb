@@ -124,6 +124,27 @@ Public Class BtnJobs1Tests
         End Using
     End Sub
 
+    ' TbrNew after TbrOpn starts a grid of its own: saving it leaves the opened grid as it was.
+    <Fact>
+    Public Sub PrjAltGrid_NewAfterOpenKeepsTheOpenedGrid()
+        TorneTix.Project.DwgCodeSet("UTM84-33N")
+        Using Dlg As New TorneTix.PrjAltGrid : Dlg.Show()
+            Dlg.SysNam.Text = "UTM84-33N" : Dlg.IntVal.Text = "100"
+            Dlg.SysSel.Focus() : Dlg.SysNam.Focus()
+            Clk(Dlg.CrdPik, "76010,2050", "76290,2150")
+            Dlg.TbrSav.PerformClick()
+            Dim OldRef = Db.StubObjects().OfType(Of BlockReference).Last(Function(r) Not r.IsErased AndAlso r.GetXDataForApplication("DSCS_ALTGRID") IsNot Nothing)
+            Clk(Dlg.TbrOpn, OldRef.Handle.ToString)
+            Dlg.TbrNew.PerformClick()
+            Dlg.SysNam.Text = "UTM84-33N" : Dlg.IntVal.Text = "100"
+            Clk(Dlg.CrdPik, "77010,2050", "77190,2150")
+            Dlg.TbrSav.PerformClick() : Dlg.Close()
+            Assert.Equal(76000.0, CDbl(OldRef.GetXDataForApplication("DSCS_ALTGRID").AsArray()(4).Value))
+        End Using
+        Dim NewRef = Db.StubObjects().OfType(Of BlockReference).Last(Function(r) Not r.IsErased AndAlso r.GetXDataForApplication("DSCS_ALTGRID") IsNot Nothing)
+        Assert.Equal(77000.0, CDbl(NewRef.GetXDataForApplication("DSCS_ALTGRID").AsArray()(4).Value))
+    End Sub
+
     <Fact>
     Public Sub PrjSystemPickers_TakeTheChosenSystem()
         Using Dlg As New TorneTix.PrjExcelParse : Dlg.Show()
