@@ -169,6 +169,20 @@ Public Class Dlg009aTests
         End Using
     End Sub
 
+    ' A short line, such as a note at the end of the file, is passed over as fixed-width rows are.
+    <Fact>
+    Public Sub AliPntImport_ShortDelimitedLineIsPassedOver()
+        AddAlign("D9APS", 20700, 0, 100)
+        Using Dlg As New TorneTix.AliPntImport
+            Dlg.Show()
+            Dlg.AliLst.Text = "D9APS"
+            Dlg.FldDel.Text = "," : Dlg.PntFld.Text = "" : Dlg.StaFld.Text = "1" : Dlg.OfsFld.Text = "2" : Dlg.ElvFld.Text = "3" : Dlg.DesFld.Text = "4" : Dlg.HdrIgn.Text = "0"
+            Dlg.RawTxt.Text = "10,-4,101.5,EP" & vbCrLf & "60,0,102,CL" & vbCrLf & "END OF DATA"
+            Dlg.TbrCal.PerformClick()
+            Assert.Equal(2, Dlg.WrkGrd.RowCount)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub MapSupport_ImportHeadersAreTheFlaggedFiltersOnly()
         Assert.Equal({"ESRI Shape File (*.shp)"}, TorneTix.MapSupport.MapImportHeaders())
