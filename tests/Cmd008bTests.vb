@@ -284,6 +284,23 @@ Public Class Cmd008bTests
     End Sub
 
 
+    ' FigLinkOffsets: a figure shorter than one unit loads too, and the form comes back.
+    <Fact>
+    Public Sub FigLinkOffsets_FigureShorterThanOneUnitLoads()
+        Dim FigPly As New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(0, 9100, 10), New Point3d(0.6, 9100, 10)}), False)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(FigPly)
+            Trn.AddNewlyCreatedDBObject(FigPly, True)
+            Trn.Commit()
+        End Using
+        Using Dlg As New TorneTix.FigLinkOffsets
+            Dlg.Show()
+            RunJob(Sub() Dlg.FigLod.PerformClick(), FigPly.Handle.ToString())
+            Assert.True(Dlg.Visible)
+            Dlg.Close()
+        End Using
+    End Sub
+
     ' FigLinkOffsets: a row 2 right and 0.5 down on a 3D line heading east gives a line 2 south,
     ' 0.5 lower; the figure keeps the offset and the new line's handle in DSMW_FEALNKOFS.
     <Fact>
