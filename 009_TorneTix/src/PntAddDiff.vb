@@ -109,8 +109,9 @@ Public Class PntAddDiff
             Dim daloid As ObjectId = pomRes.ObjectId
             Using LocalTransaction As Transaction = SupExtDatabase.ActDbs().TransactionManager.StartTransaction
                 'Obtain the alignment info.
-                AliInf = Alignments.GetInfo(daloid)
-                If AliInf.HorOid.IsValid Then
+                Dim PikInf As Alignments.AlignInfo = Alignments.GetInfo(daloid)
+                If PikInf.HorOid.IsValid Then
+                    AliInf = PikInf
                     ' This selects the matching list entry, which runs AliLst_SelectedIndexChanged
                     ' and reloads AliInf by name.
                     Me.AliLst.Text = AliInf.AliNam
