@@ -561,8 +561,6 @@ Public Class PrjLandXmlFile
                 SrcCod.Text = SrcDet.AutCod
                 SrcNum.Text = SrcDet.EpsCod
                 SrcDes.Text = SrcDet.DesStr
-                If IsValid(SrcUni.Text) Then SrcDes.Text &= " " & SrcUni.Text.ToCase(CaseMethod.Title)
-                If IsValid(SrcDet.SysRef) Then SrcDes.Text &= " / " & SrcDet.SysRef
                 ' Units are shown only for projected systems. Any other system sets Tag to 0 and
                 ' leaves the units text as it was.
                 If SrcDet.SysTyp = "P" Then
@@ -576,6 +574,8 @@ Public Class PrjLandXmlFile
                 Else
                     SrcUni.Tag = 0
                 End If
+                If IsValid(SrcUni.Text) Then SrcDes.Text &= " " & SrcUni.Text.ToCase(CaseMethod.Title)
+                If IsValid(SrcDet.SysRef) Then SrcDes.Text &= " / " & SrcDet.SysRef
             End If
         Else
             SrcNum.Text = ""
@@ -618,8 +618,6 @@ Public Class PrjLandXmlFile
                 TarCod.Text = TarDet.AutCod
                 TarNum.Text = TarDet.EpsCod
                 TarDes.Text = TarDet.DesStr
-                If IsValid(TarUni.Text) Then TarDes.Text &= " " & TarUni.Text.ToCase(CaseMethod.Title)
-                If IsValid(TarDet.SysRef) Then TarDes.Text &= " / " & TarDet.SysRef
                 If TarDet.SysTyp = "P" Then
                     Select Case TarDet.UniVal
                         Case 2
@@ -631,6 +629,8 @@ Public Class PrjLandXmlFile
                 Else
                     TarUni.Tag = 0
                 End If
+                If IsValid(TarUni.Text) Then TarDes.Text &= " " & TarUni.Text.ToCase(CaseMethod.Title)
+                If IsValid(TarDet.SysRef) Then TarDes.Text &= " / " & TarDet.SysRef
             End If
         Else
             TarNum.Text = ""
