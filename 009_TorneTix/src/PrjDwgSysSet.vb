@@ -21,8 +21,8 @@ Public Class PrjDwgSysSet
 
                         Dim PrjDat As PrjDatRec = SystemDetails(SysNam.Text)
 
-                        ' DwgCodeSet has already run when this check fails, and the transaction
-                        ' below still commits.
+                        ' DwgCodeSet has already run when this check fails, so the transaction is
+                        ' left without a commit.
                         If PrjDat.ValRes Then
                             If ZomExt.Checked Then
                                 EchoString(ActEdt, "DS> Zoom Window (" & Format(PrjDat.CrdMin.X, "0.0000") & "," & Format(PrjDat.CrdMin.Y, "0.0000") & ") (" & Format(PrjDat.CrdMax.X, "0.0000") & "," & Format(PrjDat.CrdMax.Y, "0.0000") & ")", True)
@@ -86,6 +86,7 @@ Public Class PrjDwgSysSet
                             Me.Close()
                         Else
                             MsgBox("Invalid System Specified", vbExclamation)
+                            Exit Sub
                         End If
                     Else
                         MsgBox("Unable to save system", vbExclamation, Me.Text)
@@ -149,9 +150,6 @@ Public Class PrjDwgSysSet
 
             If ValRes.ValRes Then
                 SysNam.Text = ValRes.AutCod : SysNum.Text = ValRes.EpsCod : SysDes.Text = ValRes.DesStr
-                ' This appends SysUni as it stands before the unit update below.
-                If SysUni.Text.IsValid Then SysDes.Text &= " " & SysUni.Text.ToCase(SupExtStrings.CaseMethod.Title)
-                If ValRes.SysRef.IsValid Then SysDes.Text &= " / " & ValRes.SysRef
                 If ValRes.SysTyp = "P" Then
                     Select Case ValRes.UniVal
                         Case 2
@@ -165,6 +163,8 @@ Public Class PrjDwgSysSet
                 Else
                     SysUni.Tag = 0
                 End If
+                If SysUni.Text.IsValid Then SysDes.Text &= " " & SysUni.Text.ToCase(SupExtStrings.CaseMethod.Title)
+                If ValRes.SysRef.IsValid Then SysDes.Text &= " / " & ValRes.SysRef
             End If
         Else
             SysNum.Text = "" : SysUni.Text = "" : SysDes.Text = ""
