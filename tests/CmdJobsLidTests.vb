@@ -143,6 +143,22 @@ Public Class CmdJobsLidTests
         End Using
     End Sub
 
+    ' A Surfer ASCII grid (DSAA: columns and rows, then the X, Y and Z ranges, then the rows from
+    ' the south) becomes a grid surface too.
+    <Fact>
+    Public Sub SurFilImp_SurferAsciiGridBecomesNamedSurface()
+        Dim GrdPth = TmpFil("CJLDSA.grd")
+        IO.File.WriteAllText(GrdPth, "DSAA" & vbCrLf & "3 2" & vbCrLf & "66100 66120" & vbCrLf & "0 10" & vbCrLf & "5 10" & vbCrLf & "5 6 7" & vbCrLf & "8 9 10" & vbCrLf)
+        Answering("Select Surface Files", GrdPth, Sub() RunJob(AddressOf TorneTix.SurCmdUtils.Import))
+        Assert.Equal("GRID", TorneTix.Surfaces.GetNameDict()("CJLDSA"))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim SurGrd As New TorneTix.GridSurface
+            SurGrd.LoadGrid(TorneTix.Surfaces.KeyName("CJLDSA"))
+            Assert.Equal(New Point3d(66100, 0, 5), SurGrd.Extents.MinPoint)
+            Assert.Equal(New Point3d(66120, 10, 10), SurGrd.Extents.MaxPoint)
+        End Using
+    End Sub
+
 #End Region
 
 #Region "Dialogs"
