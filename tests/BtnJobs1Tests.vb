@@ -89,6 +89,17 @@ Public Class BtnJobs1Tests
         TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(OrgX, OrgY, ElvBeg), New Point3d(OrgX + SidLen, OrgY, ElvEnd), New Point3d(OrgX + SidLen, OrgY + SidLen, ElvEnd), New Point3d(OrgX, OrgY + SidLen, ElvBeg)}, SurNam)
         Return SurNam
     End Function
+
+    ' An alternate grid dialog in UTM84-33N at interval 100 that has saved the grid picked between the corners.
+    Private Shared Function AltDlg(ByVal LowCrn As String, ByVal HghCrn As String) As TorneTix.PrjAltGrid
+        TorneTix.Project.DwgCodeSet("UTM84-33N")
+        Dim Dlg As New TorneTix.PrjAltGrid : Dlg.Show()
+        Dlg.SysNam.Text = "UTM84-33N" : Dlg.IntVal.Text = "100"
+        Dlg.SysSel.Focus() : Dlg.SysNam.Focus()
+        Clk(Dlg.CrdPik, LowCrn, HghCrn)
+        Dlg.TbrSav.PerformClick()
+        Return Dlg
+    End Function
 #End Region
 
 #Region " Images and projections "
@@ -107,12 +118,8 @@ Public Class BtnJobs1Tests
     ' TbrNew forgets the saved grid; TbrOpn reads a grid block's window and interval back from its XData.
     <Fact>
     Public Sub PrjAltGrid_NewThenOpenReadsGridBlock()
-        TorneTix.Project.DwgCodeSet("UTM84-33N")
-        Using Dlg As New TorneTix.PrjAltGrid : Dlg.Show()
-            Dlg.SysNam.Text = "UTM84-33N" : Dlg.IntVal.Text = "100"
-            Dlg.SysSel.Focus() : Dlg.SysNam.Focus()
-            Clk(Dlg.CrdPik, "75010,2050", "75290,2150")
-            Dlg.TbrSav.PerformClick() : Dlg.Close() ' (closing stores the interval)
+        Using Dlg As TorneTix.PrjAltGrid = AltDlg("75010,2050", "75290,2150")
+            Dlg.Close() ' (closing stores the interval)
         End Using
         Dim GrdRef = Db.StubObjects().OfType(Of BlockReference).Last(Function(r) Not r.IsErased AndAlso r.GetXDataForApplication("DSCS_ALTGRID") IsNot Nothing)
         Using Dlg As New TorneTix.PrjAltGrid : Dlg.Show()
@@ -127,12 +134,7 @@ Public Class BtnJobs1Tests
     ' TbrNew after TbrOpn starts a grid of its own: saving it leaves the opened grid as it was.
     <Fact>
     Public Sub PrjAltGrid_NewAfterOpenKeepsTheOpenedGrid()
-        TorneTix.Project.DwgCodeSet("UTM84-33N")
-        Using Dlg As New TorneTix.PrjAltGrid : Dlg.Show()
-            Dlg.SysNam.Text = "UTM84-33N" : Dlg.IntVal.Text = "100"
-            Dlg.SysSel.Focus() : Dlg.SysNam.Focus()
-            Clk(Dlg.CrdPik, "76010,2050", "76290,2150")
-            Dlg.TbrSav.PerformClick()
+        Using Dlg As TorneTix.PrjAltGrid = AltDlg("76010,2050", "76290,2150")
             Dim OldRef = Db.StubObjects().OfType(Of BlockReference).Last(Function(r) Not r.IsErased AndAlso r.GetXDataForApplication("DSCS_ALTGRID") IsNot Nothing)
             Clk(Dlg.TbrOpn, OldRef.Handle.ToString)
             Dlg.TbrNew.PerformClick()

@@ -65,6 +65,23 @@ Public Class BtnJobs3Tests
         Return Dlg
     End Function
 
+    ' A legal description writer that has described the parcel of the name, made of the boundary.
+    Private Shared Function ParDlg(ByVal ParNam As String, ByVal BndPln As Polyline) As ParLegWriter
+        AddEnt(BndPln)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Parcels.AddByName(ParNam, "Lot " & ParNam)
+            Parcels.ObjectAdd(ParNam, BndPln.ObjectId)
+            Trn.Commit()
+        End Using
+        Dim Dlg As New ParLegWriter
+        Dlg.Show()
+        Dlg.ParMul.Checked = True
+        Dlg.ParLst.ClearSelected()
+        Dlg.ParLst.SetSelected(Dlg.ParLst.Items.IndexOf(ParNam), True)
+        RunJob(Sub() Dlg.ParPrc.PerformClick())
+        Return Dlg
+    End Function
+
 #Region "Legal descriptions (ParLegReader)"
 
     <Fact>
@@ -238,18 +255,7 @@ Public Class BtnJobs3Tests
     Public Sub ParLegWriter_ParPrcDescribesEachSelectedParcel()
         Dim ParNam As String = "B3" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpper
         Dim BndPln As Polyline = ClosedPln(New Point2d(86500, 0), New Point2d(86500, 50), New Point2d(86550, 50), New Point2d(86550, 0))
-        AddEnt(BndPln)
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Parcels.AddByName(ParNam, "Lot " & ParNam)
-            Parcels.ObjectAdd(ParNam, BndPln.ObjectId)
-            Trn.Commit()
-        End Using
-        Using Dlg As New ParLegWriter
-            Dlg.Show()
-            Dlg.ParMul.Checked = True
-            Dlg.ParLst.ClearSelected()
-            Dlg.ParLst.SetSelected(Dlg.ParLst.Items.IndexOf(ParNam), True)
-            RunJob(Sub() Dlg.ParPrc.PerformClick())
+        Using Dlg As ParLegWriter = ParDlg(ParNam, BndPln)
             Assert.Contains("Parcel: " & ParNam, Dlg.RtfBox.Text)
             Assert.Equal(4, Dlg.RtfBox.Text.Split({"a distance of 50.00 feet"}, StringSplitOptions.None).Length - 1)
             Assert.Contains("containing 2500.00 square feet", Dlg.RtfBox.Text)
@@ -263,18 +269,7 @@ Public Class BtnJobs3Tests
         Dim ParNam As String = "B3" & Guid.NewGuid().ToString("N").Substring(0, 6).ToUpper
         Dim BndPln As Polyline = ClosedPln(New Point2d(86800, 300), New Point2d(86820, 320), New Point2d(86830, 290), New Point2d(86810, 290))
         BndPln.SetBulgeAt(0, -Math.Tan(Math.PI / 8)) : BndPln.SetBulgeAt(3, -Math.Tan(Math.PI / 8))
-        AddEnt(BndPln)
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Parcels.AddByName(ParNam, "Lot " & ParNam)
-            Parcels.ObjectAdd(ParNam, BndPln.ObjectId)
-            Trn.Commit()
-        End Using
-        Using Dlg As New ParLegWriter
-            Dlg.Show()
-            Dlg.ParMul.Checked = True
-            Dlg.ParLst.ClearSelected()
-            Dlg.ParLst.SetSelected(Dlg.ParLst.Items.IndexOf(ParNam), True)
-            RunJob(Sub() Dlg.ParPrc.PerformClick())
+        Using Dlg As ParLegWriter = ParDlg(ParNam, BndPln)
             Assert.Contains("compound tangent curve turning to the right with a radius of 20.00", Dlg.RtfBox.Text)
         End Using
     End Sub

@@ -42,6 +42,24 @@ Public Class Cmd008bTests
         Return New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
     End Function
 
+    ' A volumes dialog that has read the contours by the contour-area method.
+    Private Shared Function VolDlg(ByVal ParamArray PlnArr() As Polyline) As TorneTix.PlcVolumes
+        Dim Dlg As New TorneTix.PlcVolumes
+        Dlg.Show()
+        Dlg.TbrMth.Text = "ContourArea"
+        RunJob(Sub() Dlg.SelPol.PerformClick(), String.Join(" ", PlnArr.Select(Function(p) p.Handle.ToString())))
+        Return Dlg
+    End Function
+
+    ' Adds the figure to model space; returns the offsets dialog with the figure loaded.
+    Private Shared Function FigDlg(ByVal FigPly As Polyline3d) As TorneTix.FigLinkOffsets
+        AddEnt(FigPly)
+        Dim Dlg As New TorneTix.FigLinkOffsets
+        Dlg.Show()
+        RunJob(Sub() Dlg.FigLod.PerformClick(), FigPly.Handle.ToString())
+        Return Dlg
+    End Function
+
 #Region "Jobs"
 
     <Fact>
@@ -100,10 +118,7 @@ Public Class Cmd008bTests
     Public Sub PlcVolumes_ContourAreasGiveAverageEndAreaVolume()
         Dim LowPln = AddPline(10.0, New Point2d(300, 300), New Point2d(310, 300), New Point2d(310, 310), New Point2d(300, 310))
         Dim TopPln = AddPline(12.0, New Point2d(295, 295), New Point2d(315, 295), New Point2d(315, 315), New Point2d(295, 315))
-        Using Dlg As New TorneTix.PlcVolumes
-            Dlg.Show()
-            Dlg.TbrMth.Text = "ContourArea"
-            RunJob(Sub() Dlg.SelPol.PerformClick(), LowPln.Handle.ToString() & " " & TopPln.Handle.ToString())
+        Using Dlg As TorneTix.PlcVolumes = VolDlg(LowPln, TopPln)
             Assert.Equal(2, Dlg.WrkGrd.Rows.Count)
             Assert.Equal(12.0, CDbl(Dlg.WrkGrd(0, 1).Value))
             Assert.Equal(250.0, CDbl(Dlg.WrkGrd(2, 1).Value), 6)
@@ -119,10 +134,7 @@ Public Class Cmd008bTests
         Dim OutPln = AddPline(12.0, New Point2d(340, 290), New Point2d(360, 290), New Point2d(360, 310), New Point2d(340, 310))
         Dim IslPln = AddPline(12.0, New Point2d(345, 295), New Point2d(355, 295), New Point2d(355, 305), New Point2d(345, 305))
         Dim SepPln = AddPline(12.0, New Point2d(380, 300), New Point2d(390, 300), New Point2d(390, 310), New Point2d(380, 310))
-        Using Dlg As New TorneTix.PlcVolumes
-            Dlg.Show()
-            Dlg.TbrMth.Text = "ContourArea"
-            RunJob(Sub() Dlg.SelPol.PerformClick(), String.Join(" ", {LowPln, OutPln, IslPln, SepPln}.Select(Function(p) p.Handle.ToString())))
+        Using Dlg As TorneTix.PlcVolumes = VolDlg(LowPln, OutPln, IslPln, SepPln)
             Assert.Equal(250.0, CDbl(Dlg.WrkGrd(2, 1).Value), 6)
             Assert.Equal(500.0, CDbl(Dlg.WrkGrd(5, 1).Value), 6)
             Dlg.Close()
@@ -288,14 +300,7 @@ Public Class Cmd008bTests
     <Fact>
     Public Sub FigLinkOffsets_FigureShorterThanOneUnitLoads()
         Dim FigPly As New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(0, 9100, 10), New Point3d(0.6, 9100, 10)}), False)
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(FigPly)
-            Trn.AddNewlyCreatedDBObject(FigPly, True)
-            Trn.Commit()
-        End Using
-        Using Dlg As New TorneTix.FigLinkOffsets
-            Dlg.Show()
-            RunJob(Sub() Dlg.FigLod.PerformClick(), FigPly.Handle.ToString())
+        Using Dlg As TorneTix.FigLinkOffsets = FigDlg(FigPly)
             Assert.True(Dlg.Visible)
             Dlg.Close()
         End Using
@@ -306,14 +311,7 @@ Public Class Cmd008bTests
     <Fact>
     Public Sub FigLinkOffsets_SavesOffsetLineAndLinkData()
         Dim FigPly As New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(0, 9000, 10), New Point3d(100, 9000, 12)}), False)
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(FigPly)
-            Trn.AddNewlyCreatedDBObject(FigPly, True)
-            Trn.Commit()
-        End Using
-        Using Dlg As New TorneTix.FigLinkOffsets
-            Dlg.Show()
-            RunJob(Sub() Dlg.FigLod.PerformClick(), FigPly.Handle.ToString())
+        Using Dlg As TorneTix.FigLinkOffsets = FigDlg(FigPly)
             Dlg.FloDir.Text = "Normal"
             ' Cells filled before the row joins the grid (Mono's Rows.Add(values) raises
             ' CellValueChanged with the later cells still empty).

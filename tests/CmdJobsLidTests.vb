@@ -19,6 +19,13 @@ Public Class CmdJobsLidTests
         Return WriteLas(TmpFil(FilNam), PntArr)
     End Function
 
+    ' Writes the text to a file of the name in the class's temp folder and imports it with SurFilImp.
+    Private Shared Sub ImpFil(ByVal FilNam As String, ByVal FilTxt As String)
+        Dim FilPth = TmpFil(FilNam)
+        IO.File.WriteAllText(FilPth, FilTxt)
+        Answering("Select Surface Files", FilPth, Sub() RunJob(AddressOf TorneTix.SurCmdUtils.Import))
+    End Sub
+
     ' The points {x, y, z, class} of a (plain) LAS file.
     Private Shared Function LasPts(ByVal LasPth As String) As List(Of Double())
         Dim RetLst As New List(Of Double())
@@ -130,10 +137,8 @@ Public Class CmdJobsLidTests
     ' An ASCII grid file becomes a grid surface of the file's name.
     <Fact>
     Public Sub SurFilImp_GridFileBecomesNamedSurface()
-        Dim AscPth = TmpFil("CJLIMP.asc")
-        IO.File.WriteAllText(AscPth, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 66000" & vbLf & "yllcorner 0" & vbLf &
+        ImpFil("CJLIMP.asc", "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 66000" & vbLf & "yllcorner 0" & vbLf &
                              "cellsize 10" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
-        Answering("Select Surface Files", AscPth, Sub() RunJob(AddressOf TorneTix.SurCmdUtils.Import))
         Assert.Equal("GRID", TorneTix.Surfaces.GetNameDict()("CJLIMP"))
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim SurGrd As New TorneTix.GridSurface
@@ -147,9 +152,7 @@ Public Class CmdJobsLidTests
     ' the south) becomes a grid surface too.
     <Fact>
     Public Sub SurFilImp_SurferAsciiGridBecomesNamedSurface()
-        Dim GrdPth = TmpFil("CJLDSA.grd")
-        IO.File.WriteAllText(GrdPth, "DSAA" & vbCrLf & "3 2" & vbCrLf & "66100 66120" & vbCrLf & "0 10" & vbCrLf & "5 10" & vbCrLf & "5 6 7" & vbCrLf & "8 9 10" & vbCrLf)
-        Answering("Select Surface Files", GrdPth, Sub() RunJob(AddressOf TorneTix.SurCmdUtils.Import))
+        ImpFil("CJLDSA.grd", "DSAA" & vbCrLf & "3 2" & vbCrLf & "66100 66120" & vbCrLf & "0 10" & vbCrLf & "5 10" & vbCrLf & "5 6 7" & vbCrLf & "8 9 10" & vbCrLf)
         Assert.Equal("GRID", TorneTix.Surfaces.GetNameDict()("CJLDSA"))
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim SurGrd As New TorneTix.GridSurface

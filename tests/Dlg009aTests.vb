@@ -146,16 +146,23 @@ Public Class Dlg009aTests
         End Using
     End Sub
 
+    ' A straight alignment of length 100 from OrgX,0; returns the point import dialog with the
+    ' comma separated station, offset, elevation, description lines read into its grid.
+    Private Shared Function ImpDlg(ByVal AliNam As String, ByVal OrgX As Double, ByVal HdrIgn As String, ByVal RawTxt As String) As TorneTix.AliPntImport
+        AddAlign(AliNam, OrgX, 0, 100)
+        Dim Dlg As New TorneTix.AliPntImport
+        Dlg.Show()
+        Dlg.AliLst.Text = AliNam
+        Dlg.FldDel.Text = "," : Dlg.PntFld.Text = "" : Dlg.StaFld.Text = "1" : Dlg.OfsFld.Text = "2" : Dlg.ElvFld.Text = "3" : Dlg.DesFld.Text = "4" : Dlg.HdrIgn.Text = HdrIgn
+        Dlg.RawTxt.Text = RawTxt
+        Dlg.TbrCal.PerformClick()
+        Return Dlg
+    End Function
+
     <Fact>
     Public Sub AliPntImport_StationOffsetLinesBecomePoints()
-        AddAlign("D9API", 20400, 0, 100)
         Dim NewRef As List(Of BlockReference) = Nothing
-        Using Dlg As New TorneTix.AliPntImport
-            Dlg.Show()
-            Dlg.AliLst.Text = "D9API"
-            Dlg.FldDel.Text = "," : Dlg.PntFld.Text = "" : Dlg.StaFld.Text = "1" : Dlg.OfsFld.Text = "2" : Dlg.ElvFld.Text = "3" : Dlg.DesFld.Text = "4" : Dlg.HdrIgn.Text = "1"
-            Dlg.RawTxt.Text = "STA,OFS,ELV,DES" & vbCrLf & "10,-4,101.5,EP" & vbCrLf & "60,0,102,CL"
-            Dlg.TbrCal.PerformClick()
+        Using Dlg As TorneTix.AliPntImport = ImpDlg("D9API", 20400, "1", "STA,OFS,ELV,DES" & vbCrLf & "10,-4,101.5,EP" & vbCrLf & "60,0,102,CL")
             Assert.Equal(2, Dlg.WrkGrd.RowCount)
             NewRef = Added(Of BlockReference)(Sub() Dlg.Accept.PerformClick())
         End Using
@@ -172,13 +179,7 @@ Public Class Dlg009aTests
     ' A short line, such as a note at the end of the file, is passed over as fixed-width rows are.
     <Fact>
     Public Sub AliPntImport_ShortDelimitedLineIsPassedOver()
-        AddAlign("D9APS", 20700, 0, 100)
-        Using Dlg As New TorneTix.AliPntImport
-            Dlg.Show()
-            Dlg.AliLst.Text = "D9APS"
-            Dlg.FldDel.Text = "," : Dlg.PntFld.Text = "" : Dlg.StaFld.Text = "1" : Dlg.OfsFld.Text = "2" : Dlg.ElvFld.Text = "3" : Dlg.DesFld.Text = "4" : Dlg.HdrIgn.Text = "0"
-            Dlg.RawTxt.Text = "10,-4,101.5,EP" & vbCrLf & "60,0,102,CL" & vbCrLf & "END OF DATA"
-            Dlg.TbrCal.PerformClick()
+        Using Dlg As TorneTix.AliPntImport = ImpDlg("D9APS", 20700, "0", "10,-4,101.5,EP" & vbCrLf & "60,0,102,CL" & vbCrLf & "END OF DATA")
             Assert.Equal(2, Dlg.WrkGrd.RowCount)
         End Using
     End Sub
@@ -268,16 +269,23 @@ Public Class Dlg009aTests
         Assert.Equal(22100.0, ConPln.StartPoint.X, 6) : Assert.Equal(22160.0, ConPln.EndPoint.X, 6)
     End Sub
 
+    ' An XML import dialog with the test data file chosen and only the one toggle checked.
+    Private Shared Function XmlDlg(ByVal XmlNam As String, ByVal TogSel As Func(Of TorneTix.AppXmlImport, Windows.Forms.CheckBox)) As TorneTix.AppXmlImport
+        Dim Dlg As New TorneTix.AppXmlImport
+        Dlg.Show()
+        Answering("Specify Output File", IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a", XmlNam), Sub() Dlg.FilSel.PerformClick())
+        Dim KepTog = TogSel(Dlg)
+        For Each ChkBox In {Dlg.AliTog, Dlg.BndTog, Dlg.BrkTog, Dlg.ConTog, Dlg.DatTog, Dlg.ParTog, Dlg.PipTog, Dlg.PntTog, Dlg.SurTog}.Where(Function(c) c IsNot KepTog)
+            ChkBox.Checked = False
+        Next
+        KepTog.Checked = True
+        Return Dlg
+    End Function
+
     <Fact>
     Public Sub AppXmlImport_CgPointsBecomeSurveyPoints()
         Dim NewRef As List(Of BlockReference) = Nothing
-        Using Dlg As New TorneTix.AppXmlImport
-            Dlg.Show()
-            Answering("Specify Output File", IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a", "tiny.xml"), Sub() Dlg.FilSel.PerformClick())
-            For Each ChkBox In {Dlg.AliTog, Dlg.BndTog, Dlg.BrkTog, Dlg.ConTog, Dlg.DatTog, Dlg.ParTog, Dlg.PipTog, Dlg.SurTog}
-                ChkBox.Checked = False
-            Next
-            Dlg.PntTog.Checked = True
+        Using Dlg As TorneTix.AppXmlImport = XmlDlg("tiny.xml", Function(d) d.PntTog)
             NewRef = Added(Of BlockReference)(Sub() Dlg.Accept.PerformClick())
         End Using
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
@@ -291,13 +299,7 @@ Public Class Dlg009aTests
     ' Two parcels of one name in one container come in as two parcels, not one.
     <Fact>
     Public Sub AppXmlImport_SameParcelNameTwiceGivesTwoParcels()
-        Using Dlg As New TorneTix.AppXmlImport
-            Dlg.Show()
-            Answering("Specify Output File", IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a", "parcels.xml"), Sub() Dlg.FilSel.PerformClick())
-            For Each ChkBox In {Dlg.AliTog, Dlg.BndTog, Dlg.BrkTog, Dlg.ConTog, Dlg.DatTog, Dlg.PipTog, Dlg.PntTog, Dlg.SurTog}
-                ChkBox.Checked = False
-            Next
-            Dlg.ParTog.Checked = True
+        Using Dlg As TorneTix.AppXmlImport = XmlDlg("parcels.xml", Function(d) d.ParTog)
             Dlg.Accept.PerformClick()
         End Using
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()

@@ -70,6 +70,17 @@ Public Class Dlg009bTests
         Return TmpDir & IO.Path.DirectorySeparatorChar
     End Function
 
+    ' Writes a point shape file of one point with one text field (10 wide) holding the value.
+    Private Shared Sub AddShp(ByVal ShpPth As String, ByVal PntPos As Point3d, ByVal FldNam As String, ByVal FldVal As String)
+        Using ShpOut As New TorneTix.ShapeFile
+            ShpOut.Create(ShpPth, TorneTix.ShapeSupport.ShapeType.Point, True)
+            ShpOut.AddField(FldNam, "C", 10)
+            ShpOut.WritePoint(PntPos)
+            ShpOut.WriteData(New Dictionary(Of String, String) From {{FldNam, FldVal}})
+            ShpOut.WriteIndex()
+        End Using
+    End Sub
+
     Private Shared Function AllIds() As HashSet(Of ObjectId)
         Return New HashSet(Of ObjectId)(Db.StubObjects().Select(Function(o) o.ObjectId))
     End Function
@@ -231,6 +242,18 @@ Public Class Dlg009bTests
         Assert.Equal("Traverse", NewLin.Layer)
     End Sub
 
+    ' Runs PntAddObjects on the selected objects' ends, numbering from the start by 2 at elevation 3.
+    Private Shared Sub PntObj(ByVal BegNum As String, ByVal SelTxt As String)
+        Using Dlg As New TorneTix.PntAddObjects
+            Dlg.Show()
+            Dlg.PtsAlo.Checked = True : Dlg.PrcEnd.Checked = True
+            Dlg.BegNum.Text = BegNum : Dlg.IntNum.Text = "2" : Dlg.DisDis.Text = "0" : Dlg.PntElv.Text = "3" : Dlg.PntDes.Text = "END"
+            Console.SetIn(New IO.StringReader(SelTxt & vbLf))
+            Dlg.ObjSel.PerformClick()
+            Dlg.Accept.PerformClick()
+        End Using
+    End Sub
+
     <Fact>
     Public Sub PntAddObjects_LineEndsBecomeNumberedPoints()
         Dim NewLin As New Line(New Point3d(23000, 0, 0), New Point3d(23030, 40, 0))
@@ -239,14 +262,7 @@ Public Class Dlg009bTests
             Trn.AddNewlyCreatedDBObject(NewLin, True)
             Trn.Commit()
         End Using
-        Using Dlg As New TorneTix.PntAddObjects
-            Dlg.Show()
-            Dlg.PtsAlo.Checked = True : Dlg.PrcEnd.Checked = True
-            Dlg.BegNum.Text = "95001" : Dlg.IntNum.Text = "2" : Dlg.DisDis.Text = "0" : Dlg.PntElv.Text = "3" : Dlg.PntDes.Text = "END"
-            Console.SetIn(New IO.StringReader(NewLin.Handle.ToString() & vbLf))
-            Dlg.ObjSel.PerformClick()
-            Dlg.Accept.PerformClick()
-        End Using
+        PntObj("95001", NewLin.Handle.ToString())
         Assert.Equal({"95001"}, PointsAt(23000, 0).ToArray)
         Assert.Equal({"95003"}, PointsAt(23030, 40).ToArray)
     End Sub
@@ -255,14 +271,7 @@ Public Class Dlg009bTests
     Public Sub PntAddObjects_PointAmongLinesAddsOnlyLineEnds()
         Dim NewLin = AddEnt(New Line(New Point3d(23100, 0, 0), New Point3d(23130, 40, 0)))
         Dim NewPnt = AddEnt(New DBPoint(New Point3d(23150, 10, 0)))
-        Using Dlg As New TorneTix.PntAddObjects
-            Dlg.Show()
-            Dlg.PtsAlo.Checked = True : Dlg.PrcEnd.Checked = True
-            Dlg.BegNum.Text = "95101" : Dlg.IntNum.Text = "2" : Dlg.DisDis.Text = "0" : Dlg.PntElv.Text = "3" : Dlg.PntDes.Text = "END"
-            Console.SetIn(New IO.StringReader(NewLin.Handle.ToString() & " " & NewPnt.Handle.ToString() & vbLf))
-            Dlg.ObjSel.PerformClick()
-            Dlg.Accept.PerformClick()
-        End Using
+        PntObj("95101", NewLin.Handle.ToString() & " " & NewPnt.Handle.ToString())
         Assert.Equal({"95101"}, PointsAt(23100, 0).ToArray)
         Assert.Equal({"95103"}, PointsAt(23130, 40).ToArray)
     End Sub
@@ -458,20 +467,8 @@ Public Class Dlg009bTests
     <Fact>
     Public Sub PntShapeRead_SecondFilePickedReplacesTheFields()
         Dim TmpDir = TempFiles()
-        Using ShpOut As New TorneTix.ShapeFile
-            ShpOut.Create(TmpDir & "old.shp", TorneTix.ShapeSupport.ShapeType.Point, True)
-            ShpOut.AddField("OLD", "C", 10)
-            ShpOut.WritePoint(New Point3d(31100, 0, 1))
-            ShpOut.WriteData(New Dictionary(Of String, String) From {{"OLD", "X"}})
-            ShpOut.WriteIndex()
-        End Using
-        Using ShpOut As New TorneTix.ShapeFile
-            ShpOut.Create(TmpDir & "new.shp", TorneTix.ShapeSupport.ShapeType.Point, True)
-            ShpOut.AddField("PNT", "C", 10)
-            ShpOut.WritePoint(New Point3d(31110, 20, 7.5))
-            ShpOut.WriteData(New Dictionary(Of String, String) From {{"PNT", "D9BSH2"}})
-            ShpOut.WriteIndex()
-        End Using
+        AddShp(TmpDir & "old.shp", New Point3d(31100, 0, 1), "OLD", "X")
+        AddShp(TmpDir & "new.shp", New Point3d(31110, 20, 7.5), "PNT", "D9BSH2")
         Using Dlg As New TorneTix.PntShapeRead
             Dlg.Show()
             Answering("Select Shape File", TmpDir & "old.shp", Sub() Dlg.ShpSel.PerformClick())

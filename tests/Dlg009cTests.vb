@@ -21,6 +21,19 @@ Public Class Dlg009cTests
         Return TorneTix.Alignments.CreateFromPoly(VtxLst, AliNam, 0).HorOid
     End Function
 
+    ' A straight alignment of length 100 with sample lines every 50 (and at both ends), 10 each side.
+    Private Shared Sub AddSmp(ByVal AliNam As String, ByVal OrgY As Double)
+        AddAlign(AliNam, OrgY, 100)
+        Using Dlg As New TorneTix.SecSampleLines
+            Dlg.Show()
+            Dlg.AliLst.SelectedItem = AliNam
+            Dlg.StaInt.Text = "50" : Dlg.MaxLft.Text = "10" : Dlg.MaxRgt.Text = "10"
+            Dlg.SmpBeg.Checked = True : Dlg.SmpEnd.Checked = True : Dlg.SmpPcs.Checked = False
+            Dlg.SmpAdd.PerformClick()
+            Dlg.Accept.PerformClick()
+        End Using
+    End Sub
+
     ' The entities in the drawing tagged with the application.
     Private Shared Function Tagged(Of T As Entity)(ByVal AppNam As String) As List(Of T)
         Return Db.StubObjects().OfType(Of T).Where(Function(e) Not e.IsErased AndAlso e.GetXDataForApplication(AppNam) IsNot Nothing).ToList
@@ -397,15 +410,7 @@ Public Class Dlg009cTests
     ' polyline snapped to the line, ordered along it; other classes and far points are left out.
     <Fact>
     Public Sub SecSampleLidar_DrawsSectionFromLasPoints()
-        AddAlign("D9CLID", 8000, 100)
-        Using Dlg As New TorneTix.SecSampleLines
-            Dlg.Show()
-            Dlg.AliLst.SelectedItem = "D9CLID"
-            Dlg.StaInt.Text = "50" : Dlg.MaxLft.Text = "10" : Dlg.MaxRgt.Text = "10"
-            Dlg.SmpBeg.Checked = True : Dlg.SmpEnd.Checked = True : Dlg.SmpPcs.Checked = False
-            Dlg.SmpAdd.PerformClick()
-            Dlg.Accept.PerformClick()
-        End Using
+        AddSmp("D9CLID", 8000)
         Dim LasNam As String = IO.Path.Combine(IO.Path.GetTempPath(), "d9c_smp.las")
         WriteLas(LasNam, {50.5, 7995, 101, 2}, {49.8, 8004, 103, 2}, {50, 8000, 200, 5}, {75, 8000, 150, 2})
         Using Dlg As New TorneTix.SecSampleLidar
@@ -434,15 +439,7 @@ Public Class Dlg009cTests
     ' nearest point not yet taken, whatever the file order; each point is drawn once.
     <Fact>
     Public Sub SecSampleLidar_ChainOrderTakesEachNearestPointOnce()
-        AddAlign("D9CCHN", 8200, 100)
-        Using Dlg As New TorneTix.SecSampleLines
-            Dlg.Show()
-            Dlg.AliLst.SelectedItem = "D9CCHN"
-            Dlg.StaInt.Text = "50" : Dlg.MaxLft.Text = "10" : Dlg.MaxRgt.Text = "10"
-            Dlg.SmpBeg.Checked = True : Dlg.SmpEnd.Checked = True : Dlg.SmpPcs.Checked = False
-            Dlg.SmpAdd.PerformClick()
-            Dlg.Accept.PerformClick()
-        End Using
+        AddSmp("D9CCHN", 8200)
         Dim LasNam As String = IO.Path.Combine(IO.Path.GetTempPath(), "d9c_chn.las")
         WriteLas(LasNam, {50, 8192, 101, 2}, {50, 8206, 104, 2}, {50, 8194, 102, 2}, {50, 8198, 103, 2})
         Dim NewPts As List(Of DBPoint)
