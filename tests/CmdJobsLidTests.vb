@@ -26,6 +26,15 @@ Public Class CmdJobsLidTests
         Answering("Select Surface Files", FilPth, Sub() RunJob(AddressOf TorneTix.SurCmdUtils.Import))
     End Sub
 
+    ' The extents of the named grid surface, loaded as the plug-in stores it.
+    Private Shared Function GrdExt(ByVal SurNam As String) As Extents3d
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim SurGrd As New TorneTix.GridSurface
+            SurGrd.LoadGrid(TorneTix.Surfaces.KeyName(SurNam))
+            Return SurGrd.Extents
+        End Using
+    End Function
+
     ' The points {x, y, z, class} of a (plain) LAS file.
     Private Shared Function LasPts(ByVal LasPth As String) As List(Of Double())
         Dim RetLst As New List(Of Double())
@@ -140,12 +149,9 @@ Public Class CmdJobsLidTests
         ImpFil("CJLIMP.asc", "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 66000" & vbLf & "yllcorner 0" & vbLf &
                              "cellsize 10" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
         Assert.Equal("GRID", TorneTix.Surfaces.GetNameDict()("CJLIMP"))
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim SurGrd As New TorneTix.GridSurface
-            SurGrd.LoadGrid(TorneTix.Surfaces.KeyName("CJLIMP"))
-            Assert.Equal(New Point3d(66000, 0, 1), SurGrd.Extents.MinPoint)
-            Assert.Equal(New Point3d(66010, 10, 4), SurGrd.Extents.MaxPoint)
-        End Using
+        Dim SurExt As Extents3d = GrdExt("CJLIMP")
+        Assert.Equal(New Point3d(66000, 0, 1), SurExt.MinPoint)
+        Assert.Equal(New Point3d(66010, 10, 4), SurExt.MaxPoint)
     End Sub
 
     ' A Surfer ASCII grid (DSAA: columns and rows, then the X, Y and Z ranges, then the rows from
@@ -154,12 +160,9 @@ Public Class CmdJobsLidTests
     Public Sub SurFilImp_SurferAsciiGridBecomesNamedSurface()
         ImpFil("CJLDSA.grd", "DSAA" & vbCrLf & "3 2" & vbCrLf & "66100 66120" & vbCrLf & "0 10" & vbCrLf & "5 10" & vbCrLf & "5 6 7" & vbCrLf & "8 9 10" & vbCrLf)
         Assert.Equal("GRID", TorneTix.Surfaces.GetNameDict()("CJLDSA"))
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim SurGrd As New TorneTix.GridSurface
-            SurGrd.LoadGrid(TorneTix.Surfaces.KeyName("CJLDSA"))
-            Assert.Equal(New Point3d(66100, 0, 5), SurGrd.Extents.MinPoint)
-            Assert.Equal(New Point3d(66120, 10, 10), SurGrd.Extents.MaxPoint)
-        End Using
+        Dim SurExt As Extents3d = GrdExt("CJLDSA")
+        Assert.Equal(New Point3d(66100, 0, 5), SurExt.MinPoint)
+        Assert.Equal(New Point3d(66120, 10, 10), SurExt.MaxPoint)
     End Sub
 
 #End Region
