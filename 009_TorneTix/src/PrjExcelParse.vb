@@ -15,6 +15,7 @@ Public Class PrjExcelParse
         '   'Perform The Transformation Job
         If SupExtStrings.IsValid(RowBeg.Text) AndAlso SupExtStrings.IsValid(RowEnd.Text) Then
             Dim oExl As Object
+            Dim PrgOn As Boolean = False
 
             Try
                 Dim tmpLst As New List(Of Object)
@@ -36,6 +37,7 @@ Public Class PrjExcelParse
                 ' end row is below the beginning row, the loop runs zero times.
                 Dim tmpRng As Integer = i2 - i1 + 1
                 SupExtEditor.ProgressInit(SupExtEditor.ActEdt, "Processing: ", tmpRng)
+                PrgOn = True
                 Dim NorVal, EasVal As Double
                 Dim InpPnt, OutPnt As Point3d
 #Region "Cell Processing"
@@ -53,11 +55,11 @@ Public Class PrjExcelParse
 
                     SupExtEditor.ProgressBump(SupExtEditor.ActEdt)
                 Next
-                SupExtEditor.ProgressStop(SupExtEditor.ActEdt)
 #End Region
             Catch ex As System.Exception
                 MsgBox("Excel Does Not Appear Ready", MsgBoxStyle.Exclamation, Me.Text)
             Finally
+                If PrgOn Then SupExtEditor.ProgressStop(SupExtEditor.ActEdt)
                 oExl = Nothing
             End Try
             ' The dialog closes whether the run succeeded or failed. If either row box is invalid,
