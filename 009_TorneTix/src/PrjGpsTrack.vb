@@ -177,7 +177,7 @@ Public Class PrjGpsTrack
         DocActivated(Nothing, Nothing)
 
         For Each Port As String In IO.Ports.SerialPort.GetPortNames()
-            ComLst.Items.Add(Port.Substring(0, 4))
+            ComLst.Items.Add(Port)
         Next
         BauRat.Text = RegGetValue("MapWorks", ObjKey, "BauRat", "4800")
         ComLst.Text = RegGetValue("MapWorks", ObjKey, "ComPrt", "")
@@ -520,14 +520,14 @@ Public Class PrjGpsTrack
                             Dim IndLat As Integer = GpsLst(2).IndexOf(".")
                             LatDeg = GpsLst(2).Substring(0, IndLat - 2)
                             LatMin = GpsLst(2).Substring(IndLat - 2)
-                            LatRaw = CDbl(LatDeg) + (CDbl(LatMin) / 60)
+                            LatRaw = CDbl(LatDeg) + (ToDouble(LatMin) / 60)
                             ' Any hemisphere letter other than "N" makes the latitude negative.
                             LatDec = CDbl(IIf(GpsLst(3) = "N", Math.Abs(LatRaw), -Math.Abs(LatRaw)))
 
                             Dim IndLon As Integer = GpsLst(4).IndexOf(".")
                             LonDeg = GpsLst(4).Substring(0, IndLon - 2)
                             LonMin = GpsLst(4).Substring(IndLon - 2)
-                            LonRaw = CDbl(LonDeg) + (CDbl(LonMin) / 60)
+                            LonRaw = CDbl(LonDeg) + (ToDouble(LonMin) / 60)
                             ' Any hemisphere letter other than "E" makes the longitude negative.
                             LonDec = CDbl(IIf(GpsLst(5) = "E", Math.Abs(LonRaw), -Math.Abs(LonRaw)))
 
@@ -586,6 +586,8 @@ Public Class PrjGpsTrack
                                                 ' surface has no elevation here.
                                                 If CurVal > -32000 Then
                                                     SetElevAbsolute(CurPtb, CurVal)
+                                                    SurGrd(2, I1).Value = CurVal
+                                                    SurGrd(3, I1).Value = CurPnt.Z - CurVal
                                                 End If
                                             End If
                                         Next
