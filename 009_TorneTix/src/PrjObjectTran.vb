@@ -51,9 +51,11 @@ Partial Public Class PrjObjectTran
 
         If EndPts.Checked Then
 
-            ' Command echo is turned off while the scripted commands run and is set back to 1
-            ' afterwards, whatever it was before.
+            ' Command echo is turned off while the scripted commands run and is set back to
+            ' its previous value afterwards.
+            Dim OldEcho = Application.GetSystemVariable("CMDECHO")
             Application.SetSystemVariable("CMDECHO", 0)
+            Try
 
             Using rbMv As New ResultBuffer
                 rbMv.Add(New TypedValue(CInt(LispDataType.Text), "_-VPORTS"))
@@ -82,7 +84,9 @@ Partial Public Class PrjObjectTran
                 RunCommand(rbSt)
             End Using
 
-            Application.SetSystemVariable("CMDECHO", 1)
+            Finally
+                Application.SetSystemVariable("CMDECHO", OldEcho)
+            End Try
 
         ElseIf EndZom.Checked Then
 
