@@ -107,7 +107,7 @@ Public Class ProObjects
 
     If ProPts.Count > 0 Then
       ' The last profile point holds the largest distance, so it sets the right grid limit.
-      Me.GrdRgt.Text = RoundBy(ProPts.Item(ProPts.Count - 1).X, 0.0 + ToInteger(HorInt.Text)).ToString("0.00")
+      Me.GrdRgt.Text = RoundBy(ProPts.Item(ProPts.Count - 1).X, 0.0 + ToDouble(HorInt.Text)).ToString("0.00")
     End If
 
   End Sub
@@ -116,6 +116,8 @@ Public Class ProObjects
                             ByVal IgnOid As TD.DatabaseServices.ObjectId)
 
     PlnPts.Clear()
+    ProPts.Clear()
+    Me.Accept.Enabled = False
 
     'Get the selected layers to draw and build an array of type TypedValues from them
 
@@ -331,6 +333,7 @@ Public Class ProObjects
     Dim Pmt As New BR.EditorInput.PromptEntityOptions(vbLf & "DS> Select Profile Path:")
 
     Pmt.SetRejectMessage(vbLf & "DS> Selection Error !")
+    Pmt.AddAllowedClass(GetType(TD.DatabaseServices.Curve), False)
 
     Dim Enty As BR.EditorInput.PromptEntityResult = ActEdt.GetEntity(Pmt)
 
@@ -430,8 +433,8 @@ Public Class ProObjects
 
     ' Reads the two-decimal label text rather than the Tag. Top gets a positive step and bottom a
     ' negative one.
-    Me.GrdTop.Text = RoundBy(ToDouble(Me.ElvMax.Text), 0.0 + ToInteger(VerInt.Text)).ToString("0.00")
-    Me.GrdBot.Text = RoundBy(ToDouble(Me.ElvMin.Text), 0.0 - ToInteger(VerInt.Text)).ToString("0.00")
+    Me.GrdTop.Text = RoundBy(ToDouble(Me.ElvMax.Text), 0.0 + ToDouble(VerInt.Text)).ToString("0.00")
+    Me.GrdBot.Text = RoundBy(ToDouble(Me.ElvMin.Text), 0.0 - ToDouble(VerInt.Text)).ToString("0.00")
 
   End Sub
 
