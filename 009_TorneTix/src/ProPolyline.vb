@@ -79,10 +79,10 @@ Public Class ProPolyline
     Private Sub HorInt_Validated(sender As Object, e As EventArgs) Handles HorInt.Validated
         ' There is no path yet, so the grid edges are left as typed.
         If ProPts.Count = 0 Then Exit Sub
-        ' The first and last points are taken as the lowest and highest stations. Left and bottom
+        ' The smallest and largest X are taken as the lowest and highest stations. Left and bottom
         ' pass the negated interval to RoundBy; right and top pass it unchanged.
-        GrdLft.Text = RoundBy(ProPts.Item(0).X, -ToInteger(HorInt.Text)).ToString("0.00")
-        GrdRgt.Text = RoundBy(ProPts.Item(ProPts.Count - 1).X, ToInteger(HorInt.Text)).ToString("0.00")
+        GrdLft.Text = RoundBy(ProPts.Min(Function(P) P.X), -ToInteger(HorInt.Text)).ToString("0.00")
+        GrdRgt.Text = RoundBy(ProPts.Max(Function(P) P.X), ToInteger(HorInt.Text)).ToString("0.00")
     End Sub
 
     Private Sub PlnSel_Click(sender As Object, e As EventArgs) Handles PlnSel.Click
