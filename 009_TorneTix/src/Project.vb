@@ -241,6 +241,7 @@ Public Module Project
             Case ".LAS", ".LAZ" ' LiDAR File
                 Dim ExtLas As New LASzip.Net.laszip
                 ExtLas.open_reader(FilNam, True)
+                Try
                 ' Every VLR is visited with no early exit, so when several carry a usable
                 ' definition the last one read decides ChkSys. Records 34735 and 34736 are the
                 ' GeoTIFF key and double-parameter records and are passed over.
@@ -277,7 +278,9 @@ Public Module Project
                             ChkSys = EvaluatePrjString(PrjStr)
                     End Select
                 Next
-                ExtLas.close_reader()
+                Finally
+                    ExtLas.close_reader()
+                End Try
                 ExtLas = Nothing
 
                 ' Companion metadata is only tried when the LAS header gave nothing, in this
@@ -311,7 +314,7 @@ Public Module Project
                 ' Any failure reading the image or its tags is swallowed and leaves ChkSys empty.
                 Using FleStrV As New IO.FileStream(FilNam, IO.FileMode.Open, IO.FileAccess.Read)
                     Try
-                        Dim TifImg As Bitmap = Image.FromStream(FleStrV)
+                        Using TifImg As Bitmap = Image.FromStream(FleStrV)
                         Dim TifEps As New List(Of Integer)
                         For Each ChkItm In TifImg.PropertyItems
                             If ChkItm.Id = 34735 Then
@@ -322,6 +325,7 @@ Public Module Project
                                 If ChkLst(15) > 0 Then ChkSys = FindAliasFromEpsg(ChkLst(15))
                             End If
                         Next
+                        End Using
 
                     Catch TifExn As Exception
                         'Do nothing
@@ -595,8 +599,8 @@ Public Module Project
     End Function
 
     ''' <summary>
-    ''' CatNam must be a "Primary, Secondary" pair; both parts are matched exactly against PriGrp
-    ''' and SecGrp.
+    ''' CatNam is a "Primary, Secondary" pair, matched exactly against PriGrp and SecGrp, or a
+    ''' lone primary group, matched against PriGrp for rows without a secondary group.
     ''' </summary>
     Public Function Systems(CatNam As String) As List(Of PrjDatRec)
 
@@ -607,7 +611,7 @@ Public Module Project
 
         For RowIdx As Integer = 0 To SysTbl.Rows.Count - 1
             Dim ChkRow As DataRow = SysTbl.Rows(RowIdx)
-            If ChkRow(NamIdx).Equals(GrpSet(0)) AndAlso ChkRow(NumIdx).Equals(GrpSet(1)) Then
+            If ChkRow(NamIdx).Equals(GrpSet(0)) AndAlso If(GrpSet.Count > 1, ChkRow(NumIdx).Equals(GrpSet(1)), Not ChkRow(NumIdx).ToString.IsValid) Then
                 Dim Res1Dat As PrjDatRec = SystemDetails(ChkRow(NamCol))
                 If Res1Dat.PriGrp IsNot Nothing AndAlso Res1Dat.SecGrp IsNot Nothing Then SysSet.Add(Res1Dat)
             End If
@@ -655,12 +659,12 @@ Public Module Project
                 NewPrj.SecGrp = SysArr(0)("SecGrp")
                 NewPrj.DesStr = SysArr(0)("DesStr")
                 NewPrj.SysTyp = SysArr(0)("SysTyp")
-                NewPrj.CrdMin = New TGE.Point3d(SysArr(0)("EasMin"), SysArr(0)("NorMin"), 0.0)
-                NewPrj.CrdMax = New TGE.Point3d(SysArr(0)("EasMax"), SysArr(0)("NorMax"), 0.0)
-                NewPrj.GeoMin = New TGE.Point3d(SysArr(0)("LonMin"), SysArr(0)("LatMin"), 0.0)
-                NewPrj.GeoMax = New TGE.Point3d(SysArr(0)("LonMax"), SysArr(0)("LatMax"), 0.0)
+                If Not IsDBNull(SysArr(0)("EasMin")) AndAlso Not IsDBNull(SysArr(0)("NorMin")) Then NewPrj.CrdMin = New TGE.Point3d(SysArr(0)("EasMin"), SysArr(0)("NorMin"), 0.0)
+                If Not IsDBNull(SysArr(0)("EasMax")) AndAlso Not IsDBNull(SysArr(0)("NorMax")) Then NewPrj.CrdMax = New TGE.Point3d(SysArr(0)("EasMax"), SysArr(0)("NorMax"), 0.0)
+                If Not IsDBNull(SysArr(0)("LonMin")) AndAlso Not IsDBNull(SysArr(0)("LatMin")) Then NewPrj.GeoMin = New TGE.Point3d(SysArr(0)("LonMin"), SysArr(0)("LatMin"), 0.0)
+                If Not IsDBNull(SysArr(0)("LonMax")) AndAlso Not IsDBNull(SysArr(0)("LatMax")) Then NewPrj.GeoMax = New TGE.Point3d(SysArr(0)("LonMax"), SysArr(0)("LatMax"), 0.0)
                 NewPrj.UniVal = SysArr(0)("UniVal")
-                NewPrj.SysRef = SysArr(0)("SysRef")
+                If Not IsDBNull(SysArr(0)("SysRef")) Then NewPrj.SysRef = SysArr(0)("SysRef")
                 NewPrj.ValRes = True
             End If
 
