@@ -335,11 +335,11 @@ Module SecCmdUtils
 
                                         Dim oPollLeft As Polyline = oPLineLeftOid.GetObject(OpenMode.ForRead)
 
-                                        ' ExtendBoth counts crossings on the extensions of either
-                                        ' curve. A bank line that stops short of a section can
+                                        ' ExtendArgument counts crossings on the extension of the
+                                        ' bank line only. A bank line that stops short of a section can
                                         ' still give a position, but only a single crossing is
                                         ' accepted.
-                                        oSectPoly.IntersectWith(oPollLeft, Intersect.ExtendBoth, oP3d_coll, Nothing, Nothing)
+                                        oSectPoly.IntersectWith(oPollLeft, Intersect.ExtendArgument, oP3d_coll, Nothing, Nothing)
 
                                         If oP3d_coll.Count = 1 Then
 
@@ -366,7 +366,7 @@ Module SecCmdUtils
 
                                         Dim oPollRght As Polyline = oPLineRightOid.GetObject(OpenMode.ForRead)
 
-                                        oSectPoly.IntersectWith(oPollRght, Intersect.ExtendBoth, oP3d_coll, Nothing, Nothing)
+                                        oSectPoly.IntersectWith(oPollRght, Intersect.ExtendArgument, oP3d_coll, Nothing, Nothing)
 
                                         If oP3d_coll.Count = 1 Then
 
