@@ -370,7 +370,7 @@ Public Class SecConnect
                     ElseIf FuzzEqual(DefAng, 90, ToDouble(DefTol.Text)) Then
 
                         'Look to the left of the centerline
-                        If PntOff <= ToDouble(MaxLft.Text) Then
+                        If PntOff <= ToDouble(MaxLft.Text) AndAlso Not CurSrt.ContainsKey(-PntOff) Then
 
                             'Add both the inital and snap point to the list
                             CurSrt.Add(-PntOff, TmpLoc)
@@ -385,7 +385,7 @@ Public Class SecConnect
                     ElseIf FuzzEqual(DefAng, 270, ToDouble(DefTol.Text)) Then
 
                         'Look to the right of the centerline
-                        If PntOff <= ToDouble(MaxRgt.Text) Then
+                        If PntOff <= ToDouble(MaxRgt.Text) AndAlso Not CurSrt.ContainsKey(+PntOff) Then
 
                             'Add both the inital and snap point to the list
                             CurSrt.Add(+PntOff, TmpLoc)
