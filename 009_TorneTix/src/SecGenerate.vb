@@ -128,6 +128,7 @@ Public Class SecGenerate
   Private Sub AliLst_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles AliLst.SelectedIndexChanged
     '
     SecGrd.Rows.Clear()
+    StaLst.Clear()
     Using TmpTrans As Transaction = ActDbs.TransactionManager.StartTransaction
       AliInf = Alignments.GetInfo(AliLst.Text)
       If AliInf.HorOid.IsValid Then
