@@ -16,6 +16,8 @@ Public Class SecInsert
 		' This is an absolute Y limit, not a length. For example, a begin Y of 100 and a Max Dist
 		' of 500 give a limit of 600.
 		Dim InsMax As Double = InsTop + SupExtStrings.ToDouble(MaxDis.Text)
+		' Widest section placed so far in the current column of the sheet array.
+		Dim ColWid As Double = 0
 		' A 0,0 start is taken to mean the point was never picked, so the user must confirm it.
 		If InsTop = 0 And InsBeg = 0 Then
 			If MsgBox("The beginning insertion point coordinates are 0,0" & vbCrLf _
@@ -53,9 +55,11 @@ Public Class SecInsert
 						If DrwMth.SelectedIndex = 0 Then
 							' The test runs after the section is placed, so the section that
 							' crosses the limit stays in its column. The next section starts a new
-							' column one width plus one gap to the right, back at the begin Y.
+							' column the column's widest section plus one gap to the right, back at the begin Y.
+							ColWid = Math.Max(ColWid, SupExtExtents3d.Width(SecBnd))
 							If InsPnt.Y + SupExtExtents3d.Height(SecBnd) > InsMax Then
-								InsBeg = InsBeg + SupExtExtents3d.Width(SecBnd) + SupExtStrings.ToDouble(GapDis.Text)
+								InsBeg = InsBeg + ColWid + SupExtStrings.ToDouble(GapDis.Text)
+								ColWid = 0
 								InsTop = SupExtStrings.ToDouble(InsVer.Text)
 							Else
 								InsTop = InsTop + SupExtExtents3d.Height(SecBnd) + SupExtStrings.ToDouble(GapDis.Text)
