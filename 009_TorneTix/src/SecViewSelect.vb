@@ -18,6 +18,11 @@ Public Class SecViewSelect
   Private ObjKey As String = "SelVueSel"
 
   Private Sub MainForm_HandleDestroyed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.HandleDestroyed
+    If Not RecreatingHandle Then
+      RemoveHandler Application.DocumentManager.DocumentCreated, AddressOf DocCreated
+      RemoveHandler Application.DocumentManager.DocumentBecameCurrent, AddressOf DocActivated
+      RemoveHandler Application.DocumentManager.DocumentToBeDestroyed, AddressOf DocToBeDestroyed
+    End If
   End Sub
 
   Private Sub MainForm_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -94,7 +99,7 @@ Public Class SecViewSelect
           ' the characters on either side must be digits. For example, "SEC 12+50" is kept (its
           ' "2" and "5"), while "SEC+A" is dropped.
           Dim idx As Integer = br.Name.IndexOf("+")
-          If idx > 1 Then
+          If idx > 1 AndAlso idx < br.Name.Length - 1 Then
             Dim stl As String = br.Name.Substring(idx - 1, 1)
             Dim ofs As String = br.Name.Substring(idx + 1, 1)
             If IsNumeric(stl) And IsNumeric(ofs) Then
@@ -109,7 +114,7 @@ Public Class SecViewSelect
                   psgExt.AddPoint(pgl.EndPoint)
                 End If
               Next
-              NamDic.Add(br.Name, id)
+              NamDic(br.Name) = id
               Dim val As New SectViewData
               val.DesStr = btr.Comments
               val.ElvMin = psgExt.MinPoint.Y
