@@ -176,7 +176,9 @@ Public Module SupExtPanel
         ' Nothing is drawn until SetWindow has set the map window.
         If CanDrw Then
 
-            PicPan.CreateGraphics.Clear(Color.White)
+            Using ClrGfx As Graphics = PicPan.CreateGraphics
+                ClrGfx.Clear(Color.White)
+            End Using
 
             Using g As Graphics = PicPan.CreateGraphics
 
@@ -242,9 +244,11 @@ Public Module SupExtPanel
                                 Dim BrsStrs As New List(Of String)(DrwStrs(6).Split(","))
                                 Dim NewBrs As New SolidBrush(Color.FromArgb(BrsStrs(0), BrsStrs(1), BrsStrs(2), BrsStrs(3)))
                                 g.FillRectangle(NewBrs, NewRec)
+                                NewBrs.Dispose()
                             End If
                             ' Always draw box
                             g.DrawRectangle(WrkPen, NewRec)
+                            WrkPen.Dispose()
 
                         ' T|E|N|S draws a cross with arms S pixels long on each side of the point.
                         Case "T"
@@ -270,6 +274,7 @@ Public Module SupExtPanel
     Public Sub ResizeAll(ByVal PicPan As Panel)
         ' The new size is stored before AdjustRatio, so APX and APY use the new pixel extent. The
         ' current window centre is kept.
+        If PicPan.Width = 0 OrElse PicPan.Height = 0 Then Exit Sub
         PixWid = PicPan.Width
         PixHgt = PicPan.Height
         AdjustRatio(PicPan)
