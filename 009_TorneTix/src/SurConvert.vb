@@ -113,6 +113,7 @@ H10:				Call MsgBox("Source File Not Specified", MsgBoxStyle.Exclamation + MsgBo
 						'Determine the type of export
 						Dim TarExt As String = ExpFmt.Text.Substring(ExpFmt.Text.Length - 5, 4).ToLower
 						Dim ExpTyp As String = SurExpType(TarExt)
+						If TarExt = ".grd" Then GrdOpt = GrdOutputOption(ExpFmt.Text)
 						'Loop through file entries
 						For CurRow As Integer = 0 To MulGrd.Rows.Count - 1
 							'Scroll to and select the current row
@@ -120,9 +121,11 @@ H10:				Call MsgBox("Source File Not Specified", MsgBoxStyle.Exclamation + MsgBo
 							MulGrd.Rows(CurRow).Selected = True
 							'Extract information from the current row
 							Dim TarNam As String = MulGrd.Item(1, CurRow).Value & MulGrd.Item(0, CurRow).Value
-							' The output goes beside the source file with only the extension
-							' swapped, e.g. C:\Data\site.grd becomes C:\Data\site.csv.
+							' The output keeps the source name with only the extension swapped and
+							' goes to the chosen output folder, or beside the source file when none
+							' is set, e.g. C:\Data\site.grd becomes C:\Data\site.csv.
 							Dim ExpFil As String = Path.ChangeExtension(TarNam, TarExt)
+							If OutFol.Text.Length > 0 Then ExpFil = Path.Combine(OutFol.Text, Path.GetFileName(ExpFil))
 							Dim CurExt As String = Path.GetExtension(TarNam).Replace(".", "").ToUpper
 							'Process based on import file info
 							Select Case SurImpType(CurExt)
@@ -136,6 +139,10 @@ H12:										TarGrd.SaveFile(ExpFil, GrdOpt)
 H13:										Dim ExpTin As New TinSurface
 											ExpTin.ConvertGrid(TarGrd)
 											ExpTin.SaveFile(ExpFil, TinOpt)
+										Case "PNT"
+											Dim ExpPts As List(Of Point3d) = TarGrd.GetPoints()
+											Call Save(ExpPts, ExpFil)
+											ExpPts.Clear()
 									End Select
 									TarGrd = Nothing
 								Case "TIN"
@@ -148,6 +155,8 @@ H15:										Dim ExpGrd As New GridSurface(DateTimeKey(Nothing), TarTin.Extents
 											ExpGrd.SaveFile(ExpFil, GrdOpt)
 										Case "TIN"
 H16:										TarTin.SaveFile(ExpFil, TinOpt)
+										Case "PNT"
+											Call Save(TarTin.Points, ExpFil)
 									End Select
 									TarTin = Nothing
 							End Select
@@ -264,7 +273,7 @@ H19:				Call MsgBox("No Output Format Specified", MsgBoxStyle.Exclamation + MsgB
 	Private Sub MulAdd_Click(sender As Object, e As EventArgs) Handles MulAdd.Click
 		Dim FilDlg As New OpenFileDialog
 		FilDlg.Title = "Select Data Files"
-		FilDlg.Filter = ExtFilters(GrdExportFilters)
+		FilDlg.Filter = ExtFilters(GrdImportFilters.Concat(TinImportFilters).ToList)
 		FilDlg.Multiselect = True
 		If FilDlg.ShowDialog = DialogResult.OK Then
 			For Each GrdFil As String In FilDlg.FileNames
