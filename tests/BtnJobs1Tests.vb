@@ -375,7 +375,7 @@ Public Class BtnJobs1Tests
         End Using
         Using Dlg As New TorneTix.SurGridCreate : Dlg.Show()
             Clk(Dlg.TarPik, "12.6")
-            Assert.Equal("13", Dlg.CelSiz.Text)
+            Assert.Equal("12.6", Dlg.CelSiz.Text)
             Dlg.TabCon.SelectedTab = Dlg.TabCon.TabPages("SngPag") : Dlg.SngExt.Checked = True
             Dim ExtFil As String = TmpFil("b1grd.asc")
             Answering("Specify Target File", ExtFil, AddressOf Dlg.ExtSel.PerformClick)

@@ -123,7 +123,7 @@ Public Class SurGridCreate
                 '
                 '   Save Grid
                 '
-                NewSur.LinkFile = Me.GrdDes.Text
+                NewSur.Description = Me.GrdDes.Text
                 Triag = False
                 ' Only the single-file target uses the output option from the save dialog.
                 If Me.SngExt.Checked Then
@@ -231,7 +231,7 @@ Public Class SurGridCreate
                         '
                         '   Create File Name
                         '
-                        Me.GrdHed.DesStr = "[" & LayNam & "] " & Me.GrdDes.Text
+                        NewGrd.Description = "[" & LayNam & "] " & Me.GrdDes.Text
                         '
                         '   Save Grid
                         '
@@ -289,7 +289,7 @@ Public Class SurGridCreate
                 Dim WidVal As Integer = (Me.MaxPnt.X - Me.MinPnt.X) / CelWid
                 ' Each cell is taken as 8 bytes. For example, 5000 cells give 40000 bytes, which
                 ' is shown as about 39KB.
-                Me.CelDat.Text = Format(LenVal * WidVal, "") & " Cells," & Format((LenVal * WidVal * 8) / 1024, "0") & "KB"
+                Me.CelDat.Text = Format(CLng(LenVal) * WidVal, "") & " Cells," & Format((CLng(LenVal) * WidVal * 8) / 1024, "0") & "KB"
             End If
         End If
     End Sub
@@ -331,6 +331,8 @@ Public Class SurGridCreate
         RegPutValue("MapWorks", Me.ObjKey, "CelSiz", Me.CelSiz.Text)
         RegPutValue("MapWorks", Me.ObjKey, "AppBnd", Me.AppBnd.Checked)
         RegPutValue("MapWorks", Me.ObjKey, "AppBrk", Me.AppBrk.Checked)
+        RegPutValue("MapWorks", Me.ObjKey, "SngDwg", Me.SngDwg.Checked)
+        RegPutValue("MapWorks", Me.ObjKey, "SngExt", Me.SngExt.Checked)
 
     End Sub
 
@@ -432,8 +434,8 @@ Public Class SurGridCreate
                 Me.MinPnt = GetExt.MinPoint
                 Me.MaxPnt = GetExt.MaxPoint
                 Me.SrcInf.Text = "(" & Me.PntLst.Count & ") Points Extracted"
-                ActEdt.FormShow(Me, False)
             End If
+            ActEdt.FormShow(Me, False)
         ElseIf Me.SngTin.Checked Then
             '
             '   Choose File
@@ -484,8 +486,8 @@ Public Class SurGridCreate
         Dist.AllowZero = False
         Dist.AllowNegative = False
         Dim CelLen As PromptDoubleResult = ActEdt.GetDistance(Dist)
-        ' The distance is rounded to whole units; for example, 12.6 is stored as "13".
-        If CelLen.Status = PromptStatus.OK Then Me.CelSiz.Text = CelLen.Value.ToString("0")
+        ' The distance is stored as picked; for example, 12.6 is stored as "12.6".
+        If CelLen.Status = PromptStatus.OK Then Me.CelSiz.Text = CelLen.Value.ToString(Globalization.CultureInfo.InvariantCulture)
         ActEdt.FormShow(Me, False)
     End Sub
 
