@@ -58,6 +58,9 @@ Public Class SurGridEdit
         If FacOpt.Text <> "Blank" Then                                                  'On content required
             If FacVal.Text = "" Then                                                    'No value case
                 IsCog = False
+            ElseIf Not IsNumeric(FacVal.Text) Then                                      'On non-numeric value
+                MsgBox("Factor value must be numeric!", MsgBoxStyle.Exclamation, Text)  'Inform user
+                IsCog = False
             ElseIf FacOpt.Text = "Divide" Then                                          'On divide
                 If CDbl(FacVal.Text) = 0.0 Then IsCog = False                           'Can't divide by zero
             End If
@@ -164,6 +167,7 @@ Public Class SurGridEdit
     Private Sub FilSav_Click(sender As Object, e As EventArgs) Handles FilSav.Click
         Dim FilDlg As New SaveFileDialog                                                'Instantiate file dialog
         FilDlg.Filter = SupExtStrings.ExtFilters(GridSupport.GrdExportFilters())       'Assign file filters
+        If SurDat Is Nothing Then Exit Sub                                              'Nothing loaded to save
         FilDlg.Title = "Specify Target File"                                            'Assign display title
         ' The dialog opens on the last loaded or saved name.
         FilDlg.FileName = SurFil                                                        'Point to original file name
@@ -228,7 +232,13 @@ Public Class SurGridEdit
         WrkGrd.Item(e.ColumnIndex, e.RowIndex).Style.ForeColor = System.Drawing.Color.Red              'Flagging modified value
         ' The red flag is set first, then the edited value is stored at the flipped data row, so
         ' table and matrix stay in step.
-        SurDat(SurObj.RowCount - e.RowIndex - 1, e.ColumnIndex) = CDbl(WrkGrd.Item(e.ColumnIndex, e.RowIndex).Value)
+        Dim CelVal As Object = WrkGrd.Item(e.ColumnIndex, e.RowIndex).Value
+        If IsNumeric(CelVal) Then                                                       'On numeric entry
+            SurDat(SurObj.RowCount - e.RowIndex - 1, e.ColumnIndex) = CDbl(CelVal)
+        Else                                                                            'On empty or non-numeric entry
+            SurDat(SurObj.RowCount - e.RowIndex - 1, e.ColumnIndex) = SurObj.NullValue  'Re-assign null
+            WrkGrd.Item(e.ColumnIndex, e.RowIndex).Value = ""                           'Display null value
+        End If
     End Sub
     Private Sub WrkGrd_CellEnter(sender As Object, e As DataGridViewCellEventArgs) Handles WrkGrd.CellEnter
         ' The row is flipped back to data order before scaling. For example, with MinPoint.Y 1000,
