@@ -19,7 +19,7 @@ Public Class SurGridRecon
     Private Sub Accept_Click(sender As Object, e As EventArgs) Handles Accept.Click
 
 
-        If SupExtStrings.IsValid(CelWid.Text) AndAlso SupExtStrings.IsValid(CelHgt.Text) Then
+        If SupExtStrings.IsValid(CelWid.Text) AndAlso SupExtStrings.IsValid(CelHgt.Text) AndAlso NumRow.Text <> "" AndAlso NumCol.Text <> "" Then
             If WrkPts.Count > 0 Then
 
 
@@ -246,6 +246,10 @@ Public Class SurGridRecon
                 Dim MinMax As Extents3d = SupExtPoint3d.Extents(WrkPnt)
                 MinPnt = MinMax.MinPoint
                 MaxPnt = MinMax.MaxPoint
+
+                ' Counts depend on the extents, so they are refreshed for the new selection.
+                If SupExtStrings.IsValid(CelWid.Text) Then CelWid_Validated(Nothing, Nothing)
+                If SupExtStrings.IsValid(CelHgt.Text) Then CelHgt_Validated(Nothing, Nothing)
 
                 CelWid.Enabled = True
                 CelHgt.Enabled = True
