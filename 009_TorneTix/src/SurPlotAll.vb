@@ -89,16 +89,18 @@ Public Class SurPlotAll
     Private Sub Accept_Click(sender As Object, e As EventArgs) Handles Accept.Click
 '
         PrjAct = False
+        Dim ZomMin As Point3d = MinPnt
+        Dim ZomMax As Point3d = MaxPnt
         ' Projection needs both a source code and a drawing code. Otherwise points plot in file
         ' coordinates and PrjAct stays False for every branch below.
         If SupExtStrings.IsValid(SrcTxt.Text) AndAlso SupExtStrings.IsValid(DwgCod) Then
             ' The extents are converted first so the zoom frames the projected result.
-            MinPnt = Project.TransformPoint(SrcTxt.Text, DwgCod, MinPnt)
-            MaxPnt = Project.TransformPoint(SrcTxt.Text, DwgCod, MaxPnt)
+            ZomMin = Project.TransformPoint(SrcTxt.Text, DwgCod, MinPnt)
+            ZomMax = Project.TransformPoint(SrcTxt.Text, DwgCod, MaxPnt)
             PrjAct = True
         End If
         '
-        If ZomRes.Checked Then ZoomWindow(ActEdt, MinPnt, MaxPnt, 0.1F)
+        If ZomRes.Checked Then ZoomWindow(ActEdt, ZomMin, ZomMax, 0.1F)
         '
         Dim T2 As Date = Now
         EchoString(ActEdt, "DS> Generating Geometry ... ", False)
@@ -274,6 +276,7 @@ Public Class SurPlotAll
                             Dim NdxCnt As Int32 = 0
                             For Each XPnt In RowLst
                                 ' Indexing expects RowLst to hold exactly NumCol points.
+                                If VerFac <> 1.0 Then XPnt = New Point3d(XPnt.X, XPnt.Y, VerBot + ((XPnt.Z - VerBot) * VerFac))
                                 WrkDat.PntArr(RowCnt, NdxCnt) = XPnt
                                 NdxCnt += 1
                             Next
@@ -351,13 +354,13 @@ Public Class SurPlotAll
                                 P1 = Project.TransformPoint(SrcTxt.Text, DwgCod, P1)
                                 P2 = Project.TransformPoint(SrcTxt.Text, DwgCod, P2)
                             End If
-                            SupExtPoint3d.CheckAdd(TmpLst, P0)
-                            SupExtPoint3d.CheckAdd(TmpLst, P1)
-                            SupExtPoint3d.CheckAdd(TmpLst, P2)
                             If CheckPoint(P0) AndAlso CheckPoint(P1) AndAlso CheckPoint(P2) Then
+                                SupExtPoint3d.CheckAdd(TmpLst, P0)
+                                SupExtPoint3d.CheckAdd(TmpLst, P1)
+                                SupExtPoint3d.CheckAdd(TmpLst, P2)
                                 ' IndexOf matches exact coordinates. A triangle is only written
-                                ' when all three corners are found in TmpLst. Corners of rejected
-                                ' triangles may still remain in the vertex list.
+                                ' when all three corners are found in TmpLst. Only corners of
+                                ' accepted triangles are added to the vertex list.
                                 Dim P0Num As Int32 = TmpLst.IndexOf(P0)
                                 Dim P1Num As Int32 = TmpLst.IndexOf(P1)
                                 Dim P2Num As Int32 = TmpLst.IndexOf(P2)
@@ -405,9 +408,11 @@ Public Class SurPlotAll
                 Pline.ColorIndex = 256
                 Pline.Closed = True
                 For BndCnt As Int32 = 0 To PrcPts.Length() - 1
-                    ' Border points come straight from TinPts and are flattened to 2D, without the
-                    ' projection or exaggeration applied to the interior.
-                    Pline.AddVertexAt(BndCnt, SupExtPoint3d.To2D(PrcPts(BndCnt)), 0.0, 0.0, 0.0)
+                    ' Border points come from TinPts, are projected like the interior and are
+                    ' flattened to 2D, without the exaggeration applied to the interior.
+                    Dim BndPnt As Point3d = PrcPts(BndCnt)
+                    If PrjAct Then BndPnt = Project.TransformPoint(SrcTxt.Text, DwgCod, BndPnt)
+                    Pline.AddVertexAt(BndCnt, SupExtPoint3d.To2D(BndPnt), 0.0, 0.0, 0.0)
                 Next BndCnt
                 ' Nothing is written until Tr.Commit. An exception before it discards every entity
                 ' from this run.
@@ -815,16 +820,9 @@ Public Class SurPlotAll
 '
     Private Sub SrcSel_Click(sender As Object, e As EventArgs) Handles SrcSel.Click
 '
-        Dim SysId As Int32 = -1
-        '
-        If SupExtStrings.IsValid(SrcTxt.Text) Then
-            '
-            If IsNumeric(SrcTxt.Text) Then SysId = CLng(SrcTxt.Text)
-            ' Non-numeric text is sent as -1. A result of -1 leaves the text as it was.
-            Dim NewVal As Int32 = Project.SelectSystem(CStr(SysId))
-            If NewVal > -1 Then SrcTxt.Text = NewVal.ToString
-            '
-        End If
+        ' The picker starts on the current code. An empty result (cancelled) leaves the text as it was.
+        Dim NewCod As String = Project.SelectSystem(SrcTxt.Text)
+        If SupExtStrings.IsValid(NewCod) Then SrcTxt.Text = NewCod
         '
     End Sub
 '
@@ -837,8 +835,8 @@ Public Class SurPlotAll
         Dim PrcMax As Point3d = MaxPnt
         '
         If SupExtStrings.IsValid(SrcTxt.Text) AndAlso SupExtStrings.IsValid(DwgCod) Then
-            Project.TransformPoint(DwgCod, SrcTxt.Text, PrcMin)
-            Project.TransformPoint(DwgCod, SrcTxt.Text, PrcMax)
+            PrcMin = Project.TransformPoint(SrcTxt.Text, DwgCod, PrcMin)
+            PrcMax = Project.TransformPoint(SrcTxt.Text, DwgCod, PrcMax)
         End If
         '
         Select Case ProCmd
