@@ -46,7 +46,10 @@ Public Class SurReview
         ChdNod = ParNod.Nodes.Add(DirI.FullName, DirI.Name, 5, 5)
         ' A "." placeholder gives the folder an expand glyph without reading deeper. AfterExpand
         ' swaps it for the real subfolders.
-        If DirI.GetDirectories.GetUpperBound(0) >= 0 Then ChdNod.Nodes.Add(".")
+        Try
+          If DirI.GetDirectories.GetUpperBound(0) >= 0 Then ChdNod.Nodes.Add(".")
+        Catch ex As UnauthorizedAccessException
+        End Try
       End If
     Next
     LstPth = ParNod.FullPath
