@@ -160,6 +160,8 @@ Public Class SurShapeRead
             ' Get Projected Extents
             '
             OutExt = Project.TransformExtents(FilCod, DwgCod, OutExt)
+            MinPnt = OutExt.MinPoint
+            MaxPnt = OutExt.MaxPoint
             '
         End If
         '
@@ -314,6 +316,11 @@ Public Class SurShapeRead
                             Accept.Enabled = True
                         End If
                         '
+                    Else
+                        FldLst.Items.Clear()
+                        FldDic.Clear()
+                        Accept.Enabled = False
+                        MsgBox("Shape File Type Must Be Point Or Polyline", MsgBoxStyle.Exclamation, Me.Text)
                     End If
                 End Using
                 '
