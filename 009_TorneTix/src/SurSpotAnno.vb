@@ -59,9 +59,10 @@ Public Class SurSpotAnno
                                     Dim GoodKey As Boolean = False
                                     Dim GoodSurf As Boolean = False
 
-                                    ' Every object carrying DSMW_UPDATE xdata is read as a
-                                    ' BlockReference.
-                                    Dim Ent As BlockReference = ObjId.GetObject(OpenMode.ForRead)
+                                    ' Only objects carrying DSMW_UPDATE xdata that are
+                                    ' BlockReferences are considered.
+                                    Dim Ent As BlockReference = TryCast(ObjId.GetObject(OpenMode.ForRead), BlockReference)
+                                    If Ent Is Nothing Then Continue For
 
                                     For Each TypVal As TypedValue In Ent.GetXDataForApplication("DSMW_UPDATE")
 
@@ -108,9 +109,9 @@ Public Class SurSpotAnno
                     ' elevations.
                     Dim ColDic As String = ColNeg.Text & ",256," & ColPos.Text
 
-                    ' The block size is the editor's current text size at the moment OK is
-                    ' pressed.
-                    Dim Hit As Double = SupExtEditor.TextSize(SupExtEditor.ActEdt())
+                    ' The block size is the scale entered in the form, which defaults to the
+                    ' editor's text size.
+                    Dim Hit As Double = SupExtStrings.ToDouble(DrwScl.Text)
                     ' The rotation text is passed for both modes, even though the box is disabled
                     ' for slope arrows.
                     Dim Rot As Double = SupExtStrings.ToDouble(DrwRot.Text)
