@@ -99,7 +99,7 @@ Public Class SurTinCreate
             ' TinOpt stays 0 unless the chosen file ends in .STL, compared without regard to case;
             ' only then is it set to 1 or 2.
             If Path.GetExtension(ExtFil.Text).ToUpper = ".STL" Then
-                If FilDlg.Filter.ToUpper.Contains("BINARY") Then
+                If FilDlg.Filter.Split("|"c)((FilDlg.FilterIndex - 1) * 2).ToUpper.Contains("BINARY") Then
                     TinOpt = 2
                 Else
                     TinOpt = 1
