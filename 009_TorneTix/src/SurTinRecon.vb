@@ -109,6 +109,7 @@ Public Class SurTinRecon
                 Using DocTrn As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
                     Dim FacPts As New List(Of Point3d)
                     For Each CurOid As ObjectId In OidLst
+                        FacPts = New List(Of Point3d)
                         Dim CurEnt As Entity = CType(CurOid.GetObject(OpenMode.ForRead), Entity)
                         If TypeOf CurEnt Is Face Then
                             FacPts = SupExtFace.UniquePoints(CType(CurEnt, Face))
