@@ -437,6 +437,8 @@ Public Class SurWebElev
 		If TilMth.Checked Then
 			KeyReq = False
 			GrdApi.Enabled = False
+		Else
+			KeyReq = (GrdSrv.SelectedIndex = 1)
 		End If
 
 	End Sub
