@@ -34,12 +34,14 @@ Public Module Surfaces
             End If
             CurNam = SurNam
         End If
-        ' The result reflects whichever cached object is valid. An unknown SurNam leaves the cache
-        ' as it was.
-        If CurTin.IsValid Then
-            Return True
-        ElseIf CurGrd.IsValid Then
-            Return True
+        ' The result reflects whether the named surface's object is valid. An unknown SurNam
+        ' returns False and leaves the cache as it was.
+        If Not SurDic.ContainsKey(SurNam) Then
+            Return False
+        ElseIf SurDic(SurNam) = "TIN" Then
+            Return CurTin.IsValid
+        ElseIf SurDic(SurNam) = "GRID" Then
+            Return CurGrd.IsValid
         Else
             Return False
         End If
@@ -73,12 +75,12 @@ Public Module Surfaces
 
         Dim ConLst As New List(Of List(Of Point3d))
         If Not IsValid(SurNam) Then Return ConLst
+        CheckSetCurrent(SurNam)
 
         Dim SurDic As Dictionary(Of String, String) = GetNameDict()
         Dim ConElvs As New List(Of Double)(New Double() {ConElv})
         If SurDic.Item(SurNam) = "GRID" Then
-            ' This uses the cached CurGrd and CurTin without loading SurNam, so the named surface
-            ' must already be current.
+            ' SurNam is made current first, so the cached objects hold the named surface.
             ConLst = CurGrd.Contours(ConElvs, Nothing)
         ElseIf SurDic.Item(SurNam) = "TIN" Then
             ' Progress display is off for the single-level call and is always set back to True
@@ -161,9 +163,10 @@ Public Module Surfaces
             End If
         End If
 
-        If CurTin.IsValid Then
+        Dim CurKey As String = KeyName(CurNam)
+        If CurKey.StartsWith("TIN[") AndAlso CurTin.IsValid Then
             ElvLvl = CurTin.ElevationAt(ChkPnt)
-        ElseIf CurGrd.IsValid Then
+        ElseIf CurKey.StartsWith("GRD[") AndAlso CurGrd.IsValid Then
             ElvLvl = CurGrd.ElevationAt(ChkPnt)
         End If
 
@@ -236,11 +239,11 @@ Public Module Surfaces
         Dim FilExt As String = IO.Path.GetExtension(FilNam).ToUpper
         Dim GrdTyp As String = ExtString(GridSupport.GrdImportFilters()).ToUpper
         Dim TinTyp As String = ExtString(TinSupport.TinImportFilters()).ToUpper
-        ' This is a substring test against the joined filter extensions. A file with no extension
-        ' has an empty FilExt, which Contains always matches, so it is reported as "GRID".
-        If GrdTyp.Contains(FilExt) Then
+        ' The whole extension is tested against the filter extensions. A file with no extension
+        ' is reported as neither type.
+        If FilExt <> "" AndAlso ExtContains(GridSupport.GrdImportFilters(), FilExt) Then
             Return "GRID"
-        ElseIf TinTyp.Contains(FilExt) Then
+        ElseIf FilExt <> "" AndAlso ExtContains(TinSupport.TinImportFilters(), FilExt) Then
             Return "TIN"
         Else
             Return ""
@@ -273,12 +276,13 @@ Public Module Surfaces
 
         Dim SurDic As New SortedDictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)       '        Surface name, GRID or TIN
         Dim DupNam As Boolean = False                                 ' Duplicate name flag
+        Dim RenLst As New List(Of KeyValuePair(Of String, String))
 
         Dim NamObj As ObjectId = ActDbs.NamedObjectsDictionaryId
         Dim NamDic As DBDictionary = NamObj.GetObject(OpenMode.ForRead)
         If NamDic.Contains("MapWorks") Then
             Dim MdlObj As ObjectId = NamDic.GetAt("MapWorks")
-            ' Opened for write because duplicate keys are renamed during the scan.
+            ' Opened for write because duplicate keys are renamed after the scan.
             Dim MdlDic As DBDictionary = MdlObj.GetObject(OpenMode.ForWrite)
             For Each DicEnt As System.Collections.DictionaryEntry In MdlDic
                 Dim KeyStr As String = DicEnt.Key.ToString
@@ -289,8 +293,9 @@ Public Module Surfaces
                     ' the returned dictionary.
                     If SurDic.ContainsKey(KeyNam) Then                      ' Duplicate name renamed with date
                         Dim NewNam As String = DateTimeKey(Nothing)
-                        KeyStr = KeyStr.Replace(KeyNam, NewNam)
-                        DicEnt.Key = KeyStr
+                        Dim OpnPos As Integer = KeyStr.IndexOf("[")
+                        KeyStr = KeyStr.Substring(0, OpnPos + 1) & NewNam & KeyStr.Substring(KeyStr.IndexOf("]", OpnPos))
+                        RenLst.Add(New KeyValuePair(Of String, String)(DicEnt.Key.ToString, KeyStr))
                         KeyNam = NewNam
                         DupNam = True
                     End If
@@ -302,6 +307,9 @@ Public Module Surfaces
                         SurDic.Add(KeyNam, "TIN")
                     End If
                 End If
+            Next
+            For Each RenPar As KeyValuePair(Of String, String) In RenLst
+                MdlDic.SetName(RenPar.Key, RenPar.Value)
             Next
         End If
 
@@ -396,8 +404,9 @@ Public Module Surfaces
     Public Function GetTriangleAt(ByVal ChkPnt As Point3d, ByVal SurNam As String) As Triangle
 
         GetTriangleAt = Nothing
-        ' SurNam is not used. Nothing is returned unless a TIN is cached.
-        If CurTin.IsValid Then
+        ' SurNam is made current first. Nothing is returned unless it names a TIN.
+        CheckSetCurrent(SurNam)
+        If KeyName(SurNam).StartsWith("TIN[") AndAlso CurTin.IsValid Then
             GetTriangleAt = CurTin.FindTriangleAtXY(ChkPnt.X, ChkPnt.Y)
         ElseIf CurGrd.IsValid Then
         End If
@@ -460,9 +469,10 @@ Public Module Surfaces
             End If
         End If
 
-        If CurTin.IsValid Then
+        Dim CurKey As String = KeyName(CurNam)
+        If CurKey.StartsWith("TIN[") AndAlso CurTin.IsValid Then
             Intersection = CurTin.Intersection(PriPnt, SecPnt)
-        ElseIf CurGrd.IsValid Then
+        ElseIf CurKey.StartsWith("GRD[") AndAlso CurGrd.IsValid Then
             Intersection = CurGrd.Intersection(PriPnt, SecPnt)
         End If
 
@@ -557,9 +567,9 @@ Public Module Surfaces
             If DicEnt.Key.ToString.Equals(KeyNam) Then
                 Dim TmpNam As String = DicEnt.Key.ToString
                 Dim TmpObj As ObjectId = DicEnt.Value
-                ' Every occurrence of OldNam in the key is replaced, and the match is
-                ' case-sensitive.
-                Dim NewKey As String = TmpNam.Replace(OldNam, NewNam)
+                ' Only the name between the brackets is replaced, whatever its case.
+                Dim OpnPos As Integer = TmpNam.IndexOf("[")
+                Dim NewKey As String = TmpNam.Substring(0, OpnPos + 1) & NewNam & TmpNam.Substring(TmpNam.IndexOf("]", OpnPos))
                 MdlDic.SetName(TmpNam, NewKey)
                 Rename = True
                 Exit For
