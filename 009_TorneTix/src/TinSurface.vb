@@ -615,7 +615,7 @@ Public Class TinSurface
     ''' <summary>
     ''' Draws into a block named after the surface, emptying the block first when it already
     ''' exists, so each call replaces what the last one drew. EntCnt counts the border as one, a
-    ''' SubDMesh as one, and each Face as one. A reference at the origin is inserted in model
+    ''' SubDMesh as one, each Face as one, and each contour polyline as one. A reference at the origin is inserted in model
     ''' space only when EntCnt is above zero.
     ''' </summary>
     Public Function DoDrawables() As Integer
@@ -751,6 +751,9 @@ Public Class TinSurface
 
                     TinBlk.AppendEntity(ConTur)
                     ActTrn.AddNewlyCreatedDBObject(ConTur, True)
+
+                    ' ADD TO ENTITY COUNT
+                    EntCnt = EntCnt + 1
                 End Using
             Next ConPts
         End If
@@ -1531,7 +1534,9 @@ Public Class TinSurface
             Dim ObjKey As String = "TIN[" & _CurNam & "]EMB"
 
             ' SET XRECORD
-            XRecordSet(ActDbs, "MapWorks", ObjKey, New ResultBuffer(DcoLst.ToArray))
+            Using SurDat As New ResultBuffer(DcoLst.ToArray)
+                XRecordSet(ActDbs, "MapWorks", ObjKey, SurDat)
+            End Using
             Dim TotTim As String = Now.Subtract(BegTim).TotalSeconds.ToString("0.000")
 
             EchoString(ActEdt, "DS> Saving TIN in Drawing ... " & TotTim & " Seconds.", True)
