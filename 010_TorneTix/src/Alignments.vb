@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.Globalization
+Imports System.Security
 Imports System.Text
 Imports Bricscad.ApplicationServices
 Imports Bricscad.Civil
@@ -265,7 +267,7 @@ Module Alignments
           Dim ParTmp As Double = PrmAli + DeltaPrm
           Dim PntTmp As Point3d = RetAli.GetPointAtParameter(ParTmp)
           BrgAli = SupGenMath.Azimuth(LocAli, PntTmp)
-        ElseIf SupGenDouble.RoundTo(PrmAli, 2).Equals(RetAli.EndParam) Then '-is end
+        ElseIf PrmAli + DeltaPrm > RetAli.EndParam Then '-is end
           ' At the end there is no point further on, so the sample is taken behind. The azimuth
           ' arguments are swapped so the bearing still runs forward along the alignment.
           Dim ParTmp As Double = PrmAli - DeltaPrm
@@ -402,9 +404,11 @@ Module Alignments
         Dim y1, x1 As Double
         ' A second point 0.1 further along sets the direction. The side the checked point falls on
         ' decides the sign of the offset.
-        PointLocation(AliOid, RetSta + 0, 0, y1, x1)
+        Dim StaOne As Double = RetSta
+        If RetSta + 0.1 > GetInfo(AliOid).EndSta Then StaOne = RetSta - 0.1
+        PointLocation(AliOid, StaOne + 0, 0, y1, x1)
         Dim pt1 As New Point3d(x1, y1, 0)
-        PointLocation(AliOid, RetSta + 0.1, 0, y1, x1)
+        PointLocation(AliOid, StaOne + 0.1, 0, y1, x1)
         Dim pt2 As New Point3d(x1, y1, 0)
         Dim k As Integer = SupExtPoint3d.WhichSide(ptnow, pt1, pt2)
         If k = -1 Then RetOfs = -RetOfs
@@ -426,7 +430,8 @@ Module Alignments
         writer.WriteLine("<?xml version=" & SupExtStrings.InQuotes("1.0", Chr(34)) & "?>")
         writer.WriteLine("<LandXML xmlns=" & SupExtStrings.InQuotes("http://www.landxml.org/schema/LandXML-1.2", Chr(34)) & " xmlns:xsi=" & SupExtStrings.InQuotes("http://www.w3.org/2001/XMLSchema-instance", Chr(34)) & " xsi:schemaLocation=" & SupExtStrings.InQuotes("http://www.landxml.org/schema/LandXML-1.0/LandXML-1.0.Xsd", Chr(34)) & " version=" & SupExtStrings.InQuotes("1.0", Chr(34)) & " date=" & SupExtStrings.InQuotes("2005-03-01", Chr(34)) & " time=" & SupExtStrings.InQuotes("15:12:52", Chr(34)) & " readOnly=" & SupExtStrings.InQuotes("false", Chr(34)) & " language=" & SupExtStrings.InQuotes("English", Chr(34)) & ">")
         writer.WriteLine(StrDup(2, " ") & "<Alignments>")
-        writer.WriteLine(StrDup(4, " ") & "<Alignment name='" & AliNam & "' staStart='" & BegSta.ToString & "' length='" & Vertex3dList.Length(VtxLst).ToString & "'>")
+        AliNam = SecurityElement.Escape(AliNam)
+        writer.WriteLine(StrDup(4, " ") & "<Alignment name='" & AliNam & "' staStart='" & BegSta.ToString(CultureInfo.InvariantCulture) & "' length='" & Vertex3dList.Length(VtxLst).ToString(CultureInfo.InvariantCulture) & "'>")
         writer.WriteLine(StrDup(6, " ") & "<CoordGeom>")
         ' Each pair of consecutive vertices becomes one element, so N vertices give N-1 elements.
         ' Fewer than two vertices give none.
@@ -438,16 +443,16 @@ Module Alignments
           Dim VtxBul As Double = VtxLst(i).Bulge
           If VtxBul.Equals(0) Then '-----Line
             writer.WriteLine(StrDup(8, " ") & "<Line>")
-            writer.WriteLine(StrDup(10, " ") & "<Start>" & VtxBeg.Y.ToString("F8") & " " & VtxBeg.X.ToString("F8") & "</Start>")
-            writer.WriteLine(StrDup(10, " ") & "<End>" & VtxEnd.Y.ToString("F8") & " " & VtxEnd.X.ToString("F8") & "</End>")
+            writer.WriteLine(StrDup(10, " ") & "<Start>" & VtxBeg.Y.ToString("F8", CultureInfo.InvariantCulture) & " " & VtxBeg.X.ToString("F8", CultureInfo.InvariantCulture) & "</Start>")
+            writer.WriteLine(StrDup(10, " ") & "<End>" & VtxEnd.Y.ToString("F8", CultureInfo.InvariantCulture) & " " & VtxEnd.X.ToString("F8", CultureInfo.InvariantCulture) & "</End>")
             writer.WriteLine(StrDup(8, " ") & "</Line>")
           Else '-----Curve
             ' Z is dropped, and the arc is rebuilt in plan from the chord and the bulge.
             Using CirArc As CircularArc3d = CircularArcBy.ChordBulge(SupExtPoint2d.To3D(SupExtPoint3d.To2D(VtxBeg)), SupExtPoint2d.To3D(SupExtPoint3d.To2D(VtxEnd)), VtxBul, SupExtCircularArc.ArcDirFromBulge(VtxBul))
-              writer.WriteLine(StrDup(8, " ") & "<Curve rot='" & IIf(SupExtCircularArc.Clockwise(CirArc), "cw", "ccw") & "' radius='" & CirArc.Radius.ToString & "' crvType='arc'>")
-              writer.WriteLine(StrDup(10, " ") & "<Start>" & VtxBeg.Y.ToString("F8") & " " & VtxBeg.X.ToString("F8") & "</Start>")
-              writer.WriteLine(StrDup(10, " ") & "<Center>" & CirArc.Center.Y.ToString("F8") & " " & CirArc.Center.X.ToString("F8") & "</Center>")
-              writer.WriteLine(StrDup(10, " ") & "<End>" & VtxEnd.Y.ToString("F8") & " " & VtxEnd.X.ToString("F8") & "</End>")
+              writer.WriteLine(StrDup(8, " ") & "<Curve rot='" & IIf(SupExtCircularArc.Clockwise(CirArc), "cw", "ccw") & "' radius='" & CirArc.Radius.ToString(CultureInfo.InvariantCulture) & "' crvType='arc'>")
+              writer.WriteLine(StrDup(10, " ") & "<Start>" & VtxBeg.Y.ToString("F8", CultureInfo.InvariantCulture) & " " & VtxBeg.X.ToString("F8", CultureInfo.InvariantCulture) & "</Start>")
+              writer.WriteLine(StrDup(10, " ") & "<Center>" & CirArc.Center.Y.ToString("F8", CultureInfo.InvariantCulture) & " " & CirArc.Center.X.ToString("F8", CultureInfo.InvariantCulture) & "</Center>")
+              writer.WriteLine(StrDup(10, " ") & "<End>" & VtxEnd.Y.ToString("F8", CultureInfo.InvariantCulture) & " " & VtxEnd.X.ToString("F8", CultureInfo.InvariantCulture) & "</End>")
               writer.WriteLine(StrDup(8, " ") & "</Curve>")
             End Using
           End If
@@ -460,7 +465,7 @@ Module Alignments
             writer.WriteLine(StrDup(4, " ") & "<Profile name='" & AliNam & "'>")
             writer.WriteLine(StrDup(6, " ") & "<ProfAlign name='PVI List - " & AliNam & "'>")
             For Each VtxPnt As Point2d In PviLst
-              writer.WriteLine(StrDup(8, " ") & "<PVI>" & VtxPnt.X.ToString & " " & VtxPnt.Y.ToString & "</PVI>")
+              writer.WriteLine(StrDup(8, " ") & "<PVI>" & VtxPnt.X.ToString(CultureInfo.InvariantCulture) & " " & VtxPnt.Y.ToString(CultureInfo.InvariantCulture) & "</PVI>")
             Next
             writer.WriteLine(StrDup(6, " ") & "</ProfAlign>")
             writer.WriteLine(StrDup(4, " ") & "</Profile>")
