@@ -298,8 +298,6 @@ Public Module Surfaces
 
             End Using
 
-            BadTiz = True
-
         End If
 
         Return BadTiz
@@ -350,7 +348,7 @@ Public Module Surfaces
                 Dim CurTin As Bricscad.Civil.TinSurface
                 CurTin = CType(TinOid.GetObject(OpenMode.ForRead), Bricscad.Civil.TinSurface)
 
-                If CurTin.Name.ToUpper.Equals(SurNam.ToUpper) Then
+                If CurTin.Name IsNot Nothing AndAlso CurTin.Name.ToUpper.Equals(SurNam.ToUpper) Then
 
                     FndOid = CurTin.ObjectId
                     Exit For
@@ -367,8 +365,7 @@ Public Module Surfaces
 
     Public Function GetNameDict() As Dictionary(Of String, String)
 
-        ' OrdinalIgnoreCase means two surfaces whose names differ only in case make Add throw an
-        ' ArgumentException.
+        ' OrdinalIgnoreCase means two surfaces whose names differ only in case share one entry.
         Dim NamDic As New SortedDictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
         Dim SelFil As New List(Of TypedValue)
@@ -389,7 +386,7 @@ Public Module Surfaces
                         CurTin.UpgradeOpen()
                         CurTin.Name = SupExtDateTime.DateTimeKey(Nothing)
                     End If
-                    NamDic.Add(CurTin.Name, "TIN")
+                    If Not NamDic.ContainsKey(CurTin.Name) Then NamDic.Add(CurTin.Name, "TIN")
 
                 End Using
 
@@ -626,7 +623,7 @@ Public Module Surfaces
         NewTin.SaveFile(TmpFil, TinModes.XML)
 
         NewGrd = Nothing
-        ImportTin(TmpFil, SurNam)
+        TheStatus = ImportTin(TmpFil, SurNam)
 
         System.IO.File.Delete(TmpFil)
 
@@ -646,6 +643,7 @@ Public Module Surfaces
         ' With FILEDIA at 0, the import command takes the file name from the arguments instead of
         ' opening a dialog. Both variables are set back to 1 afterwards, whatever their earlier
         ' values were.
+        Dim SurCnt As Integer = SurfaceCount()
         Bricscad.ApplicationServices.Application.SetSystemVariable("CMDECHO", 0)
         Bricscad.ApplicationServices.Application.SetSystemVariable("FILEDIA", 0)
         Using ComCmd As New ResultBuffer()
@@ -657,7 +655,21 @@ Public Module Surfaces
         Bricscad.ApplicationServices.Application.SetSystemVariable("FILEDIA", 1)
         Bricscad.ApplicationServices.Application.SetSystemVariable("CMDECHO", 1)
 
+        TheStatus = SurfaceCount() > SurCnt
+
         Return TheStatus
+
+    End Function
+
+    Private Function SurfaceCount() As Integer
+
+        Dim SelFil As New List(Of TypedValue)
+        SelFil.Add(New TypedValue(DxfCode.Start, "BsysCvDbTinSurface"))
+        Dim SelRes As PromptSelectionResult = SupExtEditor.ActEdt.SelectAll(New SelectionFilter(SelFil.ToArray))
+        If SelRes.Status = PromptStatus.OK AndAlso SelRes.Value IsNot Nothing Then
+            Return SelRes.Value.Count
+        End If
+        Return 0
 
     End Function
 
@@ -682,10 +694,10 @@ Public Module Surfaces
             ' Order matters here. The start point is moved first, by scaling about the fixed end.
             ' The end point is then moved by scaling about the new start, so the line spans the
             ' surface's elevation range.
-            NewSeg.ScaleBy(PriFac, SecPnt)
+            If Not (Double.IsInfinity(PriFac) OrElse Double.IsNaN(PriFac)) Then NewSeg.ScaleBy(PriFac, SecPnt)
             PriPnt = NewSeg.StartPoint
 
-            NewSeg.ScaleBy(SecFac, PriPnt)
+            If Not (Double.IsInfinity(SecFac) OrElse Double.IsNaN(SecFac)) Then NewSeg.ScaleBy(SecFac, PriPnt)
             SecPnt = NewSeg.EndPoint
 
         End Using
