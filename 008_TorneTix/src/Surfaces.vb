@@ -29,8 +29,7 @@ Public Module Surfaces
     Private CurGrd As New GridSurface
 
     ''' <summary>
-    ''' An unknown name leaves the cache and CurNam unchanged, and the result then reflects whatever
-    ''' is already cached.
+    ''' An unknown name leaves the cache and CurNam unchanged, and returns False.
     ''' </summary>
     Public Function Activate(ByVal SurNam As String) As Boolean
 
@@ -53,10 +52,10 @@ Public Module Surfaces
 
         End If
 
-        If CurTin.IsValid Then
+        If SurDic.ContainsKey(SurNam) AndAlso CurTin.IsValid Then
             RetVal = True
 
-        ElseIf CurGrd.IsValid Then
+        ElseIf SurDic.ContainsKey(SurNam) AndAlso CurGrd.IsValid Then
             RetVal = True
 
         End If
@@ -109,14 +108,14 @@ Public Module Surfaces
 
         If SupExtStrings.IsValid(SurNam) Then
 
+            CheckSetCurrent(SurNam)
             Dim SurDic As Dictionary(Of String, String) = Surfaces.GetNameDict
             Dim ConLst As New List(Of Double)(New Double() {ConElv})
 
             If SurDic(SurNam) = "GRID" Then
 
-                ' The cached surface is used without loading anything. SurNam only picks the
-                ' branch, so the surface must already be current, and an unknown name makes the
-                ' indexer throw KeyNotFoundException.
+                ' SurNam is made current above, so the cache holds the named surface. An unknown
+                ' name makes the indexer throw KeyNotFoundException.
                 RetVal = CurGrd.Contours(ConLst, Nothing)
 
             ElseIf SurDic(SurNam) = "TIN" Then
@@ -318,24 +317,20 @@ Public Module Surfaces
 
             ' The surface's own type picks the writer (the export formats .csv and .dxf are no
             ' import extension); the output format follows the extension of FilNam. An unknown
-            ' surface name returns False.
+            ' surface name or a failed write returns False.
             If SurDic(SurNam) = "GRID" Then
 
                 Dim SavGrd As New GridSurface
                 SavGrd.LoadGrid(StrKey)
-                SavGrd.SaveFile(FilNam, OutOpt)
+                RetVal = SavGrd.SaveFile(FilNam, OutOpt)
                 SavGrd = Nothing
-
-                RetVal = True
 
             ElseIf SurDic(SurNam) = "TIN" Then
 
                 Dim SavTin As New TinSurface
                 SavTin.LoadTin(StrKey, False)
-                SavTin.SaveFile(FilNam, OutOpt)
+                RetVal = SavTin.SaveFile(FilNam, OutOpt)
                 SavTin = Nothing
-
-                RetVal = True
 
             End If
 
@@ -371,12 +366,11 @@ Public Module Surfaces
 
         ' EXTENSION CHECKING.
 
-        If grdFil.Contains(FilExt) = True Then
+        If SupExtStrings.ExtContains(GridSupport.GrdImportFilters(), FilExt) = True Then
             ' Grid filters are checked first, so an extension listed for both types maps to GRID.
-            ' A file with no extension gives an empty FilExt, which Contains always matches, so it
-            ' also maps to GRID.
+            ' The whole extension is matched, so a file with no extension maps to neither.
             RetVal = "GRID"
-        ElseIf tinFil.Contains(FilExt) = True Then
+        ElseIf SupExtStrings.ExtContains(TorneTix.TinSupport.TinImportFilters(), FilExt) = True Then
             RetVal = "TIN"
         End If
 
@@ -679,8 +673,9 @@ Public Module Surfaces
 
         Dim RetVal As Triangle = Nothing
 
-        ' SurNam is not used. The answer comes only from the cached TIN, and it is Nothing when
-        ' that TIN is not valid.
+        ' SurNam is made current first. The answer comes only from the cached TIN, and it is
+        ' Nothing when that TIN is not valid.
+        CheckSetCurrent(SurNam)
         If CurTin.IsValid Then
 
             RetVal = CurTin.FindTriangleAtXY(ChkPnt.X, ChkPnt.Y)
