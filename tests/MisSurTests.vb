@@ -122,6 +122,20 @@ Public Class MisSurTests
         End Using
     End Sub
 
+    ' .tin is a TIN import type that no writer writes: nothing is written and no export is reported.
+    <Fact>
+    Public Sub SurManager_ExportThatWritesNothingIsNotReported()
+        MakeTin("MSEXN", New Point3d(0, 0, 1), New Point3d(10, 0, 2), New Point3d(10, 10, 3), New Point3d(0, 10, 4))
+        Using Dlg As New SurManager
+            Dlg.Show()
+            For Each GrdRow As DataGridViewRow In Dlg.SurGrd.Rows
+                GrdRow.Selected = CStr(GrdRow.Cells(0).Value) = "MSEXN"
+            Next
+            Dlg.FilNam.Text = IO.Path.Combine(IO.Path.GetTempPath, "MisSurExn.tin")
+            Assert.DoesNotContain("Surface Exported", RunJob(AddressOf Dlg.SurExp.PerformClick))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub SurColorRange_ColorsEachTriangleByItsBand()
         ' Two triangles: one low (mean 1), one high (mean 9).
