@@ -81,8 +81,8 @@ Public Class ProPolyline
         If ProPts.Count = 0 Then Exit Sub
         ' The smallest and largest X are taken as the lowest and highest stations. Left and bottom
         ' pass the negated interval to RoundBy; right and top pass it unchanged.
-        GrdLft.Text = RoundBy(ProPts.Min(Function(P) P.X), -ToInteger(HorInt.Text)).ToString("0.00")
-        GrdRgt.Text = RoundBy(ProPts.Max(Function(P) P.X), ToInteger(HorInt.Text)).ToString("0.00")
+        GrdLft.Text = RoundBy(ProPts.Min(Function(P) P.X), -ToDouble(HorInt.Text)).ToString("0.00")
+        GrdRgt.Text = RoundBy(ProPts.Max(Function(P) P.X), ToDouble(HorInt.Text)).ToString("0.00")
     End Sub
 
     Private Sub PlnSel_Click(sender As Object, e As EventArgs) Handles PlnSel.Click
@@ -199,7 +199,7 @@ Public Class ProPolyline
     End Sub
 
     Private Sub VerInt_Validated(sender As Object, e As EventArgs) Handles VerInt.Validated
-        GrdTop.Text = RoundBy(ToDouble(ElvMax.Text), ToInteger(VerInt.Text)).ToString("0.00")
-        GrdBot.Text = RoundBy(ToDouble(ElvMin.Text), -ToInteger(VerInt.Text)).ToString("0.00")
+        GrdTop.Text = RoundBy(ToDouble(ElvMax.Text), ToDouble(VerInt.Text)).ToString("0.00")
+        GrdBot.Text = RoundBy(ToDouble(ElvMin.Text), -ToDouble(VerInt.Text)).ToString("0.00")
     End Sub
 End Class
