@@ -98,7 +98,7 @@ Public Class ProSample
     GrdLft.Text = "0.00"
     ' Grid left always resets to station 0. Grid right follows the furthest sampled station,
     ' rounded by the horizontal interval.
-    GrdRgt.Text = RoundBy(MaxSta, +ToInteger(HorInt.Text)).ToString("0.00")
+    GrdRgt.Text = RoundBy(MaxSta, +ToDouble(HorInt.Text)).ToString("0.00")
   End Sub
   Private Sub MainForm_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
     ' Grid and text settings are stored under a shared key. Sample distance and the point flag are
@@ -214,8 +214,8 @@ Public Class ProSample
     If DisRes.Status = Brx.EditorInput.PromptStatus.OK Then SmpDis.Text = DisRes.Value.ToString("0")
   End Sub
   Private Sub VerInt_Validated(sender As Object, e As System.EventArgs) Handles VerInt.Validated
-    GrdTop.Text = RoundBy(ToDouble(ElvMax.Text), +ToInteger(VerInt.Text)).ToString("0.00")
-    GrdBot.Text = RoundBy(ToDouble(ElvMin.Text), -ToInteger(VerInt.Text)).ToString("0.00")
+    GrdTop.Text = RoundBy(ToDouble(ElvMax.Text), +ToDouble(VerInt.Text)).ToString("0.00")
+    GrdBot.Text = RoundBy(ToDouble(ElvMin.Text), -ToDouble(VerInt.Text)).ToString("0.00")
   End Sub
 
 #End Region
