@@ -268,11 +268,13 @@ Public Class PrjDwgSysSet
                     'Check Units
                     Select Case DatBlk.UniVal
                         ' These unit values match the INSUNITS codes, so the tag can go straight
-                        ' to INSUNITS. Other values leave the units text unchanged.
+                        ' to INSUNITS. Other values clear the units text.
                         Case 2
                             Me.SysUni.Text = "FOOT"
                         Case 6
                             Me.SysUni.Text = "METER"
+                        Case Else
+                            Me.SysUni.Text = ""
                     End Select
 
                     'Set Tag
