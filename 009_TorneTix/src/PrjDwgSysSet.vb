@@ -156,9 +156,11 @@ Public Class PrjDwgSysSet
                             SysUni.Text = "FOOT"
                         Case 6
                             SysUni.Text = "METER"
+                        Case Else
+                            SysUni.Text = ""
                     End Select
-                    ' INSUNITS codes: 2 shows FOOT, 6 shows METER; any other code leaves SysUni
-                    ' text unchanged but still stores the code.
+                    ' INSUNITS codes: 2 shows FOOT, 6 shows METER; any other code clears SysUni
+                    ' text but still stores the code.
                     SysUni.Tag = ValRes.UniVal
                 Else
                     SysUni.Tag = 0
