@@ -236,6 +236,22 @@ Public Class Dlg009cTests
         End Using
     End Sub
 
+    ' ProPolyline: a path drawn against the alignment still gives the grid's left edge at its
+    ' lowest station (25) and the right edge at its highest (75), rounded out to the interval.
+    <Fact>
+    Public Sub ProPolyline_ReversedPathKeepsGridOrder()
+        AddAlign("D9CPROREV", 7300, 100)
+        Dim PthPly As New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(75, 7300, 10), New Point3d(25, 7300, 12)}), False)
+        AddEnt(PthPly)
+        Using Dlg As New TorneTix.ProPolyline
+            Dlg.Show()
+            Dlg.StaAli.Checked = True : Dlg.AliNam.SelectedItem = "D9CPROREV" : Dlg.HorInt.Text = "10"
+            RunJob(Sub() Dlg.PlnSel.PerformClick(), PthPly.Handle.ToString)
+            Assert.Equal({"20.00", "80.00"}, {Dlg.GrdLft.Text, Dlg.GrdRgt.Text})
+            Dlg.Cancel.PerformClick()
+        End Using
+    End Sub
+
     ' PrjAltSet: Reset gives LL84 with its EPSG alias; Accept stores the templates with "\P"
     ' line breaks in the session values.
     <Fact>
@@ -510,6 +526,36 @@ Public Class Dlg009cTests
             Dim VewPly = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).OfType(Of Polyline).Single()
             Assert.Equal({New Point2d(0, 100), New Point2d(30, 104)}, {VewPly.GetPoint2dAt(0), VewPly.GetPoint2dAt(1)})
             Trn.Commit()
+        End Using
+    End Sub
+
+    ' ProIntObj: a picked text is refused as the profile path and the pick is asked again.
+    <Fact>
+    Public Sub ProObjects_RefusesNonCurvePath()
+        Dim TxtOid As ObjectId = AddEnt(New DBText With {.Position = New Point3d(0, 10600, 0), .TextString = "D9C"})
+        Using Dlg As New TorneTix.ProObjects
+            Dlg.Show()
+            Assert.Contains("Selection Error", RunJob(Sub() Dlg.PikObj.PerformClick(), TxtOid.Handle.ToString, "*cancel*"))
+            Assert.False(Dlg.Accept.Enabled)
+        End Using
+    End Sub
+
+    ' ProIntObj: a second fence that crosses nothing leaves no profile, so OK is disabled again.
+    <Fact>
+    Public Sub ProObjects_EmptySecondPickDisablesAccept()
+        TorneTix.SupExtDatabase.LayerAdd(Db, "D9CPRS", 3)
+        Dim CntPly As New Polyline With {.Layer = "D9CPRS", .Elevation = 100}
+        CntPly.AddVertexAt(0, New Point2d(20, 10700), 0, 0, 0)
+        CntPly.AddVertexAt(1, New Point2d(20, 10720), 0, 0, 0)
+        AddEnt(CntPly)
+        Using Dlg As New TorneTix.ProObjects
+            Dlg.Show()
+            Dlg.SelNon.PerformClick()
+            Dlg.ProLay.SetItemChecked(Dlg.ProLay.Items.IndexOf("D9CPRS"), True)
+            RunJob(Sub() Dlg.PikPts.PerformClick(), "0,10710", "80,10710")
+            Assert.True(Dlg.Accept.Enabled)
+            RunJob(Sub() Dlg.PikPts.PerformClick(), "0,10790", "80,10790")
+            Assert.False(Dlg.Accept.Enabled)
         End Using
     End Sub
 
