@@ -43,6 +43,12 @@ Public Class SecViewSelect
 
     Private Sub MainForm_HandleDestroyed(sender As Object, e As System.EventArgs) Handles Me.HandleDestroyed
 
+        If Not RecreatingHandle Then
+            RemoveHandler Core.Application.DocumentManager.DocumentCreated, AddressOf DocCreated
+            RemoveHandler Core.Application.DocumentManager.DocumentBecameCurrent, AddressOf DocActivated
+            RemoveHandler Core.Application.DocumentManager.DocumentToBeDestroyed, AddressOf DocToBeDestroyed
+        End If
+
     End Sub
 
     Private Sub MainForm_Load(sender As Object, e As System.EventArgs) Handles MyBase.Load
@@ -155,11 +161,12 @@ Public Class SecViewSelect
                     Dim bRef As BlockReference = CType(idBlk.GetObject(OpenMode.ForRead), BlockReference)
                     Dim bTbr As BlockTableRecord = CType(bRef.BlockTableRecord.GetObject(OpenMode.ForRead), BlockTableRecord)
 
-                    ' Only the first "+" counts, and it must sit at index 2 or later. For "AB1+2C"
-                    ' the index is 3, the left character is "1" and the right is "2".
+                    ' Only the first "+" counts, and it must sit at index 2 or later and before the
+                    ' last character. For "AB1+2C" the index is 3, the left character is "1" and
+                    ' the right is "2".
                     Dim plsMrk As Integer = bRef.Name.IndexOf("+")
 
-                    If plsMrk > 1 Then
+                    If plsMrk > 1 AndAlso plsMrk < bRef.Name.Length - 1 Then
 
                         Dim strLft As String = bRef.Name.Substring(plsMrk - 1, 1)
                         Dim strRgt As String = bRef.Name.Substring(plsMrk + 1, 1)
