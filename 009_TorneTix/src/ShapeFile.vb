@@ -537,7 +537,7 @@ Public Class ShapeFile : Implements IDisposable
 			SupExtBinary.WriteInt16(_DbfWrt, _RecLen, 1)
 			SupExtBinary.WriteByte(_DbfWrt, 0, 20)
 			For Each SupFld As SupExtDataTable.DataField In _FldLst
-				SupExtBinary.WriteString(_DbfWrt, SupFld.FldNam & StrDup(11 - SupFld.FldNam.Length, Chr(0)), 0, False)
+				SupExtBinary.WriteString(_DbfWrt, SupFld.FldNam.PadRight(10, Chr(0)).Substring(0, 10) & Chr(0), 0, False)
 				SupExtBinary.WriteString(_DbfWrt, SupFld.FldTyp.Substring(0, 1), 0, False)
 				SupExtBinary.WriteByte(_DbfWrt, 0, 4)
 				SupExtBinary.WriteByte(_DbfWrt, SupFld.FldLen, 1)
@@ -548,33 +548,35 @@ Public Class ShapeFile : Implements IDisposable
 			_DbfHed = True
 		End If
 
-		For Each DatKey As KeyValuePair(Of String, String) In DatDic
-			For Each SupFld As SupExtDataTable.DataField In _FldLst
-				If (DatKey.Key.ToUpper() = SupFld.FldNam.ToUpper()) Then
+		For Each SupFld As SupExtDataTable.DataField In _FldLst
 
-					Dim DatVal As String = ""
+			Dim DatVal As String = ""
+
+			For Each DatKey As KeyValuePair(Of String, String) In DatDic
+				If (DatKey.Key.ToUpper() = SupFld.FldNam.ToUpper()) Then
 
 					Select Case SupFld.FldTyp
 						Case "C" : DatVal = DatKey.Value.Trim()
-						Case "F" : Dim DatNum As Double = SupExtStrings.ToDouble(DatKey.Value.Trim()) : DatVal = DatNum.ToString("F" & SupFld.FldDec)
+						Case "F" : Dim DatNum As Double = SupExtStrings.ToDouble(DatKey.Value.Trim()) : DatVal = DatNum.ToString("F" & SupFld.FldDec, Globalization.CultureInfo.InvariantCulture)
 						Case "L" : DatVal = DatKey.Value.ToString().Substring(0, 1)
 						Case "N" : Dim DatNum As Integer = SupExtStrings.ToInteger(DatKey.Value.Trim()) : DatVal = DatNum.ToString()
 						Case Else : DatVal = DatKey.Value.Trim()
 					End Select
 
-					If (DatVal.Length > SupFld.FldLen) Then
-						DatVal = DatVal.Substring(0, SupFld.FldLen)
-					ElseIf (DatVal.Length < SupFld.FldLen) Then
-						Dim AddStr As String = StrDup(SupFld.FldLen - DatVal.Length, " ")
-						DatVal = IIf(SupFld.FldTyp = "C", DatVal & AddStr, AddStr & DatVal)
-					End If
-
-					DatStr += DatVal
-
 					Exit For
 
 				End If
 			Next
+
+			If (DatVal.Length > SupFld.FldLen) Then
+				DatVal = DatVal.Substring(0, SupFld.FldLen)
+			ElseIf (DatVal.Length < SupFld.FldLen) Then
+				Dim AddStr As String = StrDup(SupFld.FldLen - DatVal.Length, " ")
+				DatVal = IIf(SupFld.FldTyp = "C", DatVal & AddStr, AddStr & DatVal)
+			End If
+
+			DatStr += DatVal
+
 		Next
 
 		SupExtBinary.WriteString(_DbfWrt, " ", 0, False)
