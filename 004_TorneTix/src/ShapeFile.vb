@@ -337,9 +337,8 @@ Public Class ShapeFile : Implements IDisposable
             ' length, then 20 reserved.
             WriteByte(_DbfWrt, 0, 20)
             For Each Fld In _FldLst
-                ' Names are null-padded to 11 bytes, and a name longer than 11 characters makes
-                ' StrDup throw.
-                WriteString(_DbfWrt, Fld.FldNam & StrDup(11 - Fld.FldNam.Length, Chr(0)), 0, False)
+                ' Names are cut to 10 characters and null-padded to 11 bytes.
+                WriteString(_DbfWrt, Fld.FldNam.PadRight(10, Chr(0)).Substring(0, 10) & Chr(0), 0, False)
                 WriteString(_DbfWrt, Fld.FldTyp.Substring(0, 1), 0, False)
                 WriteByte(_DbfWrt, 0, 4)
                 WriteByte(_DbfWrt, Fld.FldLen, 1)
@@ -351,39 +350,39 @@ Public Class ShapeFile : Implements IDisposable
         End If
 
         DatVal = ""
-        ' Values are appended in the dictionary's order, not _FldLst order, so keys must follow
-        ' field order. Key matching ignores case.
-        For Each Dat In DatDic
-            For Each Fld In _FldLst
+        ' Values are appended in _FldLst order, a field missing from the dictionary as blanks.
+        ' Key matching ignores case.
+        For Each Fld In _FldLst
+            Dim TmpVal As String = ""
+            Dim TmpSpc As Integer
+            Dim TmpFil As String
+            For Each Dat In DatDic
                 If Dat.Key.ToUpper = Fld.FldNam.ToUpper Then
-                    Dim TmpVal As String = ""
-                    Dim TmpSpc As Integer
-                    Dim TmpFil As String
                     Select Case Fld.FldTyp
                         Case "C" : TmpVal = Dat.Value.Trim
-                        Case "F" : TmpVal = ToDouble(Dat.Value.Trim).ToString("F" & Fld.FldDec)
+                        Case "F" : TmpVal = ToDouble(Dat.Value.Trim).ToString("F" & Fld.FldDec, Globalization.CultureInfo.InvariantCulture)
                         ' An empty logical value throws here.
                         Case "L" : TmpVal = Dat.Value.ToString.Substring(0, 1)
                         Case "N" : TmpVal = ToInteger(Dat.Value.Trim).ToString
                         Case Else
                             TmpVal = Dat.Value.Trim : TmpSpc = 0
                     End Select
-
-                    'Check Field Length
-                    If TmpVal.Length > Fld.FldLen Then
-                        ' Overlong values are cut. "C" pads on the right and other types on the
-                        ' left, e.g. an N field of length 5 holding 42 gives "   42".
-                        TmpVal = TmpVal.Substring(0, Fld.FldLen)
-                    ElseIf TmpVal.Length < Fld.FldLen Then
-                        TmpFil = StrDup(Fld.FldLen - TmpVal.Length, " ")
-                        TmpVal = IIf(Fld.FldTyp = "C", TmpVal & TmpFil, TmpFil & TmpVal)
-                    End If
-
-                    'Add to DatVal
-                    DatVal &= TmpVal
                     Exit For
                 End If
             Next
+
+            'Check Field Length
+            If TmpVal.Length > Fld.FldLen Then
+                ' Overlong values are cut. "C" pads on the right and other types on the
+                ' left, e.g. an N field of length 5 holding 42 gives "   42".
+                TmpVal = TmpVal.Substring(0, Fld.FldLen)
+            ElseIf TmpVal.Length < Fld.FldLen Then
+                TmpFil = StrDup(Fld.FldLen - TmpVal.Length, " ")
+                TmpVal = IIf(Fld.FldTyp = "C", TmpVal & TmpFil, TmpFil & TmpVal)
+            End If
+
+            'Add to DatVal
+            DatVal &= TmpVal
         Next
 
         ' A blank deletion flag marks the row as live.
