@@ -63,8 +63,12 @@ Public Class SecSampleLidar
                             ' points near a line end still pass the quick X/Y test below.
                             ColExt = SupExtExtents3d.ExpandBy(ColExt, OfsTol)
                             Dim LasFil As New LASzip.Net.laszip()
-                            LasFil.open_reader(Me.FilNam.Text, True)
+                            If LasFil.open_reader(Me.FilNam.Text, True) <> 0 Then
+                                MsgBox("Unable To Open Lidar File", MsgBoxStyle.Exclamation, Me.Text)
+                                Exit Sub
+                            End If
                             Dim LasCrd(2) As Double
+                            Try
                             Dim LasPntCnt As UInteger = LasFil.header.number_of_point_records
                             ' number_of_point_records is the legacy 32-bit count and can be zero
                             ' in newer LAS files, so the extended count is used instead. CUInt
@@ -126,9 +130,11 @@ Public Class SecSampleLidar
                                     End If
                                 End If
                             Next
+                            Finally
                             ' The reader is closed before drawing starts, so the file is released
-                            ' even when nothing is drawn.
+                            ' even when nothing is drawn or reading fails.
                             LasFil.close_reader()
+                            End Try
                             LasFil = Nothing
                             SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Collecting Qualifying Points ... " & Now.Subtract(OldDat).TotalSeconds.ToString("0.00 Seconds"), True) : SupGenSystem.DoEvents()
                             ' ------------------------------------------------------------------------------------------------------------------------------
