@@ -74,6 +74,26 @@ Public Class Dlg009cTests
         Assert.Equal(New Point3d(1000, 2015, 0), InsLst(1).Position)
     End Sub
 
+    ' SecInsMul sheet array: a section that crosses Max Dist ends the column; the next column
+    ' starts the column's widest section (80) plus the gap to the right, not the last one's (40).
+    <Fact>
+    Public Sub SecInsert_NextColumnClearsWidestSection()
+        AddBlock("D9CW 1+000", 80, 10)
+        AddBlock("D9CW 1+050", 40, 10)
+        AddBlock("D9CW 1+100", 40, 10)
+        Using Dlg As New TorneTix.SecInsert
+            Dlg.Show()
+            Dlg.AliLst.Items.Add("D9CW")
+            Dlg.AliLst.SelectedItem = "D9CW"
+            Dlg.DrwMth.SelectedIndex = 0
+            Dlg.InsHor.Text = "1000" : Dlg.InsVer.Text = "2000"
+            Dlg.GapDis.Text = "5" : Dlg.MaxDis.Text = "20" : Dlg.DrwLay.Text = "D9CWSections"
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim InsLst = Db.StubObjects().OfType(Of BlockReference)().Where(Function(r) Not r.IsErased AndAlso r.Layer = "D9CWSections").Select(Function(r) r.Position).ToList
+        Assert.Equal({New Point3d(1000, 2000, 0), New Point3d(1000, 2015, 0), New Point3d(1085, 2000, 0)}, InsLst)
+    End Sub
+
     ' The web elevation mesh rests on MeshIndex: four corners of a square give two faces.
     <Fact>
     Public Sub MeshIndex_SquareGivesTwoFaces()
@@ -413,6 +433,40 @@ Public Class Dlg009cTests
         VuePal.Visible = False
     End Sub
 
+    ' SelVueSel: a block named with "+" as its last character is left out, and the views are
+    ' still listed.
+    <Fact>
+    Public Sub SecViewSelect_NameEndingInPlusLeftOut()
+        Dim RefLst As New List(Of BlockReference)
+        For Each BlkNam In {"V9E 3+050", "V9E 3+"}
+            AddBlock(BlkNam, 40, 12)
+            Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+                Dim BlkTbl As BlockTable = Db.BlockTableId.GetObject(OpenMode.ForRead)
+                Dim NewRef As New BlockReference(New Point3d(9100, 9000, 0), BlkTbl(BlkNam))
+                TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite).AppendEntity(NewRef)
+                Trn.AddNewlyCreatedDBObject(NewRef, True)
+                Trn.Commit()
+                RefLst.Add(NewRef)
+            End Using
+        Next
+        Dim VuePal As New Bricscad.Windows.PaletteSet("D9EVueSel", Guid.NewGuid())
+        Dim VueSel As New TorneTix.SecViewSelect
+        Try
+            VuePal.Add("SelVueSel", VueSel)
+            VuePal.Visible = True
+            Assert.Contains("V9E 3+050", VueSel.SecLst.Items.Cast(Of String))
+            Assert.DoesNotContain("V9E 3+", VueSel.SecLst.Items.Cast(Of String))
+        Finally
+            VuePal.Visible = False
+            Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+                For Each OldRef In RefLst
+                    CType(OldRef.ObjectId.GetObject(OpenMode.ForWrite), Entity).Erase()
+                Next
+                Trn.Commit()
+            End Using
+        End Try
+    End Sub
+
     ' ComWebElev offline: without a key Bing is not asked; one point gives no elevation and a
     ' list gives no values.
     <Fact>
@@ -583,6 +637,31 @@ Public Class Dlg009cTests
         Dim SecPly = Db.StubObjects().OfType(Of Polyline3d).Single(Function(p) Not p.IsErased AndAlso p.Layer = "D9CZCON")
         Assert.Equal({New Point3d(50, 11010, 101), New Point3d(50, 11000, 100), New Point3d(50, 10990, 99)}, TorneTix.SupExtEntity.Points(SecPly, 0))
         Assert.Equal("D9CZCON-Sections", TorneTix.ComSections.GetSectionInfo(SecPly, False).SerNam)
+        EraseSection(SecPly)
+    End Sub
+
+    ' SecConPts: a point surveyed twice at the same place (10 left) is joined once; the section
+    ' is still built from centre, left and right.
+    <Fact>
+    Public Sub SecConnect_TwiceSurveyedPointJoinedOnce()
+        AddAlign("D9CZCDU", 11500, 100)
+        Dim PntLst As New List(Of TorneTix.SurveyPoint)
+        For Each PntVal In {New Double() {11500, 100}, New Double() {11510, 101}, New Double() {11510, 101}, New Double() {11490, 99}}
+            PntLst.Add(New TorneTix.SurveyPoint With {.Point = "<Auto>", .Easting = 50, .Northing = PntVal(0), .Elevation = PntVal(1), .RawDescription = "GND"})
+        Next
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.Points.Add(PntLst, True, "D9CZCDU")
+            Trn.Commit()
+        End Using
+        Using Dlg As New TorneTix.SecConnect
+            Dlg.Show()
+            Dlg.GrpLst.SelectedItem = "D9CZCDU" : Dlg.AliLst.SelectedItem = "D9CZCDU"
+            Dlg.DrwLay.Text = "D9CZCDU" : Dlg.CenTol.Text = "0.5" : Dlg.DefTol.Text = "1"
+            Dlg.MaxLft.Text = "50" : Dlg.MaxRgt.Text = "50" : Dlg.DelOld.Checked = False
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim SecPly = Db.StubObjects().OfType(Of Polyline3d).Single(Function(p) Not p.IsErased AndAlso p.Layer = "D9CZCDU")
+        Assert.Equal({New Point3d(50, 11510, 101), New Point3d(50, 11500, 100), New Point3d(50, 11490, 99)}, TorneTix.SupExtEntity.Points(SecPly, 0))
         EraseSection(SecPly)
     End Sub
 
