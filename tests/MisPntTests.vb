@@ -294,6 +294,30 @@ Public Class MisPntTests
         End Using
     End Sub
 
+    ' Under a locale with a decimal comma the float fields are still written with a point.
+    <Fact>
+    Public Sub ParShapeWrite_FloatFieldsKeepPointUnderCommaLocale()
+        Dim ParNam As String = AddParcel(4200, 4000, 50)
+        Dim OutFil As String = TmpFile(".shp")
+        Dim OldCul = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Using Dlg As New ParShapeWrite
+                Dlg.Show()
+                Dlg.ParNon.PerformClick()
+                Dlg.ParLst.SetItemChecked(Dlg.ParLst.Items.IndexOf(ParNam), True)
+                Dlg.OutFil.Text = OutFil
+                RunJob(Sub() Dlg.Accept.PerformClick())
+            End Using
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = OldCul
+        End Try
+        Using ESR As New ShapeFile
+            ESR.Open(OutFil)
+            Assert.Equal("2500.0000", ESR.ReadData(0)("AREA").Trim)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ParDetReport_ReportsCoursesAreaAndSaves()
         Dim ParNam As String = AddParcel(6000, 6000, 40)
