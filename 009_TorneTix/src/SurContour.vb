@@ -434,6 +434,8 @@ Public Class SurContour
         ConGrd.Checked = True
         ConGrd.Enabled = True
         ConTri.Enabled = False
+        ' The earlier pick names no grid file, so OK waits for one.
+        If SrcGrd.Checked Then Accept.Enabled = False
 
     End Sub
 
@@ -446,6 +448,8 @@ Public Class SurContour
         ConTri.Checked = True
         ConTri.Enabled = True
         ConGrd.Enabled = False
+        ' The earlier pick names no triangulation file, so OK waits for one.
+        If SrcTin.Checked Then Accept.Enabled = False
 
     End Sub
 
