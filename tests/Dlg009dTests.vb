@@ -150,6 +150,25 @@ Public Class Dlg009dTests
         Assert.Contains(LinLst, Function(l) l.Replace(" ", "") = "105,205,4")
     End Sub
 
+    ' The Multiple tab converts a listed grid to points, written under its own name in the chosen
+    ' output folder.
+    <Fact>
+    Public Sub SurConvert_MultipleGridToCsvInOutputFolder()
+        Dim SrcFil As String = TmpFil("Dlg009dMul.asc"), OutDir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetDirectoryName(SrcFil), "MulOut")).FullName
+        IO.File.WriteAllText(SrcFil, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 100" & vbLf & "yllcorner 200" & vbLf &
+                             "cellsize 5" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
+        Dim TarFil As String = IO.Path.Combine(OutDir, "Dlg009dMul.csv")
+        If IO.File.Exists(TarFil) Then IO.File.Delete(TarFil)
+        Using Dlg As New TorneTix.SurConvert
+            Dlg.Show()
+            Dlg.TabCon.SelectedTab = Dlg.TabCon.TabPages("CnvMul")
+            Dlg.MulGrd.Rows.Add("Dlg009dMul.asc", IO.Path.GetDirectoryName(SrcFil) & "/")
+            Dlg.OutFol.Text = OutDir : Dlg.ExpFmt.Text = "Comma Separated Values X,Y,Z (*.csv)"
+            Dlg.Accept.PerformClick()
+        End Using
+        Assert.Contains(IO.File.ReadAllLines(TarFil), Function(l) l.Replace(" ", "") = "105,205,4")
+    End Sub
+
     <Fact>
     Public Sub SurTinRecon_FacesBecomeSurfaceOfFourPoints()
         Dim SelTxt As String = AddEnts("D9D-RECON", Tri3d(New Point3d(8000, 8000, 1), New Point3d(8010, 8000, 2), New Point3d(8010, 8010, 3)),
@@ -403,6 +422,39 @@ Public Class Dlg009dTests
         Assert.True(TorneTix.ComSurFileIO.ReadGridFile(TarFil, GrdHdr, GrdDat, False))
         Assert.Equal(3, GrdDat.GetLength(0)) : Assert.Equal(3, GrdDat.GetLength(1))
         Assert.Equal(1.0, GrdDat(1, 0), 6) : Assert.Equal(5.0, GrdDat(1, 1), 6) : Assert.Equal(9.0, GrdDat(1, 2), 6)
+    End Sub
+
+    ' One grid per layer, kept in the drawing, carries the layer name and the description.
+    <Fact>
+    Public Sub SurGridCreate_LayerGridCarriesDescription()
+        AddEnts("D9D-GRDLAY", Square(14100, 14000, 1, 9, 9, 1))
+        Using Dlg As New TorneTix.SurGridCreate
+            Dlg.Show()
+            Dlg.TabCon.SelectedTab = Dlg.TabCon.TabPages("MulPag")
+            For LayIdx As Integer = 0 To Dlg.LayLst.Items.Count - 1
+                Dlg.LayLst.SetItemChecked(LayIdx, CStr(Dlg.LayLst.Items(LayIdx)) = "D9D-GRDLAY")
+            Next
+            Dlg.MthTri.Checked = True : Dlg.AppBrk.Checked = False : Dlg.AppBnd.Checked = False
+            Dlg.CelSiz.Text = "5" : Dlg.GrdDes.Text = "Site"
+            Dlg.MulDwg.Checked = True : Dlg.MulNam.Text = "[LayNam]"
+            Dlg.Accept.PerformClick()
+        End Using
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim LayGrd As New TorneTix.GridSurface
+            Assert.True(LayGrd.LoadGrid("GRD[D9D-GRDLAY]EMB"))
+            Assert.Equal("[D9D-GRDLAY] Site", LayGrd.Description)
+        End Using
+    End Sub
+
+    ' Save before any grid is loaded does nothing.
+    <Fact>
+    Public Sub SurGridEdit_SaveBeforeLoadWritesNothing()
+        Dim TarFil As String = TmpFil("Dlg009dEdt0.asc")
+        Using Dlg As New TorneTix.SurGridEdit
+            Dlg.Show()
+            Answering("Specify Target File", TarFil, Sub() Dlg.FilSav.PerformClick())
+        End Using
+        Assert.False(IO.File.Exists(TarFil))
     End Sub
 
     ' Loads a 2x2 grid, adds 10 to the top-left cell (data row 1), saves as .asc.
