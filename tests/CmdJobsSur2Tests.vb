@@ -192,6 +192,70 @@ Public Class CmdJobsSur2Tests
         Assert.Equal(400.0, BorPln.Area, 6)
     End Sub
 
+    ' A TIN plotted as a subdivision mesh at exaggeration 2 (base 1) keeps all 4 triangles.
+    <Fact>
+    Public Sub SurPltAll_ExaggeratedTinMeshKeepsEveryTriangle()
+        Dim TinPth = TmpFil("PltSdm.mst")
+        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(95800, 0, 1), New Point3d(95820, 0, 2), New Point3d(95820, 20, 3), New Point3d(95800, 20, 4), New Point3d(95810, 10, 5)}, "PltSdm")
+        Using ExpDlg As New TorneTix.SurFileExport
+            ExpDlg.Show()
+            ExpDlg.FolNam.Text = IO.Path.GetDirectoryName(TinPth) : ExpDlg.TinLst.SelectedItem = "PltSdm" : ExpDlg.TinFmt.SelectedItem = "MapWorks Surface Tin (*.mst)"
+            ExpDlg.Accept.PerformClick()
+        End Using
+        Dim NewMsh = Added(Of SubDMesh)(Sub()
+                                            Using Dlg As New TorneTix.SurPlotAll
+                                                Dlg.Show()
+                                                Answering("Select Data Source", TinPth, Sub() Dlg.FilSel.PerformClick())
+                                                Dlg.DrwSdm.Checked = True : Dlg.DrwInt.Checked = True : Dlg.VerExg.Text = "2"
+                                                Dlg.Accept.PerformClick()
+                                            End Using
+                                        End Sub)
+        Assert.Equal(4, NewMsh.Single().NumberOfFaces)
+    End Sub
+
+    ' A grid plotted as a mesh at exaggeration 2 (base 1): nodes 1..4 rise to 1, 3, 5, 7.
+    <Fact>
+    Public Sub SurPltAll_GridMeshIsExaggerated()
+        Dim AscPth = AscFil("PltMsh.asc", 95900)
+        Dim NewMsh = Added(Of SubDMesh)(Sub()
+                                            Using Dlg As New TorneTix.SurPlotAll
+                                                Dlg.Show()
+                                                Answering("Select Data Source", AscPth, Sub() Dlg.FilSel.PerformClick())
+                                                Dlg.DrwSdm.Checked = True : Dlg.DrwInt.Checked = True : Dlg.VerExg.Text = "2"
+                                                Dlg.Accept.PerformClick()
+                                            End Using
+                                        End Sub)
+        Assert.Equal({1.0, 3.0, 5.0, 7.0}, NewMsh.Single().Vertices.Cast(Of Point3d).Select(Function(p) p.Z).OrderBy(Function(z) z).ToArray())
+    End Sub
+
+    ' In a UTM84-33N drawing, a grid at 15E 0N whose source system is picked as LL84 has its
+    ' extents drawn projected, from 500000,0.
+    <Fact>
+    Public Sub SurPltAll_PickedSourceSystemProjectsExtents()
+        RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
+        Dim AscPth = TmpFil("PltPrj.asc")
+        IO.File.WriteAllText(AscPth, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 15" & vbLf & "yllcorner 0" & vbLf &
+                             "cellsize 0.001" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
+        Dim NewPln = Added(Of Polyline)(Sub()
+                                            Using Dlg As New TorneTix.SurPlotAll
+                                                Dlg.Show()
+                                                Answering("Select Data Source", AscPth, Sub() Dlg.FilSel.PerformClick())
+                                                Using AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
+                                                    AddHandler AnsTmr.Tick, Sub(s, e)
+                                                                                For Each SelDlg In Windows.Forms.Application.OpenForms.OfType(Of TorneTix.ComSysSelect).Where(Function(f) f.Visible).ToArray()
+                                                                                    SelDlg.CatLst.Text = TorneTix.Project.FindCategory("LL84")
+                                                                                    SelDlg.WrkGrd.CurrentCell = SelDlg.WrkGrd(0, SelDlg.WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).First(Function(r) CStr(r.Cells(0).Value) = "LL84").Index)
+                                                                                    SelDlg.Accept.PerformClick() : SelDlg.WrkGrd.Rows.Clear()
+                                                                                Next
+                                                                            End Sub
+                                                    AnsTmr.Start() : Dlg.SrcSel.PerformClick()
+                                                End Using
+                                                Dlg.ExtDrw.PerformClick()
+                                            End Using
+                                        End Sub)
+        Assert.Equal(500000.0, NewPln.Single().GetPoint2dAt(0).X, 3)
+    End Sub
+
     ' Point records with an ELEV field become a TIN surface of the file's name.
     <Fact>
     Public Sub SurShpRed_PointElevationsBecomeNamedTin()
