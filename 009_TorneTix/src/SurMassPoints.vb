@@ -543,7 +543,7 @@ Public Class SurMassPoints
         Next
 
         'Prepare Boundary
-        If BndPts.Count > 0 Then
+        If BndApp.Checked AndAlso BndPts.Count > 0 Then
 
             ' With a boundary, its XY box gets the elevation range as Z limits, or the full Double
             ' range when elevation filtering is off. The read stage tests files and points against
@@ -638,6 +638,7 @@ Public Class SurMassPoints
                                     .StartInfo.Arguments = "-i " & SupExtStrings.InQuotes(FilPth, """") & " -o " & SupExtStrings.InQuotes(LazZip, """")
                                     .StartInfo.FileName = ManExe
                                     .Start()
+                                    .StandardOutput.ReadToEnd()
                                     .WaitForExit()
                                 End With
                             End Using
@@ -651,6 +652,7 @@ Public Class SurMassPoints
 
                         Dim LasFil As New LASzip.Net.laszip
 
+                        Try
                         With LasFil
 
                             .open_reader(LasToo, True)
@@ -702,6 +704,15 @@ Public Class SurMassPoints
                             .close_reader()
 
                         End With
+                        Catch
+                            LasFil.close_reader()
+                            BinStr.Close()
+                            File.Delete(TmpPth)
+                            If SupExtStrings.IsValid(LazZip) Then File.Delete(LazZip)
+                            Me.PrcTog.Text = "Start"
+                            PrcAct = False
+                            Throw
+                        End Try
 
                         LasFil = Nothing
 
@@ -826,7 +837,6 @@ Public Class SurMassPoints
 
                 'Set Temporary Files
                 Dim FilOu0 As String = System.IO.Path.GetTempFileName
-                Dim FilTm0 As String = Path.GetTempFileName
 
                 SupExtEditor.EchoString(SupExtEditor.ActEdt(), "DS> Filtering [" & ProPos.ToString("N0") & "] Points ... ", False)
                 SupGenSystem.DoEvents()
