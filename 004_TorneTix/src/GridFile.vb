@@ -1116,6 +1116,7 @@ Public Class GridFile
                         .StartInfo.Arguments = "-i " & SupExtStrings.InQuotes(FilNam, """") & " -o " & SupExtStrings.InQuotes(TmpFil, """")
                         .StartInfo.FileName = TmpPth
                         .Start()
+                        .StandardOutput.ReadToEnd()
                         .WaitForExit()
                     End With
                 End Using

@@ -907,6 +907,7 @@ Public Class GridFile
                         .StartInfo.Arguments = "-i " & InQuotes(FilNam, """") & " -o " & InQuotes(TmpFilNam, """")
                         .StartInfo.FileName = ZipFilNam
                         .Start()
+                        .StandardOutput.ReadToEnd()
                         .WaitForExit()
                     End With
                 End Using
