@@ -361,6 +361,40 @@ Public Class Cmd008bTests
         Assert.All(PntLst, Sub(p) Assert.Equal("D8BMASGND", p.Layer))
     End Sub
 
+    ' SurMassPoints: a boundary picked away from the file, then Boundary unchecked: the file's
+    ' points are all drawn.
+    <Fact>
+    Public Sub SurMassPoints_UncheckedBoundaryKeepsPointsOutsideIt()
+        Dim LasNam = TmpFile(".las")
+        WriteLas(LasNam, {42100, 10, 101, 2}, {42101, 10, 102, 2})
+        Dim BndPln = AddPline(New Point2d(42500, 500), New Point2d(42510, 500), New Point2d(42510, 510), New Point2d(42500, 510))
+        Using Dlg As New TorneTix.SurMassPoints
+            Dlg.Show()
+            Dlg.PrcGrd.Rows.Add()
+            Dlg.PrcGrd("FilNam", 0).Value = Path.GetFileName(LasNam)
+            Dlg.PrcGrd("PthNam", 0).Value = Path.GetDirectoryName(LasNam)
+            Dlg.PrcGrd("CrdSys", 0).Value = ""
+            Dlg.ClaNon.PerformClick() : Dlg.ClaGrd(0, 2).Value = True
+            Dlg.BndApp.Checked = True
+            RunJob(Sub() Dlg.BndSel.PerformClick(), BndPln.Handle.ToString())
+            Dlg.BndApp.Checked = False : Dlg.DisApp.Checked = False : Dlg.ElvApp.Checked = False : Dlg.IntApp.Checked = False : Dlg.FacApp.Checked = False
+            Dlg.OutPts.Checked = True : Dlg.PntLay.Text = "D8BMASBND"
+            ' A "No Qualifying Points" message is answered, so the run ends.
+            Using AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
+                AddHandler AnsTmr.Tick, Sub(s, e)
+                                            For Each BoxFrm In Windows.Forms.Application.OpenForms.OfType(Of Windows.Forms.Form).Where(Function(f) f.Text = Dlg.Text AndAlso f IsNot Dlg AndAlso f.Visible).ToArray()
+                                                Dim BoxBtn = BoxFrm.Controls.OfType(Of Windows.Forms.Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = "OK")
+                                                If BoxBtn IsNot Nothing Then BoxBtn.PerformClick()
+                                            Next
+                                        End Sub
+                AnsTmr.Start()
+                RunJob(Sub() Dlg.PrcTog.PerformClick())
+            End Using
+            Dlg.Close()
+        End Using
+        Assert.Equal(2, Db.StubObjects().OfType(Of DBPoint).Count(Function(p) Not p.IsErased AndAlso p.Position.X >= 42100 AndAlso p.Position.X <= 42101))
+    End Sub
+
 #End Region
 
 #Region "Rules and error paths"
