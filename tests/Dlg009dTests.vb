@@ -188,6 +188,25 @@ Public Class Dlg009dTests
         End Using
     End Sub
 
+    ' A 3D polyline selected after the faces adds no triangle of its own.
+    <Fact>
+    Public Sub SurTinRecon_PolylineAfterFacesAddsNoTriangle()
+        Dim SelTxt As String = AddEnts("D9D-RECON", Tri3d(New Point3d(8200, 8200, 1), New Point3d(8210, 8200, 2), New Point3d(8210, 8210, 3)),
+                                       Tri3d(New Point3d(8200, 8200, 1), New Point3d(8210, 8210, 3), New Point3d(8200, 8210, 4)),
+                                       New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(8200, 8200, 1), New Point3d(8210, 8200, 2)}), False))
+        Using Dlg As New TorneTix.SurTinRecon
+            Dlg.Show()
+            Console.SetIn(New IO.StringReader(SelTxt))
+            Dlg.ObjSel.PerformClick()
+            Dlg.OutSur.Checked = True
+            Dlg.SurNam.Text = "D9DRECPLN"
+            Dlg.Accept.PerformClick()
+        End Using
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.Equal("2", TorneTix.Surfaces.GetStatDict("D9DRECPLN")("NumberOfTriangles"))
+        End Using
+    End Sub
+
     ' FaceCmds Boundaries unites the faces' regions (Region.BooleanOperation) into one outline.
     <Fact>
     Public Sub SurCmdUtils_FaceBoundariesDissolveIntoOneOutline()
@@ -502,6 +521,30 @@ Public Class Dlg009dTests
         PikSpt(False, "D9D-SLOPE")
         Dim SlpRef As BlockReference = Db.StubObjects().OfType(Of BlockReference)().Single(Function(b) Not b.IsErased AndAlso b.Layer = "D9D-SLOPE")
         Assert.Equal("-100.0%", TorneTix.SupExtBlockRef.GetAttributes(SlpRef)("LABEL"))
+    End Sub
+
+    ' With Delete Old on, a line carrying the update xdata is passed over, and the spot is
+    ' drawn at the scale typed in the form.
+    <Fact>
+    Public Sub SurSpotAnno_DeleteOldPassesOverLinesAndTakesTypedScale()
+        MakeTin("D9DSPOTSCL", 16200, 16200, 10, 0, 10, 10, 0)
+        Dim TagLin As New Line(New Point3d(16200, 16220, 0), New Point3d(16210, 16220, 0))
+        AddEnts("D9D-SPOTLIN", TagLin)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.SupExtDatabase.RegAppAdd(Db, "DSMW_UPDATE")
+            CType(TagLin.ObjectId.GetObject(OpenMode.ForWrite), Entity).XData = New ResultBuffer(New TypedValue(1001, "DSMW_UPDATE"), New TypedValue(1000, "SE1"))
+            Trn.Commit()
+        End Using
+        Using Dlg As New TorneTix.SurSpotAnno
+            Dlg.Show()
+            Dlg.SurNam.Text = "D9DSPOTSCL" : Dlg.GenSpt.Checked = True : Dlg.MthRnd.Checked = True
+            Dlg.DrwLay.Text = "D9D-SPOTSCL" : Dlg.DelOld.Checked = True : Dlg.DrwScl.Text = "4.00"
+            Console.SetIn(New IO.StringReader("16204,16205" & vbLf & vbLf))
+            Dlg.PikRnd.PerformClick()
+            Dlg.Accept.PerformClick()
+        End Using
+        Dim SptRef As BlockReference = Db.StubObjects().OfType(Of BlockReference)().Single(Function(b) Not b.IsErased AndAlso b.Layer = "D9D-SPOTSCL")
+        Assert.Equal(4.0, SptRef.ScaleFactors.X, 6)
     End Sub
 
     ' Quick make: four points give a new TIN of two triangles.
