@@ -73,6 +73,19 @@ Public Class MisSurTests
 
 #Region "Surfaces"
 
+    ' Contours alone (no border, no triangles) still give the surface's block an insert.
+    <Fact>
+    Public Sub TinSurface_ContoursAloneAreInserted()
+        Dim OldBnd = MapDefault.SurDrwBnd, OldTin = MapDefault.SurDrwTin, OldCon = MapDefault.SurDrwCon
+        MapDefault.SurDrwBnd = False : MapDefault.SurDrwTin = False : MapDefault.SurDrwCon = True
+        Try
+            Dim NewRef = Added(Of BlockReference)(Sub() MakePlane("MSCONONL", 5000))
+            Assert.Single(NewRef, Function(r) r.Name = "MSCONONL")
+        Finally
+            MapDefault.SurDrwBnd = OldBnd : MapDefault.SurDrwTin = OldTin : MapDefault.SurDrwCon = OldCon
+        End Try
+    End Sub
+
     <Fact>
     Public Sub SurDataReport_WritesTheSurfaceStatistics()
         MakeTin("MSREP", New Point3d(0, 0, 10), New Point3d(10, 0, 10), New Point3d(10, 10, 20), New Point3d(0, 10, 20), New Point3d(5, 5, 15))
