@@ -372,6 +372,22 @@ Public Class CmdJobsSur2Tests
         Assert.Empty(NewPts)
     End Sub
 
+    ' Bing chosen, then the tile method and back to the grid: the key is asked for again, so OK
+    ' without one is refused and the form stays.
+    <Fact>
+    Public Sub SurWebElv_BingKeyRequiredAfterMethodSwitch()
+        RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
+        Using Dlg As New TorneTix.SurWebElev
+            Dlg.Show()
+            Dlg.GrdMth.Checked = True : Dlg.GrdSrv.SelectedIndex = 1 : Dlg.GrdApi.Text = ""
+            Dlg.TilMth.Checked = True : Dlg.GrdMth.Checked = True : Dlg.GrdInt.Value = 30
+            RunJob(Sub() Dlg.GrdPik.PerformClick(), "98100,5000000", "98160,5000030")
+            Clicking(Dlg.Text, "OK", Sub() Dlg.Accept.PerformClick())
+            Assert.True(Dlg.Visible)
+            Dlg.GrdSrv.SelectedIndex = 0
+        End Using
+    End Sub
+
 #End Region
 
 End Class
