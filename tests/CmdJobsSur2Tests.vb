@@ -142,18 +142,37 @@ Public Class CmdJobsSur2Tests
         Return AscPth
     End Function
 
+    ' A TIN of the points made and exported by SurFilExp as SurNam.mst in the temp folder; returns its path.
+    Private Shared Function TinFil(ByVal SurNam As String, ByVal ParamArray PntArr() As Point3d) As String
+        Dim TinPth = TmpFil(SurNam & ".mst")
+        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d)(PntArr), SurNam)
+        Using ExpDlg As New TorneTix.SurFileExport
+            ExpDlg.Show()
+            ExpDlg.FolNam.Text = IO.Path.GetDirectoryName(TinPth) : ExpDlg.TinLst.SelectedItem = SurNam : ExpDlg.TinFmt.SelectedItem = "MapWorks Surface Tin (*.mst)"
+            ExpDlg.Accept.PerformClick()
+        End Using
+        Return TinPth
+    End Function
+
+    ' Runs SurPlotAll on the data file and the steps (ending on a button); returns what it added of one type.
+    Private Shared Function PltRun(Of T As Entity)(ByVal SrcPth As String, ByVal DlgAct As Action(Of TorneTix.SurPlotAll)) As List(Of T)
+        Return Added(Of T)(Sub()
+                               Using Dlg As New TorneTix.SurPlotAll
+                                   Dlg.Show()
+                                   Answering("Select Data Source", SrcPth, Sub() Dlg.FilSel.PerformClick())
+                                   DlgAct(Dlg)
+                               End Using
+                           End Sub)
+    End Function
+
     ' A grid drawn as 3D points with a minimum elevation of 2: its nodes but the one at 1.
     <Fact>
     Public Sub SurPltAll_GridNodesAboveMinimumPlotAsPoints()
         Dim AscPth = AscFil("PltAll.asc", 95500)
-        Dim NewPts = Added(Of DBPoint)(Sub()
-                                           Using Dlg As New TorneTix.SurPlotAll
-                                               Dlg.Show()
-                                               Answering("Select Data Source", AscPth, Sub() Dlg.FilSel.PerformClick())
-                                               Dlg.DrwPts.Checked = True : Dlg.DrwInt.Checked = True : Dlg.LimMin.Text = "2"
-                                               Dlg.Accept.PerformClick()
-                                           End Using
-                                       End Sub)
+        Dim NewPts = PltRun(Of DBPoint)(AscPth, Sub(Dlg)
+                                                    Dlg.DrwPts.Checked = True : Dlg.DrwInt.Checked = True : Dlg.LimMin.Text = "2"
+                                                    Dlg.Accept.PerformClick()
+                                                End Sub)
         Assert.Equal({2.0, 3.0, 4.0}, NewPts.Select(Function(p) p.Position.Z).OrderBy(Function(z) z).ToArray())
         Assert.All(NewPts, Sub(p) Assert.InRange(p.Position.X, 95500.0, 95510.0))
     End Sub
@@ -162,31 +181,15 @@ Public Class CmdJobsSur2Tests
     <Fact>
     Public Sub SurPltAll_ExtentsDrawAsOutline()
         Dim AscPth = AscFil("PltExt.asc", 95600)
-        Dim NewPln = Added(Of Polyline)(Sub()
-                                            Using Dlg As New TorneTix.SurPlotAll
-                                                Dlg.Show()
-                                                Answering("Select Data Source", AscPth, Sub() Dlg.FilSel.PerformClick())
-                                                Dlg.ExtDrw.PerformClick()
-                                            End Using
-                                        End Sub)
+        Dim NewPln = PltRun(Of Polyline)(AscPth, Sub(Dlg) Dlg.ExtDrw.PerformClick())
         Assert.Equal(100.0, NewPln.Single().Area, 6)
         Assert.Equal(New Point2d(95600, 0), NewPln.Single().GetPoint2dAt(0))
         ' A TIN file's border (drawn by Accept) is a closed polyline of its 4 corners, none repeated.
-        Dim TinPth = TmpFil("PltBor.mst")
-        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(95700, 0, 1), New Point3d(95720, 0, 2), New Point3d(95720, 20, 3), New Point3d(95700, 20, 4)}, "PltBor")
-        Using ExpDlg As New TorneTix.SurFileExport
-            ExpDlg.Show()
-            ExpDlg.FolNam.Text = IO.Path.GetDirectoryName(TinPth) : ExpDlg.TinLst.SelectedItem = "PltBor" : ExpDlg.TinFmt.SelectedItem = "MapWorks Surface Tin (*.mst)"
-            ExpDlg.Accept.PerformClick()
-        End Using
-        NewPln = Added(Of Polyline)(Sub()
-                                        Using Dlg As New TorneTix.SurPlotAll
-                                            Dlg.Show()
-                                            Answering("Select Data Source", TinPth, Sub() Dlg.FilSel.PerformClick())
-                                            Dlg.DrwExt.Checked = True
-                                            Dlg.Accept.PerformClick()
-                                        End Using
-                                    End Sub)
+        Dim TinPth = TinFil("PltBor", New Point3d(95700, 0, 1), New Point3d(95720, 0, 2), New Point3d(95720, 20, 3), New Point3d(95700, 20, 4))
+        NewPln = PltRun(Of Polyline)(TinPth, Sub(Dlg)
+                                                 Dlg.DrwExt.Checked = True
+                                                 Dlg.Accept.PerformClick()
+                                             End Sub)
         Dim BorPln = NewPln.Single(Function(p) p.Closed)
         Assert.Equal(4, BorPln.NumberOfVertices)
         Assert.Equal(400.0, BorPln.Area, 6)
@@ -195,21 +198,11 @@ Public Class CmdJobsSur2Tests
     ' A TIN plotted as a subdivision mesh at exaggeration 2 (base 1) keeps all 4 triangles.
     <Fact>
     Public Sub SurPltAll_ExaggeratedTinMeshKeepsEveryTriangle()
-        Dim TinPth = TmpFil("PltSdm.mst")
-        TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(95800, 0, 1), New Point3d(95820, 0, 2), New Point3d(95820, 20, 3), New Point3d(95800, 20, 4), New Point3d(95810, 10, 5)}, "PltSdm")
-        Using ExpDlg As New TorneTix.SurFileExport
-            ExpDlg.Show()
-            ExpDlg.FolNam.Text = IO.Path.GetDirectoryName(TinPth) : ExpDlg.TinLst.SelectedItem = "PltSdm" : ExpDlg.TinFmt.SelectedItem = "MapWorks Surface Tin (*.mst)"
-            ExpDlg.Accept.PerformClick()
-        End Using
-        Dim NewMsh = Added(Of SubDMesh)(Sub()
-                                            Using Dlg As New TorneTix.SurPlotAll
-                                                Dlg.Show()
-                                                Answering("Select Data Source", TinPth, Sub() Dlg.FilSel.PerformClick())
-                                                Dlg.DrwSdm.Checked = True : Dlg.DrwInt.Checked = True : Dlg.VerExg.Text = "2"
-                                                Dlg.Accept.PerformClick()
-                                            End Using
-                                        End Sub)
+        Dim TinPth = TinFil("PltSdm", New Point3d(95800, 0, 1), New Point3d(95820, 0, 2), New Point3d(95820, 20, 3), New Point3d(95800, 20, 4), New Point3d(95810, 10, 5))
+        Dim NewMsh = PltRun(Of SubDMesh)(TinPth, Sub(Dlg)
+                                                     Dlg.DrwSdm.Checked = True : Dlg.DrwInt.Checked = True : Dlg.VerExg.Text = "2"
+                                                     Dlg.Accept.PerformClick()
+                                                 End Sub)
         Assert.Equal(4, NewMsh.Single().NumberOfFaces)
     End Sub
 
@@ -217,14 +210,10 @@ Public Class CmdJobsSur2Tests
     <Fact>
     Public Sub SurPltAll_GridMeshIsExaggerated()
         Dim AscPth = AscFil("PltMsh.asc", 95900)
-        Dim NewMsh = Added(Of SubDMesh)(Sub()
-                                            Using Dlg As New TorneTix.SurPlotAll
-                                                Dlg.Show()
-                                                Answering("Select Data Source", AscPth, Sub() Dlg.FilSel.PerformClick())
-                                                Dlg.DrwSdm.Checked = True : Dlg.DrwInt.Checked = True : Dlg.VerExg.Text = "2"
-                                                Dlg.Accept.PerformClick()
-                                            End Using
-                                        End Sub)
+        Dim NewMsh = PltRun(Of SubDMesh)(AscPth, Sub(Dlg)
+                                                     Dlg.DrwSdm.Checked = True : Dlg.DrwInt.Checked = True : Dlg.VerExg.Text = "2"
+                                                     Dlg.Accept.PerformClick()
+                                                 End Sub)
         Assert.Equal({1.0, 3.0, 5.0, 7.0}, NewMsh.Single().Vertices.Cast(Of Point3d).Select(Function(p) p.Z).OrderBy(Function(z) z).ToArray())
     End Sub
 
@@ -236,23 +225,19 @@ Public Class CmdJobsSur2Tests
         Dim AscPth = TmpFil("PltPrj.asc")
         IO.File.WriteAllText(AscPth, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 15" & vbLf & "yllcorner 0" & vbLf &
                              "cellsize 0.001" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
-        Dim NewPln = Added(Of Polyline)(Sub()
-                                            Using Dlg As New TorneTix.SurPlotAll
-                                                Dlg.Show()
-                                                Answering("Select Data Source", AscPth, Sub() Dlg.FilSel.PerformClick())
-                                                Using AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
-                                                    AddHandler AnsTmr.Tick, Sub(s, e)
-                                                                                For Each SelDlg In Windows.Forms.Application.OpenForms.OfType(Of TorneTix.ComSysSelect).Where(Function(f) f.Visible).ToArray()
-                                                                                    SelDlg.CatLst.Text = TorneTix.Project.FindCategory("LL84")
-                                                                                    SelDlg.WrkGrd.CurrentCell = SelDlg.WrkGrd(0, SelDlg.WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).First(Function(r) CStr(r.Cells(0).Value) = "LL84").Index)
-                                                                                    SelDlg.Accept.PerformClick() : SelDlg.WrkGrd.Rows.Clear()
-                                                                                Next
-                                                                            End Sub
-                                                    AnsTmr.Start() : Dlg.SrcSel.PerformClick()
-                                                End Using
-                                                Dlg.ExtDrw.PerformClick()
-                                            End Using
-                                        End Sub)
+        Dim NewPln = PltRun(Of Polyline)(AscPth, Sub(Dlg)
+                                                     Using AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
+                                                         AddHandler AnsTmr.Tick, Sub(s, e)
+                                                                                     For Each SelDlg In Windows.Forms.Application.OpenForms.OfType(Of TorneTix.ComSysSelect).Where(Function(f) f.Visible).ToArray()
+                                                                                         SelDlg.CatLst.Text = TorneTix.Project.FindCategory("LL84")
+                                                                                         SelDlg.WrkGrd.CurrentCell = SelDlg.WrkGrd(0, SelDlg.WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).First(Function(r) CStr(r.Cells(0).Value) = "LL84").Index)
+                                                                                         SelDlg.Accept.PerformClick() : SelDlg.WrkGrd.Rows.Clear()
+                                                                                     Next
+                                                                                 End Sub
+                                                         AnsTmr.Start() : Dlg.SrcSel.PerformClick()
+                                                     End Using
+                                                     Dlg.ExtDrw.PerformClick()
+                                                 End Sub)
         Assert.Equal(500000.0, NewPln.Single().GetPoint2dAt(0).X, 3)
     End Sub
 
