@@ -613,6 +613,22 @@ Public Class Dlg009cTests
         End Using
     End Sub
 
+    ' SecConPts on the points, added as group AliNam, along the alignment AliNam; returns the section line.
+    Private Shared Function SecRun(ByVal AliNam As String, ByVal PntLst As List(Of TorneTix.SurveyPoint)) As Polyline3d
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.Points.Add(PntLst, True, AliNam)
+            Trn.Commit()
+        End Using
+        Using Dlg As New TorneTix.SecConnect
+            Dlg.Show()
+            Dlg.GrpLst.SelectedItem = AliNam : Dlg.AliLst.SelectedItem = AliNam
+            Dlg.DrwLay.Text = AliNam : Dlg.CenTol.Text = "0.5" : Dlg.DefTol.Text = "1"
+            Dlg.MaxLft.Text = "50" : Dlg.MaxRgt.Text = "50" : Dlg.DelOld.Checked = False
+            Dlg.Accept.PerformClick()
+        End Using
+        Return Db.StubObjects().OfType(Of Polyline3d).Single(Function(p) Not p.IsErased AndAlso p.Layer = AliNam)
+    End Function
+
     ' SecConPts: three points of a group square to the alignment at station 50 (centre, 10 left,
     ' 10 right) are joined into one section line, ordered left to right. (Without points in the
     ' chosen group Accept stops at a MsgBox, so the group is filled first.)
@@ -623,18 +639,7 @@ Public Class Dlg009cTests
         For Each PntVal In {New Double() {11000, 100}, New Double() {11010, 101}, New Double() {10990, 99}}
             PntLst.Add(New TorneTix.SurveyPoint With {.Point = "C" & PntVal(1), .Easting = 50, .Northing = PntVal(0), .Elevation = PntVal(1), .RawDescription = "GND"})
         Next
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            TorneTix.Points.Add(PntLst, True, "D9CZCON")
-            Trn.Commit()
-        End Using
-        Using Dlg As New TorneTix.SecConnect
-            Dlg.Show()
-            Dlg.GrpLst.SelectedItem = "D9CZCON" : Dlg.AliLst.SelectedItem = "D9CZCON"
-            Dlg.DrwLay.Text = "D9CZCON" : Dlg.CenTol.Text = "0.5" : Dlg.DefTol.Text = "1"
-            Dlg.MaxLft.Text = "50" : Dlg.MaxRgt.Text = "50" : Dlg.DelOld.Checked = False
-            Dlg.Accept.PerformClick()
-        End Using
-        Dim SecPly = Db.StubObjects().OfType(Of Polyline3d).Single(Function(p) Not p.IsErased AndAlso p.Layer = "D9CZCON")
+        Dim SecPly = SecRun("D9CZCON", PntLst)
         Assert.Equal({New Point3d(50, 11010, 101), New Point3d(50, 11000, 100), New Point3d(50, 10990, 99)}, TorneTix.SupExtEntity.Points(SecPly, 0))
         Assert.Equal("D9CZCON-Sections", TorneTix.ComSections.GetSectionInfo(SecPly, False).SerNam)
         EraseSection(SecPly)
@@ -649,18 +654,7 @@ Public Class Dlg009cTests
         For Each PntVal In {New Double() {11500, 100}, New Double() {11510, 101}, New Double() {11510, 101}, New Double() {11490, 99}}
             PntLst.Add(New TorneTix.SurveyPoint With {.Point = "<Auto>", .Easting = 50, .Northing = PntVal(0), .Elevation = PntVal(1), .RawDescription = "GND"})
         Next
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            TorneTix.Points.Add(PntLst, True, "D9CZCDU")
-            Trn.Commit()
-        End Using
-        Using Dlg As New TorneTix.SecConnect
-            Dlg.Show()
-            Dlg.GrpLst.SelectedItem = "D9CZCDU" : Dlg.AliLst.SelectedItem = "D9CZCDU"
-            Dlg.DrwLay.Text = "D9CZCDU" : Dlg.CenTol.Text = "0.5" : Dlg.DefTol.Text = "1"
-            Dlg.MaxLft.Text = "50" : Dlg.MaxRgt.Text = "50" : Dlg.DelOld.Checked = False
-            Dlg.Accept.PerformClick()
-        End Using
-        Dim SecPly = Db.StubObjects().OfType(Of Polyline3d).Single(Function(p) Not p.IsErased AndAlso p.Layer = "D9CZCDU")
+        Dim SecPly = SecRun("D9CZCDU", PntLst)
         Assert.Equal({New Point3d(50, 11510, 101), New Point3d(50, 11500, 100), New Point3d(50, 11490, 99)}, TorneTix.SupExtEntity.Points(SecPly, 0))
         EraseSection(SecPly)
     End Sub
