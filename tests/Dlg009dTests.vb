@@ -169,18 +169,23 @@ Public Class Dlg009dTests
         Assert.Contains(IO.File.ReadAllLines(TarFil), Function(l) l.Replace(" ", "") = "105,205,4")
     End Sub
 
-    <Fact>
-    Public Sub SurTinRecon_FacesBecomeSurfaceOfFourPoints()
-        Dim SelTxt As String = AddEnts("D9D-RECON", Tri3d(New Point3d(8000, 8000, 1), New Point3d(8010, 8000, 2), New Point3d(8010, 8010, 3)),
-                                       Tri3d(New Point3d(8000, 8000, 1), New Point3d(8010, 8010, 3), New Point3d(8000, 8010, 4)))
+    ' Runs SurTinRecon on the selection, its TIN stored as the surface SurNam.
+    Private Shared Sub RecRun(ByVal SelTxt As String, ByVal SurNam As String)
         Using Dlg As New TorneTix.SurTinRecon
             Dlg.Show()
             Console.SetIn(New IO.StringReader(SelTxt))
             Dlg.ObjSel.PerformClick()
             Dlg.OutSur.Checked = True
-            Dlg.SurNam.Text = "D9DRECON"
+            Dlg.SurNam.Text = SurNam
             Dlg.Accept.PerformClick()
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub SurTinRecon_FacesBecomeSurfaceOfFourPoints()
+        Dim SelTxt As String = AddEnts("D9D-RECON", Tri3d(New Point3d(8000, 8000, 1), New Point3d(8010, 8000, 2), New Point3d(8010, 8010, 3)),
+                                       Tri3d(New Point3d(8000, 8000, 1), New Point3d(8010, 8010, 3), New Point3d(8000, 8010, 4)))
+        RecRun(SelTxt, "D9DRECON")
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim StaDic = TorneTix.Surfaces.GetStatDict("D9DRECON")
             Assert.Equal("4", StaDic("NumberOfPoints"))
@@ -194,14 +199,7 @@ Public Class Dlg009dTests
         Dim SelTxt As String = AddEnts("D9D-RECON", Tri3d(New Point3d(8200, 8200, 1), New Point3d(8210, 8200, 2), New Point3d(8210, 8210, 3)),
                                        Tri3d(New Point3d(8200, 8200, 1), New Point3d(8210, 8210, 3), New Point3d(8200, 8210, 4)),
                                        New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(8200, 8200, 1), New Point3d(8210, 8200, 2)}), False))
-        Using Dlg As New TorneTix.SurTinRecon
-            Dlg.Show()
-            Console.SetIn(New IO.StringReader(SelTxt))
-            Dlg.ObjSel.PerformClick()
-            Dlg.OutSur.Checked = True
-            Dlg.SurNam.Text = "D9DRECPLN"
-            Dlg.Accept.PerformClick()
-        End Using
+        RecRun(SelTxt, "D9DRECPLN")
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Assert.Equal("2", TorneTix.Surfaces.GetStatDict("D9DRECPLN")("NumberOfTriangles"))
         End Using
