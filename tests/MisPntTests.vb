@@ -266,10 +266,8 @@ Public Class MisPntTests
         Assert.Matches("DS> 252\.0*: \(\d+\) Polylines", OutTxt)
     End Sub
 
-    <Fact>
-    Public Sub ParShapeWrite_WritesClockwiseClosedRings()
-        Dim ParNam As String = AddParcel(4000, 4000, 50)
-        Dim OutFil As String = TmpFile(".shp")
+    ' ParShapeWrite run with the one parcel checked, written to the shapefile.
+    Private Shared Sub ShpRun(ByVal ParNam As String, ByVal OutFil As String)
         Using Dlg As New ParShapeWrite
             Dlg.Show()
             Dlg.ParNon.PerformClick()
@@ -277,6 +275,13 @@ Public Class MisPntTests
             Dlg.OutFil.Text = OutFil
             RunJob(Sub() Dlg.Accept.PerformClick())
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub ParShapeWrite_WritesClockwiseClosedRings()
+        Dim ParNam As String = AddParcel(4000, 4000, 50)
+        Dim OutFil As String = TmpFile(".shp")
+        ShpRun(ParNam, OutFil)
         Assert.Equal(ShapeSupport.ShapeType.Polygon, ShapeSupport.CheckType(OutFil))
         Using ESR As New ShapeFile
             ESR.Open(OutFil)
@@ -302,13 +307,7 @@ Public Class MisPntTests
         Dim OldCul = Threading.Thread.CurrentThread.CurrentCulture
         Try
             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
-            Using Dlg As New ParShapeWrite
-                Dlg.Show()
-                Dlg.ParNon.PerformClick()
-                Dlg.ParLst.SetItemChecked(Dlg.ParLst.Items.IndexOf(ParNam), True)
-                Dlg.OutFil.Text = OutFil
-                RunJob(Sub() Dlg.Accept.PerformClick())
-            End Using
+            ShpRun(ParNam, OutFil)
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = OldCul
         End Try
