@@ -60,6 +60,18 @@ Public Class Cmd008bTests
         Return Dlg
     End Function
 
+    ' A mass points dialog with a LAS file of the points {x, y, z, class} as its one row.
+    Private Shared Function MasDlg(ParamArray PntArr()() As Double) As TorneTix.SurMassPoints
+        Dim LasNam = WriteLas(TmpFile(".las"), PntArr)
+        Dim Dlg As New TorneTix.SurMassPoints
+        Dlg.Show()
+        Dlg.PrcGrd.Rows.Add()
+        Dlg.PrcGrd("FilNam", 0).Value = Path.GetFileName(LasNam)
+        Dlg.PrcGrd("PthNam", 0).Value = Path.GetDirectoryName(LasNam)
+        Dlg.PrcGrd("CrdSys", 0).Value = ""
+        Return Dlg
+    End Function
+
 #Region "Jobs"
 
     <Fact>
@@ -340,14 +352,7 @@ Public Class Cmd008bTests
     ' on the layer of their class row.
     <Fact>
     Public Sub SurMassPoints_LasGroundPointsInElevationRangeAreDrawn()
-        Dim LasNam = TmpFile(".las")
-        WriteLas(LasNam, {42000, 10, 101, 2}, {42001, 10, 150, 2}, {42002, 10, 105, 5}, {42003, 10, 110, 2})
-        Using Dlg As New TorneTix.SurMassPoints
-            Dlg.Show()
-            Dlg.PrcGrd.Rows.Add()
-            Dlg.PrcGrd("FilNam", 0).Value = Path.GetFileName(LasNam)
-            Dlg.PrcGrd("PthNam", 0).Value = Path.GetDirectoryName(LasNam)
-            Dlg.PrcGrd("CrdSys", 0).Value = ""
+        Using Dlg As TorneTix.SurMassPoints = MasDlg({42000, 10, 101, 2}, {42001, 10, 150, 2}, {42002, 10, 105, 5}, {42003, 10, 110, 2})
             Dlg.ClaNon.PerformClick()
             Dlg.ClaGrd(0, 2).Value = True : Dlg.ClaGrd(2, 2).Value = "D8BMASGND"
             Dlg.BndApp.Checked = False : Dlg.DisApp.Checked = False : Dlg.IntApp.Checked = False : Dlg.FacApp.Checked = False
@@ -365,15 +370,8 @@ Public Class Cmd008bTests
     ' points are all drawn.
     <Fact>
     Public Sub SurMassPoints_UncheckedBoundaryKeepsPointsOutsideIt()
-        Dim LasNam = TmpFile(".las")
-        WriteLas(LasNam, {42100, 10, 101, 2}, {42101, 10, 102, 2})
         Dim BndPln = AddPline(New Point2d(42500, 500), New Point2d(42510, 500), New Point2d(42510, 510), New Point2d(42500, 510))
-        Using Dlg As New TorneTix.SurMassPoints
-            Dlg.Show()
-            Dlg.PrcGrd.Rows.Add()
-            Dlg.PrcGrd("FilNam", 0).Value = Path.GetFileName(LasNam)
-            Dlg.PrcGrd("PthNam", 0).Value = Path.GetDirectoryName(LasNam)
-            Dlg.PrcGrd("CrdSys", 0).Value = ""
+        Using Dlg As TorneTix.SurMassPoints = MasDlg({42100, 10, 101, 2}, {42101, 10, 102, 2})
             Dlg.ClaNon.PerformClick() : Dlg.ClaGrd(0, 2).Value = True
             Dlg.BndApp.Checked = True
             RunJob(Sub() Dlg.BndSel.PerformClick(), BndPln.Handle.ToString())
