@@ -911,23 +911,20 @@ Partial Public Class ParManager
 
         Next
 
-        If ParGrd.SelectedRows.Count() = 1 AndAlso ParGrd.CurrentCell IsNot Nothing Then
-
-            Dim ParKey As String = CStr(ParGrd(0, ParGrd.CurrentCell.RowIndex).Value)
-
-            Using Trans As Transaction = ActDbs.TransactionManager.StartTransaction
-
-                Parcels.SetExtended(ParKey, ExtPar, Nothing)
-
-                Trans.Commit()
-
-            End Using
-
-        Else
-
+        If ParGrd.SelectedRows.Count() <> 1 OrElse ParGrd.CurrentCell Is Nothing Then
             MsgBox("Select Only One Parcel!", MsgBoxStyle.Exclamation, Me.Text)
-
+            Exit Sub
         End If
+
+        Dim ParKey As String = CStr(ParGrd(0, ParGrd.CurrentCell.RowIndex).Value)
+
+        Using Trans As Transaction = ActDbs.TransactionManager.StartTransaction
+
+            Parcels.SetExtended(ParKey, ExtPar, Nothing)
+
+            Trans.Commit()
+
+        End Using
 
     End Sub
 

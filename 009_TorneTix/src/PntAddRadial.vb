@@ -215,33 +215,34 @@ Public Class PntAddRadial
     Dim ThisOpt As PromptDistanceOptions
     Dim ThisRes As PromptDoubleResult
 
-    If HubPnt.ValPik = True Then
-      SupExtEditor.FormHide(SupExtEditor.ActEdt,
-                            Me,
-                            False)
-
-      'Pick Distance ...
-      ThisOpt = New PromptDistanceOptions(vbCrLf & "DS> Horizontal Distance:")
-      ThisOpt.UseBasePoint = True
-      ThisOpt.BasePoint = HubPnt.PntLoc
-      ThisRes = SupExtEditor.ActEdt.GetDistance(ThisOpt)
-
-      If ThisRes.Status = PromptStatus.OK Then
-        ThisDis = ThisRes.Value
-
-        'Update Display ...
-        HorDis.Text = Format(ThisDis,
-                             "0.0000")
-      End If
-
-      SupExtEditor.FormShow(SupExtEditor.ActEdt,
-                            Me,
-                            False)
-    Else
+    If HubPnt.ValPik = False Then
       MsgBox("Hub Point Not Defined",
              vbExclamation Or vbOKOnly,
              Me.Text)
+      Exit Sub
     End If
+
+    SupExtEditor.FormHide(SupExtEditor.ActEdt,
+                          Me,
+                          False)
+
+    'Pick Distance ...
+    ThisOpt = New PromptDistanceOptions(vbCrLf & "DS> Horizontal Distance:")
+    ThisOpt.UseBasePoint = True
+    ThisOpt.BasePoint = HubPnt.PntLoc
+    ThisRes = SupExtEditor.ActEdt.GetDistance(ThisOpt)
+
+    If ThisRes.Status = PromptStatus.OK Then
+      ThisDis = ThisRes.Value
+
+      'Update Display ...
+      HorDis.Text = Format(ThisDis,
+                           "0.0000")
+    End If
+
+    SupExtEditor.FormShow(SupExtEditor.ActEdt,
+                          Me,
+                          False)
   End Sub
 
   Private Sub HubPik_Click(sender As Object,
