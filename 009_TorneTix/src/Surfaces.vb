@@ -241,9 +241,9 @@ Public Module Surfaces
         Dim TinTyp As String = ExtString(TinSupport.TinImportFilters()).ToUpper
         ' The whole extension is tested against the filter extensions. A file with no extension
         ' is reported as neither type.
-        If FilExt <> "" AndAlso ExtContains(GridSupport.GrdImportFilters(), FilExt) Then
+        If ExtContains(GridSupport.GrdImportFilters(), FilExt) Then
             Return "GRID"
-        ElseIf FilExt <> "" AndAlso ExtContains(TinSupport.TinImportFilters(), FilExt) Then
+        ElseIf ExtContains(TinSupport.TinImportFilters(), FilExt) Then
             Return "TIN"
         Else
             Return ""
