@@ -2,7 +2,7 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>LiDAR file commands (SurLid*), spill point, point export and import, and the surface review dialogs (AppCommand.5), run as a licensed user reaches them.</summary>
+''' <summary>LiDAR file commands (SurLid*), spill point, point export and import, and the surface review dialogs (AppCommand.PrjToGen), run as a licensed user reaches them.</summary>
 Public Class CmdJobsLidTests
 
 #Region "Helpers"

@@ -2,7 +2,7 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>LiDAR ground and plot commands (SurLidGnd, SurLidPlt) and the surface plot, shapefile and web elevation dialogs (AppCommand.5), run as a licensed user reaches them; web tiles come from a cache folder of the class's own, never the network.</summary>
+''' <summary>LiDAR ground and plot commands (SurLidGnd, SurLidPlt) and the surface plot, shapefile and web elevation dialogs (AppCommand.PrjToGen), run as a licensed user reaches them; web tiles come from a cache folder of the class's own, never the network.</summary>
 Public Class CmdJobsSur2Tests
 
 #Region "Helpers"

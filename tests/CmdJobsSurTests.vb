@@ -2,7 +2,7 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Surface tag commands (AppCommand.5), ComSupport's prompts and the DS_* drawing commands, run as a licensed user reaches them.</summary>
+''' <summary>Surface tag commands (AppCommand.PrjToGen), ComSupport's prompts and the DS_* drawing commands, run as a licensed user reaches them.</summary>
 Public Class CmdJobsSurTests
 
     ' The line behind a handle, read in its own transaction: start and end point.
