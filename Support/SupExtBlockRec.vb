@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.Runtime.CompilerServices
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
@@ -343,6 +344,108 @@ Public Module SupExtBlockRec
             End Using
         End Using
         Return NewBmp
+    End Function
+
+#End Region
+
+#Region "Shape Strings"
+
+    ''' <summary>
+    ''' Adds the entities of a symbol, one shape string each:
+    ''' "LL,Lay,X1,Y1,X2,Y2" line, "LC,Lay,X,Y,Rad" circle, "PO,Lay,X,Y" point,
+    ''' "TA,Lay,X,Y,Tag,Hgt,Jus" attribute (Jus: T/M/B then L/C/R, e.g. BL, TC),
+    ''' "WO,CI,Rad,Stp" circular wipeout, a vertex every Stp degrees.
+    ''' </summary>
+    <Extension()>
+    Public Sub AddStrings(ByVal BlkRec As BlockTableRecord, ByVal StrLst As List(Of String))
+        For Each ShpStr As String In StrLst
+            Dim ShpArr() As String = ShpStr.Split(","c)
+            If ShpArr.Length < 3 Then Continue For
+            Dim ShpLay As String = ShpArr(1).Trim
+            Dim NewEnt As Entity = Nothing
+            Select Case ShpArr(0).Trim.ToUpper
+                Case "LL"
+                    NewEnt = New Line(New Point3d(ShpNum(ShpArr, 2), ShpNum(ShpArr, 3), 0), New Point3d(ShpNum(ShpArr, 4), ShpNum(ShpArr, 5), 0))
+                Case "LC"
+                    NewEnt = New Circle(New Point3d(ShpNum(ShpArr, 2), ShpNum(ShpArr, 3), 0), Vector3d.ZAxis, ShpNum(ShpArr, 4))
+                Case "PO"
+                    NewEnt = New DBPoint(New Point3d(ShpNum(ShpArr, 2), ShpNum(ShpArr, 3), 0))
+                Case "TA"
+                    Dim AtrDef As New AttributeDefinition()
+                    AtrDef.SetDatabaseDefaults(BlkRec.Database)
+                    AtrDef.Position = New Point3d(ShpNum(ShpArr, 2), ShpNum(ShpArr, 3), 0)
+                    AtrDef.Tag = ShpArr(4).Trim
+                    AtrDef.Prompt = ShpArr(4).Trim
+                    AtrDef.TextString = ""
+                    AtrDef.Height = ShpNum(ShpArr, 5)
+                    AtrDef.TextStyleId = BlkRec.Database.Textstyle
+                    Dim JusStr As String = If(ShpArr.Length > 6, ShpArr(6).Trim.ToUpper, "BL")
+                    If JusStr <> "BL" Then
+                        Select Case JusStr.Substring(0, 1)
+                            Case "T" : AtrDef.VerticalMode = TextVerticalMode.TextTop
+                            Case "M" : AtrDef.VerticalMode = TextVerticalMode.TextVerticalMid
+                            Case Else : AtrDef.VerticalMode = TextVerticalMode.TextBottom
+                        End Select
+                        Select Case JusStr.Substring(JusStr.Length - 1)
+                            Case "C" : AtrDef.HorizontalMode = TextHorizontalMode.TextCenter
+                            Case "R" : AtrDef.HorizontalMode = TextHorizontalMode.TextRight
+                            Case Else : AtrDef.HorizontalMode = TextHorizontalMode.TextLeft
+                        End Select
+                        AtrDef.AlignmentPoint = AtrDef.Position
+                    End If
+                    NewEnt = AtrDef
+                Case "WO"
+                    ' Circular wipeout: its frame is the circle as a polygon
+                    Dim RadLen As Double = ShpNum(ShpArr, 2)
+                    Dim StpAng As Double = If(ShpArr.Length > 3, ShpNum(ShpArr, 3), 10.0)
+                    If StpAng <= 0 Then StpAng = 10.0
+                    Dim FrmPts As New Point2dCollection
+                    For AngDeg As Double = 0 To 360 - StpAng / 2 Step StpAng
+                        FrmPts.Add(New Point2d(RadLen * Math.Cos(AngDeg * Math.PI / 180), RadLen * Math.Sin(AngDeg * Math.PI / 180)))
+                    Next
+                    FrmPts.Add(FrmPts(0))
+                    Dim NewWip As New Wipeout()
+                    NewWip.SetFrom(FrmPts, Vector3d.ZAxis)
+                    NewEnt = NewWip
+                    ShpLay = "0"
+            End Select
+            If NewEnt Is Nothing Then Continue For
+            AddEnt(BlkRec, NewEnt)
+            If ShpLay <> "" Then NewEnt.Layer = ShpLay
+        Next
+    End Sub
+
+    ''' <summary>The number at an index of a shape string (0 when missing or bad).</summary>
+    Private Function ShpNum(ByVal ShpArr() As String, ByVal ShpIdx As Integer) As Double
+        Dim NumVal As Double = 0
+        If ShpIdx < ShpArr.Length Then Double.TryParse(ShpArr(ShpIdx).Trim, NumberStyles.Float, CultureInfo.InvariantCulture, NumVal)
+        Return NumVal
+    End Function
+
+#End Region
+
+#Region "Leaders"
+
+    ''' <summary>
+    ''' Adds a multileader from the labelled point to the text point, with the text there in the
+    ''' drawing's text size
+    ''' </summary>
+    <Extension()>
+    Public Function AddMleader(ByVal BlkRec As BlockTableRecord, ByVal TipPnt As Point3d, ByVal TxtPnt As Point3d, ByVal TxtStr As String) As ObjectId
+        Dim NewMld As New MLeader()
+        NewMld.SetDatabaseDefaults(BlkRec.Database)
+        Dim LinIdx As Integer = NewMld.AddLeaderLine(TipPnt)
+        NewMld.AddLastVertex(LinIdx, TxtPnt)
+        Dim NewMtx As New MText()
+        NewMtx.SetDatabaseDefaults(BlkRec.Database)
+        NewMtx.Location = TxtPnt
+        NewMtx.TextHeight = BlkRec.Database.Textsize
+        NewMtx.TextStyleId = BlkRec.Database.Textstyle
+        NewMtx.Attachment = If(TxtPnt.X < TipPnt.X, AttachmentPoint.MiddleRight, AttachmentPoint.MiddleLeft)
+        NewMtx.Contents = TxtStr
+        NewMld.ContentType = ContentType.MTextContent
+        NewMld.MText = NewMtx
+        Return AddEnt(BlkRec, NewMld)
     End Function
 
 #End Region

@@ -35,4 +35,13 @@ Public Module SupExtColorAcd
         Return Color.FromRgb(SysCol.R, SysCol.G, SysCol.B)
     End Function
 
+#Region "Fixed Colours"
+
+    ''' <summary>The colour that follows the layer (index 256).</summary>
+    Public Function ByLayerColor() As Teigha.Colors.Color
+        Return Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByLayer, 256)
+    End Function
+
+#End Region
+
 End Module

@@ -253,4 +253,18 @@ Public Module SupExtCurve
 
 #End Region
 
+#Region "Points Along"
+
+    ''' <summary>The points of a curve at each distance along it from its start, in list order.</summary>
+    <Extension()>
+    Public Function PointsAtDist(ByVal WrkCrv As Curve, ByVal DstLst As List(Of Double)) As List(Of Point3d)
+        Dim RetLst As New List(Of Point3d)
+        For Each CurDst As Double In DstLst
+            RetLst.Add(WrkCrv.GetPointAtDist(CurDst))
+        Next
+        Return RetLst
+    End Function
+
+#End Region
+
 End Module

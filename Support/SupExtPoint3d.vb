@@ -883,4 +883,32 @@ Public Module SupExtPoint3d
 
 #End Region
 
+#Region "Point Lists"
+
+    ''' <summary>A copy of the points in order of X, then Y (then Z).</summary>
+    <Extension()>
+    Public Function Ordered(ByVal PntLst As List(Of Point3d)) As List(Of Point3d)
+        Dim RetLst As New List(Of Point3d)(PntLst)
+        RetLst.Sort(AddressOf Point3dByXY)
+        Return RetLst
+    End Function
+
+    ''' <summary>
+    ''' A copy of the points turned about a base point by an angle in degrees, clockwise like an
+    ''' azimuth (90 turns north into east); elevations are kept.
+    ''' </summary>
+    <Extension()>
+    Public Function Rotated(ByVal PntLst As List(Of Point3d), ByVal BasPnt As Point3d, ByVal AngDeg As Double) As List(Of Point3d)
+        Dim AngRad As Double = -AngDeg * Math.PI / 180.0
+        Dim BasFlt As New Point3d(BasPnt.X, BasPnt.Y, 0)
+        Dim RetLst As New List(Of Point3d)
+        For Each CurPnt As Point3d In PntLst
+            Dim RotPnt As Point3d = New Point3d(CurPnt.X, CurPnt.Y, 0).RotateBy(AngRad, Vector3d.ZAxis, BasFlt)
+            RetLst.Add(New Point3d(RotPnt.X, RotPnt.Y, CurPnt.Z))
+        Next
+        Return RetLst
+    End Function
+
+#End Region
+
 End Module

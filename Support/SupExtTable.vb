@@ -48,4 +48,35 @@ Public Module SupExtTable
         WrkCel.BlockScale = BlkSca
     End Sub
 
+#Region "Layout"
+
+    ''' <summary>
+    ''' Lays out a new table: a title row, a header row with the column names and one data row,
+    ''' columns as wide as their width in text heights, data cells aligned per column
+    ''' </summary>
+    Public Sub Initialize(ByVal WrkTbl As Table, ByVal TblTit As String, ByVal ColLst As List(Of TableColumn))
+        Dim WrkDbs As Database = If(WrkTbl.Database, Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database)
+        Dim TxtHgt As Double = WrkDbs.Textsize
+        WrkTbl.SetDatabaseDefaults(WrkDbs)
+        WrkTbl.SetSize(3, Math.Max(ColLst.Count, 1))
+        WrkTbl.Rows(0).Style = "_TITLE"
+        WrkTbl.Rows(1).Style = "_HEADER"
+        WrkTbl.Rows(2).Style = "_DATA"
+        For RowIdx As Integer = 0 To 2
+            WrkTbl.Rows(RowIdx).Height = TxtHgt * 2
+        Next
+        WrkTbl.Cells(0, 0).Value = TblTit
+        WrkTbl.Cells(0, 0).TextHeight = TxtHgt * 1.5
+        For ColIdx As Integer = 0 To ColLst.Count - 1
+            WrkTbl.Columns(ColIdx).Name = ColLst(ColIdx).ColNam
+            WrkTbl.Columns(ColIdx).Width = ColLst(ColIdx).ColWid * TxtHgt
+            WrkTbl.Cells(1, ColIdx).Value = ColLst(ColIdx).ColNam
+            WrkTbl.Cells(1, ColIdx).TextHeight = TxtHgt
+            WrkTbl.Cells(2, ColIdx).TextHeight = TxtHgt
+            WrkTbl.Cells(2, ColIdx).Alignment = ColLst(ColIdx).ColAli
+        Next
+    End Sub
+
+#End Region
+
 End Module

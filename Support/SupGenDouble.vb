@@ -194,4 +194,13 @@ Public Module SupGenDouble
 
 #End Region
 
+#Region "Whole Numbers"
+
+    ''' <summary>Rounds to the nearest whole number, halves away from zero.</summary>
+    Public Function ToInteger(ByVal DblVal As Double) As Integer
+        Return CInt(Math.Round(DblVal, MidpointRounding.AwayFromZero))
+    End Function
+
+#End Region
+
 End Module
