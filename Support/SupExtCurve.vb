@@ -267,4 +267,12 @@ Public Module SupExtCurve
 
 #End Region
 
+#Region "Elevations"
+    ''' <summary>The elevation of the curve at the plan position of ChkPnt (the nearest curve point seen from above).</summary>
+    <Extension>
+    Public Function ElevationAtPoint(ByVal WrkCrv As Curve, ByVal ChkPnt As Point3d) As Double
+        Return WrkCrv.GetClosestPointTo(ChkPnt, Vector3d.ZAxis, False).Z
+    End Function
+#End Region
+
 End Module

@@ -353,4 +353,42 @@ Public Module SupExtDatabase
 
 #End Region
 
+#Region "Images"
+    ''' <summary>
+    ''' The image definition of a file in the drawing's image dictionary, named after the file;
+    ''' added and loaded when not there yet. Nothing when the file can not be read.
+    ''' </summary>
+    <Extension>
+    Public Function ImageLoad(ByVal WrkDbs As Database, ByVal ImgPth As String) As RasterImageDef
+        Dim ImgNam As String = Path.GetFileNameWithoutExtension(ImgPth.Replace("\", Path.DirectorySeparatorChar))
+        Using ImgTrn As Transaction = WrkDbs.TransactionManager.StartTransaction
+            Dim NodDic As DBDictionary = ImgTrn.GetObject(WrkDbs.NamedObjectsDictionaryId, OpenMode.ForWrite)
+            Dim ImgDic As DBDictionary
+            If NodDic.Contains("ACAD_IMAGE_DICT") Then
+                ImgDic = ImgTrn.GetObject(NodDic.GetAt("ACAD_IMAGE_DICT"), OpenMode.ForWrite)
+            Else
+                ImgDic = New DBDictionary
+                NodDic.SetAt("ACAD_IMAGE_DICT", ImgDic)
+                ImgTrn.AddNewlyCreatedDBObject(ImgDic, True)
+            End If
+            Dim ImgDef As RasterImageDef
+            If ImgDic.Contains(ImgNam) Then
+                ImgDef = ImgTrn.GetObject(ImgDic.GetAt(ImgNam), OpenMode.ForRead)
+            Else
+                ImgDef = New RasterImageDef
+                ImgDef.SourceFileName = ImgPth
+                Try
+                    ImgDef.Load()
+                Catch ex As Exception
+                    Return Nothing
+                End Try
+                ImgDic.SetAt(ImgNam, ImgDef)
+                ImgTrn.AddNewlyCreatedDBObject(ImgDef, True)
+            End If
+            ImgTrn.Commit()
+            Return ImgDef
+        End Using
+    End Function
+#End Region
+
 End Module

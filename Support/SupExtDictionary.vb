@@ -47,4 +47,17 @@ Public Module SupExtDictionary
 
 #End Region
 
+#Region "Conversion"
+    ''' <summary>A sorted dictionary as a plain dictionary (same keys, values and key comparison).</summary>
+    <Extension>
+    Public Function ToDictionary(Of TKey, TValue)(ByVal SrtDic As SortedDictionary(Of TKey, TValue)) As Dictionary(Of TKey, TValue)
+        Dim KeyCmp As IEqualityComparer(Of TKey) = TryCast(SrtDic.Comparer, IEqualityComparer(Of TKey))
+        Dim RetDic As New Dictionary(Of TKey, TValue)(If(KeyCmp, EqualityComparer(Of TKey).Default))
+        For Each KeyVal As KeyValuePair(Of TKey, TValue) In SrtDic
+            RetDic.Add(KeyVal.Key, KeyVal.Value)
+        Next
+        Return RetDic
+    End Function
+#End Region
+
 End Module

@@ -911,4 +911,13 @@ Public Module SupExtPoint3d
 
 #End Region
 
+#Region "Extents"
+    ''' <summary>The lower and upper corners (X, Y and Z) of a list of points.</summary>
+    Public Sub PntExtents(ByVal PntLst As List(Of Point3d), ByRef PntMin As Point3d, ByRef PntMax As Point3d)
+        If PntLst Is Nothing OrElse PntLst.Count = 0 Then Exit Sub
+        PntMin = New Point3d(PntLst.Min(Function(p) p.X), PntLst.Min(Function(p) p.Y), PntLst.Min(Function(p) p.Z))
+        PntMax = New Point3d(PntLst.Max(Function(p) p.X), PntLst.Max(Function(p) p.Y), PntLst.Max(Function(p) p.Z))
+    End Sub
+#End Region
+
 End Module

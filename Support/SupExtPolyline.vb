@@ -103,4 +103,21 @@ Public Module SupExtPolyline
         Next
     End Sub
 
+#Region "Vertices"
+    ''' <summary>The index of the vertex nearest ChkPnt in plan, or -1 when none lies within TolDis.</summary>
+    <Extension>
+    Public Function IndexOf(ByVal WrkPln As Polyline, ByVal ChkPnt As Point3d, ByVal TolDis As Double) As Integer
+        Dim BstIdx As Integer = -1, BstDis As Double = Double.MaxValue
+        For VtxIdx As Integer = 0 To WrkPln.NumberOfVertices - 1
+            Dim VtxPnt As Point2d = WrkPln.GetPoint2dAt(VtxIdx)
+            Dim VtxDis As Double = VtxPnt.GetDistanceTo(New Point2d(ChkPnt.X, ChkPnt.Y))
+            If VtxDis <= TolDis AndAlso VtxDis < BstDis Then
+                BstIdx = VtxIdx
+                BstDis = VtxDis
+            End If
+        Next
+        Return BstIdx
+    End Function
+#End Region
+
 End Module

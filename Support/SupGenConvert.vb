@@ -259,4 +259,11 @@ Public Module SupGenConvert
 
 #End Region
 
+#Region "Handles"
+    ''' <summary>A hexadecimal handle string as its decimal value (e.g. "1F" gives 31).</summary>
+    Public Function ObjHnd2Dec(ByVal HndStr As String) As Long
+        Return Convert.ToInt64(HndStr.Trim, 16)
+    End Function
+#End Region
+
 End Module

@@ -294,4 +294,15 @@ Public Module SupGenMath
 
 #End Region
 
+#Region "Angles"
+    ''' <summary>
+    ''' The angle turned clockwise at VtxPnt from the direction to BakPnt to the direction to ForPnt
+    ''' (0 to 360 degrees, or radians when DegFlg is False); three points in a line give 180.
+    ''' </summary>
+    Public Function Angle3P(ByVal VtxPnt As Point3d, ByVal BakPnt As Point3d, ByVal ForPnt As Point3d, Optional ByVal DegFlg As Boolean = True) As Double
+        Dim AngVal As Double = AzimuthNormal(Azimuth(VtxPnt, ForPnt) - Azimuth(VtxPnt, BakPnt))
+        Return If(DegFlg, AngVal, AngVal * Math.PI / 180.0)
+    End Function
+#End Region
+
 End Module

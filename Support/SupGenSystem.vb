@@ -91,4 +91,18 @@ Public Module SupGenSystem
 
 #End Region
 
+#Region "Backups"
+    ''' <summary>
+    ''' Copies an existing file to FilNam.bak before it is rewritten. OvrBak False keeps an earlier
+    ''' backup (the first original stays); True replaces it.
+    ''' </summary>
+    Public Sub BackupFile(ByVal FilNam As String, ByVal OvrBak As Boolean)
+        FilNam = FilNam.Replace("\", Path.DirectorySeparatorChar)
+        If Not File.Exists(FilNam) Then Exit Sub
+        Dim BakNam As String = FilNam & ".bak"
+        If File.Exists(BakNam) AndAlso Not OvrBak Then Exit Sub
+        File.Copy(FilNam, BakNam, True)
+    End Sub
+#End Region
+
 End Module

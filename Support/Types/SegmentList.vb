@@ -1,3 +1,4 @@
+Imports System.Runtime.CompilerServices
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
@@ -182,6 +183,35 @@ Public Module SegmentList
         Return NewPln
     End Function
 
+#End Region
+
+#Region "Crossings"
+    ''' <summary>
+    ''' True when two segments of the list cross in plan. Segments that only meet at their ends
+    ''' (e.g. a fan of vectors from one vertex) do not count.
+    ''' </summary>
+    <Extension>
+    Public Function HasIntersects(ByVal SegLst As List(Of Segment)) As Boolean
+        For OneIdx As Integer = 0 To SegLst.Count - 2
+            For TwoIdx As Integer = OneIdx + 1 To SegLst.Count - 1
+                If SegCross(SegLst(OneIdx), SegLst(TwoIdx)) Then Return True
+            Next
+        Next
+        Return False
+    End Function
+
+    ''' <summary>True when the two segments cross strictly inside both (plan).</summary>
+    Private Function SegCross(ByVal SegOne As Segment, ByVal SegTwo As Segment) As Boolean
+        Dim DltOne As Vector2d = New Point2d(SegOne.EndPnt.X, SegOne.EndPnt.Y) - New Point2d(SegOne.BegPnt.X, SegOne.BegPnt.Y)
+        Dim DltTwo As Vector2d = New Point2d(SegTwo.EndPnt.X, SegTwo.EndPnt.Y) - New Point2d(SegTwo.BegPnt.X, SegTwo.BegPnt.Y)
+        Dim DenVal As Double = DltOne.X * DltTwo.Y - DltOne.Y * DltTwo.X
+        If Math.Abs(DenVal) < 0.000000000001 Then Return False
+        Dim BegDx As Double = SegTwo.BegPnt.X - SegOne.BegPnt.X, BegDy As Double = SegTwo.BegPnt.Y - SegOne.BegPnt.Y
+        Dim FacOne As Double = (BegDx * DltTwo.Y - BegDy * DltTwo.X) / DenVal
+        Dim FacTwo As Double = (BegDx * DltOne.Y - BegDy * DltOne.X) / DenVal
+        Dim EpsVal As Double = 0.000001
+        Return FacOne > EpsVal AndAlso FacOne < 1 - EpsVal AndAlso FacTwo > EpsVal AndAlso FacTwo < 1 - EpsVal
+    End Function
 #End Region
 
 End Module
