@@ -450,4 +450,71 @@ Public Module SupExtBlockRec
 
 #End Region
 
+#Region "Hatches"
+    ''' <summary>Adds a hatch of the named pattern and scale over the outline of an object.</summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function AddHatch(ByVal BlkRec As BlockTableRecord, ByVal ObjOid As ObjectId, ByVal PatNam As String, ByVal PatSca As Double) As Hatch
+        Dim ObjEnt As Entity = ObjOid.GetObject(OpenMode.ForRead)
+        Dim BndPts As New Point2dCollection
+        For Each BndPnt As Point3d In SupExtEntity.Points(ObjEnt, 0.0)
+            BndPts.Add(New Point2d(BndPnt.X, BndPnt.Y))
+        Next
+        Dim NewHat As New Hatch()
+        NewHat.SetDatabaseDefaults(BlkRec.Database)
+        BlkRec.AppendEntity(NewHat)
+        Dim ActTrn As Transaction = BlkRec.Database.TransactionManager.TopTransaction
+        If ActTrn IsNot Nothing Then ActTrn.AddNewlyCreatedDBObject(NewHat, True)
+        NewHat.SetHatchPattern(HatchPatternType.PreDefined, PatNam)
+        If PatSca > 0 Then NewHat.PatternScale = PatSca
+        NewHat.AppendLoop(HatchLoopTypes.Outermost, BndPts, New DoubleCollection(New Double(BndPts.Count - 1) {}))
+        NewHat.EvaluateHatch(True)
+        Return NewHat
+    End Function
+
+    ''' <summary>Adds a hatch of the named pattern, scale and angle (radians) over a closed outline of points.</summary>
+    ''' <remarks>HatAsc marks it associative; HatDbl crosses the pattern (double hatch).</remarks>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Function AddHatch(ByVal BlkRec As BlockTableRecord, ByVal PntLst As List(Of Point3d), ByVal PatNam As String, ByVal PatSca As Double, ByVal PatRot As Double, ByVal HatAsc As Boolean, ByVal HatDbl As Boolean) As Hatch
+        Dim BndPts As New Point2dCollection
+        For Each BndPnt As Point3d In PntLst
+            BndPts.Add(New Point2d(BndPnt.X, BndPnt.Y))
+        Next
+        Dim NewHat As New Hatch()
+        NewHat.SetDatabaseDefaults(BlkRec.Database)
+        BlkRec.AppendEntity(NewHat)
+        Dim ActTrn As Transaction = BlkRec.Database.TransactionManager.TopTransaction
+        If ActTrn IsNot Nothing Then ActTrn.AddNewlyCreatedDBObject(NewHat, True)
+        NewHat.SetHatchPattern(HatchPatternType.PreDefined, PatNam)
+        If PatSca > 0 Then NewHat.PatternScale = PatSca
+        NewHat.PatternAngle = PatRot
+        NewHat.PatternDouble = HatDbl
+        NewHat.Associative = HatAsc
+        NewHat.AppendLoop(HatchLoopTypes.Outermost, BndPts, New DoubleCollection(New Double(BndPts.Count - 1) {}))
+        NewHat.EvaluateHatch(True)
+        Return NewHat
+    End Function
+#End Region
+
+#Region "Images"
+    ''' <summary>Places an image with its lower left corner at a point, ImgScl wide and as high as its pixels' ratio gives.</summary>
+    Public Function AddImage(ByVal BlkRec As BlockTableRecord, ByVal ImgDef As RasterImageDef, ByVal InsPnt As Point3d, ByVal ImgScl As Double) As RasterImage
+        Dim HgtRat As Double = If(ImgDef.Size.X > 0, ImgDef.Size.Y / ImgDef.Size.X, 1.0)
+        Return AddImage(BlkRec, ImgDef, InsPnt, ImgScl, ImgScl * HgtRat)
+    End Function
+
+    ''' <summary>Places an image by its world file's six values: X pixel size, the two rotation terms,
+    ''' Y pixel size (negative, rows run down), X and Y of the upper left pixel's centre.</summary>
+    Public Function AddImage(ByVal BlkRec As BlockTableRecord, ByVal ImgDef As RasterImageDef, ByVal WldPrm As List(Of Double)) As RasterImage
+        Dim ColVec As New Vector3d(WldPrm(0), WldPrm(1), 0)
+        Dim RowVec As New Vector3d(WldPrm(2), WldPrm(3), 0)
+        ' Upper left corner half a pixel out from the first pixel's centre; the lower left one the rows below.
+        Dim UplPnt As Point3d = New Point3d(WldPrm(4), WldPrm(5), 0) - ColVec * 0.5 - RowVec * 0.5
+        Dim NewImg As New RasterImage()
+        NewImg.ImageDefId = ImgDef.ObjectId
+        NewImg.Orientation = New CoordinateSystem3d(UplPnt + RowVec * ImgDef.Size.Y, ColVec * ImgDef.Size.X, -RowVec * ImgDef.Size.Y)
+        AddEnt(BlkRec, NewImg)
+        Return NewImg
+    End Function
+#End Region
+
 End Module

@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Text
+Imports Teigha.DatabaseServices
 
 ''' <summary>
 ''' DataTable helpers: CSV, HTML, XML, clipboard and dBase (DBF) in and out, and the DBF field
@@ -343,6 +344,32 @@ Public Module SupExtDataTable
             End Using
         End Using
     End Sub
+#End Region
+
+#Region "Extended Data Fields"
+    ''' <summary>The fields of the objects' extended data (AppNam), in the order first seen: "N" when every value of the field is a number, else "C"; length and decimals from the widest value.</summary>
+    ''' <remarks>Needs an open transaction (the objects are read).</remarks>
+    Public Function ExtendedFields(ByVal OidLst As List(Of ObjectId), Optional ByVal AppNam As String = "DSMW_XDATA") As List(Of DataField)
+        Dim FldLst As New List(Of DataField)
+        Dim FldDic As New Dictionary(Of String, DataField)(StringComparer.OrdinalIgnoreCase)
+        For Each ObjOid As ObjectId In OidLst
+            Dim XdtDic As Dictionary(Of String, String) = SupExtEntity.GetExtended(ObjOid.GetObject(OpenMode.ForRead), AppNam)
+            For Each XdtKvp As KeyValuePair(Of String, String) In XdtDic
+                Dim WrkFld As DataField = Nothing
+                If Not FldDic.TryGetValue(XdtKvp.Key, WrkFld) Then
+                    WrkFld = New DataField With {.FldNam = XdtKvp.Key, .FldTyp = "N"}
+                    FldDic.Add(XdtKvp.Key, WrkFld)
+                    FldLst.Add(WrkFld)
+                End If
+                Dim ValStr As String = If(XdtKvp.Value, "").Trim
+                Dim NumVal As Double
+                If Not Double.TryParse(ValStr, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, NumVal) Then WrkFld.FldTyp = "C"
+                WrkFld.FldLen = Math.Max(WrkFld.FldLen, ValStr.Length)
+                If ValStr.Contains(".") Then WrkFld.FldDec = Math.Max(WrkFld.FldDec, ValStr.Length - ValStr.IndexOf(".") - 1)
+            Next
+        Next
+        Return FldLst
+    End Function
 #End Region
 
 End Module

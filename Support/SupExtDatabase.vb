@@ -391,4 +391,15 @@ Public Module SupExtDatabase
     End Function
 #End Region
 
+#Region "Draw Order"
+    ''' <summary>Brings the model space objects to the front of the drawing order, over what was drawn under them.</summary>
+    <System.Runtime.CompilerServices.Extension()>
+    Public Sub ModelFloat(ByVal ActDbs As Database, ByVal OidLst As List(Of ObjectId))
+        Using WrkTrn As Transaction = ActDbs.TransactionManager.StartTransaction()
+            SupExtBlockRec.MoveToTop(ModelSpace(ActDbs, OpenMode.ForWrite), OidLst)
+            WrkTrn.Commit()
+        End Using
+    End Sub
+#End Region
+
 End Module

@@ -120,4 +120,26 @@ Public Module SupExtPolyline
     End Function
 #End Region
 
+#Region "Vertices"
+    ''' <summary>Removes the vertices that lie in line (plan view) with their neighbours between two straight segments.</summary>
+    ''' <remarks>An open polyline keeps its end vertices; a closed one wraps round.</remarks>
+    Public Sub RemoveInline(ByVal WrkPln As Polyline)
+        Dim VtxIdx As Integer = If(WrkPln.Closed, 0, 1)
+        While WrkPln.NumberOfVertices > 2 AndAlso VtxIdx < WrkPln.NumberOfVertices - If(WrkPln.Closed, 0, 1)
+            Dim VtxCnt As Integer = WrkPln.NumberOfVertices
+            Dim BakIdx As Integer = (VtxIdx - 1 + VtxCnt) Mod VtxCnt
+            Dim ForIdx As Integer = (VtxIdx + 1) Mod VtxCnt
+            If WrkPln.GetBulgeAt(BakIdx) = 0 AndAlso WrkPln.GetBulgeAt(VtxIdx) = 0 Then
+                Dim CurPnt As Point3d = WrkPln.GetPoint3dAt(VtxIdx)
+                Dim FotPnt As Point3d = SupGenMath.PntPerpendicular(WrkPln.GetPoint3dAt(BakIdx), WrkPln.GetPoint3dAt(ForIdx), CurPnt)
+                If SupGenMath.Distance(FotPnt, CurPnt, False) <= 0.000001 Then
+                    WrkPln.RemoveVertexAt(VtxIdx)
+                    Continue While
+                End If
+            End If
+            VtxIdx += 1
+        End While
+    End Sub
+#End Region
+
 End Module

@@ -527,4 +527,12 @@ Public Module SupExtStrings
 
 #End Region
 
+#Region "Mid"
+    ''' <summary>Overwrites Length characters of Str from the 1-based Start with NewTxt, as the Mid statement; a start outside Str changes nothing.</summary>
+    Public Sub SetMiddle(ByRef Str As String, ByVal Start As Integer, ByVal Length As Integer, ByVal NewTxt As String)
+        If Start < 1 OrElse Start > Len(Str) OrElse Length < 1 Then Exit Sub
+        Mid(Str, Start, Length) = NewTxt
+    End Sub
+#End Region
+
 End Module

@@ -305,4 +305,30 @@ Public Module SupGenMath
     End Function
 #End Region
 
+#Region "Fractions"
+    ''' <summary>The fraction NumVal / DenVal nearest DblVal (continued fractions), the denominator kept to a
+    ''' million and both within 32 bits; 0/1 for zero.</summary>
+    Public Sub RationalEstimate(ByVal DblVal As Double, ByRef NumVal As Integer, ByRef DenVal As Integer)
+        Dim SgnVal As Integer = If(DblVal < 0, -1, 1)
+        Dim AbsVal As Double = Math.Abs(DblVal)
+        ' Convergents h/k: h(n) = a(n) h(n-1) + h(n-2), k the same.
+        Dim NumPrv As Long = 1, NumPpv As Long = 0, DenPrv As Long = 0, DenPpv As Long = 1
+        Dim RemVal As Double = AbsVal
+        NumVal = 0 : DenVal = 1
+        For StpIdx As Integer = 1 To 64
+            Dim TrmVal As Double = Math.Floor(RemVal)
+            If TrmVal > Integer.MaxValue Then Exit For
+            Dim NumNew As Long = CLng(TrmVal) * NumPrv + NumPpv
+            Dim DenNew As Long = CLng(TrmVal) * DenPrv + DenPpv
+            If NumNew > Integer.MaxValue OrElse DenNew > 1000000 Then Exit For
+            NumPpv = NumPrv : NumPrv = NumNew
+            DenPpv = DenPrv : DenPrv = DenNew
+            NumVal = SgnVal * CInt(NumNew) : DenVal = CInt(DenNew)
+            Dim FrcVal As Double = RemVal - TrmVal
+            If Math.Abs(AbsVal - NumNew / DenNew) <= 0.000000001 * Math.Max(1.0, AbsVal) OrElse FrcVal < 0.000000000001 Then Exit For
+            RemVal = 1.0 / FrcVal
+        Next
+    End Sub
+#End Region
+
 End Module

@@ -105,4 +105,75 @@ Public Module SupGenSystem
     End Sub
 #End Region
 
+#Region "Ini Files"
+    ''' <summary>Reads the Key=Value lines of the [SecNam] section of an ini file into IniDic (a key already there is replaced). False when the file or section is missing.</summary>
+    Public Function ReadIniFile(ByVal IniDic As Dictionary(Of String, String), ByVal FilNam As String, ByVal SecNam As String) As Boolean
+        If Not IO.File.Exists(FilNam) Then Return False
+        Dim InSec As Boolean = False, SecFnd As Boolean = False
+        For Each IniLin As String In IO.File.ReadAllLines(FilNam)
+            Dim CurLin As String = IniLin.Trim
+            If CurLin.StartsWith("[") AndAlso CurLin.EndsWith("]") Then
+                InSec = String.Equals(CurLin.Substring(1, CurLin.Length - 2).Trim, SecNam, StringComparison.OrdinalIgnoreCase)
+                SecFnd = SecFnd OrElse InSec
+            ElseIf InSec AndAlso CurLin.Contains("=") AndAlso Not CurLin.StartsWith(";") Then
+                Dim EqlIdx As Integer = CurLin.IndexOf("=")
+                IniDic(CurLin.Substring(0, EqlIdx).Trim) = CurLin.Substring(EqlIdx + 1).Trim
+            End If
+        Next
+        Return SecFnd
+    End Function
+
+    ''' <summary>Writes IniDic as the Key=Value lines of the [SecNam] section of an ini file; the file's other sections are kept.</summary>
+    Public Sub WriteIniFile(ByVal IniDic As Dictionary(Of String, String), ByVal FilNam As String, ByVal SecNam As String)
+        Dim OutLst As New List(Of String)
+        Dim InSec As Boolean = False
+        If IO.File.Exists(FilNam) Then
+            For Each IniLin As String In IO.File.ReadAllLines(FilNam)
+                Dim CurLin As String = IniLin.Trim
+                If CurLin.StartsWith("[") AndAlso CurLin.EndsWith("]") Then
+                    InSec = String.Equals(CurLin.Substring(1, CurLin.Length - 2).Trim, SecNam, StringComparison.OrdinalIgnoreCase)
+                End If
+                If Not InSec Then OutLst.Add(IniLin)
+            Next
+        End If
+        OutLst.Add("[" & SecNam & "]")
+        For Each IniKvp As KeyValuePair(Of String, String) In IniDic
+            OutLst.Add(IniKvp.Key & "=" & IniKvp.Value)
+        Next
+        IO.File.WriteAllLines(FilNam, OutLst)
+    End Sub
+#End Region
+
+#Region "Drawing Files"
+    ''' <summary>Properties of a drawing file read from its header: name, folder, format version, size and dates, one per line.</summary>
+    Public Function DwgInformation(ByVal FilNam As String) As String
+        If Not IO.File.Exists(FilNam) Then Return "File not found: " & FilNam
+        Dim VerCod As String = ""
+        Using DwgStr As New IO.FileStream(FilNam, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
+            Dim VerBuf(5) As Byte
+            Dim BytCnt As Integer = DwgStr.Read(VerBuf, 0, 6)
+            VerCod = System.Text.Encoding.ASCII.GetString(VerBuf, 0, BytCnt)
+        End Using
+        Dim VerNam As String
+        Select Case VerCod
+            Case "AC1012" : VerNam = "R13"
+            Case "AC1014" : VerNam = "R14"
+            Case "AC1015" : VerNam = "2000"
+            Case "AC1018" : VerNam = "2004"
+            Case "AC1021" : VerNam = "2007"
+            Case "AC1024" : VerNam = "2010"
+            Case "AC1027" : VerNam = "2013"
+            Case "AC1032" : VerNam = "2018"
+            Case Else : VerNam = "unknown"
+        End Select
+        Dim FilInf As New IO.FileInfo(FilNam)
+        Return "Name: " & FilInf.Name & vbCrLf &
+               "Folder: " & FilInf.DirectoryName & vbCrLf &
+               "Format: " & VerCod & " (" & VerNam & ")" & vbCrLf &
+               "Size: " & FilInf.Length.ToString("#,##0") & " bytes" & vbCrLf &
+               "Created: " & FilInf.CreationTime.ToString & vbCrLf &
+               "Modified: " & FilInf.LastWriteTime.ToString
+    End Function
+#End Region
+
 End Module

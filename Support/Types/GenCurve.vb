@@ -196,4 +196,29 @@ Public Class GenCurve
     Public Sub Dispose() Implements IDisposable.Dispose
     End Sub
 
+#Region "Constructors"
+    ''' <summary>Solves the arc from its begin and end point and the bulge of the begin vertex.</summary>
+    Public Sub New(ByVal ArcBeg As Point3d, ByVal ArcEnd As Point3d, ByVal BulVal As Double)
+        Me.New("BC", BulVal, SupGenMath.Distance(ArcBeg, ArcEnd, False))
+        BegPnt = ArcBeg
+        EndPnt = ArcEnd
+        SolvePoints()
+    End Sub
+#End Region
+
+#Region "Radial azimuths"
+    ''' <summary>Azimuth from the begin point to the centre (radial in).</summary>
+    Public ReadOnly Property BegCen As Double
+        Get
+            Return SupGenMath.Azimuth(BegPnt, CenPnt)
+        End Get
+    End Property
+    ''' <summary>Azimuth from the centre to the end point (radial out).</summary>
+    Public ReadOnly Property CenEnd As Double
+        Get
+            Return SupGenMath.Azimuth(CenPnt, EndPnt)
+        End Get
+    End Property
+#End Region
+
 End Class
