@@ -287,4 +287,27 @@ Public Module SupExtCircularArc
 
 #End Region
 
+#Region "Points"
+    ''' <summary>
+    ''' Points: The In-Between Points Of The Arc For A Middle Ordinate
+    ''' </summary>
+    ''' <remarks>
+    ''' The arc is split into equal chords whose middle ordinate is no more than MidOrd; the points
+    ''' between its start and end are returned (none when one chord serves or MidOrd is not positive).
+    ''' </remarks>
+    <Extension>
+    Public Function Points(ByVal CirArc As CircularArc3d, ByVal MidOrd As Double) As List(Of Point3d)
+        Dim PntLst As New List(Of Point3d)
+        Dim SwpAng As Double = CirArc.EndAngle - CirArc.StartAngle
+        If MidOrd <= 0.0 OrElse CirArc.Radius <= 0.0 OrElse SwpAng <= 0.0 Then Return PntLst
+        If MidOrd >= CirArc.Radius Then Return PntLst
+        Dim ChdAng As Double = 2.0 * Math.Acos(1.0 - MidOrd / CirArc.Radius)
+        Dim SegCnt As Integer = CInt(Math.Ceiling(SwpAng / ChdAng - 0.000000001))
+        For SegIdx As Integer = 1 To SegCnt - 1
+            PntLst.Add(CirArc.EvaluatePoint(CirArc.StartAngle + SwpAng * SegIdx / SegCnt))
+        Next
+        Return PntLst
+    End Function
+#End Region
+
 End Module

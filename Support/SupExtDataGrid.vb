@@ -656,4 +656,12 @@ Public Module SupExtDataGrid
     End Sub
 #End Region
 
+#Region "Rich Text"
+    ''' <summary>Opens the box's text as a page in the system's web browser (for printing).</summary>
+    <Extension>
+    Public Sub SendToBrowser(ByVal RtfBox As RichTextBox)
+        SupExtWebReport.OpenInBrowser("<html><body><p>" & RtfBox.GetHtml() & "</p></body></html>")
+    End Sub
+#End Region
+
 End Module

@@ -402,4 +402,21 @@ Public Module SupExtDatabase
     End Sub
 #End Region
 
+#Region "Blocks"
+    ''' <summary>
+    ''' BlockLoad: Defines The Block From A Drawing File (true when the definition is there)
+    ''' </summary>
+    Public Function BlockLoad(ByVal ActDbs As Database, ByVal FilNam As String, ByVal BlkNam As String) As Boolean
+        Try
+            Using SrcDbs As New Database(False, True)
+                SrcDbs.ReadDwgFile(FilNam, IO.FileShare.Read, True, "")
+                ActDbs.Insert(BlkNam, SrcDbs, True)
+            End Using
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+#End Region
+
 End Module

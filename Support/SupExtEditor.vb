@@ -922,4 +922,77 @@ Public Module SupExtEditor
 
 #End Region
 
+#Region "Annotation"
+    ''' <summary>
+    ''' AddAllowed: The Prompt Takes The Annotation Objects That Carry Text (text, mtext, leader,
+    ''' multileader)
+    ''' </summary>
+    <Extension>
+    Public Sub AddAllowed(ByVal EntOpt As PromptEntityOptions)
+        EntOpt.AddAllowedClass(GetType(DBText), False)
+        EntOpt.AddAllowedClass(GetType(MText), False)
+        EntOpt.AddAllowedClass(GetType(Leader), False)
+        EntOpt.AddAllowedClass(GetType(MLeader), False)
+    End Sub
+
+    ''' <summary>
+    ''' VisibleLabels: The Plain Text Of Each Visible Annotation Object Of The List, At Its
+    ''' Location
+    ''' </summary>
+    ''' <remarks>
+    ''' Visible: the object is not hidden and its layer is neither off nor frozen. A block reference
+    ''' gives its visible attributes' texts joined by a space, at its position; text, mtext,
+    ''' leaders and multileaders give their text at the text's location. Objects without text are
+    ''' left out.
+    ''' </remarks>
+    Public Function VisibleLabels(ByVal ObjLst As List(Of ObjectId)) As List(Of PntLabType)
+        Dim LabLst As New List(Of PntLabType)
+        If ObjLst Is Nothing OrElse ObjLst.Count = 0 Then Return LabLst
+        Dim WrkDbs As Database = ObjLst(0).Database
+        Using ActTrn As Transaction = WrkDbs.TransactionManager.StartTransaction
+            For Each ObjOid As ObjectId In ObjLst
+                Dim WrkEnt As Entity = TryCast(ActTrn.GetObject(ObjOid, OpenMode.ForRead), Entity)
+                If WrkEnt Is Nothing OrElse Not LabelShown(ActTrn, WrkEnt) Then Continue For
+                Dim LabStr As String = ""
+                Dim LabLoc As Point3d
+                Select Case True
+                    Case TypeOf WrkEnt Is BlockReference
+                        Dim WrkBlk As BlockReference = WrkEnt
+                        Dim AtrLst As New List(Of String)
+                        For Each AtrOid As ObjectId In WrkBlk.AttributeCollection
+                            Dim WrkAtr As AttributeReference = ActTrn.GetObject(AtrOid, OpenMode.ForRead)
+                            If WrkAtr.Invisible OrElse Not LabelShown(ActTrn, WrkAtr) Then Continue For
+                            If WrkAtr.TextString.Trim.Length > 0 Then AtrLst.Add(WrkAtr.TextString.Trim)
+                        Next
+                        LabStr = String.Join(" ", AtrLst)
+                        LabLoc = WrkBlk.Position
+                    Case TypeOf WrkEnt Is DBText
+                        LabStr = WrkEnt.GetText(False) : LabLoc = CType(WrkEnt, DBText).Position
+                    Case TypeOf WrkEnt Is MText
+                        LabStr = WrkEnt.GetText(False) : LabLoc = CType(WrkEnt, MText).Location
+                    Case TypeOf WrkEnt Is MLeader
+                        If Not WrkEnt.HasText Then Continue For
+                        LabStr = WrkEnt.GetText(False) : LabLoc = CType(WrkEnt, MLeader).MText.Location
+                    Case TypeOf WrkEnt Is Leader
+                        If Not WrkEnt.HasText Then Continue For
+                        LabStr = WrkEnt.GetText(False)
+                        Dim AnoEnt As Entity = TryCast(ActTrn.GetObject(CType(WrkEnt, Leader).Annotation, OpenMode.ForRead), Entity)
+                        If TypeOf AnoEnt Is MText Then LabLoc = CType(AnoEnt, MText).Location Else If TypeOf AnoEnt Is DBText Then LabLoc = CType(AnoEnt, DBText).Position
+                End Select
+                If LabStr.Trim.Length > 0 Then LabLst.Add(New PntLabType(LabStr.Trim, LabLoc))
+            Next
+            ActTrn.Commit()
+        End Using
+        Return LabLst
+    End Function
+
+    ''' <summary>The entity shows: not hidden, and its layer is on and thawed.</summary>
+    Private Function LabelShown(ByVal ActTrn As Transaction, ByVal WrkEnt As Entity) As Boolean
+        If Not WrkEnt.Visible Then Return False
+        If WrkEnt.LayerId.IsNull Then Return True
+        Dim LayRec As LayerTableRecord = TryCast(ActTrn.GetObject(WrkEnt.LayerId, OpenMode.ForRead), LayerTableRecord)
+        Return LayRec Is Nothing OrElse Not (LayRec.IsOff OrElse LayRec.IsFrozen)
+    End Function
+#End Region
+
 End Module

@@ -406,4 +406,28 @@ Public Module SupExtEntity
 
 #End Region
 
+#Region "Linework"
+    ''' <summary>
+    ''' IsLinear: The Entity Is Linework (a curve: line, arc, circle, polyline, ...)
+    ''' </summary>
+    <Extension>
+    Public Function IsLinear(ByVal WrkEnt As Entity) As Boolean
+        Return TypeOf WrkEnt Is Curve
+    End Function
+
+    ''' <summary>
+    ''' IntersectPoints: Where The Two Entities Cross (on both)
+    ''' </summary>
+    <Extension>
+    Public Function IntersectPoints(ByVal WrkEnt As Entity, ByVal OthEnt As Entity) As List(Of Point3d)
+        Dim IntPts As New Point3dCollection
+        WrkEnt.IntersectWith(OthEnt, Intersect.OnBothOperands, IntPts, IntPtr.Zero, IntPtr.Zero)
+        Dim PntLst As New List(Of Point3d)
+        For Each IntPnt As Point3d In IntPts
+            PntLst.Add(IntPnt)
+        Next
+        Return PntLst
+    End Function
+#End Region
+
 End Module

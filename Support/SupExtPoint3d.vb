@@ -920,4 +920,62 @@ Public Module SupExtPoint3d
     End Sub
 #End Region
 
+#Region "Point Lists"
+    ''' <summary>
+    ''' Flat: All Elevations Equal
+    ''' </summary>
+    ''' <param name="NumDec">Decimals the elevations are rounded to before comparing; -1 compares them exactly</param>
+    <Extension>
+    Public Function IsFlat(ByVal ElvLst As List(Of Double), Optional ByVal NumDec As Integer = -1) As Boolean
+        If ElvLst Is Nothing OrElse ElvLst.Count < 2 Then Return True
+        Dim FstElv As Double = If(NumDec < 0, ElvLst(0), Math.Round(ElvLst(0), NumDec))
+        For Each CurElv As Double In ElvLst
+            If Not If(NumDec < 0, CurElv, Math.Round(CurElv, NumDec)).Equals(FstElv) Then Return False
+        Next
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' EndsWith: The Last Point Of The List Is The Point
+    ''' </summary>
+    <Extension>
+    Public Function EndsWith(ByVal PntLst As List(Of Point3d), ByVal ChkPnt As Point3d) As Boolean
+        If PntLst Is Nothing OrElse PntLst.Count = 0 Then Return False
+        Return PntLst(PntLst.Count - 1).IsEqualTo(ChkPnt)
+    End Function
+
+    ''' <summary>
+    ''' SetElevation: Every Point Of The List Takes The Elevation
+    ''' </summary>
+    <Extension>
+    Public Sub SetElevation(ByVal PntLst As List(Of Point3d), ByVal NewElv As Double)
+        For PntIdx As Integer = 0 To PntLst.Count - 1
+            PntLst(PntIdx) = New Point3d(PntLst(PntIdx).X, PntLst(PntIdx).Y, NewElv)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' PolyBldgClose: The Point That Closes A Building Square
+    ''' </summary>
+    ''' <remarks>
+    ''' Where the line square off the last leg at the last point meets the line square off the first
+    ''' leg at the first point, at the last point's elevation. Fewer than three points or parallel
+    ''' lines give an invalid point (the origin).
+    ''' </remarks>
+    <Extension>
+    Public Function PolyBldgClose(ByVal PntLst As List(Of Point3d)) As Point3d
+        If PntLst Is Nothing OrElse PntLst.Count < 3 Then Return Point3d.Origin
+        Dim FstPnt As Point3d = PntLst(0), SecPnt As Point3d = PntLst(1)
+        Dim PrvPnt As Point3d = PntLst(PntLst.Count - 2), LstPnt As Point3d = PntLst(PntLst.Count - 1)
+        'directions square to the first and the last leg
+        Dim FstDx As Double = -(SecPnt.Y - FstPnt.Y), FstDy As Double = SecPnt.X - FstPnt.X
+        Dim LstDx As Double = -(LstPnt.Y - PrvPnt.Y), LstDy As Double = LstPnt.X - PrvPnt.X
+        Dim DenVal As Double = LstDx * FstDy - LstDy * FstDx
+        If Math.Abs(DenVal) < 0.000000001 Then Return Point3d.Origin
+        'LstPnt + t * LstDir = FstPnt + s * FstDir
+        Dim ParVal As Double = ((FstPnt.X - LstPnt.X) * FstDy - (FstPnt.Y - LstPnt.Y) * FstDx) / DenVal
+        Return New Point3d(LstPnt.X + ParVal * LstDx, LstPnt.Y + ParVal * LstDy, LstPnt.Z)
+    End Function
+#End Region
+
 End Module

@@ -114,4 +114,23 @@ Public Module SupExtText
 
 #End Region
 
+#Region "Geometry"
+    ''' <summary>
+    ''' Outline of the mtext: its four corners, counter-clockwise from the lower left, along the
+    ''' text's direction
+    ''' </summary>
+    Public Function Boundary(ByVal WrkTxt As MText) As List(Of Point3d)
+        Dim BasPnt As Point3d = WrkTxt.Location
+        ' The extents of the mtext turned level about its insertion point give its box.
+        Dim LvlMat As Matrix3d = Matrix3d.Rotation(-WrkTxt.Rotation, Vector3d.ZAxis, BasPnt)
+        Dim LvlExt As Extents3d = WrkTxt.GetTransformedCopy(LvlMat).GeometricExtents
+        Dim BakMat As Matrix3d = LvlMat.Inverse()
+        Return New List(Of Point3d) From {
+            New Point3d(LvlExt.MinPoint.X, LvlExt.MinPoint.Y, BasPnt.Z).TransformBy(BakMat),
+            New Point3d(LvlExt.MaxPoint.X, LvlExt.MinPoint.Y, BasPnt.Z).TransformBy(BakMat),
+            New Point3d(LvlExt.MaxPoint.X, LvlExt.MaxPoint.Y, BasPnt.Z).TransformBy(BakMat),
+            New Point3d(LvlExt.MinPoint.X, LvlExt.MaxPoint.Y, BasPnt.Z).TransformBy(BakMat)}
+    End Function
+#End Region
+
 End Module

@@ -452,4 +452,40 @@ Public Module SupExtWebReport
     End Sub
 #End Region
 
+#Region "Rich Text"
+    ''' <summary>
+    ''' Places the box's text in the drawing as one MText at a picked point, its lines as MText
+    ''' lines.
+    ''' </summary>
+    <Extension>
+    Public Sub SendToMtext(ByVal RtfBox As RichTextBox)
+        Dim TxtStr As String = RtfBox.Text
+        If TxtStr.Trim.Length = 0 Then Exit Sub
+
+        Dim ActDoc As Document = Application.DocumentManager.MdiActiveDocument
+        Dim PntRes As PromptPointResult = ActDoc.Editor.GetPoint(New PromptPointOptions(vbLf & "DS> Pick Text Insertion Point: "))
+        If PntRes.Status <> PromptStatus.OK Then Exit Sub
+
+        ' MText needs its own backslashes and braces escaped; lines join with \P.
+        Dim MtxStr As String = TxtStr.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
+        MtxStr = String.Join("\P", MtxStr.Replace(vbCr, "").Split(ChrW(10)))
+
+        Using ActDoc.LockDocument
+            Dim ActDbs As Database = ActDoc.Database
+            Using ActTrn As Transaction = ActDbs.TransactionManager.StartTransaction
+                Dim CurSpc As BlockTableRecord = ActTrn.GetObject(ActDbs.CurrentSpaceId, OpenMode.ForWrite)
+                Dim NewMtx As New MText
+                NewMtx.SetDatabaseDefaults()
+                NewMtx.Location = PntRes.Value.TransformBy(ActDoc.Editor.CurrentUserCoordinateSystem)
+                NewMtx.TextHeight = ActDbs.Textsize
+                NewMtx.Attachment = AttachmentPoint.TopLeft
+                NewMtx.Contents = MtxStr
+                CurSpc.AppendEntity(NewMtx)
+                ActTrn.AddNewlyCreatedDBObject(NewMtx, True)
+                ActTrn.Commit()
+            End Using
+        End Using
+    End Sub
+#End Region
+
 End Module
