@@ -419,4 +419,27 @@ Public Module SupExtDatabase
     End Function
 #End Region
 
+#Region "Blocks"
+    ''' <summary>
+    ''' Erases the drawn view blocks (comments "key,scale" written by the drawing routines) that no
+    ''' block reference uses any more, e.g. a profile whose insert was cancelled or erased.
+    ''' </summary>
+    <Extension>
+    Public Sub BlockAudit(ByVal WrkDbs As Database)
+        Using AudTrn As Transaction = WrkDbs.TransactionManager.StartTransaction
+            Dim BlkTbl As BlockTable = AudTrn.GetObject(WrkDbs.BlockTableId, OpenMode.ForRead)
+            For Each BlkOid As ObjectId In BlkTbl
+                Dim BlkRec As BlockTableRecord = AudTrn.GetObject(BlkOid, OpenMode.ForRead)
+                If BlkRec.IsLayout OrElse BlkRec.IsFromExternalReference OrElse BlkRec.IsDependent Then Continue For
+                Dim CmtPrt() As String = If(BlkRec.Comments, "").Split(","c)
+                If CmtPrt.Length <> 2 OrElse CmtPrt(0).Length <> 17 OrElse Not IsNumeric(CmtPrt(0)) Then Continue For
+                If BlkRec.GetBlockReferenceIds(True, False).Count > 0 Then Continue For
+                BlkRec.UpgradeOpen()
+                BlkRec.Erase()
+            Next
+            AudTrn.Commit()
+        End Using
+    End Sub
+#End Region
+
 End Module

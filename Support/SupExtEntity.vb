@@ -430,4 +430,23 @@ Public Module SupExtEntity
     End Function
 #End Region
 
+#Region "Shown Properties"
+    ''' <summary>The color index the entity is drawn with: ByLayer (256) gives the layer's color.</summary>
+    <Extension>
+    Public Function ColorShown(ByVal WrkEnt As Entity) As Integer
+        If WrkEnt.ColorIndex <> 256 OrElse WrkEnt.LayerId.IsNull Then Return WrkEnt.ColorIndex
+        Dim LayRec As LayerTableRecord = WrkEnt.LayerId.GetObject(OpenMode.ForRead)
+        Return LayRec.Color.ColorIndex
+    End Function
+
+    ''' <summary>The linetype name the entity is drawn with: ByLayer gives the layer's linetype.</summary>
+    <Extension>
+    Public Function LtypeShown(ByVal WrkEnt As Entity) As String
+        If Not String.Equals(WrkEnt.Linetype, "ByLayer", StringComparison.OrdinalIgnoreCase) OrElse WrkEnt.LayerId.IsNull Then Return WrkEnt.Linetype
+        Dim LayRec As LayerTableRecord = WrkEnt.LayerId.GetObject(OpenMode.ForRead)
+        If LayRec.LinetypeObjectId.IsNull Then Return "Continuous"
+        Return CType(LayRec.LinetypeObjectId.GetObject(OpenMode.ForRead), LinetypeTableRecord).Name
+    End Function
+#End Region
+
 End Module

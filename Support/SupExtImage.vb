@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Runtime.CompilerServices
 
 ''' <summary>
 ''' Image helpers.
@@ -187,6 +188,18 @@ Public Module SupExtImage
             ValLst.Add(PrpItm.ToDouble(BytOff))
         Next
         Return ValLst
+    End Function
+#End Region
+
+#Region "Encoding"
+    ''' <summary>The image as PNG bytes in base64 text (for data URIs, e.g. img src='data:image/png;base64,...').</summary>
+    <Extension>
+    Public Function ToBase64(ByVal WrkImg As System.Drawing.Image) As String
+        If WrkImg Is Nothing Then Return ""
+        Using ImgStm As New System.IO.MemoryStream
+            WrkImg.Save(ImgStm, System.Drawing.Imaging.ImageFormat.Png)
+            Return Convert.ToBase64String(ImgStm.ToArray)
+        End Using
     End Function
 #End Region
 

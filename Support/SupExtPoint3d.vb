@@ -978,4 +978,78 @@ Public Module SupExtPoint3d
     End Function
 #End Region
 
+#Region "Point Lists"
+    ''' <summary>A copy of the points with every coordinate multiplied by SclFac (about the origin).</summary>
+    <Extension>
+    Public Function Scaled(ByVal PntLst As List(Of Point3d), ByVal SclFac As Double) As List(Of Point3d)
+        Return PntLst.Select(Function(p) New Point3d(p.X * SclFac, p.Y * SclFac, p.Z * SclFac)).ToList
+    End Function
+
+    ''' <summary>
+    ''' Face list of a plan (XY) Delaunay triangulation of the points, in mesh form: 3 and the three
+    ''' point indices per face (e.g. 3,0,1,2,3,1,3,2). Points repeated in plan are used once.
+    ''' </summary>
+    <Extension>
+    Public Function MeshIndex(ByVal PntLst As List(Of Point3d)) As List(Of Integer)
+        Dim RetVal As New List(Of Integer)
+        If PntLst.Count < 3 Then Return RetVal
+        Dim MinX As Double = PntLst.Min(Function(p) p.X), MaxX As Double = PntLst.Max(Function(p) p.X)
+        Dim MinY As Double = PntLst.Min(Function(p) p.Y), MaxY As Double = PntLst.Max(Function(p) p.Y)
+        Dim DltMax As Double = Math.Max(Math.Max(MaxX - MinX, MaxY - MinY), 1.0) * 20.0
+        Dim MidX As Double = (MinX + MaxX) / 2, MidY As Double = (MinY + MaxY) / 2
+        ' Bowyer-Watson: start from a triangle around all points (indices -1, -2, -3).
+        Dim VtxX As New Dictionary(Of Integer, Double), VtxY As New Dictionary(Of Integer, Double)
+        VtxX(-1) = MidX - DltMax : VtxY(-1) = MidY - DltMax
+        VtxX(-2) = MidX : VtxY(-2) = MidY + DltMax
+        VtxX(-3) = MidX + DltMax : VtxY(-3) = MidY - DltMax
+        Dim TriLst As New List(Of Integer())
+        TriLst.Add(New Integer() {-1, -2, -3})
+        Dim PlnSet As New HashSet(Of String)
+        For PntIdx As Integer = 0 To PntLst.Count - 1
+            Dim CurPnt As Point3d = PntLst(PntIdx)
+            If Not PlnSet.Add(CurPnt.X.ToString("R") & "," & CurPnt.Y.ToString("R")) Then Continue For
+            VtxX(PntIdx) = CurPnt.X : VtxY(PntIdx) = CurPnt.Y
+            Dim BadLst As List(Of Integer()) = TriLst.Where(Function(t) InCircle(VtxX, VtxY, t, CurPnt.X, CurPnt.Y)).ToList
+            Dim EdgPnt As New Dictionary(Of String, Integer())
+            Dim EdgNum As New Dictionary(Of String, Integer)
+            For Each BadTri As Integer() In BadLst
+                For EdgIdx As Integer = 0 To 2
+                    Dim EdgA As Integer = BadTri(EdgIdx), EdgB As Integer = BadTri((EdgIdx + 1) Mod 3)
+                    Dim EdgKey As String = Math.Min(EdgA, EdgB) & "," & Math.Max(EdgA, EdgB)
+                    If EdgNum.ContainsKey(EdgKey) Then
+                        EdgNum(EdgKey) += 1
+                    Else
+                        EdgNum(EdgKey) = 1
+                        EdgPnt(EdgKey) = New Integer() {EdgA, EdgB}
+                    End If
+                Next
+                TriLst.Remove(BadTri)
+            Next
+            ' The hole's outline (edges of one removed triangle only) is joined to the new point.
+            For Each EdgKey As String In EdgNum.Keys
+                If EdgNum(EdgKey) = 1 Then TriLst.Add(New Integer() {EdgPnt(EdgKey)(0), EdgPnt(EdgKey)(1), PntIdx})
+            Next
+        Next
+        For Each CurTri As Integer() In TriLst
+            If CurTri.Min < 0 Then Continue For
+            ' Faces are given counter-clockwise in plan.
+            Dim CrsVal As Double = (VtxX(CurTri(1)) - VtxX(CurTri(0))) * (VtxY(CurTri(2)) - VtxY(CurTri(0))) - (VtxY(CurTri(1)) - VtxY(CurTri(0))) * (VtxX(CurTri(2)) - VtxX(CurTri(0)))
+            If Math.Abs(CrsVal) < 0.000000000001 Then Continue For
+            RetVal.Add(3)
+            If CrsVal > 0 Then RetVal.AddRange(CurTri) Else RetVal.AddRange(New Integer() {CurTri(0), CurTri(2), CurTri(1)})
+        Next
+        Return RetVal
+    End Function
+
+    ''' <summary>True when the point lies inside the circle through the triangle's corners.</summary>
+    Private Function InCircle(ByVal VtxX As Dictionary(Of Integer, Double), ByVal VtxY As Dictionary(Of Integer, Double), ByVal CurTri As Integer(), ByVal PntX As Double, ByVal PntY As Double) As Boolean
+        Dim AX As Double = VtxX(CurTri(0)) - PntX, AY As Double = VtxY(CurTri(0)) - PntY
+        Dim BX As Double = VtxX(CurTri(1)) - PntX, BY As Double = VtxY(CurTri(1)) - PntY
+        Dim CX As Double = VtxX(CurTri(2)) - PntX, CY As Double = VtxY(CurTri(2)) - PntY
+        Dim DetVal As Double = (AX * AX + AY * AY) * (BX * CY - CX * BY) - (BX * BX + BY * BY) * (AX * CY - CX * AY) + (CX * CX + CY * CY) * (AX * BY - BX * AY)
+        Dim OrnVal As Double = (VtxX(CurTri(1)) - VtxX(CurTri(0))) * (VtxY(CurTri(2)) - VtxY(CurTri(0))) - (VtxY(CurTri(1)) - VtxY(CurTri(0))) * (VtxX(CurTri(2)) - VtxX(CurTri(0)))
+        Return If(OrnVal > 0, DetVal > 0, DetVal < 0)
+    End Function
+#End Region
+
 End Module

@@ -176,4 +176,26 @@ Public Module SupGenSystem
     End Function
 #End Region
 
+#Region "Speech"
+    ''' <summary>
+    ''' Speaks the text with the system's speech engine. SpkFlg 1 returns at once (asynchronous),
+    ''' 0 waits until done. Without a speech engine on the machine nothing is said.
+    ''' </summary>
+    Public Sub Speak(ByVal SpkTxt As String, ByVal SpkFlg As Integer)
+        Dim SpkTyp As Type = Type.GetType("System.Speech.Synthesis.SpeechSynthesizer, System.Speech, Version=4.0.0.0, Culture=neutral, PublicKeyToken=31bf3856ad364e35", False)
+        If SpkTyp Is Nothing OrElse String.IsNullOrEmpty(SpkTxt) Then Exit Sub
+        Try
+            Dim SpkObj As Object = Activator.CreateInstance(SpkTyp)
+            If (SpkFlg And 1) = 1 Then
+                SpkTyp.GetMethod("SpeakAsync", New Type() {GetType(String)}).Invoke(SpkObj, New Object() {SpkTxt})
+            Else
+                SpkTyp.GetMethod("Speak", New Type() {GetType(String)}).Invoke(SpkObj, New Object() {SpkTxt})
+                CType(SpkObj, IDisposable).Dispose()
+            End If
+        Catch ex As Exception
+            ' No voice installed: stay silent.
+        End Try
+    End Sub
+#End Region
+
 End Module
