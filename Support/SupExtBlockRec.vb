@@ -517,4 +517,28 @@ Public Module SupExtBlockRec
     End Function
 #End Region
 
+    ''' <summary>
+    ''' Adds a 3D face from its four corners (all edges visible)
+    ''' </summary>
+    <Extension()>
+    Public Function AddFace(ByVal BlkRec As BlockTableRecord, ByVal PntOne As Point3d, ByVal PntTwo As Point3d, ByVal PntThr As Point3d, ByVal PntFou As Point3d) As Face
+        Dim NewFac As New Face(PntOne, PntTwo, PntThr, PntFou, True, True, True, True)
+        AddEnt(BlkRec, NewFac)
+        Return NewFac
+    End Function
+
+    ''' <summary>
+    ''' Tags of the block's attribute definitions, in drawing order (constant ones too)
+    ''' </summary>
+    <Extension()>
+    Public Function TagList(ByVal BlkRec As BlockTableRecord) As List(Of String)
+        Dim TagLst As New List(Of String)
+        If BlkRec Is Nothing Then Return TagLst
+        For Each EntOid As ObjectId In BlkRec
+            Dim AtrDef As AttributeDefinition = TryCast(EntOid.GetObject(OpenMode.ForRead), AttributeDefinition)
+            If AtrDef IsNot Nothing AndAlso Not TagLst.Contains(AtrDef.Tag) Then TagLst.Add(AtrDef.Tag)
+        Next
+        Return TagLst
+    End Function
+
 End Module

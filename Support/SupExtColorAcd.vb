@@ -44,4 +44,11 @@ Public Module SupExtColorAcd
 
 #End Region
 
+    ''' <summary>
+    ''' The colour index nearest to a system colour
+    ''' </summary>
+    Public Function ClosestACI(ByVal SysCol As System.Drawing.Color) As Short
+        Return System2Color(SysCol).ColorIndex
+    End Function
+
 End Module

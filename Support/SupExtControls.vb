@@ -113,4 +113,17 @@ Public Module SupExtControls
     End Sub
 #End Region
 
+    ''' <summary>
+    ''' Replaces a list control's items by the strings, keeping the current text when it is still listed
+    ''' </summary>
+    <Extension()>
+    Public Sub SetToList(ByVal LstCtl As ComboBox, ByVal StrLst As IEnumerable(Of String))
+        Dim CurTxt As String = LstCtl.Text
+        LstCtl.Items.Clear()
+        For Each StrVal As String In StrLst
+            LstCtl.Items.Add(StrVal)
+        Next
+        If LstCtl.Items.Contains(CurTxt) Then LstCtl.Text = CurTxt
+    End Sub
+
 End Module

@@ -449,4 +449,12 @@ Public Module SupExtEntity
     End Function
 #End Region
 
+    ''' <summary>
+    ''' The entity's colour as a system colour (by layer and by block give their index colours)
+    ''' </summary>
+    <Extension()>
+    Public Function TrueColor(ByVal WrkEnt As Entity) As System.Drawing.Color
+        Return WrkEnt.Color.ColorValue
+    End Function
+
 End Module
