@@ -275,4 +275,24 @@ Public Module SupExtCurve
     End Function
 #End Region
 
+#Region "Station Offset"
+    ''' <summary>
+    ''' The distance along the curve to the foot of the perpendicular from ChkPnt, and the offset
+    ''' to it (positive right of the curve's direction). False when no perpendicular falls on it.
+    ''' </summary>
+    Public Function PointDistOffset(ByVal WrkCrv As Curve, ByVal ChkPnt As Point3d, ByRef RetDis As Double, ByRef RetOfs As Double) As Boolean
+        Dim FlaPnt As New Point3d(ChkPnt.X, ChkPnt.Y, 0)
+        Dim CloPnt As Point3d = WrkCrv.GetClosestPointTo(FlaPnt, False)
+        Dim CloPar As Double = WrkCrv.GetParameterAtPoint(CloPnt)
+        Dim DirVec As Vector3d = WrkCrv.GetFirstDerivative(CloPar)
+        Dim OfsVec As Vector3d = New Vector3d(FlaPnt.X - CloPnt.X, FlaPnt.Y - CloPnt.Y, 0)
+        ' At an end the foot must still be square to the curve, else the point lies beyond it.
+        If OfsVec.Length > 0.000001 AndAlso Math.Abs(DirVec.GetNormal.DotProduct(OfsVec.GetNormal)) > 0.0001 Then Return False
+        RetDis = WrkCrv.GetDistAtPoint(CloPnt)
+        Dim CrsVal As Double = DirVec.X * OfsVec.Y - DirVec.Y * OfsVec.X
+        RetOfs = OfsVec.Length * If(CrsVal > 0, -1, 1)
+        Return True
+    End Function
+#End Region
+
 End Module

@@ -203,4 +203,14 @@ Public Module SupExtImage
     End Function
 #End Region
 
+    ''' <summary>The property's value bytes read as 16-bit little-endian integers.</summary>
+    <Extension>
+    Public Function ToInt16List(ByVal PrpItm As System.Drawing.Imaging.PropertyItem) As List(Of Short)
+        Dim RetLst As New List(Of Short)
+        For BytIdx As Integer = 0 To PrpItm.Value.Length - 2 Step 2
+            RetLst.Add(BitConverter.ToInt16(PrpItm.Value, BytIdx))
+        Next
+        Return RetLst
+    End Function
+
 End Module

@@ -203,4 +203,10 @@ Public Module SupGenDouble
 
 #End Region
 
+    ''' <summary>Adds the value when the list does not hold it yet.</summary>
+    <Extension>
+    Public Sub CheckAdd(ByVal IntLst As List(Of Integer), ByVal IntVal As Integer)
+        If Not IntLst.Contains(IntVal) Then IntLst.Add(IntVal)
+    End Sub
+
 End Module

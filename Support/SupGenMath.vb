@@ -331,4 +331,34 @@ Public Module SupGenMath
     End Sub
 #End Region
 
+#Region "Elevations"
+    ''' <summary>The elevation on the line BegPnt-EndPnt at the plan position of ChkPnt projected onto it.</summary>
+    Public Function PntElevOnLine(ByVal BegPnt As Point3d, ByVal EndPnt As Point3d, ByVal ChkPnt As Point3d) As Double
+        Dim DltX As Double = EndPnt.X - BegPnt.X, DltY As Double = EndPnt.Y - BegPnt.Y
+        Dim LenSqr As Double = DltX * DltX + DltY * DltY
+        If LenSqr = 0 Then Return BegPnt.Z
+        Dim FacVal As Double = ((ChkPnt.X - BegPnt.X) * DltX + (ChkPnt.Y - BegPnt.Y) * DltY) / LenSqr
+        Return BegPnt.Z + (EndPnt.Z - BegPnt.Z) * FacVal
+    End Function
+
+    ''' <summary>
+    ''' Where the line through RayBeg and RayEnd meets the plane of the triangle A, B, C: 1 when
+    ''' the point lies in the triangle, 2 when only on its plane, 0 when the line runs parallel.
+    ''' </summary>
+    Public Function RayPlaneIntersect(ByVal RayBeg As Point3d, ByVal RayEnd As Point3d, ByVal PntA As Point3d, ByVal PntB As Point3d, ByVal PntC As Point3d, ByRef HitPnt As Point3d) As Integer
+        Dim NrmVec As Vector3d = (PntB - PntA).CrossProduct(PntC - PntA)
+        Dim RayVec As Vector3d = RayEnd - RayBeg
+        Dim DenVal As Double = NrmVec.DotProduct(RayVec)
+        If Math.Abs(DenVal) < 0.000000000001 Then Return 0
+        Dim FacVal As Double = NrmVec.DotProduct(PntA - RayBeg) / DenVal
+        HitPnt = RayBeg + RayVec * FacVal
+        Dim SidOne As Double = (PntB.X - PntA.X) * (HitPnt.Y - PntA.Y) - (PntB.Y - PntA.Y) * (HitPnt.X - PntA.X)
+        Dim SidTwo As Double = (PntC.X - PntB.X) * (HitPnt.Y - PntB.Y) - (PntC.Y - PntB.Y) * (HitPnt.X - PntB.X)
+        Dim SidThr As Double = (PntA.X - PntC.X) * (HitPnt.Y - PntC.Y) - (PntA.Y - PntC.Y) * (HitPnt.X - PntC.X)
+        Dim HasNeg As Boolean = SidOne < 0 OrElse SidTwo < 0 OrElse SidThr < 0
+        Dim HasPos As Boolean = SidOne > 0 OrElse SidTwo > 0 OrElse SidThr > 0
+        Return If(HasNeg AndAlso HasPos, 2, 1)
+    End Function
+#End Region
+
 End Module

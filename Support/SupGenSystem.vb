@@ -198,4 +198,34 @@ Public Module SupGenSystem
     End Sub
 #End Region
 
+#Region "Relative Paths"
+    ''' <summary>True for a path given relative to the drawing (".\x", "..\x" or no root).</summary>
+    Public Function IsRelativeName(ByVal PthStr As String) As Boolean
+        If String.IsNullOrEmpty(PthStr) Then Return False
+        If PthStr.StartsWith(".") Then Return True
+        Return Not (PthStr.StartsWith("\") OrElse PthStr.StartsWith("/") OrElse (PthStr.Length > 1 AndAlso PthStr(1) = ":"c))
+    End Function
+
+    ''' <summary>The full path of a relative path, taken from the folder of the base file.</summary>
+    Public Function GetRelativeRev(ByVal BasFil As String, ByVal RelPth As String) As String
+        Dim BasDir As String = Path.GetDirectoryName(BasFil.Replace("\", Path.DirectorySeparatorChar))
+        Dim FulPth As String = Path.GetFullPath(Path.Combine(If(BasDir, ""), RelPth.Replace("\", Path.DirectorySeparatorChar)))
+        Return FulPth
+    End Function
+#End Region
+
+#Region "Files"
+    ''' <summary>Reads "key,value" lines into the dictionary; a key already there keeps its value.</summary>
+    Public Sub ReadCsvFile(ByRef KeyDic As Dictionary(Of String, String), ByVal FilNam As String)
+        FilNam = FilNam.Replace("\", Path.DirectorySeparatorChar)
+        If Not File.Exists(FilNam) Then Exit Sub
+        For Each LinStr As String In File.ReadAllLines(FilNam)
+            Dim SepIdx As Integer = LinStr.IndexOf(","c)
+            If SepIdx <= 0 Then Continue For
+            Dim KeyStr As String = LinStr.Substring(0, SepIdx).Trim.Trim(""""c)
+            If Not KeyDic.ContainsKey(KeyStr) Then KeyDic.Add(KeyStr, LinStr.Substring(SepIdx + 1).Trim.Trim(""""c))
+        Next
+    End Sub
+#End Region
+
 End Module
