@@ -209,8 +209,7 @@ Public Module SupGenSystem
     ''' <summary>The full path of a relative path, taken from the folder of the base file.</summary>
     Public Function GetRelativeRev(ByVal BasFil As String, ByVal RelPth As String) As String
         Dim BasDir As String = Path.GetDirectoryName(BasFil.Replace("\", Path.DirectorySeparatorChar))
-        Dim FulPth As String = Path.GetFullPath(Path.Combine(If(BasDir, ""), RelPth.Replace("\", Path.DirectorySeparatorChar)))
-        Return FulPth
+        Return Path.GetFullPath(Path.Combine(If(BasDir, ""), RelPth.Replace("\", Path.DirectorySeparatorChar)))
     End Function
 #End Region
 
