@@ -103,7 +103,7 @@ Public Module Points
                         For Each AttObj As ObjectId In BlkRef.AttributeCollection
                             Dim AttRef As AttributeReference = AttObj.GetObject(OpenMode.ForRead)
                             If PntAtt.Contains(AttRef.Tag) Then
-                                RtrStr = CType(AttRef, DBText).TextString
+                                RtrStr = AttRef.TextString
                                 Exit For
                             End If
                         Next
@@ -262,7 +262,7 @@ Public Module Points
                         For Each AttObj As ObjectId In AttCol
                             Using AttRef As AttributeReference = AttObj.GetObject(OpenMode.ForWrite)
                                 If DesAtt.Contains(AttRef.Tag) Then
-                                    RtrStr = CType(AttRef, DBText).TextString
+                                    RtrStr = AttRef.TextString
                                     Exit For
                                 End If
                             End Using
@@ -639,7 +639,7 @@ Public Module Points
                             ' IsNumeric accepts decimals, and CLng rounds them: a name "12.6"
                             ' counts as 13. If the highest number is Integer.MaxValue or more, the
                             ' assignment below throws OverflowException.
-                            If IsNumeric(CType(AttRef, DBText).TextString) Then MaxNum = Math.Max(MaxNum, CLng(CType(AttRef, DBText).TextString))
+                            If IsNumeric(AttRef.TextString) Then MaxNum = Math.Max(MaxNum, CLng(AttRef.TextString))
                         End If
                     Next
                 End If
@@ -705,7 +705,7 @@ Public Module Points
                         ' The name is compared without regard to case and the scan does not stop,
                         ' so the last matching insert in model space wins. With no match an empty
                         ' SurveyPoint is returned.
-                        If PntAtt.Contains(AttRef.Tag.ToUpper) AndAlso CType(AttRef, DBText).TextString.ToUpper = PntNam.ToUpper Then GetPoint = Block2Survey(BlkRef)
+                        If PntAtt.Contains(AttRef.Tag.ToUpper) AndAlso AttRef.TextString.ToUpper = PntNam.ToUpper Then GetPoint = Block2Survey(BlkRef)
                     Next
                 End If
             End If
@@ -952,7 +952,7 @@ Public Module Points
                                     If BlkRef.AttributeCollection.Count > 0 Then
                                         For Each AttObj As ObjectId In BlkRef.AttributeCollection
                                             Dim AttRef As AttributeReference = AttObj.GetObject(OpenMode.ForRead)
-                                            If PntAtt.Contains(AttRef.Tag) AndAlso IsNumeric(CType(AttRef, DBText).TextString) AndAlso SupExtInteger.Between(SupExtStrings.ToInteger(CType(AttRef, DBText).TextString), BegInt.Value, EndInt.Value) Then
+                                            If PntAtt.Contains(AttRef.Tag) AndAlso IsNumeric(AttRef.TextString) AndAlso SupExtInteger.Between(SupExtStrings.ToInteger(AttRef.TextString), BegInt.Value, EndInt.Value) Then
                                                 SelectPoints.Add(Block2Survey(BlkRef))
                                                 Exit For
                                             End If
@@ -1442,7 +1442,7 @@ Public Module Points
                             For Each AttObj As ObjectId In AttCol
                                 Dim AttRef As AttributeReference = AttObj.GetObject(OpenMode.ForWrite)
                                 If PntAtt.Contains(AttRef.Tag) Then
-                                    RtrStr = CType(AttRef, DBText).TextString
+                                    RtrStr = AttRef.TextString
                                     ' Point names are matched exactly and with case. Listed names
                                     ' with no matching insert are ignored.
                                     If PntLst.Contains(RtrStr) Then InsLst.Add(PntObj)
@@ -1484,7 +1484,7 @@ Public Module Points
                                     Dim AttRef As AttributeReference = AttObj.GetObject(OpenMode.ForWrite)
                                     ' Only members whose point name is in the list are removed;
                                     ' others stay in the group.
-                                    If PntAtt.Contains(AttRef.Tag) AndAlso PntLst.Contains(CType(AttRef, DBText).TextString) Then DelLst.Add(EntOid)
+                                    If PntAtt.Contains(AttRef.Tag) AndAlso PntLst.Contains(AttRef.TextString) Then DelLst.Add(EntOid)
                                 Next
                             End If
                         End If
@@ -1526,7 +1526,7 @@ Public Module Points
                             For Each AttObj As ObjectId In AttCol
                                 Dim AttRef As AttributeReference = AttObj.GetObject(OpenMode.ForWrite)
                                 If PntAtt.Contains(AttRef.Tag) Then
-                                    RtrStr = CType(AttRef, DBText).TextString
+                                    RtrStr = AttRef.TextString
                                     If PntLst.Contains(RtrStr) Then InsLst.Add(PntObj)
                                 End If
                             Next
@@ -1599,7 +1599,7 @@ Public Module Points
                                 For Each AttObj As ObjectId In AttCol
                                     Dim AttRef As AttributeReference = AttObj.GetObject(OpenMode.ForRead)
                                     If PntAtt.Contains(AttRef.Tag) Then
-                                        PntLst.Add(CType(AttRef, DBText).TextString)
+                                        PntLst.Add(AttRef.TextString)
                                     End If
                                 Next
                             End If
@@ -1790,9 +1790,9 @@ Public Module Points
             For Each AttObj As ObjectId In BlkRef.AttributeCollection
                 Using Attr As AttributeReference = AttObj.GetObject(OpenMode.ForRead)
                     If PntAtp.Contains(Attr.Tag) Then
-                        Block2Survey.Point = CType(Attr, DBText).TextString
+                        Block2Survey.Point = Attr.TextString
                     ElseIf DesAtp.Contains(Attr.Tag) Then
-                        Block2Survey.RawDescription = CType(Attr, DBText).TextString
+                        Block2Survey.RawDescription = Attr.TextString
                     ElseIf ElvAtp.Contains(Attr.Tag) Then
                     End If
                 End Using
