@@ -209,7 +209,7 @@ Public Module CrvCmdUtils
         PKO.Keywords.Add("Line")
         ' The last keyword chosen is kept in the registry (written below) and offered as the
         ' default next time.
-        PKO.Keywords.Default = CStr(RegGetValue("MapWorks", "CrvDrwTan", "PriOpt", "Arc"))
+        PKO.Keywords.Default = RegGetValue("MapWorks", "CrvDrwTan", "PriOpt", "Arc")
         Dim PKR As PromptResult = ActEdt.GetKeywords(PKO)
         Dim PEO As PromptEntityOptions
         Dim PER As PromptEntityResult
@@ -233,9 +233,9 @@ Public Module CrvCmdUtils
                     Select Case myEntType
                         Case "Arc"
                             Dim myArc As Arc = CType(myEnt, Arc)
-                            Ptn1 = CType(myArc, Curve).StartPoint
+                            Ptn1 = myArc.StartPoint
                             Cpnt = myArc.Center
-                            Ptn2 = CType(myArc, Curve).EndPoint
+                            Ptn2 = myArc.EndPoint
                             Mpnt = MidPoint(myArc)
                         Case "Line"
                             Dim myLin As Line = CType(myEnt, Line)
