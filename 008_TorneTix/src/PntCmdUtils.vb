@@ -666,8 +666,8 @@ Public Module PntCmdUtils
                 If SupExtPoint3d.IsValid(ACTOsnp) Then Call Points.SetElevation(ACTPnty, ACTOsnp.Z)
               Next
             Case "Relative"
-              Dim VrtOper As String = CStr(SupExtRegistry.RegGetValue("MapWorks", "PntEdtElv",
-                                                                      "RelOpt", "Grade"))
+              Dim VrtOper As String = SupExtRegistry.RegGetValue("MapWorks", "PntEdtElv",
+                                                                      "RelOpt", "Grade")
               Dim PntSnap As Points.PickPoint = Points.SelectPoint("DS> Reference Point:", Nothing)
               If PntSnap.ValPik Then
                 Dim ReDO As Boolean = False
@@ -885,17 +885,17 @@ Public Module PntCmdUtils
     Dim DftImFl As String = SupExtEditor.FullName(SupExtEditor.ActEdt)
     Dim DftPath As String = IO.Path.GetDirectoryName(SupExtEditor.FullName(SupExtEditor.ActEdt))
     'KYW=Bmp,Gif,Jpg,Png,Tif; Default=Jpg
-    Dim DftImEx As String = CType(SupExtRegistry.RegGetValue("MapWorks", Locker,
-                                                             "ImgFol", DftPath), String)
-    Dim DftImTp As String = CType(SupExtRegistry.RegGetValue("MapWorks", Locker,
-                                                             "ImgExt", "Jpg"), String)
-    Dim DftRegx As String = CType(SupExtRegistry.RegGetValue("MapWorks", Locker,
-                                                             "RegStr", "[^-]+$"), String)
+    Dim DftImEx As String = SupExtRegistry.RegGetValue("MapWorks", Locker,
+                                                             "ImgFol", DftPath)
+    Dim DftImTp As String = SupExtRegistry.RegGetValue("MapWorks", Locker,
+                                                             "ImgExt", "Jpg")
+    Dim DftRegx As String = SupExtRegistry.RegGetValue("MapWorks", Locker,
+                                                             "RegStr", "[^-]+$")
     'The Use Path
-    Dim DftPthr As String = CType(SupExtRegistry.RegGetValue("MapWorks", Locker,
-                                                             "RelPth", "Yes"), String)
-    Dim DftUsTp As String = CType(SupExtRegistry.RegGetValue("MapWorks", Locker,
-                                                             "UseTyp", "Desc"), String)
+    Dim DftPthr As String = SupExtRegistry.RegGetValue("MapWorks", Locker,
+                                                             "RelPth", "Yes")
+    Dim DftUsTp As String = SupExtRegistry.RegGetValue("MapWorks", Locker,
+                                                             "UseTyp", "Desc")
     'Build Options
     Dim KYWoptions As New PromptKeywordOptions(vbCrLf + "DS> Option or <Enter to start>")
     KYWoptions.Keywords.Add("Extension")
@@ -1094,7 +1094,7 @@ Public Module PntCmdUtils
     Call SupExtEditor.SetCommandHelp(SupExtEditor.ActEdt, "")
     Using ACTTrans As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
       Dim UseRedl As Boolean = False
-      Dim FMTform As String = CStr(SupGenFormat.FormatStr(CInt(Bricscad.ApplicationServices.Application.GetSystemVariable("LUPREC")), True))
+      Dim FMTform As String = SupGenFormat.FormatStr(CInt(Bricscad.ApplicationServices.Application.GetSystemVariable("LUPREC")), True)
       Dim KYWoptions As New PromptKeywordOptions(vbCrLf + "DS> Method ")
       KYWoptions.Keywords.Add("Arc")
       KYWoptions.Keywords.Add("Normal")
@@ -1542,7 +1542,7 @@ Public Module PntCmdUtils
     Using ACTTrans As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
       Dim ACTList As List(Of SurveyPoint) = Points.SelectPoints("")
       If ACTList.Count > 0 Then
-        Dim ACTForm As String = CStr(SupGenFormat.FormatStr(CInt(Bricscad.ApplicationServices.Application.GetSystemVariable("LUPREC")), True))
+        Dim ACTForm As String = SupGenFormat.FormatStr(CInt(Bricscad.ApplicationServices.Application.GetSystemVariable("LUPREC")), True)
         'Scan the List for the Operation
         For Each ACTPnty As SurveyPoint In ACTList
           SupExtEditor.EchoString(SupExtEditor.ActEdt, String.Format("{0}  {1}  {2}  {3}  {4}",
@@ -1729,8 +1729,8 @@ Public Module PntCmdUtils
           Dim SlopOption As PromptDoubleOptions = New PromptDoubleOptions(vbCrLf + "DS> Percent Slope:")
           ' Zero is refused, but a negative percent is accepted and produces a falling grade.
           SlopOption.AllowZero = False
-          SlopOption.DefaultValue = CType(SupExtRegistry.RegGetValue("MapWorks", "AppGenSet",
-                                                                     "PerSlp", 10.0), Double)
+          SlopOption.DefaultValue = SupExtRegistry.RegGetValue("MapWorks", "AppGenSet",
+                                                                     "PerSlp", 10.0)
           Dim SlopResult As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(SlopOption)
           If SlopResult.Status = PromptStatus.OK Then
             Call SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "PerSlp", SlopResult.Value)
@@ -1784,8 +1784,8 @@ Public Module PntCmdUtils
             Case "Layer"
               'Get the New Name
               Dim LayOption As PromptStringOptions = New PromptStringOptions(vbCrLf + "DS> New Layer: ")
-              LayOption.DefaultValue = CType(SupExtRegistry.RegGetValue("MapWorks", "PntEdtPrp",
-                                                                        "LayNam", "Points"), String)
+              LayOption.DefaultValue = SupExtRegistry.RegGetValue("MapWorks", "PntEdtPrp",
+                                                                        "LayNam", "Points")
               Dim LayResult As PromptResult = SupExtEditor.ActEdt.GetString(LayOption)
               If LayResult.Status = PromptStatus.OK Then
                 'Save the Registry Value
@@ -1794,7 +1794,7 @@ Public Module PntCmdUtils
                 Dim LayerId As ObjectId = SupExtDatabase.LayerAdd(SupExtDatabase.ActDbs, LayResult.StringResult, -1)
                 'Change Selected Items Accordingly
                 For Each PntRec As SurveyPoint In PntList
-                  Dim SurBkrf As BlockReference = CType(CType(PntRec.ObjectId, ObjectId).GetObject(
+                  Dim SurBkrf As BlockReference = CType(PntRec.ObjectId.GetObject(
                     OpenMode.ForWrite), BlockReference)
                   SurBkrf.LayerId = LayerId
                 Next
@@ -1817,9 +1817,9 @@ Public Module PntCmdUtils
                   Case "Absolute"
                     'Get the New Rotation Value
                     Dim ABSoption As PromptDoubleOptions = New PromptDoubleOptions(vbCrLf + "DS> Rotation (Azimuth)")
-                    ABSoption.DefaultValue = CType(SupExtRegistry.RegGetValue("MapWorks",
+                    ABSoption.DefaultValue = SupExtRegistry.RegGetValue("MapWorks",
                                                                               "PntEdtPrp",
-                                                                              "RotAbs", 90.0), Double)
+                                                                              "RotAbs", 90.0)
                     Dim ABSresult As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(ABSoption)
                     If ABSresult.Status = PromptStatus.OK Then
                       Dim FinAngle As Double = SupGenMath.Azimuth2Math(ABSresult.Value)
@@ -1827,7 +1827,7 @@ Public Module PntCmdUtils
                       Call SupExtRegistry.RegPutValue("MapWorks", "PntEdtPrp", "RotAbs",
                                                       ABSresult.Value)
                       For Each PntRec As SurveyPoint In PntList
-                        Dim SurBkrf As BlockReference = CType(CType(PntRec.ObjectId, ObjectId).GetObject(
+                        Dim SurBkrf As BlockReference = CType(PntRec.ObjectId.GetObject(
                           OpenMode.ForWrite), BlockReference)
                         ' Azimuth2Math turns the typed azimuth into the block's angle convention.
                         ' Points already within 0.0001 of the target are left alone; the others
@@ -1854,7 +1854,7 @@ Public Module PntCmdUtils
                         ' this point, so the point is skipped.
                         If Not Double.IsNaN(PntDirc) Then
                           'Convert to Math Azimuth
-                          Dim SurBkrf As BlockReference = CType(CType(PntRec.ObjectId, ObjectId).GetObject(
+                          Dim SurBkrf As BlockReference = CType(PntRec.ObjectId.GetObject(
                             OpenMode.ForWrite), BlockReference)
                           ' The curve direction is converted from azimuth and reduced by the
                           ' current rotation. The transform then rotates the block to the curve
@@ -1867,16 +1867,16 @@ Public Module PntCmdUtils
                   Case "Relative"
                     Dim DIFoption As PromptDoubleOptions = New PromptDoubleOptions(vbCrLf + "DS> Rotation Angle")
                     DIFoption.AllowZero = False
-                    DIFoption.DefaultValue = CType(SupExtRegistry.RegGetValue("MapWorks",
+                    DIFoption.DefaultValue = SupExtRegistry.RegGetValue("MapWorks",
                                                                               "PntEdtPrp",
-                                                                              "RotRel", 90.0), Double)
+                                                                              "RotRel", 90.0)
                     Dim DIFresult As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(DIFoption)
                     If DIFresult.Status = PromptStatus.OK Then
                       Call SupExtRegistry.RegPutValue("MapWorks", "PntEdtPrp", "RotRel",
                                                       DIFresult.Value)
                       For Each PntRec As SurveyPoint In PntList
                         'Get the Point
-                        Dim SurBkrf As BlockReference = CType(CType(PntRec.ObjectId, ObjectId).GetObject(
+                        Dim SurBkrf As BlockReference = CType(PntRec.ObjectId.GetObject(
                           OpenMode.ForWrite), BlockReference)
                         ' This rotation is added to whatever each block already has. It is not an
                         ' absolute angle. The degree value is converted to radians and passed
@@ -1889,7 +1889,7 @@ Public Module PntCmdUtils
                     Dim VIETwist As Double = CType(Bricscad.ApplicationServices.Application.GetSystemVariable(
                       "VIEWTWIST"), Double)
                     For Each PntRec As SurveyPoint In PntList
-                      Dim SurBkrf As BlockReference = CType(CType(PntRec.ObjectId, ObjectId).GetObject(
+                      Dim SurBkrf As BlockReference = CType(PntRec.ObjectId.GetObject(
                         OpenMode.ForWrite), BlockReference)
                       ' The delta is chosen so the final rotation equals -VIEWTWIST: old + (-old -
                       ' twist) = -twist. The symbol then reads level in the twisted view.
@@ -1903,8 +1903,8 @@ Public Module PntCmdUtils
               Dim SCLoption As PromptDoubleOptions = New PromptDoubleOptions(vbCrLf + "DS> Scale Factor:")
               SCLoption.AllowZero = False
               SCLoption.AllowNegative = False
-              SCLoption.DefaultValue = CType(SupExtRegistry.RegGetValue("MapWorks", "PntEdtPrp",
-                                                                        "SclFac", 0.5), Double)
+              SCLoption.DefaultValue = SupExtRegistry.RegGetValue("MapWorks", "PntEdtPrp",
+                                                                        "SclFac", 0.5)
               Dim SCLresult As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(SCLoption)
               If SCLresult.Status = PromptStatus.OK Then
                 Call SupExtRegistry.RegPutValue("MapWorks", "PntEdtPrp", "SclFac",
@@ -1913,7 +1913,7 @@ Public Module PntCmdUtils
                 Dim OPaAngle As Double = SupGenMath.Azimuth2Math(SCLresult.Value)
                 For Each PntRec As SurveyPoint In PntList
                   'Get the Drawing Object Associated with Each of the Records
-                  Dim SurBkrf As BlockReference = CType(CType(PntRec.ObjectId, ObjectId).GetObject(OpenMode.ForWrite
+                  Dim SurBkrf As BlockReference = CType(PntRec.ObjectId.GetObject(OpenMode.ForWrite
                     ), BlockReference)
                   ' Scaling is about each block's own insertion point, so the point stays put and
                   ' only its symbol size changes. The factor multiplies the current scale.
@@ -2129,15 +2129,15 @@ Public Module PntCmdUtils
         Dim SCLOption As PromptDoubleOptions = New PromptDoubleOptions(vbCrLf + "DS> Scale Factor:")
         SCLOption.AllowZero = False
         SCLOption.AllowNegative = False
-        SCLOption.DefaultValue = CType(SupExtRegistry.RegGetValue("MapWorks", "PntEdtScl",
-                                                                  "SclFac", 3.2808), Double)
+        SCLOption.DefaultValue = SupExtRegistry.RegGetValue("MapWorks", "PntEdtScl",
+                                                                  "SclFac", 3.2808)
         Dim SCLResult As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(SCLOption)
         If SCLResult.Status = PromptStatus.OK Then
           Dim ElvOption As PromptKeywordOptions = New PromptKeywordOptions(vbCrLf + "DS> Scale Elevations")
           ElvOption.Keywords.Add("Yes")
           ElvOption.Keywords.Add("No")
-          ElvOption.Keywords.Default = CType(SupExtRegistry.RegGetValue(
-            "MapWorks", "PntEdtScl", "SclElv", "No"), String)
+          ElvOption.Keywords.Default = SupExtRegistry.RegGetValue(
+            "MapWorks", "PntEdtScl", "SclElv", "No")
           Dim ElvResult As PromptResult = SupExtEditor.ActEdt.GetKeywords(ElvOption)
           If ElvResult.Status = PromptStatus.OK Then
             'Get the Appropriate Values Back
@@ -2473,8 +2473,8 @@ Public Module PntCmdUtils
                 If SupExtStrings.IsValid(ACTSerz) Then
                   Dim DisOpt0 As PromptDistanceOptions =
                       New PromptDistanceOptions(vbCrLf + "DS> Distance Tolerance:")
-                  DisOpt0.DefaultValue = CType(SupExtRegistry.RegGetValue("MapWorks", Locker,
-                                                                          "DisTol", 1.0), Double)
+                  DisOpt0.DefaultValue = SupExtRegistry.RegGetValue("MapWorks", Locker,
+                                                                          "DisTol", 1.0)
                   Dim DisRes1 As PromptDoubleResult = SupExtEditor.ActEdt.GetDistance(DisOpt0)
                   If DisRes1.Status = PromptStatus.OK Then
                     Call SupExtRegistry.RegPutValue("MapWorks", Locker, "DisTol", DisRes1.Value)
