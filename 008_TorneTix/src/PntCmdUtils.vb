@@ -51,7 +51,7 @@ Public Module PntCmdUtils
               Case "Flip"
                 ' The attribute turns 180° about the centre of its own extents, so it flips in
                 ' place.
-                ACTAttr.TransformBy(Matrix3d.Rotation(3.14159265359, New Vector3d(0, 0, 1),
+                ACTAttr.TransformBy(Matrix3d.Rotation(Math.PI, New Vector3d(0, 0, 1),
                                                       SupExtExtents3d.Center(ACTAttr.GeometricExtents)))
               Case "Lock"
                 ACTAttr.LockPositionInBlock = True
