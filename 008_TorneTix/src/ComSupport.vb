@@ -182,14 +182,14 @@ Module ComSupport
         Dim KwdRes As PromptResult = ActEdt.GetKeywords(PmtKwd)
         ' Only these two statuses go on. Any other, such as a cancelled prompt, returns NaN and
         ' leaves the stored keyword unchanged.
-        If CInt(KwdRes.Status) = 5100 Or CInt(KwdRes.Status) = -5005 Then
+        If KwdRes.Status = PromptStatus.OK Or KwdRes.Status = PromptStatus.Keyword Then
                 ''''''''''''''''''''''''''''''''''''''''
                 Select Case KwdRes.StringResult
                     Case "Azimuth"
                         Dim PmtStr01 As New PromptStringOptions(vbCrLf & "DS> Azimuth (DDD.MMSS):")
                         '--------------------------------------------------------------------------
                         Dim AzmRes As PromptResult = ActEdt.GetString(PmtStr01)
-                        If CInt(AzmRes.Status) = 5100 Then
+                        If AzmRes.Status = PromptStatus.OK Then
                             ' Azimuths are typed as DDD.MMSS and turned into decimal degrees
                             ' before becoming a math angle.
                             Dim AzmAng As Double = Dms2DD(AzmRes.StringResult)
@@ -199,7 +199,7 @@ Module ComSupport
                         Dim PmtStr01 As New PromptStringOptions(vbCrLf & "DS> Bearing (QDD.MMSS):")
                         '--------------------------------------------------------------------------
                         Dim BrgRes As PromptResult = ActEdt.GetString(PmtStr01)
-                        If CInt(BrgRes.Status) = 5100 Then
+                        If BrgRes.Status = PromptStatus.OK Then
                             ' Bearings carry a leading quadrant and are turned into an azimuth
                             ' first.
                             Dim AzmAng As Double = BrgQua2Az(BrgRes.StringResult)
@@ -213,7 +213,7 @@ Module ComSupport
                         PmtStr01.AddAllowedClass(GetType(BlockReference), True) : PmtStr01.AllowNone = False
                         '--------------------------------------------------------------------------
                         Dim EntRes As PromptEntityResult = ActEdt.GetEntity(PmtStr01)
-                        If CInt(EntRes.Status) = 5100 Then
+                        If EntRes.Status = PromptStatus.OK Then
                             Using CadTrn As Transaction = ActDbs.TransactionManager.StartTransaction()
                                 Dim CadBrf As BlockReference
                                 CadBrf = EntRes.ObjectId.GetObject(OpenMode.ForRead)
@@ -228,7 +228,7 @@ Module ComSupport
                         PmtStr01.SetRejectMessage(vbLf & "DS> Selection Error !")
                         Dim LinRes As PromptEntityResult
                         LinRes = ActEdt.GetEntity(PmtStr01)
-                        If CInt(LinRes.Status) = 5100 Then
+                        If LinRes.Status = PromptStatus.OK Then
                             Dim PntOsn As Point3d
                             ' Snapping to the nearest point first lets the midpoint and end snaps
                             ' act on the picked segment. The end snap takes the endpoint closest
@@ -282,7 +282,7 @@ Module ComSupport
         SlpPrm.DefaultValue = SlpVal.ToString() : SlpPrm.UseDefaultValue = True
         Dim AziRes As PromptResult = ActEdt.GetString(SlpPrm)
         ' Any other status returns False and leaves SlpVal unchanged.
-        If CInt(AziRes.Status) = 5100 Then
+        If AziRes.Status = PromptStatus.OK Then
             ' The degree sign is tested before ':' and '%', so the first marker found decides the
             ' format. Text with no marker is read as percent.
             If AziRes.StringResult.Contains("°") Then

@@ -2293,8 +2293,7 @@ Public Module SurCmdUtils
 
             Else
 
-                ' -5005 and -5002 are the values of PromptStatus.Keyword and PromptStatus.Cancel.
-                If CInt(FstPnt.Status) = -5005 Then
+                If FstPnt.Status = PromptStatus.Keyword Then
 
                     Select Case FstPnt.StringResult
 
@@ -2347,7 +2346,7 @@ Public Module SurCmdUtils
 
                     End Select
 
-                ElseIf CInt(FstPnt.Status) = -5002 Then
+                ElseIf FstPnt.Status = PromptStatus.Cancel Then
 
                     DonEdt = True
 
