@@ -35,7 +35,7 @@ Friend Class CircleJig
       .BasePoint = JigCen
       ' Distance is measured from the centre, so the cursor's distance becomes the radius.
       .UseBasePoint = True
-      .UserInputControls = CType(96, Bricscad.EditorInput.UserInputControls)
+      .UserInputControls = Bricscad.EditorInput.UserInputControls.NoZeroResponseAccepted Or Bricscad.EditorInput.UserInputControls.NoNegativeResponseAccepted
     End With
     ' Get the prompt's response
     Dim DPres As PromptDoubleResult = JigPmt.AcquireDistance(JPO)
