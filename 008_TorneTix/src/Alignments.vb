@@ -417,9 +417,7 @@ Module Alignments
 
   Public Function StationFormat(AliOid As ObjectId) As String
     ' The alignment is not consulted; every alignment uses the map default format.
-    Dim RetFmt As String = MapDefault.AliStaFmt
-
-    Return RetFmt
+    Return MapDefault.AliStaFmt
   End Function
 
   Public Function StationOffset(AliOid As ObjectId, ChkNor As Double, ChkEas As Double, ByRef RetSta As Double, ByRef RetOfs As Double) As Boolean

@@ -12,8 +12,7 @@ Module Support
     ''' height is the size.
     ''' </summary>
     Function ExtentsBox(ByVal TxtSty As TextStyle, ByVal value1 As String, includeSpaces As Boolean, raw As Boolean, context As WorldDraw) As Extents2d
-        Dim NmeExt As New Teigha.DatabaseServices.Extents2d(0, 0, (value1.Length * TxtSty.TextSize * 0.95), TxtSty.TextSize)
-        Return NmeExt
+        Return New Teigha.DatabaseServices.Extents2d(0, 0, (value1.Length * TxtSty.TextSize * 0.95), TxtSty.TextSize)
     End Function
 
     ''' <summary>
