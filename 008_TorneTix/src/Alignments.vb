@@ -73,8 +73,8 @@ Module Alignments
     Dim PmpSelRes As PromptSelectionResult
     Dim CenTagEnt As Entity
     Dim CenTagOid As ObjectId
-    Dim Dummy1() As Short = Nothing
-    Dim Dummy2() As Object = Nothing
+    Dim XdtTyp() As Short = Nothing
+    Dim XdtVal() As Object = Nothing
     Dim RetDic As Dictionary(Of String, ObjectId)
 
     ' The filter only asks for the application name, so any entity type carrying this tag is
@@ -85,14 +85,14 @@ Module Alignments
     PmpSelRes = ActEdt.SelectAll(New SelectionFilter(TypValLst.ToArray))
     If PmpSelRes.Value IsNot Nothing Then
       For Each CenTagOid In PmpSelRes.Value.GetObjectIds
-        Dummy1 = Nothing
-        Dummy2 = Nothing
+        XdtTyp = Nothing
+        XdtVal = Nothing
         CenTagEnt = CenTagOid.GetObject(OpenMode.ForRead)
-        If XdataGet(CenTagEnt, "DSMW_CENTAG", Dummy1, Dummy2) Then
+        If XdataGet(CenTagEnt, "DSMW_CENTAG", XdtTyp, XdtVal) Then
           ' A name that is already present is skipped, so only the first centreline with a given
           ' name is listed.
-          If Not CenTagLst.ContainsKey(Dummy2(2)) Then
-            CenTagLst.Add(Dummy2(2), CenTagOid)
+          If Not CenTagLst.ContainsKey(XdtVal(2)) Then
+            CenTagLst.Add(XdtVal(2), CenTagOid)
           End If
         End If
       Next
@@ -116,8 +116,8 @@ Module Alignments
     Dim RetVal As New AlignInfo
     Dim AliEnt As Entity
     Dim AliPol As Polyline   ' .Polyline with Horizontal Alignment (Stations, Curves, Bulges, ...)
-    Dim Dummy1() As Short = Nothing
-    Dim Dummy2() As Object = Nothing
+    Dim XdtTyp() As Short = Nothing
+    Dim XdtVal() As Object = Nothing
 
     If AliOid.IsValid Then
       AliEnt = AliOid.GetObject(OpenMode.ForRead)
@@ -129,20 +129,20 @@ Module Alignments
         RetVal.AliSit = ""
         RetVal.HorOid = AliOid
 
-        If XdataGet(AliEnt, "DSMW_CENTAG", Dummy1, Dummy2) Then
+        If XdataGet(AliEnt, "DSMW_CENTAG", XdtTyp, XdtVal) Then
           AliPol = AliEnt
           ' The XDATA list is read by position: 0 holds the application name and 1 the layout
           ' version. Version "1.0" stores name then start station, "2.0" stores name, description
           ' then start station. Any other version leaves name, description and start station at
           ' their initial values.
-          If Dummy2(1) = "1.0" Then
-            RetVal.AliNam = Dummy2(2)
+          If XdtVal(1) = "1.0" Then
+            RetVal.AliNam = XdtVal(2)
             RetVal.AliDes = ""
-            RetVal.BegSta = Dummy2(3).ToString.ToDouble
-          ElseIf Dummy2(1) = "2.0" Then
-            RetVal.AliNam = Dummy2(2)
-            RetVal.AliDes = Dummy2(3)
-            RetVal.BegSta = Dummy2(4).ToString.ToDouble
+            RetVal.BegSta = XdtVal(3).ToString.ToDouble
+          ElseIf XdtVal(1) = "2.0" Then
+            RetVal.AliNam = XdtVal(2)
+            RetVal.AliDes = XdtVal(3)
+            RetVal.BegSta = XdtVal(4).ToString.ToDouble
           End If
           ' The end station is the start station plus the plan length of the polyline, e.g. start
           ' 1000 with length 250 gives 1250 and a total length of 250.
@@ -181,8 +181,8 @@ Module Alignments
     Dim PmpSelRes As PromptSelectionResult
     Dim CenTagEnt As Entity
     Dim CenTagOid As ObjectId
-    Dim Dummy1() As Short = Nothing
-    Dim Dummy2() As Object = Nothing
+    Dim XdtTyp() As Short = Nothing
+    Dim XdtVal() As Object = Nothing
 
     TypValLst.Add(New TypedValue(1001, "DSMW_CENTAG"))
 
@@ -190,11 +190,11 @@ Module Alignments
     PmpSelRes = ActEdt.SelectAll(New SelectionFilter(TypValLst.ToArray))
     If PmpSelRes.Value IsNot Nothing Then
       For Each CenTagOid In PmpSelRes.Value.GetObjectIds
-        Dummy1 = Nothing
-        Dummy2 = Nothing
+        XdtTyp = Nothing
+        XdtVal = Nothing
         CenTagEnt = CenTagOid.GetObject(OpenMode.ForRead)
-        If XdataGet(CenTagEnt, "DSMW_CENTAG", Dummy1, Dummy2) Then
-          RetLst.Add(Dummy2(2))
+        If XdataGet(CenTagEnt, "DSMW_CENTAG", XdtTyp, XdtVal) Then
+          RetLst.Add(XdtVal(2))
         End If
       Next
     End If
