@@ -100,9 +100,9 @@ Public Module Parcels
                 ' The label sits half the dynamic block's Distance from its position, along its
                 ' Angle turned into an azimuth. For example, a Distance of 100 puts it 50 units
                 ' out.
-                Dim LenVal As Double = Math2Azimuth(ProDic("Angle").ToDouble)
-                Dim AziVal As Double = ProDic("Distance").ToDouble()
-                InsLoc = PntPolar(SedBlk.Position, LenVal, MultiplyBy(AziVal, 0.5), Double.MinValue)
+                Dim AziVal As Double = Math2Azimuth(ProDic("Angle").ToDouble)
+                Dim LenVal As Double = ProDic("Distance").ToDouble()
+                InsLoc = PntPolar(SedBlk.Position, AziVal, MultiplyBy(LenVal, 0.5), Double.MinValue)
               End If
             End If
             Dim TopTxt As String = AttLst("TOPLINE")
