@@ -52,8 +52,8 @@ Public Module DrwTxtAlong
                     DlgFrm.TxtRev.Checked = False
                     ' Default spacing is 2.5% of the height and the default offset is 25%. For
                     ' example, a height of 2.5 gives 0.0625 and 0.625.
-                    DlgFrm.SpcFac.Value = CDbl(DlgFrm.TxtHgt.Value * 0.025)
-                    DlgFrm.VerOfs.Value = CDbl(DlgFrm.TxtHgt.Value * 0.25)
+                    DlgFrm.SpcFac.Value = DlgFrm.TxtHgt.Value * 0.025
+                    DlgFrm.VerOfs.Value = DlgFrm.TxtHgt.Value * 0.25
                     If Debugger.IsAttached Then DlgFrm.TxtStr.Text = "1600 Pennsylvania Avenue"
                 End If
                 DlgFrm.ShowDialog()
