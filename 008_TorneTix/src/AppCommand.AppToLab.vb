@@ -172,7 +172,7 @@ Partial Public Class AppCommand
         End If
     End Sub
     <CommandMethod("AliCnvEnt")>
-    Public Shared Sub AliCntEnt()
+    Public Shared Sub AliCnvEnt()
         If AppLicense.SysLicValidate(eModules.Alignments) = True Then
             Call ConvertEnts()
         End If
