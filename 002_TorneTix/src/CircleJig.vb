@@ -39,7 +39,7 @@ Friend Class CircleJig : Inherits IntelliCAD.EditorInput.EntityJig
         Dim JigOpt As New IntelliCAD.EditorInput.JigPromptDistanceOptions("" & vbLf & "DS> Radius:")
         JigOpt.BasePoint = JigCen
         JigOpt.UseBasePoint = True
-        JigOpt.UserInputControls = CType(IntelliCAD.EditorInput.UserInputControls.NoZeroResponseAccepted Or IntelliCAD.EditorInput.UserInputControls.NoNegativeResponseAccepted, IntelliCAD.EditorInput.UserInputControls)
+        JigOpt.UserInputControls = IntelliCAD.EditorInput.UserInputControls.NoZeroResponseAccepted Or IntelliCAD.EditorInput.UserInputControls.NoNegativeResponseAccepted
 
         Dim JigRes As IntelliCAD.EditorInput.PromptDoubleResult = JigPmt.AcquireDistance(JigOpt)
 
