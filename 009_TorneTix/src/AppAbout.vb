@@ -17,7 +17,7 @@ Public NotInheritable Class AppAbout
     Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles Me.Load
         If SupExtEditor.DarkTheme(SupExtEditor.ActEdt()) = True Then
             PicBox.Image = ImgLst.Images("logo-db")
-            SupExtControls.SetDark(CType(Me, Control))
+            SupExtControls.SetDark(Me)
         Else
             PicBox.Image = ImgLst.Images("logo-wb")
         End If
