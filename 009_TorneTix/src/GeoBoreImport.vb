@@ -41,7 +41,7 @@ Partial Public Class GeoBoreImport
     SupExtRegistry.RegPutValue("MapWorks", ObjKey, "LstPag", TabCon.SelectedTab.Name)
   End Sub
   Private Sub MainForm_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
-    If SupExtEditor.DarkTheme(SupExtEditor.ActEdt) Then SupExtControls.SetDark(CType(Me, Control))
+    If SupExtEditor.DarkTheme(SupExtEditor.ActEdt) Then SupExtControls.SetDark(Me)
     If Not System.Diagnostics.Debugger.IsAttached Then Text = "MapWorks " & Text
     ' ImpHol is the default when no page has been stored.
     Dim tX As String = CStr(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "LstPag", "ImpHol"))
