@@ -193,12 +193,12 @@ Public Class FigLabelOpt
     Private Sub RngPik_Click(sender As Object, e As EventArgs) Handles RngMin.Click, RngMax.Click
 
         Using CurDlg As New ColorDialog With {.AllowFullOpen = True, .AnyColor = True, .FullOpen = True,
-            .Color = CType(sender, Object).BackColor}
+            .Color = sender.BackColor}
 
             If CurDlg.ShowDialog = Windows.Forms.DialogResult.OK Then
 
                 ' The label's BackColor is the stored end colour that RngBld reads.
-                CType(sender, Object).BackColor = CurDlg.Color
+                sender.BackColor = CurDlg.Color
 
             End If
 
