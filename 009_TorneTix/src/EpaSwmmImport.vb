@@ -185,7 +185,7 @@ Public Class EpaSwmmImport
 
                ' Add the label...
 
-               Dim MtxId As DS.ObjectId = AddMtext(MsId, PgcPnt, 0, CInt(AliLst.SelectedIndex) + 1, LabTxt)
+               Dim MtxId As DS.ObjectId = AddMtext(MsId, PgcPnt, 0, AliLst.SelectedIndex + 1, LabTxt)
 
                CType(MtxId.GetObject(DS.OpenMode.ForWrite), DS.MText).TextHeight = TxtHgt
 
