@@ -405,7 +405,7 @@ Public Class MapFileGdb
       Dim PrjNum As Integer = Project.FindEpsgFromAlias(DwgCod)
 
       Dim IdsLst As New List(Of ObjectId)(SelSet.Value.GetObjectIds)
-      ExpRes.Text = "(" & Format(CType(IdsLst.Count, Object)) & ") Objects Selected"
+      ExpRes.Text = "(" & Format(IdsLst.Count) & ") Objects Selected"
 
       Dim DocDbs As Database = Application.DocumentManager.MdiActiveDocument.Database
 
@@ -465,7 +465,7 @@ Public Class MapFileGdb
       ' The grid is rebuilt from ExpDic on every selection, each row starting checked.
       ExpGrd.Rows.Clear()
       For Each KeyPair As KeyValuePair(Of String, List(Of ObjectId)) In ExpDic
-        ExpGrd.Rows.Add(True, KeyPair.Key, CType(KeyPair.Value.Count, Object),
+        ExpGrd.Rows.Add(True, KeyPair.Key, KeyPair.Value.Count,
                         OutputType(KeyPair.Key),
                         PrjNum, DwgCod)
       Next
