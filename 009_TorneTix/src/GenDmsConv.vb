@@ -42,7 +42,7 @@ Public Class GenDmsConv
     Private Sub DecPst_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DecPst.Click
         '--- Parse option
         Dim Cmd As String = DecOpt.Text.Replace("Lat", DecLat.Text).Replace("Lon", DecLon.Text)
-        SendCommand(ActEdt, CStr(Cmd.Replace("(CR)", Chr(13) & Chr(10))), False, True, True)
+        SendCommand(ActEdt, Cmd.Replace("(CR)", Chr(13) & Chr(10)), False, True, True)
     End Sub
     Private Sub DecHlp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DecHlp.Click
         ShowHelp(ActEdt, ObjKey)
@@ -94,7 +94,7 @@ Public Class GenDmsConv
     Private Sub DmsPst_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DmsPst.Click
         '--- Parse option
         Dim Cmd As String = DmsOpt.Text.Replace("Lat", DmsLat.Text).Replace("Lon", DmsLon.Text)
-        SendCommand(ActEdt, CStr(Cmd.Replace("(CR)", Chr(13) & Chr(10))), False, True, True)
+        SendCommand(ActEdt, Cmd.Replace("(CR)", Chr(13) & Chr(10)), False, True, True)
     End Sub
     Private Sub DmsHlp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DmsHlp.Click
         ShowHelp(ActEdt, ObjKey)
