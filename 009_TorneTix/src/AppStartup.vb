@@ -334,7 +334,7 @@ Public Class AppStartup : Implements IExtensionApplication
                             Using CurEnt As Entity = TxtOid.GetObject(OpenMode.ForWrite)
                                 ' Item 0 of this xdata is the application name, and item 1 holds
                                 ' the kind of label.
-                                Dim UpdVal As String = CType(CType(CurEnt, DBObject).GetXDataForApplication("DSMW_UPDATE").AsArray(1), TypedValue).Value
+                                Dim UpdVal As String = CurEnt.GetXDataForApplication("DSMW_UPDATE").AsArray(1).Value
                                 Select Case UpdVal
                                     Case "CLM"
                                         Using CurMtx As MText = CType(CurEnt, MText)

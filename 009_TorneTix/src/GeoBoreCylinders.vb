@@ -247,7 +247,7 @@ Public Class GeoBoreCylinders
 
                     Dim BlkRef As BlockReference = CType(CorIds.GetObject(OpenMode.ForRead), BlockReference)
                     ' The hole name is the text after the last "¦" in the second xdata value.
-                    Dim LndNam As String = SplitLast(CType(BlkRef.GetXDataForApplication(GeoDatNam).AsArray(1), TypedValue).Value.ToString, "¦")
+                    Dim LndNam As String = SplitLast(BlkRef.GetXDataForApplication(GeoDatNam).AsArray(1).Value.ToString, "¦")
 
                     For CorIdx As Integer = 0 To CorLst.Items.Count - 1
 

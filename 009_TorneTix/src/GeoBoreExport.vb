@@ -365,7 +365,7 @@ Public Class GeoBoreExport
                 For Each BorId As ObjectId In Selected
                     ' Item 1 of the xdata, after the application name, holds the name. The text
                     ' after the last "¦" is compared upper-cased with the list entries.
-                    Dim BorNam As String = SplitLast(CType(CType(CType(BorId.GetObject(OpenMode.ForRead), BlockReference).GetXDataForApplication(GeoBoreSupport.GeoDatNam).AsArray, Object)(1), TypedValue).Value.ToString, "¦")
+                    Dim BorNam As String = SplitLast(CType(BorId.GetObject(OpenMode.ForRead), BlockReference).GetXDataForApplication(GeoBoreSupport.GeoDatNam).AsArray(1).Value.ToString, "¦")
                     For I As Integer = 0 To CorLst.Items.Count - 1
                         If CorLst.Items(I) = BorNam.ToUpper Then
                             ' Each SetSelected raises SelectedIndexChanged, which rescans every

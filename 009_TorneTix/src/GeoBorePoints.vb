@@ -397,7 +397,7 @@ Public Class GeoBorePoints
           Dim TblBlk As BlockReference = ObjId.GetObject(OpenMode.ForRead)
           ' The hole name is the last "¦" part of the second XData value; it is upper-cased before
           ' matching the list entries.
-          Dim DatStr As String = SplitLast(CType(TblBlk.GetXDataForApplication(GeoDatNam).AsArray()(1), TypedValue).Value.ToString, "¦")
+          Dim DatStr As String = SplitLast(TblBlk.GetXDataForApplication(GeoDatNam).AsArray()(1).Value.ToString, "¦")
 
           For CorIdx As Integer = 0 To CorLst.Items.Count - 1
 
