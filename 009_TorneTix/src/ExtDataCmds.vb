@@ -45,9 +45,9 @@ Public Module ExtDataCmds
         ' The last saved choice becomes the default; "Copy" is used when none is stored yet.
         opOpt.Keywords.Default = SupExtRegistry.RegGetValue("MapWorks", sCmd, "PriOpt", "Copy")
         Dim rsOpt As PromptResult = SupExtEditor.ActEdt.GetKeywords(opOpt)
-        ' 5100 is PromptStatus.OK and -5005 is PromptStatus.Keyword. Any other status, such as a
-        ' cancel, ends the command without saving the choice.
-        If rsOpt.Status = 5100 Or rsOpt.Status = -5005 Then
+        ' Any status other than OK or Keyword, such as a cancel, ends the command without saving
+        ' the choice.
+        If rsOpt.Status = PromptStatus.OK Or rsOpt.Status = PromptStatus.Keyword Then
             ' The answer is saved before any work is done, so a later cancel still keeps it as the
             ' next default.
             SupExtRegistry.RegPutValue("MapWorks", sCmd, "PriOpt", rsOpt.StringResult)
@@ -67,7 +67,7 @@ Public Module ExtDataCmds
                 ' The source object is read only. Its stored row is written to every target
                 ' unchanged, or after ClearValues when the answer is "No".
                 Dim rsEnt As PromptEntityResult = SupExtEditor.ActEdt.GetEntity(enOpt)
-                If rsEnt.Status = 5100 Then
+                If rsEnt.Status = PromptStatus.OK Then
 
                     '---------------------------------------------------------------------------
                     '       Set Selection Filter for Target Objects
@@ -81,7 +81,7 @@ Public Module ExtDataCmds
                     ' The type list is empty, so the filter accepts any object as a target.
                     Dim tvsSel As New SelectionFilter(SelectionObjectTypes.ToArray)
                     Dim rsSel As PromptSelectionResult = SupExtEditor.ActEdt.GetSelection(tvsSel)
-                    If rsSel.Status = 5100 Then
+                    If rsSel.Status = PromptStatus.OK Then
 
                         '---------------------------------------------------------------------------
                         '       Set Options for Transferring Values
@@ -92,7 +92,7 @@ Public Module ExtDataCmds
                         DelOpt.AllowNone = True
                         DelOpt.Keywords.Default = SupExtRegistry.RegGetValue("MapWorks", sCmd, "TrnVal", "Yes")
                         Dim DelRes As PromptResult = SupExtEditor.ActEdt.GetKeywords(DelOpt)
-                        If DelRes.Status = 5100 Or DelRes.Status = -5005 Then
+                        If DelRes.Status = PromptStatus.OK Or DelRes.Status = PromptStatus.Keyword Then
 
                             '-----------------------------------------------------------------------
                             '       Save Option
@@ -157,7 +157,7 @@ Public Module ExtDataCmds
                 ' carry no "DSMW_XDATA" data.
                 Dim tvsSel As New SelectionFilter(SelectionObjectTypes.ToArray)
                 Dim rsSel As PromptSelectionResult = SupExtEditor.ActEdt.GetSelection(tvsSel)
-                If rsSel.Status = 5100 Then
+                If rsSel.Status = PromptStatus.OK Then
                     Using ts As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
                         For Each ent As ObjectId In rsSel.Value.GetObjectIds
                             Dim rwEnt As Entity = ent.GetObject(OpenMode.ForWrite)
@@ -178,7 +178,7 @@ Public Module ExtDataCmds
                 SelectionObjectTypes.Add(New TypedValue(1001, "DSMW_XDATA"))
                 Dim tvsSel As New SelectionFilter(SelectionObjectTypes.ToArray)
                 Dim rsSel As PromptSelectionResult = SupExtEditor.ActEdt.GetSelection(tvsSel)
-                If rsSel.Status = 5100 Then
+                If rsSel.Status = PromptStatus.OK Then
 
                     '-----------------------------------------------------------------------
                     '       Set Options for Deleting Found Records
@@ -191,7 +191,7 @@ Public Module ExtDataCmds
                     ' kept in the data unless the user asks otherwise.
                     DelOpt.Keywords.Default = SupExtRegistry.RegGetValue("MapWorks", sCmd, "DelPrp", "No")
                     Dim DelRes As PromptResult = SupExtEditor.ActEdt.GetKeywords(DelOpt)
-                    If DelRes.Status = 5100 Or DelRes.Status = -5005 Then
+                    If DelRes.Status = PromptStatus.OK Or DelRes.Status = PromptStatus.Keyword Then
 
                         '-----------------------------------------------------------------------
                         '       Save Option
