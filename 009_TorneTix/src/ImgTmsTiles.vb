@@ -384,7 +384,7 @@ Public Class ImgTmsTiles
                                     Case "TLS1.0" : System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls
                                     Case "TLS1.1" : System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls11
                                     Case "TLS1.2" : System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
-                                    Case "TLS1.3" : System.Net.ServicePointManager.SecurityProtocol = CType(12288, Net.SecurityProtocolType)
+                                    Case "TLS1.3" : System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls13
                                 End Select
                                 Dim webreq As Net.HttpWebRequest = System.Net.WebRequest.Create(webpth)
                                 If IsValid(lognam) AndAlso IsValid(logpsw) Then webreq.Credentials = New Net.NetworkCredential(lognam, logpsw)
