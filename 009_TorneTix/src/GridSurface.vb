@@ -412,9 +412,7 @@ Public Class GridSurface
     ''' </summary>
     Public Function Contours(ByVal ConInt As List(Of Double), Optional ByVal BndCol As List(Of KeyValuePair(Of Integer, List(Of Point3d))) = Nothing) As List(Of List(Of Point3d))
         Dim TmpTin As TinSurface = ToTin()
-        Dim RetVal As List(Of List(Of Point3d)) = TmpTin.Contours(ConInt, BndCol)
-
-        Return RetVal
+        Return TmpTin.Contours(ConInt, BndCol)
     End Function
 
     ''' <summary>
