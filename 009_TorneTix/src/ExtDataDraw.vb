@@ -49,7 +49,7 @@ Public Class ExtDataDraw
                             Dim Rultxt As String = PrcGrd(1, OptIdx).Value
                             ' A cell that was never edited holds Nothing.
                             If Rultxt Is Nothing Then Rultxt = ""
-                            Rultxt = Rultxt.ToString.Trim.ToUpper
+                            Rultxt = Rultxt.Trim.ToUpper
                             If Rultxt.Length > 0 Then
                                 ' The rule is "KEY OP VALUE", split on single spaces. Every piece
                                 ' after the second is joined back into the value. Example: "NAME =
