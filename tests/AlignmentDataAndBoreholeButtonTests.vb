@@ -2,8 +2,8 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Dialog buttons of group B0, clicked as a licensed user reaches them (drawing region X 70000..74999).</summary>
-Public Class BtnJobs0Tests
+''' <summary>Buttons of the alignment, slope line, DMS, map settings, extended data, borehole, export and figure report dialogs, clicked as a licensed user reaches them (drawing region X 70000..74999).</summary>
+Public Class AlignmentDataAndBoreholeButtonTests
 
     ' A straight alignment from OrgX eastwards on Y 0, starting at station 0; returns its id.
     Private Shared Function AddAlign(AliNam As String, OrgX As Double, AliLen As Double) As ObjectId
@@ -151,7 +151,7 @@ Public Class BtnJobs0Tests
 
     ' An empty folder of this class under the temporary folder.
     Private Shared Function TmpDir(SubNam As String) As String
-        Dim DirPth = IO.Path.Combine(IO.Path.GetTempPath(), "BtnJobs0Tests", SubNam)
+        Dim DirPth = IO.Path.Combine(IO.Path.GetTempPath(), "AlignmentDataAndBoreholeButtonTests", SubNam)
         If IO.Directory.Exists(DirPth) Then IO.Directory.Delete(DirPth, True)
         IO.Directory.CreateDirectory(DirPth)
         Return DirPth
@@ -312,11 +312,11 @@ Public Class BtnJobs0Tests
 #End Region
 
 #Region "Boreholes"
-    ' Imports borehole B0BH (tests/data/BtnJobs0Tests) through GeoBoreImport's Ascii page, once; returns its insert.
+    ' Imports borehole B0BH (tests/data/AlignmentDataAndBoreholeButtonTests) through GeoBoreImport's Ascii page, once; returns its insert.
     Private Shared BorRef As BlockReference
     Private Shared Function ImportBore() As BlockReference
         If BorRef IsNot Nothing Then Return BorRef
-        Dim DatDir As String = IO.Path.Combine(HostRun.OutDir, "data", "BtnJobs0Tests")
+        Dim DatDir As String = IO.Path.Combine(HostRun.OutDir, "data", "AlignmentDataAndBoreholeButtonTests")
         Using Dlg As New TorneTix.GeoBoreImport
             Dlg.Show()
             Dlg.TabCon.SelectedTab = Dlg.ImpAsc
@@ -406,7 +406,7 @@ Public Class BtnJobs0Tests
     ' (the hole grid keeps name and folder apart); gINT's evaluation without a file is refused.
     <Fact>
     Public Sub GeoBoreImport_FilePickersTakeTheChosenFiles()
-        Dim DatDir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "BtnJobs0Tests", "Bores")).FullName
+        Dim DatDir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "AlignmentDataAndBoreholeButtonTests", "Bores")).FullName
         Dim FilPth As Func(Of String, String) = Function(n)
                                                      IO.File.WriteAllText(IO.Path.Combine(DatDir, n), "")
                                                      Return IO.Path.Combine(DatDir, n)
