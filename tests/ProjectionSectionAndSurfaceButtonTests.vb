@@ -5,7 +5,7 @@ Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
 ''' <summary>Buttons of projection, section, profile and surface dialogs (drawing region X 75000+).</summary>
-Public Class BtnJobs1Tests
+Public Class ProjectionSectionAndSurfaceButtonTests
 
 #Region " Helpers "
     Private Shared Function AddEnt(ByVal NewEnt As Entity) As String
@@ -45,7 +45,7 @@ Public Class BtnJobs1Tests
     Private Shared ReadOnly TmpDir As String = Path.GetTempPath().TrimEnd("/"c)
 
     Private Shared Function TmpFil(ByVal FilNam As String) As String
-        Dim FilPth As String = Path.Combine(Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "BtnJobs1Tests")).FullName, FilNam)
+        Dim FilPth As String = Path.Combine(Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "ProjectionSectionAndSurfaceButtonTests")).FullName, FilNam)
         If File.Exists(FilPth) Then File.Delete(FilPth)
         Return FilPth
     End Function
