@@ -2,8 +2,8 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Buttons of the point, surface and parcel dialogs (group B2), clicked as a licensed user reaches them; drawing region X 80000..84999.</summary>
-Public Class BtnJobs2Tests
+''' <summary>Buttons of the point, surface and parcel dialogs, clicked as a licensed user reaches them; drawing region X 80000..84999.</summary>
+Public Class PointAndSurfaceButtonTests
 
     ' Appends the entity to model space and returns it.
     Private Shared Function AddEnt(Of T As Entity)(ByVal NewEnt As T) As T
@@ -17,7 +17,7 @@ Public Class BtnJobs2Tests
 
     ' A fresh folder of this class in the temp folder with the named files (name, text) written in it.
     Private Shared Function TmpFils(ByVal ParamArray FilArr() As String) As String
-        Dim TmpDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "BtnJobs2Tests", Guid.NewGuid().ToString("N").Substring(0, 8))
+        Dim TmpDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "PointAndSurfaceButtonTests", Guid.NewGuid().ToString("N").Substring(0, 8))
         IO.Directory.CreateDirectory(TmpDir)
         For FilIdx As Integer = 0 To FilArr.Length - 1 Step 2
             IO.File.WriteAllText(IO.Path.Combine(TmpDir, FilArr(FilIdx)), FilArr(FilIdx + 1))
