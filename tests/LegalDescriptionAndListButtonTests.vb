@@ -4,10 +4,10 @@ Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 Imports TorneTix
 
-''' <summary>The B3 dialogs' buttons (picks, lists, files, clipboard, grid outputs), clicked behind their licence checks.</summary>
-Public Class BtnJobs3Tests
+''' <summary>Buttons of the legal description dialogs and of the alignment, layer, borehole, map, surface, parcel, point and report dialogs (picks, lists, files, clipboard, grid outputs), clicked behind their licence checks.</summary>
+Public Class LegalDescriptionAndListButtonTests
 
-    Private Shared ReadOnly TmpDir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "BtnJobs3Tests")).FullName
+    Private Shared ReadOnly TmpDir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "LegalDescriptionAndListButtonTests")).FullName
 
     Private Const LegTxt As String = "THENCE N 00°00'00"" E 100.00 FEET; THENCE S 90°00'00"" E 50.00 FEET; THENCE S 00°00'00"" W 100.00 FEET TO THE POINT OF BEGINNING."
 
