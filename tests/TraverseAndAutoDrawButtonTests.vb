@@ -2,12 +2,12 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Buttons of the traverse editor and the auto draw dialog (group B4), clicked as a licensed user reaches them; drawing region X 100000..104999.</summary>
-Public Class BtnJobs4Tests
+''' <summary>Buttons of the traverse editor and the auto draw dialog, clicked as a licensed user reaches them; drawing region X 100000..104999.</summary>
+Public Class TraverseAndAutoDrawButtonTests
 
     ' A fresh folder of this class in the temp folder with the named files (name, text) written in the system code page.
     Private Shared Function TmpFils(ByVal ParamArray FilArr() As String) As String
-        Dim TmpDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "BtnJobs4Tests", Guid.NewGuid().ToString("N").Substring(0, 8))
+        Dim TmpDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "TraverseAndAutoDrawButtonTests", Guid.NewGuid().ToString("N").Substring(0, 8))
         IO.Directory.CreateDirectory(TmpDir)
         For FilIdx As Integer = 0 To FilArr.Length - 1 Step 2
             IO.File.WriteAllText(IO.Path.Combine(TmpDir, FilArr(FilIdx)), FilArr(FilIdx + 1), System.Text.Encoding.Default)
