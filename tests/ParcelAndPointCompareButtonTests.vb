@@ -2,8 +2,8 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Buttons of the parcel manager, parcel report and point compare/difference dialogs (group B5), clicked as a licensed user reaches them; drawing region X 105000..109999.</summary>
-Public Class BtnJobs5Tests
+''' <summary>Buttons of the parcel manager, parcel report and point compare/difference dialogs, clicked as a licensed user reaches them; drawing region X 105000..109999.</summary>
+Public Class ParcelAndPointCompareButtonTests
 
 #Region "Helpers"
 
@@ -101,7 +101,7 @@ Public Class BtnJobs5Tests
 
     ' A fresh file path in this class's temp folder.
     Private Shared Function TmpFil(ByVal FilNam As String) As String
-        Dim TmpDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "BtnJobs5Tests")
+        Dim TmpDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "ParcelAndPointCompareButtonTests")
         IO.Directory.CreateDirectory(TmpDir)
         TmpFil = IO.Path.Combine(TmpDir, FilNam)
         If IO.File.Exists(TmpFil) Then IO.File.Delete(TmpFil)
