@@ -2,8 +2,8 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Cmd008a command modules, run behind their licence checks as a licensed user reaches them.</summary>
-Public Class Cmd008aTests
+''' <summary>The drawing, curve, alignment label, point, scale, parcel, pipe, legend and extended data command modules, run behind their licence checks as a licensed user reaches them.</summary>
+Public Class DrawingPointAndPipeCommandTests
 
     ' Runs a job with the prompts answered by the lines; returns the ids it added to the drawing.
     Private Shared Function RunJob(ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As List(Of ObjectId)
