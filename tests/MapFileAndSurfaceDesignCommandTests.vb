@@ -3,8 +3,8 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Cmd008b modules (map files, labels, projection tools, boreholes), run behind their licence checks.</summary>
-Public Class Cmd008bTests
+''' <summary>The map file, label, projection, borehole, volume, section drawing, surface design, figure offset and mass point modules, run behind their licence checks.</summary>
+Public Class MapFileAndSurfaceDesignCommandTests
 
     ' Adds a closed plan polyline to model space.
     Private Shared Function AddPline(ByVal ParamArray PntArr() As Point2d) As Polyline
@@ -28,7 +28,7 @@ Public Class Cmd008bTests
     End Function
 
     Private Shared Function TmpFile(ByVal ExtStr As String) As String
-        Return Path.Combine(Path.GetTempPath(), "Cmd008b_" & Guid.NewGuid().ToString("N") & ExtStr)
+        Return Path.Combine(Path.GetTempPath(), "MapFileAndSurfaceDesign_" & Guid.NewGuid().ToString("N") & ExtStr)
     End Function
 
     ' The vertices of the 3D polylines on the layer added since the ids were taken.
