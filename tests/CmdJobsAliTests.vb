@@ -407,7 +407,7 @@ Public Class CmdJobsAliTests
     Public Sub GeoBorCyl_OneThickCirclePerLayerDownFromTheCollar()
         AddBore("CJACYL", 32300, 50, "TS", 0.5, "CL", 2.0)
         Dim OldCst As String = TorneTix.MapDefault.GeoCstFil
-        TorneTix.MapDefault.GeoCstFil = IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a", "bhstrata.txt")
+        TorneTix.MapDefault.GeoCstFil = IO.Path.Combine(HostRun.OutDir, "data", "AlignmentDataAndBoreholeDialogTests", "bhstrata.txt")
         Dim NewCir As List(Of Circle) = Nothing
         Try
             Using Dlg As New TorneTix.GeoBoreCylinders

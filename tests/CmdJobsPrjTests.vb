@@ -83,7 +83,7 @@ Public Class CmdJobsPrjTests
     ' A copy of the test photo (8 x 8 pixels, EXIF GPS on the 33N central meridian) in a folder of its own.
     Private Shared Function PhotoIn(ByVal SubNam As String) As String
         Dim ImgFil As String = IO.Path.Combine(WrkDir(SubNam), SubNam & ".jpg")
-        IO.File.Copy(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(CmdJobsPrjTests).Assembly.Location), "data", "Dlg009a", "GeoPhoto.jpg"), ImgFil)
+        IO.File.Copy(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(CmdJobsPrjTests).Assembly.Location), "data", "AlignmentDataAndBoreholeDialogTests", "GeoPhoto.jpg"), ImgFil)
         Return ImgFil
     End Function
 

@@ -26,7 +26,7 @@ Public Class HostFaultTests
         Directory.CreateDirectory(ImgDir)
         Dim BadFil = Path.Combine(ImgDir, "Bad.jpg"), ImgFil = Path.Combine(ImgDir, "Good.jpg")
         File.WriteAllText(BadFil, "no picture")
-        File.Copy(Path.Combine(HostRun.OutDir, "data", "Dlg009a", "GeoPhoto.jpg"), ImgFil)
+        File.Copy(Path.Combine(HostRun.OutDir, "data", "AlignmentDataAndBoreholeDialogTests", "GeoPhoto.jpg"), ImgFil)
         Dim WldTxt = {"0.5", "0", "0", "-0.5", "1000.25", "2003.75"}
         For Each WldFil In {BadFil, ImgFil}
             File.WriteAllLines(Path.ChangeExtension(WldFil, ".jgw"), WldTxt)

@@ -2,8 +2,8 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Dlg009a dialogs, run behind their licence checks as a licensed user reaches them.</summary>
-Public Class Dlg009aTests
+''' <summary>The alignment, slope line, DMS, curve, map settings, import, figure subdivision, extended data, map export, borehole and image dialogs, run behind their licence checks as a licensed user reaches them.</summary>
+Public Class AlignmentDataAndBoreholeDialogTests
 
     ' Adds a line to model space and returns its handle text.
     Private Shared Function AddLine(ByVal BegPnt As Point3d, ByVal EndPnt As Point3d) As String
@@ -240,7 +240,7 @@ Public Class Dlg009aTests
         Dim NewPln As List(Of Polyline) = Nothing
         Using Dlg As New TorneTix.EpaSwmmImport
             Dlg.Show()
-            Answering("Select Input File", IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a", "tiny.inp"), Sub() Dlg.FilSel.PerformClick())
+            Answering("Select Input File", IO.Path.Combine(HostRun.OutDir, "data", "AlignmentDataAndBoreholeDialogTests", "tiny.inp"), Sub() Dlg.FilSel.PerformClick())
             Assert.Contains("CONDUITS", Dlg.TblLst.Items.Cast(Of String))
             NewPln = Added(Of Polyline)(Sub() Dlg.Accept.PerformClick())
         End Using
@@ -273,7 +273,7 @@ Public Class Dlg009aTests
     Private Shared Function XmlDlg(ByVal XmlNam As String, ByVal TogSel As Func(Of TorneTix.AppXmlImport, Windows.Forms.CheckBox)) As TorneTix.AppXmlImport
         Dim Dlg As New TorneTix.AppXmlImport
         Dlg.Show()
-        Answering("Specify Output File", IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a", XmlNam), Sub() Dlg.FilSel.PerformClick())
+        Answering("Specify Output File", IO.Path.Combine(HostRun.OutDir, "data", "AlignmentDataAndBoreholeDialogTests", XmlNam), Sub() Dlg.FilSel.PerformClick())
         Dim KepTog = TogSel(Dlg)
         For Each ChkBox In {Dlg.AliTog, Dlg.BndTog, Dlg.BrkTog, Dlg.ConTog, Dlg.DatTog, Dlg.ParTog, Dlg.PipTog, Dlg.PntTog, Dlg.SurTog}.Where(Function(c) c IsNot KepTog)
             ChkBox.Checked = False
@@ -450,9 +450,9 @@ Public Class Dlg009aTests
         End Try
     End Sub
 
-    ' Imports borehole BH9 (tests/data/Dlg009a, header and geology CSV) through GeoBoreImport's Ascii page; returns the inserts added.
+    ' Imports borehole BH9 (tests/data/AlignmentDataAndBoreholeDialogTests, header and geology CSV) through GeoBoreImport's Ascii page; returns the inserts added.
     Private Shared Function ImportBore() As List(Of BlockReference)
-        Dim DatDir As String = IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a")
+        Dim DatDir As String = IO.Path.Combine(HostRun.OutDir, "data", "AlignmentDataAndBoreholeDialogTests")
         Using Dlg As New TorneTix.GeoBoreImport
             Dlg.Show()
             Dlg.TabCon.SelectedTab = Dlg.ImpAsc
@@ -496,7 +496,7 @@ Public Class Dlg009aTests
     Public Sub GeoBoreColumns_ColumnBlockHatchesEachLayerBelowTheCollar()
         ImportBore()
         Dim OldCst As String = TorneTix.MapDefault.GeoCstFil
-        TorneTix.MapDefault.GeoCstFil = IO.Path.Combine(HostRun.OutDir, "data", "Dlg009a", "bhstrata.txt")
+        TorneTix.MapDefault.GeoCstFil = IO.Path.Combine(HostRun.OutDir, "data", "AlignmentDataAndBoreholeDialogTests", "bhstrata.txt")
         Dim NewRef As List(Of BlockReference) = Nothing
         Try
             Using Dlg As New TorneTix.GeoBoreColumns
@@ -526,9 +526,9 @@ Public Class Dlg009aTests
 
     ' A copy of the tagged photo (8x8 px; GPS 45°30'36" N, 15° E, 250.5 m; orientation 6) in a new folder.
     Private Shared Function GeoPhoto() As String
-        Dim WrkDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "Dlg009a_" & Guid.NewGuid().ToString("N"))
+        Dim WrkDir As String = IO.Path.Combine(IO.Path.GetTempPath(), "AlignmentDataAndBoreholeDialog_" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(WrkDir)
-        Dim SrcFil As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Dlg009aTests).Assembly.Location), "data", "Dlg009a", "GeoPhoto.jpg")
+        Dim SrcFil As String = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(AlignmentDataAndBoreholeDialogTests).Assembly.Location), "data", "AlignmentDataAndBoreholeDialogTests", "GeoPhoto.jpg")
         Dim ImgFil As String = IO.Path.Combine(WrkDir, "GeoPhoto.jpg")
         IO.File.Copy(SrcFil, ImgFil)
         Return ImgFil
