@@ -2,8 +2,8 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Dlg009b point and polyline dialogs, run behind their licence checks as a licensed user reaches them.</summary>
-Public Class Dlg009bTests
+''' <summary>The point, polyline, contour and legal description dialogs, run behind their licence checks as a licensed user reaches them.</summary>
+Public Class PointAndPolylineDialogTests
 
     ' Adds a lightweight polyline at the elevation to model space and returns it.
     Private Shared Function AddPline(ByVal ElvVal As Double, ByVal ParamArray PntArr() As Point2d) As Polyline
