@@ -2,8 +2,8 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Dlg009c projection and section dialogs, run as a licensed user reaches them.</summary>
-Public Class Dlg009cTests
+''' <summary>The projection, section and profile dialogs, run as a licensed user reaches them.</summary>
+Public Class ProjectionAndSectionDialogTests
 
     ' Appends the entity to model space and returns its id.
     Private Shared Function AddEnt(ByVal NewEnt As Entity) As ObjectId
