@@ -3,8 +3,8 @@ Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 Imports TorneTix.ClipEngine
 
-''' <summary>Dlg009d surface dialogs and the clip engine, run as a licensed user reaches them.</summary>
-Public Class Dlg009dTests
+''' <summary>The surface dialogs and the clip engine, run as a licensed user reaches them.</summary>
+Public Class SurfaceDialogTests
 
     ' Adds points to model space and returns the selection answer: their handles on one line.
     Private Shared Function AddPoints(ParamArray PntLst() As Point3d) As String
@@ -53,7 +53,7 @@ Public Class Dlg009dTests
 
     <Fact>
     Public Sub SurGridRecon_WritesPointsOnGridNodes()
-        Dim TarFil As String = IO.Path.Combine(IO.Path.GetTempPath(), "Dlg009dRecon.asc")
+        Dim TarFil As String = IO.Path.Combine(IO.Path.GetTempPath(), "SurfaceDialogRecon.asc")
         If IO.File.Exists(TarFil) Then IO.File.Delete(TarFil)
         Dim SelTxt As String = AddPoints(New Point3d(5000, 5000, 1), New Point3d(5010, 5000, 2), New Point3d(5000, 5010, 3), New Point3d(5010, 5010, 4))
         Using Dlg As New TorneTix.SurGridRecon
@@ -133,7 +133,7 @@ Public Class Dlg009dTests
 
     <Fact>
     Public Sub SurConvert_GridToCsvKeepsNodeValues()
-        Dim SrcFil As String = IO.Path.Combine(IO.Path.GetTempPath(), "Dlg009dCnv.asc")
+        Dim SrcFil As String = IO.Path.Combine(IO.Path.GetTempPath(), "SurfaceDialogCnv.asc")
         Dim TarFil As String = IO.Path.ChangeExtension(SrcFil, ".csv")
         IO.File.WriteAllText(SrcFil, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 100" & vbLf & "yllcorner 200" & vbLf &
                              "cellsize 5" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
@@ -154,15 +154,15 @@ Public Class Dlg009dTests
     ' output folder.
     <Fact>
     Public Sub SurConvert_MultipleGridToCsvInOutputFolder()
-        Dim SrcFil As String = TmpFil("Dlg009dMul.asc"), OutDir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetDirectoryName(SrcFil), "MulOut")).FullName
+        Dim SrcFil As String = TmpFil("SurfaceDialogMul.asc"), OutDir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetDirectoryName(SrcFil), "MulOut")).FullName
         IO.File.WriteAllText(SrcFil, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 100" & vbLf & "yllcorner 200" & vbLf &
                              "cellsize 5" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
-        Dim TarFil As String = IO.Path.Combine(OutDir, "Dlg009dMul.csv")
+        Dim TarFil As String = IO.Path.Combine(OutDir, "SurfaceDialogMul.csv")
         If IO.File.Exists(TarFil) Then IO.File.Delete(TarFil)
         Using Dlg As New TorneTix.SurConvert
             Dlg.Show()
             Dlg.TabCon.SelectedTab = Dlg.TabCon.TabPages("CnvMul")
-            Dlg.MulGrd.Rows.Add("Dlg009dMul.asc", IO.Path.GetDirectoryName(SrcFil) & "/")
+            Dlg.MulGrd.Rows.Add("SurfaceDialogMul.asc", IO.Path.GetDirectoryName(SrcFil) & "/")
             Dlg.OutFol.Text = OutDir : Dlg.ExpFmt.Text = "Comma Separated Values X,Y,Z (*.csv)"
             Dlg.Accept.PerformClick()
         End Using
@@ -251,7 +251,7 @@ Public Class Dlg009dTests
 
     Private Shared Function TmpFil(ByVal FilNam As String) As String
         ' A folder of its own keeps the file dialogs' listing short.
-        Dim FilPth As String = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "TorneTixDlg009d")).FullName, FilNam)
+        Dim FilPth As String = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "TorneTixSurfaceDialog")).FullName, FilNam)
         If IO.File.Exists(FilPth) Then IO.File.Delete(FilPth)
         Return FilPth
     End Function
@@ -297,7 +297,7 @@ Public Class Dlg009dTests
     <Fact>
     Public Sub SurFileExport_TinGoesToMapWorksTinFile()
         MakeTin("D9DEXP", 11000, 11000, 10, 1, 2, 3, 4)
-        Dim FolPth As String = IO.Path.Combine(IO.Path.GetTempPath(), "Dlg009dExp")
+        Dim FolPth As String = IO.Path.Combine(IO.Path.GetTempPath(), "SurfaceDialogExp")
         IO.Directory.CreateDirectory(FolPth)
         Dim TinFil As String = IO.Path.Combine(FolPth, "D9DEXP.mst")
         ' Each format is written by the dialog into a file of its own extension (an old one deleted first).
@@ -421,7 +421,7 @@ Public Class Dlg009dTests
     ' Three-node-square grid from a plane 1..9 eastward, cell 5: the middle column is 5.
     <Fact>
     Public Sub SurGridCreate_GridFileFromPointsHasPlaneValues()
-        Dim TarFil As String = TmpFil("Dlg009dMak.asc")
+        Dim TarFil As String = TmpFil("SurfaceDialogMak.asc")
         Dim SelTxt As String = AddEnts("D9D-GRDMAK", Square(14000, 14000, 1, 9, 9, 1))
         Using Dlg As New TorneTix.SurGridCreate
             Dlg.Show()
@@ -466,7 +466,7 @@ Public Class Dlg009dTests
     ' Save before any grid is loaded does nothing.
     <Fact>
     Public Sub SurGridEdit_SaveBeforeLoadWritesNothing()
-        Dim TarFil As String = TmpFil("Dlg009dEdt0.asc")
+        Dim TarFil As String = TmpFil("SurfaceDialogEdt0.asc")
         Using Dlg As New TorneTix.SurGridEdit
             Dlg.Show()
             Answering("Specify Target File", TarFil, Sub() Dlg.FilSav.PerformClick())
@@ -477,7 +477,7 @@ Public Class Dlg009dTests
     ' Loads a 2x2 grid, adds 10 to the top-left cell (data row 1), saves as .asc.
     <Fact>
     Public Sub SurGridEdit_AddToCellIsSaved()
-        Dim SrcFil As String = TmpFil("Dlg009dEdt.asc"), TarFil As String = TmpFil("Dlg009dEdt2.asc")
+        Dim SrcFil As String = TmpFil("SurfaceDialogEdt.asc"), TarFil As String = TmpFil("SurfaceDialogEdt2.asc")
         IO.File.WriteAllText(SrcFil, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 100" & vbLf & "yllcorner 200" & vbLf &
                              "cellsize 5" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
         Using Dlg As New TorneTix.SurGridEdit
