@@ -3,8 +3,8 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Jobs whose bodies were hollow (pipes, points, projection, surfaces, volumes, map files), run behind their licence checks.</summary>
-Public Class HollowJobsTests
+''' <summary>Pipe, point, projection, menu, map file, surface and volume jobs, run behind their licence checks.</summary>
+Public Class PipePointAndSurfaceJobTests
 
     Private Shared Function XdtVal(ByVal EntHnd As String, ByVal XdtKey As String) As String
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
@@ -68,7 +68,7 @@ Public Class HollowJobsTests
 
     <Fact>
     Public Sub PntFilCmb_ReverseTurnsTheMergeOrderRound()
-        Dim TmpDir = Path.Combine(Path.GetTempPath(), "HJC" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Dim TmpDir = Path.Combine(Path.GetTempPath(), "PntFilCmb" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
         Directory.CreateDirectory(TmpDir)
         File.WriteAllText(TmpDir & "a.dat", "1,100,200,10,A1" & vbLf)
         File.WriteAllText(TmpDir & "b.dat", "1,300,400,20,B1" & vbLf)
