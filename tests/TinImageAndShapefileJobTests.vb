@@ -3,13 +3,13 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Jobs that a fault of the host stand-in or of the shipped data made fail (issue 12).</summary>
-Public Class HostFaultTests
+''' <summary>The LISP surface maker run through the host, the image world file command and the shapefile export's projection files.</summary>
+Public Class TinImageAndShapefileJobTests
 
     ''' <summary>The LISP surface maker takes its files as a list: only the second one exists.</summary>
     <Fact>
     Public Sub LispMakeTinTakesAListOfFiles()
-        Dim XyzPth As String = Path.Combine(Path.GetTempPath(), "HostFaultB.xyz")
+        Dim XyzPth As String = Path.Combine(Path.GetTempPath(), "LispTinB.xyz")
         File.WriteAllText(XyzPth, "0 0 10" & vbLf & "10 0 11" & vbLf & "0 10 12" & vbLf & "10 10 13" & vbLf)
         Dim ExiCod As Integer
         Dim OutTxt As String = HostRun.Run("(dsmw_maketin '(""" & XyzPth & ".none"" """ & XyzPth & """) ""LspTin"" (0 0 0) (0 0 0))" & vbLf, ExiCod)
@@ -21,7 +21,7 @@ Public Class HostFaultTests
     ''' next Insert places a good one, and Make writes that one's world file.</summary>
     <Fact>
     Public Sub ImgWldCmdAfterARolledBackInsert()
-        Dim ImgDir As String = Path.Combine(Path.GetTempPath(), "HostFaultWld")
+        Dim ImgDir As String = Path.Combine(Path.GetTempPath(), "ImgWldCmd")
         If Directory.Exists(ImgDir) Then Directory.Delete(ImgDir, True)
         Directory.CreateDirectory(ImgDir)
         Dim BadFil = Path.Combine(ImgDir, "Bad.jpg"), ImgFil = Path.Combine(ImgDir, "Good.jpg")
@@ -47,7 +47,7 @@ Public Class HostFaultTests
     ''' .prj, the system's WKT; the plain one (LL84) reads as well.</summary>
     <Fact>
     Public Sub MapFilExpWritesEachLayersProjection()
-        Dim ShpDir As String = Path.Combine(Path.GetTempPath(), "HostFaultShp")
+        Dim ShpDir As String = Path.Combine(Path.GetTempPath(), "MapFilExpShp")
         Directory.CreateDirectory(ShpDir)
         Dim SrcPln As New Polyline()
         SrcPln.AddVertexAt(0, New Point2d(500000, 5000000), 0, 0, 0) : SrcPln.AddVertexAt(1, New Point2d(500100, 5000000), 0, 0, 0)
@@ -56,10 +56,10 @@ Public Class HostFaultTests
         RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim OutMap As New TorneTix.MapFile With {.Entities = New List(Of Entity) From {SrcPln, SrcPnt}}
-            RunJob(Sub() Assert.True(OutMap.Export(Path.Combine(ShpDir, "Fault.shp"))))
+            RunJob(Sub() Assert.True(OutMap.Export(Path.Combine(ShpDir, "Export.shp"))))
         End Using
         For Each LayKey In {"PL", "PT"}
-            Dim PrjSys = ProjNet.IO.CoordinateSystems.CoordinateSystemWktReader.Parse(File.ReadAllText(Path.Combine(ShpDir, "Fault_" & LayKey & ".prj")))
+            Dim PrjSys = ProjNet.IO.CoordinateSystems.CoordinateSystemWktReader.Parse(File.ReadAllText(Path.Combine(ShpDir, "Export_" & LayKey & ".prj")))
             Assert.Equal(15.0, CType(PrjSys, ProjNet.CoordinateSystems.ProjectedCoordinateSystem).Projection.GetParameter("central_meridian").Value)
         Next
         Assert.IsType(Of ProjNet.CoordinateSystems.GeographicCoordinateSystem)(ProjNet.IO.CoordinateSystems.CoordinateSystemWktReader.Parse(TorneTix.Project.WktInfo("LL84")))
