@@ -3,8 +3,8 @@ Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 Imports TorneTix
 
-''' <summary>MisFig: the figure commands of FigCmdUtils, run behind their licence checks with prompt answers.</summary>
-Public Class MisFigTests
+''' <summary>The figure commands of FigCmdUtils, run behind their licence checks with prompt answers.</summary>
+Public Class FigureCommandTests
 
     ' Runs a job with the prompts answered by the lines; returns the ids it added to the drawing.
     Private Shared Function RunJob(ByVal JobAct As Action, ByVal ParamArray LinArr() As String) As List(Of ObjectId)
@@ -232,7 +232,7 @@ Public Class MisFigTests
     <Fact>
     Public Sub Output_WritesOneLinePerVertex()
         Dim FigHnd = AddFig(True, False, {P(1, 2, 3), P(4, 5, 6)}, FigNam:="TOE")
-        Dim FilNam = IO.Path.Combine(IO.Path.GetTempPath(), "MisFigOut.csv")
+        Dim FilNam = IO.Path.Combine(IO.Path.GetTempPath(), "FigureOut.csv")
         RunJob(AddressOf FigCmdUtils.Output, FigHnd, FilNam)
         Dim LinArr = IO.File.ReadAllLines(FilNam)
         Assert.Equal(3, LinArr.Length)
@@ -248,12 +248,12 @@ Public Class MisFigTests
                 PntLst.Add(P(PntX, PntY, 10))
             Next
         Next
-        Surfaces.QuickMakeTin(PntLst, "MisFigGnd")
+        Surfaces.QuickMakeTin(PntLst, "FigureGnd")
         Dim FigHnd = AddFig(True, False, {P(920, 0, 5), P(980, 0, 5)}, FigNam:="DITCH")
-        Dim DayHnd = Assert.Single(RunOnSurface("MisFigGnd", AddressOf FigCmdUtils.Daylight, FigHnd, "Right", "2")).Handle.ToString()
+        Dim DayHnd = Assert.Single(RunOnSurface("FigureGnd", AddressOf FigCmdUtils.Daylight, FigHnd, "Right", "2")).Handle.ToString()
         Dim DayLst = Data(DayHnd)
         AssertPnt(P(920, -10, 10), New Point3d(Math.Round(DayLst(0).Point.X, 6), Math.Round(DayLst(0).Point.Y, 6), Math.Round(DayLst(0).Point.Z, 6)))
-        RunOnSurface("MisFigGnd", AddressOf FigCmdUtils.Project, FigHnd)
+        RunOnSurface("FigureGnd", AddressOf FigCmdUtils.Project, FigHnd)
         Assert.All(Data(FigHnd), Sub(v) Assert.Equal(10.0, v.Point.Z, 6))
     End Sub
 
