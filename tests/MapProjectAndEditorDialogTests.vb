@@ -3,8 +3,8 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>MisMap dialogs and palettes the commands open, run behind their licence checks.</summary>
-Public Class MisMapTests
+''' <summary>The alignment block, edge label and sample, draw order, borehole and strata editor, map import and publish, LandXML export, project and image dialogs and palettes the commands open, run behind their licence checks.</summary>
+Public Class MapProjectAndEditorDialogTests
 
     ' The objects a job adds to the drawing.
     Private Shared Function Added(Of T)(ByVal JobAct As Action) As List(Of T)
@@ -34,7 +34,7 @@ Public Class MisMapTests
     End Function
 
     Private Shared Function TmpFile(ByVal ExtStr As String) As String
-        Return Path.Combine(Path.GetTempPath(), "MisMap_" & Guid.NewGuid().ToString("N") & ExtStr)
+        Return Path.Combine(Path.GetTempPath(), "MapDialog_" & Guid.NewGuid().ToString("N") & ExtStr)
     End Function
 
     ' A borehole block as GeoBorImp leaves it: NAME and COLLAR in its xdata, strata on it.
