@@ -4,11 +4,11 @@ Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 Imports TorneTix
 
-''' <summary>MisPnt point, parcel and contour dialogs and commands, run behind their licence checks.</summary>
-Public Class MisPntTests
+''' <summary>The point, parcel and contour dialogs and commands, run behind their licence checks.</summary>
+Public Class PointParcelAndContourDialogTests
 
     Private Shared Function TmpFile(ByVal ExtStr As String) As String
-        Return Path.Combine(Path.GetTempPath(), "MisPnt_" & Guid.NewGuid().ToString("N") & ExtStr)
+        Return Path.Combine(Path.GetTempPath(), "PointDialog_" & Guid.NewGuid().ToString("N") & ExtStr)
     End Function
 
     ' Posts points (name, east, north, elevation, description) in a new group; returns the group.
