@@ -3,8 +3,8 @@ Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 Imports TorneTix
 
-''' <summary>MisSur: the surface, section and projection dialogs the commands open, run behind their licence checks.</summary>
-Public Class MisSurTests
+''' <summary>The surface, section and projection dialogs the commands open, run behind their licence checks.</summary>
+Public Class SurfaceSectionAndProjectionDialogTests
 
     ' A TIN surface through the points, made as SurQuiMak makes one.
     Private Shared Sub MakeTin(ByVal SurNam As String, ByVal ParamArray PntArr() As Point3d)
@@ -89,7 +89,7 @@ Public Class MisSurTests
     <Fact>
     Public Sub SurDataReport_WritesTheSurfaceStatistics()
         MakeTin("MSREP", New Point3d(0, 0, 10), New Point3d(10, 0, 10), New Point3d(10, 10, 20), New Point3d(0, 10, 20), New Point3d(5, 5, 15))
-        Dim RepFil As String = IO.Path.Combine(IO.Path.GetTempPath, "MisSurRep.txt")
+        Dim RepFil As String = IO.Path.Combine(IO.Path.GetTempPath, "SurfaceSectionRep.txt")
         Using Dlg As New SurDataReport
             Dlg.Show()
             Assert.True(Pick(Dlg.SurNam, "MSREP"))
@@ -105,7 +105,7 @@ Public Class MisSurTests
     <Fact>
     Public Sub SurManager_RenamesExportsImportsAndRemoves()
         MakeTin("MSMAN", New Point3d(0, 0, 1), New Point3d(10, 0, 2), New Point3d(10, 10, 3), New Point3d(0, 10, 4))
-        Dim ExpFil As String = IO.Path.Combine(IO.Path.GetTempPath, "MisSurMan.mst")
+        Dim ExpFil As String = IO.Path.Combine(IO.Path.GetTempPath, "SurfaceSectionMan.mst")
         If IO.File.Exists(ExpFil) Then IO.File.Delete(ExpFil)
         Using Dlg As New SurManager
             Dlg.Show()
@@ -144,7 +144,7 @@ Public Class MisSurTests
             For Each GrdRow As DataGridViewRow In Dlg.SurGrd.Rows
                 GrdRow.Selected = CStr(GrdRow.Cells(0).Value) = "MSEXN"
             Next
-            Dlg.FilNam.Text = IO.Path.Combine(IO.Path.GetTempPath, "MisSurExn.tin")
+            Dlg.FilNam.Text = IO.Path.Combine(IO.Path.GetTempPath, "SurfaceSectionExn.tin")
             Assert.DoesNotContain("Surface Exported", RunJob(AddressOf Dlg.SurExp.PerformClick))
         End Using
     End Sub
@@ -200,7 +200,7 @@ Public Class MisSurTests
     Public Sub SurMultiProc_ExportsEachCheckedSurface()
         MakeTin("MSMUL1", New Point3d(0, 0, 1), New Point3d(10, 0, 2), New Point3d(10, 10, 3))
         MakeTin("MSMUL2", New Point3d(0, 0, 4), New Point3d(10, 0, 5), New Point3d(10, 10, 6))
-        Dim OutFol As String = IO.Path.Combine(IO.Path.GetTempPath, "MisSurMul")
+        Dim OutFol As String = IO.Path.Combine(IO.Path.GetTempPath, "SurfaceSectionMul")
         If IO.Directory.Exists(OutFol) Then IO.Directory.Delete(OutFol, True)
         IO.Directory.CreateDirectory(OutFol)
         Using Dlg As New SurMultiProc
@@ -371,7 +371,7 @@ Public Class MisSurTests
     <Fact>
     Public Sub PrjGnisQuery_ReadsTheNamesListAndDrawsCheckedPlaces()
         AssignUtm()
-        Dim SrcFil As String = IO.Path.Combine(IO.Path.GetTempPath, "MisSurNames.txt")
+        Dim SrcFil As String = IO.Path.Combine(IO.Path.GetTempPath, "SurfaceSectionNames.txt")
         IO.File.WriteAllText(SrcFil, "FEATURE_ID|FEATURE_NAME|FEATURE_CLASS|STATE_ALPHA|COUNTY_NAME|PRIM_LAT_DEC|PRIM_LONG_DEC" & vbLf &
                                      "1|Equator Rock|Summit|XX|Alpha|0.0|15.0" & vbLf &
                                      "2|Rock Creek|Stream|YY|Beta|1.0|15.0" & vbLf &
@@ -449,7 +449,7 @@ Public Class MisSurTests
 
     <Fact>
     Public Sub SurLidarEdit_ReclassifiesListedClassesInsideTheWindow()
-        Dim SrcFil As String = IO.Path.Combine(IO.Path.GetTempPath, "MisSurLid.las")
+        Dim SrcFil As String = IO.Path.Combine(IO.Path.GetTempPath, "SurfaceSectionLid.las")
         ' Two inside the window, one of them class 1, and one outside.
         WriteLas(SrcFil, {5, 5, 1, 1}, {6, 6, 1, 7}, {50, 50, 1, 1})
         Dim OutFil As String
@@ -458,7 +458,7 @@ Public Class MisSurTests
             Frm.Show()
             Edt.FilNam.Text = SrcFil
             OutFil = Edt.OutNam.Text
-            Assert.EndsWith("MisSurLid_Edit.las", OutFil)
+            Assert.EndsWith("SurfaceSectionLid_Edit.las", OutFil)
             Edt.OldCls.Text = "1"
             Edt.NewCls.Value = 2
             Console.SetIn(New IO.StringReader("1,1" & vbLf & "10,10" & vbLf))
