@@ -3,8 +3,8 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Map file jobs that failed here when tried by use, run behind their licence checks.</summary>
-Public Class MoreFaultTests
+''' <summary>The map export dialog writing OSM, GML, FLT and PLN files that read back, run behind its licence check.</summary>
+Public Class MapExportFormatTests
 
     ' MapFilExp: a 3D line exported by the dialog to OSM (its ways carry the login name when
     ' USERS1 is empty), GML (well formed, the id on the LineString) and FLT and PLN, whose
@@ -15,7 +15,7 @@ Public Class MoreFaultTests
         Dim VtxLst As New List(Of Point3d) From {New Point3d(500000, 5000000, 1), New Point3d(500010, 5000000, 2), New Point3d(500010, 5000010, 3)}
         Dim FigPly As New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection(VtxLst.ToArray()), False)
         Dim FigHnd = AddEnt(FigPly)
-        Dim FilBas = Path.Combine(Path.GetTempPath(), "MoreFault_" & Guid.NewGuid().ToString("N"))
+        Dim FilBas = Path.Combine(Path.GetTempPath(), "MapExport_" & Guid.NewGuid().ToString("N"))
         For Each FilExt In {".osm", ".gml", ".flt", ".pln"}
             Using Dlg As New TorneTix.MapExport
                 Dlg.Show()
