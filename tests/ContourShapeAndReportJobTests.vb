@@ -2,8 +2,8 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>The joined jobs still untested, run behind their licence checks as a licensed user reaches them.</summary>
-Public Class MoreJobsTests
+''' <summary>The contour, shapefile read, parcel, figure and parcel report, symbol manager and extended data jobs, run behind their licence checks as a licensed user reaches them.</summary>
+Public Class ContourShapeAndReportJobTests
 
     Private Shared Function Db() As Database
         Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
@@ -29,7 +29,7 @@ Public Class MoreJobsTests
     ' Writes a shapefile of the type through the plug-in's ShapeFile: one field, one record per ring.
     Private Shared Function WriteShape(ByVal ShpTyp As TorneTix.ShapeSupport.ShapeType, ByVal FldNam As String, ByVal RecLst As List(Of KeyValuePair(Of String, Point3d()))) As String
         ' A folder of its own keeps the file dialog's listing short.
-        Dim ShpPth As String = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "TorneTixMoreJobs")).FullName, "MJT" & Guid.NewGuid().ToString("N").Substring(0, 8) & ".shp")
+        Dim ShpPth As String = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "TorneTixShapeRead")).FullName, "Shp" & Guid.NewGuid().ToString("N").Substring(0, 8) & ".shp")
         Using ShpFil As New TorneTix.ShapeFile
             ShpFil.Create(ShpPth, ShpTyp)
             ShpFil.AddField(FldNam, "C", 16)
