@@ -2,12 +2,12 @@ Imports Xunit
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-''' <summary>Jobs once thrown off by a slip in the plug-in or a Support member read against its callers (issue 11), run as a licensed user reaches them, at X 150000..159999 (the cells of DrwThiPol in 0..100, where the slip showed).</summary>
-Public Class SlipJobsTests
+''' <summary>Surface, LiDAR conversion, parcel, point rotation, label and Thiessen polygon jobs, run as a licensed user reaches them, at X 150000..159999 (the cells of DrwThiPol in 0..100).</summary>
+Public Class SurfaceParcelAndLabelJobTests
 
     ' A file path in the class's own temp folder, any old copy removed.
     Private Shared Function TmpFil(ByVal FilNam As String) As String
-        Dim FilPth As String = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "SlipJobsTests")).FullName, FilNam)
+        Dim FilPth As String = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "SurfaceParcelAndLabelJobTests")).FullName, FilNam)
         If IO.File.Exists(FilPth) Then IO.File.Delete(FilPth)
         Return FilPth
     End Function
