@@ -3,13 +3,13 @@ Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
 ''' <summary>LiDAR ground and plot commands (SurLidGnd, SurLidPlt) and the surface plot, shapefile and web elevation dialogs (AppCommand.PrjToGen), run as a licensed user reaches them; web tiles come from a cache folder of the class's own, never the network.</summary>
-Public Class CmdJobsSur2Tests
+Public Class LidarAndSurfacePlotCommandTests
 
 #Region "Helpers"
 
     ' The class's own temp folder (kept short for Mono's file dialog).
     Private Shared Function TmpDir() As String
-        Return IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "CmdJobsSur2Tests")).FullName
+        Return IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "LidarAndSurfacePlotCommandTests")).FullName
     End Function
 
     ' A file path in the temp folder, any old copy removed.
