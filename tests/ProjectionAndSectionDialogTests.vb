@@ -503,6 +503,7 @@ Public Class ProjectionAndSectionDialogTests
         Assert.Equal(2, VtxLst.Count)
         Assert.Equal({50.0, 50.0}, VtxLst.Select(Function(v) Math.Round(v.X, 6)).ToArray)
         Assert.Equal(New Double() {101, 103}, VtxLst.OrderBy(Function(v) v.Y).Select(Function(v) Math.Round(v.Z, 6)).ToArray)
+        EraseSection(SecPly)
     End Sub
 
     ' SecSmpLid in chain order: from the first point along the line, each next vertex is the
