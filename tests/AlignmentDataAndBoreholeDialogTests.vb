@@ -48,7 +48,7 @@ Public Class AlignmentDataAndBoreholeDialogTests
     Public Sub DrwSlopeLines_DrawsOneLinePerStation()
         Dim PriHnd As String = AddLine(New Point3d(1000, 0, 0), New Point3d(1050, 0, 10))
         Dim SecHnd As String = AddLine(New Point3d(1000, 10, 0), New Point3d(1050, 10, 5))
-        Dim OldCnt As Integer = Db.StubObjects().OfType(Of Line)().Count(Function(l) l.Layer = "DLG009A-SLOPE")
+        Dim OldCnt As Integer = Db.StubObjects().OfType(Of Line)().Count(Function(l) l.Layer = "SLOPE-LINES")
         Using Dlg As New TorneTix.DrwSlopeLines
             Dlg.Show()
             Console.SetIn(New IO.StringReader(PriHnd & vbLf))
@@ -57,12 +57,12 @@ Public Class AlignmentDataAndBoreholeDialogTests
             Dlg.SecSel.PerformClick()
             Dlg.BegEnd.Checked = True : Dlg.GrpGeo.Checked = False
             Dlg.TypEmb.Checked = False : Dlg.TypSlp.Checked = False
-            Dlg.DrwLay.Text = "DLG009A-SLOPE"
+            Dlg.DrwLay.Text = "SLOPE-LINES"
             Dlg.BegSta.Text = "0" : Dlg.LinSpc.Text = "20" : Dlg.MaxLen.Text = "100"
             Dlg.Accept.PerformClick()
         End Using
         ' Stations 0, 20, 40 and 50, each a line from the primary to the secondary line.
-        Dim NewLin = Db.StubObjects().OfType(Of Line)().Where(Function(l) l.Layer = "DLG009A-SLOPE").ToList()
+        Dim NewLin = Db.StubObjects().OfType(Of Line)().Where(Function(l) l.Layer = "SLOPE-LINES").ToList()
         Assert.Equal(4, NewLin.Count - OldCnt)
         Assert.Contains(NewLin, Function(l) l.StartPoint.DistanceTo(New Point3d(1040, 0, 8)) < 0.001 AndAlso l.EndPoint.DistanceTo(New Point3d(1040, 10, 4)) < 0.001)
         Assert.Contains(NewLin, Function(l) l.StartPoint.DistanceTo(New Point3d(1050, 0, 10)) < 0.001 AndAlso l.EndPoint.DistanceTo(New Point3d(1050, 10, 5)) < 0.001)
@@ -550,11 +550,11 @@ Public Class AlignmentDataAndBoreholeDialogTests
         Using Dlg As New TorneTix.ImgSymbols
             Dlg.Show()
             Dlg.ImgLst.Items.Add(ImgFil) : Dlg.ImgLst.Items.Add(BlnFil)
-            Dlg.BlkLst.Text = "GpsCamera" : Dlg.SymLay.Text = "DLG009A-IMG"
+            Dlg.BlkLst.Text = "GpsCamera" : Dlg.SymLay.Text = "PHOTO-SYMBOLS"
             Dlg.SymScl.Value = 2D : Dlg.UseElv.Checked = True : Dlg.RelLnk.Checked = False
             Dlg.Accept.PerformClick()
         End Using
-        Dim SymLst = Db.StubObjects().OfType(Of BlockReference)().Where(Function(r) Not r.IsErased AndAlso r.Layer = "DLG009A-IMG" AndAlso r.Hyperlinks.Count > 0 AndAlso IO.Path.GetDirectoryName(r.Hyperlinks(0).Name) = IO.Path.GetDirectoryName(ImgFil)).ToList
+        Dim SymLst = Db.StubObjects().OfType(Of BlockReference)().Where(Function(r) Not r.IsErased AndAlso r.Layer = "PHOTO-SYMBOLS" AndAlso r.Hyperlinks.Count > 0 AndAlso IO.Path.GetDirectoryName(r.Hyperlinks(0).Name) = IO.Path.GetDirectoryName(ImgFil)).ToList
         Assert.Single(SymLst)
         Assert.Equal(ImgFil, SymLst(0).Hyperlinks(0).Name)
         Assert.Equal(500000.0, SymLst(0).Position.X, 2)

@@ -282,7 +282,7 @@ Public Class FigureCommandTests
 
     <Fact>
     Public Sub SelectBy_AndTagEdit_WorkOnTheFigureTags()
-        Dim FigHnd = AddFig(False, False, {P(1300, 0), P(1310, 0)}, FigNam:="MISFIG-FENCE")
+        Dim FigHnd = AddFig(False, False, {P(1300, 0), P(1310, 0)}, FigNam:="FENCE")
         RunJob(AddressOf FigCmdUtils.TagEdit, FigHnd, "desc", "chain link", "")
         ' The stand-in keeps no implied selection: the count echoed tells what was selected.
         Dim OldOut = Console.Out, OutStr As New IO.StringWriter
@@ -297,9 +297,9 @@ Public Class FigureCommandTests
 
     <Fact>
     Public Sub Commit_ThenSnap_PutsVerticesOnThePoints()
-        Dim FigHnd = AddFig(True, False, {P(1400, 0, 1), P(1410, 0, 2)}, FigNam:="MISFIG-BOC")
+        Dim FigHnd = AddFig(True, False, {P(1400, 0, 1), P(1410, 0, 2)}, FigNam:="BOC")
         RunJob(AddressOf FigCmdUtils.Commit, FigHnd)
-        Dim SvyLst = Points.GetAll().Where(Function(p) p.RawDescription = "MISFIG-BOC").ToList()
+        Dim SvyLst = Points.GetAll().Where(Function(p) p.RawDescription = "BOC").ToList()
         Assert.Equal(2, SvyLst.Count)
         Dim NxtHnd = AddFig(True, False, {P(1400.05, 0.05, 0), P(1405, 5, 0)})
         RunJob(AddressOf FigCmdUtils.Snap, NxtHnd, "0.1")

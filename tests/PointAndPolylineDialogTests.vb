@@ -178,13 +178,13 @@ Public Class PointAndPolylineDialogTests
         Dim MinPln As Polyline = AddPline(90.0, New Point2d(6000, 5), New Point2d(6010, 5))
         Using Dlg As New TorneTix.PlcIndexLayer
             Dlg.Show()
-            Dlg.MajInt.Text = "20" : Dlg.MajLay.Text = "DLG009B-MAJ" : Dlg.MinLay.Text = "DLG009B-MIN"
+            Dlg.MajInt.Text = "20" : Dlg.MajLay.Text = "CONTOUR-MAJ" : Dlg.MinLay.Text = "CONTOUR-MIN"
             Console.SetIn(New IO.StringReader(MajPln.Handle.ToString() & " " & MinPln.Handle.ToString() & vbLf))
             Dlg.SelPol.PerformClick()
             Dlg.Accept.PerformClick()
         End Using
-        Assert.Equal("DLG009B-MAJ", MajPln.Layer)
-        Assert.Equal("DLG009B-MIN", MinPln.Layer)
+        Assert.Equal("CONTOUR-MAJ", MajPln.Layer)
+        Assert.Equal("CONTOUR-MIN", MinPln.Layer)
     End Sub
 
     <Fact>
