@@ -9,7 +9,7 @@ Public Class LidarAndSurfacePlotCommandTests
 
     ' The class's own temp folder (kept short for Mono's file dialog).
     Private Shared Function TmpDir() As String
-        Return IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "LidarAndSurfacePlotCommandTests")).FullName
+        Return IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "LidarPlotTests")).FullName
     End Function
 
     ' A file path in the temp folder, any old copy removed.
