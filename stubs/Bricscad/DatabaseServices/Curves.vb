@@ -1,4 +1,4 @@
-' Stand-in for the BricsCAD host's Teigha.DatabaseServices curves (line, arc, circle, polylines),
+' Stand-in for the BricsCAD host's Teigha.DatabaseServices curves (line, arc, circle, spline, polylines),
 ' each made of line and arc pieces so that parameters, distances and closest points are exact.
 ' Written from the plug-in's calls.
 Imports Teigha.Geometry
@@ -447,6 +447,50 @@ Namespace Teigha.DatabaseServices
         End Function
         Public Overrides Function ToString() As String
             Return "centre " & StubFmt(Center) & " r " & Radius.ToString("0.###", Globalization.CultureInfo.InvariantCulture)
+        End Function
+    End Class
+
+    ''' <summary>A spline through fit points, measured along straight pieces between them.</summary>
+    Partial Public Class Spline
+        Inherits Curve
+        Private m_Fit As New List(Of Point3d)
+        Public Property Degree As Integer = 3
+        Public Sub New()
+        End Sub
+        Public Sub New(fitPoints As Point3dCollection, order As Integer, fitTolerance As Double)
+            For Each Pnt As Point3d In fitPoints
+                m_Fit.Add(Pnt)
+            Next
+            Degree = Math.Max(1, order - 1)
+        End Sub
+        Public ReadOnly Property NumFitPoints As Integer
+            Get
+                Return m_Fit.Count
+            End Get
+        End Property
+        Public Function GetFitPointAt(index As Integer) As Point3d
+            Return m_Fit(index)
+        End Function
+        Friend Overrides Function Pieces() As List(Of CrvPiece)
+            Dim PcsLst As New List(Of CrvPiece)
+            If m_Fit.Count = 0 Then Throw New Teigha.Runtime.Exception(ErrorStatus.InvalidInput)
+            If m_Fit.Count = 1 Then
+                PcsLst.Add(CrvPiece.Line(m_Fit(0), m_Fit(0), 0, 0))
+                Return PcsLst
+            End If
+            For i = 0 To m_Fit.Count - 2
+                PcsLst.Add(CrvPiece.Line(m_Fit(i), m_Fit(i + 1), i, i + 1))
+            Next
+            Return PcsLst
+        End Function
+        Public Overrides Sub TransformBy(transform As Matrix3d)
+            m_Fit = m_Fit.Select(Function(p) p.TransformBy(transform)).ToList()
+        End Sub
+        Protected Overrides Sub CloneParts()
+            m_Fit = New List(Of Point3d)(m_Fit)
+        End Sub
+        Public Overrides Function ToString() As String
+            Return "spline " & String.Join(" ", m_Fit.Select(Function(p) StubFmt(p)))
         End Function
     End Class
 

@@ -1,5 +1,5 @@
-' Stand-in for the BricsCAD host's Teigha.DatabaseServices: objects, entities, xdata buffers and
-' extents. Written from the plug-in's calls.
+' Stand-in for the BricsCAD host's Teigha.DatabaseServices: objects with their fields, entities,
+' xdata buffers and extents. Written from the plug-in's calls.
 Imports Teigha.Geometry
 Imports Teigha.Runtime
 Imports Teigha.Colors
@@ -257,6 +257,37 @@ Namespace Teigha.DatabaseServices
 
         Public Overrides Function ToString() As String
             Return Me.GetType().Name
+        End Function
+        Private m_Fields As Dictionary(Of String, Field)
+        Public ReadOnly Property HasFields As Boolean
+            Get
+                Return m_Fields IsNot Nothing AndAlso m_Fields.Count > 0
+            End Get
+        End Property
+        Public Function SetField(propertyName As String, field As Field) As ObjectId
+            If m_Fields Is Nothing Then m_Fields = New Dictionary(Of String, Field)(StringComparer.OrdinalIgnoreCase)
+            m_Fields(propertyName) = field
+            If Database Is Nothing Then Return field.ObjectId
+            ' In a drawing the field is kept in the object's extension dictionary, under ACAD_FIELD by its property.
+            CreateExtensionDictionary()
+            Dim ExtDic As DBDictionary = m_ExtDic.m_Obj
+            If Not ExtDic.Contains("ACAD_FIELD") Then ExtDic.SetAt("ACAD_FIELD", New DBDictionary())
+            Return DirectCast(ExtDic.GetAt("ACAD_FIELD").m_Obj, DBDictionary).SetAt(propertyName, field)
+        End Function
+        Public Function SetField(field As Field) As ObjectId
+            Return SetField("TEXT", field)
+        End Function
+        Public Function GetField(propertyName As String) As ObjectId
+            If m_Fields Is Nothing OrElse Not m_Fields.ContainsKey(propertyName) Then Return ObjectId.Null
+            Return m_Fields(propertyName).ObjectId
+        End Function
+        Public Function GetField() As ObjectId
+            Return GetField("TEXT")
+        End Function
+        ''' <summary>The fields by the property they fill (stand-in helper for the text they give).</summary>
+        Public Function StubFields() As Dictionary(Of String, Field)
+            If m_Fields Is Nothing Then Return New Dictionary(Of String, Field)
+            Return m_Fields
         End Function
     End Class
 

@@ -355,6 +355,37 @@ Namespace Teigha.DatabaseServices
 
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
+        ''' <summary>
+        ''' Copies the model space of another database into this one as a block definition of the
+        ''' given name (an existing definition of that name is replaced in content), with the fields
+        ''' of its entities and the dynamic properties of that space.
+        ''' </summary>
+        Public Function Insert(blockName As String, dataBase As Database, preserveSourceDatabase As Boolean) As ObjectId
+            Dim BlkTbl As BlockTable = BlockTableId.m_Obj
+            Dim BlkRec As BlockTableRecord
+            If BlkTbl.Has(blockName) Then
+                BlkRec = BlkTbl(blockName).m_Obj
+                For Each OldOid In BlkRec.EntIds.ToList()
+                    OldOid.m_Obj.Erase(True)
+                Next
+            Else
+                BlkRec = New BlockTableRecord() With {.Name = blockName}
+                BlkTbl.Add(BlkRec)
+            End If
+            Dim SrcTbl As BlockTable = dataBase.BlockTableId.m_Obj
+            Dim SrcSpc As BlockTableRecord = SrcTbl(BlockTableRecord.ModelSpace).m_Obj
+            For Each SrcOid In SrcSpc.EntIds.Where(Function(i) Not i.IsErased).ToList()
+                Dim NewEnt = DirectCast(DirectCast(SrcOid.m_Obj, Entity).Clone(), Entity)
+                BlkRec.AppendEntity(NewEnt)
+                NewEnt.StubCopyFields(SrcOid.m_Obj)
+            Next
+            ' A drawing saved with dynamic properties defines a dynamic block.
+            BlkRec.StubDynamicProperties.Clear()
+            For Each SrcPrp In SrcSpc.StubDynamicProperties
+                BlkRec.StubDynamicProperties.Add(New DynamicBlockReferenceProperty With {.PropertyName = SrcPrp.PropertyName, .Value = SrcPrp.Value, .ReadOnly = SrcPrp.ReadOnly, .Description = SrcPrp.Description})
+            Next
+            Return BlkRec.ObjectId
+        End Function
     End Class
 
     Public Enum UnitsValue

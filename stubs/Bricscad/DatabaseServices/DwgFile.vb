@@ -26,6 +26,15 @@ Namespace Teigha.DatabaseServices
             End Try
             Me.Filename = fileName
         End Sub
+        ''' <summary>
+        ''' Reads a drawing file into this database. The stand-in has no reader for the DWG format: it
+        ''' reads the drawings SaveAs writes in its own form (DwgFile.vb); a missing file raises
+        ''' FileNotFoundException, any other file NotApplicable.
+        ''' </summary>
+        Public Sub ReadDwgFile(fileName As String, fileSharing As IO.FileShare, allowCPConversion As Boolean, password As String)
+            If Not IO.File.Exists(fileName) Then Throw New IO.FileNotFoundException("Drawing file not found.", fileName)
+            StubReadFile(fileName)
+        End Sub
     End Class
 
     ''' <summary>

@@ -511,6 +511,33 @@ Namespace Teigha.DatabaseServices
         Public Overrides Function ToString() As String
             Return "block " & Name & " at " & StubFmt(Position) & " rot " & Rotation.ToString("0.####", Globalization.CultureInfo.InvariantCulture)
         End Function
+        Private m_DynPrp As DynamicBlockReferencePropertyCollection
+        ''' <summary>The properties of a dynamic block's reference (its own copies of the definition's); empty for a plain block.</summary>
+        Public ReadOnly Property DynamicBlockReferencePropertyCollection As DynamicBlockReferencePropertyCollection
+            Get
+                If m_DynPrp Is Nothing Then
+                    m_DynPrp = New DynamicBlockReferencePropertyCollection()
+                    If IsDynamicBlock Then
+                        For Each DefPrp In DirectCast(BlockTableRecord.m_Obj, BlockTableRecord).StubDynamicProperties
+                            m_DynPrp.Add(New DynamicBlockReferenceProperty With {.PropertyName = DefPrp.PropertyName, .Value = DefPrp.Value, .ReadOnly = DefPrp.ReadOnly, .Description = DefPrp.Description})
+                        Next
+                    End If
+                End If
+                Return m_DynPrp
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A named value of a dynamic block reference.</summary>
+    Partial Public Class DynamicBlockReferenceProperty
+        Public Property PropertyName As String = ""
+        Public Property Value As Object
+        Public Property [ReadOnly] As Boolean
+        Public Property Description As String = ""
+    End Class
+
+    Partial Public Class DynamicBlockReferencePropertyCollection
+        Inherits System.Collections.ObjectModel.Collection(Of DynamicBlockReferenceProperty)
     End Class
 
     Partial Public Class Face

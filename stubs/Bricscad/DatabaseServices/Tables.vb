@@ -1,5 +1,5 @@
-' Stand-in for the BricsCAD host's Teigha.DatabaseServices symbol tables, dictionaries, xrecords
-' and groups. Written from the plug-in's calls.
+' Stand-in for the BricsCAD host's Teigha.DatabaseServices symbol tables, dictionaries, xrecords,
+' groups and the draw order of a block. Written from the plug-in's calls.
 Imports Teigha.Geometry
 Imports Teigha.Runtime
 
@@ -156,6 +156,35 @@ Namespace Teigha.DatabaseServices
         End Function
         Public Function GetAnonymousBlockIds() As ObjectIdCollection
             Return New ObjectIdCollection()
+        End Function
+        Private m_DrwOrd As DrawOrderTable
+        Public ReadOnly Property DrawOrderTableId As ObjectId
+            Get
+                If m_DrwOrd Is Nothing Then m_DrwOrd = New DrawOrderTable() With {.Owner = Me}
+                If Database IsNot Nothing AndAlso m_DrwOrd.Database Is Nothing Then Database.AddObject(m_DrwOrd, ObjectId)
+                Return m_DrwOrd.ObjectId
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>The drawing order of a block's entities, kept as the order of the block's list.</summary>
+    Partial Public Class DrawOrderTable
+        Inherits DBObject
+        Friend Owner As BlockTableRecord
+        Public Sub MoveToTop(objectIds As ObjectIdCollection)
+            For Each Oid In objectIds
+                If Owner.EntIds.Remove(Oid) Then Owner.EntIds.Add(Oid)
+            Next
+        End Sub
+        Public Sub MoveToBottom(objectIds As ObjectIdCollection)
+            Dim Ids = objectIds.Where(Function(i) Owner.EntIds.Contains(i)).ToList()
+            For Each Oid In Ids
+                Owner.EntIds.Remove(Oid)
+            Next
+            Owner.EntIds.InsertRange(0, Ids)
+        End Sub
+        Public Function GetFullDrawOrder(honorSortentsMask As Byte) As ObjectIdCollection
+            Return New ObjectIdCollection(Owner.EntIds.Where(Function(i) Not i.IsErased).ToArray())
         End Function
     End Class
 
