@@ -386,6 +386,10 @@ Namespace Teigha.DatabaseServices
             Next
             Return BlkRec.ObjectId
         End Function
+        ''' <summary>Linear units: 2 decimal.</summary>
+        Public Property Lunits As Integer = 2
+        ''' <summary>Decimal places of linear values.</summary>
+        Public Property Luprec As Integer = 4
     End Class
 
     Public Enum UnitsValue

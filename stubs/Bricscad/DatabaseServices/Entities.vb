@@ -50,6 +50,14 @@ Namespace Teigha.DatabaseServices
         End Sub
     End Class
 
+    Partial Public Class Int32Collection
+        Inherits System.Collections.ObjectModel.Collection(Of Integer)
+        Public Sub New()
+        End Sub
+        Public Sub New(capacity As Integer)
+        End Sub
+    End Class
+
     Partial Public MustInherit Class Entity
         Inherits DBObject
         Public Property Layer As String = "0"
@@ -582,6 +590,42 @@ Namespace Teigha.DatabaseServices
             Dim FldVis = GetType(Face).GetField("m_Vis", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
             FldVis.SetValue(Me, DirectCast(m_Vis.Clone(), Boolean()))
         End Sub
+    End Class
+
+    ''' <summary>A dimension measured between two extension line points, its line through a third.</summary>
+    Partial Public Class AlignedDimension
+        Inherits Entity
+        Public Property XLine1Point As Point3d
+        Public Property XLine2Point As Point3d
+        Public Property DimLinePoint As Point3d
+        Public Property DimensionText As String = ""
+        Public Property DimensionStyle As ObjectId
+        Public Property TextPosition As Point3d
+        Public Sub New()
+        End Sub
+        Public Sub New(xLine1Point As Point3d, xLine2Point As Point3d, dimLinePoint As Point3d, dimensionText As String, dimensionStyle As ObjectId)
+            Me.XLine1Point = xLine1Point
+            Me.XLine2Point = xLine2Point
+            Me.DimLinePoint = dimLinePoint
+            Me.DimensionText = dimensionText
+            Me.DimensionStyle = dimensionStyle
+        End Sub
+        Public ReadOnly Property Measurement As Double
+            Get
+                Return XLine1Point.DistanceTo(XLine2Point)
+            End Get
+        End Property
+        Protected Overrides Function StubPoints() As IEnumerable(Of Point3d)
+            Return {XLine1Point, XLine2Point, DimLinePoint}
+        End Function
+        Public Overrides Sub TransformBy(transform As Matrix3d)
+            XLine1Point = XLine1Point.TransformBy(transform)
+            XLine2Point = XLine2Point.TransformBy(transform)
+            DimLinePoint = DimLinePoint.TransformBy(transform)
+        End Sub
+        Public Overrides Function ToString() As String
+            Return StubFmt(XLine1Point) & "-" & StubFmt(XLine2Point) & " """ & DimensionText & """"
+        End Function
     End Class
 
 End Namespace

@@ -92,6 +92,10 @@ Namespace Teigha.DatabaseServices
         Public Overrides Function ToString() As String
             Return "mleader " & String.Join(" ", m_Lns.SelectMany(Function(l) l).Select(Function(p) StubFmt(p))) & If(MText Is Nothing, "", " " & MText.ToString())
         End Function
+        ''' <summary>Vertex VertexIndex of leader line LeaderLineIndex.</summary>
+        Public Function GetVertex(leaderLineIndex As Integer, vertexIndex As Integer) As Point3d
+            Return m_Lns(leaderLineIndex)(vertexIndex)
+        End Function
     End Class
 
 End Namespace

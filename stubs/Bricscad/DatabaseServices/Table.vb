@@ -33,6 +33,7 @@ Namespace Teigha.DatabaseServices
         Friend Function MemberwiseCloneCell() As Object
             Return MemberwiseClone()
         End Function
+        Public Property Style As String = ""
     End Class
 
     Public Enum CellAlignment

@@ -301,6 +301,13 @@ Namespace Teigha.DatabaseServices
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return m_Ent.Where(Function(e) Not e.Value.IsErased).Select(Function(e) New DictionaryEntry(e.Key, e.Value)).ToList().GetEnumerator()
         End Function
+        ''' <summary>Renames an entry, keeping its object.</summary>
+        Public Sub SetName(oldName As String, newName As String)
+            If Contains(newName) Then Throw New Teigha.Runtime.Exception(Teigha.Runtime.ErrorStatus.DuplicateKey)
+            Dim Oid As ObjectId = GetAt(oldName)
+            Remove(oldName)
+            m_Ent.Add(New KeyValuePair(Of String, ObjectId)(newName, Oid))
+        End Sub
     End Class
 
     Partial Public Structure DBDictionaryEntry

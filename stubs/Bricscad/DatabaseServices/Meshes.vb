@@ -1,0 +1,48 @@
+' Stand-in for the BricsCAD host's Teigha.DatabaseServices meshes, with their own geometry.
+' Written from the plug-in's calls.
+Imports Teigha.Geometry
+
+Namespace Teigha.DatabaseServices
+
+    ''' <summary>A mesh of faces over a list of vertices; the face list holds a count and that many vertex indices per face.</summary>
+    Partial Public Class SubDMesh
+        Inherits Entity
+        Private m_Vtx As New List(Of Point3d)
+        Private m_Fac As New List(Of Integer)
+        Public Property SmoothLevel As Integer
+        Public Sub SetSubDMesh(vertexArray As Point3dCollection, indexArray As Int32Collection, smoothLevel As Integer)
+            m_Vtx = vertexArray.Cast(Of Point3d)().ToList()
+            m_Fac = indexArray.ToList()
+            Me.SmoothLevel = smoothLevel
+        End Sub
+        Public ReadOnly Property Vertices As Point3dCollection
+            Get
+                Return New Point3dCollection(m_Vtx.ToArray())
+            End Get
+        End Property
+        Public ReadOnly Property NumberOfFaces As Integer
+            Get
+                Dim FacCnt = 0, Idx = 0
+                While Idx < m_Fac.Count
+                    Idx += m_Fac(Idx) + 1
+                    FacCnt += 1
+                End While
+                Return FacCnt
+            End Get
+        End Property
+        Protected Overrides Function StubPoints() As IEnumerable(Of Point3d)
+            Return m_Vtx
+        End Function
+        Public Overrides Sub TransformBy(transform As Matrix3d)
+            m_Vtx = m_Vtx.Select(Function(p) p.TransformBy(transform)).ToList()
+        End Sub
+        Protected Overrides Sub CloneParts()
+            m_Vtx = New List(Of Point3d)(m_Vtx)
+            m_Fac = New List(Of Integer)(m_Fac)
+        End Sub
+        Public Overrides Function ToString() As String
+            Return m_Vtx.Count & " vertices, " & NumberOfFaces & " faces"
+        End Function
+    End Class
+
+End Namespace
