@@ -227,6 +227,10 @@ Namespace Bricscad.ApplicationServices
                 Return StubComApp.Instance
             End Get
         End Property
+        ' Model space linetype scaling (GenLegends.LtypeLegend reads it): on, as in a new drawing.
+        Shared Sub New()
+            m_SysVar("MSLTSCALE") = 1
+        End Sub
     End Class
 
     ''' <summary>The host's main window: a handle for dialogs to be owned by (none here).</summary>

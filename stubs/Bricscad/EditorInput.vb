@@ -1,6 +1,6 @@
 ' Stand-in for the BricsCAD host's Bricscad.EditorInput: the editor whose prompts read their
-' answers from standard input, one line each, and whose messages go to standard output.
-' Written from the plug-in's calls.
+' answers from standard input, one line each, and whose messages go to standard output, and the
+' jigs that sample through its prompts. Written from the plug-in's calls.
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 Imports Bricscad.ApplicationServices
@@ -949,6 +949,165 @@ Namespace Bricscad.EditorInput
         Public Function PointToWorld(pt As System.Drawing.Point) As Point3d
             Return New Point3d(pt.X, pt.Y, 0)
         End Function
+        ''' <summary>
+        ''' The closed boundary around a seed point: the visible curves of the current space (arcs as
+        ''' chords of at most 5 degrees) are split where they meet, dangling ends are dropped, the
+        ''' faces of the remaining network are walked, and the smallest face holding the seed comes
+        ''' back as a closed polyline (not in the drawing). Empty when no face holds the seed.
+        ''' Islands inside the face are not traced.
+        ''' </summary>
+        Public Function TraceBoundary(seedPoint As Point3d, detectIslands As Boolean) As DBObjectCollection
+            Const Tol As Double = 0.000001
+            ' 1. The pieces of every curve as straight segments
+            Dim Segs As New List(Of Point2d())
+            For Each Obj In m_Doc.Database.StubObjects()
+                Dim Ent = TryCast(Obj, Entity)
+                If Ent Is Nothing OrElse Ent.IsErased OrElse Not Ent.Visible OrElse Ent.OwnerId <> m_Doc.Database.CurrentSpaceId Then Continue For
+                Dim Crvs As New List(Of Curve)
+                If TypeOf Ent Is Curve Then Crvs.Add(DirectCast(Ent, Curve))
+                If TypeOf Ent Is Region Then Crvs.AddRange(DirectCast(Ent, Region).Loops)
+                For Each Crv In Crvs
+                    For Each Pce In Crv.Pieces()
+                        Dim NumChd = If(Pce.IsArc, Math.Max(1, CInt(Math.Ceiling(Math.Abs(Pce.Sweep) / (Math.PI / 36)))), 1)
+                        For k = 0 To NumChd - 1
+                            Dim A = Pce.PointAtFrac(k / NumChd), B = Pce.PointAtFrac((k + 1) / NumChd)
+                            If A.DistanceTo(B) > Tol Then Segs.Add({New Point2d(A.X, A.Y), New Point2d(B.X, B.Y)})
+                        Next
+                    Next
+                Next
+            Next
+            ' 2. Cuts where segments cross or touch (fractions along each)
+            Dim Cuts = Segs.Select(Function(s) New List(Of Double) From {0.0, 1.0}).ToList()
+            For i = 0 To Segs.Count - 1
+                For j = i + 1 To Segs.Count - 1
+                    Dim P = Segs(i)(0), R = Segs(i)(1) - P, Q = Segs(j)(0), S = Segs(j)(1) - Q
+                    Dim Den = R.X * S.Y - R.Y * S.X, QP = Q - P
+                    If Math.Abs(Den) > 0.000000001 * R.Length * S.Length Then
+                        Dim T = (QP.X * S.Y - QP.Y * S.X) / Den, U = (QP.X * R.Y - QP.Y * R.X) / Den
+                        If T > -Tol / R.Length AndAlso T < 1 + Tol / R.Length AndAlso U > -Tol / S.Length AndAlso U < 1 + Tol / S.Length Then
+                            Cuts(i).Add(Math.Min(1, Math.Max(0, T)))
+                            Cuts(j).Add(Math.Min(1, Math.Max(0, U)))
+                        End If
+                    ElseIf Math.Abs(QP.X * R.Y - QP.Y * R.X) <= Tol * R.Length Then
+                        ' Collinear: each cuts the other at its ends
+                        For Each E In {Segs(j)(0), Segs(j)(1)}
+                            Dim T = (E - P).DotProduct(R) / R.DotProduct(R)
+                            If T > 0 AndAlso T < 1 Then Cuts(i).Add(T)
+                        Next
+                        For Each E In {Segs(i)(0), Segs(i)(1)}
+                            Dim U = (E - Q).DotProduct(S) / S.DotProduct(S)
+                            If U > 0 AndAlso U < 1 Then Cuts(j).Add(U)
+                        Next
+                    End If
+                Next
+            Next
+            ' 3. The network: nodes merged within the tolerance, edges between neighbouring cuts
+            Dim Nodes As New List(Of Point2d), Adj As New List(Of HashSet(Of Integer))
+            Dim NodeOf = Function(Pnt As Point2d) As Integer
+                             For n = 0 To Nodes.Count - 1
+                                 If Nodes(n).GetDistanceTo(Pnt) <= Tol * 10 Then Return n
+                             Next
+                             Nodes.Add(Pnt) : Adj.Add(New HashSet(Of Integer))
+                             Return Nodes.Count - 1
+                         End Function
+            For i = 0 To Segs.Count - 1
+                Dim Prv As Integer = -1
+                For Each F In Cuts(i).Distinct().OrderBy(Function(x) x)
+                    Dim Cur = NodeOf(Segs(i)(0) + (Segs(i)(1) - Segs(i)(0)) * F)
+                    If Prv >= 0 AndAlso Prv <> Cur Then Adj(Prv).Add(Cur) : Adj(Cur).Add(Prv)
+                    Prv = Cur
+                Next
+            Next
+            ' Dangling ends bound no face
+            Dim Dng = Enumerable.Range(0, Nodes.Count).Where(Function(n) Adj(n).Count = 1).ToList()
+            Do While Dng.Count > 0
+                Dim N = Dng(Dng.Count - 1) : Dng.RemoveAt(Dng.Count - 1)
+                If Adj(N).Count <> 1 Then Continue Do
+                Dim M = Adj(N).First()
+                Adj(N).Clear() : Adj(M).Remove(N)
+                If Adj(M).Count = 1 Then Dng.Add(M)
+            Loop
+            ' 4. The faces: leave each node by the edge next clockwise from the one arrived on
+            Dim Ordr = Enumerable.Range(0, Nodes.Count).Select(Function(n) Adj(n).OrderBy(Function(m) Math.Atan2(Nodes(m).Y - Nodes(n).Y, Nodes(m).X - Nodes(n).X)).ToList()).ToList()
+            Dim Seen As New HashSet(Of Long), BstLop As List(Of Point2d) = Nothing, BstAre As Double = Double.MaxValue
+            Dim Seed As New Point2d(seedPoint.X, seedPoint.Y)
+            For U0 = 0 To Nodes.Count - 1
+                For Each V0 In Ordr(U0)
+                    If Seen.Contains(CLng(U0) * Nodes.Count + V0) Then Continue For
+                    Dim Lop As New List(Of Point2d), U = U0, V = V0
+                    Do While Seen.Add(CLng(U) * Nodes.Count + V)
+                        Lop.Add(Nodes(U))
+                        Dim Nbr = Ordr(V), Idx = Nbr.IndexOf(U)
+                        Dim W = Nbr((Idx - 1 + Nbr.Count) Mod Nbr.Count)
+                        U = V : V = W
+                    Loop
+                    Dim Are As Double = 0, Ins As Boolean = False
+                    For k = 0 To Lop.Count - 1
+                        Dim A = Lop(k), B = Lop((k + 1) Mod Lop.Count)
+                        Are += (A.X * B.Y - B.X * A.Y) / 2
+                        If (A.Y > Seed.Y) <> (B.Y > Seed.Y) AndAlso Seed.X < A.X + (B.X - A.X) * (Seed.Y - A.Y) / (B.Y - A.Y) Then Ins = Not Ins
+                    Next
+                    If Ins AndAlso Are > 0 AndAlso Are < BstAre Then BstAre = Are : BstLop = Lop
+                Next
+            Next
+            Dim RetCol As New DBObjectCollection()
+            If BstLop Is Nothing Then Return RetCol
+            ' 5. The face as a polyline, points in line with their neighbours left out
+            Dim Pln As New Polyline()
+            For k = 0 To BstLop.Count - 1
+                Dim A = BstLop((k - 1 + BstLop.Count) Mod BstLop.Count), B = BstLop(k), C = BstLop((k + 1) Mod BstLop.Count)
+                If Math.Abs((B - A).X * (C - B).Y - (B - A).Y * (C - B).X) <= 0.0000001 * (B - A).Length * (C - B).Length AndAlso (B - A).DotProduct(C - B) > 0 Then Continue For
+                Pln.AddVertexAt(Pln.NumberOfVertices, B, 0, 0, 0)
+            Next
+            Pln.Closed = True
+            RetCol.Add(Pln)
+            Return RetCol
+        End Function
+    End Class
+
+    Public Enum SamplerStatus
+        OK = 0
+        NoChange = 1
+        Cancel = 2
+    End Enum
+
+    Partial Public Class JigPromptDistanceOptions
+        Public Property Message As String = ""
+        Public Property UseBasePoint As Boolean
+        Public Property BasePoint As Point3d
+        Public Property UserInputControls As UserInputControls
+        Public Sub New(message As String)
+            Me.Message = message
+        End Sub
+    End Class
+
+    ''' <summary>The jig's prompts: each acquisition is one editor prompt (one line of input).</summary>
+    Partial Public Class JigPrompts
+        Private ReadOnly m_Edt As Editor
+        Friend Sub New(edt As Editor)
+            m_Edt = edt
+        End Sub
+        Public Function AcquireDistance(options As JigPromptDistanceOptions) As PromptDoubleResult
+            Dim Opt As New PromptDistanceOptions(options.Message)
+            Opt.UseBasePoint = options.UseBasePoint
+            Opt.BasePoint = options.BasePoint
+            Opt.UserInputControls = options.UserInputControls
+            Return m_Edt.GetDistance(Opt)
+        End Function
+    End Class
+
+    Partial Public MustInherit Class EntityJig
+        Private ReadOnly m_Ent As Entity
+        Protected Sub New(entity As Entity)
+            m_Ent = entity
+        End Sub
+        Protected ReadOnly Property Entity As Entity
+            Get
+                Return m_Ent
+            End Get
+        End Property
+        Protected MustOverride Function Update() As Boolean
+        Protected MustOverride Function Sampler(prompts As JigPrompts) As SamplerStatus
     End Class
 
 End Namespace

@@ -143,6 +143,10 @@ Namespace Teigha.GraphicsInterface
             Me.PitchAndFamily = pitchAndFamily
         End Sub
     End Structure
+
+    Partial Public Class TextStyle
+        Public Property TextSize As Double = 1.0
+    End Class
 End Namespace
 
 Namespace Teigha.DatabaseServices

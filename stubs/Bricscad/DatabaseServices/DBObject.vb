@@ -341,5 +341,24 @@ Namespace Teigha.DatabaseServices
         End Function
     End Structure
 
+    Partial Public Structure Extents2d
+        Private m_Min As Point2d
+        Private m_Max As Point2d
+        Public Sub New(minX As Double, minY As Double, maxX As Double, maxY As Double)
+            m_Min = New Point2d(Math.Min(minX, maxX), Math.Min(minY, maxY))
+            m_Max = New Point2d(Math.Max(minX, maxX), Math.Max(minY, maxY))
+        End Sub
+        Public ReadOnly Property MinPoint As Point2d
+            Get
+                Return m_Min
+            End Get
+        End Property
+        Public ReadOnly Property MaxPoint As Point2d
+            Get
+                Return m_Max
+            End Get
+        End Property
+    End Structure
+
 
 End Namespace

@@ -390,6 +390,14 @@ Namespace Teigha.DatabaseServices
         Public Property Lunits As Integer = 2
         ''' <summary>Decimal places of linear values.</summary>
         Public Property Luprec As Integer = 4
+        ''' <summary>The dictionary of multiline styles (made on first use in the named objects dictionary).</summary>
+        Public ReadOnly Property MLStyleDictionaryId As ObjectId
+            Get
+                Dim NodDic As DBDictionary = NamedObjectsDictionaryId.m_Obj
+                If NodDic.Contains("ACAD_MLINESTYLE") Then Return NodDic.GetAt("ACAD_MLINESTYLE")
+                Return NodDic.SetAt("ACAD_MLINESTYLE", New DBDictionary())
+            End Get
+        End Property
     End Class
 
     Public Enum UnitsValue

@@ -167,6 +167,31 @@ Namespace Teigha.DatabaseServices
         Friend Shared Function StubFmt(p As Point3d) As String
             Return "(" & p.X.ToString("0.###", Globalization.CultureInfo.InvariantCulture) & "," & p.Y.ToString("0.###", Globalization.CultureInfo.InvariantCulture) & "," & p.Z.ToString("0.###", Globalization.CultureInfo.InvariantCulture) & ")"
         End Function
+        Private m_Hyp As HyperLinkCollection
+        Public ReadOnly Property Hyperlinks As HyperLinkCollection
+            Get
+                If m_Hyp Is Nothing Then m_Hyp = New HyperLinkCollection()
+                Return m_Hyp
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A hyperlink on an entity: the target (Name), its text and a place in the target.</summary>
+    Partial Public Class HyperLink
+        Implements IDisposable
+        Public Property Name As String = ""
+        Public Property Description As String = ""
+        Public Property SubLocation As String = ""
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
+    ''' <summary>The hyperlinks of one entity, kept with the entity.</summary>
+    Partial Public Class HyperLinkCollection
+        Inherits System.Collections.ObjectModel.Collection(Of HyperLink)
+        Implements IDisposable
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     Partial Public Structure Transparency

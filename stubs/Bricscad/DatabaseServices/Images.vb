@@ -1,5 +1,5 @@
 ' Stand-in for the BricsCAD host's Teigha.DatabaseServices raster images: the image definition
-' (a file and its pixel size) and the placed image. Written from the plug-in's calls.
+' (a file and its pixel size), the placed image and the wipeout. Written from the plug-in's calls.
 Imports Teigha.Geometry
 
 Namespace Teigha.DatabaseServices
@@ -76,6 +76,37 @@ Namespace Teigha.DatabaseServices
         End Sub
         Public Overrides Function ToString() As String
             Return "image " & String.Join(" ", StubPoints().Select(Function(p) StubFmt(p)))
+        End Function
+    End Class
+
+    ''' <summary>A wipeout: a closed frame of points in a plane that hides what lies behind it.</summary>
+    Partial Public Class Wipeout
+        Inherits RasterImage
+        Private m_Frm As New List(Of Point3d)
+        Public Sub New()
+        End Sub
+        ''' <summary>Sets the frame from points in the plane of the normal (closed by repeating the first).</summary>
+        Public Sub SetFrom(points As Point2dCollection, normal As Vector3d)
+            m_Frm = New List(Of Point3d)
+            For Each Pnt As Point2d In points
+                m_Frm.Add(New Point3d(Pnt.X, Pnt.Y, 0))
+            Next
+        End Sub
+        Public Function GetFrame() As Point3dCollection
+            Dim PntCol As New Point3dCollection()
+            For Each Pnt In m_Frm
+                PntCol.Add(Pnt)
+            Next
+            Return PntCol
+        End Function
+        Protected Overrides Function StubPoints() As IEnumerable(Of Point3d)
+            Return m_Frm
+        End Function
+        Public Overrides Sub TransformBy(transform As Matrix3d)
+            m_Frm = m_Frm.Select(Function(p) p.TransformBy(transform)).ToList()
+        End Sub
+        Public Overrides Function ToString() As String
+            Return "wipeout " & m_Frm.Count & " points"
         End Function
     End Class
 

@@ -1,4 +1,5 @@
-' Stand-in for the BricsCAD host's Teigha.DatabaseServices multilines. Written from the plug-in's calls.
+' Stand-in for the BricsCAD host's Teigha.DatabaseServices multilines and their styles. Written from
+' the plug-in's calls.
 Imports Teigha.Geometry
 
 Namespace Teigha.DatabaseServices
@@ -37,6 +38,50 @@ Namespace Teigha.DatabaseServices
         End Sub
         Protected Overrides Sub CloneParts()
             m_Vtx = New List(Of Point3d)(m_Vtx)
+        End Sub
+    End Class
+
+    ''' <summary>One line of a multiline style: its offset from the middle, colour and linetype.</summary>
+    Partial Public Class MlineStyleElement
+        Public Property Offset As Double
+        Public Property Color As Teigha.Colors.Color
+        Public Property LinetypeId As ObjectId
+        Public Sub New(offset As Double, color As Teigha.Colors.Color, linetypeId As ObjectId)
+            Me.Offset = offset
+            Me.Color = color
+            Me.LinetypeId = linetypeId
+        End Sub
+    End Class
+
+    Partial Public Class MlineStyleElementCollection
+        Inherits System.Collections.ObjectModel.Collection(Of MlineStyleElement)
+        ''' <summary>Adds an element; the lines stay sorted by offset, highest first.</summary>
+        Public Overloads Function Add(element As MlineStyleElement, checkIfReferenced As Boolean) As Integer
+            Dim Idx = 0
+            While Idx < Count AndAlso Item(Idx).Offset >= element.Offset
+                Idx += 1
+            End While
+            Insert(Idx, element)
+            Return Idx
+        End Function
+    End Class
+
+    ''' <summary>A multiline style: its lines and how the ends are capped.</summary>
+    Partial Public Class MlineStyle
+        Inherits DBObject
+        Public Property Name As String = ""
+        Public Property Description As String = ""
+        Public Property StartAngle As Double = Math.PI / 2
+        Public Property EndAngle As Double = Math.PI / 2
+        Public Property StartInnerArcs As Boolean
+        Public Property EndInnerArcs As Boolean
+        Public Property StartSquareCap As Boolean
+        Public Property EndSquareCap As Boolean
+        Public Property StartRoundCap As Boolean
+        Public Property EndRoundCap As Boolean
+        Public Property Filled As Boolean
+        Public ReadOnly Property Elements As New MlineStyleElementCollection()
+        Public Sub New()
         End Sub
     End Class
 

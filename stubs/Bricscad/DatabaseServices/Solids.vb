@@ -109,4 +109,50 @@ Namespace Teigha.DatabaseServices
         End Sub
     End Class
 
+    ''' <summary>A 3D solid, kept as the corner and ring points of its shape (for extents and transforms).</summary>
+    Partial Public Class Solid3d
+        Inherits Entity
+        Private m_Pts As New List(Of Point3d)
+        Public Sub New()
+        End Sub
+        ''' <summary>Sweeps the region's loops along its normal by the height; taper narrows the top.</summary>
+        Public Sub Extrude(region As Region, height As Double, taperAngle As Double)
+            ' The loops' corners, and their arcs by 10-degree steps (a circle is two half arcs).
+            Dim BasPts = region.Loops.SelectMany(Function(l) l.Pieces().SelectMany(Function(p) Enumerable.Range(0, If(p.IsArc, 18, 1)).Select(Function(k) p.PointAtFrac(k / If(p.IsArc, 18, 1))))).ToList()
+            If BasPts.Count = 0 Then Throw New Teigha.Runtime.Exception(Teigha.Runtime.ErrorStatus.InvalidInput)
+            Dim CenPnt = New Point3d(BasPts.Average(Function(p) p.X), BasPts.Average(Function(p) p.Y), BasPts.Average(Function(p) p.Z))
+            ' The flat loops are turned about their centre into the plane of the region's normal.
+            Dim NrmVec = region.Normal.GetNormal()
+            BasPts = BasPts.Select(Function(p) CenPnt + (p - CenPnt).TransformBy(Matrix3d.PlaneToWorld(NrmVec))).ToList()
+            Dim TopOfs = height * Math.Tan(taperAngle)
+            m_Pts = New List(Of Point3d)(BasPts)
+            For Each Pnt In BasPts
+                Dim RadVec = Pnt - CenPnt
+                Dim TopVec = If(RadVec.Length > 0, RadVec * Math.Max(0, (RadVec.Length - TopOfs) / RadVec.Length), RadVec)
+                m_Pts.Add(CenPnt + TopVec + NrmVec * height)
+            Next
+        End Sub
+        ''' <summary>A frustum on the Z axis, centred on the origin: base radii x and y, top radius in x.</summary>
+        Public Sub CreateFrustum(height As Double, xRadius As Double, yRadius As Double, topXRadius As Double)
+            Dim TopY = If(xRadius <> 0, yRadius * topXRadius / xRadius, topXRadius)
+            m_Pts = New List(Of Point3d)
+            For Idx = 0 To 35
+                Dim Ang = Idx * Math.PI / 18
+                m_Pts.Add(New Point3d(xRadius * Math.Cos(Ang), yRadius * Math.Sin(Ang), -height / 2))
+                m_Pts.Add(New Point3d(topXRadius * Math.Cos(Ang), TopY * Math.Sin(Ang), height / 2))
+            Next
+        End Sub
+        Protected Overrides Function StubPoints() As IEnumerable(Of Point3d)
+            Return m_Pts
+        End Function
+        Public Overrides Sub TransformBy(transform As Matrix3d)
+            m_Pts = m_Pts.Select(Function(p) p.TransformBy(transform)).ToList()
+        End Sub
+        Public Overrides Function ToString() As String
+            If m_Pts.Count = 0 Then Return "solid (empty)"
+            Dim Ext = GeometricExtents
+            Return "solid " & StubFmt(Ext.MinPoint) & " - " & StubFmt(Ext.MaxPoint)
+        End Function
+    End Class
+
 End Namespace

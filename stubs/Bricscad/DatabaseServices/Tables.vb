@@ -376,6 +376,12 @@ Namespace Teigha.DatabaseServices
         Public Overrides Function ToString() As String
             Return Name & " [" & String.Join(" ", m_Ids.Select(Function(i) i.Handle.ToString())) & "]"
         End Function
+        ''' <summary>Takes each of the ids out of the group (Parcels.ObjectRemove).</summary>
+        Public Sub Remove(ids As ObjectIdCollection)
+            For Each Oid As ObjectId In ids
+                Remove(Oid)
+            Next
+        End Sub
     End Class
 
 End Namespace
