@@ -5,6 +5,7 @@ Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 Imports Bricscad.ApplicationServices
 Imports System.Globalization
+Imports Teigha.GraphicsInterface
 
 Namespace Bricscad.EditorInput
 
@@ -1063,6 +1064,23 @@ Namespace Bricscad.EditorInput
             RetCol.Add(Pln)
             Return RetCol
         End Function
+        ''' <summary>
+        ''' Runs a draw jig: samples until one sample is accepted (OK) or cancelled; a sample with no
+        ''' change reads the next line. Each accepted sample is drawn once.
+        ''' </summary>
+        Public Function Drag(jig As DrawJig) As PromptResult
+            Dim Pmt As New JigPrompts(Me)
+            Do
+                Select Case jig.StubSample(Pmt)
+                    Case SamplerStatus.OK
+                        jig.StubDraw()
+                        Return New PromptResult(PromptStatus.OK, "")
+                    Case SamplerStatus.Cancel
+                        Return New PromptResult(PromptStatus.Cancel, "")
+                End Select
+                If Pmt.StubLastStatus = PromptStatus.Cancel Then Return New PromptResult(PromptStatus.Cancel, "")
+            Loop
+        End Function
     End Class
 
     Public Enum SamplerStatus
@@ -1081,6 +1099,19 @@ Namespace Bricscad.EditorInput
         End Sub
     End Class
 
+    Partial Public Class JigPromptPointOptions
+        Public Property Message As String = ""
+        Public ReadOnly Property Keywords As New KeywordCollection()
+        Public Property UserInputControls As UserInputControls
+        Public Property UseBasePoint As Boolean
+        Public Property BasePoint As Point3d
+        Public Sub New()
+        End Sub
+        Public Sub New(message As String)
+            Me.Message = message
+        End Sub
+    End Class
+
     ''' <summary>The jig's prompts: each acquisition is one editor prompt (one line of input).</summary>
     Partial Public Class JigPrompts
         Private ReadOnly m_Edt As Editor
@@ -1094,6 +1125,22 @@ Namespace Bricscad.EditorInput
             Opt.UserInputControls = options.UserInputControls
             Return m_Edt.GetDistance(Opt)
         End Function
+        ''' <summary>One point (or keyword) from one input line, as the editor's point prompt reads it.</summary>
+        Public Function AcquirePoint(options As JigPromptPointOptions) As PromptPointResult
+            Dim Opt As New PromptPointOptions(options.Message)
+            For Each KeyWrd As Keyword In options.Keywords
+                Opt.Keywords.Add(KeyWrd.GlobalName, KeyWrd.LocalName, KeyWrd.DisplayName)
+            Next
+            Opt.UseBasePoint = options.UseBasePoint
+            Opt.BasePoint = options.BasePoint
+            Opt.UserInputControls = options.UserInputControls
+            Opt.AllowNone = (options.UserInputControls And UserInputControls.NullResponseAccepted) <> 0
+            Dim PntRes = m_Edt.GetPoint(Opt)
+            StubLastStatus = PntRes.Status
+            Return PntRes
+        End Function
+        ''' <summary>The status of the last acquisition (the jig ends when the input is cancelled).</summary>
+        Friend StubLastStatus As PromptStatus = PromptStatus.OK
     End Class
 
     Partial Public MustInherit Class EntityJig
@@ -1108,6 +1155,21 @@ Namespace Bricscad.EditorInput
         End Property
         Protected MustOverride Function Update() As Boolean
         Protected MustOverride Function Sampler(prompts As JigPrompts) As SamplerStatus
+    End Class
+
+    ''' <summary>A jig that draws for itself: each input line is one cursor sample.</summary>
+    Partial Public MustInherit Class DrawJig
+        Protected MustOverride Function Sampler(prompts As JigPrompts) As SamplerStatus
+        Protected MustOverride Function WorldDraw(draw As WorldDraw) As Boolean
+        ''' <summary>The last frame drawn (stand-in hook).</summary>
+        Public Property StubLastDraw As WorldDraw
+        Friend Function StubSample(prompts As JigPrompts) As SamplerStatus
+            Return Sampler(prompts)
+        End Function
+        Friend Sub StubDraw()
+            StubLastDraw = New WorldDraw()
+            WorldDraw(StubLastDraw)
+        End Sub
     End Class
 
 End Namespace

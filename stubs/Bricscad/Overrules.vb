@@ -1,5 +1,6 @@
 ' Stand-in for the BricsCAD host's runtime classes (RXObject, RXClass), the drawable base, the
-' overrule registry and the colours. Written from the plug-in's calls.
+' overrule registry, the graphics interface (world drawing and its geometry, traits, text style,
+' material maps) and the colours. Written from the plug-in's calls.
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
@@ -123,6 +124,8 @@ Namespace Teigha.GraphicsInterface
     End Class
 
     Partial Public Class WorldDraw
+        Public ReadOnly Property SubEntityTraits As New SubEntityTraits
+        Public ReadOnly Property Geometry As New WorldGeometry
     End Class
     Partial Public Class ViewportDraw
     End Class
@@ -146,6 +149,88 @@ Namespace Teigha.GraphicsInterface
 
     Partial Public Class TextStyle
         Public Property TextSize As Double = 1.0
+    End Class
+
+    ''' <summary>Traits of what a jig draws next (only the colour is kept).</summary>
+    Partial Public Class SubEntityTraits
+        Public Property Color As Short
+    End Class
+    ''' <summary>What a jig or an overrule draws: each line is kept in StubDrawn.</summary>
+    Partial Public Class WorldGeometry
+        Public Function WorldLine(startPoint As Point3d, endPoint As Point3d) As Boolean
+            StubNote("line", startPoint, endPoint)
+            Return True
+        End Function
+    End Class
+
+    Public Enum Projection
+        kPlanar = 0
+        kBox = 1
+        kCylinder = 2
+        kSphere = 3
+    End Enum
+    Public Enum Tiling
+        kInheritTiling = 0
+        kTile = 1
+        kCrop = 2
+        kClamp = 3
+        kMirror = 4
+    End Enum
+    Public Enum AutoTransform
+        kInheritAutoTransform = 0
+        kNone = 1
+        kObject = 2
+        kModel = 4
+    End Enum
+    Public Enum Source
+        kScene = 0
+        kFile = 1
+        kProcedural = 2
+    End Enum
+    Public Enum Method
+        kInherit = 0
+        kOverride = 1
+    End Enum
+    ''' <summary>How a material map is laid on an object.</summary>
+    Public Class Mapper
+        Public ReadOnly Property Projection As Projection
+        Public ReadOnly Property UTiling As Tiling
+        Public ReadOnly Property VTiling As Tiling
+        Public ReadOnly Property AutoTransform As AutoTransform
+        Public ReadOnly Property Transform As Matrix3d
+        Public Sub New(projection As Projection, uTiling As Tiling, vTiling As Tiling, autoTransform As AutoTransform, transform As Matrix3d)
+            Me.Projection = projection : Me.UTiling = uTiling : Me.VTiling = vTiling
+            Me.AutoTransform = autoTransform : Me.Transform = transform
+        End Sub
+    End Class
+    Public Class MaterialTexture
+    End Class
+    ''' <summary>An image map of a material: its source file, blend factor and mapper.</summary>
+    Public Class MaterialMap
+        Public ReadOnly Property Source As Source
+        Public ReadOnly Property SourceFileName As String
+        Public ReadOnly Property Texture As MaterialTexture
+        Public ReadOnly Property BlendFactor As Double
+        Public ReadOnly Property Mapper As Mapper
+        Public Sub New(source As Source, fileName As String, texture As MaterialTexture, blendFactor As Double, mapper As Mapper)
+            Me.Source = source : SourceFileName = fileName : Me.Texture = texture
+            Me.BlendFactor = blendFactor : Me.Mapper = mapper
+        End Sub
+    End Class
+    Public Class MaterialColor
+        Public ReadOnly Property Method As Method
+        Public ReadOnly Property Factor As Double
+        Public ReadOnly Property Color As Teigha.Colors.EntityColor
+        Public Sub New(method As Method, factor As Double, color As Teigha.Colors.EntityColor)
+            Me.Method = method : Me.Factor = factor : Me.Color = color
+        End Sub
+    End Class
+    Public Class MaterialDiffuseComponent
+        Public ReadOnly Property Color As MaterialColor
+        Public ReadOnly Property Map As MaterialMap
+        Public Sub New(color As MaterialColor, map As MaterialMap)
+            Me.Color = color : Me.Map = map
+        End Sub
     End Class
 End Namespace
 
@@ -292,6 +377,13 @@ Namespace Teigha.Colors
         Public ReadOnly Property ColorIndex As Short
         Public Sub New(colorIndex As Short)
             Me.ColorIndex = colorIndex
+        End Sub
+        Public ReadOnly Property Red As Byte
+        Public ReadOnly Property Green As Byte
+        Public ReadOnly Property Blue As Byte
+        ''' <summary>A true colour.</summary>
+        Public Sub New(red As Byte, green As Byte, blue As Byte)
+            Me.Red = red : Me.Green = green : Me.Blue = blue
         End Sub
     End Class
 End Namespace

@@ -492,6 +492,14 @@ Namespace Teigha.DatabaseServices
         Public Overrides Function ToString() As String
             Return "spline " & String.Join(" ", m_Fit.Select(Function(p) StubFmt(p)))
         End Function
+        Public ReadOnly Property HasFitData As Boolean
+            Get
+                Return m_Fit.Count > 0
+            End Get
+        End Property
+        Public Sub SetFitPointAt(index As Integer, point As Point3d)
+            m_Fit(index) = point
+        End Sub
     End Class
 
 End Namespace

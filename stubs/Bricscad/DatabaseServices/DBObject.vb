@@ -358,6 +358,15 @@ Namespace Teigha.DatabaseServices
                 Return m_Max
             End Get
         End Property
+        ''' <summary>Grows the extents to take in the point (empty extents start at it).</summary>
+        Public Sub AddPoint(point As Point2d)
+            If m_Min = m_Max AndAlso m_Min = Point2d.Origin Then
+                m_Min = point : m_Max = point
+            Else
+                m_Min = New Point2d(Math.Min(m_Min.X, point.X), Math.Min(m_Min.Y, point.Y))
+                m_Max = New Point2d(Math.Max(m_Max.X, point.X), Math.Max(m_Max.Y, point.Y))
+            End If
+        End Sub
     End Structure
 
 

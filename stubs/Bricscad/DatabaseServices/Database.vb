@@ -398,6 +398,44 @@ Namespace Teigha.DatabaseServices
                 Return NodDic.SetAt("ACAD_MLINESTYLE", New DBDictionary())
             End Get
         End Property
+        ''' <summary>The id of layer "0".</summary>
+        Public ReadOnly Property LayerZero As ObjectId
+            Get
+                Return SymbolTable.FindId(Me, LayerTableId, "0")
+            End Get
+        End Property
+        Private m_DimSty As ObjectId
+        ''' <summary>The current dimension style (Standard until set).</summary>
+        Public Property Dimstyle As ObjectId
+            Get
+                If m_DimSty.IsNull Then m_DimSty = SymbolTable.FindId(Me, DimStyleTableId, "Standard")
+                Return m_DimSty
+            End Get
+            Set(value As ObjectId)
+                m_DimSty = value
+            End Set
+        End Property
+        Public Property Dimscale As Double = 1.0
+        ''' <summary>Leaves in the collection only the ids nothing refers to (a block definition is
+        ''' referred to by a block reference that is not erased).</summary>
+        Public Sub Purge(ids As ObjectIdCollection)
+            Dim UsdIds As New HashSet(Of ObjectId)
+            For Each Obj In StubObjects()
+                Dim BlkRef = TryCast(Obj, BlockReference)
+                If BlkRef IsNot Nothing AndAlso Not BlkRef.IsErased Then UsdIds.Add(BlkRef.BlockTableRecord)
+            Next
+            For Idx = ids.Count - 1 To 0 Step -1
+                If UsdIds.Contains(ids(Idx)) Then ids.RemoveAt(Idx)
+            Next
+        End Sub
+        ''' <summary>The ACAD_MATERIAL dictionary of the named objects (made on first use).</summary>
+        Public ReadOnly Property MaterialDictionaryId As ObjectId
+            Get
+                Dim NodDic As DBDictionary = NamedObjectsDictionaryId.m_Obj
+                If Not NodDic.Contains("ACAD_MATERIAL") Then NodDic.SetAt("ACAD_MATERIAL", New DBDictionary())
+                Return NodDic.GetAt("ACAD_MATERIAL")
+            End Get
+        End Property
     End Class
 
     Public Enum UnitsValue

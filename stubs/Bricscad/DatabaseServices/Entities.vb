@@ -174,6 +174,13 @@ Namespace Teigha.DatabaseServices
                 Return m_Hyp
             End Get
         End Property
+        Public Property MaterialId As ObjectId
+        ''' <summary>The entity's own coordinate system; the stand-in's entities lie in the world system.</summary>
+        Public Overridable ReadOnly Property Ecs As Matrix3d
+            Get
+                Return Matrix3d.Identity
+            End Get
+        End Property
     End Class
 
     ''' <summary>A hyperlink on an entity: the target (Name), its text and a place in the target.</summary>
@@ -559,6 +566,17 @@ Namespace Teigha.DatabaseServices
                 Return m_DynPrp
             End Get
         End Property
+        ''' <summary>Adds the block's entities, placed as the reference shows them, to the space holding the reference.</summary>
+        Public Sub ExplodeToOwnerSpace()
+            Dim EntSet As New DBObjectCollection()
+            Explode(EntSet)
+            Dim OwnRec As BlockTableRecord = OwnerId.m_Obj
+            Dim ActTrn = Database.TransactionManager.TopTransaction
+            For Each Ent As Entity In EntSet
+                OwnRec.AppendEntity(Ent)
+                If ActTrn IsNot Nothing Then ActTrn.AddNewlyCreatedDBObject(Ent, True)
+            Next
+        End Sub
     End Class
 
     ''' <summary>A named value of a dynamic block reference.</summary>
@@ -651,6 +669,30 @@ Namespace Teigha.DatabaseServices
         Public Overrides Function ToString() As String
             Return StubFmt(XLine1Point) & "-" & StubFmt(XLine2Point) & " """ & DimensionText & """"
         End Function
+        Public Property Elevation As Double
+    End Class
+
+    ''' <summary>A half-infinite line from its base point through its second point.</summary>
+    Partial Public Class Ray
+        Inherits Entity
+        Public Property BasePoint As Point3d
+        Public Property UnitDir As Vector3d = Vector3d.XAxis
+        Public Property SecondPoint As Point3d
+            Get
+                Return BasePoint + UnitDir
+            End Get
+            Set(value As Point3d)
+                UnitDir = (value - BasePoint).GetNormal()
+            End Set
+        End Property
+        Protected Overrides Function StubPoints() As IEnumerable(Of Point3d)
+            Return {BasePoint}
+        End Function
+        Public Overrides Sub TransformBy(transform As Matrix3d)
+            Dim SecPnt = SecondPoint.TransformBy(transform)
+            BasePoint = BasePoint.TransformBy(transform)
+            SecondPoint = SecPnt
+        End Sub
     End Class
 
 End Namespace

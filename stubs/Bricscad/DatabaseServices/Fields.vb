@@ -63,6 +63,44 @@ Namespace Teigha.DatabaseServices
             If TypeOf Val Is Double OrElse TypeOf Val Is Single Then Return CDbl(Val).ToString(NumFmt)
             Return Val.ToString()
         End Function
+        Private m_Chd As New SortedDictionary(Of Integer, Field)
+        Public Property EvaluationOption As Integer
+        ''' <summary>A field from a text holding field placeholders (textField True) or from a field code.</summary>
+        Public Sub New(value As String, textField As Boolean)
+            m_Cod = value
+        End Sub
+        Public Function GetFieldCodeWithChildren() As FieldCodeWithChildren
+            Dim CodChd As New FieldCodeWithChildren With {.FieldCode = m_Cod}
+            For Each KeyVal In m_Chd
+                CodChd.Add(KeyVal.Key, KeyVal.Value)
+            Next
+            Return CodChd
+        End Function
+        Public Sub SetFieldCodeWithChildren(fieldCode As FieldCodeWithChildren)
+            m_Cod = fieldCode.FieldCode
+            m_Chd = New SortedDictionary(Of Integer, Field)(fieldCode.Children)
+        End Sub
+        ''' <summary>Evaluates the children, puts their values in place of their placeholders, then the object properties.</summary>
+        Public Sub Evaluate(evalOption As Integer, db As Database)
+            Dim SavCod As String = m_Cod
+            For Each KeyVal In m_Chd
+                KeyVal.Value.Evaluate(evalOption, db)
+                m_Cod = m_Cod.Replace("%<\_FldIdx " & KeyVal.Key.ToString() & ">%", KeyVal.Value.Value)
+            Next
+            ' A bare child code ("\AcObjProp ...") is read as one field.
+            If m_Cod.StartsWith("\") Then m_Cod = "%<" & m_Cod & ">%"
+            Evaluate(db)
+            m_Cod = SavCod
+        End Sub
+    End Class
+
+    ''' <summary>A field code whose "%&lt;\_FldIdx n&gt;%" placeholders the child fields fill.</summary>
+    Public Class FieldCodeWithChildren
+        Public Property FieldCode As String = ""
+        Friend ReadOnly Children As New SortedDictionary(Of Integer, Field)
+        Public Sub Add(index As Integer, field As Field)
+            Children(index) = field
+        End Sub
     End Class
 
 End Namespace

@@ -32,6 +32,14 @@ Namespace Teigha.DatabaseServices
         End Sub
     End Class
 
+    <Flags>
+    Public Enum ImageDisplayOptions
+        Show = 1
+        ShowUnAligned = 2
+        Clip = 4
+        Transparent = 8
+    End Enum
+
     ''' <summary>A placed image: lower left corner, the width (U) and height (V) vectors.</summary>
     Partial Public Class RasterImage
         Inherits Entity
@@ -77,6 +85,8 @@ Namespace Teigha.DatabaseServices
         Public Overrides Function ToString() As String
             Return "image " & String.Join(" ", StubPoints().Select(Function(p) StubFmt(p)))
         End Function
+        Public Property DisplayOptions As ImageDisplayOptions = ImageDisplayOptions.Show
+        Public Property ImageTransparency As Boolean
     End Class
 
     ''' <summary>A wipeout: a closed frame of points in a plane that hides what lies behind it.</summary>

@@ -46,6 +46,10 @@ Namespace Teigha.DatabaseServices
         Public Overrides Function ToString() As String
             Return "leader " & String.Join(" ", m_Vtx.Select(Function(p) StubFmt(p)))
         End Function
+        Public Property Dimscale As Double = 1.0
+        ''' <summary>Recomputes the leader against its annotation; the stand-in keeps the vertices as given.</summary>
+        Public Sub EvaluateLeader()
+        End Sub
     End Class
 
     Public Enum ContentType

@@ -45,4 +45,47 @@ Namespace Teigha.DatabaseServices
         End Function
     End Class
 
+    Public Enum PolyMeshType
+        SimpleMesh = 0
+        QuadSurfaceMesh = 5
+        CubicSurfaceMesh = 6
+        BezierSurfaceMesh = 8
+    End Enum
+
+    ''' <summary>An M x N mesh of vertices, row-major (M rows of N points).</summary>
+    Partial Public Class PolygonMesh
+        Inherits Entity
+        Private m_Pts As New List(Of Point3d)
+        Public Property PolyMeshType As PolyMeshType = PolyMeshType.SimpleMesh
+        Public Property MSize As Short
+        Public Property NSize As Short
+        Public Property IsMClosed As Boolean
+        Public Property IsNClosed As Boolean
+        Public Sub New()
+        End Sub
+        Public Sub New(pType As PolyMeshType, mSize As Integer, nSize As Integer, vertices As Point3dCollection, isMClosed As Boolean, isNClosed As Boolean)
+            If vertices.Count <> CInt(mSize) * nSize Then Throw New Teigha.Runtime.Exception(Teigha.Runtime.ErrorStatus.InvalidInput)
+            PolyMeshType = pType
+            Me.MSize = mSize : Me.NSize = nSize
+            Me.IsMClosed = isMClosed : Me.IsNClosed = isNClosed
+            For Each Pnt As Point3d In vertices
+                m_Pts.Add(Pnt)
+            Next
+        End Sub
+        Protected Overrides Function StubPoints() As IEnumerable(Of Point3d)
+            Return m_Pts.ToArray()
+        End Function
+        Public Overrides Sub TransformBy(transform As Matrix3d)
+            For i = 0 To m_Pts.Count - 1
+                m_Pts(i) = m_Pts(i).TransformBy(transform)
+            Next
+        End Sub
+        Protected Overrides Sub CloneParts()
+            m_Pts = New List(Of Point3d)(m_Pts)
+        End Sub
+        Public Overrides Function ToString() As String
+            Return MSize & "x" & NSize & " " & String.Join(" ", m_Pts.Select(Function(p) p.X.ToString("0.###", Globalization.CultureInfo.InvariantCulture) & "," & p.Y.ToString("0.###", Globalization.CultureInfo.InvariantCulture) & "," & p.Z.ToString("0.###", Globalization.CultureInfo.InvariantCulture)))
+        End Function
+    End Class
+
 End Namespace

@@ -1,5 +1,5 @@
 ' Stand-in for the BricsCAD host's Teigha.DatabaseServices polylines: the light-weight Polyline
-' (vertices with bulges at one elevation) and the 3D polyline with its vertex objects.
+' (vertices with bulges at one elevation), the 2D polyline and the 3D polyline with their vertex objects.
 ' Written from the plug-in's calls.
 Imports Teigha.Geometry
 Imports Teigha.Runtime
@@ -232,6 +232,84 @@ Namespace Teigha.DatabaseServices
         End Sub
         Public Overrides Function ToString() As String
             Return If(m_Closed, "closed ", "") & String.Join(" ", Enumerable.Range(0, m_Vtx.Count).Select(Function(i) StubFmt(GetPoint3dAt(i)) & If(m_Vtx(i).Blg <> 0, "b" & m_Vtx(i).Blg.ToString("0.####", Globalization.CultureInfo.InvariantCulture), "")))
+        End Function
+    End Class
+
+    ''' <summary>A vertex of a 2D polyline, an object of its own owned by the polyline.</summary>
+    Partial Public Class Vertex2d
+        Inherits Entity
+        Public Property Position As Point3d
+        Public Property Bulge As Double
+        Public Sub New()
+        End Sub
+        Public Sub New(position As Point3d, bulge As Double, startWidth As Double, endWidth As Double, tangent As Double)
+            Me.Position = position : Me.Bulge = bulge
+        End Sub
+        Protected Overrides Function StubPoints() As IEnumerable(Of Point3d)
+            Return {Position}
+        End Function
+        Public Overrides Sub TransformBy(transform As Matrix3d)
+            Position = Position.TransformBy(transform)
+        End Sub
+    End Class
+
+    ''' <summary>The old-style 2D polyline (straight pieces); enumerating it gives its vertex ids.</summary>
+    Partial Public Class Polyline2d
+        Inherits Curve
+        Implements IEnumerable
+        Private m_VtxObj As New List(Of Vertex2d)
+        Private m_Closed As Boolean
+        Public Sub New()
+        End Sub
+        Public Overrides Property Closed As Boolean
+            Get
+                Return m_Closed
+            End Get
+            Set(value As Boolean)
+                m_Closed = value
+            End Set
+        End Property
+        Public Function AppendVertex(vertexToAppend As Vertex2d) As ObjectId
+            m_VtxObj.Add(vertexToAppend)
+            If Database IsNot Nothing Then Return Database.AddObject(vertexToAppend, ObjectId)
+            Return ObjectId.Null
+        End Function
+        Private Function VtxPnts() As List(Of Point3d)
+            If Database IsNot Nothing Then
+                For Each Vtx In m_VtxObj
+                    If Vtx.Database Is Nothing Then Database.AddObject(Vtx, ObjectId)
+                Next
+            End If
+            Return m_VtxObj.Where(Function(v) Not v.IsErased).Select(Function(v) v.Position).ToList()
+        End Function
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            VtxPnts()
+            Return m_VtxObj.Where(Function(v) Not v.IsErased).Select(Function(v) v.ObjectId).ToList().GetEnumerator()
+        End Function
+        Friend Overrides Function Pieces() As List(Of CrvPiece)
+            Dim PntLst = VtxPnts()
+            If PntLst.Count = 0 Then Throw New Teigha.Runtime.Exception(Teigha.Runtime.ErrorStatus.InvalidInput)
+            Dim PcsLst As New List(Of CrvPiece)
+            If PntLst.Count = 1 Then
+                PcsLst.Add(CrvPiece.Line(PntLst(0), PntLst(0), 0, 0))
+                Return PcsLst
+            End If
+            Dim SegCnt = If(m_Closed, PntLst.Count, PntLst.Count - 1)
+            For i = 0 To SegCnt - 1
+                PcsLst.Add(CrvPiece.Line(PntLst(i), PntLst((i + 1) Mod PntLst.Count), i, i + 1))
+            Next
+            Return PcsLst
+        End Function
+        Public Overrides Sub TransformBy(transform As Matrix3d)
+            For Each Vtx In m_VtxObj
+                Vtx.Position = Vtx.Position.TransformBy(transform)
+            Next
+        End Sub
+        Protected Overrides Sub CloneParts()
+            m_VtxObj = m_VtxObj.Where(Function(v) Not v.IsErased).Select(Function(v) New Vertex2d(v.Position, v.Bulge, 0, 0, 0)).ToList()
+        End Sub
+        Public Overrides Function ToString() As String
+            Return If(m_Closed, "closed ", "") & String.Join(" ", VtxPnts().Select(Function(p) StubFmt(p)))
         End Function
     End Class
 

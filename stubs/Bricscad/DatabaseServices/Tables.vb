@@ -1,5 +1,5 @@
 ' Stand-in for the BricsCAD host's Teigha.DatabaseServices symbol tables, dictionaries, xrecords,
-' groups and the draw order of a block. Written from the plug-in's calls.
+' groups, the draw order of a block and materials. Written from the plug-in's calls.
 Imports Teigha.Geometry
 Imports Teigha.Runtime
 
@@ -165,6 +165,8 @@ Namespace Teigha.DatabaseServices
                 Return m_DrwOrd.ObjectId
             End Get
         End Property
+        ''' <summary>The block's thumbnail; the stand-in keeps none until one is set.</summary>
+        Public Property PreviewIcon As System.Drawing.Bitmap
     End Class
 
     ''' <summary>The drawing order of a block's entities, kept as the order of the block's list.</summary>
@@ -248,6 +250,19 @@ Namespace Teigha.DatabaseServices
     End Class
     Partial Public Class DimStyleTableRecord
         Inherits SymbolTableRecord
+        ' The dimension variables the map labels set on a style.
+        Public Property Dimasz As Double = 0.18
+        Public Property Dimcen As Double = 0.09
+        Public Property Dimdec As Integer = 4
+        Public Property Dimsd1 As Boolean
+        Public Property Dimsd2 As Boolean
+        Public Property Dimse1 As Boolean
+        Public Property Dimse2 As Boolean
+        Public Property Dimtad As Integer
+        Public Property Dimtmove As Integer
+        Public Property Dimscale As Double = 1.0
+        Public Property Dimtih As Boolean = True
+        Public Property Dimtoh As Boolean = True
     End Class
 
     ''' <summary>Entries by name, names compared without case, in the order they were set.</summary>
@@ -382,6 +397,17 @@ Namespace Teigha.DatabaseServices
                 Remove(Oid)
             Next
         End Sub
+    End Class
+
+    ''' <summary>A render material, kept in the drawing's material dictionary.</summary>
+    Public Class Material
+        Inherits DBObject
+        Public Property Name As String = ""
+        Public Property Description As String = ""
+        Public Property Diffuse As Teigha.GraphicsInterface.MaterialDiffuseComponent
+        Public Property Reflectivity As Double
+        Public Property Reflection As Teigha.GraphicsInterface.MaterialMap
+        Public Property SelfIllumination As Double
     End Class
 
 End Namespace
