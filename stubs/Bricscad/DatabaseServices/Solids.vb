@@ -1,5 +1,5 @@
-' Stand-in for the BricsCAD host's Teigha.DatabaseServices regions and solids, with their own
-' geometry. Written from the plug-in's calls.
+' Stand-in for the BricsCAD host's Teigha.DatabaseServices regions (their boolean operations handed
+' to Clipper2) and solids, with their own geometry. Written from the plug-in's calls.
 Imports Teigha.Geometry
 
 Namespace Teigha.DatabaseServices
@@ -73,6 +73,50 @@ Namespace Teigha.DatabaseServices
         End Sub
         Public Overrides Function ToString() As String
             Return "region " & String.Join(" | ", Loops.Select(Function(l) l.ToString()))
+        End Function
+        ' Clipper2 works to this many decimals; arcs go in as chords of at most this many degrees.
+        Private Const ClpDec As Integer = 6
+        Private Const ArcStp As Double = 5.0
+        ''' <summary>
+        ''' Unites, intersects or subtracts the other region's area into this one; the loops of the
+        ''' result (outlines and holes) replace this region's, and the other region is left empty.
+        ''' </summary>
+        Public Sub BooleanOperation(operation As BooleanOperationType, otherRegion As Region)
+            Dim ClpTyp As Clipper2Lib.ClipType
+            Select Case operation
+                Case BooleanOperationType.BoolUnite : ClpTyp = Clipper2Lib.ClipType.Union
+                Case BooleanOperationType.BoolIntersect : ClpTyp = Clipper2Lib.ClipType.Intersection
+                Case Else : ClpTyp = Clipper2Lib.ClipType.Difference
+            End Select
+            Dim Elv = If(Loops.Count > 0, Loops(0).Elevation, If(otherRegion.Loops.Count > 0, otherRegion.Loops(0).Elevation, 0.0))
+            ' A region's own loops do not cross, so even-odd makes holes of the inner ones.
+            Dim ResSet = Clipper2Lib.Clipper.BooleanOp(ClpTyp, LoopPaths(Me), LoopPaths(otherRegion), Clipper2Lib.FillRule.EvenOdd, ClpDec)
+            Loops.Clear()
+            For Each ResPth In ResSet
+                Dim Pln As New Polyline()
+                For Idx = 0 To ResPth.Count - 1
+                    Pln.AddVertexAt(Idx, New Point2d(ResPth(Idx).x, ResPth(Idx).y), 0, 0, 0)
+                Next
+                Pln.Elevation = Elv
+                Pln.Closed = True
+                Loops.Add(Pln)
+            Next
+            otherRegion.Loops.Clear()
+        End Sub
+        Private Shared Function LoopPaths(rgn As Region) As Clipper2Lib.PathsD
+            Dim PthSet As New Clipper2Lib.PathsD()
+            For Each Pln In rgn.Loops
+                Dim Pth As New Clipper2Lib.PathD()
+                For Each Pce In Pln.Pieces()
+                    Dim NumStp = If(Pce.IsArc, Math.Max(1, CInt(Math.Ceiling(Math.Abs(Pce.Sweep) * 180 / Math.PI / ArcStp))), 1)
+                    For Stp = 0 To NumStp - 1
+                        Dim Pnt = Pce.PointAtFrac(Stp / NumStp)
+                        Pth.Add(New Clipper2Lib.PointD(Pnt.X, Pnt.Y))
+                    Next
+                Next
+                If Pth.Count >= 3 Then PthSet.Add(Pth)
+            Next
+            Return PthSet
         End Function
     End Class
 
@@ -154,5 +198,12 @@ Namespace Teigha.DatabaseServices
             Return "solid " & StubFmt(Ext.MinPoint) & " - " & StubFmt(Ext.MaxPoint)
         End Function
     End Class
+
+    ''' <summary>0 unites, as SurCmdUtils says of its BooleanOperation(0, ...).</summary>
+    Public Enum BooleanOperationType
+        BoolUnite = 0
+        BoolIntersect = 1
+        BoolSubtract = 2
+    End Enum
 
 End Namespace

@@ -243,6 +243,33 @@ Namespace Teigha.DatabaseServices
         Public Property NumDashes As Integer
         Public Property IsScaledToFit As Boolean
         Public Property Comments As String = ""
+        ' The linetype's dashes: length (negative = gap) and an optional text or shape in a style.
+        Private m_DshLen As New Dictionary(Of Integer, Double)
+        Private m_DshTxt As New Dictionary(Of Integer, String)
+        Private m_DshSty As New Dictionary(Of Integer, ObjectId)
+        Private m_DshSca As New Dictionary(Of Integer, Double)
+        Private m_DshOff As New Dictionary(Of Integer, Vector2d)
+        Public Sub SetDashLengthAt(index As Integer, value As Double)
+            m_DshLen(index) = value
+        End Sub
+        Public Function DashLengthAt(index As Integer) As Double
+            Return If(m_DshLen.ContainsKey(index), m_DshLen(index), 0.0)
+        End Function
+        Public Sub SetTextAt(index As Integer, value As String)
+            m_DshTxt(index) = value
+        End Sub
+        Public Function TextAt(index As Integer) As String
+            Return If(m_DshTxt.ContainsKey(index), m_DshTxt(index), "")
+        End Function
+        Public Sub SetShapeStyleAt(index As Integer, value As ObjectId)
+            m_DshSty(index) = value
+        End Sub
+        Public Sub SetShapeScaleAt(index As Integer, value As Double)
+            m_DshSca(index) = value
+        End Sub
+        Public Sub SetShapeOffsetAt(index As Integer, value As Vector2d)
+            m_DshOff(index) = value
+        End Sub
     End Class
 
     Partial Public Class RegAppTableRecord
@@ -408,6 +435,13 @@ Namespace Teigha.DatabaseServices
         Public Property Reflectivity As Double
         Public Property Reflection As Teigha.GraphicsInterface.MaterialMap
         Public Property SelfIllumination As Double
+    End Class
+
+    Public Class SymbolUtilityServices
+        Public Shared Function GetBlockModelSpaceId(db As Database) As ObjectId
+            Dim BlkTbl As BlockTable = db.BlockTableId.m_Obj
+            Return BlkTbl(BlockTableRecord.ModelSpace)
+        End Function
     End Class
 
 End Namespace
