@@ -1,6 +1,6 @@
-' Stand-in for the BricsCAD host's Teigha.DatabaseServices curves (line, arc, circle, spline, polylines),
-' each made of line and arc pieces so that parameters, distances and closest points are exact.
-' Written from the plug-in's calls.
+' Stand-in for the BricsCAD host's Teigha.DatabaseServices curves (line, arc, circle, ellipse,
+' spline, polylines), each made of line and arc pieces so that parameters, distances and closest
+' points are exact. Written from the plug-in's calls.
 Imports Teigha.Geometry
 Imports Teigha.Runtime
 
@@ -448,6 +448,52 @@ Namespace Teigha.DatabaseServices
         Public Overrides Function ToString() As String
             Return "centre " & StubFmt(Center) & " r " & Radius.ToString("0.###", Globalization.CultureInfo.InvariantCulture)
         End Function
+    End Class
+
+    ''' <summary>An ellipse: center, major axis (half the major diameter as a vector) and ratio.</summary>
+    Partial Public Class Ellipse
+        Inherits Curve
+        Public Property Center As Point3d
+        Public Property Normal As Vector3d = Vector3d.ZAxis
+        Public Property MajorAxis As Vector3d = Vector3d.XAxis
+        Public Property RadiusRatio As Double = 1.0
+        Public Property StartAngle As Double
+        Public Property EndAngle As Double = 2 * Math.PI
+        Public Sub New()
+        End Sub
+        Public Sub New(center As Point3d, unitNormal As Vector3d, majorAxis As Vector3d, radiusRatio As Double, startAngle As Double, endAngle As Double)
+            Me.Center = center : Normal = unitNormal : Me.MajorAxis = majorAxis : Me.RadiusRatio = radiusRatio
+            Me.StartAngle = startAngle : Me.EndAngle = endAngle
+        End Sub
+        Private Function PointAt(angVal As Double) As Point3d
+            Dim MinAxs As Vector3d = Normal.CrossProduct(MajorAxis) * RadiusRatio
+            Return Center + MajorAxis * Math.Cos(angVal) + MinAxs * Math.Sin(angVal)
+        End Function
+        ''' <summary>The ellipse as 64 chords per full turn.</summary>
+        Friend Overrides Function Pieces() As List(Of CrvPiece)
+            Dim SwpAng As Double = EndAngle - StartAngle
+            If SwpAng <= 0 Then SwpAng += 2 * Math.PI
+            Dim SegCnt As Integer = Math.Max(1, CInt(Math.Ceiling(SwpAng / (2 * Math.PI) * 64)))
+            Dim PcsLst As New List(Of CrvPiece)
+            For SegIdx As Integer = 0 To SegCnt - 1
+                Dim AngOne As Double = StartAngle + SwpAng * SegIdx / SegCnt
+                Dim AngTwo As Double = StartAngle + SwpAng * (SegIdx + 1) / SegCnt
+                PcsLst.Add(CrvPiece.Line(PointAt(AngOne), PointAt(AngTwo), AngOne, AngTwo))
+            Next
+            Return PcsLst
+        End Function
+        Public Overrides Property Closed As Boolean
+            Get
+                Return EndAngle - StartAngle >= 2 * Math.PI - 0.000000001
+            End Get
+            Set(value As Boolean)
+            End Set
+        End Property
+        Public Overrides Sub TransformBy(transform As Matrix3d)
+            Center = Center.TransformBy(transform)
+            MajorAxis = MajorAxis.TransformBy(transform)
+            Normal = Normal.TransformBy(transform).GetNormal()
+        End Sub
     End Class
 
     ''' <summary>A spline through fit points, measured along straight pieces between them.</summary>

@@ -339,6 +339,10 @@ Namespace Teigha.DatabaseServices
         Public Overrides Function ToString() As String
             Return "(" & m_Min.ToString() & "," & m_Max.ToString() & ")"
         End Function
+        ''' <summary>Both corners equal within the global tolerance.</summary>
+        Public Function IsEqualTo(other As Extents3d) As Boolean
+            Return MinPoint.IsEqualTo(other.MinPoint) AndAlso MaxPoint.IsEqualTo(other.MaxPoint)
+        End Function
     End Structure
 
     Partial Public Structure Extents2d

@@ -436,6 +436,73 @@ Namespace Teigha.DatabaseServices
                 Return NodDic.GetAt("ACAD_MATERIAL")
             End Get
         End Property
+        ''' <summary>
+        ''' Defines the linetypes of a .lin file whose names match the pattern ("*" for all):
+        ''' "*NAME,description" lines, each followed by its "A,dash,dash,..." line, where a text
+        ''' element ["text",style,S=scale,R=angle,X=x,Y=y] belongs to the dash before it. A name
+        ''' already defined raises DuplicateRecordName.
+        ''' </summary>
+        Public Sub LoadLineTypeFile(ltName As String, fileName As String)
+            If Not IO.File.Exists(fileName) Then Throw New IO.FileNotFoundException("Linetype file not found.", fileName)
+            Dim LtpTbl As LinetypeTable = LinetypeTableId.m_Obj
+            Dim StyTbl As TextStyleTable = TextStyleTableId.m_Obj
+            Dim LinArr() As String = IO.File.ReadAllLines(fileName)
+            For LinIdx As Integer = 0 To LinArr.Length - 2
+                Dim HdrStr As String = LinArr(LinIdx).Trim
+                If Not HdrStr.StartsWith("*") Then Continue For
+                Dim SepIdx As Integer = HdrStr.IndexOf(","c)
+                Dim LtpNam As String = If(SepIdx < 0, HdrStr.Substring(1), HdrStr.Substring(1, SepIdx - 1)).Trim
+                If Not LtpNam.ToUpperInvariant Like ltName.ToUpperInvariant Then Continue For
+                If LtpTbl.Has(LtpNam) Then Throw New Teigha.Runtime.Exception(Teigha.Runtime.ErrorStatus.DuplicateRecordName)
+                Dim LtpRec As New LinetypeTableRecord With {.Name = LtpNam, .AsciiDescription = If(SepIdx < 0, "", HdrStr.Substring(SepIdx + 1))}
+                Dim DshCnt As Integer = 0
+                Dim PatLen As Double = 0.0
+                For Each ElmStr As String In LinElements(LinArr(LinIdx + 1).Trim)
+                    If ElmStr.StartsWith("[") Then
+                        Dim TxtArr() As String = ElmStr.Trim("["c, "]"c).Split(","c)
+                        Dim DshIdx As Integer = Math.Max(DshCnt - 1, 0)
+                        LtpRec.SetTextAt(DshIdx, TxtArr(0).Trim.Trim(""""c))
+                        If TxtArr.Length > 1 AndAlso StyTbl.Has(TxtArr(1).Trim) Then LtpRec.SetShapeStyleAt(DshIdx, StyTbl(TxtArr(1).Trim))
+                        Dim OffX As Double = 0.0, OffY As Double = 0.0
+                        For Each ArgStr As String In TxtArr.Skip(2)
+                            Dim ArgVal As Double = Val(ArgStr.Substring(ArgStr.IndexOf("="c) + 1))
+                            Select Case ArgStr.Trim.ToUpperInvariant.Substring(0, 1)
+                                Case "S" : LtpRec.SetShapeScaleAt(DshIdx, ArgVal)
+                                Case "X" : OffX = ArgVal
+                                Case "Y" : OffY = ArgVal
+                            End Select
+                        Next
+                        LtpRec.SetShapeOffsetAt(DshIdx, New Vector2d(OffX, OffY))
+                    ElseIf ElmStr <> "A" Then
+                        Dim DshLen As Double = Val(ElmStr)
+                        LtpRec.SetDashLengthAt(DshCnt, DshLen)
+                        PatLen += Math.Abs(DshLen)
+                        DshCnt += 1
+                    End If
+                Next
+                LtpRec.NumDashes = DshCnt
+                LtpRec.PatternLength = PatLen
+                LtpTbl.Add(LtpRec)
+            Next
+        End Sub
+
+        ''' <summary>The comma-separated elements of a pattern line, a bracketed element kept whole.</summary>
+        Private Shared Function LinElements(patLine As String) As List(Of String)
+            Dim ElmLst As New List(Of String)
+            Dim CurStr As String = ""
+            Dim InBrk As Boolean = False
+            For Each ChrVal As Char In patLine
+                If ChrVal = "["c Then InBrk = True
+                If ChrVal = "]"c Then InBrk = False
+                If ChrVal = ","c AndAlso Not InBrk Then
+                    ElmLst.Add(CurStr.Trim) : CurStr = ""
+                Else
+                    CurStr &= ChrVal
+                End If
+            Next
+            If CurStr.Trim <> "" Then ElmLst.Add(CurStr.Trim)
+            Return ElmLst
+        End Function
     End Class
 
     Public Enum UnitsValue
@@ -568,6 +635,20 @@ Namespace Teigha.DatabaseServices
         Friend Sub New(db As Database, mgr As TransactionManager)
             MyBase.New(db, mgr)
         End Sub
+    End Class
+
+    ''' <summary>The database that commands work in (the active drawing's unless one is set).</summary>
+    Partial Public Class HostApplicationServices
+        Private Shared m_WrkDbs As Database
+        Public Shared Property WorkingDatabase As Database
+            Get
+                If m_WrkDbs IsNot Nothing Then Return m_WrkDbs
+                Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
+            End Get
+            Set(value As Database)
+                m_WrkDbs = value
+            End Set
+        End Property
     End Class
 
 End Namespace

@@ -235,6 +235,13 @@ Namespace Teigha.DatabaseServices
         End Function
     End Class
 
+    Public Enum Poly2dType
+        SimplePoly = 0
+        FitCurvePoly = 1
+        QuadSplinePoly = 2
+        CubicSplinePoly = 3
+    End Enum
+
     ''' <summary>A vertex of a 2D polyline, an object of its own owned by the polyline.</summary>
     Partial Public Class Vertex2d
         Inherits Entity
@@ -311,6 +318,20 @@ Namespace Teigha.DatabaseServices
         Public Overrides Function ToString() As String
             Return If(m_Closed, "closed ", "") & String.Join(" ", VtxPnts().Select(Function(p) StubFmt(p)))
         End Function
+        Public Property PolyType As Poly2dType = Poly2dType.SimplePoly
+        Public Property Elevation As Double
+        ''' <summary>A 2D polyline through the points (at the elevation), with the bulges if given.</summary>
+        Public Sub New(type As Poly2dType, vertices As Point3dCollection, elevation As Double, closed As Boolean, startWidth As Double, endWidth As Double, bulges As DoubleCollection)
+            PolyType = type
+            Me.Elevation = elevation
+            Me.Closed = closed
+            Dim VtxIdx As Integer = 0
+            For Each VtxPnt As Point3d In vertices
+                Dim BlgVal As Double = If(bulges IsNot Nothing AndAlso VtxIdx < bulges.Count, bulges(VtxIdx), 0.0)
+                AppendVertex(New Vertex2d(New Point3d(VtxPnt.X, VtxPnt.Y, elevation), BlgVal, startWidth, endWidth, 0))
+                VtxIdx += 1
+            Next
+        End Sub
     End Class
 
     Public Enum Poly3dType

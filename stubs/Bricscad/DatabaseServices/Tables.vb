@@ -442,6 +442,11 @@ Namespace Teigha.DatabaseServices
             Dim BlkTbl As BlockTable = db.BlockTableId.m_Obj
             Return BlkTbl(BlockTableRecord.ModelSpace)
         End Function
+        ''' <summary>The id of the "Continuous" linetype record of the database.</summary>
+        Public Shared Function GetLinetypeContinuousId(database As Database) As ObjectId
+            Dim LtpTbl As LinetypeTable = database.LinetypeTableId.m_Obj
+            Return LtpTbl("Continuous")
+        End Function
     End Class
 
 End Namespace
