@@ -110,6 +110,11 @@ Namespace Bricscad.ApplicationServices
             Application.StubCmdName = ""
             Editor.ClearImplied()
         End Sub
+        ''' <summary>Raised when the drawing's pick-first (implied) selection changes.</summary>
+        Public Event ImpliedSelectionChanged As EventHandler
+        Friend Sub OnImpliedSelectionChanged()
+            RaiseEvent ImpliedSelectionChanged(Me, EventArgs.Empty)
+        End Sub
     End Class
 
     Partial Public Class DocumentCollection

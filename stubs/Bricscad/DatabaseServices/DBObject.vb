@@ -289,6 +289,8 @@ Namespace Teigha.DatabaseServices
             If m_Fields Is Nothing Then Return New Dictionary(Of String, Field)
             Return m_Fields
         End Function
+        ' Annotative flag (EpaSwmmImport).
+        Public Property Annotative As Boolean
     End Class
 
     Partial Public Structure Extents3d

@@ -135,6 +135,13 @@ Namespace Teigha.DatabaseServices
         Public Overrides Function ToString() As String
             Return "(" & Handle.Value.ToString() & ")"
         End Function
+        ' Ids order as their handles, so a later object has the greater id.
+        Public Shared Operator >(a As ObjectId, b As ObjectId) As Boolean
+            Return a.CompareTo(b) > 0
+        End Operator
+        Public Shared Operator <(a As ObjectId, b As ObjectId) As Boolean
+            Return a.CompareTo(b) < 0
+        End Operator
     End Structure
 
     ''' <summary>What an id points at; swapping ids swaps what their slots hold.</summary>
@@ -503,6 +510,11 @@ Namespace Teigha.DatabaseServices
             If CurStr.Trim <> "" Then ElmLst.Add(CurStr.Trim)
             Return ElmLst
         End Function
+        ' Drawing extents (ImgCmdUtils.WorldCommand "Drawings").
+        ''' <summary>A drawing shown in no window has no view to zoom: its extents are brought up to its model space.</summary>
+        Public Sub ZoomExtents()
+            UpdateExt(True)
+        End Sub
     End Class
 
     Public Enum UnitsValue

@@ -10,6 +10,10 @@ Imports System.Xml.Linq
 
 Namespace Teigha.DatabaseServices
 
+    Public Enum DwgVersion
+        Current = 0
+    End Enum
+
     Partial Public Class Database
         ''' <summary>Writes the drawing in the stand-in's own form.</summary>
         Friend Sub StubWriteFile(fileName As String)
@@ -34,6 +38,15 @@ Namespace Teigha.DatabaseServices
         Public Sub ReadDwgFile(fileName As String, fileSharing As IO.FileShare, allowCPConversion As Boolean, password As String)
             If Not IO.File.Exists(fileName) Then Throw New IO.FileNotFoundException("Drawing file not found.", fileName)
             StubReadFile(fileName)
+        End Sub
+        ' Drawing save (ImgCmdUtils.WorldCommand "Drawings").
+        ''' <summary>No DWG writer exists here: the file gets the stand-in's own drawing form (DwgFile.vb),
+        ''' which ReadDwgFile reads back, and the drawing takes the file's name. The saved extents take
+        ''' in model space, as the host keeps them while the drawing grows.</summary>
+        Public Sub SaveAs(fileName As String, version As DwgVersion)
+            UpdateExt(True)
+            StubWriteFile(fileName)
+            Me.Filename = fileName
         End Sub
     End Class
 

@@ -30,6 +30,38 @@ Namespace Teigha.DatabaseServices
                 ImgRef.Orientation = New CoordinateSystem3d(ImgRef.Orientation.Origin, ImgRef.Orientation.Xaxis * (Size.X / OldSiz.X), ImgRef.Orientation.Yaxis * (Size.Y / OldSiz.Y))
             Next
         End Sub
+        ' The drawing's image dictionary, references to a definition and the file type (ImgCmdUtils).
+        ''' <summary>The image dictionary ("ACAD_IMAGE_DICT") of the named objects dictionary; Null when the drawing has none.</summary>
+        Public Shared Function GetImageDictionary(database As Database) As ObjectId
+            Dim NodDic As DBDictionary = database.NamedObjectsDictionaryId.m_Obj
+            If NodDic.Contains("ACAD_IMAGE_DICT") Then Return NodDic.GetAt("ACAD_IMAGE_DICT")
+            Return ObjectId.Null
+        End Function
+        ''' <summary>How many image references (not erased) show this definition; locked tells whether any is on a locked layer.</summary>
+        Public Function GetEntityCount(ByRef locked As Boolean) As Integer
+            locked = False
+            If Database Is Nothing Then Return 0
+            Dim RefCnt As Integer = 0
+            For Each Obj In Database.StubObjects()
+                Dim ImgRef = TryCast(Obj, RasterImage)
+                If ImgRef Is Nothing OrElse ImgRef.IsErased OrElse ImgRef.ImageDefId <> ObjectId Then Continue For
+                RefCnt += 1
+                Dim LayRec = TryCast(ImgRef.LayerId.m_Obj, LayerTableRecord)
+                If LayRec IsNot Nothing AndAlso LayRec.IsLocked Then locked = True
+            Next
+            Return RefCnt
+        End Function
+        ''' <summary>The file's type from its extension: BMP, JPG, TIF, PNG, GIF ...</summary>
+        Public ReadOnly Property FileType As String
+            Get
+                Dim FilExt = IO.Path.GetExtension(SourceFileName).TrimStart("."c).ToUpperInvariant()
+                Select Case FilExt
+                    Case "JPEG" : Return "JPG"
+                    Case "TIFF" : Return "TIF"
+                    Case Else : Return FilExt
+                End Select
+            End Get
+        End Property
     End Class
 
     <Flags>
@@ -87,6 +119,40 @@ Namespace Teigha.DatabaseServices
         End Function
         Public Property DisplayOptions As ImageDisplayOptions = ImageDisplayOptions.Show
         Public Property ImageTransparency As Boolean
+        ' The reference's name and its pixel-to-drawing transform (ImgCmdUtils).
+        ''' <summary>The name of the definition shown: its key in the image dictionary, else its file name.</summary>
+        Public ReadOnly Property Name As String
+            Get
+                Dim DefObj = TryCast(ImageDefId.m_Obj, RasterImageDef)
+                If DefObj Is Nothing Then Return ""
+                If DefObj.Database IsNot Nothing Then
+                    Dim DicOid = RasterImageDef.GetImageDictionary(DefObj.Database)
+                    If Not DicOid.IsNull Then
+                        For Each DicEnt As System.Collections.DictionaryEntry In DirectCast(DicOid.m_Obj, DBDictionary)
+                            If CType(DicEnt.Value, ObjectId) = ImageDefId Then Return CStr(DicEnt.Key)
+                        Next
+                    End If
+                End If
+                Return IO.Path.GetFileNameWithoutExtension(DefObj.SourceFileName)
+            End Get
+        End Property
+        ''' <summary>Takes pixel (column, row) to the drawing; (0,0) is the centre of the upper left pixel and
+        ''' rows run down (a world file's six values are the X axis, Y axis and origin of this transform).</summary>
+        Public ReadOnly Property PixelToModelTransform As Geometry.Matrix3d
+            Get
+                Dim DefObj = TryCast(ImageDefId.m_Obj, RasterImageDef)
+                Dim PxlWid As Double = If(DefObj Is Nothing OrElse DefObj.Size.X <= 0, 1, DefObj.Size.X)
+                Dim PxlHgt As Double = If(DefObj Is Nothing OrElse DefObj.Size.Y <= 0, 1, DefObj.Size.Y)
+                Dim ColVec = Orientation.Xaxis / PxlWid
+                Dim RowVec = -(Orientation.Yaxis / PxlHgt)
+                Dim OrgPnt = Orientation.Origin + Orientation.Yaxis + ColVec * 0.5 + RowVec * 0.5
+                Dim NrmVec = ColVec.CrossProduct(RowVec)
+                Return New Geometry.Matrix3d(New Double() {ColVec.X, RowVec.X, NrmVec.X, OrgPnt.X,
+                                                          ColVec.Y, RowVec.Y, NrmVec.Y, OrgPnt.Y,
+                                                          ColVec.Z, RowVec.Z, NrmVec.Z, OrgPnt.Z,
+                                                          0, 0, 0, 1})
+            End Get
+        End Property
     End Class
 
     ''' <summary>A wipeout: a closed frame of points in a plane that hides what lies behind it.</summary>

@@ -59,6 +59,17 @@ Namespace Teigha.DatabaseServices
         ToleranceContent = 3
     End Enum
 
+    Public Enum TextAttachmentType
+        AttachmentTopOfTop = 0
+        AttachmentMiddle = 3
+        AttachmentBottomOfBottom = 6
+    End Enum
+    Public Enum LeaderDirectionType
+        UnknownLeader = 0
+        LeftLeader = 1
+        RightLeader = 2
+    End Enum
+
     ''' <summary>A multileader: leader lines (lists of vertices) and its MText content.</summary>
     Partial Public Class MLeader
         Inherits Entity
@@ -100,6 +111,35 @@ Namespace Teigha.DatabaseServices
         Public Function GetVertex(leaderLineIndex As Integer, vertexIndex As Integer) As Point3d
             Return m_Lns(leaderLineIndex)(vertexIndex)
         End Function
+        ' Multileader with block content (ImgCmdUtils.GeoInsert): leaders holding leader lines, a dogleg per
+        ' leader, the block shown at the text end.
+        Private m_Dog As New List(Of Geometry.Vector3d)
+        Private m_TxtAtt As New Dictionary(Of LeaderDirectionType, TextAttachmentType)
+        Public Property BlockContentId As ObjectId
+        Public Property BlockScale As Geometry.Scale3d = New Geometry.Scale3d(1.0)
+        Public Property LandingGap As Double
+        ''' <summary>Adds a leader (a cluster of leader lines); returns its index.</summary>
+        Public Function AddLeader() As Integer
+            m_Dog.Add(Geometry.Vector3d.XAxis)
+            Return m_Dog.Count - 1
+        End Function
+        ''' <summary>Adds an empty leader line to the leader; returns the line's index.</summary>
+        Public Function AddLeaderLine(leaderIndex As Integer) As Integer
+            If leaderIndex < 0 OrElse leaderIndex >= m_Dog.Count Then Throw New ArgumentOutOfRangeException(NameOf(leaderIndex))
+            m_Lns.Add(New List(Of Geometry.Point3d))
+            Return m_Lns.Count - 1
+        End Function
+        ''' <summary>The leader's dogleg (landing) direction.</summary>
+        Public Sub SetDogleg(leaderIndex As Integer, vector As Geometry.Vector3d)
+            m_Dog(leaderIndex) = vector.GetNormal()
+        End Sub
+        Public Sub SetTextAttachmentType(textAttachmentType As TextAttachmentType, leaderDirection As LeaderDirectionType)
+            m_TxtAtt(leaderDirection) = textAttachmentType
+        End Sub
+        ''' <summary>Puts a vertex in front of the leader line's first one (the arrow end).</summary>
+        Public Sub AddFirstVertex(leaderLineIndex As Integer, point As Geometry.Point3d)
+            m_Lns(leaderLineIndex).Insert(0, point)
+        End Sub
     End Class
 
 End Namespace

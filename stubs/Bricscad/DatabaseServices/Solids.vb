@@ -197,6 +197,8 @@ Namespace Teigha.DatabaseServices
             Dim Ext = GeometricExtents
             Return "solid " & StubFmt(Ext.MinPoint) & " - " & StubFmt(Ext.MaxPoint)
         End Function
+        ' Solid history flag (GeoBoreCylinders).
+        Public Property RecordHistory As Boolean
     End Class
 
     ''' <summary>0 unites, as SurCmdUtils says of its BooleanOperation(0, ...).</summary>
