@@ -351,6 +351,28 @@ Namespace Bricscad.EditorInput
             ObjectId = id
         End Sub
     End Class
+
+    ''' <summary>One crossing of a fence with a selected object.</summary>
+    Public Class PickPointDescriptor
+        Public ReadOnly Property PointOnLine As Point3d
+        Public Sub New(pnt As Point3d)
+            PointOnLine = pnt
+        End Sub
+    End Class
+
+    ''' <summary>An object picked by a fence, with the points where the fence crosses it.</summary>
+    Public Class FenceSelectedObject
+        Inherits SelectedObject
+        Private ReadOnly m_Pts As List(Of Point3d)
+        Public Sub New(id As Teigha.DatabaseServices.ObjectId, pts As IEnumerable(Of Point3d))
+            MyBase.New(id)
+            m_Pts = pts.ToList()
+        End Sub
+        Public Function GetIntersectionPoints() As PickPointDescriptor()
+            Return m_Pts.Select(Function(p) New PickPointDescriptor(p)).ToArray()
+        End Function
+    End Class
+
     Partial Public Class SelectionSet
         Implements IEnumerable
         Private ReadOnly m_Ids As List(Of ObjectId)

@@ -515,6 +515,29 @@ Namespace Teigha.DatabaseServices
         Public Sub ZoomExtents()
             UpdateExt(True)
         End Sub
+        Private ReadOnly m_FngGid As String = "{" & Guid.NewGuid().ToString().ToUpper() & "}"
+        Private m_SumInf As New DatabaseSummaryInfo
+        ''' <summary>The drawing's identity, in braces; made once with the database.</summary>
+        Public ReadOnly Property FingerprintGuid As String
+            Get
+                Return m_FngGid
+            End Get
+        End Property
+        ''' <summary>The saved preview image; the stand-in saves none, so Nothing.</summary>
+        Public ReadOnly Property ThumbnailBitmap As System.Drawing.Bitmap
+            Get
+                Return Nothing
+            End Get
+        End Property
+        ''' <summary>The drawing properties (title, author, custom properties).</summary>
+        Public Property SummaryInfo As DatabaseSummaryInfo
+            Get
+                Return m_SumInf
+            End Get
+            Set(value As DatabaseSummaryInfo)
+                m_SumInf = value
+            End Set
+        End Property
     End Class
 
     Public Enum UnitsValue
@@ -661,6 +684,38 @@ Namespace Teigha.DatabaseServices
                 m_WrkDbs = value
             End Set
         End Property
+    End Class
+
+    ''' <summary>A drawing's summary properties.</summary>
+    Public Class DatabaseSummaryInfo
+        Public Property Title As String = ""
+        Public Property Subject As String = ""
+        Public Property Author As String = ""
+        Public Property Keywords As String = ""
+        Public Property Comments As String = ""
+        Public Property LastSavedBy As String = ""
+        Public Property RevisionNumber As String = ""
+        Public Property HyperlinkBase As String = ""
+        Public ReadOnly Property CustomProperties As New System.Collections.Hashtable
+    End Class
+
+    ''' <summary>Editable copy of a drawing's summary properties.</summary>
+    Public Class DatabaseSummaryInfoBuilder
+        Public Property Title As String
+        Public Property Subject As String
+        Public Property Author As String
+        Public Property Keywords As String
+        Public Property Comments As String
+        Public Property LastSavedBy As String
+        Public Property RevisionNumber As String
+        Public Property HyperlinkBase As String
+        Public ReadOnly Property CustomPropertyTable As System.Collections.IDictionary
+        Public Sub New(info As DatabaseSummaryInfo)
+            Title = info.Title : Subject = info.Subject : Author = info.Author : Keywords = info.Keywords
+            Comments = info.Comments : LastSavedBy = info.LastSavedBy : RevisionNumber = info.RevisionNumber
+            HyperlinkBase = info.HyperlinkBase
+            CustomPropertyTable = New System.Collections.Hashtable(info.CustomProperties)
+        End Sub
     End Class
 
 End Namespace

@@ -56,6 +56,10 @@ Namespace Teigha.DatabaseServices
         End Sub
         Public Sub New(capacity As Integer)
         End Sub
+        ''' <summary>A collection holding the given values in order.</summary>
+        Public Sub New(values As Integer())
+            MyBase.New(New List(Of Integer)(values))
+        End Sub
     End Class
 
     Partial Public MustInherit Class Entity
