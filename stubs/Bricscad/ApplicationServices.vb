@@ -236,6 +236,8 @@ Namespace Bricscad.ApplicationServices
         Shared Sub New()
             m_SysVar("MSLTSCALE") = 1
         End Sub
+        ''' <summary>Whether the text window with the command history is shown.</summary>
+        Public Shared Property DisplayTextScreen As Boolean
     End Class
 
     ''' <summary>The host's main window: a handle for dialogs to be owned by (none here).</summary>
