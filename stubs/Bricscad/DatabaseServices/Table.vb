@@ -34,6 +34,10 @@ Namespace Teigha.DatabaseServices
             Return MemberwiseClone()
         End Function
         Public Property Style As String = ""
+        ' A grid sent to the drawing (SupExtDataGrid.SendToTable) carries its cell colours into the
+        ' table cells.
+        ''' <summary>The cell's fill; Nothing means no fill.</summary>
+        Public Property BackgroundColor As Teigha.Colors.Color
     End Class
 
     Public Enum CellAlignment
