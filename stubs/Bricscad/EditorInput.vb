@@ -1103,6 +1103,23 @@ Namespace Bricscad.EditorInput
                 If Pmt.StubLastStatus = PromptStatus.Cancel Then Return New PromptResult(PromptStatus.Cancel, "")
             Loop
         End Function
+        ' The regeneration through the drawable overrules (RegenOverrule of FigLabInf). Editor.Regen hands
+        ' each entity of the current space to the drawable overrules registered for its class (while
+        ' overruling is on), with a WorldDraw whose geometry keeps what they draw: lines, arcs and texts,
+        ' each with the true colour of the traits then; the host program prints it.
+        ''' <summary>What the drawable overrules drew at the last regeneration: "type handle: item" (stand-in hook, read by the host).</summary>
+        Public Shared ReadOnly StubRegenDrawn As New List(Of String)
+        Friend Sub StubRegen()
+            StubRegenDrawn.Clear()
+            If Not Teigha.Runtime.Overrule.Overruling Then Return
+            For Each Ent In m_Doc.Database.StubObjects().OfType(Of Entity)().Where(Function(e) Not e.IsErased AndAlso e.OwnerId = m_Doc.Database.CurrentSpaceId).ToList()
+                For Each Reg In Teigha.Runtime.Overrule.StubRegistered().Where(Function(k) TypeOf k.Value Is Teigha.GraphicsInterface.DrawableOverrule AndAlso Ent.GetRXClass().IsDerivedFrom(k.Key)).ToList()
+                    Dim WldDrw As New Teigha.GraphicsInterface.WorldDraw()
+                    CType(Reg.Value, Teigha.GraphicsInterface.DrawableOverrule).WorldDraw(Ent, WldDrw)
+                    StubRegenDrawn.AddRange(WldDrw.Geometry.StubDrawn.Select(Function(d) Ent.GetType().Name & " " & Ent.Handle.ToString() & ": " & d))
+                Next
+            Next
+        End Sub
     End Class
 
     Public Enum SamplerStatus

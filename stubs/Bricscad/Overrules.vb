@@ -3,6 +3,7 @@
 ' material maps) and the colours. Written from the plug-in's calls.
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
+Imports System.Globalization
 
 Namespace Teigha.Runtime
     Partial Public Class DisposableWrapper
@@ -126,6 +127,9 @@ Namespace Teigha.GraphicsInterface
     Partial Public Class WorldDraw
         Public ReadOnly Property SubEntityTraits As New SubEntityTraits
         Public ReadOnly Property Geometry As New WorldGeometry
+        Public Sub New()
+            Geometry.Traits = SubEntityTraits
+        End Sub
     End Class
     Partial Public Class ViewportDraw
     End Class
@@ -154,11 +158,28 @@ Namespace Teigha.GraphicsInterface
     ''' <summary>Traits of what a jig draws next (only the colour is kept).</summary>
     Partial Public Class SubEntityTraits
         Public Property Color As Short
+        Public Property TrueColor As Teigha.Colors.EntityColor
     End Class
     ''' <summary>What a jig or an overrule draws: each line is kept in StubDrawn.</summary>
     Partial Public Class WorldGeometry
         Public Function WorldLine(startPoint As Point3d, endPoint As Point3d) As Boolean
             StubNote("line", startPoint, endPoint)
+            Return True
+        End Function
+        Friend Traits As SubEntityTraits
+        ''' <summary>What was drawn, one item each ("line x,y,z - x,y,z", "arc ...", "text "..." at x,y,z"), with its true colour.</summary>
+        Public ReadOnly StubDrawn As New List(Of String)
+        Friend Sub StubNote(item As String, ParamArray pts As Point3d())
+            Dim PntStr = String.Join(" - ", pts.Select(Function(p) String.Format(CultureInfo.InvariantCulture, "{0:0.###},{1:0.###},{2:0.###}", p.X, p.Y, p.Z)))
+            Dim ClrStr = If(Traits Is Nothing OrElse Traits.TrueColor Is Nothing, "", String.Format(" colour {0},{1},{2}", Traits.TrueColor.Red, Traits.TrueColor.Green, Traits.TrueColor.Blue))
+            StubDrawn.Add(item & " " & PntStr & ClrStr)
+        End Sub
+        Public Function Text(position As Point3d, normal As Vector3d, direction As Vector3d, message As String, raw As Boolean, textStyle As TextStyle) As Boolean
+            StubNote("text """ & message & """ at", position)
+            Return True
+        End Function
+        Public Function CircularArc(start As Point3d, point As Point3d, endingPoint As Point3d, arcType As ArcType) As Boolean
+            StubNote("arc", start, point, endingPoint)
             Return True
         End Function
     End Class
@@ -232,6 +253,12 @@ Namespace Teigha.GraphicsInterface
             Me.Color = color : Me.Map = map
         End Sub
     End Class
+
+    Public Enum ArcType
+        ArcSimple = 0
+        ArcSector = 1
+        ArcChord = 2
+    End Enum
 End Namespace
 
 Namespace Teigha.DatabaseServices
