@@ -65,7 +65,7 @@ Namespace Teigha.DatabaseServices
         Public Sub New()
         End Sub
         Public Sub New(pType As PolyMeshType, mSize As Integer, nSize As Integer, vertices As Point3dCollection, isMClosed As Boolean, isNClosed As Boolean)
-            If vertices.Count <> CInt(mSize) * nSize Then Throw New Teigha.Runtime.Exception(Teigha.Runtime.ErrorStatus.InvalidInput)
+            If vertices.Count <> mSize * nSize Then Throw New Teigha.Runtime.Exception(Teigha.Runtime.ErrorStatus.InvalidInput)
             PolyMeshType = pType
             Me.MSize = mSize : Me.NSize = nSize
             Me.IsMClosed = isMClosed : Me.IsNClosed = isNClosed
