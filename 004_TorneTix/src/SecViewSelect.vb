@@ -53,7 +53,7 @@ Public Class SecViewSelect
 
     Private Sub MainForm_Load(sender As Object, e As System.EventArgs) Handles MyBase.Load
 
-        If DarkTheme(ActEdt) Then SetDark(CType(Me, Control))
+        If DarkTheme(ActEdt) Then SetDark(Me)
 
         AddHandler Core.Application.DocumentManager.DocumentCreated, _
             New DocumentCollectionEventHandler(AddressOf DocCreated)

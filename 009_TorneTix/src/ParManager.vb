@@ -51,7 +51,7 @@ Partial Public Class ParManager
         ' The dark theme is applied before the saved settings are loaded.
         If DarkTheme(ActEdt()) = True Then
 
-            SetDark(CType(Me, Forms.Control))
+            SetDark(Me)
 
         End If
 

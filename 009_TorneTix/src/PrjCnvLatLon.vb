@@ -124,7 +124,7 @@ Public Class PrjCnvLatLon
             Handles Me.Load
 
         'Apply Current Color Theme
-        If DarkTheme(ActEdt()) Then SetDark(CType(Me, Control))
+        If DarkTheme(ActEdt()) Then SetDark(Me)
 
         'Set Title for MapWorks in Release Version Only
         If Not Debugger.IsAttached Then Text = "MapWorks " & Text
