@@ -184,11 +184,11 @@ Public Class PrjDwgSysSet
         If Not Diagnostics.Debugger.IsAttached Then Me.Text = "MapWorks " & Me.Text
 
         'Retrieve Values
-        Me.DrwExt.Checked = CBool(RegGetValue("MapWorks", Me.ObjKey, "DrwExt", False))
-        Me.GeoMrk.Checked = CBool(RegGetValue("MapWorks", Me.ObjKey, "GeoMrk", False))
+        Me.DrwExt.Checked = RegGetValue("MapWorks", Me.ObjKey, "DrwExt", False)
+        Me.GeoMrk.Checked = RegGetValue("MapWorks", Me.ObjKey, "GeoMrk", False)
         ' Only the units option is on when no stored value exists.
-        Me.SetUni.Checked = CBool(RegGetValue("MapWorks", Me.ObjKey, "SetUni", True))
-        Me.ZomExt.Checked = CBool(RegGetValue("MapWorks", Me.ObjKey, "ZomExt", False))
+        Me.SetUni.Checked = RegGetValue("MapWorks", Me.ObjKey, "SetUni", True)
+        Me.ZomExt.Checked = RegGetValue("MapWorks", Me.ObjKey, "ZomExt", False)
 
         'Start Transaction
         Using Trans As Transaction = ActDbs.TransactionManager.StartTransaction()

@@ -355,7 +355,7 @@ Public Class SurDrape
       Me.Text = "MapWorks " & Me.Text
     End If
     ' The interval is restored from the registry, defaulting to 25.0 the first time.
-    IntVal.Text = CType(RegGetValue("MapWorks", ObjKey, "IntVal", "25.0"), String)
+    IntVal.Text = RegGetValue("MapWorks", ObjKey, "IntVal", "25.0")
     Using ActTrn As Transaction = ActDbs.TransactionManager.StartTransaction
       SurNam.Items.AddRange(KeyArray(Surfaces.GetNameDict))
       If SurNam.Items.Count > 0 Then

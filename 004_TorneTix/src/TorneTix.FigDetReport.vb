@@ -526,19 +526,19 @@ Public Class FigDetReport
             FntNam.Items.Add(FamInf.Name)
         Next
         ' These registry defaults apply the first time the form is opened.
-        ShoCrd.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "ShoCrd", False))
-        ShoElv.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "ShoElv", False))
-        FntNam.Text = CStr(SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "FntNam", "Arial"))
-        FntSiz.Text = CStr(SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "FntSiz", "2 (10 pt)"))
-        NumDec.Text = CStr(SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "NumDec", "3"))
-        UseCom.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "UseCom", False))
-        SlpTog.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "SlpTog", True))
-        VerTog.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "VerTog", True))
-        GrdTog.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "GrdTog", True))
-        DegTog.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "DegTog", False))
-        RatTog.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "RatTog", False))
-        OutMin.Text = CStr(SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "OutMin", "-45.0"))
-        OutMax.Text = CStr(SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "OutMax", "45.0"))
+        ShoCrd.Checked = SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "ShoCrd", False)
+        ShoElv.Checked = SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "ShoElv", False)
+        FntNam.Text = SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "FntNam", "Arial")
+        FntSiz.Text = SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "FntSiz", "2 (10 pt)")
+        NumDec.Text = SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "NumDec", "3")
+        UseCom.Checked = SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "UseCom", False)
+        SlpTog.Checked = SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "SlpTog", True)
+        VerTog.Checked = SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "VerTog", True)
+        GrdTog.Checked = SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "GrdTog", True)
+        DegTog.Checked = SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "DegTog", False)
+        RatTog.Checked = SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "RatTog", False)
+        OutMin.Text = SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "OutMin", "-45.0")
+        OutMax.Text = SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "OutMax", "45.0")
 
         ' The lower bar only matters when elevations are shown.
         LowBar.Visible = ShoElv.Checked

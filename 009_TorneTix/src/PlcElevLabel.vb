@@ -263,16 +263,16 @@ Public Class PlcElevLabel
         '
         'Load the previous Dialog box parameters from the registry
         '
-        RunLen.Text = CStr(RegGetValue("MapWorks", ObjKey, "RunLen", "3.000"))
+        RunLen.Text = RegGetValue("MapWorks", ObjKey, "RunLen", "3.000")
         ' Each of these assignments fires ValueChanged. IsInit keeps ProcessSelected from running.
-        ObjScl.Text = CStr(RegGetValue("MapWorks", ObjKey, "ObjScl", "1.000"))
-        GapVal.Text = CStr(RegGetValue("MapWorks", ObjKey, "GapVal", "0.135"))
-        WidVal.Text = CStr(RegGetValue("MapWorks", ObjKey, "WidVal", "0.080"))
-        SclVal.Text = CStr(RegGetValue("MapWorks", ObjKey, "SclVal", "0.100"))
-        RotVal.Text = CStr(RegGetValue("MapWorks", ObjKey, "RotVal", "0.000"))
-        XofVal.Text = CStr(RegGetValue("MapWorks", ObjKey, "XofVal", "0.100"))
-        YofVal.Text = CStr(RegGetValue("MapWorks", ObjKey, "YofVal", "0.050"))
-        NumDec.Text = CStr(RegGetValue("MapWorks", ObjKey, "NumDec", "0"))
+        ObjScl.Text = RegGetValue("MapWorks", ObjKey, "ObjScl", "1.000")
+        GapVal.Text = RegGetValue("MapWorks", ObjKey, "GapVal", "0.135")
+        WidVal.Text = RegGetValue("MapWorks", ObjKey, "WidVal", "0.080")
+        SclVal.Text = RegGetValue("MapWorks", ObjKey, "SclVal", "0.100")
+        RotVal.Text = RegGetValue("MapWorks", ObjKey, "RotVal", "0.000")
+        XofVal.Text = RegGetValue("MapWorks", ObjKey, "XofVal", "0.100")
+        YofVal.Text = RegGetValue("MapWorks", ObjKey, "YofVal", "0.050")
+        NumDec.Text = RegGetValue("MapWorks", ObjKey, "NumDec", "0")
 
         '
         'Set the Text List on the Text Style Combo Box

@@ -39,11 +39,11 @@ Public Class PntAddDialog
     Private Sub MainForm_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         If DarkTheme(ActEdt()) Then SetDark(Me)
         If Not System.Diagnostics.Debugger.IsAttached Then Me.Text = "MapWorks " & Me.Text
-        RetGrp.Checked = CBool(RegGetValue("MapWorks", ObjKey, "RetGrp", False))
-        RetNor.Checked = CBool(RegGetValue("MapWorks", ObjKey, "RetNor", False))
-        RetEas.Checked = CBool(RegGetValue("MapWorks", ObjKey, "RetEas", False))
-        RetElv.Checked = CBool(RegGetValue("MapWorks", ObjKey, "RetElv", False))
-        RetDes.Checked = CBool(RegGetValue("MapWorks", ObjKey, "RetDes", False))
+        RetGrp.Checked = RegGetValue("MapWorks", ObjKey, "RetGrp", False)
+        RetNor.Checked = RegGetValue("MapWorks", ObjKey, "RetNor", False)
+        RetEas.Checked = RegGetValue("MapWorks", ObjKey, "RetEas", False)
+        RetElv.Checked = RegGetValue("MapWorks", ObjKey, "RetElv", False)
+        RetDes.Checked = RegGetValue("MapWorks", ObjKey, "RetDes", False)
         Using tr As Transaction = ActDbs().TransactionManager.StartTransaction()
             Dim GrpStr As List(Of String) = GroupNames()
             If GrpStr.Count > 0 Then

@@ -248,12 +248,12 @@ Public Class PntAddDiff
             Me.Text = "MapWorks " & Me.Text
         End If
         ' The defaults match the designer: Create Points is on and both extra columns are hidden.
-        OutPrp.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "OutPrp", False))
-        OutPts.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "OutPts", True))
-        PntTog.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "PntTog", False))
-        SurTog.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "SurTog", False))
-        DifFld.Text = CStr(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "DifFld", "VertDiff"))
-        ElvFld.Text = CStr(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "ElvFld", "SurfElev"))
+        OutPrp.Checked = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "OutPrp", False)
+        OutPts.Checked = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "OutPts", True)
+        PntTog.Checked = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "PntTog", False)
+        SurTog.Checked = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "SurTog", False)
+        DifFld.Text = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "DifFld", "VertDiff")
+        ElvFld.Text = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "ElvFld", "SurfElev")
         'Setup
         Using localTransaction As Transaction = SupExtDatabase.ActDbs().TransactionManager.StartTransaction
             Dim LisCol As List(Of String) = Alignments.GetList()

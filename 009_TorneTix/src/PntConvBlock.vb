@@ -244,9 +244,9 @@ Public Class PntConvBlock
         BlkPnt.Text = RegGetValue("MapWorks", ObjKey, "BlkPnt", "POINT,PN,PNTNO,PT#")
         BlkElv.Text = RegGetValue("MapWorks", ObjKey, "BlkElv", "ELEVATION,ELEV,ELEV2,PNTELV,ZC")
         BlkDes.Text = RegGetValue("MapWorks", ObjKey, "BlkDes", "DESCRIPTION,DESC,DESC2,PNTDES,PD")
-        BlkObt.Checked = CType(RegGetValue("MapWorks", ObjKey, "BlkObt", False), Boolean)
-        BlkDel.Checked = CType(RegGetValue("MapWorks", ObjKey, "BlkDel", True), Boolean)
-        BlkPos.SelectedIndex = CType(RegGetValue("MapWorks", ObjKey, "BlkPos", 0), Integer)
+        BlkObt.Checked = RegGetValue("MapWorks", ObjKey, "BlkObt", False)
+        BlkDel.Checked = RegGetValue("MapWorks", ObjKey, "BlkDel", True)
+        BlkPos.SelectedIndex = RegGetValue("MapWorks", ObjKey, "BlkPos", 0)
 
         'BLOCK LIST.
         Using Trans As Transaction = ActDbs.TransactionManager.StartTransaction

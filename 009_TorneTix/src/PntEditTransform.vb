@@ -174,13 +174,13 @@ Public Class PntEditTransform
         '
         'Get registry settings
         '
-        MatOpt.Checked = CBool(RegGetValue("MapWorks", ObjKey, "MatOpt", True))
+        MatOpt.Checked = RegGetValue("MapWorks", ObjKey, "MatOpt", True)
         ' All four options sit in PrmLyo, so they are mutually exclusive. Each assignment fires
         ' GrayUnused, and the last true value saved wins.
-        RotOpt.Checked = CBool(RegGetValue("MapWorks", ObjKey, "RotOpt", False))
-        SclOpt.Checked = CBool(RegGetValue("MapWorks", ObjKey, "SclOpt", False))
-        TrnOpt.Checked = CBool(RegGetValue("MapWorks", ObjKey, "TrnOpt", False))
-        AdjElv.Checked = CBool(RegGetValue("MapWorks", ObjKey, "AdjElv", True))
+        RotOpt.Checked = RegGetValue("MapWorks", ObjKey, "RotOpt", False)
+        SclOpt.Checked = RegGetValue("MapWorks", ObjKey, "SclOpt", False)
+        TrnOpt.Checked = RegGetValue("MapWorks", ObjKey, "TrnOpt", False)
+        AdjElv.Checked = RegGetValue("MapWorks", ObjKey, "AdjElv", True)
         '
         'Start transaction
         '

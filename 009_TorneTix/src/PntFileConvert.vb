@@ -70,7 +70,7 @@ Public Class PntFileConvert
             Me.Text = "TaltaZa " & Me.Text
         End If
         ExpFmt.Items.AddRange(PntExportFilters.ToArray)
-        ExpFmt.SelectedIndex = CInt(RegGetValue("TaltaZa", ObjKey, "FmtIdx", 0))
+        ExpFmt.SelectedIndex = RegGetValue("TaltaZa", ObjKey, "FmtIdx", 0)
         Me.Cancel.Focus()
     End Sub
 

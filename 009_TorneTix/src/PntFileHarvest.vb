@@ -555,7 +555,7 @@ Public Class PntFileHarvest
       ' This is the same three-letter cut as in the closing step, so each checked state is read
       ' back under the key it was saved under.
       Dim FilExt = FilStr.Substring(FilStr.Length - 4, 3)
-      Dim IsChk = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Ext" & SupExtStrings.ToCase(FilExt, SupExtStrings.CaseMethod.Title), False))
+      Dim IsChk = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Ext" & SupExtStrings.ToCase(FilExt, SupExtStrings.CaseMethod.Title), False)
       ExtLst.Items.Add(FilStr, IsChk)
     Next
     ' The top folder is not remembered. It starts at the current drawing's folder each time.

@@ -203,22 +203,22 @@ Public Class PrjAltGrid
 
         If DarkTheme(ActEdt) Then SetDark(Me)
 
-        SysNam.Text = CStr(RegGetValue("MapWorks", ObjKey, "SysNam", AltSys))
-        IntVal.Text = CStr(RegGetValue("MapWorks", ObjKey, "IntVal", ""))
+        SysNam.Text = RegGetValue("MapWorks", ObjKey, "SysNam", AltSys)
+        IntVal.Text = RegGetValue("MapWorks", ObjKey, "IntVal", "")
 
-        AltSet.CrdLft = CBool(RegGetValue("MapWorks", ObjKey, "CrdLft", True))
-        AltSet.CrdRgt = CBool(RegGetValue("MapWorks", ObjKey, "CrdRgt", True))
-        AltSet.CrdTop = CBool(RegGetValue("MapWorks", ObjKey, "CrdTop", True))
-        AltSet.CrdBot = CBool(RegGetValue("MapWorks", ObjKey, "CrdBot", True))
-        AltSet.CrdRot = CBool(RegGetValue("MapWorks", ObjKey, "CrdRot", False))
+        AltSet.CrdLft = RegGetValue("MapWorks", ObjKey, "CrdLft", True)
+        AltSet.CrdRgt = RegGetValue("MapWorks", ObjKey, "CrdRgt", True)
+        AltSet.CrdTop = RegGetValue("MapWorks", ObjKey, "CrdTop", True)
+        AltSet.CrdBot = RegGetValue("MapWorks", ObjKey, "CrdBot", True)
+        AltSet.CrdRot = RegGetValue("MapWorks", ObjKey, "CrdRot", False)
 
-        AltSet.DrwCol = CInt(RegGetValue("MapWorks", ObjKey, "DrwCol", 0))
-        AltSet.DrwTic = CBool(RegGetValue("MapWorks", ObjKey, "DrwTic", False))
+        AltSet.DrwCol = RegGetValue("MapWorks", ObjKey, "DrwCol", 0)
+        AltSet.DrwTic = RegGetValue("MapWorks", ObjKey, "DrwTic", False)
 
-        AltSet.LayNam = CStr(RegGetValue("MapWorks", ObjKey, "LayNam", "ALTPROJGRIDS"))
-        AltSet.LayLok = CBool(RegGetValue("MapWorks", ObjKey, "LayLok", True))
-        AltSet.TicSiz = CDbl(RegGetValue("MapWorks", ObjKey, "TicSiz", TextSize(ActEdt) * 1.5))
-        AltSet.TxtSiz = CDbl(RegGetValue("MapWorks", ObjKey, "TxtSiz", TextSize(ActEdt)))
+        AltSet.LayNam = RegGetValue("MapWorks", ObjKey, "LayNam", "ALTPROJGRIDS")
+        AltSet.LayLok = RegGetValue("MapWorks", ObjKey, "LayLok", True)
+        AltSet.TicSiz = RegGetValue("MapWorks", ObjKey, "TicSiz", TextSize(ActEdt) * 1.5)
+        AltSet.TxtSiz = RegGetValue("MapWorks", ObjKey, "TxtSiz", TextSize(ActEdt))
 
         ' SysNam_Validated must run first because it sets LatLon, which IntVal_Validating uses to
         ' choose the units.
@@ -352,22 +352,22 @@ Public Class PrjAltGrid
 
         ' This reloads the values last stored on closing, and the literal defaults only where no
         ' value was ever stored.
-        SysNam.Text = CStr(RegGetValue("MapWorks", ObjKey, "SysNam", AltSys))
-        IntVal.Text = CStr(RegGetValue("MapWorks", ObjKey, "IntVal", ""))
+        SysNam.Text = RegGetValue("MapWorks", ObjKey, "SysNam", AltSys)
+        IntVal.Text = RegGetValue("MapWorks", ObjKey, "IntVal", "")
 
-        AltSet.CrdLft = CBool(RegGetValue("MapWorks", ObjKey, "CrdLft", True))
-        AltSet.CrdRgt = CBool(RegGetValue("MapWorks", ObjKey, "CrdRgt", True))
-        AltSet.CrdTop = CBool(RegGetValue("MapWorks", ObjKey, "CrdTop", True))
-        AltSet.CrdBot = CBool(RegGetValue("MapWorks", ObjKey, "CrdBot", True))
-        AltSet.CrdRot = CBool(RegGetValue("MapWorks", ObjKey, "CrdRot", False))
+        AltSet.CrdLft = RegGetValue("MapWorks", ObjKey, "CrdLft", True)
+        AltSet.CrdRgt = RegGetValue("MapWorks", ObjKey, "CrdRgt", True)
+        AltSet.CrdTop = RegGetValue("MapWorks", ObjKey, "CrdTop", True)
+        AltSet.CrdBot = RegGetValue("MapWorks", ObjKey, "CrdBot", True)
+        AltSet.CrdRot = RegGetValue("MapWorks", ObjKey, "CrdRot", False)
 
-        AltSet.DrwCol = CInt(RegGetValue("MapWorks", ObjKey, "DrwCol", 0))
-        AltSet.DrwTic = CBool(RegGetValue("MapWorks", ObjKey, "DrwTic", False))
+        AltSet.DrwCol = RegGetValue("MapWorks", ObjKey, "DrwCol", 0)
+        AltSet.DrwTic = RegGetValue("MapWorks", ObjKey, "DrwTic", False)
 
-        AltSet.LayNam = CStr(RegGetValue("MapWorks", ObjKey, "LayNam", "ALTPROJGRIDS"))
-        AltSet.LayLok = CBool(RegGetValue("MapWorks", ObjKey, "LayLok", True))
-        AltSet.TicSiz = CDbl(RegGetValue("MapWorks", ObjKey, "TicSiz", TextSize(ActEdt) * 1.5))
-        AltSet.TxtSiz = CDbl(RegGetValue("MapWorks", ObjKey, "TxtSiz", TextSize(ActEdt)))
+        AltSet.LayNam = RegGetValue("MapWorks", ObjKey, "LayNam", "ALTPROJGRIDS")
+        AltSet.LayLok = RegGetValue("MapWorks", ObjKey, "LayLok", True)
+        AltSet.TicSiz = RegGetValue("MapWorks", ObjKey, "TicSiz", TextSize(ActEdt) * 1.5)
+        AltSet.TxtSiz = RegGetValue("MapWorks", ObjKey, "TxtSiz", TextSize(ActEdt))
 
         IntVal.Tag = 0.0
         ' Clearing WinPik forces a new pick before the next save.

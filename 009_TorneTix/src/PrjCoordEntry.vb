@@ -100,17 +100,17 @@ Public Class PrjCoordEntry
     If ActEdt.DarkTheme Then Dim tCtl As Control = Me : tCtl.SetDark()
     If Not Diagnostics.Debugger.IsAttached Then Me.Text = "MapWorks " & Me.Text
 
-    TmpSrc = CStr(SupExtRegistry.RegGetValue("MapWorks", "PrjGenCfg", "LstSrc", ""))
-    TmpTar = CStr(SupExtRegistry.RegGetValue("MapWorks", "PrjGenCfg", "LstTar", ""))
-    TmpEnt = CStr(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "LstEnt", ""))
+    TmpSrc = SupExtRegistry.RegGetValue("MapWorks", "PrjGenCfg", "LstSrc", "")
+    TmpTar = SupExtRegistry.RegGetValue("MapWorks", "PrjGenCfg", "LstTar", "")
+    TmpEnt = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "LstEnt", "")
 
-    ResFmt.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "ResFmt", False))
-    Entry1.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Entry1", True))
-    Entry2.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Entry2", False))
-    Entry3.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Entry3", False))
-    Entry4.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Entry4", False))
-    Entry5.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Entry5", False))
-    Entry6.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Entry6", False))
+    ResFmt.Checked = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "ResFmt", False)
+    Entry1.Checked = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Entry1", True)
+    Entry2.Checked = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Entry2", False)
+    Entry3.Checked = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Entry3", False)
+    Entry4.Checked = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Entry4", False)
+    Entry5.Checked = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Entry5", False)
+    Entry6.Checked = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Entry6", False)
 
     ' Stored systems may be EPSG numbers. Both must be present before either is restored.
     If TmpSrc.IsValid AndAlso IsNumeric(TmpSrc) Then TmpSrc = Project.FindAliasFromEpsg(CInt(TmpSrc))

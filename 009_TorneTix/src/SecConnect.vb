@@ -37,12 +37,12 @@ Public Class SecConnect
         End If
 
         'Load previous values
-        DrwLay.Text = CStr(RegGetValue("MapWorks", ObjKey, "DrwLay", "Sections"))
-        CenTol.Text = CStr(RegGetValue("MapWorks", ObjKey, "CenTol", "0.5"))
-        DefTol.Text = CStr(RegGetValue("MapWorks", ObjKey, "DefTol", "1.0"))
-        MaxLft.Text = CStr(RegGetValue("MapWorks", ObjKey, "MaxLft", "50.0"))
-        MaxRgt.Text = CStr(RegGetValue("MapWorks", ObjKey, "MaxRgt", "50.0"))
-        DelOld.Checked = CBool(RegGetValue("MapWorks", ObjKey, "DelOld", True))
+        DrwLay.Text = RegGetValue("MapWorks", ObjKey, "DrwLay", "Sections")
+        CenTol.Text = RegGetValue("MapWorks", ObjKey, "CenTol", "0.5")
+        DefTol.Text = RegGetValue("MapWorks", ObjKey, "DefTol", "1.0")
+        MaxLft.Text = RegGetValue("MapWorks", ObjKey, "MaxLft", "50.0")
+        MaxRgt.Text = RegGetValue("MapWorks", ObjKey, "MaxRgt", "50.0")
+        DelOld.Checked = RegGetValue("MapWorks", ObjKey, "DelOld", True)
 
         'Initialize parameters
         Using _Trans As Transaction = ActDbs.TransactionManager.StartTransaction

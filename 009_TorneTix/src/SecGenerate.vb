@@ -207,12 +207,12 @@ Public Class SecGenerate
     '
     ' Set Form Values from Registry
     '
-    HorInt.Text = CType(RegGetValue("MapWorks", "SecGenSet", "HorInt", "10.0"), String)
-    VerInt.Text = CType(RegGetValue("MapWorks", "SecGenSet", "VerInt", "10.0"), String)
-    VerScl.Text = CType(RegGetValue("MapWorks", "SecGenSet", "VerScl", "1.0"), String)
-    GrdLay.Text = CType(RegGetValue("MapWorks", "SecGenSet", "GrdLay", "0"), String)
-    TxtLay.Text = CType(RegGetValue("MapWorks", "SecGenSet", "TxtLay", "0"), String)
-    TxtHgt.Text = CType(RegGetValue("MapWorks", "SecGenSet", "TxtHgt", "0.5"), String)
+    HorInt.Text = RegGetValue("MapWorks", "SecGenSet", "HorInt", "10.0")
+    VerInt.Text = RegGetValue("MapWorks", "SecGenSet", "VerInt", "10.0")
+    VerScl.Text = RegGetValue("MapWorks", "SecGenSet", "VerScl", "1.0")
+    GrdLay.Text = RegGetValue("MapWorks", "SecGenSet", "GrdLay", "0")
+    TxtLay.Text = RegGetValue("MapWorks", "SecGenSet", "TxtLay", "0")
+    TxtHgt.Text = RegGetValue("MapWorks", "SecGenSet", "TxtHgt", "0.5")
     '
     ' Make Sure We're Running Inside a Transaction
     '

@@ -129,14 +129,14 @@ Public Class SecSampleLines
     Private Sub MainForm_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
         If DarkTheme(ActEdt) Then SetDark(Me)
         If Not Debugger.IsAttached Then Me.Text = "MapWorks " & Me.Text
-        StaInt.Text = CStr(RegGetValue("MapWorks", ObjKey, "StaInt", "50.0"))
+        StaInt.Text = RegGetValue("MapWorks", ObjKey, "StaInt", "50.0")
         MaxLft.Text = RegGetValue("MapWorks", ObjKey, "MaxLft", "50.0")
         MaxRgt.Text = RegGetValue("MapWorks", ObjKey, "MaxRgt", "50.0")
         DrwLay.Text = RegGetValue("MapWorks", ObjKey, "DrwLay", "Sections")
-        SmpBeg.Checked = CBool(RegGetValue("MapWorks", ObjKey, "SmpBeg", True))
-        SmpEnd.Checked = CBool(RegGetValue("MapWorks", ObjKey, "SmpEnd", True))
-        SmpPcs.Checked = CBool(RegGetValue("MapWorks", ObjKey, "SmpPcs", True))
-        DelOld.Checked = CBool(RegGetValue("MapWorks", ObjKey, "DelOld", True))
+        SmpBeg.Checked = RegGetValue("MapWorks", ObjKey, "SmpBeg", True)
+        SmpEnd.Checked = RegGetValue("MapWorks", ObjKey, "SmpEnd", True)
+        SmpPcs.Checked = RegGetValue("MapWorks", ObjKey, "SmpPcs", True)
+        DelOld.Checked = RegGetValue("MapWorks", ObjKey, "DelOld", True)
         Using Trans As Transaction = ActDbs.TransactionManager.StartTransaction
             Dim AliLis As List(Of String) = Alignments.GetList
             If AliLis.Count > 0 Then

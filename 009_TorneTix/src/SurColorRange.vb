@@ -177,8 +177,8 @@ Public Class SurColorRange
         If Not Debugger.IsAttached Then Me.Text = "MapWorks " & Me.Text
 
         DrwLay.Text = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "DrwLay", "SURCOLORS")
-        NumRng.Value = CInt(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "NumRng", 6))
-        DelOld.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "DelOld", True))
+        NumRng.Value = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "NumRng", 6)
+        DelOld.Checked = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "DelOld", True)
 
         Using ActTrn As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
             DrwLay.Items.AddRange(SupExtDatabase.LayerList(SupExtDatabase.ActDbs, False).ToArray)

@@ -114,7 +114,7 @@ Public Class SurDataReport
         If SupExtEditor.DarkTheme(SupExtEditor.ActEdt) Then SupExtControls.SetDark(Me)
         If Not Debugger.IsAttached Then Me.Text = "MapWorks " & Me.Text
 
-        ExtSta.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "ExtSta", False))
+        ExtSta.Checked = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "ExtSta", False)
 
         Using ActTrn As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
             SurNam.Items.AddRange(SupExtDictionary.KeyArray(Surfaces.GetNameDict))

@@ -371,7 +371,7 @@ Public Class SurDrape
         End If
 
         ' 25.0 applies when no value has been stored yet.
-        IntVal.Text = CStr(RegGetValue("MapWorks", ObjKey, "IntVal", "25.0"))
+        IntVal.Text = RegGetValue("MapWorks", ObjKey, "IntVal", "25.0")
 
         Using AppTrn As Transaction = ActDbs.TransactionManager.StartTransaction
             SurNam.Items.AddRange(KeyArray(Surfaces.GetNameDict))

@@ -191,7 +191,7 @@ Public Class SurGridRecon
         If DarkTheme(ActEdt) Then SetDark(Me)
         If Not System.Diagnostics.Debugger.IsAttached Then Me.Text = "MapWorks " & Me.Text
 
-        IgnZer.Checked = CBool(RegGetValue("MapWorks", ObjKey, "IgnZer", True))
+        IgnZer.Checked = RegGetValue("MapWorks", ObjKey, "IgnZer", True)
 
         ' OK stays disabled until a selection has filled WrkPts and the extents.
         Accept.Enabled = False

@@ -134,7 +134,7 @@ Public Class SurLidarEdit
 
     Private Sub MainControl_Load(sender As Object, e As EventArgs) Handles Me.Load
         OldCls.Text = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "OldCls", "1")
-        NewCls.Value = CInt(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "NewCls", 2))
+        NewCls.Value = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "NewCls", 2)
     End Sub
 
 #End Region

@@ -773,17 +773,17 @@ Public Class SurPlotAll
         ' The product prefix is added only when no debugger is attached.
         If Not System.Diagnostics.Debugger.IsAttached Then Me.Text = "MapWorks " & Me.Text
         '
-        DrwPts.Checked = CBool(RegGetValue("MapWorks", ObjKey, "DrwPts", False))
-        DrwFac.Checked = CBool(RegGetValue("MapWorks", ObjKey, "DrwFac", True))
-        DrwPgm.Checked = CBool(RegGetValue("MapWorks", ObjKey, "DrwPgm", False))
-        DrwPfm.Checked = CBool(RegGetValue("MapWorks", ObjKey, "DrwPfm", False))
-        DrwSdm.Checked = CBool(RegGetValue("MapWorks", ObjKey, "DrwSdm", False))
-        GrpRes.Checked = CBool(RegGetValue("MapWorks", ObjKey, "GrpRes", False))
-        ZomRes.Checked = CBool(RegGetValue("MapWorks", ObjKey, "ZomRes", True))
-        DrwInt.Checked = CBool(RegGetValue("MapWorks", ObjKey, "DrwInt", True))
-        DrwExt.Checked = CBool(RegGetValue("MapWorks", ObjKey, "DrwExt", False))
-        PltNul.Checked = CBool(RegGetValue("MapWorks", ObjKey, "PltNul", False))
-        SysEvt.Checked = CBool(RegGetValue("MapWorks", ObjKey, "SysEvt", False))
+        DrwPts.Checked = RegGetValue("MapWorks", ObjKey, "DrwPts", False)
+        DrwFac.Checked = RegGetValue("MapWorks", ObjKey, "DrwFac", True)
+        DrwPgm.Checked = RegGetValue("MapWorks", ObjKey, "DrwPgm", False)
+        DrwPfm.Checked = RegGetValue("MapWorks", ObjKey, "DrwPfm", False)
+        DrwSdm.Checked = RegGetValue("MapWorks", ObjKey, "DrwSdm", False)
+        GrpRes.Checked = RegGetValue("MapWorks", ObjKey, "GrpRes", False)
+        ZomRes.Checked = RegGetValue("MapWorks", ObjKey, "ZomRes", True)
+        DrwInt.Checked = RegGetValue("MapWorks", ObjKey, "DrwInt", True)
+        DrwExt.Checked = RegGetValue("MapWorks", ObjKey, "DrwExt", False)
+        PltNul.Checked = RegGetValue("MapWorks", ObjKey, "PltNul", False)
+        SysEvt.Checked = RegGetValue("MapWorks", ObjKey, "SysEvt", False)
         '
         LimTyp.Items.Add("None")
         LimTyp.Items.Add("Object")

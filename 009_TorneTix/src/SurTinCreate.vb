@@ -129,15 +129,15 @@ Public Class SurTinCreate
 
         ' Restore Retained Settings
         '
-        IgnZer.Checked = CBool(RegGetValue("MapWorks", ObjKey, "IgnZer", True))
+        IgnZer.Checked = RegGetValue("MapWorks", ObjKey, "IgnZer", True)
 
-        AppBnd.Checked = CBool(RegGetValue("MapWorks", ObjKey, "AppBnd", True))
-        AppBrk.Checked = CBool(RegGetValue("MapWorks", ObjKey, "AppBrk", True))
+        AppBnd.Checked = RegGetValue("MapWorks", ObjKey, "AppBnd", True)
+        AppBrk.Checked = RegGetValue("MapWorks", ObjKey, "AppBrk", True)
 
         ' Restored in this order: Embedded is set first, then External, and the radio pair keeps
         ' only one checked.
-        StoEmb.Checked = CBool(RegGetValue("MapWorks", ObjKey, "StoEmb", True))
-        StoExt.Checked = CBool(RegGetValue("MapWorks", ObjKey, "StoExt", False))
+        StoEmb.Checked = RegGetValue("MapWorks", ObjKey, "StoEmb", True)
+        StoExt.Checked = RegGetValue("MapWorks", ObjKey, "StoExt", False)
 
         EmbNam.Text = DateTimeKey(Nothing)
 

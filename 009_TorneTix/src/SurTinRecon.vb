@@ -247,8 +247,8 @@ Public Class SurTinRecon
         If SupExtEditor.DarkTheme(SupExtEditor.ActEdt) Then SupExtControls.SetDark(Me)
         If Not Debugger.IsAttached Then Me.Text = "MapWorks " & Me.Text
 
-        OutFil.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "OutFil", True))
-        OutSur.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "OutSur", False))
+        OutFil.Checked = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "OutFil", True)
+        OutSur.Checked = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "OutSur", False)
         ' Each opening proposes a fresh date-time name, so repeated runs do not suggest the same
         ' surface name.
         SurNam.Text = SupExtDateTime.DateTimeKey(Nothing)

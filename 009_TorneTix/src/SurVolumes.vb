@@ -172,11 +172,11 @@ Public Class SurVolumes
         If Not Debugger.IsAttached Then Text = "MapWorks " & Text
 
         'get last settings
-        AppBnd.Checked = CBool(RegGetValue("MapWorks", ObjKey, "AppBnd", False))
-        AppBrk.Checked = CBool(RegGetValue("MapWorks", ObjKey, "AppBrk", False))
-        IgnZer.Checked = CBool(RegGetValue("MapWorks", ObjKey, "IgnZer", True))
-        CutFac.Text = CStr(RegGetValue("MapWorks", ObjKey, "CutFac", "1.00"))
-        FilFac.Text = CStr(RegGetValue("MapWorks", ObjKey, "FilFac", "1.00"))
+        AppBnd.Checked = RegGetValue("MapWorks", ObjKey, "AppBnd", False)
+        AppBrk.Checked = RegGetValue("MapWorks", ObjKey, "AppBrk", False)
+        IgnZer.Checked = RegGetValue("MapWorks", ObjKey, "IgnZer", True)
+        CutFac.Text = RegGetValue("MapWorks", ObjKey, "CutFac", "1.00")
+        FilFac.Text = RegGetValue("MapWorks", ObjKey, "FilFac", "1.00")
 
         'list drawing layers
         Using Trans As Transaction = ActDbs.TransactionManager.StartTransaction

@@ -249,20 +249,20 @@ Public Class SurWebElev
 		' Setting SelectedIndex fires WebSrv_SelectedIndexChanged, which sets KeyReq;
 		' MethodChanged at the end then overrides GrdApi.Enabled, so it must run after all values
 		' are restored.
-		GrdSrv.SelectedIndex = CInt(RegGetValue("MapWorks", ObjKey, "GrdSrv", 0))
-		GrdApi.Text = CStr(RegGetValue("MapWorks", ObjKey, "GrdApi", ""))
+		GrdSrv.SelectedIndex = RegGetValue("MapWorks", ObjKey, "GrdSrv", 0)
+		GrdApi.Text = RegGetValue("MapWorks", ObjKey, "GrdApi", "")
 		' Both method buttons share one container, so if both stored values are True the later one
 		' wins; the same holds for the four output buttons.
-		GrdMth.Checked = CBool(RegGetValue("MapWorks", ObjKey, "GrdMth", False))
-		TilMth.Checked = CBool(RegGetValue("MapWorks", ObjKey, "TilMth", True))
+		GrdMth.Checked = RegGetValue("MapWorks", ObjKey, "GrdMth", False)
+		TilMth.Checked = RegGetValue("MapWorks", ObjKey, "TilMth", True)
 		GrdInt.Value = CDec(RegGetValue("MapWorks", ObjKey, "GrdInt", 30.0))
-		TilZom.Text = CStr(RegGetValue("MapWorks", ObjKey, "TilZom", "14"))
-		OutSur.Checked = CBool(RegGetValue("MapWorks", ObjKey, "OutSur", False))
-		OutMes.Checked = CBool(RegGetValue("MapWorks", ObjKey, "OutMes", False))
-		OutPts.Checked = CBool(RegGetValue("MapWorks", ObjKey, "OutPts", True))
-		OutFil.Checked = CBool(RegGetValue("MapWorks", ObjKey, "OutFil", False))
-		MesLay.Text = CStr(RegGetValue("MapWorks", ObjKey, "MesLay", "MESH"))
-		PntLay.Text = CStr(RegGetValue("MapWorks", ObjKey, "PntLay", "POINTS"))
+		TilZom.Text = RegGetValue("MapWorks", ObjKey, "TilZom", "14")
+		OutSur.Checked = RegGetValue("MapWorks", ObjKey, "OutSur", False)
+		OutMes.Checked = RegGetValue("MapWorks", ObjKey, "OutMes", False)
+		OutPts.Checked = RegGetValue("MapWorks", ObjKey, "OutPts", True)
+		OutFil.Checked = RegGetValue("MapWorks", ObjKey, "OutFil", False)
+		MesLay.Text = RegGetValue("MapWorks", ObjKey, "MesLay", "MESH")
+		PntLay.Text = RegGetValue("MapWorks", ObjKey, "PntLay", "POINTS")
 		MethodChanged(Nothing, Nothing)
 		SurNam.Text = DateTimeKey(Nothing)
 
