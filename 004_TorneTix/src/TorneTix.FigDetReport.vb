@@ -93,7 +93,7 @@ Public Class FigDetReport
         Dim StrFmt As String = TorneTix.SupGenFormat.FormatStr(CInt(NumDec.Text), UseCom.Checked)
         ' The first character of the FntSiz entry is the HTML font size 1 to 7. The entry must not
         ' be empty.
-        Dim FntBeg As String = "<font face='" + CStr(FntNam.Text) + "' size='" + CStr(FntSiz.Text).Substring(0, 1) + "'>"
+        Dim FntBeg As String = "<font face='" + FntNam.Text + "' size='" + FntSiz.Text.Substring(0, 1) + "'>"
         Dim FntEnd As String = "</font>"
 
         Dim ChdTh As String = "<th>" + FntBeg + "&nbsp;"
@@ -496,17 +496,17 @@ Public Class FigDetReport
 
         SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "ShoCrd", ShoCrd.Checked)
         SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "ShoElv", ShoElv.Checked)
-        SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "FntNam", CStr(FntNam.Text))
-        SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "FntSiz", CStr(FntSiz.Text))
-        SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "NumDec", CStr(NumDec.Text))
+        SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "FntNam", FntNam.Text)
+        SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "FntSiz", FntSiz.Text)
+        SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "NumDec", NumDec.Text)
         SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "UseCom", UseCom.Checked)
         SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "SlpTog", SlpTog.Checked)
         SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "VerTog", VerTog.Checked)
         SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "GrdTog", GrdTog.Checked)
         SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "DegTog", DegTog.Checked)
         SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "RatTog", RatTog.Checked)
-        SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "OutMin", CStr(OutMin.Text))
-        SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "OutMax", CStr(OutMax.Text))
+        SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "OutMin", OutMin.Text)
+        SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "OutMax", OutMax.Text)
 
     End Sub
 

@@ -117,7 +117,7 @@ Public Module Parcels
         Dim MyTra As Transaction = SupExtDatabase.ActDbs.TransactionManager.TopTransaction
         Dim GrpDic As DBDictionary = MyTra.GetObject(SupExtDatabase.ActDbs.GroupDictionaryId, OpenMode.ForRead)
         ' Item throws if no parcel has this name, so callers must check that it exists first.
-        Dim GrpOid As ObjectId = CType(GrpDic.Item(GrpNam), ObjectId)
+        Dim GrpOid As ObjectId = GrpDic.Item(GrpNam)
         Dim MyGrp As Teigha.DatabaseServices.Group = MyTra.GetObject(GrpOid, OpenMode.ForRead)
         Dim MyOid As ObjectId
 
@@ -191,7 +191,7 @@ Public Module Parcels
         Dim Objs As List(Of ObjectId)
 
         If GrpDic.Contains(GrpNam) Then
-            MyGrp = MyTra.GetObject(CType(GrpDic.Item(GrpNam), ObjectId), OpenMode.ForWrite)
+            MyGrp = MyTra.GetObject(GrpDic.Item(GrpNam), OpenMode.ForWrite)
             If DelObj Then
                 Objs = New List(Of ObjectId)(MyGrp.GetAllEntityIds)
                 For Each ObjOid As ObjectId In Objs
@@ -314,7 +314,7 @@ Public Module Parcels
         Dim MyTra As Transaction = SupExtDatabase.ActDbs.TransactionManager.TopTransaction
         Dim GrpDic As DBDictionary = MyTra.GetObject(SupExtDatabase.ActDbs.GroupDictionaryId, OpenMode.ForWrite)
         If GrpDic.Contains(GrpNam) Then
-            Dim MyGrp As Teigha.DatabaseServices.Group = MyTra.GetObject(CType(GrpDic.Item(GrpNam), ObjectId), OpenMode.ForWrite)
+            Dim MyGrp As Teigha.DatabaseServices.Group = MyTra.GetObject(GrpDic.Item(GrpNam), OpenMode.ForWrite)
             Dim Objs As New List(Of ObjectId)(MyGrp.GetAllEntityIds)
             For Each ObjOid As ObjectId In Objs
                 Dim MyEnt As Entity = ObjOid.GetObject(OpenMode.ForRead)
@@ -336,7 +336,7 @@ Public Module Parcels
         Dim MyTra As Transaction = SupExtDatabase.ActDbs.TransactionManager.TopTransaction
         Dim GrpDic As DBDictionary = MyTra.GetObject(SupExtDatabase.ActDbs.GroupDictionaryId, OpenMode.ForWrite)
         If GrpDic.Contains(GrpNam) Then
-            Dim MyGrp As Teigha.DatabaseServices.Group = MyTra.GetObject(CType(GrpDic.Item(GrpNam), ObjectId), OpenMode.ForWrite)
+            Dim MyGrp As Teigha.DatabaseServices.Group = MyTra.GetObject(GrpDic.Item(GrpNam), OpenMode.ForWrite)
             Dim Objs As New List(Of ObjectId)(MyGrp.GetAllEntityIds)
             For Each ObjOid As ObjectId In Objs
                 Dim MyEnt As Entity = ObjOid.GetObject(OpenMode.ForRead)
@@ -376,7 +376,7 @@ Public Module Parcels
         Dim MyTra As Transaction = SupExtDatabase.ActDbs.TransactionManager.TopTransaction
         Dim GrpDic As DBDictionary = MyTra.GetObject(SupExtDatabase.ActDbs.GroupDictionaryId, OpenMode.ForWrite)
         If GrpDic.Contains(GrpNam) Then
-            Dim MyGrp As Teigha.DatabaseServices.Group = MyTra.GetObject(CType(GrpDic.Item(GrpNam), ObjectId), OpenMode.ForWrite)
+            Dim MyGrp As Teigha.DatabaseServices.Group = MyTra.GetObject(GrpDic.Item(GrpNam), OpenMode.ForWrite)
             Dim Objs As New List(Of ObjectId)(MyGrp.GetAllEntityIds)
             ' Adding an existing member changes nothing, yet still returns True. False means only
             ' that the parcel was not found.
@@ -397,7 +397,7 @@ Public Module Parcels
         Dim MyTra As Transaction = SupExtDatabase.ActDbs.TransactionManager.TopTransaction
         Dim GrpDic As DBDictionary = MyTra.GetObject(SupExtDatabase.ActDbs.GroupDictionaryId, OpenMode.ForWrite)
         If GrpDic.Contains(GrpNam) Then
-            Dim MyGrp As Teigha.DatabaseServices.Group = MyTra.GetObject(CType(GrpDic.Item(GrpNam), ObjectId), OpenMode.ForWrite)
+            Dim MyGrp As Teigha.DatabaseServices.Group = MyTra.GetObject(GrpDic.Item(GrpNam), OpenMode.ForWrite)
             Dim Objs As New List(Of ObjectId)(MyGrp.GetAllEntityIds)
             For Each ObjOid As ObjectId In Objs
                 Dim MyEnt As Entity = ObjOid.GetObject(OpenMode.ForRead)
@@ -423,7 +423,7 @@ Public Module Parcels
         Dim MyTra As Transaction = SupExtDatabase.ActDbs.TransactionManager.TopTransaction
         Dim GrpDic As DBDictionary = MyTra.GetObject(SupExtDatabase.ActDbs.GroupDictionaryId, OpenMode.ForWrite)
         If GrpDic.Contains(GrpNam) Then
-            Dim MyGrp As Teigha.DatabaseServices.Group = MyTra.GetObject(CType(GrpDic.Item(GrpNam), ObjectId), OpenMode.ForWrite)
+            Dim MyGrp As Teigha.DatabaseServices.Group = MyTra.GetObject(GrpDic.Item(GrpNam), OpenMode.ForWrite)
             Dim Objs As New List(Of ObjectId)(MyGrp.GetAllEntityIds)
             ' Removing an object that is not a member still returns True when the parcel exists.
             If Objs.Contains(AddOid) Then
@@ -446,7 +446,7 @@ Public Module Parcels
         ' Renaming fails, leaving everything as it was, if the old name is missing or the new name
         ' is already used.
         If GrpDic.Contains(OldGrp) AndAlso Not GrpDic.Contains(NewGrp) Then
-            CType(MyTra.GetObject(CType(GrpDic.Item(OldGrp), ObjectId), OpenMode.ForWrite), Teigha.DatabaseServices.Group).Name = NewGrp
+            CType(MyTra.GetObject(GrpDic.Item(OldGrp), OpenMode.ForWrite), Teigha.DatabaseServices.Group).Name = NewGrp
             ResBoo = True
         End If
 

@@ -26,7 +26,7 @@ Public Class PntAddDiff
                         Dim pntoid As ObjectId = CType(WrkGrd.Rows(rowndx).Tag, ObjectId)
                         Dim pntnam As String = CStr(WrkGrd.Item("ColPnt", rowndx).Value)
                         Dim pntdif As Double = CDbl(WrkGrd.Item("ColDif", rowndx).Value)
-                        Dim pntelv As Double = CDbl(RefDic(pntnam))
+                        Dim pntelv As Double = RefDic(pntnam)
                         Dim datdic As New Dictionary(Of String, String)
                         datdic.Add("Surface", SurNam.Text)
                         ' Property names come from DifFld and ElvFld, and values are stored as

@@ -499,7 +499,7 @@ Public Class SurDrape
                 ActTrn.AddNewlyCreatedDBObject(MatNew, True)
 
             Else
-                MatId = CType(MatDct(DefNam), ObjectId)
+                MatId = MatDct(DefNam)
             End If
 
         End If

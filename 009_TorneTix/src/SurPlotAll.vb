@@ -792,8 +792,8 @@ Public Class SurPlotAll
         LimTyp.SelectedIndex = 0
         '
         VerExg.Items.Add("1.0")
-        VerExg.Items.Add(Format(0.30480060960121924, CStr(FormatStr(FormatTypes.FormatCode, False))))
-        VerExg.Items.Add(Format(3.2808333333333333, CStr(FormatStr(FormatTypes.FormatCode, False))))
+        VerExg.Items.Add(Format(0.30480060960121924, FormatStr(FormatTypes.FormatCode, False)))
+        VerExg.Items.Add(Format(3.2808333333333333, FormatStr(FormatTypes.FormatCode, False)))
         '
         DwgCod = Project.DwgCodeGet()
         ' Without a drawing projection code the source controls are disabled, and Accept_Click

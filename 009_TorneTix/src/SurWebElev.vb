@@ -303,7 +303,7 @@ Public Class SurWebElev
 
 		' Snap is forced to the interval so both corners land on multiples of the grid spacing;
 		' the three variables are restored below whether or not the picks succeed.
-		Dim KeyInt = CStr(GrdInt.Text).ToDouble
+		Dim KeyInt = GrdInt.Text.ToDouble
 		Dim OsnMod = CShort(Application.GetSystemVariable("OSMODE"))
 		Dim SnpOnn = CShort(Application.GetSystemVariable("SNAPMODE"))
 		Dim SnpUnt = Application.GetSystemVariable("SNAPUNIT")

@@ -566,10 +566,10 @@ Public Class TinFile
                                     ' The record's own index does not decide placement; points
                                     ' land in record order, and type 4 records refer to them
                                     ' as 1-based positions in that order.
-                                    Dim PntIdx As Long = CInt(TinRdr.ReadInt32)
-                                    Dim CurEas As Double = CDbl(TinRdr.ReadDouble)
-                                    Dim CurNor As Double = CDbl(TinRdr.ReadDouble)
-                                    Dim CurElv As Double = CDbl(TinRdr.ReadDouble)
+                                    Dim PntIdx As Long = TinRdr.ReadInt32
+                                    Dim CurEas As Double = TinRdr.ReadDouble
+                                    Dim CurNor As Double = TinRdr.ReadDouble
+                                    Dim CurElv As Double = TinRdr.ReadDouble
                                     Dim CurPnt As Point3d = New Point3d(CurEas, CurNor, CurElv)
                                     UpdateExtents(CurPnt)
                                     _PntLst.Add(CurPnt)
@@ -790,9 +790,9 @@ Public Class TinFile
                             End Select
 
                             Dim CurTri As TinTriangle = Nothing
-                            CurTri.Id1 = CInt(Ptr1) - 1
-                            CurTri.Id2 = CInt(Ptr2) - 1
-                            CurTri.Id3 = CInt(Ptr3) - 1
+                            CurTri.Id1 = Ptr1 - 1
+                            CurTri.Id2 = Ptr2 - 1
+                            CurTri.Id3 = Ptr3 - 1
 
                             _TriLst.Add(CurTri)
                         Next
@@ -1194,9 +1194,9 @@ Public Class TinFile
                 ' Section offsets follow a 152-byte (&H98) header: vertices take 24 bytes
                 ' each, faces 12 and edges 4. Example: 10 points, 5 triangles and 8 edges give
                 ' offsets 392, 452 and 484.
-                Dim VerByt As Integer = 152 + CInt(_PntLst.Count * 8 * 3)
-                Dim FacByt As Integer = VerByt + CInt(_TriLst.Count * 4 * 3)
-                Dim EdgByt As Integer = FacByt + CInt(_EdgLst.Count * 2 * 2)
+                Dim VerByt As Integer = 152 + _PntLst.Count * 8 * 3
+                Dim FacByt As Integer = VerByt + _TriLst.Count * 4 * 3
+                Dim EdgByt As Integer = FacByt + _EdgLst.Count * 2 * 2
 
                 Using TsfWtr As BinaryWriter = New BinaryWriter(File.Open(FilNam, FileMode.Create), System.Text.Encoding.ASCII)
                     WriteByte(TsfWtr, 1, 1)
