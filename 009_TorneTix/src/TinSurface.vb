@@ -303,7 +303,6 @@ Public Class TinSurface
             ' triangle are used directly as indices into _PntLst.
             Dim VerLst As New List(Of TinFastIds.Vertex)
             For Each PntLst As Point3d In _PntLst
-                Dim VerInt As New TinFastIds.Vertex(PntLst)
                 VerLst.Add(New TinFastIds.Vertex(PntLst))
             Next PntLst
 
