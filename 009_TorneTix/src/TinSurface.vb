@@ -302,9 +302,9 @@ Public Class TinSurface
             ' Vertices are passed in _PntLst order because P0, P1 and P2 of each result
             ' triangle are used directly as indices into _PntLst.
             Dim VerLst As New List(Of TinFastIds.Vertex)
-            For Each PntLst As Point3d In _PntLst
-                VerLst.Add(New TinFastIds.Vertex(PntLst))
-            Next PntLst
+            For Each CurPnt As Point3d In _PntLst
+                VerLst.Add(New TinFastIds.Vertex(CurPnt))
+            Next CurPnt
 
             Dim TinMesher As New TinFastIds.GenericMesher
             Dim InpMesh As TinFastIds.FastMesh = TinMesher.Triangulate(VerLst)
