@@ -238,8 +238,7 @@ Public Module Parcels
         Return ResBoo
     End Function
     Public Function Details() As List(Of ParcelInfo)
-        Dim ResLst As New List(Of ParcelInfo)
-        Return ResLst
+        Return New List(Of ParcelInfo)
     End Function
     Public Function Dictionary() As Dictionary(Of String, Teigha.DatabaseServices.ObjectId)
         'NOTE: Group name is the key, group ObjectId is the value
