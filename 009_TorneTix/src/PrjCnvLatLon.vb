@@ -58,7 +58,7 @@ Public Class PrjCnvLatLon
 
             'Provide User Feed Back / Close Dialog
             If IsValid(ErrMsg) Then
-                MsgBox(ErrMsg, 0, Text)
+                MsgBox(ErrMsg, MsgBoxStyle.OkOnly, Text)
 
             Else
                 Close()

@@ -74,7 +74,7 @@ Public Class SurDisplayBlock
             Me.Close()
         Else
             ' 48 shows the exclamation icon.
-            MsgBox("No Surface Selected", 48, Me.Text)
+            MsgBox("No Surface Selected", MsgBoxStyle.Exclamation, Me.Text)
         End If
     End Sub
     Private Sub Cancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Cancel.Click
