@@ -72,7 +72,7 @@ Public Module PntCmdUtils
         Case "Erase" : AttRef.Erase()
         ' A half turn about the centre of the attribute's extents turns the text upside down in
         ' place.
-        Case "Flip" : AttRef.TransformBy(Matrix3d.Rotation(3.14159265359, New Vector3d(0, 0, 1), SupExtExtents3d.Center(AttRef.GeometricExtents)))
+        Case "Flip" : AttRef.TransformBy(Matrix3d.Rotation(Math.PI, New Vector3d(0, 0, 1), SupExtExtents3d.Center(AttRef.GeometricExtents)))
         Case "Lock" : AttRef.LockPositionInBlock = True
         Case "Position"
           ' Prompt for point in drawing
