@@ -27,7 +27,7 @@ Partial Public Class PntAddTraverse
         SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Reading Raw Data File ... ", False)
         ' The extension is matched without the dot and in upper case, so "a.drd" matches DRD; a
         ' file without an extension matches nothing.
-        Select Case Path.GetExtension(FilNam).Replace(".", "").ToUpper.ToString
+        Select Case Path.GetExtension(FilNam).Replace(".", "").ToUpper
             Case "DRD"          ' Device Raw Data
                 Dim line As String
                 ' Encoding.Default is the system ANSI code page, so the ¦ separator and the text

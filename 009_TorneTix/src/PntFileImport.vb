@@ -57,7 +57,7 @@ Public Class PntFileImport
                                 If (DesLik.Text.Length > 0) Then
                                     ' Points with an empty description are not tested against the
                                     ' pattern.
-                                    If pnd.RawDescription.ToString.Length > 0 Then 
+                                    If pnd.RawDescription.Length > 0 Then 
                                         ' Uses the VB Like operator, so the pattern takes
                                         ' wildcards such as * and ?, e.g. "CURB*".
                                         tmf = tmf And (pnd.RawDescription Like DesLik.Text)

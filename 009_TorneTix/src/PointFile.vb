@@ -191,7 +191,7 @@ Public Class PointFile
                 ' The field order comes from the registry and defaults to P,N,E,Z,D. It must name
                 ' P, N, E and Z, and each line needs at least that many comma-separated fields.
                 ' Data lines split on commas only, whatever separator the format string uses.
-                Dim FldTxt As String = SupExtRegistry.RegGetValue("MapWorks", "AppPntSet", "TxtFmt", "P,N,E,Z,D").ToString.ToUpper
+                Dim FldTxt As String = SupExtRegistry.RegGetValue("MapWorks", "AppPntSet", "TxtFmt", "P,N,E,Z,D").ToUpper
                 Dim FldLst As New List(Of String)(FldTxt.Split(SupExtStrings.SplitChar(FldTxt)))
 
                 Dim InpLin As String

@@ -1104,7 +1104,7 @@ Public Module Project
             End If
         Else
             'Search for EPSG code
-            Dim RawDat As String = XmlDoc.DocumentElement.InnerXml.ToString.ToUpper
+            Dim RawDat As String = XmlDoc.DocumentElement.InnerXml.ToUpper
             If RawDat.Contains("EPSG::") Then
                 Dim EpsPos = RawDat.IndexOf("EPSG::")
                 If EpsPos > -1 Then

@@ -558,7 +558,7 @@ Public Class ShapeFile : Implements IDisposable
 					Select Case SupFld.FldTyp
 						Case "C" : DatVal = DatKey.Value.Trim()
 						Case "F" : Dim DatNum As Double = SupExtStrings.ToDouble(DatKey.Value.Trim()) : DatVal = DatNum.ToString("F" & SupFld.FldDec, Globalization.CultureInfo.InvariantCulture)
-						Case "L" : DatVal = DatKey.Value.ToString().Substring(0, 1)
+						Case "L" : DatVal = DatKey.Value.Substring(0, 1)
 						Case "N" : Dim DatNum As Integer = SupExtStrings.ToInteger(DatKey.Value.Trim()) : DatVal = DatNum.ToString()
 						Case Else : DatVal = DatKey.Value.Trim()
 					End Select
