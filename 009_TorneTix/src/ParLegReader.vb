@@ -750,24 +750,22 @@ Public Class ParLegReader
         ' Walks rows 1 onward from the row 0 point, writing the running point into columns 3 and
         ' 4. Rows missing a bearing or distance repeat the previous point. DisTot sums chords, not
         ' arcs.
-        Dim LatInc As String
-        Dim DepInc As String
+        Dim BrgStr As String
+        Dim DisStr As String
         Dim DisPer As Double
         Dim DisTot As Double
         Dim AziRes As Double
-        Dim NxtCor As Point3d
         Dim StaNor As Double = WrkGrd.Rows(0).Cells(3).Value
         Dim StaEas As Double = WrkGrd.Rows(0).Cells(4).Value
         Dim StaCor As Point3d = New Point3d(StaEas, StaNor, 0)
         Dim CurCor As Point3d = StaCor
 
         For RowInd As Int32 = 1 To WrkGrd.Rows.Count - 1
-            LatInc = WrkGrd(0, RowInd).Value
-            DepInc = WrkGrd(1, RowInd).Value
-            ' LatInc holds the column 0 bearing and DepInc the column 1 distance.
-            If IsValid(LatInc) And IsValid(DepInc) Then
-                AziRes = Brg2Az(LatInc)
-                DisPer = DepInc.ToDouble
+            BrgStr = WrkGrd(0, RowInd).Value
+            DisStr = WrkGrd(1, RowInd).Value
+            If IsValid(BrgStr) And IsValid(DisStr) Then
+                AziRes = Brg2Az(BrgStr)
+                DisPer = DisStr.ToDouble
                 CurCor = PntPolar(CurCor, AziRes, DisPer)
                 DisTot += DisPer
             End If
