@@ -1562,16 +1562,16 @@ Public Module SurLidarUtils
                     Dim ProcExtents As Extents3d = ReaderLZ1.Extents()
                     Dim PointCount As UInteger = ReaderLZ1.PointCount
 
-                    Dim BoundMaxY = SupGenDouble.RoundBy(ProcExtents.MinPoint.Y, SupGenDouble.Negative(TileResult2.Value))
+                    Dim BoundMinY = SupGenDouble.RoundBy(ProcExtents.MinPoint.Y, SupGenDouble.Negative(TileResult2.Value))
                     Dim BoundMinX = SupGenDouble.RoundBy(ProcExtents.MinPoint.X, SupGenDouble.Negative(TileResult1.Value))
 
-                    Dim BoundMinY = SupGenDouble.RoundBy(ProcExtents.MaxPoint.Y, TileResult2.Value)
+                    Dim BoundMaxY = SupGenDouble.RoundBy(ProcExtents.MaxPoint.Y, TileResult2.Value)
                     Dim BoundMaxX = SupGenDouble.RoundBy(ProcExtents.MaxPoint.X, TileResult1.Value)
 
                     ' Cell counts come from the rounded bounds: a top of 5000 and a bottom of 2000
                     ' with a height of 1000 give 3 rows. These counts only size the progress bar
                     ' and the echoed total; the loops step over the bounds themselves.
-                    Dim BoundCountY As Integer = (BoundMinY - BoundMaxY) / TileResult2.Value
+                    Dim BoundCountY As Integer = (BoundMaxY - BoundMinY) / TileResult2.Value
                     Dim BoundCountX As Integer = (BoundMaxX - BoundMinX) / TileResult1.Value
 
                     Dim TimeScript As Date = Now()
@@ -1587,12 +1587,10 @@ Public Module SurLidarUtils
                     SupExtEditor.EchoString(SupExtEditor.ActEdt(), "DS> " & "Evaluaing (" & BoundCountY * BoundCountX & ") Cells ... ", False) : SupGenSystem.DoEvents()
                     SupExtEditor.ProgressInit(SupExtEditor.ActEdt, "Processing:", BoundCountY * BoundCountX)
                     ' Rows run from the top down, and ProcY is the lower edge of the current row.
-                    ' BoundMinY holds the upper bound and BoundMaxY the lower one, as the negative
-                    ' step requires.
-                    For ProcY As Double = BoundMinY - TileResult2.Value To BoundMaxY Step -TileResult2.Value
+                    For ProcY As Double = BoundMaxY - TileResult2.Value To BoundMinY Step -TileResult2.Value
                         ' The first row is numbered 1. With a top of 5000 and a height of 1000,
                         ' ProcY 4000 gives R001 and ProcY 3000 gives R002.
-                        Dim CounterY As Integer = ((BoundMinY - ProcY) / TileResult2.Value)
+                        Dim CounterY As Integer = ((BoundMaxY - ProcY) / TileResult2.Value)
                         For ProcX As Double = BoundMinX To BoundMaxX - TileResult1.Value Step TileResult1.Value
                             ' Columns count from the left bound plus one, so ProcX equal to
                             ' BoundMinX gives C001. With a width of 1000, the next cell gives
