@@ -130,7 +130,7 @@ Partial Public Class CrvCalcDia
             TanDis.BackColor = SystemColors.Window
         End If
     End Sub
-    Private Sub DelDms_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles EntDms.Click
+    Private Sub EntDms_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles EntDms.Click
         Dim PmtMsg As String = "Enter delta angle in DDD.MMSS format:"
         Dim DfsOut As String
         Dim DlgTtl As String = Me.Text

@@ -129,10 +129,10 @@ Public Class CrvCalcDia
         End If
     End Sub
     ''' <summary>
-    ''' This handles the EntDms button, despite its name. It writes the angle to DelAng in decimal
+    ''' This handles the EntDms button. It writes the angle to DelAng in decimal
     ''' degrees, and only when the entry is valid.
     ''' </summary>
-    Private Sub DelDms_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles EntDms.Click
+    Private Sub EntDms_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles EntDms.Click
         Dim msg As String = "Enter delta angle " & "in DDD.MMSS format:"
         Dim ent As String = Text
         Dim def As String = ""
