@@ -22,7 +22,7 @@ Partial Public Class ParLegWriter
         Dim CurFlg As Boolean
         Dim NxtPnt As Point3d, CurPnt As Point3d, PrvCen As Point3d, StaPnt As Point3d
         Dim PrvPnt As Point3d, LasPnt As Point3d, FirPnt As Point3d, ClsPnt As Point3d
-        Dim CurBlg As Double, PrvBlg As Double = 0, CenX As Double, CenY As Double, ClsBrg As Double, ClsDis As Double = 0
+        Dim CurBlg As Double, PrvBlg As Double = 0, CenX As Double, CenY As Double, LegDis As Double, ClsDis As Double = 0
         Dim LinStr As String, BegStr As String, SegStr As String
 
         If PrcPln.Closed Then
@@ -189,12 +189,12 @@ Partial Public Class ParLegWriter
                     BndStr &= vbCrLf & TmpSeg
                     BrgStr = FmtBearing(Azimuth(PrvPnt, CurPnt), 0, 0)
                     TmpDis = Format(Distance(PrvPnt, CurPnt, False), DisMsk)
-                    ' ClsBrg holds the distance here. It is parsed back from the DisMsk-formatted
+                    ' LegDis, the leg's distance, is parsed back from the DisMsk-formatted
                     ' text, and the bearing below from the formatted bearing, so the closure
                     ' measures the calls as written, not the exact geometry.
-                    ClsBrg = TmpDis.ToDouble
-                    ClsDis += ClsBrg
-                    ClsPnt = PntPolar(ClsPnt, Brg2Az(BrgStr), ClsBrg, Double.MinValue)
+                    LegDis = TmpDis.ToDouble
+                    ClsDis += LegDis
+                    ClsPnt = PntPolar(ClsPnt, Brg2Az(BrgStr), LegDis, Double.MinValue)
                 End If
 
                 PrvBlg = 0.0
@@ -303,9 +303,9 @@ Partial Public Class ParLegWriter
                         BndStr &= vbCrLf & TmpSeg
                         BrgStr = FmtBearing(Azimuth(PrvPnt, CurPnt), 0, 0)
                         TmpDis = Format(Distance(PrvPnt, CurPnt, False), DisMsk)
-                        ClsBrg = TmpDis.ToDouble
+                        LegDis = TmpDis.ToDouble
                         ClsDis += TmpDis.ToDouble
-                        ClsPnt = PntPolar(ClsPnt, Brg2Az(BrgStr), ClsBrg, Double.MinValue)
+                        ClsPnt = PntPolar(ClsPnt, Brg2Az(BrgStr), LegDis, Double.MinValue)
                     End If
 
                     ' The next leg's tangency test uses this center and bulge.
