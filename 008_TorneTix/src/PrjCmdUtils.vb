@@ -1170,11 +1170,11 @@ Public Module PrjCmdUtils
                             Dim TblLoc As BlockTable = DwgDbs.BlockTableId.GetObject(OpenMode.ForRead, False)
                             Dim RecLoc As BlockTableRecord = TblLoc(BlockTableRecord.ModelSpace).GetObject(OpenMode.ForWrite)
                             ' convert drawing locations to lat/lon coordinates
-                            Dim MaxLat As Point3d = Project.ToLatLon(DrwGeo.MinPoint, False)
-                            Dim MinLat As Point3d = Project.ToLatLon(DrwGeo.MaxPoint, False)
+                            Dim MinLat As Point3d = Project.ToLatLon(DrwGeo.MinPoint, False)
+                            Dim MaxLat As Point3d = Project.ToLatLon(DrwGeo.MaxPoint, False)
                             Dim UrlSrt As String = "http://api.openstreetmap.org/api/0.6/map?bbox="
-                            UrlSrt &= SupExtPoint3d.ToStringXY(MaxLat, "") & ","
-                            UrlSrt &= SupExtPoint3d.ToStringXY(MinLat, "")
+                            UrlSrt &= SupExtPoint3d.ToStringXY(MinLat, "") & ","
+                            UrlSrt &= SupExtPoint3d.ToStringXY(MaxLat, "")
                             Try 'retrieve new data 
                                 'write message 
                                 EchoString(ActEdt, "DS> Obtaining OSM Data ... ", False) : DoEvents()
