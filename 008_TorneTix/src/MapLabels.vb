@@ -143,7 +143,7 @@ Public Module MapLabels
         Dim FndPnt As Point3d
         Dim CmdSts As Boolean : Dim BlkNam As String = "LabCrvBlk"
         If SupExtBlockRec.LoadFromPath(MapDefault.GenDatFol, BlkNam) = False Then Exit Sub
-        Dim AroSta, AroEnd As Double : Dim LabOid As ObjectId
+        Dim AroMid, AroEnd As Double : Dim LabOid As ObjectId
 
         CmdSts = True : Do While CmdSts
 
@@ -157,36 +157,35 @@ Public Module MapLabels
             'get starting angle
             LabOid = ObjectId.Null : FndPnt = Point3d.Origin
             ' Snaps from the pick give the nearest point on the curve, then the centre, the arc
-            ' midpoint and an endpoint found from it. PntSta holds the arc midpoint, not a start
-            ' point.
-            Dim PntMid As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PRes.PickedPoint, "_nea", True)
-            Dim PntCen As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PntMid, "_cen", True)
-            Dim PntSta As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PntMid, "_mid", True)
-            Dim PntEnd As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PntMid, "_end", True)
+            ' midpoint and an endpoint found from it.
+            Dim PntNea As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PRes.PickedPoint, "_nea", True)
+            Dim PntCen As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PntNea, "_cen", True)
+            Dim PntMid As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PntNea, "_mid", True)
+            Dim PntEnd As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PntNea, "_end", True)
             ' The angle at the centre between midpoint and endpoint is half the arc's included
             ' angle.
-            Dim IntAng As Double = SupGenMath.AngleInt(PntCen, PntSta, PntEnd)
+            Dim IntAng As Double = SupGenMath.AngleInt(PntCen, PntMid, PntEnd)
             ' Adding 360 keeps the result positive when the half angle is subtracted. An azimuth
             ' of 10 and a half angle of 40 give 330 rather than −30.
-            AroSta = SupGenMath.Azimuth(PntCen, PntSta) + 360.0
+            AroMid = SupGenMath.Azimuth(PntCen, PntMid) + 360.0
             AroEnd = SupGenMath.Azimuth(PntCen, PntEnd) + 360.0
 
             'check point order
-            Dim Pnt2DLst(2) As Point3d : Pnt2DLst(0) = PntSta : Pnt2DLst(1) = PntEnd : Pnt2DLst(2) = PntCen
+            Dim Pnt2DLst(2) As Point3d : Pnt2DLst(0) = PntMid : Pnt2DLst(1) = PntEnd : Pnt2DLst(2) = PntCen
             Dim Pnt2DAry As New List(Of Point3d)(Pnt2DLst)
 
             'mirrored label point
             If SupExtPoint3d.Clockwise(Pnt2DAry) = True Then
-                FndPnt = SupGenMath.PntPolar(PntCen, AroSta - IntAng, SupGenMath.Distance(PntCen, PntSta, False), Double.MinValue)
+                FndPnt = SupGenMath.PntPolar(PntCen, AroMid - IntAng, SupGenMath.Distance(PntCen, PntMid, False), Double.MinValue)
             Else
-                FndPnt = SupGenMath.PntPolar(PntCen, AroSta + IntAng, SupGenMath.Distance(PntCen, PntSta, False), Double.MinValue)
+                FndPnt = SupGenMath.PntPolar(PntCen, AroMid + IntAng, SupGenMath.Distance(PntCen, PntMid, False), Double.MinValue)
             End If
 
             'database transaction
             Using OwnTrans As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
 
                 'add curve label
-                LabOid = AddCrvSeg(SupExtDatabase.ActDbs.Textsize, FndPnt, PntEnd, PntMid)
+                LabOid = AddCrvSeg(SupExtDatabase.ActDbs.Textsize, FndPnt, PntEnd, PntNea)
                 OwnTrans.Commit()
             End Using
 
