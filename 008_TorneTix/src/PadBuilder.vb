@@ -61,7 +61,7 @@ Public Class PadBuilder
     ''' </summary>
     Public Sub BuildVectors()
         Dim Ist As Integer
-        Dim Nxt As Integer
+        Dim Prv As Integer
         Dim TmpVec As Double
         Dim TmpVc2 As Double
         Dim TmpDst As Double
@@ -88,8 +88,8 @@ Public Class PadBuilder
         Dim PntSeg As Segment
         For Ist = 0 To PadPts.Count - 1
             ' The azimuths to the previous and next points are used to fan the vectors out from each vertex.
-            Nxt = IIf(Ist = 0, PadPts.Count - 1, Ist - 1)
-            Dim PrvPnt As Point3d = PadPts(Nxt)
+            Prv = IIf(Ist = 0, PadPts.Count - 1, Ist - 1)
+            Dim PrvPnt As Point3d = PadPts(Prv)
             Dim CurPnt As Point3d = PadPts(Ist)
             ' The next vertex wraps to index 0 after the last vertex.
             Dim NxtPnt As Point3d = PadPts(IIf(Ist < PadPts.Count - 1, Ist + 1, 0))
