@@ -72,7 +72,7 @@ Public Class PadBuilder
         Dim TmpAng As Double
         Dim TmpSp1 As Double
         Dim TmpSp2 As Double
-        Dim DivLen As Double
+        Dim DivAng As Double
         Dim DivCnt As Integer
         Dim AngInc As Double
         Dim TmpPt1 As Point3d
@@ -103,15 +103,15 @@ Public Class PadBuilder
             TmpPt1 = SupGenMath.PntPolar(CurPnt, TmpSp1, VecLen, Double.MinValue)
             TmpPt2 = SupGenMath.PntPolar(CurPnt, TmpSp2, VecLen, Double.MinValue)
             ' Find the included angle between the two perpendicular directions.
-            DivLen = Angle3P(CurPnt, TmpPt1, TmpPt2, True)
+            DivAng = Angle3P(CurPnt, TmpPt1, TmpPt2, True)
             ' Now calculate the angle spacing between (lines) vectors.
-            DivCnt = CInt(DivLen / AngSpc)
-            AngInc = DivLen / DivCnt
+            DivCnt = CInt(DivAng / AngSpc)
+            AngInc = DivAng / DivCnt
             ' Now that the angle is determined, calculate a set of points at that location.
             Dim SegLst As New List(Of Segment)
             ' Both perpendiculars are excluded because the edge rows already cover them; a 90
             ' degree gap at 10 degrees gives fan vectors at +10 through +80, eight in all.
-            For TmpAng = TmpSp1 + AngInc To TmpSp1 + DivLen - AngInc * 0.5 Step AngInc
+            For TmpAng = TmpSp1 + AngInc To TmpSp1 + DivAng - AngInc * 0.5 Step AngInc
                 TmpPts = SupGenMath.PntPolar(CurPnt, TmpAng, VecLen, Double.MinValue)
                 TmpSeg = New Segment
                 TmpSeg.BegPnt = CurPnt
