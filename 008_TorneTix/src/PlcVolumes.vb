@@ -254,20 +254,20 @@ Public Class PlcVolumes
       'Process Elevation Areas.
       For Each EleAre In ElevAreaData(PrcOid, Nothing)
         'Add Row.
-        Dim ColIdx As Integer = WrkGrd.Rows.Add
+        Dim RowIdx As Integer = WrkGrd.Rows.Add
 
         'Add Data.
-        WrkGrd(0, ColIdx).Value = EleAre.Key
-        WrkGrd(1, ColIdx).Value = EleAre.Value.RecAre
+        WrkGrd(0, RowIdx).Value = EleAre.Key
+        WrkGrd(1, RowIdx).Value = EleAre.Value.RecAre
 
         ' The first row (index 0) has no lower contour, so only its elevation and area are filled
         ' in and the derived cells are greyed.
-        If ColIdx > 0 Then
-          WrkGrd(2, ColIdx).Value = EleAre.Value.AvgAre
-          WrkGrd(3, ColIdx).Value = EleAre.Value.CmpThk
-          WrkGrd(4, ColIdx).Value = EleAre.Value.StaDep
-          WrkGrd(5, ColIdx).Value = EleAre.Value.RecVol
-          WrkGrd(6, ColIdx).Value = EleAre.Value.TotVol
+        If RowIdx > 0 Then
+          WrkGrd(2, RowIdx).Value = EleAre.Value.AvgAre
+          WrkGrd(3, RowIdx).Value = EleAre.Value.CmpThk
+          WrkGrd(4, RowIdx).Value = EleAre.Value.StaDep
+          WrkGrd(5, RowIdx).Value = EleAre.Value.RecVol
+          WrkGrd(6, RowIdx).Value = EleAre.Value.TotVol
         Else
           'Nullify data on the new row.
           For i As Integer = 2 To WrkGrd.ColumnCount - 1
@@ -293,16 +293,16 @@ Public Class PlcVolumes
       'Process Elevation Volumes.
       For Each ElvVol In ContVolData(PrcOid)
         'Add Row.
-        Dim ColIdx As Integer = WrkGrd.Rows.Add
+        Dim RowIdx As Integer = WrkGrd.Rows.Add
 
         'Add Data.
-        WrkGrd(0, ColIdx).Value = ElvVol.Key
+        WrkGrd(0, RowIdx).Value = ElvVol.Key
 
-        If ColIdx > 0 Then
-          WrkGrd(1, ColIdx).Value = ElvVol.Value.CmpThk
-          WrkGrd(2, ColIdx).Value = ElvVol.Value.StaDep
-          WrkGrd(3, ColIdx).Value = ElvVol.Value.RecVol
-          WrkGrd(4, ColIdx).Value = ElvVol.Value.TotVol
+        If RowIdx > 0 Then
+          WrkGrd(1, RowIdx).Value = ElvVol.Value.CmpThk
+          WrkGrd(2, RowIdx).Value = ElvVol.Value.StaDep
+          WrkGrd(3, RowIdx).Value = ElvVol.Value.RecVol
+          WrkGrd(4, RowIdx).Value = ElvVol.Value.TotVol
         Else
           'Nullify data on the new row.
           For i As Integer = 1 To WrkGrd.ColumnCount - 1
