@@ -610,7 +610,7 @@ Public Module GenCmdUtils
                     ' ScaleX and ScaleY are held as offsets from 1, which is why the report adds
                     ' 1.0 to each. This value is therefore the mean XY scale: 0.002 and 0.004 give
                     ' 1.003.
-                    Dim EndPnt As Double = XfmCal.ScaleX.Add(XfmCal.ScaleY).MultiplyBy(0.5).Add(1.0)
+                    Dim AvgScl As Double = XfmCal.ScaleX.Add(XfmCal.ScaleY).MultiplyBy(0.5).Add(1.0)
                     ActEdt.WriteMessage("DS> Select Objects ...")
                     Dim EdtSel As PromptSelectionResult = ActEdt.GetSelection()
                     If EdtSel.Status = PromptStatus.OK Then
@@ -628,7 +628,7 @@ Public Module GenCmdUtils
                                 SksObj.AddRange(RawPts.ToArray)
                                 XfmCal.Transform(RawPts)
                                 NewObj.AddRange(RawPts.ToArray)
-                                SetPoints(CurEnt.ObjectId, RawPts, EndPnt)
+                                SetPoints(CurEnt.ObjectId, RawPts, AvgScl)
                             Next
                             LckTrn.Commit()
                         End Using
@@ -649,7 +649,7 @@ Public Module GenCmdUtils
                             ComGrd.Rows.Add("Scale X Axis", XfmCal.ScaleX.Add(1.0).ToString)
                             ComGrd.Rows.Add("Scale Y Axis", XfmCal.ScaleY.Add(1.0).ToString)
                             ComGrd.Rows.Add("Scale Z Axis", XfmCal.ScaleZ.Add(1.0).ToString)
-                            ComGrd.Rows.Add("Average XY Scale", EndPnt.ToString)
+                            ComGrd.Rows.Add("Average XY Scale", AvgScl.ToString)
                             ComGrd.Rows.Add("Rotate X Axis", ToDegrees(XfmCal.RotationX).ToString)
                             ComGrd.Rows.Add("Rotate Y Axis", ToDegrees(XfmCal.RotationY).ToString)
                             ComGrd.Rows.Add("Rotate Z Axis", ToDegrees(XfmCal.RotationZ).ToString)
