@@ -36,14 +36,14 @@ Partial Public Class AppCommand
                         Dim _DwgCod As String = Project.DwgCodeGet
                         If SupExtStrings.IsValid(_DwgCod) Then
 
-                            Dim _EndPnt As String = CType(_XData(2), TypedValue).Value
+                            Dim _TarNam As String = CType(_XData(2), TypedValue).Value
                             Dim _TmpStr As String = CType(_XData(3), TypedValue).Value
                             Dim _BlkRef As BlockReference = _ObjEnt
                             Dim _BlkAtr As Dictionary(Of String, String) = SupExtBlockRef.GetAttributes(_BlkRef)
                             ' The block position is transformed into the system named by entry 2
                             ' under the drawing code, and the template fills the TEXT attribute
                             ' with the result.
-                            _BlkAtr("TEXT") = Project.TemplateUpdate(_TmpStr, _EndPnt, Project.TransformPoint(_DwgCod, _EndPnt, _BlkRef.Position), AppSupport.AppAltDec)
+                            _BlkAtr("TEXT") = Project.TemplateUpdate(_TmpStr, _TarNam, Project.TransformPoint(_DwgCod, _TarNam, _BlkRef.Position), AppSupport.AppAltDec)
                             SupExtBlockRef.SetAttributes(_BlkRef, _BlkAtr)
 
                         End If
