@@ -1124,12 +1124,12 @@ Public Module PntCmdUtils
                   ' The third arc point lies at the average radius on the line from the hub
                   ' through the chord midpoint. The arc passes through both picks and bulges away
                   ' from the hub.
-                  Dim ArcStr As Point3d = SupGenMath.PntPolar(HubPtpk.PntLoc, SupGenMath.Azimuth(HubPtpk.PntLoc, MdlPnt), ArcRad, Double.MinValue)
+                  Dim ArcMid As Point3d = SupGenMath.PntPolar(HubPtpk.PntLoc, SupGenMath.Azimuth(HubPtpk.PntLoc, MdlPnt), ArcRad, Double.MinValue)
 
                   SupExtEditor.EchoString(SupExtEditor.ActEdt,
                                           "DS> Radius Variance " & SupGenDouble.Variance(RadLen1, RadLen2).ToString("0.0000") & "%, " & ArcRad.ToString("0.0000") & " Average", True)
                   SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> " & StrDup(25, "-"), True)
-                  Using ACTArco As New CircularArc3d(BegPtpk.PntLoc, ArcStr, EndPtpk.PntLoc)
+                  Using ACTArco As New CircularArc3d(BegPtpk.PntLoc, ArcMid, EndPtpk.PntLoc)
                     SupExtEditor.EchoString(SupExtEditor.ActEdt, "ArcCot: " & SupExtCircularArc.ArcCotangent(ACTArco).ToString, True)
                     SupExtEditor.EchoString(SupExtEditor.ActEdt, "ArcLen: " & SupExtCircularArc.ArcLength3D(ACTArco).ToString, True)
                     SupExtEditor.EchoString(SupExtEditor.ActEdt, "ArcMid: " & SupExtPoint3d.ToStringXYZ(SupExtCircularArc.ArcMidPoint(ACTArco), ""), True)
