@@ -346,8 +346,8 @@ Module ComPipes
     Function AddStructure3D(ByVal StrObj As NetStructure, ByVal DrwMod As Draw3dMode) As ObjectId
 
         Dim ObjRes As ObjectId : ObjRes = Nothing
-        Dim PtOut As New Point3d(StrObj.RimLoc.X, StrObj.RimLoc.Y, StrObj.RimElv)
-        Dim PtInn As New Point3d(StrObj.RimLoc.X, StrObj.RimLoc.Y, StrObj.SmpElv)
+        Dim RimPnt As New Point3d(StrObj.RimLoc.X, StrObj.RimLoc.Y, StrObj.RimElv)
+        Dim SmpPnt As New Point3d(StrObj.RimLoc.X, StrObj.RimLoc.Y, StrObj.SmpElv)
 
         Dim EntApp As Entity = Nothing
         If StrObj.TypNam = "Cylinder" Then
@@ -358,8 +358,8 @@ Module ComPipes
                 ' The frustum is built centred on the origin, so it is moved to the midpoint
                 ' between rim and sump. For a rim of 100 and a sump of 96, the height is 4 and the
                 ' centre Z is 100 - 2 = 98.
-                SolCon.CreateFrustum(Math.Abs(PtOut.Z - PtInn.Z), StrObj.StrDia, StrObj.StrDia, StrObj.StrDia)
-                Dim MovVct As New Vector3d(PtOut.X, PtOut.Y, StrObj.RimElv - ((StrObj.RimElv - StrObj.SmpElv) * 0.5))
+                SolCon.CreateFrustum(Math.Abs(RimPnt.Z - SmpPnt.Z), StrObj.StrDia, StrObj.StrDia, StrObj.StrDia)
+                Dim MovVct As New Vector3d(RimPnt.X, RimPnt.Y, StrObj.RimElv - ((StrObj.RimElv - StrObj.SmpElv) * 0.5))
                 SolCon.TransformBy(Matrix3d.Displacement(MovVct))
                 ActSpc.AppendEntity(SolCon)
                 ActTrn.AddNewlyCreatedDBObject(SolCon, True)
@@ -367,10 +367,10 @@ Module ComPipes
 
             ElseIf DrwMod = Draw3dMode.UseThk Then
 
-                Dim CirCon As Circle = AddCircle(ActSpc, PtOut, StrObj.StrDia)
+                Dim CirCon As Circle = AddCircle(ActSpc, RimPnt, StrObj.StrDia)
                 ' A negative thickness extrudes the circle down from the rim. For a rim of 100 and
                 ' a sump of 96, the thickness is -4 and the circle reaches down to 96.
-                CirCon.Thickness = -(PtOut.Z - PtInn.Z)
+                CirCon.Thickness = -(RimPnt.Z - SmpPnt.Z)
                 EntApp = CirCon
 
             End If
