@@ -1858,8 +1858,8 @@ Public Module SurCmdUtils
                                         Dim DisPrc As Double
                                         Dim DisElv As Double
                                         Dim SecPnts As List(Of Point3d)
-                                        Dim LctSta As Double
-                                        Dim LctOff As Double
+                                        Dim LctNor As Double
+                                        Dim LctEas As Double
 
                                         Dim CloVal As Double
 
@@ -1899,8 +1899,8 @@ Public Module SurCmdUtils
                                                 ' elevation is 102.3.
                                                 Dim SecDif As Double = (SecPnt.Y - EntCnt.Y) * ExgRes.Value
                                                 Dim SecVal As Double = DisElv + SecDif
-                                                If Alignments.PointLocation(ActAli.HorOid, DisPrc, EntOff, LctSta, LctOff) = True Then
-                                                    SecPnts.Add(New Point3d(LctOff, LctSta, SecVal))
+                                                If Alignments.PointLocation(ActAli.HorOid, DisPrc, EntOff, LctNor, LctEas) = True Then
+                                                    SecPnts.Add(New Point3d(LctEas, LctNor, SecVal))
                                                     ' Break tags are matched to section vertices by
                                                     ' exact 2D equality, so each break text must sit
                                                     ' exactly on a vertex. The Breaks option forces
@@ -1913,7 +1913,7 @@ Public Module SurCmdUtils
                                                         ' orders the points by station, so the 3D polyline
                                                         ' runs along the alignment.
                                                         If TagPnt.ContainsKey(DisPrc) = False Then
-                                                            TagPnt.Add(DisPrc, New Point3d(LctOff, LctSta, SecVal))
+                                                            TagPnt.Add(DisPrc, New Point3d(LctEas, LctNor, SecVal))
                                                         End If
                                                         TagInf(TagNam) = TagPnt
                                                     End If
