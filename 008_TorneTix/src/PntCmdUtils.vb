@@ -2536,14 +2536,14 @@ Public Module PntCmdUtils
         If PNTresOff.Status = PromptStatus.OK Then
           'Run Sampling Routine and Get Back the Direction and Location of the Item
           Using ACTTrans As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
-            Dim AMSloc As Double
-            Dim AMSdir As Double
-            If Alignments.PointLocation(ACTAlin.HorOid, PNTresSta.Value, PNTresOff.Value, AMSloc, AMSdir) Then
+            Dim AMSnor As Double
+            Dim AMSeas As Double
+            If Alignments.PointLocation(ACTAlin.HorOid, PNTresSta.Value, PNTresOff.Value, AMSnor, AMSeas) Then
               'Set the Value on the Command Line and Press the Enter Button
               Dim ACTvals As String = ""
-              ' This builds "direction,location" and adds ",0.00" in 3D. Enter is appended so the
+              ' This builds "easting,northing" and adds ",0.00" in 3D. Enter is appended so the
               ' text answers the prompt that is currently active.
-              ACTvals = ACTvals & AMSdir.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & AMSloc.ToString(System.Globalization.CultureInfo.InvariantCulture)
+              ACTvals = ACTvals & AMSeas.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & AMSnor.ToString(System.Globalization.CultureInfo.InvariantCulture)
               ACTvals = ACTvals & CStr(IIf(NumDim = 3, ",0.00", ""))
               ACTvals = ACTvals & vbCr
               Call SupExtEditor.SendCommand(SupExtEditor.ActEdt, ACTvals, False, True, True)
