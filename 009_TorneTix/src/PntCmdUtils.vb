@@ -2315,12 +2315,12 @@ SkpCmd:
         Dim OfsPmr As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(OfsPmt)
         If OfsPmr.Status = PromptStatus.OK Then
           Using MyTra As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction()
-            Dim StaVal, OfsVal As Double
-            ' The string is the fifth argument's value, a comma, then the fourth argument's value,
+            Dim NorVal, EasVal As Double
+            ' The string is the easting, a comma, then the northing,
             ' plus ",0.00" for three dimensions. The trailing carriage return ends the input.
-            If Alignments.PointLocation(AliInf.HorOid, StaPmr.Value, OfsPmr.Value, StaVal, OfsVal) = True Then
+            If Alignments.PointLocation(AliInf.HorOid, StaPmr.Value, OfsPmr.Value, NorVal, EasVal) = True Then
               Dim CurVal As String = ""
-              CurVal &= OfsVal.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & StaVal.ToString(System.Globalization.CultureInfo.InvariantCulture)
+              CurVal &= EasVal.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & NorVal.ToString(System.Globalization.CultureInfo.InvariantCulture)
               CurVal &= IIf(NumDim = 3, ",0.00", "")
               CurVal &= vbCr
               SupExtEditor.SendCommand(SupExtEditor.ActEdt, CurVal, False, True, True)
