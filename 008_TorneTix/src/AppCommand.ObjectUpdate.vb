@@ -641,7 +641,7 @@ Partial Public Class AppCommand
                         Dim _GrpNam As String = CType(_XData(3), TypedValue).Value
                         Dim _LayNot As String = CType(_XData(4), TypedValue).Value
                         Dim _Format As String = SupGenFormat.FormatStr(SupExtDatabase.ActDbs.Luprec, False)
-                        Dim _Offset As Double = 0
+                        Dim _Station As Double = 0
                         Dim _OfsSid As Double = 0
                         Dim _StaFmt As String = MapDefault.AliStaFmt
                         Dim _AliOid As ObjectId = ObjectId.Null
@@ -669,9 +669,8 @@ Partial Public Class AppCommand
 
                         Dim _Offset2 As Integer = 2
                         For Each _NtsRow As SurveyPoint In _NtsPtG
-                            ' _Offset receives the station and _OfsSid the side offset. Without an
-                            ' alignment, the STATION and OFFSET columns stay empty.
-                            If _AliOid.IsValid Then Alignments.StationOffset(_AliOid, _NtsRow.Northing, _NtsRow.Easting, _Offset, _OfsSid)
+                            ' Without an alignment, the STATION and OFFSET columns stay empty.
+                            If _AliOid.IsValid Then Alignments.StationOffset(_AliOid, _NtsRow.Northing, _NtsRow.Easting, _Station, _OfsSid)
                             For _Cols = 0 To _MtrTbl.Columns.Count - 1
                                 Dim _ColNam As String = _MtrTbl.Cells(1, _Cols).TextString
                                 Select Case _ColNam.ToUpper
@@ -680,7 +679,7 @@ Partial Public Class AppCommand
                                     Case "EAST", "EASTING", "ESTE" : _MtrTbl.Cells(_Offset2, _Cols).Value = _NtsRow.Easting.ToString(_Format)
                                     Case "ELEV", "ELEVATION", "ELEVACIÓN" : _MtrTbl.Cells(_Offset2, _Cols).Value = _NtsRow.Elevation.ToString(_Format)
                                     Case "DESCRIPTION", "DESCRIPCIÓN" : _MtrTbl.Cells(_Offset2, _Cols).Value = _NtsRow.RawDescription
-                                    Case "STATION", "ESTACIÓN" : _MtrTbl.Cells(_Offset2, _Cols).Value = IIf(_AliOid.IsValid, _Offset.ToString(_StaFmt), "")
+                                    Case "STATION", "ESTACIÓN" : _MtrTbl.Cells(_Offset2, _Cols).Value = IIf(_AliOid.IsValid, _Station.ToString(_StaFmt), "")
                                     Case "OFFSET", "COMPENSAR" : _MtrTbl.Cells(_Offset2, _Cols).Value = IIf(_AliOid.IsValid, _OfsSid.ToString(_Format), "")
                                     ' Latitude and longitude cells keep whatever they held.
                                     Case "LATITUDE", "LATITUD"
