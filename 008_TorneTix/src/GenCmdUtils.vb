@@ -213,8 +213,8 @@ Public Module GenCmdUtils
         Dim OfdDlg As New OpenFileDialog
         Dim CurOut As Integer
         Dim NowPct As Integer
-        Dim PntX As Double
         Dim PntY As Double
+        Dim PntX As Double
         Dim PntZ As Double
         OfdDlg.Filter = "Ascii X,Y,Z File|*.asc;*.csv;*.txt|" &
                             "Ascii X Y Z File|*.asc;*.csv;*.txt|" &
@@ -246,18 +246,16 @@ Public Module GenCmdUtils
                         If CntStr.Count = 3 Then 'Proceed
                             Select Case OfdDlg.FilterIndex
                                 Case 1, 2 'X,Y
-                                    PntX = ToDouble(CntStr(1))
-                                    PntY = ToDouble(CntStr(0))
-                                Case 3, 4 'Y,X
-                                    PntX = ToDouble(CntStr(0))
                                     PntY = ToDouble(CntStr(1))
+                                    PntX = ToDouble(CntStr(0))
+                                Case 3, 4 'Y,X
+                                    PntY = ToDouble(CntStr(0))
+                                    PntX = ToDouble(CntStr(1))
                             End Select
                             PntZ = ToDouble(CntStr(2))
-                            ' The names are crossed on purpose. For X,Y files PntY holds column 0
-                            ' and PntX holds column 1, and Point3d(PntY, PntX) restores the order,
-                            ' so "100,200,5" becomes X 100, Y 200. A Y,X file with "200,100,5"
-                            ' gives the same point.
-                            PntVtx = New Point3d(PntY, PntX, PntZ)
+                            ' For example, "100,200,5" in an X,Y file becomes X 100, Y 200. A Y,X file
+                            ' with "200,100,5" gives the same point.
+                            PntVtx = New Point3d(PntX, PntY, PntZ)
                             Using DblPnt As New DBPoint(PntVtx)
                                 DblPnt.SetDatabaseDefaults()
                                 BtrMod.AppendEntity(DblPnt)
