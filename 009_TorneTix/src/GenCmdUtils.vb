@@ -264,23 +264,22 @@ Public Module GenCmdUtils
           End Select
           '--------------------------------------------------------------
           If arVrt.Count = 3 Then
-            ' dblX and dblY are each swapped twice: once here, and again when the point is built
-            ' as (dblY, dblX). The net effect is that formats 1 and 2 take the first field as
-            ' drawing X, and formats 3 and 4 take the second. The line "100,200,5" gives
+            ' Formats 1 and 2 take the first field as drawing X, and formats 3 and 4 take the
+            ' second. The line "100,200,5" gives
             ' (100,200,5) with index 1 and (200,100,5) with index 3, which matches what the export
             ' writes for the same index. A line that does not split into exactly three fields adds
             ' no point.
             Select Case [fd].FilterIndex
               Case Is = 1, 2
-                dblX = SupExtStrings.ToDouble(arVrt(1))
-                dblY = SupExtStrings.ToDouble(arVrt(0))
-              Case 3, 4
-                dblX = SupExtStrings.ToDouble(arVrt(0))
                 dblY = SupExtStrings.ToDouble(arVrt(1))
+                dblX = SupExtStrings.ToDouble(arVrt(0))
+              Case 3, 4
+                dblY = SupExtStrings.ToDouble(arVrt(0))
+                dblX = SupExtStrings.ToDouble(arVrt(1))
             End Select
             dblZ = SupExtStrings.ToDouble(arVrt(2))
             'database point
-            Using dbPoint As DBPoint = New DBPoint(New Point3d(dblY, dblX, dblZ))
+            Using dbPoint As DBPoint = New DBPoint(New Point3d(dblX, dblY, dblZ))
               'set defaults
               dbPoint.SetDatabaseDefaults()
               'append entity
