@@ -596,14 +596,13 @@ Public Class AppXmlImport
                       Dim nodCnt As Integer = (UBound(nodLst) + 1) / 3
                       Dim vrts As New List(Of Point3d)
                       For nodNum = 1 To nodCnt
-                        Dim nodX As Double = CType(nodLst(nodNum * 3 - 3), Double)
-                        Dim nodY As Double = CType(nodLst(nodNum * 3 - 2), Double)
+                        Dim nodY As Double = CType(nodLst(nodNum * 3 - 3), Double)
+                        Dim nodX As Double = CType(nodLst(nodNum * 3 - 2), Double)
                         ' IIf evaluates both arguments, so the Z token is always parsed. With
                         ' three or more tokens the condition is true anyway.
                         Dim nodZ As Double = IIf(UBound(nodLst) > 1, CType(nodLst(nodNum * 3 - 1), Double), 0)
-                        ' The file lists northing, easting, elevation, so nodX holds the northing
-                        ' and becomes Y. The point is built as easting, northing, elevation.
-                        vrts.Add(New Point3d(nodY, nodX, nodZ))
+                        ' The file lists northing, easting, elevation.
+                        vrts.Add(New Point3d(nodX, nodY, nodZ))
                       Next
 
                       ' Breaklines are drawn as open simple 3D polylines, keeping each vertex's
@@ -644,10 +643,10 @@ Public Class AppXmlImport
                       Dim nodCnt As Integer = (UBound(nodLst) + 1) / 3
                       Dim vrts As New List(Of Point3d)
                       For nodNum = 1 To nodCnt
-                        Dim nodX As Double = CType(nodLst(nodNum * 3 - 3), Double)
-                        Dim nodY As Double = CType(nodLst(nodNum * 3 - 2), Double)
+                        Dim nodY As Double = CType(nodLst(nodNum * 3 - 3), Double)
+                        Dim nodX As Double = CType(nodLst(nodNum * 3 - 2), Double)
                         Dim nodZ As Double = IIf(UBound(nodLst) > 1, CType(nodLst(nodNum * 3 - 1), Double), 0)
-                        vrts.Add(New Point3d(nodY, nodX, nodZ))
+                        vrts.Add(New Point3d(nodX, nodY, nodZ))
                       Next
 
                       Dim polGeo As New Polyline3d(Poly3dType.SimplePoly, SupExtPntCollection.ToCollection(vrts), False)
@@ -687,9 +686,9 @@ Public Class AppXmlImport
                       ' (easting, northing) from the northing-first pairs.
                       Dim nodCnt As Integer = nodLst.Count / 2
                       For nodNum = 1 To nodCnt
-                        Dim nodX As Double = SupExtStrings.ToDouble(nodLst.Item(nodNum * 2 - 2))
-                        Dim nodY As Double = SupExtStrings.ToDouble(nodLst.Item(nodNum * 2 - 1))
-                        vrts.Add(New Point2d(nodY, nodX))
+                        Dim nodY As Double = SupExtStrings.ToDouble(nodLst.Item(nodNum * 2 - 2))
+                        Dim nodX As Double = SupExtStrings.ToDouble(nodLst.Item(nodNum * 2 - 1))
+                        vrts.Add(New Point2d(nodX, nodY))
                       Next
                       Dim polo As New Polyline
                       polo.SetDatabaseDefaults()
@@ -733,10 +732,10 @@ Public Class AppXmlImport
                       ' rounds to the triple count, so 9 tokens give 10 / 3, stored as 3.
                       Dim nodCnt As Integer = (nodLst.Count + 1) / 3
                       For nodNum = 1 To nodCnt
-                        Dim nodX As Double = SupExtStrings.ToDouble(nodLst.Item(nodNum * 3 - 3))
-                        Dim nodY As Double = SupExtStrings.ToDouble(nodLst.Item(nodNum * 3 - 2))
+                        Dim nodY As Double = SupExtStrings.ToDouble(nodLst.Item(nodNum * 3 - 3))
+                        Dim nodX As Double = SupExtStrings.ToDouble(nodLst.Item(nodNum * 3 - 2))
                         Dim nodZ As Double = SupExtStrings.ToDouble(nodLst.Item(nodNum * 3 - 1))
-                        Dim nodP3D As New Point3d(nodY, nodX, nodZ)
+                        Dim nodP3D As New Point3d(nodX, nodY, nodZ)
                         ' Each triple becomes its own GeoMarker, labelled with the DataPoints name
                         ' and description. The marker is reopened for write only to set its layer.
                         CType(GeoMarker.Add(New GeoMarker.MarkerData With {.InsPnt = nodP3D, .TxtStr = datNam, .NotStr = datDes}).GetObject(OpenMode.ForWrite), Entity).LayerId = dtLayId
