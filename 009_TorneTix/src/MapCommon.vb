@@ -100,7 +100,7 @@ Module MapCommon
 		Dim RetVal As New List(Of DBText)
 		Dim StrLen As Double = Val(MapDefault.LblCrvSpc)
 		Dim ColCfg As New Dictionary(Of String, Single)
-		Dim StrTot As Double = 0
+		Dim StrMax As Double = 0
 		Dim StrLst As New List(Of Double)
 		' Falls back to the database's current text style unless TxtSty names an existing style.
 		Dim TxtSid As ObjectId = ActDbs.Textstyle
@@ -127,8 +127,8 @@ Module MapCommon
 			Else
 				If ColCfg.ContainsKey(ItmSel) Then ItmLen *= ColCfg.Item(ItmSel)
 			End If
-			' StrTot is the widest character; each width is later scaled against it.
-			StrLst.Add(ItmLen) : StrTot = Math.Max(StrTot, ItmLen)
+			' Each width is later scaled against the widest.
+			StrLst.Add(ItmLen) : StrMax = Math.Max(StrMax, ItmLen)
 		Next
 		Dim DstMin As Double = 0.35
 		Dim InsPt2 As Point3d = InsPnt
@@ -151,7 +151,7 @@ Module MapCommon
 		Dim LenCfg As New Dictionary(Of String, Double)
 		LenCfg.Add(".", 0.25) : LenCfg.Add("°", 0.35) : LenCfg.Add("'", 0.35)
 		For ItmIdx As Integer = 0 To TxtStr.Length - 1
-			Dim ItmLen As Double = (StrLst(ItmIdx) / StrTot) * AngChg / 2
+			Dim ItmLen As Double = (StrLst(ItmIdx) / StrMax) * AngChg / 2
 			ItmSrc = TxtStr.Substring(ItmIdx, 1)
 			' The extra angle for dots, degree signs and primes is added before placement and
 			' removed afterwards, so it shifts only that glyph and not the characters after it.
