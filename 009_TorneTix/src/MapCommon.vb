@@ -98,7 +98,7 @@ Module MapCommon
 	''' </summary>
 	Public Function TextRadial(ByVal TxtStr As String, ByVal CenPnt As Point3d, ByVal InsPnt As Point3d, ByVal TxtSty As String, ByVal TxtSiz As Double, ByVal LinNum As Integer, ByVal RevRes As Boolean) As List(Of DBText)
 		Dim RetVal As New List(Of DBText)
-		Dim StrLen As Double = Val(MapDefault.LblCrvSpc)
+		Dim StrSpc As Double = Val(MapDefault.LblCrvSpc)
 		Dim ColCfg As New Dictionary(Of String, Single)
 		Dim StrMax As Double = 0
 		Dim StrLst As New List(Of Double)
@@ -156,7 +156,7 @@ Module MapCommon
 			' The extra angle for dots, degree signs and primes is added before placement and
 			' removed afterwards, so it shifts only that glyph and not the characters after it.
 			Dim ItmAdd As Double = If(LenCfg.ContainsKey(ItmSrc), LenCfg.Item(ItmSrc), 0)
-			AngOfs += ItmLen * StrLen + ItmAdd
+			AngOfs += ItmLen * StrSpc + ItmAdd
 			ItmPnt = SupGenMath.PntPolar(CenPnt, AngOfs, RadDis)
 			Dim NewTxt As New DBText
 			NewTxt.SetDatabaseDefaults()
