@@ -774,9 +774,9 @@ Public Module CrvCmdUtils
                 '
                 If CrvRadRes.Status = PromptStatus.OK Then
                     'Get the distance between the end points 
-                    Dim ChdHgt As Double = SupGenMath.Distance(Pnt2Res.Value, Pnt1Res.Value)
+                    Dim ChdLen As Double = SupGenMath.Distance(Pnt2Res.Value, Pnt1Res.Value)
                     'Solve curve from the chord and the radius
-                    Using CntCrv As GenCurve = New GenCurve("CR", ChdHgt, CrvRadRes.Value)
+                    Using CntCrv As GenCurve = New GenCurve("CR", ChdLen, CrvRadRes.Value)
                         'Solution Found .....
                         If CntCrv.CrvSol Then
                             'Solve for points
