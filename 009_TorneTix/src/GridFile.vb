@@ -765,17 +765,17 @@ Public Class GridFile
                         _ValSur = True
                     Case "CSAG"
                         FileOpen(1, FilNam, Microsoft.VisualBasic.OpenMode.Input)
-                        Dim MinEas As Double = SupExtStrings.ToDouble(LineInput(1))
                         Dim MinNor As Double = SupExtStrings.ToDouble(LineInput(1))
-                        Dim MaxEas As Double = SupExtStrings.ToDouble(LineInput(1))
+                        Dim MinEas As Double = SupExtStrings.ToDouble(LineInput(1))
                         Dim MaxNor As Double = SupExtStrings.ToDouble(LineInput(1))
-                        Dim MinElv As Double = SupExtStrings.ToDouble(LineInput(1))
-                        Dim MaxElv As Double = SupExtStrings.ToDouble(LineInput(1))
-                        _MinNor = MinEas : _MinEas = MinNor
-                        _MaxNor = MaxEas : _MaxEas = MaxNor
-                        _NumRow = CInt(MaxElv) + 1 : _NumCol = CInt(MinElv) + 1
-                        _CelWid = (MaxNor - MinNor) / MinElv
-                        _CelHgt = (MaxEas - MinEas) / MaxElv
+                        Dim MaxEas As Double = SupExtStrings.ToDouble(LineInput(1))
+                        Dim ColSpn As Double = SupExtStrings.ToDouble(LineInput(1))
+                        Dim RowSpn As Double = SupExtStrings.ToDouble(LineInput(1))
+                        _MinNor = MinNor : _MinEas = MinEas
+                        _MaxNor = MaxNor : _MaxEas = MaxEas
+                        _NumRow = CInt(RowSpn) + 1 : _NumCol = CInt(ColSpn) + 1
+                        _CelWid = (MaxEas - MinEas) / ColSpn
+                        _CelHgt = (MaxNor - MinNor) / RowSpn
                         _NulVal = -32767
                         If Not HdrOnl Then
                             ReDim _ElvDat(_NumRow, _NumCol)
