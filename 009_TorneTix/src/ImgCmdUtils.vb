@@ -573,14 +573,14 @@ Public Module ImgCmdUtils
                                     ' pushed out by half a pixel. For example, an origin X of 1000
                                     ' with a pixel size of 0.5 and a width of 200 gives Lft 999.75
                                     ' and Rgt 1099.75.
-                                    Dim Btm As Double = WldPrm(5) + Math.Abs(WldPrm(3)) * 0.5
-                                    Dim Top As Double = WldPrm(5) - ImgHgt * Math.Abs(WldPrm(3)) + Math.Abs(WldPrm(3)) * 0.5
+                                    Dim Top As Double = WldPrm(5) + Math.Abs(WldPrm(3)) * 0.5
+                                    Dim Btm As Double = WldPrm(5) - ImgHgt * Math.Abs(WldPrm(3)) + Math.Abs(WldPrm(3)) * 0.5
                                     Dim Lft As Double = WldPrm(4) - Math.Abs(WldPrm(0)) * 0.5
                                     Dim Rgt As Double = WldPrm(4) + ImgWdt * Math.Abs(WldPrm(0)) - Math.Abs(WldPrm(0)) * 0.5
-                                    ImgCrn.Add(New Point3d(Lft, Top, 0))
                                     ImgCrn.Add(New Point3d(Lft, Btm, 0))
-                                    ImgCrn.Add(New Point3d(Rgt, Btm, 0))
+                                    ImgCrn.Add(New Point3d(Lft, Top, 0))
                                     ImgCrn.Add(New Point3d(Rgt, Top, 0))
+                                    ImgCrn.Add(New Point3d(Rgt, Btm, 0))
                                     GoTo DrawTile
                                 End If
                             End If
