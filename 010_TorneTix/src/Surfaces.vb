@@ -235,7 +235,7 @@ Public Module Surfaces
     Public Function Export(ByVal SurNam As String, ByVal FilNam As String, ByVal OutOpt As Integer) _
     As Boolean
 
-        Dim BadTiz As Boolean = False
+        Dim RetVal As Boolean = False
 
         Dim GeoOid As ObjectId = GetObjectId(SurNam)
         If GeoOid.IsValid Then
@@ -290,7 +290,7 @@ Public Module Surfaces
                 SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Obtaining Tin Surface Data ... Done.", True)
                 SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Writing Tin Export File ...", False)
 
-                BadTiz = ComSurFileIO.WriteTinFile(FilNam, OutOpt, NewHdr, IdxEdg, IdxTri, NewLst.ToArray, Nothing)
+                RetVal = ComSurFileIO.WriteTinFile(FilNam, OutOpt, NewHdr, IdxEdg, IdxTri, NewLst.ToArray, Nothing)
 
                 SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Writing Tin Export File ... Done.", True)
 
@@ -300,7 +300,7 @@ Public Module Surfaces
 
         End If
 
-        Return BadTiz
+        Return RetVal
 
     End Function
 
