@@ -185,7 +185,7 @@ Public Class FigDetReport
         Dim ChdFmt As String
         Dim FigLen As Double
         Dim ToSumDist As Double
-        Dim WtgStr As Double
+        Dim WtgDeg As Double
         Dim WtgTot As Double
         Dim WtgRat As Double
         Dim WtgLen As Double
@@ -344,7 +344,7 @@ Public Class FigDetReport
                         If VrtGrd > SupExtStrings.ToDouble(OutMax.Text) Then InRang = False
                     End If
                     If InRang Then
-                        WtgStr += SlpDeg * ArcLen2D
+                        WtgDeg += SlpDeg * ArcLen2D
                         WtgTot += VrtGrd * ArcLen2D
                         WtgRat += VrtRat * ArcLen2D
                         WtgLen += ArcLen2D
@@ -419,7 +419,7 @@ Public Class FigDetReport
             If DegTog.Checked Then
                 Sb.Append("<tr>")
                 Sb.Append(ChdBg + "Weighted (Deg):" + ChdEn)
-                Sb.Append(ChdBg + SupGenDouble.DivideBy(WtgStr, WtgLen).ToString(StrFmt) + "°" + ChdEn)
+                Sb.Append(ChdBg + SupGenDouble.DivideBy(WtgDeg, WtgLen).ToString(StrFmt) + "°" + ChdEn)
                 Sb.Append("</tr>")
             End If
             If RatTog.Checked Then
