@@ -176,7 +176,7 @@ Public Class SecViewSelect
                             ' Extents of the Line endpoints, in the block definition's own
                             ' coordinates, so they do not depend on where the block is inserted. Y
                             ' gives the elevation range and X gives the offsets.
-                            Dim minOfs As New Extents3d
+                            Dim LinExt As New Extents3d
 
                             For Each idEnt As ObjectId In bTbr
 
@@ -186,8 +186,8 @@ Public Class SecViewSelect
 
                                     Dim newLin As Line = CType(newEnt, Line)
 
-                                    minOfs.AddPoint(newLin.StartPoint)
-                                    minOfs.AddPoint(newLin.EndPoint)
+                                    LinExt.AddPoint(newLin.StartPoint)
+                                    LinExt.AddPoint(newLin.EndPoint)
 
                                 End If
 
@@ -201,12 +201,12 @@ Public Class SecViewSelect
                             ' window.
                             Dim svdLcl As New SectViewData With {
                                                     .DesStr = bTbr.Comments,
-                                                    .ElvMin = minOfs.MinPoint.Y,
-                                                    .ElvMax = minOfs.MaxPoint.Y,
+                                                    .ElvMin = LinExt.MinPoint.Y,
+                                                    .ElvMax = LinExt.MaxPoint.Y,
                                                     .GeoMin = bRef.GeometricExtents.MinPoint,
                                                     .GeoMax = bRef.GeometricExtents.MaxPoint,
-                                                    .OfsLft = minOfs.MinPoint.X,
-                                                    .OfsRgt = minOfs.MaxPoint.X}
+                                                    .OfsLft = LinExt.MinPoint.X,
+                                                    .OfsRgt = LinExt.MaxPoint.X}
 
                             DatDic.Add(idBlk, svdLcl)
 
