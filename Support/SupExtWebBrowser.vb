@@ -208,8 +208,8 @@ Public Module SupExtWebReport
         Dim DblFmt As String = If(UseCom, "#,##0", "0") & If(NumDec > 0, "." & New String("0"c, NumDec), "")
         Dim IntFmt As String = If(UseCom, "#,##0", "0")
 
-        Dim Fnt1 As String = "<font face='" & FntNam & "' size='" & FntSiz & "'>"
-        Dim Fnt2 As String = "</font>"
+        Dim FntBeg As String = "<font face='" & FntNam & "' size='" & FntSiz & "'>"
+        Dim FntEnd As String = "</font>"
         Dim TblBeg As String = "<table style='border-collapse: collapse' border='" & BdrVal & "' bordercolor='#000000' cellpadding='" & PadVal & "'>"
 
         Dim Result As New StringBuilder(100000)
@@ -217,13 +217,13 @@ Public Module SupExtWebReport
 
         'TITLE
         If Not String.IsNullOrEmpty(RepTit) Then
-            Result.Append(Fnt1 & "<b>" & SupExtDataTable.HtmEnc(RepTit) & "</b>" & Fnt2 & "<br><br>")
+            Result.Append(FntBeg & "<b>" & SupExtDataTable.HtmEnc(RepTit) & "</b>" & FntEnd & "<br><br>")
             Result.AppendLine()
         End If
 
         'HEADER INFORMATION IN TWO COLUMN TABLE
         If RepHdr IsNot Nothing AndAlso RepHdr.Count > 0 Then
-            Result.Append(PairTable(RepHdr, TblBeg, Fnt1, Fnt2))
+            Result.Append(PairTable(RepHdr, TblBeg, FntBeg, FntEnd))
             Result.Append("<br>")
             Result.AppendLine()
         End If
@@ -233,7 +233,7 @@ Public Module SupExtWebReport
             Result.Append(TblBeg)
             Result.Append("<tr>")
             For Each DatCol As DataColumn In RepTbl.Columns
-                Result.Append("<th>" & Fnt1 & "&nbsp;" & SupExtDataTable.HtmEnc(DatCol.ColumnName) & "&nbsp;" & Fnt2 & "</th>")
+                Result.Append("<th>" & FntBeg & "&nbsp;" & SupExtDataTable.HtmEnc(DatCol.ColumnName) & "&nbsp;" & FntEnd & "</th>")
             Next
             Result.Append("</tr>")
             Result.AppendLine()
@@ -254,7 +254,7 @@ Public Module SupExtWebReport
                         CelStr = CelVal.ToString
                     End If
                     Dim TdaBeg As String = If(IsNum, "<td valign='top' align='right'>", "<td valign='top'>")
-                    Result.Append(TdaBeg & Fnt1 & "&nbsp;" & SupExtDataTable.HtmEnc(CelStr) & "&nbsp;" & Fnt2 & "</td>")
+                    Result.Append(TdaBeg & FntBeg & "&nbsp;" & SupExtDataTable.HtmEnc(CelStr) & "&nbsp;" & FntEnd & "</td>")
                 Next
                 Result.Append("</tr>")
                 Result.AppendLine()
@@ -265,7 +265,7 @@ Public Module SupExtWebReport
 
         'FOOTER INFORMATION IN TWO COLUMN TABLE
         If RepFtr IsNot Nothing AndAlso RepFtr.Count > 0 Then
-            Result.Append(PairTable(RepFtr, TblBeg, Fnt1, Fnt2))
+            Result.Append(PairTable(RepFtr, TblBeg, FntBeg, FntEnd))
         End If
 
         Result.Append("</body></html>")
@@ -277,13 +277,13 @@ Public Module SupExtWebReport
     End Sub
 
     ''' <summary>Key/value pairs as a two column table, the value in bold.</summary>
-    Private Function PairTable(PaiDic As Dictionary(Of String, String), TblBeg As String, Fnt1 As String, Fnt2 As String) As String
+    Private Function PairTable(PaiDic As Dictionary(Of String, String), TblBeg As String, FntBeg As String, FntEnd As String) As String
         Dim Result As New StringBuilder
         Result.Append(TblBeg)
         For Each KeyPai As KeyValuePair(Of String, String) In PaiDic
             Result.Append("<tr>")
-            Result.Append("<td valign='top'>" & Fnt1 & SupExtDataTable.HtmEnc(KeyPai.Key) & Fnt2 & "</td>")
-            Result.Append("<td valign='top'>" & Fnt1 & "<b>" & SupExtDataTable.HtmEnc(KeyPai.Value) & "</b>" & Fnt2 & "</td>")
+            Result.Append("<td valign='top'>" & FntBeg & SupExtDataTable.HtmEnc(KeyPai.Key) & FntEnd & "</td>")
+            Result.Append("<td valign='top'>" & FntBeg & "<b>" & SupExtDataTable.HtmEnc(KeyPai.Value) & "</b>" & FntEnd & "</td>")
             Result.Append("</tr>")
         Next
         Result.Append("</table>")
