@@ -339,7 +339,7 @@ Public Module SurLidarUtils
                                 '=============
                                 ProcPoint3d = New Point3d(ProcDoubleArray(0), ProcDoubleArray(1), ProcDoubleArray(2))
 
-                                Dim ContourShift As Boolean = False
+                                Dim InContour As Boolean = False
 
                                 If Contours.Count > 0 Then
                                     For Each Contour1 As List(Of Point3d) In Contours
@@ -347,13 +347,13 @@ Public Module SurLidarUtils
                                         ' skips the surface test, so building interiors never
                                         ' become ground even where they sit at surface height.
                                         If SupExtPoint3d.Encloses(Contour1, ProcPoint3d) = True Then
-                                            ContourShift = True
+                                            InContour = True
                                             Exit For
                                         End If
                                     Next
                                 End If
 
-                                If ContourShift = False Then
+                                If InContour = False Then
                                     SurfElvValue = Surface2.ElevationAt(ProcPoint3d)
                                     ' Surface values at or below -32000 are treated as no
                                     ' elevation. Such points keep class 0 and add nothing to the
