@@ -86,7 +86,7 @@ Public Class GridFile
         Dim PntNor, PntEas As Double
         Dim ColIndUnt, RowIndUnt As UInteger
         Dim Val11, Val21, Val22, Val12 As Boolean
-        Dim ElvNW, ElvSW, ElvSE, ElvNE As Integer
+        Dim ElvSW, ElvNW, ElvNE, ElvSE As Integer
         Dim ElvT1, ElvT2, ElvT3, ElvT4 As Boolean
         Dim Tri1, Tri2, Tri3, Tri4 As TinSupport.TinTriangle
         For RowInd = 0 To _NumRow - 1
@@ -106,16 +106,16 @@ Public Class GridFile
         SupExtEditor.ProgressInit(SupExtEditor.ActEdt, "Building Tin: ", _NumRow)
         For RowIndUnt = 0UI To _NumRow - 2
             For ColIndUnt = 0UI To _NumCol - 2
-                ElvNW = ValPnt(RowIndUnt + 0, ColIndUnt + 0)
-                ElvSW = ValPnt(RowIndUnt + 1, ColIndUnt + 0)
-                ElvSE = ValPnt(RowIndUnt + 1, ColIndUnt + 1)
-                ElvNE = ValPnt(RowIndUnt + 0, ColIndUnt + 1)
+                ElvSW = ValPnt(RowIndUnt + 0, ColIndUnt + 0)
+                ElvNW = ValPnt(RowIndUnt + 1, ColIndUnt + 0)
+                ElvNE = ValPnt(RowIndUnt + 1, ColIndUnt + 1)
+                ElvSE = ValPnt(RowIndUnt + 0, ColIndUnt + 1)
 
                 'See if points are valid...
-                Val11 = IIf(ElvNW > -1, True, False)
-                Val21 = IIf(ElvSW > -1, True, False)
-                Val22 = IIf(ElvSE > -1, True, False)
-                Val12 = IIf(ElvNE > -1, True, False)
+                Val11 = IIf(ElvSW > -1, True, False)
+                Val21 = IIf(ElvNW > -1, True, False)
+                Val22 = IIf(ElvNE > -1, True, False)
+                Val12 = IIf(ElvSE > -1, True, False)
 
                 'Build tris taking into account invalid nodes...
                 ElvT1 = False
@@ -132,10 +132,10 @@ Public Class GridFile
                 End If
 
                 'Add the triangles...
-                If ElvT1 Then Tri1 = New TinSupport.TinTriangle With {.Id1 = ElvNW, .Id2 = ElvSW, .Id3 = ElvSE} : TriLst.Add(Tri1)
-                If ElvT2 Then Tri2 = New TinSupport.TinTriangle With {.Id1 = ElvNW, .Id2 = ElvSE, .Id3 = ElvNE} : TriLst.Add(Tri2)
-                If ElvT3 Then Tri3 = New TinSupport.TinTriangle With {.Id1 = ElvNW, .Id2 = ElvSW, .Id3 = ElvNE} : TriLst.Add(Tri3)
-                If ElvT4 Then Tri4 = New TinSupport.TinTriangle With {.Id1 = ElvSW, .Id2 = ElvSE, .Id3 = ElvNE} : TriLst.Add(Tri4)
+                If ElvT1 Then Tri1 = New TinSupport.TinTriangle With {.Id1 = ElvSW, .Id2 = ElvNW, .Id3 = ElvNE} : TriLst.Add(Tri1)
+                If ElvT2 Then Tri2 = New TinSupport.TinTriangle With {.Id1 = ElvSW, .Id2 = ElvNE, .Id3 = ElvSE} : TriLst.Add(Tri2)
+                If ElvT3 Then Tri3 = New TinSupport.TinTriangle With {.Id1 = ElvSW, .Id2 = ElvNW, .Id3 = ElvSE} : TriLst.Add(Tri3)
+                If ElvT4 Then Tri4 = New TinSupport.TinTriangle With {.Id1 = ElvNW, .Id2 = ElvNE, .Id3 = ElvSE} : TriLst.Add(Tri4)
 
             Next
 
