@@ -60,9 +60,9 @@ Public Class SurVolumes
                 CmpSur.ApplyTriangulation(CmpTin)
 
                 If AppBnd.Checked Then
-                    Dim LenLst As List(Of KeyValuePair(Of Integer, List(Of Point3d))) = Surfaces.GetTaggedData(OidLst, "DSMW_BOUNDTAG", "")
-                    BasSur.ApplyBoundaries(LenLst)
-                    CmpSur.ApplyBoundaries(LenLst)
+                    Dim BndLst As List(Of KeyValuePair(Of Integer, List(Of Point3d))) = Surfaces.GetTaggedData(OidLst, "DSMW_BOUNDTAG", "")
+                    BasSur.ApplyBoundaries(BndLst)
+                    CmpSur.ApplyBoundaries(BndLst)
                 End If
 
                 Dim VolRes As Triangulation.VolResults = BasSur.Volume(CmpSur)
