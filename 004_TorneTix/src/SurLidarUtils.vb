@@ -614,7 +614,7 @@ Public Module SurLidarUtils
         Dim DwgCode1 As String = Project.DwgCodeGet
         If Browser.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
 
-        Dim StepValue As Boolean = False
+        Dim HasGrid As Boolean = False
         Dim StepInt As Integer = SupExtRegistry.RegGetValue("MapWorks", ProcConst, "IntVal", 1)
 
         ' The step prompt appears only if some chosen file matches a grid filter line. A match
@@ -623,11 +623,11 @@ Public Module SurLidarUtils
         For Each SourceFilespec In Browser.FileNames
             Dim FilespecExt As String = IO.Path.GetExtension(SourceFilespec).Replace(".", "").ToUpper
             For Each FilterLine As String In GridSupport.GrdImportFilters
-                If FilterLine.ToUpper.EndsWith("." & FilespecExt & ")") Then StepValue = True : Exit For
+                If FilterLine.ToUpper.EndsWith("." & FilespecExt & ")") Then HasGrid = True : Exit For
             Next
         Next
 
-        If StepValue = True Then
+        If HasGrid = True Then
             ' Zero and negative values are refused, so the step is at least 1. Cancelling keeps
             ' the stored value.
             Dim StepOptinoDouble As New PromptIntegerOptions(vbCrLf & "DS> Grid Step Value:") : StepOptinoDouble.AllowZero = False : StepOptinoDouble.AllowNegative = False
