@@ -630,12 +630,12 @@ Public Module SurLidarUtils
         If HasGrid = True Then
             ' Zero and negative values are refused, so the step is at least 1. Cancelling keeps
             ' the stored value.
-            Dim StepOptinoDouble As New PromptIntegerOptions(vbCrLf & "DS> Grid Step Value:") : StepOptinoDouble.AllowZero = False : StepOptinoDouble.AllowNegative = False
-            StepOptinoDouble.DefaultValue = StepInt
-            Dim StepResultDouble As PromptIntegerResult = SupExtEditor.ActEdt.GetInteger(StepOptinoDouble)
-            If StepResultDouble.Status = PromptStatus.OK Then
-                StepInt = StepResultDouble.Value
-                SupExtRegistry.RegPutValue("MapWorks", ProcConst, "IntVal", StepResultDouble.Value)
+            Dim StepOptionInteger As New PromptIntegerOptions(vbCrLf & "DS> Grid Step Value:") : StepOptionInteger.AllowZero = False : StepOptionInteger.AllowNegative = False
+            StepOptionInteger.DefaultValue = StepInt
+            Dim StepResultInteger As PromptIntegerResult = SupExtEditor.ActEdt.GetInteger(StepOptionInteger)
+            If StepResultInteger.Status = PromptStatus.OK Then
+                StepInt = StepResultInteger.Value
+                SupExtRegistry.RegPutValue("MapWorks", ProcConst, "IntVal", StepResultInteger.Value)
             End If
         End If
 
