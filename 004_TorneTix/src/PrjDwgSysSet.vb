@@ -30,7 +30,7 @@ Public Class PrjDwgSysSet
     Private Sub Accept_Click(sender As System.Object, e As System.EventArgs) Handles Accept.Click
 
         'Genearlized Variables
-        Dim LftBot, RgtTop As Point3d
+        Dim LftTop, RgtBot As Point3d
         Dim MarClr As Integer
 
         'Check Input
@@ -71,15 +71,15 @@ Public Class PrjDwgSysSet
                             MarClr = 1
 
                             'Draw Lower Left
-                            LftBot = New Point3d(DwgSys.CrdMin.X, DwgSys.CrdMax.Y, 0)
+                            LftTop = New Point3d(DwgSys.CrdMin.X, DwgSys.CrdMax.Y, 0)
                             ' These temporary vectors run from the min corner to (minX,maxY), then
                             ' to the max corner, then to (maxX,minY) and back. They are not
                             ' database entities, so the commit does not keep them.
-                            RgtTop = New Point3d(DwgSys.CrdMax.X, DwgSys.CrdMin.Y, 0)
-                            ActEdt.DrawVector(DwgSys.CrdMin, LftBot, MarClr, True)
-                            ActEdt.DrawVector(LftBot, DwgSys.CrdMax, MarClr, True)
-                            ActEdt.DrawVector(DwgSys.CrdMax, RgtTop, MarClr, True)
-                            ActEdt.DrawVector(RgtTop, DwgSys.CrdMin, MarClr, True)
+                            RgtBot = New Point3d(DwgSys.CrdMax.X, DwgSys.CrdMin.Y, 0)
+                            ActEdt.DrawVector(DwgSys.CrdMin, LftTop, MarClr, True)
+                            ActEdt.DrawVector(LftTop, DwgSys.CrdMax, MarClr, True)
+                            ActEdt.DrawVector(DwgSys.CrdMax, RgtBot, MarClr, True)
+                            ActEdt.DrawVector(RgtBot, DwgSys.CrdMin, MarClr, True)
                             AcAp.UpdateScreen()
 
                         End If
