@@ -891,7 +891,7 @@ Public Module SurLidarUtils
 
         Dim TileExtents3d As New Extents3d
         Dim TileIdsList As New List(Of ObjectId)
-        Dim TileScale As Double = Double.MaxValue
+        Dim TileTextHeight As Double = Double.MaxValue
         ' One LASzip object is reused for all files, opened and closed once per file.
         Dim ProcLidarZip1 As New laszip.net.LASzip
 
@@ -1023,17 +1023,17 @@ Public Module SurLidarUtils
 
                 ' The smallest scaled height is kept and later applied to every label, so all
                 ' tiles share one text size. It is applied only when it is above 1.
-                TileScale = Math.Min(TileScale, TileMText.TextHeight)
+                TileTextHeight = Math.Min(TileTextHeight, TileMText.TextHeight)
                 TileIdsList.Add(TileMText.ObjectId)
                 ProcLidarZip1.close_reader()
                 FileCount += 1
             Next
             SupExtEditor.EchoString(SupExtEditor.ActEdt(), "DS> " & "Evaluating Files (" & FileTotal & ") of (" & FileTotal & ") ... " & Now.Subtract(TimeTiles).TotalSeconds.ToString("0.00 Seconds"), True) : SupGenSystem.DoEvents()
 
-            If TileScale > 1 Then
+            If TileTextHeight > 1 Then
                 For Each TileMTextId As ObjectId In TileIdsList
                     Dim TileMText As MText = TileMTextId.GetObject(OpenMode.ForWrite)
-                    TileMText.TextHeight = TileScale
+                    TileMText.TextHeight = TileTextHeight
                 Next
             End If
 
