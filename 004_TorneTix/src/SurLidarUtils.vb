@@ -1443,11 +1443,11 @@ Public Module SurLidarUtils
 
         'GET INPUT FILES FROM USER
         '=========================
-        Dim BrowserSaveFile As New System.Windows.Forms.OpenFileDialog
-        BrowserSaveFile.Filter = "All Supported Formats|*.las;*.laz|Lidar Format File (*.las)|*.las|Lidar Compressed File (*.laz)|*.laz"
-        BrowserSaveFile.Title = "Select Lidar Files"
-        BrowserSaveFile.Multiselect = True
-        If BrowserSaveFile.ShowDialog <> System.Windows.Forms.DialogResult.OK Then Exit Sub
+        Dim BrowserFile As New System.Windows.Forms.OpenFileDialog
+        BrowserFile.Filter = "All Supported Formats|*.las;*.laz|Lidar Format File (*.las)|*.las|Lidar Compressed File (*.laz)|*.laz"
+        BrowserFile.Title = "Select Lidar Files"
+        BrowserFile.Multiselect = True
+        If BrowserFile.ShowDialog <> System.Windows.Forms.DialogResult.OK Then Exit Sub
 
         Dim ProjPromptSourceString As New PromptStringOptions(vbCrLf & "DS> Source File(s) System Code:")
         Dim ProjResultSourceString As PromptResult = SupExtEditor.ActEdt.GetString(ProjPromptSourceString)
@@ -1462,7 +1462,7 @@ Public Module SurLidarUtils
 
         Using ProjectX1 As New ProjectX(SourceCode, TargetCode)
 
-            For Each SourceFile As String In BrowserSaveFile.FileNames
+            For Each SourceFile As String In BrowserFile.FileNames
 
                 Dim TargetFile As String = IO.Path.GetDirectoryName(SourceFile) & "\" & IO.Path.GetFileNameWithoutExtension(SourceFile)
 
