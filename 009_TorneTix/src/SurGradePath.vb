@@ -271,30 +271,30 @@ Public Class SurGradePath
                                 'Recheck For Distance.
 
                                 'Setup Loop.
-                                Dim FndDis As Double = -1
-                                'Setup Distance List. 
-                                Dim DisLst As New List(Of Double)
+                                Dim FndAng As Double = -1
+                                'Setup Angle List. 
+                                Dim AngLst As New List(Of Double)
                                 ' Angles are sampled within 90 degrees either side of CurAng,
                                 ' densest near it. Steps are 0.05 within 2.5 degrees, 0.1 to 5,
                                 ' 0.25 to 15, then 0.5 to 90. Band endpoints overlap, which only
                                 ' adds repeats.
-                                SupGenDouble.AddRange(DisLst, CurAng - 2.5, CurAng + 2.5, 0.05)
-                                SupGenDouble.AddRange(DisLst, CurAng - 5, CurAng - 2.5, 0.1)
-                                SupGenDouble.AddRange(DisLst, CurAng + 2.5, CurAng + 5, 0.1)
-                                SupGenDouble.AddRange(DisLst, CurAng - 10, CurAng - 5, 0.25)
-                                SupGenDouble.AddRange(DisLst, CurAng + 5, CurAng + 10, 0.25)
-                                SupGenDouble.AddRange(DisLst, CurAng - 15, CurAng - 10, 0.25)
-                                SupGenDouble.AddRange(DisLst, CurAng + 10, CurAng + 15, 0.25)
-                                SupGenDouble.AddRange(DisLst, CurAng - 45, CurAng - 15, 0.5)
-                                SupGenDouble.AddRange(DisLst, CurAng + 15, CurAng + 45, 0.5)
-                                SupGenDouble.AddRange(DisLst, CurAng - 90, CurAng - 45, 0.5)
-                                SupGenDouble.AddRange(DisLst, CurAng + 45, CurAng + 90, 0.5)
+                                SupGenDouble.AddRange(AngLst, CurAng - 2.5, CurAng + 2.5, 0.05)
+                                SupGenDouble.AddRange(AngLst, CurAng - 5, CurAng - 2.5, 0.1)
+                                SupGenDouble.AddRange(AngLst, CurAng + 2.5, CurAng + 5, 0.1)
+                                SupGenDouble.AddRange(AngLst, CurAng - 10, CurAng - 5, 0.25)
+                                SupGenDouble.AddRange(AngLst, CurAng + 5, CurAng + 10, 0.25)
+                                SupGenDouble.AddRange(AngLst, CurAng - 15, CurAng - 10, 0.25)
+                                SupGenDouble.AddRange(AngLst, CurAng + 10, CurAng + 15, 0.25)
+                                SupGenDouble.AddRange(AngLst, CurAng - 45, CurAng - 15, 0.5)
+                                SupGenDouble.AddRange(AngLst, CurAng + 15, CurAng + 45, 0.5)
+                                SupGenDouble.AddRange(AngLst, CurAng - 90, CurAng - 45, 0.5)
+                                SupGenDouble.AddRange(AngLst, CurAng + 45, CurAng + 90, 0.5)
 
                                 Dim TolDif As Double = Double.MaxValue
 
 
-                                For Each DIS As Double In DisLst
-                                    Dim TarDis As Point3d = PntPolar(StaPnt, DIS, DisPro, Double.MinValue)
+                                For Each ANG As Double In AngLst
+                                    Dim TarDis As Point3d = PntPolar(StaPnt, ANG, DisPro, Double.MinValue)
                                     SurAlt = Surfaces.ElevAtPoint(TarDis, SurNam.Text)
                                     If SurAlt > -32000 Then
                                         SupExtPoint3d.SetElevAbsolute(TarDis, SurAlt)
@@ -306,15 +306,15 @@ Public Class SurGradePath
                                             ' angles, so the dense central band wins ties.
                                             If TmpDif < TolDif Then
                                                 TolDif = TmpDif
-                                                FndDis = DIS
+                                                FndAng = ANG
                                             End If
 
                                         End If
                                     End If
                                 Next
 
-                                If FndDis > -1 Then
-                                    CurAng = FndDis
+                                If FndAng > -1 Then
+                                    CurAng = FndAng
                                     Dim NxtPnt As Point3d = PntPolar(StaPnt, CurAng, DisPro, -9999)
                                     'Correct Z of NxtPnt to that of the surface.
                                     SurAlt = Surfaces.ElevAtPoint(NxtPnt, SurNam.Text)
