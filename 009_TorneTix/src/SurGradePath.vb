@@ -225,12 +225,12 @@ Public Class SurGradePath
                                 Do
                                     ' Candidates are sampled one unit from StaPnt at every whole
                                     ' degree.
-                                    Dim TarAng As Point3d = PntPolar(StaPnt, PntAng, 1, Double.MinValue)
-                                    SurAlt = Surfaces.ElevAtPoint(TarAng, SurNam.Text)
+                                    Dim TarPnt As Point3d = PntPolar(StaPnt, PntAng, 1, Double.MinValue)
+                                    SurAlt = Surfaces.ElevAtPoint(TarPnt, SurNam.Text)
                                     If SurAlt > -32000 Then
-                                        SupExtPoint3d.SetElevAbsolute(TarAng, SurAlt)
+                                        SupExtPoint3d.SetElevAbsolute(TarPnt, SurAlt)
                                         'Determine how far off destination slope is from desired grade.  
-                                        Dim DifSlo As Double = Math.Abs((SupExtPoint3d.SlopeTo(StaPnt, TarAng) * 100.0) - DgnGrd)
+                                        Dim DifSlo As Double = Math.Abs((SupExtPoint3d.SlopeTo(StaPnt, TarPnt) * 100.0) - DgnGrd)
                                         If DifSlo < SloTol Then TmpAzi.Add(PntAng)
                                     End If
                                     PntAng += 1
@@ -294,12 +294,12 @@ Public Class SurGradePath
 
 
                                 For Each ANG As Double In AngLst
-                                    Dim TarDis As Point3d = PntPolar(StaPnt, ANG, DisPro, Double.MinValue)
-                                    SurAlt = Surfaces.ElevAtPoint(TarDis, SurNam.Text)
+                                    Dim TarPnt As Point3d = PntPolar(StaPnt, ANG, DisPro, Double.MinValue)
+                                    SurAlt = Surfaces.ElevAtPoint(TarPnt, SurNam.Text)
                                     If SurAlt > -32000 Then
-                                        SupExtPoint3d.SetElevAbsolute(TarDis, SurAlt)
+                                        SupExtPoint3d.SetElevAbsolute(TarPnt, SurAlt)
                                         'Determine how far off destination slope is from desired grade.  
-                                        Dim TmpDif As Double = Math.Abs((SupExtPoint3d.SlopeTo(StaPnt, TarDis) * 100.0) - DgnGrd)
+                                        Dim TmpDif As Double = Math.Abs((SupExtPoint3d.SlopeTo(StaPnt, TarPnt) * 100.0) - DgnGrd)
 
                                         If TmpDif < SloTol Then
                                             ' Strict less-than keeps the first of equally good
