@@ -209,14 +209,14 @@ Public Class SurGradePath
                         Dim DisPro As Double = Convert.ToDouble(HorVal.Value)
                         Dim SloTol As Double = Convert.ToDouble(TolVal.Value)
                         Dim CurAng As Double = 0
-                        Dim FoundGradeDis As Boolean = True
+                        Dim PickGradeDir As Boolean = True
                         'Begin Looping For Directions.
 
                         Do
-                            ' When FoundGradeDis is True, the user picks a new heading from
+                            ' When PickGradeDir is True, the user picks a new heading from
                             ' sampled candidates. When it is False, the loop marches automatically
                             ' along CurAng.
-                            If FoundGradeDis = True Then
+                            If PickGradeDir = True Then
                                 'Zoom If Moving Beyond Boundary.
                                 If PanSwp.Checked = True AndAlso SupExtExtents3d.Encloses(SupExtEditor.Extents(ActEdt), StaPnt, True) = False Then ZoomCenter(ActEdt, StaPnt, 0)
                                 'Locate Candidate Directions.
@@ -260,7 +260,7 @@ Public Class SurGradePath
                                         CurAng = SupGenDouble.Closest(TmpAzi, TmpAng, False)
                                         ' After a pick, the next passes march automatically until
                                         ' no heading fits the tolerance.
-                                        FoundGradeDis = False
+                                        PickGradeDir = False
                                     ElseIf DirRes.Status = PromptStatus.None Then
                                         ExitFound = True
                                     End If
@@ -343,7 +343,7 @@ Public Class SurGradePath
                                     ' No angle within tolerance near the current heading, so
                                     ' control returns to sampling and asking the user for a
                                     ' direction.
-                                    FoundGradeDis = True
+                                    PickGradeDir = True
                                 End If
                                 DoEvents()
                             End If
