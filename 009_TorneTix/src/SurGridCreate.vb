@@ -301,13 +301,13 @@ Public Class SurGridCreate
             If FolDlg.ShowDialog = Windows.Forms.DialogResult.OK Then Me.MulFol.Text = FolDlg.SelectedPath
         End Using
     End Sub
-    Private Sub SurAll_Click(sender As Object, e As EventArgs) Handles LayAll.Click
+    Private Sub LayAll_Click(sender As Object, e As EventArgs) Handles LayAll.Click
         For I As Integer = 0 To Me.LayLst.Items.Count - 1
             Me.LayLst.SetItemChecked(I, True)
         Next
     End Sub
 
-    Private Sub SurNon_Click(sender As Object, e As EventArgs) Handles LayNon.Click
+    Private Sub LayNon_Click(sender As Object, e As EventArgs) Handles LayNon.Click
         For I As Integer = 0 To Me.LayLst.Items.Count - 1
             Me.LayLst.SetItemChecked(I, False)
         Next
