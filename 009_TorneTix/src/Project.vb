@@ -1282,9 +1282,9 @@ Public Module Project
         Dim RclWst As Integer = CType((Math.Floor((GeoExt.MinPoint.X + 180) / 360 * Math.Pow(2, UseLev))), Integer)
         ' MinPoint.Y is the southern latitude, which gives the larger row number; the Min/Max
         ' below orders the rows whichever corner produced them.
-        Dim RclNth As Integer = CType((Math.Floor((1 - Math.Log(Math.Tan(GeoExt.MinPoint.Y * Math.PI / 180) + 1 / Math.Cos(GeoExt.MinPoint.Y * Math.PI / 180)) / Math.PI) / 2 * Math.Pow(2, UseLev))), Integer)
+        Dim RclSth As Integer = CType((Math.Floor((1 - Math.Log(Math.Tan(GeoExt.MinPoint.Y * Math.PI / 180) + 1 / Math.Cos(GeoExt.MinPoint.Y * Math.PI / 180)) / Math.PI) / 2 * Math.Pow(2, UseLev))), Integer)
         Dim RclEst As Integer = CType((Math.Floor((GeoExt.MaxPoint.X + 180) / 360 * Math.Pow(2, UseLev))), Integer)
-        Dim RclSth As Integer = CType((Math.Floor((1 - Math.Log(Math.Tan(GeoExt.MaxPoint.Y * Math.PI / 180) + 1 / Math.Cos(GeoExt.MaxPoint.Y * Math.PI / 180)) / Math.PI) / 2 * Math.Pow(2, UseLev))), Integer)
+        Dim RclNth As Integer = CType((Math.Floor((1 - Math.Log(Math.Tan(GeoExt.MaxPoint.Y * Math.PI / 180) + 1 / Math.Cos(GeoExt.MaxPoint.Y * Math.PI / 180)) / Math.PI) / 2 * Math.Pow(2, UseLev))), Integer)
 
         TilWnd.ColMin = Math.Min(RclWst, RclEst)
         TilWnd.ColMax = Math.Max(RclWst, RclEst)
