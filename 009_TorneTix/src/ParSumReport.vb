@@ -334,7 +334,7 @@ Public Class ParSumReport
                 If IsDim And AliDic.Count > 0 Then
                     Dim AliNam As String = ""
                     Dim MinOfs As Double = Double.MaxValue
-                    Dim MinVal As Double
+                    Dim AbsOfs As Double
                     Dim AliSta, AliOfs As Double
                     For Each PfvFnd As KeyValuePair(Of String, ObjectId) In AliDic
                         For Each VtxPnt As Point3d In VtxLst
@@ -353,8 +353,8 @@ Public Class ParSumReport
                         ' offsets of 10 and 135 give 125.
                         For Each EdgPnt As Point3d In VtxLst
                             Call Alignments.StationOffset(AliObj, EdgPnt.Y, EdgPnt.X, AliSta, AliOfs)
-                            MinVal = Math.Abs(AliOfs)
-                            If MinVal > MaxOfs Then MaxOfs = MinVal
+                            AbsOfs = Math.Abs(AliOfs)
+                            If AbsOfs > MaxOfs Then MaxOfs = AbsOfs
                         Next
                         Extended.Add("AliNam", AliNam.Replace("| ", ""))
                         Extended.Add("MinOfs", MinOfs)
