@@ -255,7 +255,7 @@ Public Class PrjCoordEntry
   End Sub
 
   Private Sub ProcessRow()
-    Dim TmpNor As Double, TmpEas As Double, CkFlg As Boolean, BadPnt As BricscadGeom.Point3d, DstPnt As BricscadGeom.Point3d
+    Dim TmpNor As Double, TmpEas As Double, CkFlg As Boolean, SrcPnt As BricscadGeom.Point3d, DstPnt As BricscadGeom.Point3d
 
     ' If either box is empty, nothing happens and no message is shown.
     If EntOne.Text.IsValid And EntTwo.Text.IsValid Then
@@ -277,8 +277,8 @@ Public Class PrjCoordEntry
       If CkFlg Then
         ' The point is built as X = easting (or longitude) and Y = northing (or latitude), so the
         ' grid reads the target northing from DstPnt.Y and the target easting from DstPnt.X.
-        BadPnt = New BricscadGeom.Point3d(TmpEas, TmpNor, 0)
-        DstPnt = Project.TransformPoint(SrcTxt.Text, TarTxt.Text, BadPnt)
+        SrcPnt = New BricscadGeom.Point3d(TmpEas, TmpNor, 0)
+        DstPnt = Project.TransformPoint(SrcTxt.Text, TarTxt.Text, SrcPnt)
         If DstPnt.IsValid Then
           ' Cells hold text rounded to four decimals, so copies and exports get the rounded
           ' strings.
