@@ -214,7 +214,7 @@ Public Class PntConvText
                     Dim FndEl1 As String = ""
                     ' Collects the text corners matched to this point; each becomes a link line
                     ' when Add Line Between is chosen.
-                    Dim Failed As New List(Of TG.Point3d)
+                    Dim FndCrn As New List(Of TG.Point3d)
                     If TxtNon.Checked = False Then
                         Dim FndStr As String = ""
                         ' Starting at the maximum lets the first corner within DisMax win.
@@ -234,7 +234,7 @@ Public Class PntConvText
                                 Next
                             Next
                             If FndStr.Length > 0 Then
-                                Failed.Add(NewPnt)
+                                FndCrn.Add(NewPnt)
                             End If
                         Else
                             ' Sorted by distance, so the first two keys are the two nearest texts.
@@ -283,8 +283,8 @@ Public Class PntConvText
                                 Else
                                     FndStr = SrtBeg.FndStr & "." & SrtPnt.FndStr
                                 End If
-                                Failed.Add(SrtPnt.FndPnt)
-                                Failed.Add(SrtBeg.FndPnt)
+                                FndCrn.Add(SrtPnt.FndPnt)
+                                FndCrn.Add(SrtBeg.FndPnt)
                             End If
                         End If
 
@@ -327,7 +327,7 @@ Public Class PntConvText
                     SrvPnt.Add(TxjOut)
 
                     ' One link line per matched corner, from the point to that corner.
-                    For Each BegPnt As TG.Point3d In Failed
+                    For Each BegPnt As TG.Point3d In FndCrn
                         Dim LinNew As New CheckVector
                         LinNew.BegPnt = TxjPnt
                         LinNew.EndPnt = BegPnt
