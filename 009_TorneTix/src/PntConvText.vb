@@ -327,10 +327,10 @@ Public Class PntConvText
                     SrvPnt.Add(TxjOut)
 
                     ' One link line per matched corner, from the point to that corner.
-                    For Each BegPnt As TG.Point3d In FndCrn
+                    For Each CrnPnt As TG.Point3d In FndCrn
                         Dim LinNew As New CheckVector
                         LinNew.BegPnt = TxjPnt
-                        LinNew.EndPnt = BegPnt
+                        LinNew.EndPnt = CrnPnt
                         LinPar.Add(LinNew)
                     Next
                     ProgressBump(ActEdt)
