@@ -959,8 +959,8 @@ Public Class PointFile
 
                             InpNam = InputString(InpFil, 35)
                             InpDes = InputString(InpFil, 50)
-                            FileGet(InpFil, TmpEas)
                             FileGet(InpFil, TmpNor)
+                            FileGet(InpFil, TmpEas)
                             FileGet(InpFil, TmpElv)
                             InputString(InpFil, 43)
 
@@ -969,8 +969,8 @@ Public Class PointFile
                             Dim TmpStr As String = InpDes.Replace(vbNullChar, "")
                             Dim TmpPnt As New SurveyPoint
                             TmpPnt.Point = InpStr.Trim
-                            TmpPnt.Northing = TmpEas
-                            TmpPnt.Easting = TmpNor
+                            TmpPnt.Northing = TmpNor
+                            TmpPnt.Easting = TmpEas
                             TmpPnt.Elevation = TmpElv
                             TmpPnt.RawDescription = TmpStr.Trim
                             UpdateExtents(TmpPnt.Location)
