@@ -164,8 +164,8 @@ Partial Public Class SecSampleLidar
         CurDis = Double.MaxValue
         CurPnt = New Point3d
         For IndCnt = 0 To OfsLst.Count - 1
-            If OfsLst(IndCnt).OfsVal < CurDis Then
-                CurDis = OfsLst(IndCnt).OfsVal
+            If OfsLst(IndCnt).PrmVal < CurDis Then
+                CurDis = OfsLst(IndCnt).PrmVal
                 CurPnt = OfsLst(IndCnt).PntLoc
                 SelInd = IndCnt
             End If
@@ -198,9 +198,9 @@ Partial Public Class SecSampleLidar
     ''' stable, so their order may change.
     ''' </summary>
     Public Function SortByOffset(ByVal PntOne As OffsetPoint, ByVal PntTwo As OffsetPoint) As Integer
-        If PntOne.OfsVal < PntTwo.OfsVal Then
+        If PntOne.PrmVal < PntTwo.PrmVal Then
             Return -1
-        ElseIf PntOne.OfsVal > PntTwo.OfsVal Then
+        ElseIf PntOne.PrmVal > PntTwo.PrmVal Then
             Return 1
         Else
             Return 0
@@ -210,7 +210,7 @@ Partial Public Class SecSampleLidar
     ''' A sampled location paired with its offset value.
     ''' </summary>
     Public Structure OffsetPoint
-        Public OfsVal As Double
+        Public PrmVal As Double
         Public PntLoc As Point3d
     End Structure
 End Class

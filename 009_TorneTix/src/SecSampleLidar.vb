@@ -13,7 +13,7 @@ Public Class SecSampleLidar
     ''' its position along that line.
     ''' </summary>
     Public Structure OffsetPoint
-        Dim OfsVal As Double
+        Dim PrmVal As Double
         Dim PntLoc As Point3d
     End Structure
 
@@ -101,10 +101,10 @@ Public Class SecSampleLidar
                                                                 If PntCur.Parameter >= 0.0 AndAlso PntCur.Parameter <= 1.0 Then
                                                                     If QryPnt.GetDistanceTo(PntCur.Point) <= OfsTol Then
                                                                         Dim OfsPnt As New OffsetPoint
-                                                                        ' OfsVal holds the 0..1 parameter along the sample
-                                                                        ' line, not a distance. A point whose foot lies 40 m
+                                                                        ' PrmVal holds the 0..1 parameter along the sample
+                                                                        ' line. A point whose foot lies 40 m
                                                                         ' along a 100 m line gets 0.4.
-                                                                        OfsPnt.OfsVal = PntCur.Parameter
+                                                                        OfsPnt.PrmVal = PntCur.Parameter
                                                                         If SnpLin.Checked Then
                                                                             ' Snapping moves X and Y onto the sample line but
                                                                             ' keeps the lidar elevation.
@@ -359,8 +359,8 @@ Public Class SecSampleLidar
         Dim MinVal As Double = Double.MaxValue
         Dim MinPnt As New Point3d
         For Idx As Integer = 0 To OfsLst.Count - 1
-            If OfsLst.Item(Idx).OfsVal < MinVal Then
-                MinVal = OfsLst.Item(Idx).OfsVal
+            If OfsLst.Item(Idx).PrmVal < MinVal Then
+                MinVal = OfsLst.Item(Idx).PrmVal
                 MinPnt = OfsLst.Item(Idx).PntLoc
                 PntVal = Idx
             End If
@@ -399,9 +399,9 @@ Public Class SecSampleLidar
     ''' List.Sort is unstable, so equal parameters keep no fixed order.
     ''' </summary>
     Public Function SortByOffset(ByVal PntOne As OffsetPoint, ByVal PntTwo As OffsetPoint) As Integer
-        If PntOne.OfsVal < PntTwo.OfsVal Then
+        If PntOne.PrmVal < PntTwo.PrmVal Then
             Return -1
-        ElseIf PntOne.OfsVal > PntTwo.OfsVal Then
+        ElseIf PntOne.PrmVal > PntTwo.PrmVal Then
             Return 1
         Else
             Return 0
