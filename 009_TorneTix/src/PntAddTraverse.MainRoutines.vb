@@ -258,7 +258,7 @@ Partial Public Class PntAddTraverse
         Dim LstVAg As String                'Back Vertical Angle
         Dim TrgDis As String                'Target Distance {Target-Last}
         Dim LstDis As Double                'Last Distance
-        Dim LstHrz As Double                'Last Horizontal Distance
+        Dim LstAng As Double                'Last Horizontal Angle, then Zenith Angle
         Dim LstNor As Double                'Last Northing
         Dim LstEas As Double                'Last Easting
         Dim TrgNor As Double                'Target Northing
@@ -354,22 +354,22 @@ Partial Public Class PntAddTraverse
                                         Dim PtmPnt As New Point3d(LstEas, LstNor, 0.0)
                                         TrgLoc = TrvPts(CurPtr).Location
                                         LstAzi = Azimuth(PtmPnt, TrgLoc)
-                                        LstHrz = Dms2DD(Trim(WrkGrd.Item("HorAng", Q).Value))
+                                        LstAng = Dms2DD(Trim(WrkGrd.Item("HorAng", Q).Value))
                                         Select Case AngTyp
                                             Case "AL"
                                                 ' Angle left is turned clockwise as 360 minus the
                                                 ' angle. Example: back azimuth 45 with AL 90 gives
                                                 ' 315.
-                                                TrgAzi = LstAzi + (360.0# - LstHrz)
+                                                TrgAzi = LstAzi + (360.0# - LstAng)
                                             Case "AR"
-                                                TrgAzi = LstAzi + LstHrz
+                                                TrgAzi = LstAzi + LstAng
                                             Case "DL"
                                                 ' Deflections are measured from the prolongation of
                                                 ' the back line, hence +180. Example: back azimuth
                                                 ' 45 with DR 10 gives 235.
-                                                TrgAzi = LstAzi + 180.0# - LstHrz
+                                                TrgAzi = LstAzi + 180.0# - LstAng
                                             Case "DR"
-                                                TrgAzi = LstAzi + 180.0# + LstHrz
+                                                TrgAzi = LstAzi + 180.0# + LstAng
                                         End Select
                                     End If
                                 Case Else
@@ -385,30 +385,30 @@ Partial Public Class PntAddTraverse
                             ' stay blank.
                             If PntTkn AndAlso Trim(WrkGrd.Item("SlpDis", Q).Value) <> "" Then
                                 LstVAg = Trim(WrkGrd.Item("VerAng", Q).Value)
-                                ' From here LstHrz holds the zenith angle. A blank vertical angle
+                                ' From here LstAng holds the zenith angle. A blank vertical angle
                                 ' means level sight (zenith 90).
                                 If LstVAg = "" Then
-                                    LstHrz = 90.0# '<0>
+                                    LstAng = 90.0# '<0>
                                 Else
                                     ' A leading + or - marks an angle above or below horizontal
                                     ' and is turned into a zenith angle. Unsigned values are taken
                                     ' as zenith angles.
                                     If Strings.Left(LstVAg, 1) = "+" Then
-                                        LstHrz = 90.0# - Dms2DD(Strings.Right(LstVAg, Len(LstVAg) - 1))
+                                        LstAng = 90.0# - Dms2DD(Strings.Right(LstVAg, Len(LstVAg) - 1))
                                     ElseIf Strings.Left(LstVAg, 1) = "-" Then
-                                        LstHrz = 90.0# + Dms2DD(Strings.Right(LstVAg, Len(LstVAg) - 1))
+                                        LstAng = 90.0# + Dms2DD(Strings.Right(LstVAg, Len(LstVAg) - 1))
                                     Else
-                                        LstHrz = Dms2DD(LstVAg)
+                                        LstAng = Dms2DD(LstVAg)
                                     End If
                                 End If
                                 TrgDis = Trim(WrkGrd.Item("SlpDis", Q).Value)
                                 ' The horizontal distance is scaled. Example: slope 100 with "+5"
                                 ' gives zenith 85 and 100 × sin 85 ≈ 99.62, then times DisScl.
-                                LstDis = Math.Abs(Math.Sin(LstHrz * (Math.PI / 180.0#)) * CDbl(TrgDis)) * DisScl.Tag
-                                If LstHrz = 90.0# Then '<0> slope dis times cos(vang) = 0
+                                LstDis = Math.Abs(Math.Sin(LstAng * (Math.PI / 180.0#)) * CDbl(TrgDis)) * DisScl.Tag
+                                If LstAng = 90.0# Then '<0> slope dis times cos(vang) = 0
                                     TrgVer = 0.0#
                                 Else
-                                    TrgVer = Math.Cos(LstHrz * (Math.PI / 180.0#)) * CDbl(TrgDis)
+                                    TrgVer = Math.Cos(LstAng * (Math.PI / 180.0#)) * CDbl(TrgDis)
                                 End If
                                 LstHgt = Val(WrkGrd.Item("InsHgt", Q).Value)
                                 RodHgt = Val(WrkGrd.Item("RodHgt", Q).Value)
