@@ -457,8 +457,8 @@ Public Class PrjAltGrid
 
     Private Sub TbrSav_Click(sender As System.Object, e As System.EventArgs) Handles TbrSav.Click
 
-        Dim SrcPnt As Point3d
-        Dim TrgPnt As Point3d
+        Dim LlcPnt As Point3d
+        Dim UrcPnt As Point3d
 
         Dim XDatBuf As ResultBuffer
 
@@ -468,8 +468,8 @@ Public Class PrjAltGrid
 
                 ' The corners are alternate-system values. For geographic systems they are decimal
                 ' degrees.
-                SrcPnt = New Point3d(LowEas.Text.ToDouble, LowNor.Text.ToDouble, 0.0)
-                TrgPnt = New Point3d(HghEas.Text.ToDouble, HghNor.Text.ToDouble, 0.0)
+                LlcPnt = New Point3d(LowEas.Text.ToDouble, LowNor.Text.ToDouble, 0.0)
+                UrcPnt = New Point3d(HghEas.Text.ToDouble, HghNor.Text.ToDouble, 0.0)
 
                 Using MgrTrn As Transaction = ActDbs.TransactionManager.StartTransaction
                     Dim CurSpc As BlockTableRecord = ModelSpace(ActDbs, OpenMode.ForWrite)
@@ -493,7 +493,7 @@ Public Class PrjAltGrid
 
                     End If
 
-                    BuildGrids(BlkDef, SrcPnt, TrgPnt, CDbl(IntVal.Tag))
+                    BuildGrids(BlkDef, LlcPnt, UrcPnt, CDbl(IntVal.Tag))
 
                     Dim BlkRef As BlockReference = Nothing
                     If RefOid.IsNull Then
