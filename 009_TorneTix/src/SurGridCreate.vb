@@ -48,7 +48,7 @@ Public Class SurGridCreate
         Dim NewSur As GridSurface
         Dim TinSur As TinSurface
         Dim Bnds As List(Of KeyValuePair(Of Integer, List(Of Point3d)))
-        Dim Triag As Boolean
+        Dim SavOk As Boolean
         Dim ErrGrd As Boolean = False
         Dim InvMin As Double, InvRad As Double
         '
@@ -124,21 +124,21 @@ Public Class SurGridCreate
                 '   Save Grid
                 '
                 NewSur.Description = Me.GrdDes.Text
-                Triag = False
+                SavOk = False
                 ' Only the single-file target uses the output option from the save dialog.
                 If Me.SngExt.Checked Then
                     '
                     '   Store in External File
                     '
-                    Triag = NewSur.SaveFile(Me.ExtFil.Text, Me.GrdOpt)
+                    SavOk = NewSur.SaveFile(Me.ExtFil.Text, Me.GrdOpt)
                 Else
                     '
                     '   Store in Drawing
                     '
-                    Triag = NewSur.SaveGrid(Me.SngNam.Text)
+                    SavOk = NewSur.SaveGrid(Me.SngNam.Text)
                 End If
                 ' Any failed save marks the run as failed, so the dialog stays open afterwards.
-                If Triag = False Then ErrGrd = True
+                If SavOk = False Then ErrGrd = True
                 NewSur = Nothing
                 AcTrx.Commit()
             End Using
@@ -235,21 +235,21 @@ Public Class SurGridCreate
                         '
                         '   Save Grid
                         '
-                        Triag = False
+                        SavOk = False
                         ' Each layer is written as "<layer>.msg" in the chosen folder with output
                         ' option 0. A drawing name has "[LayNam]" replaced by the layer name.
                         If Me.MulExt.Checked Then
                             '
                             '   Save to External Folder
                             '
-                            Triag = NewGrd.SaveFile(Me.MulFol.Text & "\" & LayNam & ".msg", 0)
+                            SavOk = NewGrd.SaveFile(Me.MulFol.Text & "\" & LayNam & ".msg", 0)
                         Else
                             '
                             '   Store in Drawing
                             '
-                            Triag = NewGrd.SaveGrid(Me.MulNam.Text.Replace("[LayNam]", LayNam))
+                            SavOk = NewGrd.SaveGrid(Me.MulNam.Text.Replace("[LayNam]", LayNam))
                         End If
-                        If Triag = False Then ErrGrd = True
+                        If SavOk = False Then ErrGrd = True
                         NewGrd = Nothing
                     Else
                         ' A layer with fewer than three points produces no grid and counts as an
