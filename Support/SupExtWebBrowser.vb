@@ -142,7 +142,7 @@ Public Module SupExtWebReport
 
     ''' <summary>True when report tables are drawn with cell borders.</summary>
     Public Function ReportBorder(WebWin As WebBrowser) As Boolean
-        Return CBool(SupExtRegistry.RegGetValue("MapWorks", SetKey(WebWin), "HtmBdr", True))
+        Return SupExtRegistry.RegGetValue("MapWorks", SetKey(WebWin), "HtmBdr", True)
     End Function
     Public Sub SetReportBorder(WebWin As WebBrowser, UseBdr As Boolean)
         SupExtRegistry.RegPutValue("MapWorks", SetKey(WebWin), "HtmBdr", UseBdr)
@@ -150,7 +150,7 @@ Public Module SupExtWebReport
 
     ''' <summary>Font face of the report.</summary>
     Public Function ReportFont(WebWin As WebBrowser) As String
-        Return CStr(SupExtRegistry.RegGetValue("MapWorks", SetKey(WebWin), "HtmFnt", "Arial"))
+        Return SupExtRegistry.RegGetValue("MapWorks", SetKey(WebWin), "HtmFnt", "Arial")
     End Function
     Public Sub SetReportFont(WebWin As WebBrowser, FntNam As String)
         SupExtRegistry.RegPutValue("MapWorks", SetKey(WebWin), "HtmFnt", FntNam)
@@ -158,7 +158,7 @@ Public Module SupExtWebReport
 
     ''' <summary>HTML font size of the report, 1 (8 pt) to 7 (36 pt).</summary>
     Public Function ReportSize(WebWin As WebBrowser) As Integer
-        Return Math.Max(1, Math.Min(7, CInt(SupExtRegistry.RegGetValue("MapWorks", SetKey(WebWin), "HtmSiz", 2))))
+        Return Math.Max(1, Math.Min(7, SupExtRegistry.RegGetValue("MapWorks", SetKey(WebWin), "HtmSiz", 2)))
     End Function
     Public Sub SetReportSize(WebWin As WebBrowser, FntSiz As Integer)
         SupExtRegistry.RegPutValue("MapWorks", SetKey(WebWin), "HtmSiz", Math.Max(1, Math.Min(7, FntSiz)))
@@ -166,7 +166,7 @@ Public Module SupExtWebReport
 
     ''' <summary>Cell padding of the report tables, in pixels (0 to 20).</summary>
     Public Function ReportPadding(WebWin As WebBrowser) As Integer
-        Return Math.Max(0, Math.Min(20, CInt(SupExtRegistry.RegGetValue("MapWorks", SetKey(WebWin), "HtmPad", 2))))
+        Return Math.Max(0, Math.Min(20, SupExtRegistry.RegGetValue("MapWorks", SetKey(WebWin), "HtmPad", 2)))
     End Function
     Public Sub SetReportPadding(WebWin As WebBrowser, CelPad As Integer)
         SupExtRegistry.RegPutValue("MapWorks", SetKey(WebWin), "HtmPad", Math.Max(0, Math.Min(20, CelPad)))
@@ -174,7 +174,7 @@ Public Module SupExtWebReport
 
     ''' <summary>Decimal places of the report's real numbers (0 to 8).</summary>
     Public Function ReportDecimals(WebWin As WebBrowser) As Integer
-        Return Math.Max(0, Math.Min(8, CInt(SupExtRegistry.RegGetValue("MapWorks", SetKey(WebWin), "NumDec", 3))))
+        Return Math.Max(0, Math.Min(8, SupExtRegistry.RegGetValue("MapWorks", SetKey(WebWin), "NumDec", 3)))
     End Function
     Public Sub SetReportDecimals(WebWin As WebBrowser, NumDec As Integer)
         SupExtRegistry.RegPutValue("MapWorks", SetKey(WebWin), "NumDec", Math.Max(0, Math.Min(8, NumDec)))
@@ -182,7 +182,7 @@ Public Module SupExtWebReport
 
     ''' <summary>True when the report's numbers carry thousands separators.</summary>
     Public Function ReportCommas(WebWin As WebBrowser) As Boolean
-        Return CBool(SupExtRegistry.RegGetValue("MapWorks", SetKey(WebWin), "UseCom", False))
+        Return SupExtRegistry.RegGetValue("MapWorks", SetKey(WebWin), "UseCom", False)
     End Function
     Public Sub SetReportCommas(WebWin As WebBrowser, UseCom As Boolean)
         SupExtRegistry.RegPutValue("MapWorks", SetKey(WebWin), "UseCom", UseCom)

@@ -640,7 +640,7 @@ Public Class ExtDataManager
         If Debugger.IsAttached = False Then
             Me.Text = "MapWorks " & Me.Text
         End If
-        SelReq.Checked = CBool(RegGetValue("MapWorks", ObjKey, "SelReq", True))
+        SelReq.Checked = RegGetValue("MapWorks", ObjKey, "SelReq", True)
         DoGray(False, "", False, "")
         ' KeyPreview lets the form's KeyDown see Escape while a child control has focus.
         Me.KeyPreview = True

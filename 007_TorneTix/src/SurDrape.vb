@@ -388,7 +388,7 @@ Public Class SurDrape
 
         If Not System.Diagnostics.Debugger.IsAttached Then Text = "MapWorks " & Text
 
-        IntVal.Text = CStr(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "IntVal", "25.0"))
+        IntVal.Text = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "IntVal", "25.0")
 
         Using DbsTrn As OBJTRN = ActDbs.TransactionManager.StartTransaction
             SurNam.Items.AddRange(SupExtDictionary.KeyArray(Surfaces.GetNameDict()))

@@ -487,8 +487,8 @@ Public Module GenCmdUtils
     Public Sub Transform()
         ActEdt.SetCommandHelp("")
         Dim CalKey As String = "ObjCrdTrn"
-        Dim CanRec As Boolean = CBool(RegGetValue("MapWorks", CalKey, "CanRec", False))
-        Dim CanOpt As Integer = CInt(RegGetValue("MapWorks", CalKey, "CalOpt", 2))
+        Dim CanRec As Boolean = RegGetValue("MapWorks", CalKey, "CanRec", False)
+        Dim CanOpt As Integer = RegGetValue("MapWorks", CalKey, "CalOpt", 2)
         Dim SksObj As New List(Of Point3d)
         Dim NewObj As New List(Of Point3d)
         Dim XfmCal As New CoordTransform()
@@ -862,7 +862,7 @@ Public Module GenCmdUtils
         CurOpt = New PromptIntegerOptions("DS> Alternate Units:")
         ' The last alternate unit is remembered, and the drawing's own units are the first
         ' default.
-        CurOpt.DefaultValue = CInt(RegGetValue("MapWorks", "AppGenSet", "AltUni", Units(ActEdt)))
+        CurOpt.DefaultValue = RegGetValue("MapWorks", "AppGenSet", "AltUni", Units(ActEdt))
         CurRes = ActEdt.GetInteger(CurOpt)
         If CurRes.Status = PromptStatus.OK Then
             RegPutValue("MapWorks", "AppGenSet", "AltUni", CurRes.Value)

@@ -298,7 +298,7 @@ Public Class SurDrape
         'Assign interval value from registry
         '----------------------------------------------------
         '
-        IntVal.Text = CType(RegGetValue("MapWorks", ObjKey, "IntVal", "25.0"), String)
+        IntVal.Text = RegGetValue("MapWorks", ObjKey, "IntVal", "25.0")
         '
         '
         'all surfaces

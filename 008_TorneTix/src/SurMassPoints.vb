@@ -246,30 +246,30 @@ Public Class SurMassPoints
         End If
 
         'Set Values from Last Run
-        BndApp.Checked = CBool(RegGetValue("MapWorks", ObjKey, "BndApp", False))
+        BndApp.Checked = RegGetValue("MapWorks", ObjKey, "BndApp", False)
         ' A NumericUpDown throws if Value falls outside its Minimum and Maximum. A stored value
         ' must therefore lie inside the designer ranges, which are ±32767 for the elevation boxes.
         BndSeg.Value = CDec(RegGetValue("MapWorks", ObjKey, "BndSeg", -1.0))
-        DisApp.Checked = CBool(RegGetValue("MapWorks", ObjKey, "DisApp", False))
+        DisApp.Checked = RegGetValue("MapWorks", ObjKey, "DisApp", False)
         DisTol.Value = CDec(RegGetValue("MapWorks", ObjKey, "DisTol", 2.0))
-        DisRel.Text = CStr(RegGetValue("MapWorks", ObjKey, "DisRel", "Last"))
-        ElvApp.Checked = CBool(RegGetValue("MapWorks", ObjKey, "ElvApp", False))
+        DisRel.Text = RegGetValue("MapWorks", ObjKey, "DisRel", "Last")
+        ElvApp.Checked = RegGetValue("MapWorks", ObjKey, "ElvApp", False)
         ElvMin.Value = CDec(RegGetValue("MapWorks", ObjKey, "ElvMin", -32767.0))
         ElvMax.Value = CDec(RegGetValue("MapWorks", ObjKey, "ElvMax", 32767.0))
-        ExtCld.Checked = CBool(RegGetValue("MapWorks", ObjKey, "ExtCld", True))
-        ExtGrd.Checked = CBool(RegGetValue("MapWorks", ObjKey, "ExtGrd", False))
-        ExtSiz.Text = CStr(RegGetValue("MapWorks", ObjKey, "ExtSiz", "10.0"))
-        ExtTin.Checked = CBool(RegGetValue("MapWorks", ObjKey, "ExtTin", False))
-        IntApp.Checked = CBool(RegGetValue("MapWorks", ObjKey, "IntApp", False))
+        ExtCld.Checked = RegGetValue("MapWorks", ObjKey, "ExtCld", True)
+        ExtGrd.Checked = RegGetValue("MapWorks", ObjKey, "ExtGrd", False)
+        ExtSiz.Text = RegGetValue("MapWorks", ObjKey, "ExtSiz", "10.0")
+        ExtTin.Checked = RegGetValue("MapWorks", ObjKey, "ExtTin", False)
+        IntApp.Checked = RegGetValue("MapWorks", ObjKey, "IntApp", False)
         IntVal.Value = CDec(RegGetValue("MapWorks", ObjKey, "IntVal", 0.25))
         IntTol.Value = CDec(RegGetValue("MapWorks", ObjKey, "IntTol", 0.015))
-        FacApp.Checked = CBool(RegGetValue("MapWorks", ObjKey, "FacApp", False))
-        FacOpt.Text = CStr(RegGetValue("MapWorks", ObjKey, "FacOpt", "None"))
+        FacApp.Checked = RegGetValue("MapWorks", ObjKey, "FacApp", False)
+        FacOpt.Text = RegGetValue("MapWorks", ObjKey, "FacOpt", "None")
         FacVal.Value = CDec(RegGetValue("MapWorks", ObjKey, "FacVal", 1.0))
-        OutPts.Checked = CBool(RegGetValue("MapWorks", ObjKey, "OutPts", False))
-        OutFil.Checked = CBool(RegGetValue("MapWorks", ObjKey, "OutFil", False))
-        OutSur.Checked = CBool(RegGetValue("MapWorks", ObjKey, "OutSur", True))
-        PntLay.Text = CStr(RegGetValue("MapWorks", ObjKey, "PntLay", "POINTS"))
+        OutPts.Checked = RegGetValue("MapWorks", ObjKey, "OutPts", False)
+        OutFil.Checked = RegGetValue("MapWorks", ObjKey, "OutFil", False)
+        OutSur.Checked = RegGetValue("MapWorks", ObjKey, "OutSur", True)
+        PntLay.Text = RegGetValue("MapWorks", ObjKey, "PntLay", "POINTS")
 
         ' Called directly because CheckedChanged does not fire when a loaded value equals the
         ' designer default. Without these calls the dependent controls could stay enabled while
@@ -471,8 +471,8 @@ Public Class SurMassPoints
             ' Key names pad the class to three digits, for example class 7 gives "Chk007",
             ' "Lay007" and "Col007". They must match the names ClassGridSave writes.
             Dim ClaUse As Boolean = CBool(RegGetValue("MapWorks", ObjKey, "Chk" & ClaStr, IIf(ClaInd = 2, True, False)))
-            Dim ClaLay As String = CStr(RegGetValue("MapWorks", ObjKey, "Lay" & ClaStr, ClassGridLayer(ClaInd)))
-            Dim ClaCol As String = CStr(RegGetValue("MapWorks", ObjKey, "Col" & ClaStr, ClassGridColor(ClaInd).ToString))
+            Dim ClaLay As String = RegGetValue("MapWorks", ObjKey, "Lay" & ClaStr, ClassGridLayer(ClaInd))
+            Dim ClaCol As String = RegGetValue("MapWorks", ObjKey, "Col" & ClaStr, ClassGridColor(ClaInd).ToString)
             ClaGrd.Rows.Add(ClaUse, ClaInd.ToString & " " & ClaNam, ClaLay, ClaCol)
         Next
 
@@ -493,7 +493,7 @@ Public Class SurMassPoints
             Dim ClaUse As Boolean = CBool(ClaGrd.Item(0, ClaInd).Value)
             ' Classes 0 to 18 always store their check state; from 19 up a checked state, or any
             ' state of a class already stored, is written.
-            If ClaInd < 19 Or ClaUse OrElse CBool(RegGetValue("MapWorks", ObjKey, "Chk" & ClaStr, False)) Then
+            If ClaInd < 19 Or ClaUse OrElse RegGetValue("MapWorks", ObjKey, "Chk" & ClaStr, False) Then
                 RegPutValue("MapWorks", ObjKey, "Chk" & ClaStr, ClaUse)
             End If
 
@@ -501,12 +501,12 @@ Public Class SurMassPoints
             ' A layer is stored when it differs, ignoring case, from ClassGridLayer's default
             ' and is not DEFPOINTS, or when it differs from a value already stored, so default
             ' layers are rebuilt on each load.
-            If (ClaLay.ToUpper <> "DEFPOINTS" AndAlso ClaLay.ToUpper <> ClassGridLayer(ClaInd).ToUpper) OrElse CStr(RegGetValue("MapWorks", ObjKey, "Lay" & ClaStr, ClaLay)) <> ClaLay Then RegPutValue("MapWorks", ObjKey, "Lay" & ClaStr, ClaLay)
+            If (ClaLay.ToUpper <> "DEFPOINTS" AndAlso ClaLay.ToUpper <> ClassGridLayer(ClaInd).ToUpper) OrElse RegGetValue("MapWorks", ObjKey, "Lay" & ClaStr, ClaLay) <> ClaLay Then RegPutValue("MapWorks", ObjKey, "Lay" & ClaStr, ClaLay)
 
             Dim ClaCol As String = CStr(ClaGrd.Item(3, ClaInd).Value)
             ' A colour of 253, ClassGridColor's fallback, is stored only to replace a different
             ' stored colour. A class whose default is not 253 writes its colour on every close.
-            If ClaCol <> "253" OrElse CStr(RegGetValue("MapWorks", ObjKey, "Col" & ClaStr, ClaCol)) <> ClaCol Then RegPutValue("MapWorks", ObjKey, "Col" & ClaStr, ClaCol)
+            If ClaCol <> "253" OrElse RegGetValue("MapWorks", ObjKey, "Col" & ClaStr, ClaCol) <> ClaCol Then RegPutValue("MapWorks", ObjKey, "Col" & ClaStr, ClaCol)
 
         Next
 

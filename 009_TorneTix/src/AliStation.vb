@@ -524,26 +524,26 @@ Partial Public Class AliStation
         ' == Add Debugging ==
         If Not Diagnostics.Debugger.IsAttached Then Me.Text = "MapWorks " & Me.Text
         ' == Retrieve Values ==
-        MajInt.Text = CStr(RegGetValue("MapWorks", ObjKey, "MajInt", "100.0"))
-        MinInt.Text = CStr(RegGetValue("MapWorks", ObjKey, "MinInt", "50.0"))
-        DrwLay.Text = CStr(RegGetValue("MapWorks", ObjKey, "DrwLay", "Alignment"))
+        MajInt.Text = RegGetValue("MapWorks", ObjKey, "MajInt", "100.0")
+        MinInt.Text = RegGetValue("MapWorks", ObjKey, "MinInt", "50.0")
+        DrwLay.Text = RegGetValue("MapWorks", ObjKey, "DrwLay", "Alignment")
         ' The default scale is the drawing's TEXTSIZE, formatted to two decimals.
-        DrwScl.Text = CStr(RegGetValue("MapWorks", ObjKey, "DrwScl", Format(Bricscad.ApplicationServices.Application.GetSystemVariable("TEXTSIZE"), "0.00")))
+        DrwScl.Text = RegGetValue("MapWorks", ObjKey, "DrwScl", Format(Bricscad.ApplicationServices.Application.GetSystemVariable("TEXTSIZE"), "0.00"))
         ' Both radio states are stored. Only CenAli is read in Accept_Click, where OfsPar is
         ' treated as its opposite.
-        CenAli.Checked = CBool(RegGetValue("MapWorks", ObjKey, "CenAli", True))
-        OfsPar.Checked = CBool(RegGetValue("MapWorks", ObjKey, "OfsPar", False))
-        LabBen.Checked = CBool(RegGetValue("MapWorks", ObjKey, "LabBen", True))
-        LabPct.Checked = CBool(RegGetValue("MapWorks", ObjKey, "LabPct", True))
-        LabPis.Checked = CBool(RegGetValue("MapWorks", ObjKey, "LabPis", False))
-        LabPip.Checked = CBool(RegGetValue("MapWorks", ObjKey, "LabPip", False))
-        LabVtx.Checked = CBool(RegGetValue("MapWorks", ObjKey, "LabVtx", False))
-        DelOld.Checked = CBool(RegGetValue("MapWorks", ObjKey, "DelOld", True))
+        CenAli.Checked = RegGetValue("MapWorks", ObjKey, "CenAli", True)
+        OfsPar.Checked = RegGetValue("MapWorks", ObjKey, "OfsPar", False)
+        LabBen.Checked = RegGetValue("MapWorks", ObjKey, "LabBen", True)
+        LabPct.Checked = RegGetValue("MapWorks", ObjKey, "LabPct", True)
+        LabPis.Checked = RegGetValue("MapWorks", ObjKey, "LabPis", False)
+        LabPip.Checked = RegGetValue("MapWorks", ObjKey, "LabPip", False)
+        LabVtx.Checked = RegGetValue("MapWorks", ObjKey, "LabVtx", False)
+        DelOld.Checked = RegGetValue("MapWorks", ObjKey, "DelOld", True)
         ' == Retrieve Values ==
-        TplBeg.Text = CStr(RegGetValue("MapWorks", ObjKey, "TplBeg", "BP:<Sta>"))
-        TplEnd.Text = CStr(RegGetValue("MapWorks", ObjKey, "TplEnd", "EP:<Sta>"))
-        TplCub.Text = CStr(RegGetValue("MapWorks", ObjKey, "TplCub", "PC:<Sta>"))
-        TplCue.Text = CStr(RegGetValue("MapWorks", ObjKey, "TplCue", "PT:<Sta>"))
+        TplBeg.Text = RegGetValue("MapWorks", ObjKey, "TplBeg", "BP:<Sta>")
+        TplEnd.Text = RegGetValue("MapWorks", ObjKey, "TplEnd", "EP:<Sta>")
+        TplCub.Text = RegGetValue("MapWorks", ObjKey, "TplCub", "PC:<Sta>")
+        TplCue.Text = RegGetValue("MapWorks", ObjKey, "TplCue", "PT:<Sta>")
         ' == Start the Transaction ==
         Using Tx As Transaction = ActDbs.TransactionManager.StartTransaction
             ' == Get a list of alignment in the drawing ==

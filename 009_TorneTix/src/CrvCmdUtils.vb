@@ -194,8 +194,8 @@ Public Module CrvCmdUtils
         DrwTan.Keywords.Add("Line")
         ' The keyword default comes from the registry and falls back to Arc, so Enter repeats the
         ' last choice; the choice is saved again once it is accepted.
-        DrwTan.Keywords.Default = CStr(SupExtRegistry.RegGetValue( _
-                                 "MapWorks", "CrvDrwTan", "PriOpt", "Arc"))
+        DrwTan.Keywords.Default = SupExtRegistry.RegGetValue( _
+                                 "MapWorks", "CrvDrwTan", "PriOpt", "Arc")
         Dim DrwTanOpt As PromptResult = SupExtEditor.ActEdt.GetKeywords(DrwTan)
         'Requested Tangent..............................................
         If DrwTanOpt.Status = PromptStatus.OK Then

@@ -242,19 +242,19 @@ Complete:
     End If
 
     ' Fill in values from the registry / ini file
-    DrwLay.Text = CStr(RegGetValue("MapWorks", ObjKey, "DrwLay", "SlopeLines"))
-    LinSpc.Text = CStr(RegGetValue("MapWorks", ObjKey, "LinSpc", "20.0"))
-    MaxLen.Text = CStr(RegGetValue("MapWorks", ObjKey, "MaxLen", "100.00"))
-    SclFac.Text = CStr(RegGetValue("MapWorks", ObjKey, "SclFac", "1.00"))
-    BegEnd.Checked = CBool(RegGetValue("MapWorks", ObjKey, "BegEnd", True))
-    GrpGeo.Checked = CBool(RegGetValue("MapWorks", ObjKey, "GrpGeo", True))
-    TypEmb.Checked = CBool(RegGetValue("MapWorks", ObjKey, "TypEmb", True))
+    DrwLay.Text = RegGetValue("MapWorks", ObjKey, "DrwLay", "SlopeLines")
+    LinSpc.Text = RegGetValue("MapWorks", ObjKey, "LinSpc", "20.0")
+    MaxLen.Text = RegGetValue("MapWorks", ObjKey, "MaxLen", "100.00")
+    SclFac.Text = RegGetValue("MapWorks", ObjKey, "SclFac", "1.00")
+    BegEnd.Checked = RegGetValue("MapWorks", ObjKey, "BegEnd", True)
+    GrpGeo.Checked = RegGetValue("MapWorks", ObjKey, "GrpGeo", True)
+    TypEmb.Checked = RegGetValue("MapWorks", ObjKey, "TypEmb", True)
     ' Stored under "IntLen" although the control is IntPer; keep the key in step with the one
     ' saved on closing. The default 50 lies within the control's 5..95 range.
     IntPer.Value = CDec(RegGetValue("MapWorks", ObjKey, "IntLen", 50.0))
-    TypSlp.Checked = CBool(RegGetValue("MapWorks", ObjKey, "TypSlp", False))
-    Dim PosNam As String = CStr(RegGetValue("MapWorks", ObjKey, "SlpPos", ""))
-    Dim NegNam As String = CStr(RegGetValue("MapWorks", ObjKey, "SlpNeg", ""))
+    TypSlp.Checked = RegGetValue("MapWorks", ObjKey, "TypSlp", False)
+    Dim PosNam As String = RegGetValue("MapWorks", ObjKey, "SlpPos", "")
+    Dim NegNam As String = RegGetValue("MapWorks", ObjKey, "SlpNeg", "")
 
     ' Make sure there is only one transaction for combobox load
     Using Trans As Teigha.DatabaseServices.Transaction = ActDbs.TransactionManager.StartTransaction()

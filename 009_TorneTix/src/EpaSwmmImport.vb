@@ -708,12 +708,12 @@ Public Class EpaSwmmImport
 
       ' Recover the form state...
 
-      LabTpl.Text = CStr(RegGetValue("MapWorks", ObjKey, "LabTpl", "<Name>" & vbCrLf & "<Area>"))
+      LabTpl.Text = RegGetValue("MapWorks", ObjKey, "LabTpl", "<Name>" & vbCrLf & "<Area>")
       ' The default index 4 is MiddleCenter in the list. Adding 1 gives attachment point 5, and
       ' the list order follows the attachment point values 1 to 9.
-      AliLst.SelectedIndex = CInt(RegGetValue("MapWorks", ObjKey, "AliOpt", 4))
-      CatSiz.Text = CStr(RegGetValue("MapWorks", ObjKey, "CatSiz", "50.0"))
-      ConSiz.Text = CStr(RegGetValue("MapWorks", ObjKey, "ConSiz", "20.0"))
+      AliLst.SelectedIndex = RegGetValue("MapWorks", ObjKey, "AliOpt", 4)
+      CatSiz.Text = RegGetValue("MapWorks", ObjKey, "CatSiz", "50.0")
+      ConSiz.Text = RegGetValue("MapWorks", ObjKey, "ConSiz", "20.0")
 
    End Sub
 

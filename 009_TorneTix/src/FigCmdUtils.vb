@@ -747,7 +747,7 @@ Public NotInheritable Class FigCmdUtils
                 {"SegArr", LabDlg.SegArr}, {"SegGrd", LabDlg.SegGrd}, {"SegDis", LabDlg.SegDis}, {"DrwVtx", LabDlg.DrwVtx},
                 {"VtxTic", LabDlg.VtxTic}, {"VtxSta", LabDlg.VtxSta}, {"VtxElv", LabDlg.VtxElv}}
             For Each ChkPar As KeyValuePair(Of String, Windows.Forms.CheckBox) In ChkDic
-                ChkPar.Value.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", "FigLabInf", ChkPar.Key, False))
+                ChkPar.Value.Checked = SupExtRegistry.RegGetValue("MapWorks", "FigLabInf", ChkPar.Key, False)
             Next
             If Application.ShowModalDialog(LabDlg) <> Windows.Forms.DialogResult.OK Then Exit Sub
             For Each ChkPar As KeyValuePair(Of String, Windows.Forms.CheckBox) In ChkDic

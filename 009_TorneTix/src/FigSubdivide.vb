@@ -199,13 +199,13 @@ Public Class FigSubdivide
         If Not Debugger.IsAttached Then Me.Text = "MapWorks " & Me.Text
         ' These fallback values match the designer defaults, so the first run looks the same as a
         ' fresh form.
-        NumRow.Text = CType(RegGetValue("MapWorks", ObjKey, "NumRow", "4"), String)
-        NumCol.Text = CType(RegGetValue("MapWorks", ObjKey, "NumCol", "4"), String)
-        BndPln.Checked = CType(RegGetValue("MapWorks", ObjKey, "BndPln", True), Boolean)
-        BndPik.Checked = CType(RegGetValue("MapWorks", ObjKey, "BndPik", False), Boolean)
-        GenLin.Checked = CType(RegGetValue("MapWorks", ObjKey, "GenLin", True), Boolean)
-        GenPln.Checked = CType(RegGetValue("MapWorks", ObjKey, "GenPln", False), Boolean)
-        NorOri.Checked = CType(RegGetValue("MapWorks", ObjKey, "NorOri", True), Boolean)
+        NumRow.Text = RegGetValue("MapWorks", ObjKey, "NumRow", "4")
+        NumCol.Text = RegGetValue("MapWorks", ObjKey, "NumCol", "4")
+        BndPln.Checked = RegGetValue("MapWorks", ObjKey, "BndPln", True)
+        BndPik.Checked = RegGetValue("MapWorks", ObjKey, "BndPik", False)
+        GenLin.Checked = RegGetValue("MapWorks", ObjKey, "GenLin", True)
+        GenPln.Checked = RegGetValue("MapWorks", ObjKey, "GenPln", False)
+        NorOri.Checked = RegGetValue("MapWorks", ObjKey, "NorOri", True)
     End Sub
 
     Private Sub SelObj_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SelObj.Click

@@ -397,7 +397,7 @@ Public Class FigSumReport
         ' Get Previous Fields
         Dim FldDic As New Dictionary(Of String, String)
         ' A missing FldCnt gives zero iterations, so the grid then holds the standard fields only.
-        For Idx As Integer = 0 To CInt(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "FldCnt", 0)) - 1
+        For Idx As Integer = 0 To SupExtRegistry.RegGetValue("MapWorks", ObjKey, "FldCnt", 0) - 1
             Dim FldNam As String = "Fld" + Format(Idx, "000")
             Dim FldStg As String = SupExtRegistry.RegGetValue("MapWorks", ObjKey, FldNam, "")
             Dim FldSet As New List(Of String)(FldStg.Split("¦"c))

@@ -459,19 +459,19 @@ Public Module GenCmdUtils
     Dim prHor As PromptDoubleOptions = New PromptDoubleOptions("" & ControlChars.CrLf & "DS> X-Scale Factor:")
     ' Each axis defaults to its last accepted factor, stored under "GenSclXyz", or to 1.0 when
     ' none is stored.
-    prHor.DefaultValue = CDbl(SupExtRegistry.RegGetValue("MapWorks", strCache, "HorDef", 1.0))
+    prHor.DefaultValue = SupExtRegistry.RegGetValue("MapWorks", strCache, "HorDef", 1.0)
     'get hor
     Dim prHorRes As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(prHor)
     If prHorRes.Status <> PromptStatus.OK Then Return
     'hor prompt
     Dim pvPtVer As PromptDoubleOptions = New PromptDoubleOptions("" & ControlChars.CrLf & "DS> Y-Scale Factor:")
-    pvPtVer.DefaultValue = CDbl(SupExtRegistry.RegGetValue("MapWorks", strCache, "VerDef", 1.0))
+    pvPtVer.DefaultValue = SupExtRegistry.RegGetValue("MapWorks", strCache, "VerDef", 1.0)
     'get hor
     Dim prVerRes As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(pvPtVer)
     If prVerRes.Status <> PromptStatus.OK Then Return
     'hor prompt
     Dim prPtElv As PromptDoubleOptions = New PromptDoubleOptions("" & ControlChars.CrLf & "DS> Z-Scale Factor:")
-    prPtElv.DefaultValue = CDbl(SupExtRegistry.RegGetValue("MapWorks", strCache, "ElvDef", 1.0))
+    prPtElv.DefaultValue = SupExtRegistry.RegGetValue("MapWorks", strCache, "ElvDef", 1.0)
     'get hor
     Dim prElvRes As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(prPtElv)
     If prElvRes.Status <> PromptStatus.OK Then Return
@@ -545,10 +545,10 @@ Public Module GenCmdUtils
     Dim arVrtOld As New List(Of Point3d)
     Dim arVrtNew As New List(Of Point3d)
     'get flags and options
-    Dim blCanRec As Boolean = CType(SupExtRegistry.RegGetValue("MapWorks", strCache, "CanRec", False), Boolean)
+    Dim blCanRec As Boolean = SupExtRegistry.RegGetValue("MapWorks", strCache, "CanRec", False)
     ' The codes are 1 Affine, 2 Helmert and 3 Sixparm. Choose is 1-based, so the stored code picks
     ' the default keyword directly, and Helmert is used when nothing is stored.
-    Dim intCalOpt As Integer = CType(SupExtRegistry.RegGetValue("MapWorks", strCache, "CalOpt", 2), Integer)
+    Dim intCalOpt As Integer = SupExtRegistry.RegGetValue("MapWorks", strCache, "CalOpt", 2)
     'get transform method
     Dim op1 As PromptKeywordOptions = New PromptKeywordOptions("" & ControlChars.CrLf & "DS> Transform Method")
     op1.Keywords.Add("Affine")
@@ -576,7 +576,7 @@ Public Module GenCmdUtils
     ' Recall is offered only once CanRec has been stored, which happens at the end of a completed
     ' transform.
     If blCanRec Then op2.Keywords.Add("Recall")
-    op2.Keywords.Default = CType(SupExtRegistry.RegGetValue("MapWorks", strCache, "DefOpt", "Lines"), String)
+    op2.Keywords.Default = SupExtRegistry.RegGetValue("MapWorks", strCache, "DefOpt", "Lines")
     'get option selected
     Dim resOpt As PromptResult = SupExtEditor.ActEdt.GetKeywords(op2)
     If resOpt.Status <> PromptStatus.OK Then Return
@@ -655,12 +655,12 @@ Public Module GenCmdUtils
       Case Is = "Recall"
         ' Recall rebuilds the six points saved by the last run. The fallback values put the same
         ' three points in both systems.
-        SupExtPoint3d.SetByString(oCT.FirstPointSystemA, CType(SupExtRegistry.RegGetValue("MapWorks", strCache, "FPSA", "0,0,0"), String))
-        SupExtPoint3d.SetByString(oCT.FirstPointSystemB, CType(SupExtRegistry.RegGetValue("MapWorks", strCache, "FPSB", "0,0,0"), String))
-        SupExtPoint3d.SetByString(oCT.SecondPointSystemA, CType(SupExtRegistry.RegGetValue("MapWorks", strCache, "SPSA", "0,1,0"), String))
-        SupExtPoint3d.SetByString(oCT.SecondPointSystemB, CType(SupExtRegistry.RegGetValue("MapWorks", strCache, "SPSB", "0,1,0"), String))
-        SupExtPoint3d.SetByString(oCT.ThirdPointSystemA, CType(SupExtRegistry.RegGetValue("MapWorks", strCache, "TPSA", "1,0,0"), String))
-        SupExtPoint3d.SetByString(oCT.ThirdPointSystemB, CType(SupExtRegistry.RegGetValue("MapWorks", strCache, "TPSB", "1,0,0"), String))
+        SupExtPoint3d.SetByString(oCT.FirstPointSystemA, SupExtRegistry.RegGetValue("MapWorks", strCache, "FPSA", "0,0,0"))
+        SupExtPoint3d.SetByString(oCT.FirstPointSystemB, SupExtRegistry.RegGetValue("MapWorks", strCache, "FPSB", "0,0,0"))
+        SupExtPoint3d.SetByString(oCT.SecondPointSystemA, SupExtRegistry.RegGetValue("MapWorks", strCache, "SPSA", "0,1,0"))
+        SupExtPoint3d.SetByString(oCT.SecondPointSystemB, SupExtRegistry.RegGetValue("MapWorks", strCache, "SPSB", "0,1,0"))
+        SupExtPoint3d.SetByString(oCT.ThirdPointSystemA, SupExtRegistry.RegGetValue("MapWorks", strCache, "TPSA", "1,0,0"))
+        SupExtPoint3d.SetByString(oCT.ThirdPointSystemB, SupExtRegistry.RegGetValue("MapWorks", strCache, "TPSB", "1,0,0"))
         '-------------------------------------------------------------------------
         blReady = True
     End Select
@@ -964,7 +964,7 @@ Public Module GenCmdUtils
     Dim piOptSrc As PromptIntegerOptions = New PromptIntegerOptions("DS> Alternate Units:")
     ' The alternate unit code is remembered under "AppGenSet"/"AltUni", and the drawing's units
     ' are the default until then.
-    piOptSrc.DefaultValue = CType(SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "AltUni", SupExtEditor.Units(SupExtEditor.ActEdt)), Integer)
+    piOptSrc.DefaultValue = SupExtRegistry.RegGetValue("MapWorks", "AppGenSet", "AltUni", SupExtEditor.Units(SupExtEditor.ActEdt))
     'get integer
     Dim piSrcUni As PromptIntegerResult = SupExtEditor.ActEdt.GetInteger(piOptSrc)
     ' The factor converts from the alternate units to drawing units. The result is sent to the

@@ -104,10 +104,10 @@ Public Class GenDmsConv
         '--- Check for dark theme
         If DarkTheme(ActEdt) Then SetDark(Me)
         '--- Get Options from registry
-        DecOpt.Text = CStr(RegGetValue("MapWorks", ObjKey, "DecOpt", "Lon,Lat"))
+        DecOpt.Text = RegGetValue("MapWorks", ObjKey, "DecOpt", "Lon,Lat")
         ' With no saved value the default is Lon,Lat, which must match an item exactly to be
         ' selected.
-        DmsOpt.Text = CStr(RegGetValue("MapWorks", ObjKey, "DmsOpt", "Lon,Lat"))
+        DmsOpt.Text = RegGetValue("MapWorks", ObjKey, "DmsOpt", "Lon,Lat")
     End Sub
 End Class
 '----------------------------------------------------------------------------------

@@ -4,7 +4,7 @@ Imports BricscadApp = Bricscad.ApplicationServices.Application
 Public Class GenSymMan
     Private IsInit As Boolean = True
     Private ObjKey As String = "GenSymMan"
-    Private SymFol As String = CStr(RegGetValue("MapWorks", ObjKey, "SymFol", ""))
+    Private SymFol As String = RegGetValue("MapWorks", ObjKey, "SymFol", "")
 
     Private Sub FilGrd_CellContentDoubleClick(ByVal sender As Object, _
                                               ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles FilGrd.CellContentDoubleClick
@@ -64,7 +64,7 @@ Public Class GenSymMan
         If DarkTheme(ActEdt) Then SetDark(Me)
         'set form caption
         If System.Diagnostics.Debugger.IsAttached = False Then Me.Text = "MapWorks " & Me.Text
-        SclFac.Text = CStr(RegGetValue("MapWorks", ObjKey, "SclFac", "0.3"))
+        SclFac.Text = RegGetValue("MapWorks", ObjKey, "SclFac", "0.3")
         If IsValid(SymFol) Then
             If Directory.Exists(SymFol) Then
                 StaLab.Text = SymFol

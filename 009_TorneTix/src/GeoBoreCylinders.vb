@@ -177,11 +177,11 @@ Public Class GeoBoreCylinders
         If Not Debugger.IsAttached Then Me.Text = "MapWorks " & Me.Text
 
         ' Settings
-        DrwCir.Checked = CBool(RegGetValue("MapWorks", ObjKey, "DrwCir", True))
-        DrwSol.Checked = CBool(RegGetValue("MapWorks", ObjKey, "DrwSol", False))
-        DrwLay.Text = CStr(RegGetValue("MapWorks", ObjKey, "DrwLay", "Cylinders"))
+        DrwCir.Checked = RegGetValue("MapWorks", ObjKey, "DrwCir", True)
+        DrwSol.Checked = RegGetValue("MapWorks", ObjKey, "DrwSol", False)
+        DrwLay.Text = RegGetValue("MapWorks", ObjKey, "DrwLay", "Cylinders")
         ' The radius is kept as text and converted only on OK.
-        DrwRad.Text = CStr(RegGetValue("MapWorks", ObjKey, "DrwRad", "25.0"))
+        DrwRad.Text = RegGetValue("MapWorks", ObjKey, "DrwRad", "25.0")
 
         ' Find Corehole Blocks in Drawing
         Using BrsTrn = ActDbs.TransactionManager.StartTransaction

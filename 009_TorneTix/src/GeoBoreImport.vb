@@ -44,7 +44,7 @@ Partial Public Class GeoBoreImport
     If SupExtEditor.DarkTheme(SupExtEditor.ActEdt) Then SupExtControls.SetDark(Me)
     If Not System.Diagnostics.Debugger.IsAttached Then Text = "MapWorks " & Text
     ' ImpHol is the default when no page has been stored.
-    Dim tX As String = CStr(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "LstPag", "ImpHol"))
+    Dim tX As String = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "LstPag", "ImpHol")
     TabCon.SelectedTab = TabCon.TabPages.Item(tX)
   End Sub
   Private Sub MainForm_Shown(sender As Object, e As System.EventArgs) Handles Me.Shown

@@ -89,9 +89,9 @@ Public Class MapExport
         End If
 
         ' Retrieve Previous Settings...
-        OptShp.Checked = CBool(RegGetValue("MapWorks", ObjKey, "OptShp", False))
+        OptShp.Checked = RegGetValue("MapWorks", ObjKey, "OptShp", False)
         ' Both states are stored separately. On first run "Other Formats" is checked.
-        OptOth.Checked = CBool(RegGetValue("MapWorks", ObjKey, "OptOth", True))
+        OptOth.Checked = RegGetValue("MapWorks", ObjKey, "OptOth", True)
 
         ' Output Path...
         ShpPth.Text = DwgPath(ActEdt)

@@ -691,14 +691,14 @@ Public Class MapFileGdb
     ' * Get Control Settings *
     ' *************************
     '
-    ImpExt.Checked = CType(RegGetValue("MapWorks", ObjKey, "ImpExt", True), Boolean)
-    ImpZom.Checked = CType(RegGetValue("MapWorks", ObjKey, "ImpZom", False), Boolean)
+    ImpExt.Checked = RegGetValue("MapWorks", ObjKey, "ImpExt", True)
+    ImpZom.Checked = RegGetValue("MapWorks", ObjKey, "ImpZom", False)
 
     ' ***
     ' * Display Selected Workspace Page
     ' ***
     '
-    Dim ObjPag As String = CType(RegGetValue("MapWorks", ObjKey, "LstPag", "ImpPag"), String)
+    Dim ObjPag As String = RegGetValue("MapWorks", ObjKey, "LstPag", "ImpPag")
     ' The page is looked up by its name; a stored name with no matching page gives Nothing.
     TabCon.SelectedTab = TabCon.TabPages(ObjPag)
 

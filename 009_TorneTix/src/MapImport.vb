@@ -77,7 +77,7 @@ Public Class MapImport
     Private Sub MainForm_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
         If DarkTheme(ActEdt) Then SetDark(Me)
         If Debugger.IsAttached = False Then Me.Text = "MapWorks " & Me.Text
-        LayFil.Checked = CBool(RegGetValue("MapWorks", ObjKey, "LayFil", True))
+        LayFil.Checked = RegGetValue("MapWorks", ObjKey, "LayFil", True)
         LayCur.Checked = Not LayFil.Checked
         KeyPreview = True
         FilAdd.Focus()

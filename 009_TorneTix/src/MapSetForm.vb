@@ -102,8 +102,8 @@ Public Class MapSetForm
         PrpGrd.SelectedObject = SetObj
 
         'Read Regex Setting from Registry
-        DesReg.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", "AppPntSet", "DesReg", DesReg.Checked))
-        AutTog.Checked = CBool(SupExtRegistry.RegGetValue("MapWorks", "AppPntSet", "PntFmt", AutTog.Checked))
+        DesReg.Checked = SupExtRegistry.RegGetValue("MapWorks", "AppPntSet", "DesReg", DesReg.Checked)
+        AutTog.Checked = SupExtRegistry.RegGetValue("MapWorks", "AppPntSet", "PntFmt", AutTog.Checked)
 
         'Full Descriptions
         If Points.DesDic.Count > 0 Then
@@ -129,7 +129,7 @@ Public Class MapSetForm
         If Not PrpTop Is Nothing Then
             For PrpSon As Integer = 0 To PrpTop.GridItems.Count - 1
                 ' A category with no saved state opens expanded.
-                PrpTop.GridItems(PrpSon).Expanded = CBool(SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Exp" & PrpSon.ToString("000"), True))
+                PrpTop.GridItems(PrpSon).Expanded = SupExtRegistry.RegGetValue("MapWorks", ObjKey, "Exp" & PrpSon.ToString("000"), True)
             Next
             ' Sets the label column width to 175.
             SupGenForms.MoveSplitter(PrpGrd, 175)

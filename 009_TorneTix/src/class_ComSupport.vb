@@ -194,7 +194,7 @@ Friend Module ComSupport
 		PrpOpt.Keywords.Add("Line")
 		PrpOpt.Keywords.Add("North")
 		PrpOpt.Keywords.Add("Points")
-		PrpOpt.Keywords.Default = CStr(RegGetValue("MapWorks", "AppGenSet", KeyStr, "Insert"))
+		PrpOpt.Keywords.Default = RegGetValue("MapWorks", "AppGenSet", KeyStr, "Insert")
 		Dim PrpRes As PromptResult = ActEdt().GetKeywords(PrpOpt)
 		If PrpRes.Status = PromptStatus.Keyword Or PrpRes.Status = PromptStatus.OK Then
 			Select Case PrpRes.StringResult
