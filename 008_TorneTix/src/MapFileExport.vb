@@ -475,8 +475,8 @@ Partial Public Class MapFile
                             Next
                             ' Each string ends with a closing triple whose X and Y are zero. Z is
                             ' left at the last vertex's value.
-                            Y = DirectCast(0, Integer).ToString("E16").Replace("E", "D")
-                            X = DirectCast(0, Integer).ToString("E16").Replace("E", "D")
+                            Y = (0).ToString("E16").Replace("E", "D")
+                            X = (0).ToString("E16").Replace("E", "D")
                             SavDat.WriteLine(X + Y + Z)
 
                         End If
