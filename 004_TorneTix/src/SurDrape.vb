@@ -187,7 +187,7 @@ Public Class SurDrape
                     Dim Draped As New DrapeMesh(EntFac.Points, ExpLen)
                     ' No mesh is built at 32767 or more grid points, and the face is then left as
                     ' a draped face.
-                    If Draped.TotalCells < 32767 Then
+                    If Draped.TotalCells < Short.MaxValue Then
                       For RowInd As Integer = 0 To Draped.RowCnt - 1
                         For ColInd As Integer = 0 To Draped.ColCnt - 1
                           Dim CurPnt As Point3d = Draped.Point(RowInd, ColInd)
@@ -273,7 +273,7 @@ Public Class SurDrape
               ElseIf FuzzEqual(RotAng, 0, 0.0001) Then
                 Dim Boundary As List(Of Point3d) = ImgRef.Corners
                 Dim Draped As New DrapeMesh(Boundary, ExpLen)
-                If Draped.TotalCells < 32767 Then
+                If Draped.TotalCells < Short.MaxValue Then
                   For RowInd As Integer = 0 To Draped.RowCnt - 1
                     For ColInd As Integer = 0 To Draped.ColCnt - 1
                       Dim CurPnt As Point3d = Draped.Point(RowInd, ColInd)

@@ -62,7 +62,7 @@ Public Class SurDrape
                                 ' A grid of 32767 points or more is not built. In that case the
                                 ' face stays a 3DFACE with its four draped vertices, and no
                                 ' message is shown.
-                                If FacMsh.TotalCells < 32767 Then
+                                If FacMsh.TotalCells < Short.MaxValue Then
                                     For RowInd As Int32 = 0 To FacMsh.RowCnt - 1
                                         For ColInd As Int32 = 0 To FacMsh.ColCnt - 1
                                             ' The grid was laid out from the already draped
@@ -154,7 +154,7 @@ Public Class SurDrape
                         If FuzzEqual(RotAzm, 0, 0.0001) Then
                             Dim ImgPts As List(Of OBJGEO.Point3d) = SupExtRasterRef.Corners(ImgRef)
                             Dim DrpMsh As New DrapeMesh(ImgPts, PrjInt)
-                            If DrpMsh.TotalCells < 32767 Then
+                            If DrpMsh.TotalCells < Short.MaxValue Then
                                 For RowInd As Int32 = 0 To DrpMsh.RowCnt - 1
                                     For ColInd As Int32 = 0 To DrpMsh.ColCnt - 1
                                         DrpMsh.Point(RowInd, ColInd) = SurfacePoint(DrpMsh.Point(RowInd, ColInd))

@@ -75,7 +75,7 @@ Public Class SurDrape
                                     Dim FacMsh As New DrapeMesh(SupExtFace.Points(FacObj), IntDst)
                                     ' Grids of 32767 points or more are refused, and the object is
                                     ' left as it is.
-                                    If FacMsh.TotalCells < 32767 Then
+                                    If FacMsh.TotalCells < Short.MaxValue Then
                                         For RowInd As Integer = 0 To FacMsh.RowCnt - 1
                                             For ColInd As Integer = 0 To FacMsh.ColCnt - 1
                                                 Dim MshPnt As Point3d = FacMsh(RowInd, ColInd)
@@ -169,7 +169,7 @@ Public Class SurDrape
                             ' SupExtRasterRef.Corners.
                             If IntDst > 0 Then
                             Dim RasMsh As New DrapeMesh(CrnPts, IntDst)
-                            If RasMsh.TotalCells < 32767 Then
+                            If RasMsh.TotalCells < Short.MaxValue Then
                                 For RowInd As Integer = 0 To RasMsh.RowCnt - 1
                                     For ColInd As Integer = 0 To RasMsh.ColCnt - 1
                                         Dim MshPnt As Point3d = RasMsh(RowInd, ColInd)
