@@ -63,7 +63,7 @@ Public Module CrvCmdUtils
         Dim PKR As PromptResult
         Dim PDO0, PDO1 As PromptDistanceOptions
         Dim PDR0, PDR1 As PromptDoubleResult
-        Dim EndPnt, CenPnt As Point3d
+        Dim BegPnt, CenPnt As Point3d
         Dim BegAng, EndAng, Rad, Ang, X As Double
         Dim pnt1, pnt2 As Point3d
         Dim ang1 As Double
@@ -150,7 +150,7 @@ Public Module CrvCmdUtils
                             End If
 
                             ' the arc start point
-                            EndPnt = PPR1.Value
+                            BegPnt = PPR1.Value
                             ' the arc mid point
                             pnt1 = PntPolar(CenPnt, Ang1, Rad, Double.[MinValue])
                             ' the arc end point
@@ -158,7 +158,7 @@ Public Module CrvCmdUtils
 
                             ' GenCurve solves the arc again from its start, mid and end points.
                             ' The mid point decides which way round the arc runs.
-                            Using myGC As New GenCurve(EndPnt, pnt1, pnt2)
+                            Using myGC As New GenCurve(BegPnt, pnt1, pnt2)
                                 If myGC.CrvSol Then
                                     Using myT As Transaction = ActDbs.TransactionManager.StartTransaction
                                         Dim myBTR As BlockTableRecord = _
