@@ -52,7 +52,7 @@ Public Module CrvCmdUtils
     ''' included.
     ''' </summary>
     Public Sub DirRadLen()
-        Dim ArcAziBeg, ArcAziEnd As Double, ArcCenPnt As Point3d
+        Dim ArcAziMid, ArcAziEnd As Double, ArcCenPnt As Point3d
         'Purpose   : Draw Circular Arc using direction-radius-length
         SupExtEditor.SetCommandHelp(SupExtEditor.ActEdt, "")
         'Get the current osnaps
@@ -118,18 +118,18 @@ Public Module CrvCmdUtils
                                 ' about 28.65 degrees. Three points on the circle set the arc: the
                                 ' segment end, the point at half the sweep, and the point at the
                                 ' full sweep.
-                                ArcAziBeg = CenAzi + SegAni / 2
+                                ArcAziMid = CenAzi + SegAni / 2
                                 ArcAziEnd = CenAzi + SegAni
                             ElseIf CrvDirRes.StringResult = "Left" Then
                                 ArcCenPnt = SupGenMath.PntPolar(Pnt2Res.Value, SupGenMath.Azimuth(Pnt1Res.Value, Pnt2Res.Value) + 270, CrvRadRes.Value)
                                 '
                                 Dim CenAzi As Double = SupGenMath.Azimuth(ArcCenPnt, Pnt2Res.Value)
                                 ' Left sweeps the other way, so the angles are subtracted.
-                                ArcAziBeg = CenAzi - SegAni / 2
+                                ArcAziMid = CenAzi - SegAni / 2
                                 ArcAziEnd = CenAzi - SegAni
                             End If
                             Using AcrCrv As GenCurve = New GenCurve(Pnt2Res.Value, _
-                                        SupGenMath.PntPolar(ArcCenPnt, ArcAziBeg, CrvRadRes.Value), _
+                                        SupGenMath.PntPolar(ArcCenPnt, ArcAziMid, CrvRadRes.Value), _
                                         SupGenMath.PntPolar(ArcCenPnt, ArcAziEnd, CrvRadRes.Value))
                                 ' When no curve is solved, nothing is drawn and no message is
                                 ' shown.
