@@ -182,10 +182,10 @@ Partial Public Class AppCommand
                                     ' table rows by that number, and two tags with the same number
                                     ' for one type make Add throw.
                                     Dim _LabPos As Integer = SupExtStrings.ToInteger(_Attrbs.Substring(1))
-                                    Dim _LabNum As String = CType(_LabXdt(2), TypedValue).Value.ToString
+                                    Dim _LabHdl As String = CType(_LabXdt(2), TypedValue).Value.ToString
                                     ' Tag text, position and handle are packed with "¦" and split
                                     ' again below, so none of them may contain that character.
-                                    _LabCrd.Add(_LabPos, _Attrbs & "¦" & _AttrPt & "¦" & _LabNum)
+                                    _LabCrd.Add(_LabPos, _Attrbs & "¦" & _AttrPt & "¦" & _LabHdl)
                                 End If
                             Next
                         End If
