@@ -247,7 +247,7 @@ Partial Public Class AppCommand
                                     Dim _ArcLin As New CircularArc3d
                                     Dim _StrPnt As Point3d
                                     Dim _EndPnt As Point3d
-                                    Dim _LndBlg As Double
+                                    Dim _SegPrm As Double
                                     Dim _LabEnt As Entity = _LabIdt.GetObject(OpenMode.ForRead)
                                     Select Case SupExtStrings.SplitLast(_LabEnt.GetType.ToString, ".")
                                         Case "Arc"
@@ -265,12 +265,12 @@ Partial Public Class AppCommand
                                             For _Coord = 0 To _Polynd.NumberOfVertices - 1
                                                 _PolPnt.Add(_Polynd.GetPoint3dAt(_Coord))
                                             Next
-                                            _LndBlg = SupExtCurve.Segment(_Polynd, _LabSnp)
+                                            _SegPrm = SupExtCurve.Segment(_Polynd, _LabSnp)
                                             ' Segment returns a polyline parameter whose whole
                                             ' part is the segment index. On the last segment the
                                             ' end vertex wraps to vertex 0, which covers the
                                             ' closing segment of a closed polyline.
-                                            Dim _SegOrg As Integer = Math.Floor(_LndBlg)
+                                            Dim _SegOrg As Integer = Math.Floor(_SegPrm)
                                             _StrPnt = _PolPnt(_SegOrg)
                                             If _SegOrg < _PolPnt.Count - 1 Then
                                                 _EndPnt = _PolPnt(_SegOrg + 1)
