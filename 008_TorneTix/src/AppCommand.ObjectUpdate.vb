@@ -469,7 +469,7 @@ Partial Public Class AppCommand
                                             _LabTxt = MapCommon.LinTplEval(_SegExt, _OsnEnd, MapDefault.LblLeaLin)
                                         End If
                                     Else
-                                        Dim _ObjCen As Point3d = Point3d.Origin
+                                        Dim _ArcBeg As Point3d = Point3d.Origin
                                         Dim _InAngle As Double = SupGenMath.AngleInt(_OsnCen, _OsnMid, _OsnEnd)
                                         ' Adding 360 keeps the azimuth positive before the
                                         ' interior angle is added or subtracted.
@@ -480,11 +480,11 @@ Partial Public Class AppCommand
                                         ' midpoint around the center. Which side depends on the
                                         ' turning direction of mid, end and center.
                                         If SupExtPoint3d.Clockwise(_OsnLis1) Then
-                                            _ObjCen = SupGenMath.PntPolar(_OsnCen, _InicBr1 - _InAngle, SupGenMath.Distance(_OsnCen, _OsnMid, False), Double.MinValue)
+                                            _ArcBeg = SupGenMath.PntPolar(_OsnCen, _InicBr1 - _InAngle, SupGenMath.Distance(_OsnCen, _OsnMid, False), Double.MinValue)
                                         Else
-                                            _ObjCen = SupGenMath.PntPolar(_OsnCen, _InicBr1 + _InAngle, SupGenMath.Distance(_OsnCen, _OsnMid, False), Double.MinValue)
+                                            _ArcBeg = SupGenMath.PntPolar(_OsnCen, _InicBr1 + _InAngle, SupGenMath.Distance(_OsnCen, _OsnMid, False), Double.MinValue)
                                         End If
-                                        Dim _ArcCrv As New GenCurve(_ObjCen, _OsnMid, _OsnEnd)
+                                        Dim _ArcCrv As New GenCurve(_ArcBeg, _OsnMid, _OsnEnd)
                                         _LabTxt = MapCommon.CrvTplEval(_ArcCrv, MapDefault.LblLeaCrv)
                                     End If
                                 End If
