@@ -667,27 +667,27 @@ Partial Public Class AppCommand
                         ' [AliNam] in the title is replaced with the stored alignment handle text.
                         _MtrTbl.Cells(0, 0).Value = _LayNot.Replace("[AliNam]", _AliHdl)
 
-                        Dim _Offset2 As Integer = 2
+                        Dim _RowCtr As Integer = 2
                         For Each _NtsRow As SurveyPoint In _NtsPtG
                             ' Without an alignment, the STATION and OFFSET columns stay empty.
                             If _AliOid.IsValid Then Alignments.StationOffset(_AliOid, _NtsRow.Northing, _NtsRow.Easting, _Station, _OfsSid)
                             For _Cols = 0 To _MtrTbl.Columns.Count - 1
                                 Dim _ColNam As String = _MtrTbl.Cells(1, _Cols).TextString
                                 Select Case _ColNam.ToUpper
-                                    Case "POINT", "PUNTO" : _MtrTbl.Cells(_Offset2, _Cols).Value = _NtsRow.Point
-                                    Case "NORTH", "NORTHING", "NORTE" : _MtrTbl.Cells(_Offset2, _Cols).Value = _NtsRow.Northing.ToString(_Format)
-                                    Case "EAST", "EASTING", "ESTE" : _MtrTbl.Cells(_Offset2, _Cols).Value = _NtsRow.Easting.ToString(_Format)
-                                    Case "ELEV", "ELEVATION", "ELEVACIÓN" : _MtrTbl.Cells(_Offset2, _Cols).Value = _NtsRow.Elevation.ToString(_Format)
-                                    Case "DESCRIPTION", "DESCRIPCIÓN" : _MtrTbl.Cells(_Offset2, _Cols).Value = _NtsRow.RawDescription
-                                    Case "STATION", "ESTACIÓN" : _MtrTbl.Cells(_Offset2, _Cols).Value = IIf(_AliOid.IsValid, _Station.ToString(_StaFmt), "")
-                                    Case "OFFSET", "COMPENSAR" : _MtrTbl.Cells(_Offset2, _Cols).Value = IIf(_AliOid.IsValid, _OfsSid.ToString(_Format), "")
+                                    Case "POINT", "PUNTO" : _MtrTbl.Cells(_RowCtr, _Cols).Value = _NtsRow.Point
+                                    Case "NORTH", "NORTHING", "NORTE" : _MtrTbl.Cells(_RowCtr, _Cols).Value = _NtsRow.Northing.ToString(_Format)
+                                    Case "EAST", "EASTING", "ESTE" : _MtrTbl.Cells(_RowCtr, _Cols).Value = _NtsRow.Easting.ToString(_Format)
+                                    Case "ELEV", "ELEVATION", "ELEVACIÓN" : _MtrTbl.Cells(_RowCtr, _Cols).Value = _NtsRow.Elevation.ToString(_Format)
+                                    Case "DESCRIPTION", "DESCRIPCIÓN" : _MtrTbl.Cells(_RowCtr, _Cols).Value = _NtsRow.RawDescription
+                                    Case "STATION", "ESTACIÓN" : _MtrTbl.Cells(_RowCtr, _Cols).Value = IIf(_AliOid.IsValid, _Station.ToString(_StaFmt), "")
+                                    Case "OFFSET", "COMPENSAR" : _MtrTbl.Cells(_RowCtr, _Cols).Value = IIf(_AliOid.IsValid, _OfsSid.ToString(_Format), "")
                                     ' Latitude and longitude cells keep whatever they held.
                                     Case "LATITUDE", "LATITUD"
                                     Case "LONGITUDE", "LONGITUD"
-                                    Case Else : _MtrTbl.Cells(_Offset2, _Cols).Value = ""
+                                    Case Else : _MtrTbl.Cells(_RowCtr, _Cols).Value = ""
                                 End Select
                             Next
-                            _Offset2 = _Offset2 + 1
+                            _RowCtr = _RowCtr + 1
                         Next
                         _MtrTbl.GenerateLayout()
 
