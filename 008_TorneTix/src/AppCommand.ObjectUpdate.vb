@@ -59,21 +59,21 @@ Partial Public Class AppCommand
 
                             Dim _Point As SurveyPoint = Points.Block2Survey(_ObjEnt)
                             Dim _PntExt As Dictionary(Of String, String) = _Point.Extended
-                            Dim _Offset As New Dictionary(Of String, Point3d)
+                            Dim _SysPnt As New Dictionary(Of String, Point3d)
                             Dim _ExtIns As New Dictionary(Of String, String)
 
                             For Each _ExtPrp As KeyValuePair(Of String, String) In _PntExt
                                 ' Extended keys follow "<system>_<axis>", e.g. "A_Northing". Each
-                                ' system is transformed once and cached in _Offset. Northing takes
+                                ' system is transformed once and cached in _SysPnt. Northing takes
                                 ' Y, Easting X and Elevation Z, and keys with other suffixes keep
                                 ' their value.
                                 If _ExtPrp.Key.Contains("_") Then
                                     Dim _Values As New List(Of String)(_ExtPrp.Key.Split("_"c))
-                                    If Not _Offset.ContainsKey(_Values(0)) Then _Offset.Add(_Values(0), Project.TransformPoint(_DwgCod, _Values(0), _Point.Location))
+                                    If Not _SysPnt.ContainsKey(_Values(0)) Then _SysPnt.Add(_Values(0), Project.TransformPoint(_DwgCod, _Values(0), _Point.Location))
                                     Select Case _Values(1)
-                                        Case "Northing" : _ExtIns.Add(_ExtPrp.Key, _Offset(_Values(0)).Y.ToString)
-                                        Case "Easting" : _ExtIns.Add(_ExtPrp.Key, _Offset(_Values(0)).X.ToString)
-                                        Case "Elevation" : _ExtIns.Add(_ExtPrp.Key, _Offset(_Values(0)).Z.ToString)
+                                        Case "Northing" : _ExtIns.Add(_ExtPrp.Key, _SysPnt(_Values(0)).Y.ToString)
+                                        Case "Easting" : _ExtIns.Add(_ExtPrp.Key, _SysPnt(_Values(0)).X.ToString)
+                                        Case "Elevation" : _ExtIns.Add(_ExtPrp.Key, _SysPnt(_Values(0)).Z.ToString)
                                     End Select
                                 End If
                             Next
