@@ -450,13 +450,13 @@ Public Module MapLabels
 
             'get starting angle
             Dim LinOid As ObjectId = ObjectId.Null
-            Dim PntMid As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PRes.PickedPoint, "_nea", True)
-            Dim PntSta As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PntMid, "_mid", True)
-            Dim PntEnd As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PntMid, "_end", True)
+            Dim PntNea As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PRes.PickedPoint, "_nea", True)
+            Dim PntMid As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PntNea, "_mid", True)
+            Dim PntEnd As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PntNea, "_end", True)
 
             'get new point
-            FndPnt = SupGenMath.PntPolar(PntEnd, SupGenMath.Azimuth(PntEnd, PntSta), _
-                                SupGenMath.Distance(PntEnd, PntSta, False) * 2.0, Double.MinValue)
+            FndPnt = SupGenMath.PntPolar(PntEnd, SupGenMath.Azimuth(PntEnd, PntMid), _
+                                SupGenMath.Distance(PntEnd, PntMid, False) * 2.0, Double.MinValue)
 
             'database transaction
             Using OwnTrans As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
