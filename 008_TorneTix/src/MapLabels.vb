@@ -1148,13 +1148,13 @@ Public Module MapLabels
                         ' As with line labels, the endpoint is pushed through the midpoint to
                         ' twice the distance to reach the far endpoint, so the slope covers the
                         ' whole segment.
-                        Dim PntMid As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PRes.PickedPoint, "_nea", True)
-                        Dim PntSta As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PntMid, "_mid", True)
-                        Dim PntEnd As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PntMid, "_end", True)
+                        Dim PntNea As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PRes.PickedPoint, "_nea", True)
+                        Dim PntMid As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PntNea, "_mid", True)
+                        Dim PntEnd As Point3d = SupExtEditor.GetOsnap(SupExtEditor.ActEdt, PntNea, "_end", True)
 
                         'get new point
-                        Dim FndPnt As Point3d = SupGenMath.PntPolar(PntEnd, SupGenMath.Azimuth(PntEnd, PntSta), _
-                                            SupGenMath.Distance(PntEnd, PntSta, False) * 2.0, Double.MinValue)
+                        Dim FndPnt As Point3d = SupGenMath.PntPolar(PntEnd, SupGenMath.Azimuth(PntEnd, PntMid), _
+                                            SupGenMath.Distance(PntEnd, PntMid, False) * 2.0, Double.MinValue)
 
                         'database transaction
                         Using OwnTrans As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
