@@ -1444,7 +1444,7 @@ Public Module MapLabels
     Private Function AddSlpLab(ByVal BegPnt As Point3d, ByVal EndPnt As Point3d, ByVal LabTpl As String) As ObjectId
 
         'get the current transaction
-        AddSlpLab = ObjectId.Null : Dim AttOri As ObjectId = SupExtDatabase.ActDbs.Textstyle
+        AddSlpLab = ObjectId.Null : Dim CurDstOid As ObjectId = SupExtDatabase.ActDbs.Textstyle
         Dim FndPnt As Point3d = SupExtPoint3d.HalfWayTo(BegPnt, EndPnt)
         Dim DwgTrans As Transaction = SupExtDatabase.ActDbs.TransactionManager.TopTransaction
 
@@ -1461,11 +1461,11 @@ Public Module MapLabels
                 DimTblRec.Dimtih = False : DimTblRec.Dimtoh = False
                 DwgStlTbl.UpgradeOpen() : DwgStlTbl.Add(DimTblRec)
                 DwgTrans.AddNewlyCreatedDBObject(DimTblRec, True)
-                AttOri = DimTblRec.ObjectId
+                CurDstOid = DimTblRec.ObjectId
             End Using
         Else
             Dim DimTblRec As DimStyleTableRecord = DwgTrans.GetObject(DwgStlTbl.Item("MapSlpLab"), 0)
-            AttOri = DimTblRec.ObjectId
+            CurDstOid = DimTblRec.ObjectId
         End If
 
         'attach dimension data
@@ -1481,7 +1481,7 @@ Public Module MapLabels
             BlkAll.DimLinePoint = New Point3d(FndPnt.X, FndPnt.Y, FndPnt.Z)
             BlkAll.TextPosition = New Point3d(FndPnt.X, FndPnt.Y, FndPnt.Z)
             BlkAll.Elevation = FndPnt.Z
-            BlkAll.DimensionStyle = AttOri
+            BlkAll.DimensionStyle = CurDstOid
             BlkAll.DimensionText = MapCommon.SlpTplEval(BegPnt, EndPnt, LabTpl)
 
             'add block to database
