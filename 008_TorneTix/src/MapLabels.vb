@@ -1348,13 +1348,13 @@ Public Module MapLabels
             DwgTrans.AddNewlyCreatedDBObject(ObjMtx, True)
 
             'gather labels
-            Dim IntLab As Integer = 0 : Dim LabNum, StpVal, TmpIdx As Integer
+            Dim IntLab As Integer = 0 : Dim SubIdx, StpVal, TmpIdx As Integer
             Dim FldTxt, TmpLst As String : Dim FldLst As New Dictionary(Of String, String)
             ' Cuts the template into its top-level fields. A field holding a nested "(%<…>%)"
             ' object reference ends at the ">%" after that closing ")", not at the first ">%".
             TmpIdx = ObjTpl.IndexOf("%<") : Do While TmpIdx > -1
-                StpVal = ObjTpl.IndexOf(">%", TmpIdx) : LabNum = ObjTpl.IndexOf("(%<", TmpIdx)
-                If LabNum > -1 Then StpVal = ObjTpl.IndexOf(">%)", LabNum) : StpVal = ObjTpl.IndexOf(">%", StpVal + 3)
+                StpVal = ObjTpl.IndexOf(">%", TmpIdx) : SubIdx = ObjTpl.IndexOf("(%<", TmpIdx)
+                If SubIdx > -1 Then StpVal = ObjTpl.IndexOf(">%)", SubIdx) : StpVal = ObjTpl.IndexOf(">%", StpVal + 3)
                 If StpVal > -1 Then
                     ' Fields are numbered in the order found; "%<\_FldIdx n>%" is the placeholder
                     ' that child n will fill.
