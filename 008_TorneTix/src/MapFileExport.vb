@@ -801,7 +801,7 @@ Partial Public Class MapFile
 
                     Dim Ent0 As Teigha.DatabaseServices.Entity = Nothing
 
-                    Dim RecOfs = New List(Of Integer)
+                    Dim RecLen = New List(Of Integer)
                     Dim RecAtt As New Dictionary(Of String, String)
                     Dim RecAttSof As New Dictionary(Of String, String)
 
@@ -975,9 +975,9 @@ Partial Public Class MapFile
 
                         End Select
 
-                        ' RecOfs keeps each record's content length in words, in record order, for
+                        ' RecLen keeps each record's content length in words, in record order, for
                         ' the index file. It must get exactly one entry per record written.
-                        RecOfs.Add(EntLen)
+                        RecLen.Add(EntLen)
 
                         Dim NewRow As DataRow = SpfDb.Rows.Add()
 
@@ -1048,12 +1048,12 @@ Partial Public Class MapFile
 
                     For Idx = 0 To EntCnt - 1
                         ShpIdxBin.Write(EndianInteger(CInt(RecInd / 2)))    ' Byte 0, Int-Big, Offset, Offset, Integer, 1, Big 
-                        ShpIdxBin.Write(EndianInteger(RecOfs(Idx)))         ' Byte 4, Int-Big, Content Length, Content Length, Integer, 1, Big
+                        ShpIdxBin.Write(EndianInteger(RecLen(Idx)))         ' Byte 4, Int-Big, Content Length, Content Length, Integer, 1, Big
                         ' Each offset is the previous one plus the 8-byte record header plus the
                         ' content in bytes. A first record of 64 words starts at 100 bytes
                         ' (written as 50), and the next starts at 100 + 8 + 128 = 236 bytes
                         ' (written as 118).
-                        RecInd = RecInd + (RecOfs(Idx) * 2) + 8
+                        RecInd = RecInd + (RecLen(Idx) * 2) + 8
                     Next
 
                     ShpIdxBin.BaseStream.Seek(24, SeekOrigin.Begin)
