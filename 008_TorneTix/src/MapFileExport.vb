@@ -700,7 +700,7 @@ Partial Public Class MapFile
                 ’ Intel (PC) computers use the little-endian byte ordering.
                 ’ Motorola (Mac) computers use the big-endian byte ordering.
 
-                Dim XmlTyp As String = ""
+                Dim ShpTyp As String = ""
 
                 ' One shapefile set is written per key, because a shapefile carries one shape
                 ' type. LayLst holds the ids per key, and LayLstPnt holds the vertices per id, so
@@ -716,25 +716,25 @@ Partial Public Class MapFile
                     ' whether or not it is closed. Flat shapes split into PG or PL by the entity's
                     ' IsClosed.
                     If Vrts.Count = 1 Then
-                        XmlTyp = "PT"
+                        ShpTyp = "PT"
                     ElseIf Vrts.Count > 1 Then
                         If Vrts.IsFlat(-1) = False Then
-                            XmlTyp = "P3"
+                            ShpTyp = "P3"
                         ElseIf Ent.IsClosed Then
-                            XmlTyp = "PG"
+                            ShpTyp = "PG"
                         Else
-                            XmlTyp = "PL"
+                            ShpTyp = "PL"
                         End If
                     End If
 
-                    ' Entities with no vertices are skipped. XmlTyp may still hold the previous
+                    ' Entities with no vertices are skipped. ShpTyp may still hold the previous
                     ' entity's key, so this check must stay in front of the grouping.
                     If Vrts.Count > 0 Then
                         ' Each ObjectId may appear only once in _EntLst, since Add throws on a
                         ' repeated key.
                         LayLstPnt.Add(Ent.ObjectId, Vrts)
-                        If LayLst.ContainsKey(XmlTyp) = False Then LayLst.Add(XmlTyp, New List(Of ObjectId))
-                        LayLst(XmlTyp).Add(Ent.ObjectId)
+                        If LayLst.ContainsKey(ShpTyp) = False Then LayLst.Add(ShpTyp, New List(Of ObjectId))
+                        LayLst(ShpTyp).Add(Ent.ObjectId)
                     End If
 
                 Next
