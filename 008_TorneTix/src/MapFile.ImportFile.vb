@@ -286,11 +286,11 @@ Partial Public Class MapFile
                         ' --- Drop an incidental first letter (Not IsNumeric(Cur.Substring(0, 1)))
                         If Not IsNumeric(Cur.Substring(0, 1)) Then Cur = Cur.Substring(1)
                         Dim AttArr As New List(Of String)(Cur.Split(" "))
-                        Dim Create As Double = SupExtStrings.ToDouble(AttArr(0))
-                        Dim Last As Double = SupExtStrings.ToDouble(AttArr(1))
-                        Dim MsDat As Double = SupExtStrings.ToDouble(AttArr(2))
+                        Dim PntX As Double = SupExtStrings.ToDouble(AttArr(0))
+                        Dim PntY As Double = SupExtStrings.ToDouble(AttArr(1))
+                        Dim PntZ As Double = SupExtStrings.ToDouble(AttArr(2))
                         ' --- Collect the points
-                        PntColl.Add(New Point3d(Create, Last, MsDat))
+                        PntColl.Add(New Point3d(PntX, PntY, PntZ))
                         ' --- Evaluate: 3004644.25 175859.99 0.00 Hill    NOTE anything after the 3rd value is a description
                         If Not IsNumeric(Cur.Substring(0, 1)) AndAlso AttArr.Count > 3 Then
                             ' --- There is a description for a point string ("Hill" for example)
