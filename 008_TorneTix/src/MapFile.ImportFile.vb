@@ -145,8 +145,8 @@ Partial Public Class MapFile
                         DelStr = Chr(10)
                     End If
                     Dim RowLst As New List(Of String)
-                    Dim ColIni() As Integer = {0, 1, 25, 49}
-                    Dim ColFin() As Integer = {0, 13, 37, 61}
+                    Dim ColEas() As Integer = {0, 1, 25, 49}
+                    Dim ColNor() As Integer = {0, 13, 37, 61}
                     ' DelStr is a String, but Split here takes Char, so Visual Basic passes only
                     ' its first character. With CRLF endings the text is split on Chr(13) alone,
                     ' each row keeps a leading Chr(10), and the Replace below removes it.
@@ -199,16 +199,16 @@ Partial Public Class MapFile
                                             CurPln.SetDatabaseDefaults()
                                             ' Vertices start on the row after the header, three
                                             ' pairs per row. n picks the pair (1 to 3; index 0 of
-                                            ' ColIni and ColFin is unused), with the easting at
-                                            ' ColIni(n) and the northing at ColFin(n), each 11
+                                            ' ColEas and ColNor is unused), with the easting at
+                                            ' ColEas(n) and the northing at ColNor(n), each 11
                                             ' wide. m moves to the next row after the third pair.
                                             ' For example, vertex 4 is the first pair of the
                                             ' second coordinate row, read at columns 1 and 13.
                                             Dim m As Integer = 1
                                             Dim n As Integer = 1
                                             For j As Integer = 1 To PntQty
-                                                Dim CurEast As Double = RowLst(m).Substring(ColIni(n), 11).Trim
-                                                Dim CurNorth As Double = RowLst(m).Substring(ColFin(n), 11).Trim
+                                                Dim CurEast As Double = RowLst(m).Substring(ColEas(n), 11).Trim
+                                                Dim CurNorth As Double = RowLst(m).Substring(ColNor(n), 11).Trim
                                                 CurPln.AddVertexAt(j - 1, New Point2d(CurEast, CurNorth), 0, 0, 0)
                                                 m = IIf(n = 3, m + 1, m)
                                                 n = IIf(n = 3, 1, n + 1)
