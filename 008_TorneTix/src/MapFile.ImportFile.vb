@@ -1285,7 +1285,7 @@ Partial Public Class MapFile
             Case ".MIF"
 
                 Dim BldStr As String = ""
-                Dim MifVer As Long = 256
+                Dim MifPen As Long = 256
                 Dim ColSep As String = ","
 
                 Dim Cols As New List(Of String)
@@ -1311,7 +1311,7 @@ Partial Public Class MapFile
                                         ' For example, Delimiter ";" gives ";".
                                         ColSep = Cur(1).Replace(Chr(34), "")
                                     Case "PEN"
-                                        MifVer = SupExtColorSys.STR2RGB(Cur(1).Replace("(", "").Replace(")", ""))
+                                        MifPen = SupExtColorSys.STR2RGB(Cur(1).Replace("(", "").Replace(")", ""))
                                     Case "LINE"
                                         Dim PntStr As Point3d = New Point3d(CDbl(Cur(1)), CDbl(Cur(2)), 0.0)
                                         Dim PntNds As Point3d = New Point3d(CDbl(Cur(3)), CDbl(Cur(4)), 0.0)
