@@ -379,7 +379,7 @@ Public Class TinFile
                             Dim NetFld As List(Of String) = New List(Of String)(CurStr.Split(" "))
                             ' Every data line starts with its record number; entries are taken
                             ' in line order, not by that number.
-                            Dim FldCnt As Integer = CInt(NetFld.Item(0))
+                            Dim RcdNum As Integer = CInt(NetFld.Item(0))
 
                             Select Case CurIdx
                                 Case "NODES"
