@@ -602,10 +602,10 @@ Public Class TinFile
                 FileOpen(StrFil, FilNam, Microsoft.VisualBasic.OpenMode.Binary, OpenAccess.Read)
                 ' The first 256 bytes are read as text only to tell the ASCII layout from any
                 ' other; for anything else IsValid stays False.
-                Dim Word80 As String = InputString(StrFil, &H100)
+                Dim HdrStr As String = InputString(StrFil, &H100)
                 FileClose(StrFil)
 
-                If (Word80.ToUpper.StartsWith("TIN TRIANGLES")) Then
+                If (HdrStr.ToUpper.StartsWith("TIN TRIANGLES")) Then
                     Using TinRdr As StreamReader = New StreamReader(FilNam, System.Text.Encoding.Default)
                         Dim CurIdx As String = TinRdr.ReadLine.Trim.ToUpper
 
@@ -667,7 +667,7 @@ Public Class TinFile
                     _ValSur = True
                 Else
                     'Check if the file might beheader with file type
-                    If (Word80.ToUpper.StartsWith("TOPCON TN3")) Then
+                    If (HdrStr.ToUpper.StartsWith("TOPCON TN3")) Then
                     End If
                 End If
             Case ".TS"
