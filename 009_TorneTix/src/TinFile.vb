@@ -713,7 +713,7 @@ Public Class TinFile
                 Using TinRdr As BinaryReader = New BinaryReader(File.Open(FilNam, FileMode.Open, FileAccess.Read))
                     TinRdr.ReadByte() : TinRdr.ReadByte()
                     Dim TinNam As String = New String(TinRdr.ReadChars(&H14))
-                    Dim UsrNam As String = New String(TinRdr.ReadChars(&H20))
+                    Dim TinDes As String = New String(TinRdr.ReadChars(&H20))
                     TinRdr.ReadByte() : TinRdr.ReadByte()
                     TinRdr.ReadByte()
 
