@@ -65,7 +65,7 @@ Public Class TinSurface
                 Dim BndLst As List(Of Point3d) = KvpEdt.Value
 
                 If BndLst IsNot Nothing AndAlso BndLst.Count > 2 Then
-                    Dim DelTri As Boolean = False
+                    Dim InBnd As Boolean = False
                     Dim PntLst As New List(Of Point3d)
                     Dim DelLst As New List(Of TinSupport.TinTriangle)
                     Dim BndExt As Extents3d = BndLst.Extents
@@ -77,11 +77,11 @@ Public Class TinSurface
                         PntLst.Add(_PntLst(TriInf.Id2))
                         PntLst.Add(_PntLst(TriInf.Id3))
 
-                        DelTri = PntInPoly(PntLst.Centroid(SupExtPoint3d.CentroidMethod.Standard), BndExt, BndLst, False)
+                        InBnd = PntInPoly(PntLst.Centroid(SupExtPoint3d.CentroidMethod.Standard), BndExt, BndLst, False)
 
-                        If BndIsl = 1 And Not DelTri Then
+                        If BndIsl = 1 And Not InBnd Then
                             DelLst.Add(TriInf)
-                        ElseIf BndIsl = 2 And DelTri Then
+                        ElseIf BndIsl = 2 And InBnd Then
                             DelLst.Add(TriInf)
                         End If
                     Next TriInf
