@@ -818,9 +818,9 @@ Public Class TinSurface
             Dim Vrt3 As Point3d = _PntLst(CurTri.Id3)
 
             'EXTERIOR BOUNDARY
-            Dim BdyLin1 As New Triangle(Vrt1, Vrt2, Vrt3, CurTri.Id1, CurTri.Id2, CurTri.Id3)
-            If BdyLin1.Encloses(ChkPnt) Then
-                RetTri = BdyLin1
+            Dim TstTri As New Triangle(Vrt1, Vrt2, Vrt3, CurTri.Id1, CurTri.Id2, CurTri.Id3)
+            If TstTri.Encloses(ChkPnt) Then
+                RetTri = TstTri
                 Exit For
             End If
         Next CurTri
