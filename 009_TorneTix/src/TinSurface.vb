@@ -1697,7 +1697,6 @@ Public Class TinSurface
                 Dim PntUno As Point3d = _PntLst(SurTri.Id1)
                 Dim PntDos As Point3d = _PntLst(SurTri.Id2)
                 Dim PntTre As Point3d = _PntLst(SurTri.Id3)
-                Dim NewTri As New Triangle(PntUno, PntDos, PntTre, 0)
                 TriLst.Add(New Triangle(PntUno, PntDos, PntTre, 0))
             Next SurTri
 
