@@ -826,10 +826,10 @@ Public Class SurMassPoints
 
                 Dim FilPos As UInt32 = 0
                 Dim FilSrt As Date = Now
-                Dim LstZed As New List(Of Double)
-                Dim LstZeu As New List(Of Double)
-                Dim FilZeu As Double
-                Dim FilZed As Double
+                Dim LstY As New List(Of Double)
+                Dim LstX As New List(Of Double)
+                Dim PrvX As Double
+                Dim PrvY As Double
 
                 'Collect Attributes
                 Dim XValDis As Double = CDbl(DisTol.Value)
@@ -868,10 +868,10 @@ Public Class SurMassPoints
                                 ' items.
                                 If DisRel.SelectedIndex = 0 Then
                                     'Distance to all Points
-                                    For i = 0 To LstZed.Count - 1
-                                        Dim DelZeu As Double = LstZeu(i) - NewX
-                                        Dim DelZed As Double = LstZed(i) - NewY
-                                        If DelZeu * DelZeu + DelZed * DelZed < XValDis * XValDis Then
+                                    For i = 0 To LstY.Count - 1
+                                        Dim DelX As Double = LstX(i) - NewX
+                                        Dim DelY As Double = LstY(i) - NewY
+                                        If DelX * DelX + DelY * DelY < XValDis * XValDis Then
                                             IsKeep = False
                                             Exit For
                                         End If
@@ -879,15 +879,15 @@ Public Class SurMassPoints
 
                                     'Add to Collection
                                     If IsKeep Then
-                                        LstZed.Add(NewY)
-                                        LstZeu.Add(NewX)
+                                        LstY.Add(NewY)
+                                        LstX.Add(NewX)
                                     End If
 
                                 ElseIf DisRel.SelectedIndex = 1 Then
 
                                     'Distance to Last Point
-                                    Dim DelZeu As Double = NewX - FilZeu
-                                    If Math.Sqrt((NewY - FilZed) * (NewY - FilZed) + DelZeu * DelZeu) < XValDis Then IsKeep = False
+                                    Dim DelX As Double = NewX - PrvX
+                                    If Math.Sqrt((NewY - PrvY) * (NewY - PrvY) + DelX * DelX) < XValDis Then IsKeep = False
 
                                 End If
 
@@ -928,9 +928,9 @@ Public Class SurMassPoints
                                 SupExtBinary.WriteDouble(BinOu, NewX, 1)
                                 SupExtBinary.WriteDouble(BinOu, NewY, 1)
                                 SupExtBinary.WriteDouble(BinOu, NewZ, 1)
-                                FilZeu = NewX
+                                PrvX = NewX
 
-                                FilZed = NewY
+                                PrvY = NewY
                                 FilPos += 1
 
                             End If
@@ -943,8 +943,8 @@ Public Class SurMassPoints
                     BinIn.Close()
                 End Using
 
-                LstZed = Nothing
-                LstZeu = Nothing
+                LstY = Nothing
+                LstX = Nothing
 
                 'Reset Temp Files
                 File.Delete(TmpPth)
