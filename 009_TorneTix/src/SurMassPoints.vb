@@ -1010,10 +1010,10 @@ Public Class SurMassPoints
                         Using Points = New BinaryReader(File.Open(TmpPth, FileMode.Open, FileAccess.Read))
                             For i = 0 To ProPos - 1
                                 Points.ReadByte()
-                                Dim TmpZeu As Double = Points.ReadDouble()
-                                Dim TmpZed As Double = Points.ReadDouble()
-                                Dim TmpZis As Double = Points.ReadDouble()
-                                TinPnt.Add(New Point3d(TmpZeu, TmpZed, TmpZis))
+                                Dim TmpX As Double = Points.ReadDouble()
+                                Dim TmpY As Double = Points.ReadDouble()
+                                Dim TmpZ As Double = Points.ReadDouble()
+                                TinPnt.Add(New Point3d(TmpX, TmpY, TmpZ))
                             Next
                             Points.Close()
                         End Using
@@ -1144,10 +1144,10 @@ Public Class SurMassPoints
                     Using Points = New BinaryReader(File.Open(TmpPth, FileMode.Open, FileAccess.Read))
                         For i = 0 To ProPos - 1
                             Points.ReadByte()
-                            Dim TmpZeu As Double = Points.ReadDouble()
-                            Dim TmpZed As Double = Points.ReadDouble()
-                            Dim TmpZis As Double = Points.ReadDouble()
-                            LstPnt.Add(New Point3d(TmpZeu, TmpZed, TmpZis))
+                            Dim TmpX As Double = Points.ReadDouble()
+                            Dim TmpY As Double = Points.ReadDouble()
+                            Dim TmpZ As Double = Points.ReadDouble()
+                            LstPnt.Add(New Point3d(TmpX, TmpY, TmpZ))
                         Next
                         Points.Close()
                     End Using
