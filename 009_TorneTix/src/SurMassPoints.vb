@@ -1058,7 +1058,7 @@ Public Class SurMassPoints
 
                         ' All points are added in one transaction committed at the end, and Stop
                         ' is not checked in this loop.
-                        Dim OnePnt As BlockTableRecord = SupExtDatabase.ModelSpace(SupExtDatabase.ActDbs, OpenMode.ForWrite)
+                        Dim ModSpc As BlockTableRecord = SupExtDatabase.ModelSpace(SupExtDatabase.ActDbs, OpenMode.ForWrite)
                         Dim LayIds As New Dictionary(Of Byte, ObjectId)
                         Dim PntLid As ObjectId
                         Dim NewCls As Byte
@@ -1097,7 +1097,7 @@ Public Class SurMassPoints
                                     ' layer.
                                     If NewCls > 0 AndAlso LayIds.ContainsKey(NewCls) Then OnePt.LayerId = LayIds(NewCls)
 
-                                    OnePnt.AppendEntity(OnePt)
+                                    ModSpc.AppendEntity(OnePt)
                                     OutTrn.AddNewlyCreatedDBObject(OnePt, True)
 
                                 End Using
