@@ -75,7 +75,7 @@ Public Class SurMassPoints
         If PerRes.Status = PromptStatus.OK Then
 
             ' Read only, so the transaction ends without Commit.
-            Using Lck As Transaction = SupExtDatabase.ActDbs().TransactionManager.StartTransaction()
+            Using MyTra As Transaction = SupExtDatabase.ActDbs().TransactionManager.StartTransaction()
 
                 Dim AllEnt As Entity = PerRes.ObjectId.GetObject(OpenMode.ForRead)
                 ' Vertices are sampled at the BndSeg text value, and an empty list means no usable
@@ -342,7 +342,7 @@ Public Class SurMassPoints
 
         ' DwgCodeGet runs inside a transaction on the active drawing. Without a code the CrdSys
         ' column is hidden and TbrSys disabled.
-        Using Lck As Transaction = SupExtDatabase.ActDbs().TransactionManager.StartTransaction()
+        Using MyTra As Transaction = SupExtDatabase.ActDbs().TransactionManager.StartTransaction()
 
             'Detect Projection
             DwgCod = Project.DwgCodeGet()
@@ -357,7 +357,7 @@ Public Class SurMassPoints
             End If
 
             'Commit Changes
-            Lck.Commit()
+            MyTra.Commit()
 
         End Using
 
@@ -1163,7 +1163,7 @@ Public Class SurMassPoints
                     SupExtEditor.EchoString(SupExtEditor.ActEdt(), "DS> Creating TinSurface (" & ProPos.ToString("N0") & ") Points ... ", False)
                     SupGenSystem.DoEvents()
 
-                    Using Lck As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction()
+                    Using MyTra As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction()
 
                         ' Build, save and draw share one transaction committed only at the end.
                         Dim TinSur As New TinSurface With {.Name = SurNam.Text}
@@ -1172,7 +1172,7 @@ Public Class SurMassPoints
                         TinSur.SaveTin(SurNam.Text)
                         TinSur.DoDrawables()
 
-                        Lck.Commit()
+                        MyTra.Commit()
 
                     End Using
 
