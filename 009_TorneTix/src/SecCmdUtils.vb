@@ -674,7 +674,7 @@ Module SecCmdUtils
                 Dim o_leftnd As New List(Of Point3d)
                 Dim o_rgtnds As New List(Of Point3d)
                 Dim s_lastdt As String = SupExtDateTime.DateTimeKey(Nothing)
-                Dim o_wselvs As New Dictionary(Of String, List(Of Point3d))
+                Dim o_levees As New Dictionary(Of String, List(Of Point3d))
                 Dim o_surlns As New Dictionary(Of String, List(Of Point3d))
                 Dim o_staxyz As New SortedDictionary(Of Double, List(Of Point3d))
 
@@ -825,13 +825,13 @@ Module SecCmdUtils
 
                                             ' Levee points are grouped by id across sections. Each
                                             ' id becomes one polyline in file order.
-                                            If Not o_wselvs.ContainsKey(lsData.Item(0)) Then
+                                            If Not o_levees.ContainsKey(lsData.Item(0)) Then
 
-                                                Call o_wselvs.Add(lsData.Item(0), New List(Of Point3d)(New Point3d() {p_noda}))
+                                                Call o_levees.Add(lsData.Item(0), New List(Of Point3d)(New Point3d() {p_noda}))
 
                                             Else
 
-                                                Call o_wselvs.Item(lsData.Item(0)).Add(p_noda)
+                                                Call o_levees.Item(lsData.Item(0)).Add(p_noda)
 
                                             End If
 
@@ -971,12 +971,12 @@ Module SecCmdUtils
 
                         '-- Check to see if Levees exist
 
-                        If o_wselvs.Count > 0 Then
+                        If o_levees.Count > 0 Then
 
                             ' All levee polylines share one layer.
                             Dim n_lyrleveey As ObjectId = LayerAdd(ActDbs, s_lastdt & " (" & "Levees" & ")", -1)
 
-                            For Each oPair As KeyValuePair(Of String, List(Of Point3d)) In o_wselvs
+                            For Each oPair As KeyValuePair(Of String, List(Of Point3d)) In o_levees
 
                                 '-- Create Polylines
 
