@@ -666,7 +666,7 @@ Module SecCmdUtils
                 ' their headers and END: clears the state.
                 Dim s_rowtyp As String = ""
                 Dim n_secnum As Integer = 0
-                Dim n_genorm As Double = 0.0
+                Dim n_secsta As Double = 0.0
                 Dim n_stalef As Double = Double.MaxValue
                 Dim n_stargt As Double = Double.MinValue
                 Dim o_prflns As New List(Of String)
@@ -735,7 +735,7 @@ Module SecCmdUtils
 
                                 ' STATION must come before CUT LINE, because the cut line is filed
                                 ' under the most recent station.
-                                n_genorm = SupExtStrings.ToDouble(SupExtStrings.SplitLast(s_row, ":"))
+                                n_secsta = SupExtStrings.ToDouble(SupExtStrings.SplitLast(s_row, ":"))
 
                             ElseIf s_str = "CUT LINE:" Then
 
@@ -767,11 +767,11 @@ Module SecCmdUtils
                                 o_rgtnds.Add(SupExtPoint3d.Last(o_cutlns))
                                 ' A station that appears twice makes the sorted dictionary's Add
                                 ' throw.
-                                o_staxyz.Add(n_genorm, SupExtPoint3d.EndsStriped(SupExtPoint3d.Flattened(o_cutlns, 0.0)))
+                                o_staxyz.Add(n_secsta, SupExtPoint3d.EndsStriped(SupExtPoint3d.Flattened(o_cutlns, 0.0)))
                                 ' The lowest and highest stations pick the two end sections that
                                 ' close the boundary.
-                                n_stalef = Math.Min(n_stalef, n_genorm)
-                                n_stargt = Math.Max(n_stargt, n_genorm)
+                                n_stalef = Math.Min(n_stalef, n_secsta)
+                                n_stargt = Math.Max(n_stargt, n_secsta)
 
                             ElseIf s_str.StartsWith("BANK POSITIONS:") Then
 
@@ -798,7 +798,7 @@ Module SecCmdUtils
 
                                 ' The stored section is replaced so that it includes the inserted
                                 ' bank points.
-                                o_staxyz.Item(n_genorm) = SupExtPoint3d.EndsStriped(SupExtPoint3d.Flattened(o_cutlns, 0.0))
+                                o_staxyz.Item(n_secsta) = SupExtPoint3d.EndsStriped(SupExtPoint3d.Flattened(o_cutlns, 0.0))
 
                             ElseIf s_str = "LEVEE POSITIONS:" Then
 
