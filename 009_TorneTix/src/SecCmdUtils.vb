@@ -964,10 +964,10 @@ Module SecCmdUtils
 
                         '-- Draw Perimeter Boundary
 
-                        Dim oBrkLine = CType(SupExtBlockRec.AddPolylineX(oBlkRec, oBoundary, Nothing), Polyline)
-                        oBrkLine.LayerId = LayerAdd(ActDbs, s_lastdt & " (" & "Boundary" & ")", -1)
+                        Dim oBndLine = CType(SupExtBlockRec.AddPolylineX(oBlkRec, oBoundary, Nothing), Polyline)
+                        oBndLine.LayerId = LayerAdd(ActDbs, s_lastdt & " (" & "Boundary" & ")", -1)
                         ' The boundary polyline is closed so that it forms a ring.
-                        oBrkLine.Closed = True
+                        oBndLine.Closed = True
 
                         '-- Check to see if Levees exist
 
