@@ -561,13 +561,11 @@ Public Class PrjGpsTrack
                                 If AliTog.Checked = True And AliLst.SelectedIndex > -1 Then
                                     Using DL As DocumentLock = Application.DocumentManager.MdiActiveDocument.LockDocument()
                                         Using TR As Transaction = ActDbs.TransactionManager.StartTransaction
-                                            ' These locals hide the AliSta and AliOfs text boxes,
-                                            ' so the boxes are reached through Me.
-                                            Dim AliSta As Double, AliOfs As Double
+                                            Dim StaVal As Double, OfsVal As Double
                                             ' The northing (Y) is passed before the easting (X).
-                                            If Alignments.StationOffset(AliInf.HorOid, CurPnt.Y, CurPnt.X, AliSta, AliOfs) = True Then
-                                                Me.AliSta.Text = AliSta.ToString(AliStaFmt)
-                                                Me.AliOfs.Text = AliOfs.ToString("0.00")
+                                            If Alignments.StationOffset(AliInf.HorOid, CurPnt.Y, CurPnt.X, StaVal, OfsVal) = True Then
+                                                Me.AliSta.Text = StaVal.ToString(AliStaFmt)
+                                                Me.AliOfs.Text = OfsVal.ToString("0.00")
                                             End If
                                         End Using
                                     End Using
