@@ -129,18 +129,18 @@ Public Class PntInqStakeout
                         ' gets a Double column. A new text field has to be added here too. Two
                         ' checked rows with the same header make Columns.Add throw, because column
                         ' names must be unique.
-                        Dim StaLst As New List(Of String)
+                        Dim TxtFld As New List(Of String)
 
-                        StaLst.Add("AliSta:")
-                        StaLst.Add("AliNam:")
-                        StaLst.Add("AngRgt:")
-                        StaLst.Add("AngAzi:")
-                        StaLst.Add("AngBrg:")
-                        StaLst.Add("PntNum:")
-                        StaLst.Add("PntDes:")
-                        StaLst.Add("PntRaw:")
-                        StaLst.Add("PntLat:")
-                        StaLst.Add("PntLon:")
+                        TxtFld.Add("AliSta:")
+                        TxtFld.Add("AliNam:")
+                        TxtFld.Add("AngRgt:")
+                        TxtFld.Add("AngAzi:")
+                        TxtFld.Add("AngBrg:")
+                        TxtFld.Add("PntNum:")
+                        TxtFld.Add("PntDes:")
+                        TxtFld.Add("PntRaw:")
+                        TxtFld.Add("PntLat:")
+                        TxtFld.Add("PntLon:")
 
                         ' Columns are added in grid row order, which sets the report's column
                         ' order. This is why the move buttons regenerate the report.
@@ -148,7 +148,7 @@ Public Class PntInqStakeout
 
                             If FldGrd.Item(1, FldIdx).Value = True Then
 
-                                If StaLst.Contains(FldGrd.Item(0, FldIdx).Value) Then
+                                If TxtFld.Contains(FldGrd.Item(0, FldIdx).Value) Then
 
                                     RepTbl.Columns.Add(FldGrd.Item(2, FldIdx).Value, GetType(String))
 
@@ -205,7 +205,7 @@ Public Class PntInqStakeout
                                                 If AliStk Then
 
                                                     ' The station is stored as formatted text, so AliSta
-                                                    ' is in StaLst.
+                                                    ' is in TxtFld.
                                                     NewRow.Item(FldGrd.Item(2, FldIdx).Value) = AliSta.ToString(MapDefault.AliStaFmt)
 
                                                 End If
@@ -494,7 +494,7 @@ Public Class PntInqStakeout
 
                 Dim EntLst As New List(Of String)(InqEnt.Value.Split("¦"))
 
-                ' The colon is put back here because GenRep_Click's Select Case and StaLst match
+                ' The colon is put back here because GenRep_Click's Select Case and TxtFld match
                 ' keys that end in ":".
                 Me.FldGrd.Rows.Add(InqEnt.Key & ":", CBool(EntLst(0)), EntLst(1))
 
