@@ -1159,12 +1159,12 @@ Public Module Project
             NumCol = SysTbl.Columns.IndexOf("EpsCod")
             PrjCol = SysTbl.Columns.IndexOf("PrjStr")
             For RowIdx As Integer = 0 To SysTbl.Rows.Count - 1
-                Dim EpsVal As String = SysTbl.Rows(RowIdx)(NamCol)
+                Dim AutVal As String = SysTbl.Rows(RowIdx)(NamCol)
                 Dim CodVal As Integer = SysTbl.Rows(RowIdx)(NumCol)
                 'Create Name table
-                If EpsVal.IsValid And CodVal > 0 Then
-                    NamTbl.Rows.Add(EpsVal, CodVal)
-                    NumTbl.Rows.Add(CodVal, EpsVal)
+                If AutVal.IsValid And CodVal > 0 Then
+                    NamTbl.Rows.Add(AutVal, CodVal)
+                    NumTbl.Rows.Add(CodVal, AutVal)
                 End If
                 'Add category group and category list
                 Dim CatNam As String = ""
@@ -1178,7 +1178,7 @@ Public Module Project
                     CatNam = PriVal
                 End If
                 ' The first row wins when an alias repeats.
-                If Not CatDic.ContainsKey(EpsVal) Then CatDic.Add(EpsVal, CatNam)
+                If Not CatDic.ContainsKey(AutVal) Then CatDic.Add(AutVal, CatNam)
                 CheckAdd(CatLst, CatNam)
             Next
 
