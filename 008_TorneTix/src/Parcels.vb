@@ -524,7 +524,7 @@ Public Module Parcels
   End Function  '.ObjectList
 
   Public Function ObjectRemove(ByVal ParNam As String, _
-                               ByVal AddOid As ObjectId) As Boolean
+                               ByVal RemOid As ObjectId) As Boolean
 
     Dim ParDic As DBDictionary
     ObjectRemove = False  'initialize
@@ -540,9 +540,9 @@ Public Module Parcels
       Dim ObjLst As List(Of ObjectId) = New List(Of ObjectId)(ParGrp.GetAllEntityIds) 'get all ObjectIDs
 
       ' An id not in the group is ignored. True is still returned whenever the parcel exists.
-      If ObjLst.Contains(AddOid) Then
+      If ObjLst.Contains(RemOid) Then
         Dim RemCol As New ObjectIdCollection
-        RemCol.Add(AddOid)
+        RemCol.Add(RemOid)
         ParGrp.Remove(RemCol)
       End If
 

@@ -415,7 +415,7 @@ Public Module Parcels
 
         Return ResLst
     End Function
-    Public Function ObjectRemove(ByVal ParNam As String, ByVal AddOid As Teigha.DatabaseServices.ObjectId) As Boolean
+    Public Function ObjectRemove(ByVal ParNam As String, ByVal RemOid As Teigha.DatabaseServices.ObjectId) As Boolean
         Dim ResBoo As Boolean = False
 
         Dim GrpNam As String = ParPre & ParNam
@@ -425,10 +425,10 @@ Public Module Parcels
             Dim MyGrp As Teigha.DatabaseServices.Group = MyTra.GetObject(GrpDic.Item(GrpNam), OpenMode.ForWrite)
             Dim Objs As New List(Of ObjectId)(MyGrp.GetAllEntityIds)
             ' Removing an object that is not a member still returns True when the parcel exists.
-            If Objs.Contains(AddOid) Then
-                Dim Adds As New ObjectIdCollection
-                Adds.Add(AddOid)
-                MyGrp.Remove(Adds)
+            If Objs.Contains(RemOid) Then
+                Dim RemCol As New ObjectIdCollection
+                RemCol.Add(RemOid)
+                MyGrp.Remove(RemCol)
             End If
             ResBoo = True
         End If
