@@ -2492,13 +2492,13 @@ SkpCmd:
     Dim HozDis As Double = SupGenMath.Distance(BegPnt, EndPnt, False)
     Dim SlpDis As Double = SupGenMath.Distance(BegPnt, EndPnt, True)
     Dim VerDis As Double = EndPnt.Z - BegPnt.Z
-    Dim HypLen As Double = SupGenMath.Distance(BegPnt, EndPnt, False)
-    Dim TRise_ As Double = Math.Sqrt(HypLen ^ 2 + VerDis ^ 2)
+    Dim HorLen As Double = SupGenMath.Distance(BegPnt, EndPnt, False)
+    Dim TRise_ As Double = Math.Sqrt(HorLen ^ 2 + VerDis ^ 2)
     ' Slope is given as percent, degrees and run-to-rise ratio, each zero when its divisor is
     ' zero. 50 across and 2 up gives 4.0000%, 2.2906° and 25.0000:1.
-    Dim CurPct As Double = CDbl(IIf(HypLen > 0, ((VerDis / HypLen) * 100), 0))
-    Dim CurDeg As Double = CDbl(IIf(HypLen > 0, SupGenConvert.Rad2Deg(Math.Atan(VerDis / HypLen)), 0))
-    Dim CurRat As Double = CDbl(IIf(VerDis <> 0, Math.Abs(HypLen) / Math.Abs(VerDis), 0))
+    Dim CurPct As Double = CDbl(IIf(HorLen > 0, ((VerDis / HorLen) * 100), 0))
+    Dim CurDeg As Double = CDbl(IIf(HorLen > 0, SupGenConvert.Rad2Deg(Math.Atan(VerDis / HorLen)), 0))
+    Dim CurRat As Double = CDbl(IIf(VerDis <> 0, Math.Abs(HorLen) / Math.Abs(VerDis), 0))
 
     SupExtEditor.EchoString(SupExtEditor.ActEdt, String.Format("  BR:{0:F4}  HD:{1:F4}", SupGenFormat.FmtBearing(AziVal, 0, 0), HozDis), True)
     SupExtEditor.EchoString(SupExtEditor.ActEdt, String.Format("  AZ:{0:F4}  SD:{1:F4}", SupGenFormat.FmtDmsAng(AziVal, 0), SlpDis), True)
