@@ -2731,7 +2731,7 @@ Public Module PntCmdUtils
   Private Sub InverseMiddle(ByVal BegPnt As Point3d, ByVal EndPnt As Point3d)
     'Get Primary Information
     Dim LinAnp1 As Double = SupGenMath.Azimuth(BegPnt, EndPnt)
-    Dim LinHzDx As Double
+    Dim LinDSlp As Double
     Dim LinHlen As Double = SupGenMath.Distance(BegPnt, EndPnt, False)
     Dim LinZlen As Double = SupGenMath.Distance(BegPnt, EndPnt, True)
     Dim LinVlen As Double = EndPnt.Z - BegPnt.Z
@@ -2742,14 +2742,14 @@ Public Module PntCmdUtils
     ' Slope is V/H as a percent, an angle, and a ratio of H:V. For example, H 50 and V 2 give 4%,
     ' 2.2906° and 25:1. A zero H or V gives 0 instead of dividing.
     LinVSlp = CType(IIf(LinG1 > 0, LinVlen / LinG1 * 100, 0), Double)
-    LinHzDx = CType(IIf(LinG1 > 0, SupGenConvert.Rad2Deg(Math.Atan(LinVlen / LinG1)), 0), Double)
+    LinDSlp = CType(IIf(LinG1 > 0, SupGenConvert.Rad2Deg(Math.Atan(LinVlen / LinG1)), 0), Double)
     LinHSlp = CType(IIf(LinVlen <> 0, Math.Abs(LinG1) / Math.Abs(LinVlen), 0), Double)
     SupExtEditor.EchoString(SupExtEditor.ActEdt, String.Format("  BR:{0:F4}  HD:{1:F4}", SupGenFormat.FmtBearing(LinAnp1, 0, 0), LinHlen), True)
     SupExtEditor.EchoString(SupExtEditor.ActEdt, String.Format("  AZ:{0:F4}  SD:{1:F4}", SupGenFormat.FmtDmsAng(LinAnp1, 0), LinZlen), True)
     SupExtEditor.EchoString(SupExtEditor.ActEdt,
                             String.Format("  DX:{0:F4}  DY:{1:F4}  DZ:{2:F4}", EndPnt.X - BegPnt.X,
                                           EndPnt.Y - BegPnt.Y, EndPnt.Z - BegPnt.Z), True)
-    SupExtEditor.EchoString(SupExtEditor.ActEdt, String.Format("  SL:{0:F4}%, {1:F4}°, {2:F4}:1", LinVSlp, LinHzDx, LinHSlp), True)
+    SupExtEditor.EchoString(SupExtEditor.ActEdt, String.Format("  SL:{0:F4}%, {1:F4}°, {2:F4}:1", LinVSlp, LinDSlp, LinHSlp), True)
   End Sub
 
   ''' <summary>
