@@ -1891,9 +1891,9 @@ SkpCmd:
             CurOid = CurPnt.ObjectId
             Dim BlkRef As BlockReference = CType(CurOid.GetObject(OpenMode.ForWrite), BlockReference)
 
-            For Each AttRef As ObjectId In BlkRef.AttributeCollection
-              Dim AttDef As AttributeReference = CType(AttRef.GetObject(OpenMode.ForWrite), AttributeReference)
-              If AttLst.Contains(AttDef.Tag.ToUpper) = True Then AttDef.TextString = CurPnt.Point
+            For Each AttOid As ObjectId In BlkRef.AttributeCollection
+              Dim AttRef As AttributeReference = CType(AttOid.GetObject(OpenMode.ForWrite), AttributeReference)
+              If AttLst.Contains(AttRef.Tag.ToUpper) = True Then AttRef.TextString = CurPnt.Point
             Next
           End If
         Next
