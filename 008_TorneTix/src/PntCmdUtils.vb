@@ -2738,7 +2738,6 @@ Public Module PntCmdUtils
     Dim LinHSlp As Double
     Dim LinVSlp As Double
     Dim LinG1 As Double = SupGenMath.Distance(BegPnt, EndPnt, False)
-    Dim LinSlat As Double = Math.Sqrt((LinG1 ^ 2) + (LinVlen ^ 2))
     ' Slope is V/H as a percent, an angle, and a ratio of H:V. For example, H 50 and V 2 give 4%,
     ' 2.2906° and 25:1. A zero H or V gives 0 instead of dividing.
     LinVSlp = CType(IIf(LinG1 > 0, LinVlen / LinG1 * 100, 0), Double)

@@ -1763,7 +1763,6 @@ SkpCmd:
           Dim DblRes As PromptDoubleResult = SupExtEditor.ActEdt.GetDouble(DblVal)
           If DblRes.Status <> PromptStatus.OK Then GoTo SkpCmd
           SupExtRegistry.RegPutValue("MapWorks", "PntEdtPrp", "SclFac", DblRes.Value)
-          Dim AcVal As Double = SupGenMath.Azimuth2Math(DblRes.Value)
 
           Dim CurOid As ObjectId
           For Each CurPnt As SurveyPoint In SurLst
@@ -2493,7 +2492,6 @@ SkpCmd:
     Dim SlpDis As Double = SupGenMath.Distance(BegPnt, EndPnt, True)
     Dim VerDis As Double = EndPnt.Z - BegPnt.Z
     Dim HorLen As Double = SupGenMath.Distance(BegPnt, EndPnt, False)
-    Dim TRise_ As Double = Math.Sqrt(HorLen ^ 2 + VerDis ^ 2)
     ' Slope is given as percent, degrees and run-to-rise ratio, each zero when its divisor is
     ' zero. 50 across and 2 up gives 4.0000%, 2.2906° and 25.0000:1.
     Dim CurPct As Double = CDbl(IIf(HorLen > 0, ((VerDis / HorLen) * 100), 0))
