@@ -324,11 +324,11 @@ Partial Public Class ParLegWriter
 
                     ' Rotates the vertex order so the description starts at the picked origin.
                     If PtRes.Value.Equals(BndPln.StartPoint) = False Then SetOrigin(BndPln, PtRes.Value)
-                    Dim BndAzi As Double = Azimuth(PtRes.Value, PdRes.Value)
-                    Dim DirAzi As Double = Azimuth(BndPln.StartPoint, BndPln.GetPoint3dAt(1))
+                    Dim DirAzi As Double = Azimuth(PtRes.Value, PdRes.Value)
+                    Dim BndAzi As Double = Azimuth(BndPln.StartPoint, BndPln.GetPoint3dAt(1))
                     ' Reverses the boundary when its first segment does not head toward the picked
                     ' direction point. The tolerance is 1e-8 on the azimuth.
-                    If FuzzEqual(BndAzi, DirAzi, 0.00000001) = False Then BndPln.ReverseCurve()
+                    If FuzzEqual(DirAzi, BndAzi, 0.00000001) = False Then BndPln.ReverseCurve()
 
                     If RefPln IsNot Nothing Then
                         ' The reference run is reversed so that it ends at the origin, where the
