@@ -413,15 +413,15 @@ Partial Public Class ParLegWriter
                 CloAry.Add(Math.Abs(ClsPnt.Y - StaPnt.Y).ToString("0.000000"))
                 CloAry.Add(Math.Abs(ClsPnt.X - StaPnt.X).ToString("0.000000"))
                 CloAry.Add(FmtDmsAng(Azimuth(ClsPnt, StaPnt), CInt(VarDic("PrcAng"))))
-                Dim PerAft As Double = Distance(ClsPnt, StaPnt, False)
-                CloAry.Add(PerAft.ToString("0.000000"))
+                Dim MisDis As Double = Distance(ClsPnt, StaPnt, False)
+                CloAry.Add(MisDis.ToString("0.000000"))
                 CloAry.Add(ClsDis.ToString("0.000"))
                 Dim MapPrc As String = "1/Infinity"
                 ' The precision ratio is perimeter over misclosure. For example, 1500 / 0.05 gives
                 ' 1/30000. A zero misclosure gives "1/Infinity", and ratios above one million are
                 ' capped.
-                If PerAft > 0.0 Then
-                    Dim ErrRto As Double = ClsDis / PerAft
+                If MisDis > 0.0 Then
+                    Dim ErrRto As Double = ClsDis / MisDis
                     If ErrRto > 1000000.0 Then
                         MapPrc = "1/1000000+"
                     Else
