@@ -19,7 +19,7 @@ Partial Public Class ParLegWriter
 
         Dim BndStr As String = "", BrgStr As String = ""
         Dim NumVer As Integer = PrcPln.NumberOfVertices
-        Dim CurFlg As Boolean
+        Dim PrvArc As Boolean
         Dim NxtPnt As Point3d, CurPnt As Point3d, PrvCen As Point3d, StaPnt As Point3d
         Dim PrvPnt As Point3d, LasPnt As Point3d, FirPnt As Point3d, ClsPnt As Point3d
         Dim CurBlg As Double, PrvBlg As Double = 0, CenX As Double, CenY As Double, LegDis As Double, ClsDis As Double = 0
@@ -36,7 +36,7 @@ Partial Public Class ParLegWriter
                 CenY = (PrvPnt.Y + CurPnt.Y + (CurPnt.X - PrvPnt.X) * PrvSag) / 2
                 PrvCen = New Point3d(CenX, CenY, 0.0)
                 PrvBlg = CurBlg
-                CurFlg = True
+                PrvArc = True
             End If
             ' The extra count adds the closing leg from the last vertex back to the first. Its
             ' bulge is read at index NumVer - 1.
@@ -46,7 +46,7 @@ Partial Public Class ParLegWriter
             ' while it is still in place gets the CrvTan template with "tangent" replaced by a
             ' bold placeholder. After the first leg, LasPnt holds a real point.
             LasPnt = New Point3d(-999999999.0, -999999999.0, 0.0)
-            CurFlg = False
+            PrvArc = False
         End If
 
         LinStr = ""
@@ -198,7 +198,7 @@ Partial Public Class ParLegWriter
                 End If
 
                 PrvBlg = 0.0
-                CurFlg = False
+                PrvArc = False
 
             Else
                 Using CurArc As New GenCurve(PrvPnt, CurPnt, CurBlg)
@@ -215,7 +215,7 @@ Partial Public Class ParLegWriter
                         MyCrc = False
                         ' When the previous leg was an arc, the angle is tested against 0, 90,
                         ' 180, 270 and 360 degrees, each within AngTol.
-                        If CurFlg Then
+                        If PrvArc Then
                             Dim TotAng As Double = Math.Abs(AngleInt(PrvPnt, PrvCen, CurArc.CenPnt))
                             Dim QuaTst As Double = 0.0
                             While QuaTst <= 360.0
@@ -241,10 +241,9 @@ Partial Public Class ParLegWriter
                             If Not SignCompare(CurBlg, PrvBlg) Then
                                 SegStr = CStr(VarDic("CrvRev"))
                             Else
-                                ' CurFlg is true only when the previous leg was an arc. A tangent
-                                ' arc after an arc is compound, and after a straight leg it is
-                                ' tangent.
-                                If CurFlg AndAlso MyCrc Then
+                                ' A tangent arc after an arc is compound, and after a straight leg
+                                ' it is tangent.
+                                If PrvArc AndAlso MyCrc Then
                                     SegStr = CStr(VarDic("CrvCom"))
                                 Else
                                     SegStr = CStr(VarDic("CrvTan"))
@@ -311,7 +310,7 @@ Partial Public Class ParLegWriter
                     ' The next leg's tangency test uses this center and bulge.
                     PrvCen = CurArc.CenPnt
                     PrvBlg = CurBlg
-                    CurFlg = True
+                    PrvArc = True
 
                 End Using
             End If
