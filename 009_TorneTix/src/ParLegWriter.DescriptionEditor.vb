@@ -82,12 +82,12 @@ Partial Public Class ParLegWriter
     ''' </summary>
     Private Function Cardinal(ByVal inAzimuth As Double, ByVal AllowMinor As Boolean) As String
         Dim crdStr As String = ""
-        Dim uniStr As Integer
+        Dim uniDeg As Integer
         ' CInt rounds half to even, so 22.5 gives 22 (North) and 67.5 gives 68 (East). Anything
         ' below 0 or above 360 matches no case and returns an empty string.
-        uniStr = CInt(inAzimuth)
+        uniDeg = CInt(inAzimuth)
         If AllowMinor = True Then
-            Select Case uniStr
+            Select Case uniDeg
                 Case 0 To 22, 339 To 360
                     crdStr = VarDic("CrdNor")
                 Case 23 To 67
@@ -106,7 +106,7 @@ Partial Public Class ParLegWriter
                     crdStr = VarDic("CrdNow")
             End Select
         Else
-            Select Case uniStr
+            Select Case uniDeg
                 Case 0 To 45, 316 To 360
                     crdStr = VarDic("CrdNor")
                 Case 46 To 135
