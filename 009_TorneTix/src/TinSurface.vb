@@ -408,10 +408,10 @@ Public Class TinSurface
                         End If
 
                         SupGenDouble.RoundTo(IntPt1X, 3)
-                        'MOD20140103 - BUG 1261 REMOVED Y ROUNDING AS IT WAS CAUSING SOME SEGMENTS TO BE MISSED
+                        'Y IS NOT ROUNDED, AS ROUNDING IT CAUSED SOME SEGMENTS TO BE MISSED
 
                         SupGenDouble.RoundTo(IntPt2X, 3)
-                        'MOD20140103 - BUG 1261 REMOVED Y ROUNDING AS IT WAS CAUSING SOME SEGMENTS TO BE MISSED
+                        'Y IS NOT ROUNDED, AS ROUNDING IT CAUSED SOME SEGMENTS TO BE MISSED
 
                         If EleChk = 2 Then
                             Dim Segmnt As New Segment
