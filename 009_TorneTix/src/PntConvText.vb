@@ -51,7 +51,7 @@ Public Class PntConvText
         Using TR As TD.Transaction = ActDbs.TransactionManager.StartTransaction
             Dim MsBlk As TD.BlockTableRecord = ModelSpace(ActDbs, TD.OpenMode.ForWrite)
 
-            'FIX:20160503 IF THEY SELECT NO MODIFY, JUST PROCESS VALUES
+            'IF THEY SELECT NO MODIFY, JUST PROCESS VALUES
             'AND RETURN BEFORE PROCESSING ANY GEOMETRY AT ALL.
             If OthNon.Checked = True Then
                 ' With no geometry mode, each text becomes a point at its own insertion; only

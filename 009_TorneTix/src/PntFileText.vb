@@ -39,7 +39,7 @@ Public Class PntFileText
                 '(Like that's the right choice...), so we won't try to load
                 'the whole file to RawTxt.Text in one go.
 
-                'Use a stream reader to read in each line. [PH-3746]
+                'Use a stream reader to read in each line.
                 Dim delimiter As Integer = 0
                 Dim Content As String = ""
 
@@ -276,7 +276,7 @@ Public Class PntFileText
                             Eas = Trim$(Mid$(Ln, CInt(EasBeg.Text), CInt(EasWid.Text)))
                             Elv = If(SupExtStrings.IsValid(ElvBeg.Text), Trim$(Mid$(Ln, CInt(ElvBeg.Text), CInt(ElvWid.Text))), "0.00")
                             ' With no description column, the description is left blank.
-                            Des = If(SupExtStrings.IsValid(DesBeg.Text), Trim$(Mid$(Ln, CInt(DesBeg.Text), CInt(DesWid.Text))), "")        '<20100930> Default blank for text file converisons (PH-3170)
+                            Des = If(SupExtStrings.IsValid(DesBeg.Text), Trim$(Mid$(Ln, CInt(DesBeg.Text), CInt(DesWid.Text))), "")        'Default blank for text file conversions
 
                         Else
 
@@ -289,7 +289,7 @@ Public Class PntFileText
                             Eas = Trim$(lstFld(CInt(EasFld.Text) - 1))
                             ' A blank elevation field number gives "0.00", so Save still finds a
                             ' number to convert.
-                            Elv = If(SupExtStrings.IsValid(ElvFld.Text), Trim$(lstFld(CInt(ElvFld.Text) - 1)), "0.00")        '<20100930> Default 0.0 for elevations that are blank (PH-3171)
+                            Elv = If(SupExtStrings.IsValid(ElvFld.Text), Trim$(lstFld(CInt(ElvFld.Text) - 1)), "0.00")        'Default 0.0 for elevations that are blank
                             Des = ""
                             ' The description is read only when the line has at least as many fields
                             ' as the field number DesFld holds.
@@ -423,7 +423,7 @@ Public Class PntFileText
     ''' </summary>
     Private Sub DoGray()
 
-        ' Gray out all the controls based on the delimiter. [PH-3715]
+        ' Gray out all the controls based on the delimiter.
 
         If (TypSpc.Checked) Then
             ' Space is selected
