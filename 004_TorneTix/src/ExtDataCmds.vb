@@ -164,14 +164,14 @@ Public Module ExtDataCmds
             TrgFlt = New SelectionFilter(TypVal.ToArray)
             TrgSel = ActEdt.GetSelection(TrgFlt)
             If TrgSel.Status = PromptStatus.OK Then
-               Dim NamOpt As New PromptKeywordOptions(vbCrLf & "DS> Delete Found Rows: ")
-               NamOpt.Keywords.Add("Yes")
-               NamOpt.Keywords.Add("No")
-               NamOpt.AllowNone = True
-               NamOpt.Keywords.Default = RegGetValue("MapWorks", RegSect, "DelPrp", "No")
-               Dim NamRes As PromptResult = ActEdt.GetKeywords(NamOpt)
-               If NamRes.Status = PromptStatus.OK Or NamRes.Status = PromptStatus.None Then
-                  RegPutValue("MapWorks", RegSect, "DelPrp", NamRes.StringResult)
+               Dim DelOpt As New PromptKeywordOptions(vbCrLf & "DS> Delete Found Rows: ")
+               DelOpt.Keywords.Add("Yes")
+               DelOpt.Keywords.Add("No")
+               DelOpt.AllowNone = True
+               DelOpt.Keywords.Default = RegGetValue("MapWorks", RegSect, "DelPrp", "No")
+               Dim DelRes As PromptResult = ActEdt.GetKeywords(DelOpt)
+               If DelRes.Status = PromptStatus.OK Or DelRes.Status = PromptStatus.None Then
+                  RegPutValue("MapWorks", RegSect, "DelPrp", DelRes.StringResult)
                   '---------------------------------------------------- Transaction
 
                   Using DrwTrn As Transaction = ActDbs.TransactionManager.StartTransaction
@@ -241,7 +241,7 @@ Public Module ExtDataCmds
 
                         ' The properties have already been applied either way; Yes only decides
                         ' whether the applied rows are also stripped from the stored data.
-                        If NamRes.StringResult = "Yes" Then
+                        If DelRes.StringResult = "Yes" Then
 
                            For Each FndNam In FndArr
                               DctXdt.Remove(FndNam)
