@@ -24,7 +24,7 @@ Public Class PntAddObjects
     Dim ExiPnt                              As List(Of Point3d)
     Dim AllPnt                              As List(Of Point3d)
     Dim WrkPnt                              As List(Of SurveyPoint)
-    Dim ActFil                              As SurveyPoint
+    Dim NewPnt                              As SurveyPoint
     Dim Ctr1                                As Integer
     Dim Mesage                              As String = String.Empty
     Dim T1                                  As DateTime
@@ -126,21 +126,21 @@ Public Class PntAddObjects
         WrkPnt = New List(Of SurveyPoint)
         Ctr1 = BegNum.Text.ToInteger
         For Each LocPnt As Point3d In AllPnt
-          ActFil = New SurveyPoint
-          ActFil.Point = Ctr1.ToString
-          ActFil.Location = LocPnt
+          NewPnt = New SurveyPoint
+          NewPnt.Point = Ctr1.ToString
+          NewPnt.Location = LocPnt
           ' Numeric text is used as the elevation. Any other valid text is taken as a surface
           ' name. Otherwise the elevation is left unset.
           If PntElv.Text.IsValid = True Then
             If IsNumeric(PntElv.Text) = True Then
-              ActFil.Elevation = PntElv.Text
+              NewPnt.Elevation = PntElv.Text
             Else
-              ActFil.Elevation = Surfaces.ElevAtPoint(ActFil.Location, PntElv.Text)
+              NewPnt.Elevation = Surfaces.ElevAtPoint(NewPnt.Location, PntElv.Text)
             End If
           End If
-          ActFil.RawDescription = PntDes.Text
-          ActFil.FullDescription = PntDes.Text
-          WrkPnt.Add(ActFil)
+          NewPnt.RawDescription = PntDes.Text
+          NewPnt.FullDescription = PntDes.Text
+          WrkPnt.Add(NewPnt)
           ' Numbers step by the interval. For example, first 100 with interval 2 gives 100, 102,
           ' 104.
           Ctr1 = Ctr1 + IntNum.Text.ToInteger
