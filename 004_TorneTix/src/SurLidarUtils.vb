@@ -1140,7 +1140,7 @@ Public Module SurLidarUtils
         ' Rows follow the sorted full paths.
         FilenameList.Sort()
 
-        Dim SummaryKB1j As ULong = 0
+        Dim SummaryBytes As ULong = 0
         Dim SummaryPoints As ULong = 0
         For Each LidarFilespec1 As String In FilenameList
             Dim LidarFileInfo1 As New IO.FileInfo(LidarFilespec1)
@@ -1197,7 +1197,7 @@ Public Module SurLidarUtils
                     If CountClass = True Then BuildCode.Append(ThisData1.Replace("<td>", "<td valign='top'>").Replace("&nbsp;", "") & LidarPointCount & ThisData2.Replace("&nbsp;", ""))
                     BuildCode.Append("</tr>")
 
-                    SummaryKB1j += LidarFileInfo1.Length
+                    SummaryBytes += LidarFileInfo1.Length
                     ' ULong totals allow combined point counts beyond the UInteger range across
                     ' many files.
                     SummaryPoints += ReaderLZ1.PointCount
@@ -1214,7 +1214,7 @@ Public Module SurLidarUtils
         'DISPLAY SUMMARY--------------------------
         BuildCode.Append("<tr>")
         BuildCode.Append("<td>&nbsp;</td>")
-        BuildCode.Append(ThisData1.Replace("<td>", "<td align='right' valign='top'>") & (SummaryKB1j / 1024).ToString("N0") & "KB" & ThisData2)
+        BuildCode.Append(ThisData1.Replace("<td>", "<td align='right' valign='top'>") & (SummaryBytes / 1024).ToString("N0") & "KB" & ThisData2)
         BuildCode.Append("<td>&nbsp;</td>")
         BuildCode.Append("<td>&nbsp;</td>")
         BuildCode.Append(ThisData1.Replace("<td>", "<td align='right' valign='top'>") & SummaryPoints.ToString("N0") & ThisData2)
