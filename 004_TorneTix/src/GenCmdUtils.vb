@@ -972,11 +972,11 @@ Public Module GenCmdUtils
                                                                  SupExtEditor.Units(SupExtEditor.ActEdt))
         acKeyRes = SupExtEditor.ActEdt.GetInteger(accurPrmtIntgr)
         If acKeyRes.Status <> PromptStatus.OK Then Exit Sub
-        Dim nNewUnits As Integer = acKeyRes.Value
-        SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "AltUni", nNewUnits)
+        Dim nAltUnits As Integer = acKeyRes.Value
+        SupExtRegistry.RegPutValue("MapWorks", "AppGenSet", "AltUni", nAltUnits)
 
         'Get Scale Factor
-        Dim dblScale As Double = SupGenUnits.UnitScale(nNewUnits, SupExtEditor.Units(SupExtEditor.ActEdt))
+        Dim dblScale As Double = SupGenUnits.UnitScale(nAltUnits, SupExtEditor.Units(SupExtEditor.ActEdt))
         ' The factor runs from the alternate units to the drawing units; the typed value is
         ' multiplied by it.
         SupExtEditor.EchoString(SupExtEditor.ActEdt, _
