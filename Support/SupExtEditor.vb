@@ -612,12 +612,12 @@ Public Module SupExtEditor
 
     ''' <summary>
     ''' The point an object snap (such as "_nea", "_end", "_mid"; "" for the running OSMODE)
-    ''' finds at PikPnt (a pick on a curve is its own nearest point). When nothing is found, KeepPik
+    ''' finds at PikPnt (a pick on a curve is its own nearest point). When nothing is found, UseZro
     ''' True gives the zero point, which its callers read as "found nothing", and False the null
     ''' point (SupGenNull.Point3d).
     ''' </summary>
     <Extension>
-    Public Function GetOsnap(ActEdt As Editor, PikPnt As Point3d, OsnMod As String, KeepPik As Boolean) As Point3d
+    Public Function GetOsnap(ActEdt As Editor, PikPnt As Point3d, OsnMod As String, UseZro As Boolean) As Point3d
         If String.IsNullOrEmpty(OsnMod) Then OsnMod = OsmodeString(Convert.ToInt32(SysVar("OSMODE", 0)))
         If OsnMod <> "" Then
             Dim SnpPnt As Point3d = ActEdt.Snap(OsnMod, PikPnt)
@@ -625,7 +625,7 @@ Public Module SupExtEditor
             ' itself (a probe beside it snaps back to it).
             If Not SnpPnt.IsEqualTo(PikPnt) OrElse OsnMod.ToLower.Contains("nea") OrElse ActEdt.Snap(OsnMod, PikPnt + New Vector3d(0.000001, 0.000001, 0)).IsEqualTo(PikPnt) Then Return SnpPnt
         End If
-        Return If(KeepPik, New Point3d, SupGenNull.Point3d)
+        Return If(UseZro, New Point3d, SupGenNull.Point3d)
     End Function
 
     ' The snap modes of an OSMODE bit code, as "_end,_mid,...".
