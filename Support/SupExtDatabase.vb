@@ -35,8 +35,8 @@ Public Module SupExtDatabase
         End Using
     End Function
 
-    ' The names of a symbol table's records: xref-dependent ones (name with "|") only when IncXrf.
-    Private Function TableNames(ActDbs As Database, TblOid As ObjectId, IncXrf As Boolean) As List(Of SymbolTableRecord)
+    ' The records of a symbol table: xref-dependent ones (name with "|") only when IncXrf.
+    Private Function TableRecords(ActDbs As Database, TblOid As ObjectId, IncXrf As Boolean) As List(Of SymbolTableRecord)
         Return InTrans(ActDbs, Function(WrkTrn)
                                    Dim RecLst As New List(Of SymbolTableRecord)
                                    Dim SymTbl As SymbolTable = WrkTrn.GetObject(TblOid, OpenMode.ForRead)
@@ -70,7 +70,7 @@ Public Module SupExtDatabase
 
     ''' <summary>The layer names, sorted; layers of xrefs only when IncXrf.</summary>
     Public Function LayerList(ActDbs As Database, IncXrf As Boolean) As List(Of String)
-        Dim LayLst As List(Of String) = TableNames(ActDbs, ActDbs.LayerTableId, IncXrf).Select(Function(r) r.Name).ToList()
+        Dim LayLst As List(Of String) = TableRecords(ActDbs, ActDbs.LayerTableId, IncXrf).Select(Function(r) r.Name).ToList()
         LayLst.Sort(StringComparer.OrdinalIgnoreCase)
         Return LayLst
     End Function
@@ -78,7 +78,7 @@ Public Module SupExtDatabase
     ''' <summary>Each layer name with True when the layer is shown (neither off nor frozen).</summary>
     Public Function LayerVisDictionary(ActDbs As Database, IncXrf As Boolean) As Dictionary(Of String, Boolean)
         Dim VisDic As New Dictionary(Of String, Boolean)(StringComparer.OrdinalIgnoreCase)
-        For Each LayRec As LayerTableRecord In TableNames(ActDbs, ActDbs.LayerTableId, IncXrf)
+        For Each LayRec As LayerTableRecord In TableRecords(ActDbs, ActDbs.LayerTableId, IncXrf)
             VisDic(LayRec.Name) = Not LayRec.IsOff AndAlso Not LayRec.IsFrozen
         Next
         Return VisDic
@@ -156,7 +156,7 @@ Public Module SupExtDatabase
     ''' <summary>Each linetype name with its description; ByBlock and ByLayer only when IncSys.</summary>
     Public Function LtypeDictionary(ActDbs As Database, IncSys As Boolean) As Dictionary(Of String, String)
         Dim LtpDic As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-        For Each LtpRec As LinetypeTableRecord In TableNames(ActDbs, ActDbs.LinetypeTableId, False)
+        For Each LtpRec As LinetypeTableRecord In TableRecords(ActDbs, ActDbs.LinetypeTableId, False)
             If Not IncSys AndAlso (LtpRec.Name.Equals("ByBlock", StringComparison.OrdinalIgnoreCase) OrElse LtpRec.Name.Equals("ByLayer", StringComparison.OrdinalIgnoreCase)) Then Continue For
             LtpDic(LtpRec.Name) = LtpRec.AsciiDescription
         Next
@@ -170,7 +170,7 @@ Public Module SupExtDatabase
     ''' <summary>Each text style name with its id.</summary>
     Public Function StyleDictionary(ActDbs As Database, IncXrf As Boolean) As Dictionary(Of String, ObjectId)
         Dim StyDic As New Dictionary(Of String, ObjectId)(StringComparer.OrdinalIgnoreCase)
-        For Each StyRec In TableNames(ActDbs, ActDbs.TextStyleTableId, IncXrf)
+        For Each StyRec In TableRecords(ActDbs, ActDbs.TextStyleTableId, IncXrf)
             StyDic(StyRec.Name) = StyRec.ObjectId
         Next
         Return StyDic
@@ -178,7 +178,7 @@ Public Module SupExtDatabase
 
     ''' <summary>The dimension style names of the active drawing.</summary>
     Public Function DimStyleList(IncXrf As Boolean) As List(Of String)
-        Return TableNames(ActDbs, ActDbs.DimStyleTableId, IncXrf).Select(Function(r) r.Name).ToList()
+        Return TableRecords(ActDbs, ActDbs.DimStyleTableId, IncXrf).Select(Function(r) r.Name).ToList()
     End Function
 
 #End Region
@@ -187,7 +187,7 @@ Public Module SupExtDatabase
 
     ' Block definitions, without the layouts; anonymous ones only when IncAno.
     Private Function BlockRecords(ActDbs As Database, IncAno As Boolean, IncXrf As Boolean) As List(Of BlockTableRecord)
-        Return TableNames(ActDbs, ActDbs.BlockTableId, IncXrf).Cast(Of BlockTableRecord)().Where(Function(b) Not b.IsLayout AndAlso (IncAno OrElse Not b.IsAnonymous) AndAlso (IncXrf OrElse Not b.IsFromExternalReference)).ToList()
+        Return TableRecords(ActDbs, ActDbs.BlockTableId, IncXrf).Cast(Of BlockTableRecord)().Where(Function(b) Not b.IsLayout AndAlso (IncAno OrElse Not b.IsAnonymous) AndAlso (IncXrf OrElse Not b.IsFromExternalReference)).ToList()
     End Function
 
     ''' <summary>The block names, sorted: anonymous blocks only when IncAno, xrefs only when IncXrf.</summary>
