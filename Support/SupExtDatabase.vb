@@ -449,24 +449,24 @@ Public Module SupExtDatabase
     <Extension()>
     Public Function LtypeAddText(ByVal ActDbs As Database, ByVal LtpTxt As String, ByVal StyNam As String) As ObjectId
         Using DocTrn As Transaction = ActDbs.TransactionManager.StartTransaction
-            Dim LtpTbl As LinetypeTableRecord = Nothing
+            Dim NewLtp As LinetypeTableRecord = Nothing
             Dim TypTbl As LinetypeTable = DocTrn.GetObject(ActDbs.LinetypeTableId, OpenMode.ForRead)
             If TypTbl.Has(LtpTxt) Then Return TypTbl(LtpTxt)
             Dim StyTbl As TextStyleTable = DocTrn.GetObject(ActDbs.TextStyleTableId, OpenMode.ForRead)
             Dim StyOid As ObjectId = If(StyTbl.Has(StyNam), StyTbl(StyNam), ActDbs.Textstyle)
             ' Text height 0.1 and about 0.08 per character; the gap leaves room for the text.
             Dim TxtLen As Double = LtpTxt.Length * 0.08 + 0.1
-            LtpTbl = New LinetypeTableRecord With {.Name = LtpTxt, .AsciiDescription = "____ " & LtpTxt & " ____", .NumDashes = 2}
-            LtpTbl.SetDashLengthAt(0, 0.5)
-            LtpTbl.SetDashLengthAt(1, -TxtLen)
-            LtpTbl.SetShapeStyleAt(1, StyOid)
-            LtpTbl.SetShapeScaleAt(1, 0.1)
-            LtpTbl.SetShapeOffsetAt(1, New Vector2d(-TxtLen + 0.05, -0.05))
-            LtpTbl.SetTextAt(1, LtpTxt)
-            LtpTbl.PatternLength = 0.5 + TxtLen
+            NewLtp = New LinetypeTableRecord With {.Name = LtpTxt, .AsciiDescription = "____ " & LtpTxt & " ____", .NumDashes = 2}
+            NewLtp.SetDashLengthAt(0, 0.5)
+            NewLtp.SetDashLengthAt(1, -TxtLen)
+            NewLtp.SetShapeStyleAt(1, StyOid)
+            NewLtp.SetShapeScaleAt(1, 0.1)
+            NewLtp.SetShapeOffsetAt(1, New Vector2d(-TxtLen + 0.05, -0.05))
+            NewLtp.SetTextAt(1, LtpTxt)
+            NewLtp.PatternLength = 0.5 + TxtLen
             TypTbl.UpgradeOpen()
-            Dim NewOid As ObjectId = TypTbl.Add(LtpTbl)
-            DocTrn.AddNewlyCreatedDBObject(LtpTbl, True)
+            Dim NewOid As ObjectId = TypTbl.Add(NewLtp)
+            DocTrn.AddNewlyCreatedDBObject(NewLtp, True)
             DocTrn.Commit()
             Return NewOid
         End Using
