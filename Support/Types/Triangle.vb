@@ -204,10 +204,10 @@ Public Class Triangle
             If Math.Abs(QuaA) < 0.000000000001 Then
                 If Math.Abs(QuaB) > 0.000000000001 Then FacLst.Add(-QuaC / QuaB)
             Else
-                Dim DisVal As Double = QuaB * QuaB - 4 * QuaA * QuaC
-                If DisVal >= 0 Then
-                    FacLst.Add((-QuaB + Math.Sqrt(DisVal)) / (2 * QuaA))
-                    FacLst.Add((-QuaB - Math.Sqrt(DisVal)) / (2 * QuaA))
+                Dim DscVal As Double = QuaB * QuaB - 4 * QuaA * QuaC
+                If DscVal >= 0 Then
+                    FacLst.Add((-QuaB + Math.Sqrt(DscVal)) / (2 * QuaA))
+                    FacLst.Add((-QuaB - Math.Sqrt(DscVal)) / (2 * QuaA))
                 End If
             End If
             For Each EdgFac As Double In FacLst
