@@ -6,7 +6,7 @@ Public Module CloudSupport
         Public S As Byte    'StripNumber(S)
         Public X, Y, Z As Double
         Public I As Short   'Intensity value
-        Public C As Short   'Color value
+        Public C As Short   'Classification value
         Public R, G, B As Byte
     End Structure
 
