@@ -86,18 +86,18 @@ Public Module ExtDataCmds
                         '---------------------------------------------------------------------------
                         '       Set Options for Transferring Values
                         '---------------------------------------------------------------------------
-                        Dim DelOpt As New PromptKeywordOptions(vbCrLf + "DS> Transfer Values: ")
-                        DelOpt.Keywords.Add("Yes")
-                        DelOpt.Keywords.Add("No")
-                        DelOpt.AllowNone = True
-                        DelOpt.Keywords.Default = SupExtRegistry.RegGetValue("MapWorks", sCmd, "TrnVal", "Yes")
-                        Dim DelRes As PromptResult = SupExtEditor.ActEdt.GetKeywords(DelOpt)
-                        If DelRes.Status = PromptStatus.OK Or DelRes.Status = PromptStatus.Keyword Then
+                        Dim TrnOpt As New PromptKeywordOptions(vbCrLf + "DS> Transfer Values: ")
+                        TrnOpt.Keywords.Add("Yes")
+                        TrnOpt.Keywords.Add("No")
+                        TrnOpt.AllowNone = True
+                        TrnOpt.Keywords.Default = SupExtRegistry.RegGetValue("MapWorks", sCmd, "TrnVal", "Yes")
+                        Dim TrnRes As PromptResult = SupExtEditor.ActEdt.GetKeywords(TrnOpt)
+                        If TrnRes.Status = PromptStatus.OK Or TrnRes.Status = PromptStatus.Keyword Then
 
                             '-----------------------------------------------------------------------
                             '       Save Option
                             '-----------------------------------------------------------------------
-                            SupExtRegistry.RegPutValue("MapWorks", sCmd, "TrnVal", DelRes.StringResult)
+                            SupExtRegistry.RegPutValue("MapWorks", sCmd, "TrnVal", TrnRes.StringResult)
 
                             '---------------------------------------------------------------------------
                             '       Extended Values
@@ -115,7 +115,7 @@ Public Module ExtDataCmds
                                 '-----------------------------------------------------------------------
                                 '       Clear Old Values
                                 '-----------------------------------------------------------------------
-                                If DelRes.StringResult = "No" Then
+                                If TrnRes.StringResult = "No" Then
                                     ' This runs only on an explicit "No". An Enter that accepts a
                                     ' saved "Yes" transfers the values.
                                     SupExtDictionary.ClearValues(RowValue)
