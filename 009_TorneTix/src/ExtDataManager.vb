@@ -184,33 +184,33 @@ Public Class ExtDataManager
                             ' Objects without fields add nothing but still advance the progress
                             ' bar.
                             If XdtObj.Count > 0 Then
-                                For Each AtlKvp As KeyValuePair(Of String, String) In XdtObj
+                                For Each XdtKvp As KeyValuePair(Of String, String) In XdtObj
                                     ' .. Legit Value ???
-                                    If IsValid(AtlKvp.Value) Then
-                                        If IsNumeric(AtlKvp.Value) Then
+                                    If IsValid(XdtKvp.Value) Then
+                                        If IsNumeric(XdtKvp.Value) Then
                                             ' .. Loop Through DataGrid
                                             For intCnt As Integer = 0 To WrkGrd.RowCount - 1
                                                 ' Field names match regardless of case.
-                                                If AtlKvp.Key.ToUpper = WrkGrd.Item("_Field", intCnt).Value.ToString.ToUpper Then
+                                                If XdtKvp.Key.ToUpper = WrkGrd.Item("_Field", intCnt).Value.ToString.ToUpper Then
                                                     ' An empty cell converts to 0 through CDbl, so the
                                                     ' first match sets the count to 1.
                                                     WrkGrd.Item(1, intCnt).Value = CDbl(WrkGrd.Item(1, intCnt).Value) + 1 ' .. Count
-                                                    WrkGrd.Item(2, intCnt).Value = CDbl(WrkGrd.Item(2, intCnt).Value) + ToDouble(AtlKvp.Value) ' .. Total
+                                                    WrkGrd.Item(2, intCnt).Value = CDbl(WrkGrd.Item(2, intCnt).Value) + ToDouble(XdtKvp.Value) ' .. Total
                                                     ' Nothing marks an unset minimum, so the first value
                                                     ' seeds it. Maximum at 704 works the same way.
                                                     If WrkGrd.Item(3, intCnt).Value IsNot Nothing Then ' .. Minimum 
-                                                        If ToDouble(AtlKvp.Value) < CDbl(WrkGrd.Item(3, intCnt).Value) Then
-                                                            WrkGrd.Item(3, intCnt).Value = ToDouble(AtlKvp.Value)
+                                                        If ToDouble(XdtKvp.Value) < CDbl(WrkGrd.Item(3, intCnt).Value) Then
+                                                            WrkGrd.Item(3, intCnt).Value = ToDouble(XdtKvp.Value)
                                                         End If
                                                     Else
-                                                        WrkGrd.Item(3, intCnt).Value = ToDouble(AtlKvp.Value)
+                                                        WrkGrd.Item(3, intCnt).Value = ToDouble(XdtKvp.Value)
                                                     End If
                                                     If WrkGrd.Item(4, intCnt).Value IsNot Nothing Then ' .. Maximum
-                                                        If ToDouble(AtlKvp.Value) > CDbl(WrkGrd.Item(4, intCnt).Value) Then
-                                                            WrkGrd.Item(4, intCnt).Value = ToDouble(AtlKvp.Value)
+                                                        If ToDouble(XdtKvp.Value) > CDbl(WrkGrd.Item(4, intCnt).Value) Then
+                                                            WrkGrd.Item(4, intCnt).Value = ToDouble(XdtKvp.Value)
                                                         End If
                                                     Else
-                                                        WrkGrd.Item(4, intCnt).Value = ToDouble(AtlKvp.Value)
+                                                        WrkGrd.Item(4, intCnt).Value = ToDouble(XdtKvp.Value)
                                                     End If
                                                     ' Each field has one row, so the search stops at the
                                                     ' first match.
@@ -511,15 +511,15 @@ Public Class ExtDataManager
                         ' string comparer. For example, "Name", "Area", "Depth" becomes "Area",
                         ' "Depth", "Name".
                         Dim NewXdt As New SortedDictionary(Of String, String)
-                        For Each AtlKvp As KeyValuePair(Of String, String) In XdtObj
-                            NewXdt.Add(AtlKvp.Key, AtlKvp.Value)
+                        For Each XdtKvp As KeyValuePair(Of String, String) In XdtObj
+                            NewXdt.Add(XdtKvp.Key, XdtKvp.Value)
                         Next
 
                         ' The dictionary is refilled in ascending key order from the
                         ' SortedDictionary.
                         XdtObj.Clear()
-                        For Each AtlKvp As KeyValuePair(Of String, String) In NewXdt
-                            XdtObj.Add(AtlKvp.Key, AtlKvp.Value)
+                        For Each XdtKvp As KeyValuePair(Of String, String) In NewXdt
+                            XdtObj.Add(XdtKvp.Key, XdtKvp.Value)
                         Next
 
                         If SupExtEntity.SetExtended(EntObj, XdtObj, "DSMW_XDATA") = True Then
@@ -891,9 +891,9 @@ Public Class ExtDataManager
         ' with repeats dropped.
         For Each AptOne As ObjectId In OidLst
             Dim XdtObj As Dictionary(Of String, String) = SupExtEntity.GetExtended(AptOne.GetObject(OpenMode.ForRead), "DSMW_XDATA")
-            For Each AtlKvp As KeyValuePair(Of String, String) In XdtObj
-                If SupExtStrings.Contains(ExtLst, AtlKvp.Key, True) = False Then
-                    ExtLst.Add(AtlKvp.Key)
+            For Each XdtKvp As KeyValuePair(Of String, String) In XdtObj
+                If SupExtStrings.Contains(ExtLst, XdtKvp.Key, True) = False Then
+                    ExtLst.Add(XdtKvp.Key)
                 End If
             Next
         Next
