@@ -197,7 +197,7 @@ Public Class ExtDataManager
                                                     WrkGrd.Item(1, intCnt).Value = CDbl(WrkGrd.Item(1, intCnt).Value) + 1 ' .. Count
                                                     WrkGrd.Item(2, intCnt).Value = CDbl(WrkGrd.Item(2, intCnt).Value) + ToDouble(XdtKvp.Value) ' .. Total
                                                     ' Nothing marks an unset minimum, so the first value
-                                                    ' seeds it. Maximum at 704 works the same way.
+                                                    ' seeds it. The maximum below works the same way.
                                                     If WrkGrd.Item(3, intCnt).Value IsNot Nothing Then ' .. Minimum 
                                                         If ToDouble(XdtKvp.Value) < CDbl(WrkGrd.Item(3, intCnt).Value) Then
                                                             WrkGrd.Item(3, intCnt).Value = ToDouble(XdtKvp.Value)
