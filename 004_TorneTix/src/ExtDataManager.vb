@@ -129,8 +129,8 @@ Public Class ExtDataManager
 
 
                 Case "Data Analyze"
-                    Dim ColCnt As Integer = FldLst.SelectedItems.Count
-                    If ColCnt > 0 Then
+                    Dim FldCnt As Integer = FldLst.SelectedItems.Count
+                    If FldCnt > 0 Then
                         Dim ColNam() As String = {"Field", "Count", "Total", "Min", "Max", "Average"}
                         ' Columns 1 to 5 are read below by position (Count, Total, Min, Max,
                         ' Average), so the order of ColNam must not change.
@@ -139,8 +139,8 @@ Public Class ExtDataManager
                             WrkGrd.Columns(WrkGrd.ColumnCount - 1).AutoSizeMode = DataGridViewAutoSizeColumnMode.AllCells
                             WrkGrd.Columns(WrkGrd.ColumnCount - 1).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
                         Next
-                        WrkGrd.Rows.Add(ColCnt)
-                        For FldIdx = 0 To ColCnt - 1
+                        WrkGrd.Rows.Add(FldCnt)
+                        For FldIdx = 0 To FldCnt - 1
                             WrkGrd.Item("_Field", FldIdx).Value = FldLst.SelectedItems(FldIdx)
                         Next
 
