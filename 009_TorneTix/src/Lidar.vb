@@ -359,8 +359,8 @@ Public Class LidarWriter
 			SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Packing LAZ File ... ", False)
 			SupGenSystem.DoEvents()
 		End If
-		Dim TxtFil As String = Path.GetTempPath() & "LasZipCli.exe"
-		GenCompression.DecompressFile(My.Application.Info.DirectoryPath & "\SupportExec.bin", Path.GetFileName(TxtFil), Path.GetTempPath)
+		Dim ExeFil As String = Path.GetTempPath() & "LasZipCli.exe"
+		GenCompression.DecompressFile(My.Application.Info.DirectoryPath & "\SupportExec.bin", Path.GetFileName(ExeFil), Path.GetTempPath)
 		' Setup the process to execute the packer
 		Using NewPro As New Process()
 			With NewPro
@@ -368,7 +368,7 @@ Public Class LidarWriter
 				.StartInfo.RedirectStandardOutput = True
 				.StartInfo.CreateNoWindow = True
 				.StartInfo.Arguments = "-i " & SupExtStrings.InQuotes(_TmpFil, Chr(34)) & " -o " & SupExtStrings.InQuotes(LazFil, Chr(34)) & " -iparse " & ColStr
-				.StartInfo.FileName = TxtFil
+				.StartInfo.FileName = ExeFil
 				.Start()
 				.StandardOutput.ReadToEnd()
 				' Blocks until the packer exits.
@@ -382,7 +382,7 @@ Public Class LidarWriter
 		' Remove The Temporary Xyz File
 		File.Delete(_TmpFil)
 		' Remove The Temporary Exe File
-		File.Delete(TxtFil)
+		File.Delete(ExeFil)
 		' The packer's exit code is not read. Success means only that the output file exists.
 		Return File.Exists(LazFil)
 	End Function
@@ -400,8 +400,8 @@ Public Module LidarConverter
 	''' </summary>
 	Public Sub ProcessFile(ByVal SrcFil As String, ByVal TarFil As String)
 		' Create The Conversion Executable
-		Dim TxtFil As String = Path.GetTempPath() & "LasZipCli.exe"
-		GenCompression.DecompressFile(My.Application.Info.DirectoryPath & "\SupportExec.bin", Path.GetFileName(TxtFil), Path.GetTempPath)
+		Dim ExeFil As String = Path.GetTempPath() & "LasZipCli.exe"
+		GenCompression.DecompressFile(My.Application.Info.DirectoryPath & "\SupportExec.bin", Path.GetFileName(ExeFil), Path.GetTempPath)
 		' Setup the process to execute the converter
 		Using NewPro As New Process()
 			With NewPro
@@ -409,14 +409,14 @@ Public Module LidarConverter
 				.StartInfo.RedirectStandardOutput = True
 				.StartInfo.CreateNoWindow = True
 				.StartInfo.Arguments = "-i " & SupExtStrings.InQuotes(SrcFil, Chr(34)) & " -compatible -o " & SupExtStrings.InQuotes(TarFil, Chr(34))
-				.StartInfo.FileName = TxtFil
+				.StartInfo.FileName = ExeFil
 				.Start()
 				.StandardOutput.ReadToEnd()
 				.WaitForExit()
 			End With
 		End Using
 		' Remove The Conversion Executable
-		File.Delete(TxtFil)
+		File.Delete(ExeFil)
 	End Sub
 End Module
 #End Region
