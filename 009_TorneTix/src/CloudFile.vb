@@ -1288,9 +1288,9 @@ Public Class CloudFile : Implements IDisposable
             Case ".MPB"
                 ' The project number in the header comes from the drawing code, converted to
                 ' an integer.
-                Dim TmpPth As String : TmpPth = Project.DwgCodeGet()
+                Dim DwgCod As String : DwgCod = Project.DwgCodeGet()
 
-                Dim PrjNum As Integer : PrjNum = ToInteger(TmpPth)
+                Dim PrjNum As Integer : PrjNum = ToInteger(DwgCod)
 
                 Using FilWrt As BinaryWriter = New BinaryWriter(File.Open(FilNam, FileMode.Create), Encoding.ASCII)
                     ' Always written as MPB02, so intensity, class and colour are kept, as
