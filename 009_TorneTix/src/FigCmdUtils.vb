@@ -561,9 +561,9 @@ Public NotInheritable Class FigCmdUtils
             Echo("Vertex      Offset     Elev Diff")
             For VtxIdx As Integer = 0 To VtxLst.Count - 1
                 Dim VtxPnt As Point3d = VtxLst(VtxIdx).Point
-                Dim OnePnt As Point3d = FltCrv.GetClosestPointTo(New Point3d(VtxPnt.X, VtxPnt.Y, 0), False)
-                Dim TwoPnt As Point3d = TwoCrv.GetPointAtParameter(FltCrv.GetParameterAtPoint(OnePnt))
-                Echo(String.Format("{0,6} {1,12:F3} {2,12:F3}", VtxIdx + 1, SupGenMath.Distance(VtxPnt, OnePnt), TwoPnt.Z - VtxPnt.Z))
+                Dim FltPnt As Point3d = FltCrv.GetClosestPointTo(New Point3d(VtxPnt.X, VtxPnt.Y, 0), False)
+                Dim TwoPnt As Point3d = TwoCrv.GetPointAtParameter(FltCrv.GetParameterAtPoint(FltPnt))
+                Echo(String.Format("{0,6} {1,12:F3} {2,12:F3}", VtxIdx + 1, SupGenMath.Distance(VtxPnt, FltPnt), TwoPnt.Z - VtxPnt.Z))
             Next
             Trans.Commit()
         End Using
