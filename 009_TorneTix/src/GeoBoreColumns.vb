@@ -49,8 +49,8 @@ Public Class GeoBoreColumns
             Using Trans As Transaction = ActDbs.TransactionManager.StartTransaction
 
                 Dim MspRec As BlockTableRecord = ModelSpace(ActDbs, OpenMode.ForWrite)
-                Dim MspOid As ObjectId = ActDbs.BlockTableId
-                Dim BlkTbl As BlockTable = MspOid.GetObject(OpenMode.ForWrite)
+                Dim TblOid As ObjectId = ActDbs.BlockTableId
+                Dim BlkTbl As BlockTable = TblOid.GetObject(OpenMode.ForWrite)
 
                 For SeqRow As Integer = 0 To SeqGrd.RowCount - 2
 
