@@ -146,14 +146,14 @@ Public Class GeoBoreColumns
 
                         Next
 
-                        Dim ColMax As Double = BorData.Rows(Hole).Item("Thick")
+                        Dim SgmThk As Double = BorData.Rows(Hole).Item("Thick")
 
                         If IsValid(PatFil) Then
 
                             Dim PntLst As New List(Of Point3d)
                             PntLst.Add(New Point3d(MinCol, HilDepth, 0))
-                            PntLst.Add(New Point3d(MinCol, HilDepth - ColMax, 0))
-                            PntLst.Add(New Point3d(MaxCol, HilDepth - ColMax, 0))
+                            PntLst.Add(New Point3d(MinCol, HilDepth - SgmThk, 0))
+                            PntLst.Add(New Point3d(MaxCol, HilDepth - SgmThk, 0))
                             PntLst.Add(New Point3d(MaxCol, HilDepth, 0))
                             Dim HatEnt As Hatch = AddHatch(BlkRec, PntLst, PatFil, PatSca, PatRot, False, False)
 
@@ -164,7 +164,7 @@ Public Class GeoBoreColumns
 
                         ' Strata are stacked downward in the row order of BorData, each lowering
                         ' the running depth by its thickness.
-                        HilDepth -= ColMax
+                        HilDepth -= SgmThk
 
                     Next
 
@@ -179,12 +179,12 @@ Public Class GeoBoreColumns
 
                     For Hole As Integer = 0 To BorData.Rows.Count - 1
 
-                        Dim ColMax As Double = BorData.Rows(Hole).Item("Thick")
-                        CorDep -= ColMax
+                        Dim SgmThk As Double = BorData.Rows(Hole).Item("Thick")
+                        CorDep -= SgmThk
 
                         ' Only strata at least LabMin thick get a label, and only when some fields
                         ' were chosen.
-                        If ColMax >= LabMin.Tag AndAlso Fields.Count > 0 Then
+                        If SgmThk >= LabMin.Tag AndAlso Fields.Count > 0 Then
 
                             Dim MtxStr As String = ""
 
@@ -198,7 +198,7 @@ Public Class GeoBoreColumns
                             Dim MtxOfs = MaxCol + (LblSiz.Tag * 1.5)
                             ' Labels sit at the middle of each stratum. With collar 100 and the
                             ' first thickness 4, CorDep becomes 96 and the label goes at 98.
-                            Dim MtxPnt As New Point3d(MtxOfs, CorDep + (ColMax / 2), 0)
+                            Dim MtxPnt As New Point3d(MtxOfs, CorDep + (SgmThk / 2), 0)
                             Dim MtxOid As ObjectId = AddMtext(BlkRec, MtxPnt, 0, AttachmentPoint.MiddleLeft,
                                 LabSty & MtxStr)
 
