@@ -548,26 +548,26 @@ Partial Public Class GeoBoreImport
                       ' Both strings are converted numerically. Depth 2 and Bottom 5.5 give 3.5.
                       SgmThk = EndDep - BgnDep
                       Dim GeoCod As String = GeoSgm.Item(GinCod.Text).ToString : If GeoCod.Length = 0 Then GeoCod = "???"
-                      Dim GeoStr As String = ""
+                      Dim GeoDes As String = ""
                       ' The description comes from the chosen field. If none is chosen, it comes
                       ' from the code strata table when exactly one code matches. Otherwise it
                       ' becomes "NO DESCRIPTION".
                       If GinDes.Text.Length > 0 Then
-                        GeoStr = GeoSgm.Item(GinDes.Text)
+                        GeoDes = GeoSgm.Item(GinDes.Text)
                       Else
                         If StrTbl IsNot Nothing Then
                           Dim DesRow As DataRow() = StrTbl.Select("Code = " & "'" & GeoCod & "'")
-                          If DesRow.Length = 1 Then GeoStr = DesRow(0).Item("Strata")
+                          If DesRow.Length = 1 Then GeoDes = DesRow(0).Item("Strata")
                         End If
                       End If
-                      If GeoStr.Length = 0 Then GeoStr = "NO DESCRIPTION"
-                      Dim GeoDes As String = "" : If GinStr.Text.Length > 0 Then GeoDes = GeoSgm.Item(GinStr.Text)
+                      If GeoDes.Length = 0 Then GeoDes = "NO DESCRIPTION"
+                      Dim GeoStr As String = "" : If GinStr.Text.Length > 0 Then GeoStr = GeoSgm.Item(GinStr.Text)
                       Dim GeoCom As String = "" : If GinCom.Text.Length > 0 Then GeoCom = GeoSgm.Item(GinCom.Text)
                       Dim BreSgm As DataRow = BreSit.NewRow
                       BreSgm.Item("Code") = GeoCod
-                      BreSgm.Item("Description") = GeoStr
+                      BreSgm.Item("Description") = GeoDes
                       BreSgm.Item("Thick") = SgmThk : BreSgm.Item("Depth") = Trk + SgmThk : BreSgm.Item("Elevation") = Trz - SgmThk
-                      BreSgm.Item("Strata") = GeoDes : BreSgm.Item("Split") = ""
+                      BreSgm.Item("Strata") = GeoStr : BreSgm.Item("Split") = ""
                       BreSgm.Item("Comment") = GeoCom
                       BreSit.Rows.Add(BreSgm) : Trk = Trk + SgmThk : Trz = Trz - SgmThk
                     End If
