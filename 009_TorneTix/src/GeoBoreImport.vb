@@ -326,7 +326,7 @@ Partial Public Class GeoBoreImport
     Dim Sts As Boolean = False
     Dim AgsFil As String = AgsDbs.Text
     If AgsFil.Length > 0 Then
-      Dim Cas As String = "" : Dim Lyr As New List(Of String)
+      Dim Cas As String = "" : Dim LinLst As New List(Of String)
       Using AgsStm As New IO.StreamReader(AgsFil, System.Text.Encoding.Default)
         While AgsStm.Peek >= 0
           Dim Lin As String = AgsStm.ReadLine
@@ -334,14 +334,14 @@ Partial Public Class GeoBoreImport
             ' A raw line whose predecessor ended in a comma is appended to the last record, which
             ' rejoins records split across physical lines. Cas holds the previous raw line, not
             ' the joined record.
-            If Cas.EndsWith(",") Then Lyr(Lyr.Count - 1) = Lyr(Lyr.Count - 1) & Lin Else Lyr.Add(Lin)
+            If Cas.EndsWith(",") Then LinLst(LinLst.Count - 1) = LinLst(LinLst.Count - 1) & Lin Else LinLst.Add(Lin)
             Cas = Lin
           End If
         End While
         AgsStm.Close()
       End Using
       Dim LynTxt As New List(Of String)
-      For Each LynStr As String In Lyr
+      For Each LynStr As String In LinLst
         ' Quoted fields are turned into broken-bar separated fields. The quote-comma-quote
         ' sequence becomes ¦ and any remaining quotes are dropped, so "HOLE_ID","BH1" becomes
         ' HOLE_ID¦BH1. A comma inside a value survives this step.
@@ -361,11 +361,11 @@ Partial Public Class GeoBoreImport
           End If
         End If
       Next
-      Lyr.Clear() : Lyr.AddRange(LynTxt.ToArray)
+      LinLst.Clear() : LinLst.AddRange(LynTxt.ToArray)
       Dim HdrAbr As String = "" : Dim HdrHld As New DataTable
       Dim HdrHlt As New DataTable : Dim HdrHlg As New DataTable
-      For Itr As Integer = 0 To Lyr.Count - 1
-        Dim LinStr As String = Lyr.Item(Itr)
+      For Itr As Integer = 0 To LinLst.Count - 1
+        Dim LinStr As String = LinLst.Item(Itr)
         ' A line with no ¦ is taken as a group heading, and its stars are stripped to name the
         ' group. Within a group, the first ¦ line gives the column names, with * and ? removed,
         ' and later lines become rows. Only the ABBR, HOLE and GEOL groups are kept.
