@@ -362,7 +362,7 @@ Partial Public Class GeoBoreImport
         End If
       Next
       LinLst.Clear() : LinLst.AddRange(LynTxt.ToArray)
-      Dim HdrAbr As String = "" : Dim HdrHld As New DataTable
+      Dim HdrAbr As String = "" : Dim HdrAbt As New DataTable
       Dim HdrHlt As New DataTable : Dim HdrHlg As New DataTable
       For Itr As Integer = 0 To LinLst.Count - 1
         Dim LinStr As String = LinLst.Item(Itr)
@@ -375,10 +375,10 @@ Partial Public Class GeoBoreImport
           Dim ColLst As New List(Of String)(LinStr.Split("¦"c))
           Select Case HdrAbr.ToUpper
             Case "ABBR"
-              If HdrHld.Columns.Count = 0 Then
-                For Each ValCol As String In ColLst : ValCol = ValCol.Replace("*", "").Replace("?", "") : HdrHld.Columns.Add(ValCol) : Next
+              If HdrAbt.Columns.Count = 0 Then
+                For Each ValCol As String In ColLst : ValCol = ValCol.Replace("*", "").Replace("?", "") : HdrAbt.Columns.Add(ValCol) : Next
               Else
-                Dim RowNew As DataRow = HdrHld.Rows.Add()
+                Dim RowNew As DataRow = HdrAbt.Rows.Add()
                 For ItrVal As Integer = 0 To ColLst.Count - 1 : RowNew(ItrVal) = ColLst.Item(ItrVal) : Next
               End If
             Case "HOLE"
@@ -426,7 +426,7 @@ Partial Public Class GeoBoreImport
               BreSgm.Item("Code") = GeoSgm.Item("GEOL_LEG")
               ' The abbreviation description is used only when exactly one ABBR_CODE matches. With
               ' no match or several, GEOL_GEOL is used.
-              Dim GeoDes() As DataRow = If(HdrHld.Columns.Contains("ABBR_CODE"), HdrHld.Select("ABBR_CODE = '" & GeoSgm("GEOL_LEG") & "'"), New DataRow() {})
+              Dim GeoDes() As DataRow = If(HdrAbt.Columns.Contains("ABBR_CODE"), HdrAbt.Select("ABBR_CODE = '" & GeoSgm("GEOL_LEG") & "'"), New DataRow() {})
               If GeoDes.Length = 1 Then
                 BreSgm.Item("Description") = GeoDes(0).Item("ABBR_DESC")
               Else
