@@ -301,11 +301,11 @@ Module GeoBoreSupport
                 Dim VersRead As cpVersionId
                 Dim Head20 As cp20Header
                 Dim Rec20 As cp20Record
-                Dim VerNum As Integer = FreeFile()
+                Dim FilNum As Integer = FreeFile()
                 ' version 2.0 file
-                FileOpen(VerNum, FilNam, Microsoft.VisualBasic.OpenMode.Binary)
-                FileGet(VerNum, VersRead)
-                FileGet(VerNum, Head20)
+                FileOpen(FilNum, FilNam, Microsoft.VisualBasic.OpenMode.Binary)
+                FileGet(FilNum, VersRead)
+                FileGet(FilNum, Head20)
                 HdrDic.Add("Name", Head20.Core.TrimEnd)
                 HdrDic.Add("North", Head20.North.ToString)
                 HdrDic.Add("East", Head20.East.ToString)
@@ -319,9 +319,9 @@ Module GeoBoreSupport
                 Dim QulTyp As String = ""
                 ' The first pass over the records only totals the quality fields, then the
                 ' position is restored so the second pass rereads the same records.
-                Dim CurPos As Integer = Seek(VerNum)
+                Dim CurPos As Integer = Seek(FilNum)
                 For i = 1 To Head20.Items
-                    FileGet(VerNum, Rec20)
+                    FileGet(FilNum, Rec20)
                     QulTyp &= Rec20.Qtype.Trim
                     TotMoi += Rec20.Moist
                     TotAsh += Rec20.Ash
@@ -331,7 +331,7 @@ Module GeoBoreSupport
                     TotPar += Rec20.Pa
                     TotSdi += Rec20.Sdi
                 Next
-                Seek(VerNum, CurPos)
+                Seek(FilNum, CurPos)
                 ' set up data table
                 Dim ColStr As String = "Code¦Description¦Thick¦Depth¦Elevation¦Strata¦Comment"
                 ' QualType is added when at least one record has a non-blank quality type.
@@ -354,7 +354,7 @@ Module GeoBoreSupport
                 Next
                 ' get the string records
                 For j = 1 To Head20.Items
-                    FileGet(VerNum, Rec20)
+                    FileGet(FilNum, Rec20)
                     Dim NewRow As DataRow = HolDat.NewRow
                     NewRow.Item("Code") = Rec20.Tcd.Trim
                     NewRow.Item("Description") = Rec20.Des.Trim
@@ -374,7 +374,7 @@ Module GeoBoreSupport
                     NewRow.Item("*") = Rec20.Mark.ToString
                     HolDat.Rows.Add(NewRow)
                 Next
-                FileClose(VerNum)
+                FileClose(FilNum)
                 Status = True
             Case "3.0"
                 Using StrRdr As New StreamReader(FilNam, System.Text.Encoding.Default)
