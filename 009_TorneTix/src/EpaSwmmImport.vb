@@ -87,7 +87,7 @@ Public Class EpaSwmmImport
                ' Establish the label text template...
 
                Dim LabTxt As String = LabTpl.Text
-               Dim PgnLbl As GE.Point3d = New GE.Point3d
+               Dim DasPnt As GE.Point3d = New GE.Point3d
 
                LabTxt = LabTxt.Replace("<Name>", Gon.Key)
 
@@ -135,7 +135,7 @@ Public Class EpaSwmmImport
                            ' coordinates.
                            If DasDic.ContainsKey(DasNam) AndAlso CrdDic.ContainsKey(DasDic(DasNam)) Then
 
-                              PgnLbl = CrdDic(DasDic(DasNam))
+                              DasPnt = CrdDic(DasDic(DasNam))
 
                            End If
 
@@ -151,14 +151,14 @@ Public Class EpaSwmmImport
 
                Dim PgcPnt As GE.Point3d = Centroid(Gon.Value, SupExtPoint3d.CentroidMethod.AlwaysInside)
 
-               ' If there is a valid label point add a connector...
+               ' If there is a valid drain node point add a connector...
 
-               If SupExtPoint3d.IsValid(PgnLbl) Then
+               If SupExtPoint3d.IsValid(DasPnt) Then
 
                   Dim DasPts As New List(Of GE.Point3d)(2)
 
                   DasPts.Add(PgcPnt)
-                  DasPts.Add(PgnLbl)
+                  DasPts.Add(DasPnt)
 
                   Dim DasPln As DS.Polyline = AddLwPolyline(MsId, DasPts, Nothing)
 
