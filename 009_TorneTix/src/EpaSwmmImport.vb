@@ -449,7 +449,7 @@ Public Class EpaSwmmImport
 
                            ' Set up the data columns...
 
-                           Dim FldNmList As New List(Of String)(HdrLst(HdrLst.Count - 1).Split(CChar(" ")))
+                           Dim DshLst As New List(Of String)(HdrLst(HdrLst.Count - 1).Split(CChar(" ")))
                            Dim TblNam As String = TypKey.Replace("[", "").Replace("]", "")
                            Dim TblDat As Data.DataTable = DatSet.Tables.Add(TblNam)
 
@@ -460,13 +460,13 @@ Public Class EpaSwmmImport
                            Dim NamSta As Integer = 0
                            Dim NamEnd As Integer = 0
 
-                           For Each FldNam As String In FldNmList
+                           For Each DshRun As String In DshLst
 
                               Dim ColNam As String = ""
 
                               ' Get the column width...
 
-                              NamEnd = NamSta + FldNam.Length
+                              NamEnd = NamSta + DshRun.Length
 
                               ' Identify the columns...
 
