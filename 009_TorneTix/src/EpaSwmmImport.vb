@@ -315,14 +315,14 @@ Public Class EpaSwmmImport
 
                ' Generate the symbol marker...
 
-               Dim CrdMrk As DS.ObjectId = GeoMarker.Add(New GeoMarker.MarkerData With {
+               Dim SymMrk As DS.ObjectId = GeoMarker.Add(New GeoMarker.MarkerData With {
                                                          .InsPnt = SymPnt.Value,
                                                          .TxtStr = SymPnt.Key,
                                                          .NotStr = ""})
 
                ' Assign the layer id...
 
-               CType(CrdMrk.GetObject(DS.OpenMode.ForWrite), DS.Entity).LayerId = SymLay
+               CType(SymMrk.GetObject(DS.OpenMode.ForWrite), DS.Entity).LayerId = SymLay
 
             Next
 
