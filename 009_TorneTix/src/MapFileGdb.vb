@@ -452,9 +452,9 @@ Public Class MapFileGdb
             ExtDic.Add(DrwLyr, DwgEnt.GeometricExtents)
           Else
             ' Extents3d is a structure, so the copy is widened and must be written back.
-            Dim BlkExt As Extents3d = ExtDic(DrwLyr)
-            BlkExt.AddExtents(DwgEnt.GeometricExtents())
-            ExtDic(DrwLyr) = BlkExt
+            Dim LyrExt As Extents3d = ExtDic(DrwLyr)
+            LyrExt.AddExtents(DwgEnt.GeometricExtents())
+            ExtDic(DrwLyr) = LyrExt
           End If
         Next
 
