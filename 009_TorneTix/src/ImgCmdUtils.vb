@@ -348,7 +348,7 @@ Public Module ImgCmdUtils
                             ' 50 becomes "map (50%).jpg". The original file is left untouched.
                             Dim NewName As String = NewPath & "\" & NewFile & " (" & XpcRes.Value & "%)" & NewExts
 
-                            Dim Extent As Point3d
+                            Dim CrnPnt As Point3d
                             Using OrgImg As Bitmap = SupExtImage.LoadByStream(ImgDef.SourceFileName)
 
                                 Dim NewWdt As Integer = OrgImg.Width * Shrink
@@ -372,10 +372,10 @@ Public Module ImgCmdUtils
                             ImgDef.SourceFileName = NewName
                             ImgDef.Load()
 
-                            Extent = Corners(ImgRas)(0)
+                            CrnPnt = Corners(ImgRas)(0)
                             ' Scaling about corner 0 keeps that corner fixed, so the
                             ' lower-resolution image covers the same drawing area as before.
-                            ImgRas.TransformBy(Matrix3d.Scaling(Shrink, Extent))
+                            ImgRas.TransformBy(Matrix3d.Scaling(Shrink, CrnPnt))
 
                     End Select
                 End If
