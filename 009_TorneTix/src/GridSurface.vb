@@ -30,7 +30,7 @@ Public Class GridSurface
     Private _ElvDat(,) As Double
 
     Private _ValSur As Boolean
-    Private _PmtStr As Boolean
+    Private _ShoPmt As Boolean
 
     ''' <summary>
     ''' Returned by ElevationAt for a point off the grid or in a cell with a null corner.
@@ -59,7 +59,7 @@ Public Class GridSurface
         _ElvDat = New Double(-1, -1) {}
 
         _ValSur = False
-        _PmtStr = True
+        _ShoPmt = True
     End Sub
 
     ''' <summary>
@@ -533,7 +533,7 @@ Public Class GridSurface
 
                 If SubDic.Contains(KeyNam) AndAlso DatTyp = "EMB" Then
                     Dim BldDay As Date = Now
-                    If _PmtStr Then
+                    If _ShoPmt Then
                         EchoString(ActEdt, "DS> Reading GRID from Drawing ... ", False)
                     End If
 
@@ -579,7 +579,7 @@ Public Class GridSurface
                         If Not HdrOnl Then _ValSur = True
                     End Using
 
-                    If _PmtStr Then
+                    If _ShoPmt Then
                         EchoString(ActEdt, "DS> Reading GRID from Drawing ... " & Now.Subtract(BldDay).TotalSeconds.ToString("0.000") & " Seconds.", True)
                     End If
                     RetVal = True

@@ -33,7 +33,7 @@ Public Class TinSurface
     Private _LnkFil As String
 
     ''' <summary>
-    ''' _UsePrg gates contour progress and messages, and _PmtStr gates messages in Build and
+    ''' _UsePrg gates contour progress and messages, and _ShoPmt gates messages in Build and
     ''' LoadTin.
     ''' </summary>
     Private _UsePrg As Boolean
@@ -42,7 +42,7 @@ Public Class TinSurface
     ''' statistics require it.
     ''' </summary>
     Private _ValSur As Boolean
-    Private _PmtStr As Boolean
+    Private _ShoPmt As Boolean
 
     ''' <summary>
     ''' Each tagged ring is applied in turn to the surface as already clipped. Key 1 keeps only
@@ -294,7 +294,7 @@ Public Class TinSurface
         If _PntLst.Count > 2 Then
             Dim MesDay As Date = Now
 
-            If _PmtStr Then
+            If _ShoPmt Then
                 EchoString(ActEdt, "DS> FastMesh Triangulation ... ", False)
                 DoEvents()
             End If
@@ -319,7 +319,7 @@ Public Class TinSurface
                 _TriLst.Add(NewTri)
             Next SrcTri
 
-            If _PmtStr Then
+            If _ShoPmt Then
                 EchoString(ActEdt, "DS> FastMesh Triangulation ... " & Now.Subtract(MesDay).TotalSeconds.ToString("0.000 Seconds"), True)
                 DoEvents()
             End If
@@ -1102,7 +1102,7 @@ Public Class TinSurface
                     ' READ ALL OF THE GEOMETRY DATA
                     ' SET HEADER INFO
                     Dim BldDay As Date = Now
-                    If _PmtStr Then
+                    If _ShoPmt Then
                         EchoString(ActEdt, "DS> Reading TIN from Drawing ... ", False)
                     End If
 
@@ -1253,7 +1253,7 @@ Public Class TinSurface
 
                     ' SET FLAG
                     Dim TotTim As String = Now.Subtract(BldDay).TotalSeconds.ToString("0.000")
-                    If _PmtStr Then
+                    If _ShoPmt Then
                         EchoString(ActEdt, "DS> Reading TIN from Drawing ... " & TotTim & " Seconds.", True)
                     End If
                     RetVal = True
@@ -1324,7 +1324,7 @@ Public Class TinSurface
 
         _UsePrg = True
         _ValSur = False
-        _PmtStr = True
+        _ShoPmt = True
 
     End Sub
 
@@ -1353,7 +1353,7 @@ Public Class TinSurface
 
         _UsePrg = True
         _ValSur = False
-        _PmtStr = True
+        _ShoPmt = True
 
         ' CALL SUB THAT ACTUALLY CONVERTS DATA
         LoadTin(SurKey, False)
@@ -1659,7 +1659,7 @@ Public Class TinSurface
     ''' of this setting.
     ''' </summary>
     Public Sub ShowPrompt(ByVal ShoPmt As Boolean)
-        _PmtStr = ShoPmt
+        _ShoPmt = ShoPmt
 
     End Sub
 
