@@ -413,7 +413,7 @@ Public Class AppXmlImport
             For Each xPars As XmlNode In xParss
               ' The Parcels container name prefixes each parcel name with a space: container
               ' "Block A" and parcel "12" give "Block A 12".
-              Dim parSfx As String = SupGenXmlFile.TryFetch(xPars.Attributes, "name")
+              Dim parPfx As String = SupGenXmlFile.TryFetch(xPars.Attributes, "name")
               Dim xPars2 As XmlNodeList = xPars.SelectNodes(".//lx:Parcel", nspMgr)
               For Each xPar As XmlNode In xPars2
 
@@ -481,7 +481,7 @@ Public Class AppXmlImport
                 ' The prefixed parcel name is tested against parNams, which holds existing parcel
                 ' names plus the combined names added below. A match swaps the bare name for a
                 ' DateTimeKey, still prefixed.
-                parNam = parSfx & " " & IIf(parNams.Contains((parSfx & " " & parNam).ToUpper), SupExtDateTime.DateTimeKey(Nothing), parNam)
+                parNam = parPfx & " " & IIf(parNams.Contains((parPfx & " " & parNam).ToUpper), SupExtDateTime.DateTimeKey(Nothing), parNam)
 
                 Dim parDes As String = SupGenXmlFile.TryFetch(xPar.Attributes, "desc")
                 Parcels.AddByName(parNam, parDes)
