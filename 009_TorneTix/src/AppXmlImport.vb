@@ -535,7 +535,7 @@ Public Class AppXmlImport
                 If xDef.Attributes("surfType").Value = "TIN" Then
 
                   '-------------create lists to hold points and triangles--------
-                  Dim pCount As Integer = 0
+                  Dim pntId As Integer = 0
                   ' tinPrs maps each point id in the file to its zero-based position in tinPts,
                   ' because Faces name points by file id. Ids 101, 102, 103 become 0, 1, 2, so a
                   ' face "103 101 102" becomes triangle 2, 0, 1.
@@ -544,9 +544,9 @@ Public Class AppXmlImport
                   For Each xPt As XmlNode In xPts
                     ' The id attribute is converted to Integer. A non-numeric id throws here, and
                     ' a repeated id throws at tinPrs.Add.
-                    pCount = xPt.Attributes.GetNamedItem("id").Value
+                    pntId = xPt.Attributes.GetNamedItem("id").Value
                     tinPts.Add(SupGenConvert.Str2P3D(xPt.InnerText, "NEZ"))
-                    tinPrs.Add(pCount, tinPts.Count - 1)
+                    tinPrs.Add(pntId, tinPts.Count - 1)
                   Next
                   Dim tinTriangles As New List(Of TinSupport.TinTriangle)
                   Dim xFaces As XmlNode = xDef.SelectSingleNode(".//lx:Faces", nspMgr)
