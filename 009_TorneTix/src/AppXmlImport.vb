@@ -208,16 +208,16 @@ Public Class AppXmlImport
                 Next
 
                 '-------------select alignment----------------------------------------
-                Dim dimLin As New Polyline
-                dimLin.SetDatabaseDefaults()
-                dimLin.LayerId = iLayId
+                Dim aliPln As New Polyline
+                aliPln.SetDatabaseDefaults()
+                aliPln.LayerId = iLayId
                 For iVrt = 0 To vrts.Count - 1
                   Dim otPnt As Point3d = vrts.Item(iVrt).Point
                   Dim otBlg As Double = vrts.Item(iVrt).Bulge
-                  dimLin.AddVertexAt(iVrt, SupExtPoint3d.To2D(otPnt), otBlg, 0, 0)
+                  aliPln.AddVertexAt(iVrt, SupExtPoint3d.To2D(otPnt), otBlg, 0, 0)
                 Next
-                msBtr.AppendEntity(dimLin)
-                _tr.AddNewlyCreatedDBObject(dimLin, True)
+                msBtr.AppendEntity(aliPln)
+                _tr.AddNewlyCreatedDBObject(aliPln, True)
 
                 '-------------set Info Extension-------------------------------------
                 Dim algInf As New Alignments.AlignInfo
@@ -227,8 +227,8 @@ Public Class AppXmlImport
                 algInf.AliNam = IIf(aliNams.Contains(aliNam.ToUpper), SupExtDateTime.DateTimeKey(Nothing), aliNam)
                 algInf.AliDes = xAlin.Attributes.GetNamedItem("desc").Value
                 algInf.BegSta = xAlin.Attributes.GetNamedItem("staStart").Value
-                ' dimLin has been appended above, so its ObjectId is already valid here.
-                algInf.HorOid = dimLin.ObjectId
+                ' aliPln has been appended above, so its ObjectId is already valid here.
+                algInf.HorOid = aliPln.ObjectId
                 Alignments.SetInfo(algInf)
                 ' The name from the file is recorded, not its substitute, so a later alignment
                 ' with the same file name also receives a key.
