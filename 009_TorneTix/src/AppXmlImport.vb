@@ -430,16 +430,16 @@ Public Class AppXmlImport
                   ' Both ends are resolved through pntRef only when neither Start nor End holds
                   ' coordinates. If one end is valid, the parsed values are kept.
                   If Not SupExtPoint3d.IsValid(vSta) AndAlso Not SupExtPoint3d.IsValid(vEnd) Then
-                    Dim xStas As XmlNodeList = xCur.ChildNodes
-                    For Each xSta2 As XmlNode In xStas
-                      Select Case xSta2.Name
+                    Dim xChds As XmlNodeList = xCur.ChildNodes
+                    For Each xChd As XmlNode In xChds
+                      Select Case xChd.Name
                         Case "Start"
-                          Dim staRef As String = xSta2.Attributes.GetNamedItem("pntRef").Value
+                          Dim staRef As String = xChd.Attributes.GetNamedItem("pntRef").Value
                           ' The lookup is by point name in pnts, which is filled only when Points
                           ' is checked, so parcels given only by pntRef need that option.
                           vSta = pnts(PointList.IndexOf(pnts, staRef)).Location
                         Case "End"
-                          Dim endRef As String = xSta2.Attributes.GetNamedItem("pntRef").Value
+                          Dim endRef As String = xChd.Attributes.GetNamedItem("pntRef").Value
                           vEnd = pnts(PointList.IndexOf(pnts, endRef)).Location
                       End Select
                     Next
