@@ -422,7 +422,7 @@ Public Class MapFileGdb
           Select Case ObjTyp
             Case "BlockREeference"
               Dim BlkRef As BlockReference = DwgEnt
-              Dim BlkTbl As BlockTableRecord = CType(BlkRef.BlockTableRecord.GetObject(OpenMode.ForRead), BlockTableRecord)
+              Dim BlkRec As BlockTableRecord = CType(BlkRef.BlockTableRecord.GetObject(OpenMode.ForRead), BlockTableRecord)
               DrwLyr = DrwLyr & "_BI"
             Case "Circle"
               ' ** Circle
