@@ -482,9 +482,9 @@ Public Module ImgCmdUtils
 
             Case "Make"
                 ' Create world files for the images inserted in this drawing
-                Dim DrxDcw As Database = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
+                Dim DocDbs As Database = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
 
-                Dim ImgDct As ObjectId = RasterImageDef.GetImageDictionary(DrxDcw)
+                Dim ImgDct As ObjectId = RasterImageDef.GetImageDictionary(DocDbs)
                 If ImgDct.IsValid Then
                     Dim AltMsg As String = "DS> Important: World files automatically written to the image folder ..."
                     ActEdt.WriteMessage(vbCrLf & AltMsg & vbCr)
@@ -501,7 +501,7 @@ Public Module ImgCmdUtils
                 If SelRes.Status <> PromptStatus.OK Then Exit Sub
 
                 Dim WrlCnt As Integer = 0
-                Using DbsTrn As Transaction = DrxDcw.TransactionManager.StartTransaction
+                Using DbsTrn As Transaction = DocDbs.TransactionManager.StartTransaction
                     For Each RefIdd As ObjectId In SelRes.Value.GetObjectIds
                         Dim ImgRas As RasterImage = DbsTrn.GetObject(RefIdd, OpenMode.ForRead)
                         Dim ImgDef As RasterImageDef = DbsTrn.GetObject(ImgRas.ImageDefId, OpenMode.ForRead, True)
