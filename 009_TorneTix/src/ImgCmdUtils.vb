@@ -623,13 +623,13 @@ DrawTile:
 
     End Sub
 
-    Private Sub PropItemPost(ByRef PrcBmp As Bitmap, ByVal PrpIdx As Integer, ByVal PrpTyp As Integer, ByVal PrpLen As Integer, _
+    Private Sub PropItemPost(ByRef PrcBmp As Bitmap, ByVal PrpTag As Integer, ByVal PrpTyp As Integer, ByVal PrpLen As Integer, _
                              ByVal SetVal As String, Optional ByVal AddAbs As Boolean = True)
         Dim PrpFnd As Boolean = False
         Dim PrpVal As Imaging.PropertyItem = Nothing
 
         For Each PrpItm As Imaging.PropertyItem In PrcBmp.PropertyItems
-            If PrpItm.Id = PrpIdx Then
+            If PrpItm.Id = PrpTag Then
                 PrpVal = PrpItm
                 PrpFnd = True
                 Exit For
@@ -642,7 +642,7 @@ DrawTile:
             PrpVal = GetType(Imaging.PropertyItem).GetConstructor(Reflection.BindingFlags.Instance Or _
                 Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic, Nothing, _
                 New Type() {}, Nothing).Invoke(Nothing)
-            PrpVal.Id = PrpIdx
+            PrpVal.Id = PrpTag
             PrpVal.Type = PrpTyp
             PrpVal.Len = PrpLen
             Dim PrpWrk(PrpVal.Len - 1) As Byte
