@@ -422,7 +422,7 @@ Public Module ImgCmdUtils
                     If WrlPrm.Count = 6 Then
 
                         ' Create a new drawing for the image
-                        Dim NewPrj As String = ImgFil.Replace(Path.GetExtension(ImgFil), ".dwg")
+                        Dim NewDwg As String = ImgFil.Replace(Path.GetExtension(ImgFil), ".dwg")
                         ' The new database is created with default contents and is not opened as a
                         ' document, so it is only saved to disk.
                         Using NewDbs As New Database(True, False)
@@ -438,7 +438,7 @@ Public Module ImgCmdUtils
                             End Using
 
                             NewDbs.ZoomExtents
-                            NewDbs.SaveAs(NewPrj, DwgVersion.Current)
+                            NewDbs.SaveAs(NewDwg, DwgVersion.Current)
 
                         End Using
                         WldCnt += 1
