@@ -39,20 +39,20 @@ Partial Public Class ParLegWriter
         If BndPln.Closed = True Then
             BndSrc &= " " & AreaParse(BndPln.Area, VarDic("EndTpl"))
         End If
-        Dim rtfStr As String = ""
-        rtfStr &= "<html><body>"
+        Dim htmStr As String = ""
+        htmStr &= "<html><body>"
         ' HeaderFooter copies whatever the closure labels hold right now, so they have to be
         ' filled before this runs.
-        rtfStr &= "<p>" & HeaderFooter(VarDic("Header")) & "</p>"
+        htmStr &= "<p>" & HeaderFooter(VarDic("Header")) & "</p>"
         ' ParNam must not be Nothing. An empty name just drops the centered title paragraph.
         If ParNam.Length > 0 Then
-            rtfStr &= "<p align=center><b>" & ParNam & "</b></p>"
+            htmStr &= "<p align=center><b>" & ParNam & "</b></p>"
         End If
-        rtfStr &= "<p>" & RecSrc & "</p>"
-        rtfStr &= "<p>" & BndSrc & "</p>"
-        rtfStr &= "<p>" & HeaderFooter(VarDic("Footer")) & "</p>"
-        rtfStr &= "</body></html>"
-        SetEditorContent(rtfStr)
+        htmStr &= "<p>" & RecSrc & "</p>"
+        htmStr &= "<p>" & BndSrc & "</p>"
+        htmStr &= "<p>" & HeaderFooter(VarDic("Footer")) & "</p>"
+        htmStr &= "</body></html>"
+        SetEditorContent(htmStr)
     End Sub
     Private Sub SetEditorContent(ByVal UseStr As String)
         ' IsInit stays True while the box is rebuilt, so the font combo handlers skip
