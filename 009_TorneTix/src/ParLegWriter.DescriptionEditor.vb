@@ -386,7 +386,7 @@ Partial Public Class ParLegWriter
             End If
         End Using
     End Sub
-    Private Sub RtfUnd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrUdl.Click
+    Private Sub RtfUdl_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrUdl.Click
         RtbChangeStyle(FontStyle.Underline)
     End Sub
     Private Sub TbrAcd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles TbrAcd.Click
