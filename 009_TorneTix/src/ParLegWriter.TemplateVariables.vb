@@ -325,15 +325,15 @@ Partial Public Class ParLegWriter
         ' for bold select
         If SetRtb.SelectionFont IsNot Nothing Then
             Dim OldFont As Font = SetRtb.SelectionFont
-            Dim NewFont As FontStyle
+            Dim NewStyle As FontStyle
             If SetRtb.SelectionFont.Bold Then ' Check if selection is Bold
-                NewFont = FontStyle.Regular
+                NewStyle = FontStyle.Regular
             Else
-                NewFont = FontStyle.Bold
+                NewStyle = FontStyle.Bold
             End If
             ' The new font carries a single style, so making text bold drops any italic or
             ' underline it had. The italic and underline handlers behave the same way.
-            SetRtb.SelectionFont = New Font(OldFont.FontFamily, OldFont.Size, NewFont)
+            SetRtb.SelectionFont = New Font(OldFont.FontFamily, OldFont.Size, NewStyle)
         End If
     End Sub
 
@@ -349,13 +349,13 @@ Partial Public Class ParLegWriter
         ' for italic select
         If SetRtb.SelectionFont IsNot Nothing Then
             Dim OldFont As Font = SetRtb.SelectionFont
-            Dim NewFont As FontStyle
+            Dim NewStyle As FontStyle
             If SetRtb.SelectionFont.Italic Then ' Check if selection is Italic
-                NewFont = FontStyle.Regular
+                NewStyle = FontStyle.Regular
             Else
-                NewFont = FontStyle.Italic
+                NewStyle = FontStyle.Italic
             End If
-            SetRtb.SelectionFont = New Font(OldFont.FontFamily, OldFont.Size, NewFont)
+            SetRtb.SelectionFont = New Font(OldFont.FontFamily, OldFont.Size, NewStyle)
         End If
     End Sub
 
@@ -371,13 +371,13 @@ Partial Public Class ParLegWriter
         ' for underline select
         If SetRtb.SelectionFont IsNot Nothing Then
             Dim OldFont As Font = SetRtb.SelectionFont
-            Dim NewFont As FontStyle
+            Dim NewStyle As FontStyle
             If SetRtb.SelectionFont.Underline Then ' Check if selection is Underline
-                NewFont = FontStyle.Regular
+                NewStyle = FontStyle.Regular
             Else
-                NewFont = FontStyle.Underline
+                NewStyle = FontStyle.Underline
             End If
-            SetRtb.SelectionFont = New Font(OldFont.FontFamily, OldFont.Size, NewFont)
+            SetRtb.SelectionFont = New Font(OldFont.FontFamily, OldFont.Size, NewStyle)
         End If
     End Sub
 
