@@ -214,9 +214,9 @@ Partial Public Class ParLegWriter
                     VarDic("EndTpl") = VarDic("BndEnd")
 
                     VarDic("BegTpl") = AreaParse(BndPln.Area, VarDic("BegTpl"))
-                    Dim BndTpl As String = Poly2String(BndPln, True)
-                    BndTpl += " " & AreaParse(BndPln.Area, VarDic("EndTpl"))
-                    ActTpl += BndTpl & ControlChars.NewLine & ControlChars.NewLine
+                    Dim BndSrc As String = Poly2String(BndPln, True)
+                    BndSrc += " " & AreaParse(BndPln.Area, VarDic("EndTpl"))
+                    ActTpl += BndSrc & ControlChars.NewLine & ControlChars.NewLine
                 End If
                 ProgressBump(ActEdt)
             Next
