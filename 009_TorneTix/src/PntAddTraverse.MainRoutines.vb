@@ -254,7 +254,7 @@ Partial Public Class PntAddTraverse
         Dim ShtCod As String                'Short Code {SP,TR,SS,CP,FO}
         Dim AngTyp As String                'Angle Type {DD,DM,DMS,AZ,NE,SE,SW,NW,AL,AR}
         Dim StoPnt As String                'Stored Point
-        Dim LstBrg As String                'Back Bearing or Azimuth
+        Dim BakPnt As String                'Back Point
         Dim LstVAg As String                'Back Vertical Angle
         Dim TrgDis As String                'Target Distance {Target-Last}
         Dim LstDis As Double                'Last Distance
@@ -344,8 +344,8 @@ Partial Public Class PntAddTraverse
                                     ' "E".
                                     TrgAzi = Brg2Az(Strings.Left(AngTyp, 1) & Trim(WrkGrd.Item("HorAng", Q).Value) & Strings.Right(AngTyp, 1))
                                 Case "AL", "AR", "DL", "DR"
-                                    LstBrg = Trim(WrkGrd.Item("BakPnt", Q).Value)
-                                    CurPtr = PointList.IndexOf(TrvPts, LstBrg)
+                                    BakPnt = Trim(WrkGrd.Item("BakPnt", Q).Value)
+                                    CurPtr = PointList.IndexOf(TrvPts, BakPnt)
                                     If CurPtr = -1 Then
                                         PntTkn = False
                                     Else
