@@ -221,7 +221,7 @@ Partial Public Class PntAddTraverse
     ''' </summary>
     Private Sub CoordCalc(Optional Flag As Integer = 0)
 
-        Dim TrgLoc As Point3d
+        Dim BakLoc As Point3d
 
         ' The scale is parsed once here. A non-numeric scale throws before any row is computed.
         DisScl.Tag = CDbl(DisScl.Text)
@@ -352,8 +352,8 @@ Partial Public Class PntAddTraverse
                                         ' X is easting and Y is northing. This gives the back
                                         ' azimuth from the occupied point to the backsight point.
                                         Dim PtmPnt As New Point3d(LstEas, LstNor, 0.0)
-                                        TrgLoc = TrvPts(CurPtr).Location
-                                        LstAzi = Azimuth(PtmPnt, TrgLoc)
+                                        BakLoc = TrvPts(CurPtr).Location
+                                        LstAzi = Azimuth(PtmPnt, BakLoc)
                                         LstAng = Dms2DD(Trim(WrkGrd.Item("HorAng", Q).Value))
                                         Select Case AngTyp
                                             Case "AL"
