@@ -351,9 +351,9 @@ Partial Public Class PntAddTraverse
                                     Else
                                         ' X is easting and Y is northing. This gives the back
                                         ' azimuth from the occupied point to the backsight point.
-                                        Dim PtmPnt As New Point3d(LstEas, LstNor, 0.0)
+                                        Dim OccLoc As New Point3d(LstEas, LstNor, 0.0)
                                         BakLoc = TrvPts(CurPtr).Location
-                                        LstAzi = Azimuth(PtmPnt, BakLoc)
+                                        LstAzi = Azimuth(OccLoc, BakLoc)
                                         LstAng = Dms2DD(Trim(WrkGrd.Item("HorAng", Q).Value))
                                         Select Case AngTyp
                                             Case "AL"
