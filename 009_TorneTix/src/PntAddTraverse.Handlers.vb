@@ -355,14 +355,14 @@ Partial Public Class PntAddTraverse
                     CloAzi.Text = FmtDmsAng(Azimuth(closLoc, compLoc), 0)
                     CloErr.Text = Format(Distance(closLoc, compLoc, False), FormatStr(6, False))
                     CloDis.Text = Format(myLen, FormatStr(3, False))
-                    Dim myBse As Double = Distance(closLoc, compLoc, False)
+                    Dim myErr As Double = Distance(closLoc, compLoc, False)
                     ' A zero misclosure would divide by zero, so it is reported as "1/Infinity"
                     ' instead.
-                    If myBse > 0.0 Then
+                    If myErr > 0.0 Then
                         ' The precision ratio is the total leg length over the linear misclosure.
                         ' For example, 2,500 of traverse with a 0.05 misclosure gives 50,000,
                         ' shown as "1/50,000".
-                        Dim myRat As Double = myLen / myBse
+                        Dim myRat As Double = myLen / myErr
                         If myRat > 1000000.0 Then
                             CloRat.Text = "1/1,000,000+"
                         Else
