@@ -671,7 +671,7 @@ Partial Public Class PntAddTraverse
                 End Using
 
             Case "SDR"          ' SDR File
-                Dim Prism As String = ""
+                Dim BakPnt As String = ""
                 Dim PrzDist As Double
                 Dim TargHt As Double
                 Dim chkLeica As String = ""
@@ -691,7 +691,7 @@ Partial Public Class PntAddTraverse
                                     ' 09 row until the next such line.
                                     Case "02" : PrzDist = SupExtStrings.ToDouble(Line.Substring(38, 10).Trim)
                                     Case "03" : TargHt = SupExtStrings.ToDouble(Line.Substring(4).Trim)
-                                    Case "07" : Prism = Line.Substring(8, 4).Trim
+                                    Case "07" : BakPnt = Line.Substring(8, 4).Trim
                                     Case "08"
                                         Dim Pnt = Line.Substring(4, 4).Trim
                                         Dim CntrDist = SupExtStrings.ToDouble(Line.Substring(8, 10).Trim)
@@ -718,7 +718,7 @@ Partial Public Class PntAddTraverse
                                         ' 09 lines are de-duplicated on the target name LnRPts,
                                         ' not on the station Pnt.
                                         If LeicaPnts.Contains(LnRPts) = False Then
-                                            WrkGrd.Rows.Add(New Object() {True, Pnt, "SS", "AR", Prism, dea, dnn, Dam, PrzDist, TargHt, LnRPts, "", "", "", "", "", "", Descript})
+                                            WrkGrd.Rows.Add(New Object() {True, Pnt, "SS", "AR", BakPnt, dea, dnn, Dam, PrzDist, TargHt, LnRPts, "", "", "", "", "", "", Descript})
                                             LeicaPnts.Add(LnRPts)
                                         End If
                                 End Select
@@ -730,7 +730,7 @@ Partial Public Class PntAddTraverse
                                 Select Case Line.Substring(0, 2)
                                     Case "02" : PrzDist = SupExtStrings.ToDouble(Line.Substring(68, 16).Trim)
                                     Case "03" : TargHt = SupExtStrings.ToDouble(Line.Substring(4).Trim)
-                                    Case "07" : Prism = Line.Substring(20, 16).Trim
+                                    Case "07" : BakPnt = Line.Substring(20, 16).Trim
                                     Case "08"
                                         Dim Pnt = Line.Substring(4, 16).Trim
                                         Dim CntrDist = SupExtStrings.ToDouble(Line.Substring(20, 16).Trim)
@@ -751,7 +751,7 @@ Partial Public Class PntAddTraverse
                                         Dim LnRPts = Line.Substring(20, 16).Trim
 
                                         If LeicaPnts.Contains(LnRPts) = False Then
-                                            WrkGrd.Rows.Add(New Object() {True, Pnt, "SS", "AR", Prism, dea, dnn, Dam, PrzDist, TargHt, LnRPts, "", "", "", "", "", "", Descript})
+                                            WrkGrd.Rows.Add(New Object() {True, Pnt, "SS", "AR", BakPnt, dea, dnn, Dam, PrzDist, TargHt, LnRPts, "", "", "", "", "", "", Descript})
                                             LeicaPnts.Add(LnRPts)
                                         End If
                                 End Select
