@@ -672,7 +672,7 @@ Partial Public Class PntAddTraverse
 
             Case "SDR"          ' SDR File
                 Dim BakPnt As String = ""
-                Dim PrzDist As Double
+                Dim InsHgt As Double
                 Dim TargHt As Double
                 Dim chkLeica As String = ""
                 Dim LeicaPnts As New List(Of String)
@@ -689,7 +689,7 @@ Partial Public Class PntAddTraverse
                                 Select Case Line.Substring(0, 2)
                                     ' The 02, 03 and 07 lines set values carried into every later
                                     ' 09 row until the next such line.
-                                    Case "02" : PrzDist = SupExtStrings.ToDouble(Line.Substring(38, 10).Trim)
+                                    Case "02" : InsHgt = SupExtStrings.ToDouble(Line.Substring(38, 10).Trim)
                                     Case "03" : TargHt = SupExtStrings.ToDouble(Line.Substring(4).Trim)
                                     Case "07" : BakPnt = Line.Substring(8, 4).Trim
                                     Case "08"
@@ -718,7 +718,7 @@ Partial Public Class PntAddTraverse
                                         ' 09 lines are de-duplicated on the target name LnRPts,
                                         ' not on the station Pnt.
                                         If LeicaPnts.Contains(LnRPts) = False Then
-                                            WrkGrd.Rows.Add(New Object() {True, Pnt, "SS", "AR", BakPnt, dea, dnn, Dam, PrzDist, TargHt, LnRPts, "", "", "", "", "", "", Descript})
+                                            WrkGrd.Rows.Add(New Object() {True, Pnt, "SS", "AR", BakPnt, dea, dnn, Dam, InsHgt, TargHt, LnRPts, "", "", "", "", "", "", Descript})
                                             LeicaPnts.Add(LnRPts)
                                         End If
                                 End Select
@@ -728,7 +728,7 @@ Partial Public Class PntAddTraverse
                             Do While reader.Peek >= 0
                                 Line = reader.ReadLine.Trim
                                 Select Case Line.Substring(0, 2)
-                                    Case "02" : PrzDist = SupExtStrings.ToDouble(Line.Substring(68, 16).Trim)
+                                    Case "02" : InsHgt = SupExtStrings.ToDouble(Line.Substring(68, 16).Trim)
                                     Case "03" : TargHt = SupExtStrings.ToDouble(Line.Substring(4).Trim)
                                     Case "07" : BakPnt = Line.Substring(20, 16).Trim
                                     Case "08"
@@ -751,7 +751,7 @@ Partial Public Class PntAddTraverse
                                         Dim LnRPts = Line.Substring(20, 16).Trim
 
                                         If LeicaPnts.Contains(LnRPts) = False Then
-                                            WrkGrd.Rows.Add(New Object() {True, Pnt, "SS", "AR", BakPnt, dea, dnn, Dam, PrzDist, TargHt, LnRPts, "", "", "", "", "", "", Descript})
+                                            WrkGrd.Rows.Add(New Object() {True, Pnt, "SS", "AR", BakPnt, dea, dnn, Dam, InsHgt, TargHt, LnRPts, "", "", "", "", "", "", Descript})
                                             LeicaPnts.Add(LnRPts)
                                         End If
                                 End Select
