@@ -162,9 +162,9 @@ Partial Public Class ParLegWriter
             Dim TmpStr As String = CStr(RegGetValue("MapWorks", "LegWrtCfg", KVP.Key, TmpDic(KVP.Key)))
 
             ' make template upgrade updates here when necessary... typically change keywords in verb.template dictionary to mask property names
-            ' If this is fixing template strings that hold properties remove it the next time the template changes. Use ValPosNeg in the property - 4/22/18
-            TmpStr = TmpStr.Replace("[Azimuth]", "[NorAzi]") ' fix for upgrade from earlier version to new symbol use. 4-18-16
-            TmpStr = TmpStr.Replace("[ChordAzi]", "[ChordNor]") ' fix for existing templates when new symbols were used. 1-16-20
+            ' If this is fixing template strings that hold properties remove it the next time the template changes. Use ValPosNeg in the property
+            TmpStr = TmpStr.Replace("[Azimuth]", "[NorAzi]") ' fix for upgrade from earlier version to new symbol use.
+            TmpStr = TmpStr.Replace("[ChordAzi]", "[ChordNor]") ' fix for existing templates when new symbols were used.
 
             ' The two renames above run on every value, numeric ones included. They must match the
             ' same pair in VariablesImport.
@@ -206,8 +206,8 @@ Partial Public Class ParLegWriter
                 ' one.
                 Dim KeyStr As String = TmpLst(IdxNum + 0).Trim.Replace("*", "") ' Trim the carriage returns and asterisks
                 Dim ValStr As String = TmpLst(IdxNum + 1)
-                ValStr = ValStr.Replace("[Azimuth]", "[NorAzi]") ' fix for upgrade from earlier version to new symbol use. 4-18-16
-                ValStr = ValStr.Replace("[ChordAzi]", "[ChordNor]") ' fix for existing templates when new symbols were used. 1-16-20
+                ValStr = ValStr.Replace("[Azimuth]", "[NorAzi]") ' fix for upgrade from earlier version to new symbol use.
+                ValStr = ValStr.Replace("[ChordAzi]", "[ChordNor]") ' fix for existing templates when new symbols were used.
                 ' Keys that VariablesInit did not create are ignored.
                 If VarDic.ContainsKey(KeyStr) = True Then
                     Dim TypStr As String = SplitLast(VarDic(KeyStr).GetType.ToString, "")
