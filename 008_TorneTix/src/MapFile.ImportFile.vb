@@ -1665,7 +1665,7 @@ Partial Public Class MapFile
                                     Dim Rotat As Boolean
                                     Dim Radius As Double
                                     Dim StpPnt As Point3d
-                                    Dim Northn As Point3d
+                                    Dim EndPnt As Point3d
                                     For Each NodAttrb As XmlNode In NodSide.Attributes
                                         Select Case NodAttrb.Name.ToUpper
                                             Case "ROT" : Rotat = IIf(NodAttrb.Value.ToUpper = "CW", True, False)
@@ -1678,7 +1678,7 @@ Partial Public Class MapFile
                                         Select Case NodPoint.Name.ToUpper
                                             Case "START" : StpPnt = SupGenConvert.Str2P3D(NodPoint.InnerText, "NEZ")
                                             Case "CENTER" : CenPnt = SupGenConvert.Str2P3D(NodPoint.InnerText, "NEZ")
-                                            Case "END" : Northn = SupGenConvert.Str2P3D(NodPoint.InnerText, "NEZ")
+                                            Case "END" : EndPnt = SupGenConvert.Str2P3D(NodPoint.InnerText, "NEZ")
                                         End Select
                                     Next
                                     Dim Sdes As Arc = Nothing
@@ -1689,9 +1689,9 @@ Partial Public Class MapFile
                                     ' as end. Any rot value other than "cw" is taken as
                                     ' counter-clockwise.
                                     If Rotat Then
-                                        Sdes = New Arc(CenPnt, Norm, Radius, SupGenMath.AngleMath(CenPnt, Northn), SupGenMath.AngleMath(CenPnt, StpPnt))
+                                        Sdes = New Arc(CenPnt, Norm, Radius, SupGenMath.AngleMath(CenPnt, EndPnt), SupGenMath.AngleMath(CenPnt, StpPnt))
                                     Else
-                                        Sdes = New Arc(CenPnt, Norm, Radius, SupGenMath.AngleMath(CenPnt, StpPnt), SupGenMath.AngleMath(CenPnt, Northn))
+                                        Sdes = New Arc(CenPnt, Norm, Radius, SupGenMath.AngleMath(CenPnt, StpPnt), SupGenMath.AngleMath(CenPnt, EndPnt))
                                     End If
                                     Sdes.SetDatabaseDefaults()
                                     Sdes.LayerId = HolLyr
@@ -1747,7 +1747,7 @@ Partial Public Class MapFile
                                     Dim Rotat As Boolean
                                     Dim Radius As Double
                                     Dim StpPnt As Point3d
-                                    Dim Northn As Point3d
+                                    Dim EndPnt As Point3d
                                     For Each NodAttrb As XmlNode In NodSide.Attributes
                                         Select Case NodAttrb.Name.ToUpper
                                             Case "ROT" : Rotat = IIf(NodAttrb.Value.ToUpper = "CW", True, False)
@@ -1758,15 +1758,15 @@ Partial Public Class MapFile
                                         Select Case NodPoint.Name.ToUpper
                                             Case "START" : StpPnt = SupGenConvert.Str2P3D(NodPoint.InnerText, "NEZ")
                                             Case "CENTER" : CenPnt = SupGenConvert.Str2P3D(NodPoint.InnerText, "NEZ")
-                                            Case "END" : Northn = SupGenConvert.Str2P3D(NodPoint.InnerText, "NEZ")
+                                            Case "END" : EndPnt = SupGenConvert.Str2P3D(NodPoint.InnerText, "NEZ")
                                         End Select
                                     Next
                                     Dim Sdes As Arc = Nothing
                                     Dim Norm As New Vector3d(0.0, 0.0, 1.0)
                                     If Rotat Then
-                                        Sdes = New Arc(CenPnt, Norm, Radius, SupGenMath.AngleMath(CenPnt, Northn), SupGenMath.AngleMath(CenPnt, StpPnt))
+                                        Sdes = New Arc(CenPnt, Norm, Radius, SupGenMath.AngleMath(CenPnt, EndPnt), SupGenMath.AngleMath(CenPnt, StpPnt))
                                     Else
-                                        Sdes = New Arc(CenPnt, Norm, Radius, SupGenMath.AngleMath(CenPnt, StpPnt), SupGenMath.AngleMath(CenPnt, Northn))
+                                        Sdes = New Arc(CenPnt, Norm, Radius, SupGenMath.AngleMath(CenPnt, StpPnt), SupGenMath.AngleMath(CenPnt, EndPnt))
                                     End If
                                     Sdes.SetDatabaseDefaults()
                                     _EntLst.Add(Sdes)
