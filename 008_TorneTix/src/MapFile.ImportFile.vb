@@ -1706,8 +1706,8 @@ Partial Public Class MapFile
 
                 Dim XParcels As XmlNodeList = XmlRoot.SelectNodes(".//lx:Parcels", XmlNamMng)
                 For Each CurNods As XmlNode In XParcels
-                    Dim XAlignmen As XmlNodeList = CurNods.SelectNodes(".//lx:Parcel", XmlNamMng)
-                    For Each CurNod As XmlNode In XAlignmen
+                    Dim XParcel As XmlNodeList = CurNods.SelectNodes(".//lx:Parcel", XmlNamMng)
+                    For Each CurNod As XmlNode In XParcel
                         Dim XCodGeom As XmlNode = CurNod.SelectSingleNode(".//lx:CoordGeom", XmlNamMng)
 
                         Dim ParNam As String = CurNod.Attributes.GetNamedItem("name").Value
