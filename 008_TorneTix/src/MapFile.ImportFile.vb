@@ -1825,10 +1825,10 @@ Partial Public Class MapFile
                                 ' The / gives a Double, which Visual Basic rounds rather than
                                 ' truncates when it is stored in an Integer. For example, 9 tokens
                                 ' give 3 points and 7 tokens give 2.
-                                Dim LinQty As Integer = (UBound(ArrBreaks) + 1) / 3
+                                Dim PntQty As Integer = (UBound(ArrBreaks) + 1) / 3
                                 Dim PntLst As New List(Of Point3d)
                                 ' --- North East Elev X Y Z 
-                                For k As Integer = 1 To LinQty
+                                For k As Integer = 1 To PntQty
                                     ' Triplets are northing, easting, elevation, so the Point3d
                                     ' below swaps the first two to give X = easting and Y =
                                     ' northing.
@@ -1851,10 +1851,10 @@ Partial Public Class MapFile
                             For Each BoundLin As XmlNode In XBounds
                                 ' --- Each line has its own data in XmlNode.InnerText
                                 Dim ArrBreaks() As String = BoundLin.InnerText.Trim.Split(" ")
-                                Dim LinQty As Integer = (UBound(ArrBreaks) + 1) / 3
+                                Dim PntQty As Integer = (UBound(ArrBreaks) + 1) / 3
                                 Dim PntLst As New List(Of Point3d)
                                 ' --- North East Elevation X Y Z 
-                                For k As Integer = 1 To LinQty
+                                For k As Integer = 1 To PntQty
                                     Dim Nrth As Double = ArrBreaks(k * 3 - 3)
                                     Dim East As Double = ArrBreaks(k * 3 - 2)
                                     Dim Elev As Double = IIf(UBound(ArrBreaks) > 1, CDbl(ArrBreaks(k * 3 - 1)), 0.0)
@@ -1874,9 +1874,9 @@ Partial Public Class MapFile
                             For Each DataLin As XmlNode In XPnts2
                                 ' --- Each line has its own data in XmlNode.InnerText
                                 Dim ArrBreaks() As String = DataLin.InnerText.Trim.Split(" ")
-                                Dim LinQty As Integer = (UBound(ArrBreaks) + 1) / 3
+                                Dim PntQty As Integer = (UBound(ArrBreaks) + 1) / 3
                                 ' --- North East Elevation X Y Z 
-                                For k As Integer = 1 To LinQty
+                                For k As Integer = 1 To PntQty
                                     Dim Nrth As Double = ArrBreaks(k * 3 - 3)
                                     Dim East As Double = ArrBreaks(k * 3 - 2)
                                     Dim Elev As Double = IIf(UBound(ArrBreaks) > 1, CDbl(ArrBreaks(k * 3 - 1)), 0.0)
