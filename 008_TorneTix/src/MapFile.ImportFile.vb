@@ -1481,7 +1481,7 @@ Partial Public Class MapFile
                     ' entities.
                     If WrkStr.ToUpper.StartsWith("POLYLINE") Then
                         ' --- POLYLINE,0,0,00,
-                        Dim LayNum As Integer = 7   ' --- 7=WHITE
+                        Dim ClrIdx As Integer = 7   ' --- 7=WHITE
                         Dim PntLst As New List(Of Point3d)
                         ' Lines end in CR LF, CR or LF.
                         Dim WrkArr() As String = WrkStr.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
@@ -1508,13 +1508,13 @@ Partial Public Class MapFile
                                         Next
                                         Prim.Elevation = PntLst(0).Z
                                         Prim.LayerId = _CurLay
-                                        Prim.ColorIndex = LayNum
+                                        Prim.ColorIndex = ClrIdx
                                         _EntLst.Add(Prim)
                                     Else
                                         Dim Prim As New Polyline3d(Poly3dType.SimplePoly, SupExtPntCollection.ToCollection(PntLst), False)
                                         Prim.SetDatabaseDefaults()
                                         Prim.LayerId = _CurLay
-                                        Prim.ColorIndex = LayNum
+                                        Prim.ColorIndex = ClrIdx
                                         _EntLst.Add(Prim)
                                     End If
                                     PntLst.Clear()
@@ -1524,7 +1524,7 @@ Partial Public Class MapFile
                                     ' The second header field is the color index for the next
                                     ' string; for example, POLYLINE,3,0,00, colors it 3. A blank
                                     ' line keeps the current color.
-                                    LayNum = SupExtStrings.ToInteger(TmpArr(1))
+                                    ClrIdx = SupExtStrings.ToInteger(TmpArr(1))
                                     PntLst.Clear()
                                 End If
                             Else
