@@ -1648,18 +1648,18 @@ Partial Public Class MapFile
                             ' qualified names, so prefixed elements do not match.
                             Select Case NodSide.Name
                                 Case "Line"
-                                    Dim CurPoly As New Line
-                                    CurPoly.LayerId = HolLyr
-                                    CurPoly.ColorIndex = 256
+                                    Dim CurLin As New Line
+                                    CurLin.LayerId = HolLyr
+                                    CurLin.ColorIndex = 256
                                     For Each DetNode As XmlNode In NodSide.ChildNodes
                                         Select Case DetNode.Name.ToUpper
                                             ' NEZ gives the text order as northing, easting,
                                             ' elevation, which is how LandXML writes points.
-                                            Case "START" : CurPoly.StartPoint = SupGenConvert.Str2P3D(DetNode.InnerText, "NEZ")
-                                            Case "END" : CurPoly.EndPoint = SupGenConvert.Str2P3D(DetNode.InnerText, "NEZ")
+                                            Case "START" : CurLin.StartPoint = SupGenConvert.Str2P3D(DetNode.InnerText, "NEZ")
+                                            Case "END" : CurLin.EndPoint = SupGenConvert.Str2P3D(DetNode.InnerText, "NEZ")
                                         End Select
                                     Next
-                                    _EntLst.Add(CurPoly)
+                                    _EntLst.Add(CurLin)
                                 Case "Curve"
                                     Dim CenPnt As Point3d
                                     Dim Rotat As Boolean
@@ -1734,14 +1734,14 @@ Partial Public Class MapFile
                         For Each NodSide As XmlNode In CodGeoms
                             Select Case NodSide.Name
                                 Case "Line"
-                                    Dim CurPoly As New Line
+                                    Dim CurLin As New Line
                                     For Each DetNode As XmlNode In NodSide.ChildNodes
                                         Select Case DetNode.Name.ToUpper
-                                            Case "START" : CurPoly.StartPoint = SupGenConvert.Str2P3D(DetNode.InnerText, "NEZ")
-                                            Case "END" : CurPoly.EndPoint = SupGenConvert.Str2P3D(DetNode.InnerText, "NEZ")
+                                            Case "START" : CurLin.StartPoint = SupGenConvert.Str2P3D(DetNode.InnerText, "NEZ")
+                                            Case "END" : CurLin.EndPoint = SupGenConvert.Str2P3D(DetNode.InnerText, "NEZ")
                                         End Select
                                     Next
-                                    _EntLst.Add(CurPoly)
+                                    _EntLst.Add(CurLin)
                                 Case "Curve"
                                     Dim CenPnt As Point3d
                                     Dim Rotat As Boolean
