@@ -309,10 +309,10 @@ Public Module Parcels
 
     Dim ORdic As DBDictionary = ActDbs.GroupDictionaryId.GetObject(OpenMode.ForRead)
     For Each ObRcrd As DictionaryEntry In ORdic
-      Dim NewGrp As Group = ObRcrd.Value.GetObject(OpenMode.ForRead)
+      Dim MyGrp As Group = ObRcrd.Value.GetObject(OpenMode.ForRead)
       ' Keys keep the full name, preface included.
-      If NewGrp.Name.ToUpper.StartsWith(ParPre) Then
-        Dictionary.Add(NewGrp.Name, ObRcrd.Value)
+      If MyGrp.Name.ToUpper.StartsWith(ParPre) Then
+        Dictionary.Add(MyGrp.Name, ObRcrd.Value)
       End If
     Next
 
@@ -449,11 +449,11 @@ Public Module Parcels
 
     Dim ORdic As DBDictionary = ActDbs.GroupDictionaryId.GetObject(OpenMode.ForRead)
     For Each ObRcrd As DictionaryEntry In ORdic
-      Dim NewGrp As Group = ParTra.GetObject(ObRcrd.Value, OpenMode.ForRead)
-      If NewGrp.Name.ToUpper.StartsWith(ParPre) Then
+      Dim MyGrp As Group = ParTra.GetObject(ObRcrd.Value, OpenMode.ForRead)
+      If MyGrp.Name.ToUpper.StartsWith(ParPre) Then
         ' The names returned have the preface removed and are sorted numerically, then
         ' alphabetically.
-        List.Add(NewGrp.Name.Substring(5))
+        List.Add(MyGrp.Name.Substring(5))
       End If
     Next
 
