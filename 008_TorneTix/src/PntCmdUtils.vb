@@ -451,10 +451,10 @@ Public Module PntCmdUtils
             If PNToption.ValPik Then
               Dim SndPoint As Points.PickPoint = Points.SelectPoint("DS> Second Point:", PNToption.PntLoc)
               If SndPoint.ValPik Then
-                Dim LftPoint As Points.PickPoint = Points.SelectPoint("DS> Third Point:", SndPoint.PntLoc)
-                If LftPoint.ValPik Then
+                Dim ThdPoint As Points.PickPoint = Points.SelectPoint("DS> Third Point:", SndPoint.PntLoc)
+                If ThdPoint.ValPik Then
                   ' The arc runs from the first pick, through the second, to the third.
-                  Dim ACTArch As New CircularArc3d(PNToption.PntLoc, SndPoint.PntLoc, LftPoint.PntLoc)
+                  Dim ACTArch As New CircularArc3d(PNToption.PntLoc, SndPoint.PntLoc, ThdPoint.PntLoc)
                   Dim NewArcs As Arc = SupExtBlockRec.AddArc(ACTMspc, ACTArch)
                 End If
               End If
