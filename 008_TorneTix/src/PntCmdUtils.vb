@@ -670,10 +670,10 @@ Public Module PntCmdUtils
                                                                       "RelOpt", "Grade")
               Dim PntSnap As Points.PickPoint = Points.SelectPoint("DS> Reference Point:", Nothing)
               If PntSnap.ValPik Then
-                Dim ReDO As Boolean = False
+                Dim RelDone As Boolean = False
                 ' A keyword only switches the mode and asks again. A value applies the change and
                 ' exits, Cancel exits, and any other status repeats the prompt.
-                While Not ReDO
+                While Not RelDone
                   'Collect Modifying Value
                   Dim MODprompt As String = ""
                   Select Case VrtOper
@@ -714,9 +714,9 @@ Public Module PntCmdUtils
                         Call Points.SetElevation(ACTPnty, NewElev)
                       End If
                     Next
-                    ReDO = True
+                    RelDone = True
                   ElseIf ValuResult.Status = PromptStatus.Cancel Then
-                    ReDO = True
+                    RelDone = True
                   End If
                 End While
               End If
