@@ -885,7 +885,7 @@ Public Module PntCmdUtils
     Dim DftImFl As String = SupExtEditor.FullName(SupExtEditor.ActEdt)
     Dim DftPath As String = IO.Path.GetDirectoryName(SupExtEditor.FullName(SupExtEditor.ActEdt))
     'KYW=Bmp,Gif,Jpg,Png,Tif; Default=Jpg
-    Dim DftImEx As String = SupExtRegistry.RegGetValue("MapWorks", Locker,
+    Dim DftImFo As String = SupExtRegistry.RegGetValue("MapWorks", Locker,
                                                              "ImgFol", DftPath)
     Dim DftImTp As String = SupExtRegistry.RegGetValue("MapWorks", Locker,
                                                              "ImgExt", "Jpg")
@@ -910,7 +910,7 @@ Public Module PntCmdUtils
     While Not RDOnce
       'Evaluate Option
       SupExtEditor.EchoString(SupExtEditor.ActEdt, String.Format("DS> Regex: {0}, Relative: {1}, Extension: {2}, Type: {3}", DftRegx, DftPthr, DftImTp, DftUsTp), True)
-      SupExtEditor.EchoString(SupExtEditor.ActEdt, String.Format("DS> Folder: {0}", DftImEx), True)
+      SupExtEditor.EchoString(SupExtEditor.ActEdt, String.Format("DS> Folder: {0}", DftImFo), True)
       Dim KYWresult As PromptResult = SupExtEditor.ActEdt.GetKeywords(KYWoptions)
       If KYWresult.Status = PromptStatus.OK Then
         Select Case KYWresult.StringResult.ToUpper
@@ -933,10 +933,10 @@ Public Module PntCmdUtils
               With FldrBrws
                 .Description = "Select Image Folder"
                 .ShowNewFolderButton = False
-                .SelectedPath = DftImEx
+                .SelectedPath = DftImFo
                 Dim PathRslt As System.Windows.Forms.DialogResult = .ShowDialog()
                 If PathRslt = System.Windows.Forms.DialogResult.OK Then
-                  DftImEx = .SelectedPath
+                  DftImFo = .SelectedPath
                 End If
               End With
             End Using
@@ -963,7 +963,7 @@ Public Module PntCmdUtils
         End Select
       ElseIf KYWresult.Status = PromptStatus.None Then
         'Save the Values
-        Call SupExtRegistry.RegPutValue("MapWorks", Locker, "ImgFol", DftImEx)
+        Call SupExtRegistry.RegPutValue("MapWorks", Locker, "ImgFol", DftImFo)
         Call SupExtRegistry.RegPutValue("MapWorks", Locker, "ImgExt", DftImTp)
         Call SupExtRegistry.RegPutValue("MapWorks", Locker, "RegStr", DftRegx)
         Call SupExtRegistry.RegPutValue("MapWorks", Locker, "RelPth", DftPthr)
@@ -979,7 +979,7 @@ Public Module PntCmdUtils
               ' "<folder>\1234.jpg". An empty match skips the point without a message.
               Dim ImgString As String = Regex.Match(SCHString, DftRegx).ToString
               If SupExtStrings.IsValid(ImgString) Then
-                Dim FulAImag As String = DftImEx & "\" & ImgString & "." & DftImTp.ToLower
+                Dim FulAImag As String = DftImFo & "\" & ImgString & "." & DftImTp.ToLower
                 If IO.File.Exists(FulAImag) Then
                   Dim ACTNpath As String = FulAImag
                   Dim ACTOId As ObjectId = ACTPnty.ObjectId
