@@ -882,7 +882,7 @@ Public Module PntCmdUtils
     'Define Routine Locker
     Dim Locker As String = "PntHypDes"
     'Define Operation Defaults
-    Dim DftImFl As String = SupExtEditor.FullName(SupExtEditor.ActEdt)
+    Dim DftDwFl As String = SupExtEditor.FullName(SupExtEditor.ActEdt)
     Dim DftPath As String = IO.Path.GetDirectoryName(SupExtEditor.FullName(SupExtEditor.ActEdt))
     'KYW=Bmp,Gif,Jpg,Png,Tif; Default=Jpg
     Dim DftImFo As String = SupExtRegistry.RegGetValue("MapWorks", Locker,
@@ -986,7 +986,7 @@ Public Module PntCmdUtils
                   Dim ACTEntt As Entity = CType(ACTOId.GetObject(OpenMode.ForWrite), Entity)
                   ' The relative path is computed from the drawing's full file name, so the
                   ' drawing must have a file name for this to resolve.
-                  If DftPthr.ToUpper = "YES" Then ACTNpath = SupGenSystem.GetRelativePath(DftImFl, ACTNpath)
+                  If DftPthr.ToUpper = "YES" Then ACTNpath = SupGenSystem.GetRelativePath(DftDwFl, ACTNpath)
                   Using ACTLinks As HyperLinkCollection = ACTEntt.Hyperlinks
                     Dim ExtLink As Teigha.DatabaseServices.HyperLink = Nothing
                     If ACTLinks.Count > 0 Then
