@@ -1199,8 +1199,8 @@ Public Module PntCmdUtils
             Dim BeGPnt As Points.PickPoint = Points.SelectPoint("DS> First Point:", Nothing)
             If BeGPnt.ValPik Then
               Dim ACTDist As Double = 0.0
-              Dim DrwLoop As Boolean = False
-              While Not DrwLoop
+              Dim SeqDone As Boolean = False
+              While Not SeqDone
                 Dim NxtPnto As Points.PickPoint = Points.SelectPoint("DS> Next Point:", BeGPnt.PntLoc)
                 If NxtPnto.ValPik Then
                   Dim ViewExt As Extents3d = SupExtEditor.Extents(SupExtEditor.ActEdt)
@@ -1217,7 +1217,7 @@ Public Module PntCmdUtils
                   BeGPnt = NxtPnto
                   UseRedl = True
                 Else
-                  DrwLoop = True
+                  SeqDone = True
                 End If
               End While
               Call SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Total Distance: " & ACTDist.ToString, True)
