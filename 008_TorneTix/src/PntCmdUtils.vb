@@ -1575,9 +1575,9 @@ Public Module PntCmdUtils
                                   "(" & BeginPnt.PntNam & ">" & ENDing.PntNam & ")  S:" & LinZlen.ToString("0.000") & "  H:" & LinHlen.ToString("0.000") & "  V:" & LinVlen.ToString("0.000"), True)
 
           Dim NewPnts As New List(Of SurveyPoint)
-          Dim DoLoop As Boolean = False
+          Dim DisDone As Boolean = False
           SupExtEditor.DrawClear(SupExtEditor.ActEdt)
-          While Not DoLoop
+          While Not DisDone
             Dim DISoption As PromptDistanceOptions = New PromptDistanceOptions(vbCrLf + "DS> Horizontal Distance:")
             DISoption.AllowNone = True
             DISoption.UseBasePoint = True
@@ -1643,7 +1643,7 @@ Public Module PntCmdUtils
               'Draw the Base Line
               SupExtEditor.GrDraw(BeginPnt.PntLoc, StdPnt, -1, False)
             Else
-              DoLoop = True
+              DisDone = True
             End If
           End While
           SupExtEditor.DrawClear(SupExtEditor.ActEdt)
@@ -1677,8 +1677,8 @@ Public Module PntCmdUtils
           SupExtEditor.DrawTriangle(SupExtEditor.ActEdt, BeginPnt.PntLoc, DrawColor.Cyan)
           SupExtEditor.DrawArrow(SupExtEditor.ActEdt, ENDing.PntLoc, LinAnpl, DrawColor.Cyan)
           Dim NewPnts As New List(Of SurveyPoint)
-          Dim DoLoop As Boolean = False
-          While Not DoLoop
+          Dim DisDone As Boolean = False
+          While Not DisDone
             Dim DISoption As PromptDistanceOptions = New PromptDistanceOptions(vbCrLf + "DS> Horizontal Distance:")
             DISoption.AllowNone = True
             DISoption.UseBasePoint = True
@@ -1699,7 +1699,7 @@ Public Module PntCmdUtils
               SupExtEditor.ActEdt.UpdateScreen()
               Call NewPnts.Add(StdSurv)
             Else
-              DoLoop = True
+              DisDone = True
             End If
           End While
           If Points.Add(NewPnts, True, "").Count < NewPnts.Count Then
