@@ -1326,9 +1326,9 @@ Public Module PntCmdUtils
               SupExtEditor.DrawArrow(SupExtEditor.ActEdt, IsecAnpR.PntLoc, IsecAzmR, DrawColor.Brown)
               ' The 100 unit points only give each bearing a direction. The intersection itself
               ' comes from PntIntDirDir.
-              Dim IsecBegL As Point3d = SupGenMath.PntPolar(IsecAnpL.PntLoc, IsecAzmL, 100, Double.MinValue)
-              Dim IsecBegR As Point3d = SupGenMath.PntPolar(IsecAnpR.PntLoc, IsecAzmR, 100, Double.MinValue)
-              If SupGenMath.PntIntDirDir(IsecAnpL.PntLoc, IsecBegL, IsecAnpR.PntLoc, IsecBegR, CalcIsec) > 0 Then
+              Dim IsecEndL As Point3d = SupGenMath.PntPolar(IsecAnpL.PntLoc, IsecAzmL, 100, Double.MinValue)
+              Dim IsecEndR As Point3d = SupGenMath.PntPolar(IsecAnpR.PntLoc, IsecAzmR, 100, Double.MinValue)
+              If SupGenMath.PntIntDirDir(IsecAnpL.PntLoc, IsecEndL, IsecAnpR.PntLoc, IsecEndR, CalcIsec) > 0 Then
                 SupExtEditor.DrawDot(SupExtEditor.ActEdt, CalcIsec, DrawColor.Brown)
                 Dim NewPnty As New SurveyPoint
                 If MapDefault.PntPmtElv Then
