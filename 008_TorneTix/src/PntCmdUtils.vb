@@ -1396,10 +1396,10 @@ Public Module PntCmdUtils
               SupExtEditor.DrawDot(SupExtEditor.ActEdt, OfseEnd.PntLoc, DrawColor.Brown)
               ' The second point, 32000 units out along the bearing, only defines the bearing line
               ' for the intersection routine.
-              Dim BegLine As Point3d = SupGenMath.PntPolar(BaseEnd.PntLoc, BaseAzm, 32000, Double.MinValue)
+              Dim BrgEnd As Point3d = SupGenMath.PntPolar(BaseEnd.PntLoc, BaseAzm, 32000, Double.MinValue)
               Dim FstIntr As Point3d = Nothing
               Dim ScdIntr As Point3d = Nothing
-              Dim IsecQty As Integer = SupGenMath.PntIntDirDis(BaseEnd.PntLoc, BegLine, OfseEnd.PntLoc, DisRes1.Value, FstIntr, ScdIntr)
+              Dim IsecQty As Integer = SupGenMath.PntIntDirDis(BaseEnd.PntLoc, BrgEnd, OfseEnd.PntLoc, DisRes1.Value, FstIntr, ScdIntr)
               Dim FinIsec As Point3d = Nothing
               ' IsecQty is the number of line-circle intersections. With 0, only the message is
               ' shown and no point is made.
