@@ -2182,7 +2182,7 @@ Public Module PntCmdUtils
       Dim AllPnts As List(Of SurveyPoint) = Points.GetAll()
       SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Collecting Points ... Done.", True)
       If AllPnts.Count > 0 Then
-        Dim DupLst As New List(Of ObjectId)
+        Dim ObjLst As New List(Of ObjectId)
         Dim KYWoptions As New PromptKeywordOptions(vbCrLf + "DS> Option ")
         KYWoptions.Keywords.Add("Duplicate")
         KYWoptions.Keywords.Add("Number")
@@ -2222,10 +2222,10 @@ Public Module PntCmdUtils
                                                   True)
                           PntNams.Add(ACTPnty.Point.ToUpper)
                           'Prep Object for Erasure
-                          If Not DupLst.Contains(ACTPnty.ObjectId) Then Call DupLst.Add(ACTPnty.ObjectId)
+                          If Not ObjLst.Contains(ACTPnty.ObjectId) Then Call ObjLst.Add(ACTPnty.ObjectId)
                         End If
                         'Prep Object for Erasure
-                        If Not DupLst.Contains(DBLpnt.ObjectId) Then Call DupLst.Add(DBLpnt.ObjectId)
+                        If Not ObjLst.Contains(DBLpnt.ObjectId) Then Call ObjLst.Add(DBLpnt.ObjectId)
                       End If
                     End If
                   Next
@@ -2243,7 +2243,7 @@ Public Module PntCmdUtils
                     If IsNumeric(ACTPnty.Point) Then
                       If SupExtStrings.ToInteger(ACTPnty.Point) >= SupExtStrings.ToInteger(STRresul1.StringResult) AndAlso
                          SupExtStrings.ToInteger(ACTPnty.Point) <= SupExtStrings.ToInteger(STRresul2.StringResult) Then
-                        DupLst.Add(ACTPnty.ObjectId)
+                        ObjLst.Add(ACTPnty.ObjectId)
                       End If
                     End If
                   Next
@@ -2255,7 +2255,7 @@ Public Module PntCmdUtils
               If STRresulta.Status = PromptStatus.OK Then
                 For Each ACTPnty As SurveyPoint In AllPnts
                   If ACTPnty.RawDescription Like STRresulta.StringResult Then
-                    DupLst.Add(ACTPnty.ObjectId)
+                    ObjLst.Add(ACTPnty.ObjectId)
                   End If
                 Next
               End If
@@ -2265,7 +2265,7 @@ Public Module PntCmdUtils
               If STRresul1.Status = PromptStatus.OK Then
                 For Each ACTPnty As SurveyPoint In AllPnts
                   If ACTPnty.FullDescription Like STRresul1.StringResult Then
-                    DupLst.Add(ACTPnty.ObjectId)
+                    ObjLst.Add(ACTPnty.ObjectId)
                   End If
                 Next
               End If
@@ -2283,7 +2283,7 @@ Public Module PntCmdUtils
                 If MaxResu.Status = PromptStatus.OK Then
                   For Each ACTPnty As SurveyPoint In AllPnts
                     If ACTPnty.Elevation >= MinResu.Value AndAlso ACTPnty.Elevation <= MaxResu.Value Then
-                      DupLst.Add(ACTPnty.ObjectId)
+                      ObjLst.Add(ACTPnty.ObjectId)
                     End If
                   Next
                 End If
@@ -2318,15 +2318,15 @@ Public Module PntCmdUtils
                           MakeSel = SupGenDouble.FuzzEqual(QueSurv, ACTPnty.Elevation, 0.001)
                       End Select
                     End If
-                    If MakeSel Then DupLst.Add(ACTPnty.ObjectId)
+                    If MakeSel Then ObjLst.Add(ACTPnty.ObjectId)
                   Next
                 End If
               End If
           End Select
         End If
-        If DupLst.Count > 0 Then
+        If ObjLst.Count > 0 Then
           'Select the Items in AutoCAD's Display
-          SupExtEditor.ActEdt.SetImpliedSelection(DupLst.ToArray())
+          SupExtEditor.ActEdt.SetImpliedSelection(ObjLst.ToArray())
           ' The found points become the implied (pickfirst) selection so a following command can
           ' use them.
           SupExtEditor.ActEdt.SelectImplied()
@@ -2334,7 +2334,7 @@ Public Module PntCmdUtils
           SupGenSystem.DoEvents()
         End If
 
-        SupExtEditor.EchoString(SupExtEditor.ActEdt, String.Format("DS> Total of [{0}] Points Found/Selected.", DupLst.Count), True)
+        SupExtEditor.EchoString(SupExtEditor.ActEdt, String.Format("DS> Total of [{0}] Points Found/Selected.", ObjLst.Count), True)
       Else
         SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> No Points Found !!!", True)
       End If
