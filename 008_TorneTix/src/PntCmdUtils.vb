@@ -1909,8 +1909,6 @@ Public Module PntCmdUtils
               If SCLresult.Status = PromptStatus.OK Then
                 Call SupExtRegistry.RegPutValue("MapWorks", "PntEdtPrp", "SclFac",
                                                 SCLresult.Value)
-                'Get the Operating Angle
-                Dim OPaAngle As Double = SupGenMath.Azimuth2Math(SCLresult.Value)
                 For Each PntRec As SurveyPoint In PntList
                   'Get the Drawing Object Associated with Each of the Records
                   Dim SurBkrf As BlockReference = CType(PntRec.ObjectId.GetObject(OpenMode.ForWrite
