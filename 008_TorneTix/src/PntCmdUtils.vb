@@ -2219,10 +2219,10 @@ Public Module PntCmdUtils
                                                   "DS> Point Number [" & ACTPnty.Point & "] Appears Duplicated !!!",
                                                   True)
                           PntNams.Add(ACTPnty.Point.ToUpper)
-                          'Prep Object for Erasure
+                          'Prep Object for Selection
                           If Not ObjLst.Contains(ACTPnty.ObjectId) Then Call ObjLst.Add(ACTPnty.ObjectId)
                         End If
-                        'Prep Object for Erasure
+                        'Prep Object for Selection
                         If Not ObjLst.Contains(DBLpnt.ObjectId) Then Call ObjLst.Add(DBLpnt.ObjectId)
                       End If
                     End If
