@@ -55,18 +55,18 @@ Public Class SurContour
 
             Dim MdlSpc As BlockTableRecord = ModelSpace(ActDbs, OpenMode.ForWrite)
 
-            Dim BrkLns As New TinSurface
+            Dim NewTin As New TinSurface
 
-            ' A grid file source leaves BrkLns empty; that branch loads the grid directly below.
+            ' A grid file source leaves NewTin empty; that branch loads the grid directly below.
             If SrcDwg.Checked Then
-                BrkLns.SetPoints(PntLst)
-                BrkLns.Build(True)
+                NewTin.SetPoints(PntLst)
+                NewTin.Build(True)
             ElseIf SrcTin.Checked Then
-                BrkLns.LoadFile(DisRes.Text)
+                NewTin.LoadFile(DisRes.Text)
             End If
 
             If AppBrk.Checked Then
-                BrkLns.ApplyBreakLines(OidLst, "")
+                NewTin.ApplyBreakLines(OidLst, "")
             End If
 
             Dim TagBnd As New List(Of KeyValuePair(Of Integer, List(Of Point3d)))
@@ -76,8 +76,8 @@ Public Class SurContour
             End If
 
             If ConTri.Checked Then
-                DrawTriangles(MdlSpc, BrkLns.Triangles(0))
-                ConLns = BrkLns.Contours(ConVal, TagBnd)
+                DrawTriangles(MdlSpc, NewTin.Triangles(0))
+                ConLns = NewTin.Contours(ConVal, TagBnd)
             ElseIf ConGrd.Checked Then
                 ' Grid extents come from the picked source extents, and the cell size comes from
                 ' TarGrd.
@@ -86,8 +86,8 @@ Public Class SurContour
                 ' SrcTin forces ConTri and disables ConGrd, so only drawing or grid-file sources
                 ' reach this branch.
                 If SrcDwg.Checked Then
-                    GrdMdl.ApplyTriangulation(BrkLns)
-                    DrawTriangles(MdlSpc, BrkLns.Triangles(0))
+                    GrdMdl.ApplyTriangulation(NewTin)
+                    DrawTriangles(MdlSpc, NewTin.Triangles(0))
                 ElseIf SrcGrd.Checked Then
                     GrdMdl.LoadFile(DisRes.Text)
                     DrawGridFaces(MdlSpc, GrdMdl.Quadrangles())
@@ -99,7 +99,7 @@ Public Class SurContour
 
             End If
 
-            BrkLns = Nothing
+            NewTin = Nothing
 
             ' With no contour lines nothing is erased or drawn. The transaction is still
             ' committed, so triangles or grid faces drawn above are kept.
