@@ -67,13 +67,12 @@ Public Class SecGenerate
           If GrdLst.Count > 0 Then
             Dim FltLft As Double = GrdLft.Text.ToDouble             ' Grid Left
             ' The minimum elevation goes into PntMin with a negative interval and the maximum into
-            ' PntMax with a positive one, whatever the Top and Bot names suggest. HorInt_Validated
-            ' uses the same sign convention.
-            Dim FltTop As Double = RoundBy(MinElv, -VerInt.Text.ToDouble)
+            ' PntMax with a positive one. HorInt_Validated uses the same sign convention.
+            Dim FltBot As Double = RoundBy(MinElv, -VerInt.Text.ToDouble)
             Dim FltRgt As Double = GrdRgt.Text.ToDouble             ' Grid Right
-            Dim FltBot As Double = RoundBy(MaxElv, +VerInt.Text.ToDouble)
-            Dim PntMin As New Point3d(FltLft, FltTop, 0.0)          ' Minimum Point
-            Dim PntMax As New Point3d(FltRgt, FltBot, 0.0)          ' Maximum Point
+            Dim FltTop As Double = RoundBy(MaxElv, +VerInt.Text.ToDouble)
+            Dim PntMin As New Point3d(FltLft, FltBot, 0.0)          ' Minimum Point
+            Dim PntMax As New Point3d(FltRgt, FltTop, 0.0)          ' Maximum Point
             Dim SecNam As String = String.Concat(AliLst.Text, " ", Format(StaVal, MapDefault.AliStaFmt)) ' Section Name
             DrawInit(SecNam, VerScl.Text.ToDouble)
             DrawSetParms(GrdLay.Text, TxtLay.Text, TxtHgt.Text.ToDouble)
