@@ -144,9 +144,9 @@ Public Class SecGenerate
               ' then share one entry and one view.
               PrvStaVal = RoundTo(SecInf.StaVal, 1)
               If StaLst.Count > 0 Then
-                Dim StaDif As Double = Closest(StaLst, SecInf.StaVal, False)
-                If Math.Abs(StaDif - SecInf.StaVal) < 0.11 Then
-                  PrvStaVal = StaDif
+                Dim NeaSta As Double = Closest(StaLst, SecInf.StaVal, False)
+                If Math.Abs(NeaSta - SecInf.StaVal) < 0.11 Then
+                  PrvStaVal = NeaSta
                 End If
               End If
               SecGrd.Rows.Add(New Object() {True, PrvStaVal, SecInf.SerNam, SecInf.BegOfs, SecInf.EndOfs, SecInf.MinElv, SecInf.MaxElv})
