@@ -135,25 +135,25 @@ Public Class SecGenerate
         If HasAppId(ActDbs, "DSMW_SECSRC") Then
           Dim SecLst As List(Of ObjectId) = GetAllSectionIds(AliInf.HorOid)
           If SecLst.Count > 0 Then
-            Dim PrvStaVal As Double = 0
+            Dim RowSta As Double = 0
             ProgressInit(ActEdt, "Evaluating", SecLst.Count)
             For Each CurSec As ObjectId In SecLst
               Dim SecInf As SectionInfo = GetSectionInfo(CurSec.GetObject(OpenMode.ForRead), True)
               ' When the value Closest returns lies within 0.11 of this section's station, that
               ' value is reused instead. Sections of different series at nearly the same station
               ' then share one entry and one view.
-              PrvStaVal = RoundTo(SecInf.StaVal, 1)
+              RowSta = RoundTo(SecInf.StaVal, 1)
               If StaLst.Count > 0 Then
                 Dim NeaSta As Double = Closest(StaLst, SecInf.StaVal, False)
                 If Math.Abs(NeaSta - SecInf.StaVal) < 0.11 Then
-                  PrvStaVal = NeaSta
+                  RowSta = NeaSta
                 End If
               End If
-              SecGrd.Rows.Add(New Object() {True, PrvStaVal, SecInf.SerNam, SecInf.BegOfs, SecInf.EndOfs, SecInf.MinElv, SecInf.MaxElv})
+              SecGrd.Rows.Add(New Object() {True, RowSta, SecInf.SerNam, SecInf.BegOfs, SecInf.EndOfs, SecInf.MinElv, SecInf.MaxElv})
               ' The Tag travels with its row, so the sort below keeps each ObjectId with its
               ' section.
               SecGrd.Item(0, SecGrd.RowCount - 1).Tag = CurSec
-              CheckAdd(StaLst, PrvStaVal)
+              CheckAdd(StaLst, RowSta)
               ProgressBump(ActEdt)
             Next
             ProgressStop(ActEdt)
