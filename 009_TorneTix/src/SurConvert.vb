@@ -120,18 +120,18 @@ H10:				Call MsgBox("Source File Not Specified", MsgBoxStyle.Exclamation + MsgBo
 							MulGrd.FirstDisplayedScrollingRowIndex = CurRow
 							MulGrd.Rows(CurRow).Selected = True
 							'Extract information from the current row
-							Dim TarNam As String = MulGrd.Item(1, CurRow).Value & MulGrd.Item(0, CurRow).Value
+							Dim SrcNam As String = MulGrd.Item(1, CurRow).Value & MulGrd.Item(0, CurRow).Value
 							' The output keeps the source name with only the extension swapped and
 							' goes to the chosen output folder, or beside the source file when none
 							' is set, e.g. C:\Data\site.grd becomes C:\Data\site.csv.
-							Dim ExpFil As String = Path.ChangeExtension(TarNam, TarExt)
+							Dim ExpFil As String = Path.ChangeExtension(SrcNam, TarExt)
 							If OutFol.Text.Length > 0 Then ExpFil = Path.Combine(OutFol.Text, Path.GetFileName(ExpFil))
-							Dim CurExt As String = Path.GetExtension(TarNam).Replace(".", "").ToUpper
+							Dim CurExt As String = Path.GetExtension(SrcNam).Replace(".", "").ToUpper
 							'Process based on import file info
 							Select Case SurImpType(CurExt)
 								Case "GRD"
 H11:								Dim TarGrd As New GridSurface
-									TarGrd.LoadFile(TarNam)
+									TarGrd.LoadFile(SrcNam)
 									Select Case ExpTyp
 										Case "GRD"
 H12:										TarGrd.SaveFile(ExpFil, GrdOpt)
@@ -147,7 +147,7 @@ H13:										Dim ExpTin As New TinSurface
 									TarGrd = Nothing
 								Case "TIN"
 H14:								Dim TarTin As New TinSurface
-									TarTin.LoadFile(TarNam)
+									TarTin.LoadFile(SrcNam)
 									Select Case ExpTyp
 										Case "GRD"
 H15:										Dim ExpGrd As New GridSurface(DateTimeKey(Nothing), TarTin.Extents, GrdSize)
