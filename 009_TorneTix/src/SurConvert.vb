@@ -130,35 +130,35 @@ H10:				Call MsgBox("Source File Not Specified", MsgBoxStyle.Exclamation + MsgBo
 							'Process based on import file info
 							Select Case SurImpType(CurExt)
 								Case "GRD"
-H11:								Dim TarGrd As New GridSurface
-									TarGrd.LoadFile(SrcNam)
+H11:								Dim ImpGrd As New GridSurface
+									ImpGrd.LoadFile(SrcNam)
 									Select Case ExpTyp
 										Case "GRD"
-H12:										TarGrd.SaveFile(ExpFil, GrdOpt)
+H12:										ImpGrd.SaveFile(ExpFil, GrdOpt)
 										Case "TIN"
 H13:										Dim ExpTin As New TinSurface
-											ExpTin.ConvertGrid(TarGrd)
+											ExpTin.ConvertGrid(ImpGrd)
 											ExpTin.SaveFile(ExpFil, TinOpt)
 										Case "PNT"
-											Dim ExpPts As List(Of Point3d) = TarGrd.GetPoints()
+											Dim ExpPts As List(Of Point3d) = ImpGrd.GetPoints()
 											Call Save(ExpPts, ExpFil)
 											ExpPts.Clear()
 									End Select
-									TarGrd = Nothing
+									ImpGrd = Nothing
 								Case "TIN"
-H14:								Dim TarTin As New TinSurface
-									TarTin.LoadFile(SrcNam)
+H14:								Dim ImpTin As New TinSurface
+									ImpTin.LoadFile(SrcNam)
 									Select Case ExpTyp
 										Case "GRD"
-H15:										Dim ExpGrd As New GridSurface(DateTimeKey(Nothing), TarTin.Extents, GrdSize)
-											ExpGrd.ApplyTriangulation(TarTin)
+H15:										Dim ExpGrd As New GridSurface(DateTimeKey(Nothing), ImpTin.Extents, GrdSize)
+											ExpGrd.ApplyTriangulation(ImpTin)
 											ExpGrd.SaveFile(ExpFil, GrdOpt)
 										Case "TIN"
-H16:										TarTin.SaveFile(ExpFil, TinOpt)
+H16:										ImpTin.SaveFile(ExpFil, TinOpt)
 										Case "PNT"
-											Call Save(TarTin.Points, ExpFil)
+											Call Save(ImpTin.Points, ExpFil)
 									End Select
-									TarTin = Nothing
+									ImpTin = Nothing
 							End Select
 							' VB "/" divides as Double and CurRow is zero-based, so with 4 rows
 							' the status reads 0, 25, 50 and 75 percent; it is cleared after the
