@@ -10,7 +10,7 @@ Public Class PntFileHarvest
     If SupExtStrings.IsValid(TarFil.Text) Then
       Dim Msg = ""
 
-      Dim Exts As New List(Of String)
+      Dim BasNams As New List(Of String)
       Dim Pths As New List(Of String)
 
       ' Tab 0 searches the top folder recursively, and tab 1 uses the picked files as listed.
@@ -57,9 +57,9 @@ Public Class PntFileHarvest
             Dim OutFil As String = IO.Path.GetFileName(Pth)
             Dim OutPrj As String = ""
 
-            ' Exts holds file base names, not extensions. Each becomes one KML Folder, and the
-            ' folder is matched against Stat.Layer, which is set from the same base name below.
-            SupExtStrings.CheckAdd(Exts, IO.Path.GetFileNameWithoutExtension(OutFil))
+            ' Each file base name becomes one KML Folder, and the folder is matched against
+            ' Stat.Layer, which is set from the same base name below.
+            SupExtStrings.CheckAdd(BasNams, IO.Path.GetFileNameWithoutExtension(OutFil))
 
             ' Only .dwg files are opened as drawings. Every other file goes to the point file
             ' reader.
@@ -236,7 +236,7 @@ Public Class PntFileHarvest
               KmlTxt.AppendLine(StrDup(4, vbTab) & "</Icon>")
               KmlTxt.AppendLine(StrDup(3, vbTab) & "</IconStyle>")
               KmlTxt.AppendLine(StrDup(2, vbTab) & "</Style>")
-              For Each FilStr As String In Exts
+              For Each FilStr As String In BasNams
                 KmlTxt.AppendLine(StrDup(2, vbTab) & "<Folder>")
                 KmlTxt.AppendLine(StrDup(3, vbTab) & "<name>" & FilStr.Replace("&", "-") & "</name>")
                 For Each Pnt As SurveyPoint In ColAls
