@@ -176,21 +176,21 @@ Public Class PntFileHarvest
               Dim ExpFlds = PointList.FieldList(ColAls, False)
               Using CsvWrt As New IO.StreamWriter(TarFil.Text, False, System.Text.Encoding.Default)
                 CsvWrt.WriteLine(Join(ExpFlds.ToArray, ","))
-                For Each Ali As SurveyPoint In ColAls
+                For Each Pnt As SurveyPoint In ColAls
                   Dim CsvStr As String = ""
                   For Each Fld As String In ExpFlds
                     Dim CsvItm As String = ""
                     Select Case Fld
-                      Case "Point" : CsvItm = Ali.Point
-                      Case "Northing" : CsvItm = Ali.Northing.ToString
-                      Case "Easting" : CsvItm = Ali.Easting.ToString
-                      Case "Elevation" : CsvItm = Ali.Elevation.ToString
-                      Case "Description" : CsvItm = Ali.RawDescription.Replace("""", "'")
+                      Case "Point" : CsvItm = Pnt.Point
+                      Case "Northing" : CsvItm = Pnt.Northing.ToString
+                      Case "Easting" : CsvItm = Pnt.Easting.ToString
+                      Case "Elevation" : CsvItm = Pnt.Elevation.ToString
+                      Case "Description" : CsvItm = Pnt.RawDescription.Replace("""", "'")
                       Case Else
                         ' A point without this field gets an empty cell, so every row keeps the
                         ' same columns as the header.
-                        If Ali.Extended.ContainsKey(Fld) Then
-                          CsvItm = Ali.Extended.Item(Fld).Replace("""", "'")
+                        If Pnt.Extended.ContainsKey(Fld) Then
+                          CsvItm = Pnt.Extended.Item(Fld).Replace("""", "'")
                         End If
                     End Select
                     ' Separators go only between items, so N fields give N-1 commas, and empty
