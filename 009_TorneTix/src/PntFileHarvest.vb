@@ -388,11 +388,11 @@ Public Class PntFileHarvest
                   If UsedPnts.Count > 0 Then
                     Call SupExtStrings.SortNumericAlpha(UsedPnts)
                     ' This relies on the sort leaving the highest point number last. With used
-                    ' points 1, 2 and 5, UsdLst is 5 and the free list starts as 1 to 5.
-                    Dim UsdLst As Integer = CInt(UsedPnts(UsedPnts.Count - 1))
+                    ' points 1, 2 and 5, UsdMax is 5 and the free list starts as 1 to 5.
+                    Dim UsdMax As Integer = CInt(UsedPnts(UsedPnts.Count - 1))
                     ' This only sets the capacity; the list starts empty.
-                    Dim FreLst As New List(Of String)(UsdLst)
-                    For Idx As Integer = 1 To UsdLst
+                    Dim FreLst As New List(Of String)(UsdMax)
+                    For Idx As Integer = 1 To UsdMax
                       FreLst.Add(CStr(Idx))
                     Next
                     For Each Str As String In UsedPnts
@@ -404,7 +404,7 @@ Public Class PntFileHarvest
                     If FreLst.Count > 0 Then
                       ' Everything above the highest used number is also free. The example gives
                       ' the range text for 3 and 4, then ",6-2147483647".
-                      PntFrs = IIf(FreLst.Count > 0, Points.RangeString(FreLst) & ",", "") & Format(UsdLst + 1, "") & "-" & Integer.MaxValue.ToString
+                      PntFrs = IIf(FreLst.Count > 0, Points.RangeString(FreLst) & ",", "") & Format(UsdMax + 1, "") & "-" & Integer.MaxValue.ToString
                     End If
                   End If
 
