@@ -149,9 +149,9 @@ Public Class PntFileImport
         ' which would leave the criteria controls out of step.
         MatApp_CheckedChanged(Nothing, Nothing)
         Using tr = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
-            Dim pts = Points.GroupNames
-            If pts.Count > 0 Then
-                PntGrp.Items.AddRange(pts.ToArray)
+            Dim grp = Points.GroupNames
+            If grp.Count > 0 Then
+                PntGrp.Items.AddRange(grp.ToArray)
                 ' With grouping by file name the group box stays blank, as each file supplies its
                 ' own group.
                 If Not GrpFil.Checked Then PntGrp.Text = PntGrp.Items.Item(0)
