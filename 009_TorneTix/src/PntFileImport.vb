@@ -183,14 +183,14 @@ Public Class PntFileImport
         SupExtEditor.ShowHelp(SupExtEditor.ActEdt, ObjKey)
     End Sub
     Private Sub TbrOpn_Click(sender As Object, e As EventArgs) Handles TbrOpn.Click
-        Dim ext As New OpenFileDialog() With {
+        Dim dlg As New OpenFileDialog() With {
                 .Filter = SupExtStrings.ExtFilters(PointSupport.PntImportFilters),
                 .Title = "Select Data Files",
                 .Multiselect = True
             }
-        If (ext.ShowDialog() = DialogResult.OK) Then
+        If (dlg.ShowDialog() = DialogResult.OK) Then
             Dim dir, bse As String
-            For Each fyl In ext.FileNames
+            For Each fyl In dlg.FileNames
                 'Define File Chunks
                 dir = IO.Path.GetDirectoryName(fyl) & "\"
                 bse = System.IO.Path.GetFileName(fyl)
