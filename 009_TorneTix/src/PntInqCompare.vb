@@ -50,9 +50,9 @@ Public Class PntInqCompare
             SupGenSystem.DoEvents()
             ' Every ordered pair is visited, so n points cost n*(n-1) checks; 200 points give
             ' 39,800.
-            For Each PthPnt As SurveyPoint In PntLst
+            For Each BasPnt As SurveyPoint In PntLst
                 For Each TarPnt As SurveyPoint In PntLst
-                    If Not PthPnt.ObjectId.Equals(TarPnt.ObjectId) Then
+                    If Not BasPnt.ObjectId.Equals(TarPnt.ObjectId) Then
                         Dim DscMtc As Boolean = True
                         ' An empty pattern lets every pair through. Like takes VB wildcards (*, ?,
                         ' #, [list]), and case sensitivity follows Option Compare.
@@ -64,16 +64,16 @@ Public Class PntInqCompare
                             ' Ordering the two names makes (A,B) and (B,A) the same pair, so the
                             ' second visit of a pair is caught by Contains and each pair is listed
                             ' once.
-                            If PthPnt.Point < TarPnt.Point Then
-                                StrPrl.Item1 = PthPnt.Point
+                            If BasPnt.Point < TarPnt.Point Then
+                                StrPrl.Item1 = BasPnt.Point
                                 StrPrl.Item2 = TarPnt.Point
                             Else
                                 StrPrl.Item1 = TarPnt.Point
-                                StrPrl.Item2 = PthPnt.Point
+                                StrPrl.Item2 = BasPnt.Point
                             End If
                             ' Contains runs first and scans the whole list, so large groups grow
                             ' slower than the double loop alone.
-                            If Not StrLst.Contains(StrPrl) AndAlso Distance(PthPnt.Location, TarPnt.Location, False) <= FndRadd Then
+                            If Not StrLst.Contains(StrPrl) AndAlso Distance(BasPnt.Location, TarPnt.Location, False) <= FndRadd Then
                                 StrLst.Add(StrPrl)
                             End If
                         End If
@@ -120,33 +120,33 @@ Public Class PntInqCompare
             Dim AltRow As Boolean = False
             Using XId As Teigha.DatabaseServices.Transaction = ActDbs.TransactionManager.StartTransaction
                 For Each Kvp As KeyValuePair(Of String, List(Of String)) In PntDic
-                    Dim PthPnt As SurveyPoint = PntLst(PointList.IndexOf(PntLst, Kvp.Key))
-                    AddRow(Me.WrkGrd.Rows.Add, PthPnt.Point, PthPnt, AltRow)
+                    Dim BasPnt As SurveyPoint = PntLst(PointList.IndexOf(PntLst, Kvp.Key))
+                    AddRow(Me.WrkGrd.Rows.Add, BasPnt.Point, BasPnt, AltRow)
                     For Each StrPnt As String In Kvp.Value
                         Dim TarPnt As SurveyPoint = PntLst(PointList.IndexOf(PntLst, StrPnt))
-                        AddRow(Me.WrkGrd.Rows.Add, PthPnt.Point, TarPnt, AltRow)
+                        AddRow(Me.WrkGrd.Rows.Add, BasPnt.Point, TarPnt, AltRow)
                         If Me.AliLst.SelectedIndex = -1 Then
                             ' Target minus base: column 5 takes the Easting difference and column
                             ' 6 the Northing. For example, base E 1000.000 and target E 1002.500
                             ' give 2.500.
-                            Me.WrkGrd.Item(5, Me.WrkGrd.RowCount - 1).Value = SupGenDouble.Subtract(TarPnt.Easting, PthPnt.Easting).ToString("0.000")
-                            Me.WrkGrd.Item(6, Me.WrkGrd.RowCount - 1).Value = SupGenDouble.Subtract(TarPnt.Northing, PthPnt.Northing).ToString("0.000")
+                            Me.WrkGrd.Item(5, Me.WrkGrd.RowCount - 1).Value = SupGenDouble.Subtract(TarPnt.Easting, BasPnt.Easting).ToString("0.000")
+                            Me.WrkGrd.Item(6, Me.WrkGrd.RowCount - 1).Value = SupGenDouble.Subtract(TarPnt.Northing, BasPnt.Northing).ToString("0.000")
                         Else
-                            Dim PthSta As Double = 0 : Dim PthOff As Double = 0
+                            Dim BasSta As Double = 0 : Dim BasOff As Double = 0
                             Dim TarSta As Double = 0 : Dim TarOff As Double = 0
                             ' If either point fails to project onto the alignment, both difference
                             ' cells stay blank.
-                            If Alignments.StationOffset(AliInf.HorOid, PthPnt.Northing, PthPnt.Easting, PthSta, PthOff) Then
+                            If Alignments.StationOffset(AliInf.HorOid, BasPnt.Northing, BasPnt.Easting, BasSta, BasOff) Then
                                 If Alignments.StationOffset(AliInf.HorOid, TarPnt.Northing, TarPnt.Easting, TarSta, TarOff) Then
-                                    Me.WrkGrd.Item(5, Me.WrkGrd.RowCount - 1).Value = SupGenDouble.Subtract(TarSta, PthSta).ToString("0.000")
-                                    Me.WrkGrd.Item(6, Me.WrkGrd.RowCount - 1).Value = SupGenDouble.Subtract(TarOff, PthOff).ToString("0.000")
+                                    Me.WrkGrd.Item(5, Me.WrkGrd.RowCount - 1).Value = SupGenDouble.Subtract(TarSta, BasSta).ToString("0.000")
+                                    Me.WrkGrd.Item(6, Me.WrkGrd.RowCount - 1).Value = SupGenDouble.Subtract(TarOff, BasOff).ToString("0.000")
                                 End If
                             End If
                         End If
-                        Me.WrkGrd.Item(7, Me.WrkGrd.RowCount - 1).Value = SupGenDouble.Subtract(TarPnt.Elevation, PthPnt.Elevation).ToString("0.000")
+                        Me.WrkGrd.Item(7, Me.WrkGrd.RowCount - 1).Value = SupGenDouble.Subtract(TarPnt.Elevation, BasPnt.Elevation).ToString("0.000")
 
-                        Dim Bng As Double = Azimuth(PthPnt.Location, TarPnt.Location)
-                        Dim Dst As Double = Distance(PthPnt.Location, TarPnt.Location, False)
+                        Dim Bng As Double = Azimuth(BasPnt.Location, TarPnt.Location)
+                        Dim Dst As Double = Distance(BasPnt.Location, TarPnt.Location, False)
 
                         Me.WrkGrd.Item(8, Me.WrkGrd.RowCount - 1).Value = FmtDmsAng(Bng, 0)
                         Me.WrkGrd.Item(9, Me.WrkGrd.RowCount - 1).Value = Format(Dst, "0.000")
