@@ -17,9 +17,9 @@ Public Class PntInqCompare
         Dim PntRes As Bricscad.EditorInput.PromptEntityResult = SupExtEditor.ActEdt.GetEntity(PntOpt)
         Select Case PntRes.Status
             Case Bricscad.EditorInput.PromptStatus.OK
-                Dim PntOId As Teigha.DatabaseServices.ObjectId = PntRes.ObjectId
+                Dim AliOid As Teigha.DatabaseServices.ObjectId = PntRes.ObjectId
                 Using ActDbs.TransactionManager.StartTransaction()
-                    AliInf = Alignments.GetInfo(PntOId)
+                    AliInf = Alignments.GetInfo(AliOid)
                     ' Setting Text on a DropDownList selects the matching item, which fires
                     ' AliLst_SelectedIndexChanged and rebuilds the report.
                     If AliInf.HorOid.IsValid Then
