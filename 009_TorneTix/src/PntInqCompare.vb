@@ -118,7 +118,7 @@ Public Class PntInqCompare
             WrkGrd.SuspendLayout()
             WrkGrd.Rows.Clear()
             Dim AltRow As Boolean = False
-            Using XId As Teigha.DatabaseServices.Transaction = ActDbs.TransactionManager.StartTransaction
+            Using RepTrn As Teigha.DatabaseServices.Transaction = ActDbs.TransactionManager.StartTransaction
                 For Each Kvp As KeyValuePair(Of String, List(Of String)) In PntDic
                     Dim BasPnt As SurveyPoint = PntLst(PointList.IndexOf(PntLst, Kvp.Key))
                     AddRow(Me.WrkGrd.Rows.Add, BasPnt.Point, BasPnt, AltRow)
@@ -155,7 +155,7 @@ Public Class PntInqCompare
                     ' rows.
                     AltRow = Not AltRow
                 Next
-                XId.Commit()
+                RepTrn.Commit()
             End Using
             WrkGrd.AutoResizeColumns()
             ' Clearing the current cell leaves no row shown as selected after a refresh.
