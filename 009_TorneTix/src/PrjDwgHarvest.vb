@@ -64,7 +64,7 @@ Public Class PrjDwgHarvest
                         End If
 
                         ' Only files with no skip reason are read. Skipped files are echoed but
-                        ' still count in the total at 572.
+                        ' still count in the Processed Total echoed below.
                         If SkiMsg.Length = 0 Then
                             ' A fresh record is made for each file, so no field carries over from
                             ' the previous drawing.
@@ -133,8 +133,8 @@ Public Class PrjDwgHarvest
                     Next
                     EchoString(ActEdt, "DS> Processed Total of (" & EntCol.Count & ") Files", True)
 
-                    ' GrfDat is empty when every file was skipped, which leads to the message at
-                    ' 791.
+                    ' GrfDat is empty when every file was skipped, which leads to the No Points
+                    ' Collected message below.
                     If GrfDat.Count > 0 Then
                         If TarCsv.Checked Then
                             Using Tsw As New IO.StreamWriter(TarFil.Text, False, Encoding.Default)
