@@ -25,20 +25,20 @@ Public Class PrjDwgHarvest
         'Check All Values
         If IsValid(TarFil.Text) Or TarDwg.Checked Then
             Dim ErrMsg As String = ""
-            Dim EntCol As New List(Of String)
+            Dim DwgCol As New List(Of String)
             If OptFol.Checked Then
                 If IsValid(FolNam.Text) Then
                     ' Searches the whole folder tree below the chosen folder, not just its top
                     ' level.
                     Dim AryLst() As String = IO.Directory.GetFiles(FolNam.Text, "*.dwg", IO.SearchOption.AllDirectories)
-                    EntCol.AddRange(AryLst)
+                    DwgCol.AddRange(AryLst)
                 Else
                     ErrMsg = "No Top Folder Specified"
                 End If
             ElseIf OptFil.Checked Then
                 If FilLst.Items.Count > 0 Then
                     For Each tmpStg As String In FilLst.Items
-                        EntCol.Add(tmpStg)
+                        DwgCol.Add(tmpStg)
                     Next
                 Else
                     ErrMsg = "No Point Files Selected"
@@ -48,9 +48,9 @@ Public Class PrjDwgHarvest
             ' ErrMsg stays empty only when the chosen source supplied a folder or at least one
             ' file.
             If Not IsValid(ErrMsg) Then
-                If EntCol.Count > 0 Then
+                If DwgCol.Count > 0 Then
                     Dim GrfDat As New List(Of DataRecord)
-                    For Each DwgFil As String In EntCol
+                    For Each DwgFil As String In DwgCol
                         EchoString(ActEdt, "DS> Processing [" & DwgFil & "]", True)
                         Dim SkiMsg As String = ""
                         If Not IO.File.Exists(DwgFil) Then
@@ -131,7 +131,7 @@ Public Class PrjDwgHarvest
 
                         End If
                     Next
-                    EchoString(ActEdt, "DS> Processed Total of (" & EntCol.Count & ") Files", True)
+                    EchoString(ActEdt, "DS> Processed Total of (" & DwgCol.Count & ") Files", True)
 
                     ' GrfDat is empty when every file was skipped, which leads to the No Points
                     ' Collected message below.
