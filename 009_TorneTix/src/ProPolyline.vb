@@ -101,21 +101,21 @@ Public Class ProPolyline
                     ' are found below and updated rather than duplicated.
                     ProNam.Text = PlnRes.ObjectId.Handle.Value.ToString
 
-                    Dim PolFce As Polyline3d = CType(PlnRes.ObjectId.GetObject(OpenMode.ForRead), Polyline3d)
-                    Call PolFce.GetData
+                    Dim PthPly As Polyline3d = CType(PlnRes.ObjectId.GetObject(OpenMode.ForRead), Polyline3d)
+                    Call PthPly.GetData
 
-                    ObjCol = PolFce.ColorShown
-                    ObjLtp = PolFce.LtypeShown
+                    ObjCol = PthPly.ColorShown
+                    ObjLtp = PthPly.LtypeShown
 
                     If StaPth.Checked = True Then
-                        For Each PntLoc As Point3d In PolFce.Points
-                            PlnDst = PolFce.GetDistAtPoint(PntLoc)
+                        For Each PntLoc As Point3d In PthPly.Points
+                            PlnDst = PthPly.GetDistAtPoint(PntLoc)
                             ' X is the station and Y is the elevation of each vertex.
                             .Add(New Point2d(PlnDst, PntLoc.Z))
                         Next
                     ElseIf StaAli.Checked = True Then
                         Dim AliObj As ObjectId = Alignments.GetObjectId(AliNam.Text)
-                        For Each PntLoc As Point3d In PolFce.Points
+                        For Each PntLoc As Point3d In PthPly.Points
                             ' Y is passed before X. Only the station is kept; the offset in PlnEtx
                             ' is ignored.
                             Call Alignments.StationOffset(AliObj, PntLoc.Y, PntLoc.X, PlnDst, PlnEtx)
@@ -125,14 +125,14 @@ Public Class ProPolyline
 
                     ' The elevation range comes from the polyline's extents, not from the profile
                     ' points.
-                    ElvMin.Text = Format(PolFce.GeometricExtents.MinPoint.Z, "0.00")
-                    ElvMax.Text = Format(PolFce.GeometricExtents.MaxPoint.Z, "0.00")
+                    ElvMin.Text = Format(PthPly.GeometricExtents.MinPoint.Z, "0.00")
+                    ElvMax.Text = Format(PthPly.GeometricExtents.MaxPoint.Z, "0.00")
                     ' These must run after the points and ElvMin/ElvMax are filled, because they
                     ' read both.
                     Call HorInt_Validated(Nothing, Nothing)
                     Call VerInt_Validated(Nothing, Nothing)
 
-                    ObjOid = PolFce.ObjectId
+                    ObjOid = PthPly.ObjectId
 
                     ' OK stays disabled until a path has been picked.
                     Accept.Enabled = True
