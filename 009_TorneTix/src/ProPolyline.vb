@@ -92,7 +92,7 @@ Public Class ProPolyline
         Dim PlnRes As PromptEntityResult = ActEdt.GetEntity(PlnEnt)
         If PlnRes.Status = PromptStatus.OK Then
             Using Trans = ActDbs.TransactionManager.StartTransaction
-                Dim PlnDst, PlnEtx As Double
+                Dim PlnDst, PlnOfs As Double
 
                 With ProPts
                     .Clear()
@@ -116,9 +116,9 @@ Public Class ProPolyline
                     ElseIf StaAli.Checked = True Then
                         Dim AliObj As ObjectId = Alignments.GetObjectId(AliNam.Text)
                         For Each PntLoc As Point3d In PthPly.Points
-                            ' Y is passed before X. Only the station is kept; the offset in PlnEtx
+                            ' Y is passed before X. Only the station is kept; the offset in PlnOfs
                             ' is ignored.
-                            Call Alignments.StationOffset(AliObj, PntLoc.Y, PntLoc.X, PlnDst, PlnEtx)
+                            Call Alignments.StationOffset(AliObj, PntLoc.Y, PntLoc.X, PlnDst, PlnOfs)
                             .Add(New Point2d(PlnDst, PntLoc.Z))
                         Next
                     End If
