@@ -250,8 +250,8 @@ Public Class ProSample
       ' unless the last step reached it (to within the rounding of the summed steps, which then
       ' gives way to the length). With a length of 25 and a spacing of 10 this gives 0, 10, 20,
       ' 25. A spacing of zero or less leaves only the two ends.
-      For PntNdx As Double = PntInc To PlnTmp.Length Step PntInc
-        DisLst.Add(PntNdx)
+      For StpDis As Double = PntInc To PlnTmp.Length Step PntInc
+        DisLst.Add(StpDis)
       Next
     End If
     If PlnTmp.Length - DisLst(DisLst.Count - 1) < 0.000001 Then DisLst(DisLst.Count - 1) = PlnTmp.Length Else DisLst.Add(PlnTmp.Length)
