@@ -957,18 +957,18 @@ Public Class SurPlotAll
             Next RowCnt
             ' SubDMesh vertex indices start at 0. Each face is written as a count of 4 followed by
             ' its corners around the cell; with ColCnt = 4 the first face is 4, 0, 1, 5, 4.
-            Dim TopInt As Int32 = 0
-            Dim BotInt As Int32 = WrkDat.ColCnt
+            Dim BotInt As Int32 = 0
+            Dim TopInt As Int32 = WrkDat.ColCnt
             For RowCnt As Int32 = 0 To WrkDat.RowCnt - 2
                 For ColCnt As Int32 = 0 To WrkDat.ColCnt - 2
-                    Dim NxtVrt0 As Int32 = TopInt + ColCnt + 0
-                    Dim NxtVrt1 As Int32 = TopInt + ColCnt + 1
-                    Dim NxtVrt2 As Int32 = BotInt + ColCnt + 0
-                    Dim NxtVrt3 As Int32 = BotInt + ColCnt + 1
+                    Dim NxtVrt0 As Int32 = BotInt + ColCnt + 0
+                    Dim NxtVrt1 As Int32 = BotInt + ColCnt + 1
+                    Dim NxtVrt2 As Int32 = TopInt + ColCnt + 0
+                    Dim NxtVrt3 As Int32 = TopInt + ColCnt + 1
                     VerInd.Add(4) : VerInd.Add(NxtVrt0) : VerInd.Add(NxtVrt1) : VerInd.Add(NxtVrt3) : VerInd.Add(NxtVrt2)
                 Next ColCnt
-                TopInt += WrkDat.ColCnt
                 BotInt += WrkDat.ColCnt
+                TopInt += WrkDat.ColCnt
             Next RowCnt
             Dim SubMsh As New SubDMesh
             SubMsh.SetDatabaseDefaults()
