@@ -1002,37 +1002,37 @@ Public Class SurPlotAll
         If EdgPt1.Count > 2 Then
             Dim Status As Boolean
             Dim PntCnt As Long = EdgPt1.Count
-            ' ForDsp marks the edges already placed in the chain; edge 0 seeds it.
-            Dim ForDsp(PntCnt) As Boolean
+            ' Edge 0 seeds the chain.
+            Dim EdgUsd(PntCnt) As Boolean
             Dim BouLst As List(Of Point3d) = New List(Of Point3d)
             BouLst.Add(EdgPt1.Item(0))
             BouLst.Add(EdgPt2.Item(0))
-            ForDsp(0) = True
+            EdgUsd(0) = True
             ' Each pass finds one unused edge that touches either chain end within 1e-8, then
             ' restarts. The loop ends when a full pass adds nothing. Only the outline connected to
             ' edge 0 is returned, and the work grows with the square of the edge count.
             Do
                 Status = False
                 For PntNum As UInt32 = 1 To CUInt(PntCnt - 1)
-                    If ForDsp(PntNum) = False Then
+                    If EdgUsd(PntNum) = False Then
                         If PntEqual(BouLst.Item(BouLst.Count - 1), EdgPt1.Item(PntNum), True, 0.00000001) Then
                             BouLst.Add(EdgPt2.Item(PntNum))
-                            ForDsp(PntNum) = True
+                            EdgUsd(PntNum) = True
                             Status = True
                             Exit For
                         ElseIf PntEqual(BouLst.Item(0), EdgPt2.Item(PntNum), True, 0.00000001) Then
                             BouLst.Insert(0, EdgPt1.Item(PntNum))
-                            ForDsp(PntNum) = True
+                            EdgUsd(PntNum) = True
                             Status = True
                             Exit For
                         ElseIf PntEqual(BouLst.Item(BouLst.Count - 1), EdgPt2.Item(PntNum), True, 0.00000001) Then
                             BouLst.Add(EdgPt1.Item(PntNum))
-                            ForDsp(PntNum) = True
+                            EdgUsd(PntNum) = True
                             Status = True
                             Exit For
                         ElseIf PntEqual(BouLst.Item(0), EdgPt1.Item(PntNum), True, 0.00000001) Then
                             BouLst.Insert(0, EdgPt2.Item(PntNum))
-                            ForDsp(PntNum) = True
+                            EdgUsd(PntNum) = True
                             Status = True
                             Exit For
                         End If
