@@ -1001,9 +1001,9 @@ Public Class SurPlotAll
         '
         If EdgPt1.Count > 2 Then
             Dim Status As Boolean
-            Dim PntCnt As Long = EdgPt1.Count
+            Dim EdgTot As Long = EdgPt1.Count
             ' Edge 0 seeds the chain.
-            Dim EdgUsd(PntCnt) As Boolean
+            Dim EdgUsd(EdgTot) As Boolean
             Dim BouLst As List(Of Point3d) = New List(Of Point3d)
             BouLst.Add(EdgPt1.Item(0))
             BouLst.Add(EdgPt2.Item(0))
@@ -1013,31 +1013,31 @@ Public Class SurPlotAll
             ' edge 0 is returned, and the work grows with the square of the edge count.
             Do
                 Status = False
-                For PntNum As UInt32 = 1 To CUInt(PntCnt - 1)
-                    If EdgUsd(PntNum) = False Then
-                        If PntEqual(BouLst.Item(BouLst.Count - 1), EdgPt1.Item(PntNum), True, 0.00000001) Then
-                            BouLst.Add(EdgPt2.Item(PntNum))
-                            EdgUsd(PntNum) = True
+                For EdgNum As UInt32 = 1 To CUInt(EdgTot - 1)
+                    If EdgUsd(EdgNum) = False Then
+                        If PntEqual(BouLst.Item(BouLst.Count - 1), EdgPt1.Item(EdgNum), True, 0.00000001) Then
+                            BouLst.Add(EdgPt2.Item(EdgNum))
+                            EdgUsd(EdgNum) = True
                             Status = True
                             Exit For
-                        ElseIf PntEqual(BouLst.Item(0), EdgPt2.Item(PntNum), True, 0.00000001) Then
-                            BouLst.Insert(0, EdgPt1.Item(PntNum))
-                            EdgUsd(PntNum) = True
+                        ElseIf PntEqual(BouLst.Item(0), EdgPt2.Item(EdgNum), True, 0.00000001) Then
+                            BouLst.Insert(0, EdgPt1.Item(EdgNum))
+                            EdgUsd(EdgNum) = True
                             Status = True
                             Exit For
-                        ElseIf PntEqual(BouLst.Item(BouLst.Count - 1), EdgPt2.Item(PntNum), True, 0.00000001) Then
-                            BouLst.Add(EdgPt1.Item(PntNum))
-                            EdgUsd(PntNum) = True
+                        ElseIf PntEqual(BouLst.Item(BouLst.Count - 1), EdgPt2.Item(EdgNum), True, 0.00000001) Then
+                            BouLst.Add(EdgPt1.Item(EdgNum))
+                            EdgUsd(EdgNum) = True
                             Status = True
                             Exit For
-                        ElseIf PntEqual(BouLst.Item(0), EdgPt1.Item(PntNum), True, 0.00000001) Then
-                            BouLst.Insert(0, EdgPt2.Item(PntNum))
-                            EdgUsd(PntNum) = True
+                        ElseIf PntEqual(BouLst.Item(0), EdgPt1.Item(EdgNum), True, 0.00000001) Then
+                            BouLst.Insert(0, EdgPt2.Item(EdgNum))
+                            EdgUsd(EdgNum) = True
                             Status = True
                             Exit For
                         End If
                     End If
-                Next PntNum
+                Next EdgNum
                 If Status = False Then Exit Do
             Loop
             ' The chain ends back on its first point; the polyline is drawn Closed, so that
