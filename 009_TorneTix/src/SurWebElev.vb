@@ -129,13 +129,13 @@ Public Class SurWebElev
 					ElseIf OutMes.Checked Then
 
 						Dim StrTim = Now
-						Dim PntLyr = LayerAdd(ActDbs, MesLay.Text, -1)
+						Dim MshLyr = LayerAdd(ActDbs, MesLay.Text, -1)
 						EchoString(ActEdt, "DS> Creating Mesh ... ", False)
 						DoEvents()
 
 						Dim ltMsh = New SubDMesh
 						ltMsh.SetDatabaseDefaults()
-						ltMsh.LayerId = PntLyr
+						ltMsh.LayerId = MshLyr
 
 						If GrdMth.Checked Then
 							ltMsh.ApplyOrtho(FinPts)
