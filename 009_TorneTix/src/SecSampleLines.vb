@@ -200,12 +200,12 @@ Public Class SecSampleLines
         If SmpPcs.Checked Then
             Using Trans As Transaction = ActDbs.TransactionManager.StartTransaction
                 Using AliPl As Polyline = Alignments.GetPolyLine(AliInf.HorOid)
-                    Dim AliInfs As Dictionary(Of Double, String) = CurveInfo(AliPl)
-                    For Each AliInfr As KeyValuePair(Of Double, String) In AliInfs
+                    Dim CrvInf As Dictionary(Of Double, String) = CurveInfo(AliPl)
+                    For Each CrvKvp As KeyValuePair(Of Double, String) In CrvInf
                         ' Curve keys are distances along the polyline; adding the begin station
                         ' turns them back into stations.
-                        SmpLst.Add(AliInf.BegSta + AliInfr.Key)
-                    Next AliInfr
+                        SmpLst.Add(AliInf.BegSta + CrvKvp.Key)
+                    Next CrvKvp
                 End Using
                 Trans.Commit()
             End Using
