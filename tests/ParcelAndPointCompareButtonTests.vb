@@ -88,11 +88,6 @@ Public Class ParcelAndPointCompareButtonTests
         Dlg.ParGrd.Rows(PikPar).Selected = True
     End Function
 
-    ' A grid's column of cell texts (placeholder row left out).
-    Private Shared Function GrdCol(ByVal WrkGrd As Windows.Forms.DataGridView, ByVal ColIdx As Object) As String()
-        Return WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells(ColIdx).Value)).ToArray
-    End Function
-
     ' A straight alignment from OrgX eastwards on Y 0, starting at station 0; returns its id.
     Private Shared Function AddAlign(ByVal AliNam As String, ByVal OrgX As Double, ByVal AliLen As Double) As ObjectId
         Dim VtxLst As New List(Of TorneTix.Vertex3d) From {New TorneTix.Vertex3d(New Point3d(OrgX, 0, 0), 0), New TorneTix.Vertex3d(New Point3d(OrgX + AliLen, 0, 0), 0)}

@@ -25,11 +25,6 @@ Public Class PointAndSurfaceButtonTests
         Return TmpDir & IO.Path.DirectorySeparatorChar
     End Function
 
-    ' A grid's column of cell texts (placeholder row left out).
-    Private Shared Function GrdCol(ByVal WrkGrd As Windows.Forms.DataGridView, ByVal ColIdx As Object) As String()
-        Return WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells(ColIdx).Value)).ToArray
-    End Function
-
 #Region "Surfaces"
 
     <Fact>

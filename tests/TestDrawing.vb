@@ -134,4 +134,9 @@ Friend Module TestDrawing
         Return StrRef.Select(Function(r) r.Handle.ToString()).Concat(PipMln.Select(Function(m) m.Handle.ToString())).ToList()
     End Function
 
+    ' A grid's column of cell texts (placeholder row left out).
+    Friend Function GrdCol(ByVal WrkGrd As Windows.Forms.DataGridView, ByVal ColIdx As Object) As String()
+        Return WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells(ColIdx).Value)).ToArray
+    End Function
+
 End Module

@@ -15,11 +15,6 @@ Public Class TraverseAndAutoDrawButtonTests
         Return TmpDir & IO.Path.DirectorySeparatorChar
     End Function
 
-    ' A grid's column of cell texts (placeholder row left out).
-    Private Shared Function GrdCol(ByVal WrkGrd As Windows.Forms.DataGridView, ByVal ColIdx As Object) As String()
-        Return WrkGrd.Rows.Cast(Of Windows.Forms.DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells(ColIdx).Value)).ToArray
-    End Function
-
     ' Makes the cell current and the only one selected.
     Private Shared Sub PikCel(ByVal WrkGrd As Windows.Forms.DataGridView, ByVal ColIdx As Object, ByVal RowIdx As Integer)
         WrkGrd.CurrentCell = WrkGrd(ColIdx, RowIdx)
