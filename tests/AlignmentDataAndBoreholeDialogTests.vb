@@ -432,6 +432,26 @@ Public Class AlignmentDataAndBoreholeDialogTests
     End Sub
 
     <Fact>
+    Public Sub ExtDataDraw_MTextFillsEachPlaceholderWhenAValueIsShorterThanItsKey()
+        Dim LinHnd As String = AddLine(New Point3d(24250, 0, 0), New Point3d(24260, 0, 0))
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim LinEnt As Entity = Trn.GetObject(TorneTix.SupExtObjectId.ObjMix2Oid(LinHnd), OpenMode.ForWrite)
+            TorneTix.SupExtDatabase.RegAppAdd(Db, "DSMW_XDATA")
+            TorneTix.SupExtEntity.SetExtended(LinEnt, New Dictionary(Of String, String) From {{"LAYER", "R"}, {"NO", "7"}}, "DSMW_XDATA")
+            Trn.Commit()
+        End Using
+        Using Dlg As New TorneTix.ExtDataDraw
+            Dlg.Show()
+            Dlg.DelOld.Checked = False
+            Console.SetIn(New IO.StringReader(LinHnd & vbLf))
+            Dlg.ObjSel.PerformClick()
+            Dlg.PrcGrd.Rows.Clear() : Dlg.RowAdd.PerformClick()
+            Dlg.PrcGrd(2, 0).Value = "MTEXT" : Dlg.PrcGrd(3, 0).Value = "Lot [LAYER] [NO]"
+            Assert.Equal("Lot R 7", Added(Of MText)(Sub() Dlg.Accept.PerformClick()).Single().Contents)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MapExport_BlanklineFileListsEachVertex()
         Dim LinHnd As String = AddLine(New Point3d(24300, 5, 0), New Point3d(24310, 7, 0))
         Dim OutFil As String = IO.Path.Combine(IO.Path.GetTempPath(), "D9AMEX" & Guid.NewGuid().ToString("N") & ".bln")

@@ -201,6 +201,7 @@ Public Class ExtDataDraw
                                                     Dim XdaKey As String = Mid(XdaStr, 2, Len(XdaStr) - 2)
                                                     If ExtDat.ContainsKey(XdaKey) Then
                                                         MtxBuf = MtxBuf.Replace(XdaStr, ExtDat(XdaKey))
+                                                        XdaPos = MtxPos + Len(ExtDat(XdaKey))
                                                     End If
                                                     MtxPos = XdaPos
                                                 Else
