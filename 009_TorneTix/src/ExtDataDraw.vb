@@ -262,8 +262,8 @@ Public Class ExtDataDraw
             RegAppAdd(ActDbs, AppNam)
             Using XOEBuf As New ResultBuffer()
                 XOEBuf.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, AppNam)) : XOEBuf.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, "2.0"))
-                ' Every selected object, matched or not, is stamped with AppNam xdata holding
-                ' "2.0".
+                ' Every hatch, insert and MText drawn above is stamped with AppNam xdata holding
+                ' "2.0", so that Delete Old Geometry finds it on the next run.
                 For Each EntOid As ObjectId In ExtOidLst : CType(EntOid.GetObject(OpenMode.ForWrite), Entity).XData = XOEBuf : Next
             End Using
             If OldOidLst.Count > 0 Then
