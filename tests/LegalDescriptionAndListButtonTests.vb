@@ -275,6 +275,16 @@ Public Class LegalDescriptionAndListButtonTests
     End Sub
 
     <Fact>
+    Public Sub ParLegWriter_ActModToTheSettingsAndBackKeepsTheDescription()
+        Using Dlg As New ParLegWriter
+            Dlg.Show()
+            Dlg.RtfBox.Text = "Lot 7 as typed"
+            Dlg.ActMod.PerformClick() : Dlg.ActMod.PerformClick()
+            Assert.Equal("Lot 7 as typed", Dlg.RtfBox.Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ImgWmsBuild_WinPikSetsTheWindowFromTheTwoCorners()
         Using Dlg As New ImgWmsBuild
             Dlg.Show()

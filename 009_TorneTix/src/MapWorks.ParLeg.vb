@@ -111,9 +111,6 @@ Partial Public Class ParLegWriter
             RtfPan.Dock = DockStyle.Fill
             TooTip.SetToolTip(ActMod, "Configuration Editor")
         End If
-        ' This runs in both directions, so every mode switch discards the text in RtfBox,
-        ' including text typed before opening the configuration editor.
-        RtfBox.Clear()
     End Sub
 
     Private Sub EdtPst_Click(sender As Object, e As EventArgs) Handles EdtPst.Click
