@@ -539,6 +539,8 @@ Public Class AlignmentDataAndBoreholeDialogTests
             Dim ClyHat = EntLst.OfType(Of Hatch).Single(Function(h) h.PatternName = "ANSI31")
             Assert.Equal(47.5, ClyHat.GeometricExtents.MinPoint.Y, 6) : Assert.Equal(49.5, ClyHat.GeometricExtents.MaxPoint.Y, 6)
             Assert.Equal(4.0, ClyHat.Area, 6)
+            ' The title: the name, then the collar elevation.
+            Assert.Contains("BH9" & vbCrLf & "50.00", EntLst.OfType(Of MText).Select(Function(m) m.Text))
         End Using
     End Sub
 

@@ -104,7 +104,7 @@ Public Class GeoBoreColumns
                     ' height and the collar elevation at half height with two decimals.
                     Dim TxtPnt As New Point3d(0, InsOfs + (LblSiz.Tag * 0.75), 0)
                     Dim TxtStr As String = LabSty & "\H2.0x;" & CorNam & "\P" &
-                        "\H0.5x" & InsOfs.ToString("F2")
+                        "\H0.5x;" & InsOfs.ToString("F2")
                     BlkOid = AddMtext(BlkRec, TxtPnt, 0, AttachmentPoint.BottomCenter, TxtStr)
 
                     Dim MrxTxt As MText = BlkOid.GetObject(OpenMode.ForWrite)
