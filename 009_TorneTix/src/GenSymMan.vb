@@ -115,7 +115,7 @@ Public Class GenSymMan
                           "folders, replacing existing files of the same name!", _
                           MsgBoxStyle.OkCancel, _
                           "MapWorks Symbols") = MsgBoxResult.Ok Then
-                    Dim WebNam As String = "http://www.vendor.example/patches/symbols.zip"
+                    Dim WebNam As String = "https://www.vendor.example/patches/symbols.zip"
                     Dim ZipNam As String = IO.Path.GetTempPath & "symbols.zip"
                     IO.File.Delete(ZipNam) 'delete if exists
                     Dim DwnTim As DateTime = Now
