@@ -395,6 +395,18 @@ Public Class PointAndPolylineDialogTests
     End Sub
 
     <Fact>
+    Public Sub PntFileRead_CrdVttGivesEachPointItsOwnAttributes()
+        Dim TmpDir = TempFiles("imp.vtt", "PT_ID:1 ROAD.GIS" & vbLf & "ROAD_WIDTH,5" & vbLf & "PT_ID:2 ROAD.GIS" & vbLf & "ROAD_WIDTH,7" & vbLf)
+        Dim OutLst As New List(Of TorneTix.SurveyPoint)
+        For Each PntNam In {"1", "2"}
+            OutLst.Add(New TorneTix.SurveyPoint With {.Point = PntNam, .Northing = 100, .Easting = 200, .Elevation = 10, .RawDescription = "CL"})
+        Next
+        Assert.True(TorneTix.PointSupport.PntFileWrite(TmpDir & "imp.crd", OutLst))
+        Dim PntLst = TorneTix.PointSupport.PntFileRead(TmpDir & "imp.crd")
+        Assert.Equal({"5", "7"}, PntLst.Select(Function(p) p.Extended("VTT-ROAD|WIDTH")).ToArray)
+    End Sub
+
+    <Fact>
     Public Sub PntFileText_CommaFileSplitsIntoFields()
         Dim TmpDir = TempFiles("raw.txt", "P1,100,200,5,IRON" & vbCrLf & "P2,110,210,6,PIPE" & vbCrLf)
         Using Dlg As New TorneTix.PntFileText

@@ -608,7 +608,7 @@ Public Class PointFile
                                             ExtLst.Clear()
                                         Else
                                             Dim PntIdx As Integer = PointList.IndexOf(_PntLst, ExtNam)
-                                            If PntIdx > -1 Then _PntLst(PntIdx).Extended = ExtLst
+                                            If PntIdx > -1 Then _PntLst(PntIdx).Extended = New Dictionary(Of String, String)(ExtLst)
                                             ExtLst.Clear()
                                         End If
                                     End If
@@ -641,7 +641,7 @@ Public Class PointFile
                             ' attached here.
                             If ExtNam.Length > 0 Then
                                 Dim PntIdx As Integer = PointList.IndexOf(_PntLst, ExtNam)
-                                If PntIdx > -1 Then _PntLst(PntIdx).Extended = ExtLst
+                                If PntIdx > -1 Then _PntLst(PntIdx).Extended = New Dictionary(Of String, String)(ExtLst)
                                 ExtLst.Clear()
                             End If
 
