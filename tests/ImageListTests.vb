@@ -63,6 +63,24 @@ Public Class ImageListTests
         End Using
     End Sub
 
+    ' Method 6 (longitude, latitude in DMS): a picked point fills the boxes longitude first.
+    <Fact>
+    Public Sub PrjCoordEntry_PickedPointWithLongLatDmsMethodIsProjected()
+        Using Dlg As New TorneTix.PrjCoordEntry
+            Dlg.Show()
+            Dlg.SrcTxt.Text = "LL84" : Dlg.Entry6.PerformClick()
+            Dlg.TarTxt.Text = "UTM84-33N"
+            Dlg.EntOne.Text = "" : Dlg.EntTwo.Text = ""
+            Dim RowCnt As Integer = Dlg.ResGrd.Rows.Count
+            Console.SetIn(New IO.StringReader("15,0" & vbLf))
+            Dlg.PikPnt.PerformClick()
+            Assert.Equal(RowCnt + 1, Dlg.ResGrd.Rows.Count)
+            Assert.Equal({"15", "0"}, {Dlg.EntOne.Text, Dlg.EntTwo.Text})
+            Assert.Equal("500000.0000", Dlg.ResGrd.Rows(Dlg.ResGrd.Rows.Count - 1).Cells(5).Value)
+            Dlg.Cancel.PerformClick()
+        End Using
+    End Sub
+
     <Fact>
     Public Sub DrwMapGrid_PickedWindowGivesOneGridBlockLabelledByEasting()
         Dim NewRef As List(Of BlockReference) = Nothing

@@ -149,10 +149,10 @@ Public Class PrjCoordEntry
     Result = ActEdt.GetPoint(ThePrompt)
     If Result.Status = BricscadEditor.PromptStatus.OK Then
       Select Case UseEnt
-        ' For methods 1, 3 and 5 the picked Y goes to the first box; for 2 and 4 the picked X goes
-        ' there.
+        ' For methods 1, 3 and 5 the picked Y goes to the first box; for 2, 4 and 6 the picked X
+        ' goes there.
         Case 1, 3, 5 : EntOne.Text = Result.Value.Y.ToString() : EntTwo.Text = Result.Value.X.ToString()
-        Case 2, 4 : EntOne.Text = Result.Value.X.ToString() : EntTwo.Text = Result.Value.Y.ToString()
+        Case 2, 4, 6 : EntOne.Text = Result.Value.X.ToString() : EntTwo.Text = Result.Value.Y.ToString()
       End Select
       WasPik = True : EntTwo.Focus() : Call ProcessRow()
     End If
