@@ -128,6 +128,41 @@ Public Class ProjectionAndSectionDialogTests
         Assert.Equal(12.5, CrdVal(2), 3)
     End Sub
 
+    ' PrjXmlFil: metres to feet (a feet system added for the run); an alignment with no Profile,
+    ' which LandXML allows, is still rescaled and the file written.
+    <Fact>
+    Public Sub PrjLandXmlFile_AlignmentWithoutProfileToFeet()
+        TorneTix.Project.Initialize()
+        Dim SysTbl As Data.DataTable = GetType(TorneTix.Project).GetField("SysTbl", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        Dim FtRow As Data.DataRow = SysTbl.NewRow()
+        FtRow.ItemArray = SysTbl.Select("AutCod = 'UTM84-33N'")(0).ItemArray
+        FtRow("AutCod") = "UTM84-33NF" : FtRow("UniVal") = 2 : FtRow("PrjStr") = "+proj=utm +zone=33 +datum=WGS84 +units=ft +no_defs"
+        SysTbl.Rows.Add(FtRow)
+        Dim SrcFil As String = IO.Path.Combine(IO.Path.GetTempPath(), "d9c_ali.xml")
+        Dim TarFil As String = IO.Path.Combine(IO.Path.GetTempPath(), "d9c_ali_ft.xml")
+        IO.File.Delete(TarFil)
+        IO.File.WriteAllText(SrcFil, "<?xml version='1.0'?><LandXML xmlns='http://www.landxml.org/schema/LandXML-1.2'>" &
+            "<Units><Metric linearUnit='meter'/></Units>" &
+            "<Application name='x' desc='x' version='1' manufacturer='x' manufacturerURL='x' timeStamp='x'/>" &
+            "<Alignments><Alignment name='A1' length='100' staStart='0'><CoordGeom><Line><Start>0 500000</Start><End>100 500000</End></Line></CoordGeom></Alignment></Alignments></LandXML>")
+        Try
+            TorneTix.SupExtRegistry.RegPutValue("MapWorks", "PrjXmlFil", "SrcCod", "UTM84-33N")
+            TorneTix.SupExtRegistry.RegPutValue("MapWorks", "PrjXmlFil", "TarCod", "UTM84-33NF")
+            Using Dlg As New TorneTix.PrjLandXmlFile
+                Dlg.Show()
+                Dlg.SrcFil.Text = SrcFil : Dlg.TarFil.Text = TarFil
+                Dlg.Accept.PerformClick()
+            End Using
+        Finally
+            SysTbl.Rows.Remove(FtRow)
+            TorneTix.SupExtRegistry.RegPutValue("MapWorks", "PrjXmlFil", "TarCod", "UTM84-33N")
+        End Try
+        Dim XmlDoc As New Xml.XmlDocument
+        XmlDoc.Load(TarFil)
+        Assert.Equal(100 / 0.3048, Double.Parse(XmlDoc.GetElementsByTagName("Alignment")(0).Attributes("length").Value, Globalization.CultureInfo.InvariantCulture), 3)
+        Assert.Equal("foot", XmlDoc.GetElementsByTagName("Imperial")(0).Attributes("linearUnit").Value)
+    End Sub
+
     ' PrjObjTrn: the selected points are moved from LL84 into UTM zone 33N in place.
     <Fact>
     Public Sub PrjObjectTran_TransformsSelectedPoints()

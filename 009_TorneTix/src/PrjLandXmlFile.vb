@@ -205,11 +205,12 @@ Public Class PrjLandXmlFile
                                 Next
 
                                 ' Process Profile node if under a different modulus
-                                If Not unt.Equals(1.0) Then
+                                Dim prfLst As XmlNode = algNod.SelectSingleNode(".//lx:Profile", nsmng)
+                                If Not unt.Equals(1.0) AndAlso prfLst IsNot Nothing Then
                                     ' Profiles hold station and elevation, not plan coordinates,
                                     ' so the projection does not touch them. They need rewriting
-                                    ' only when the units change.
-                                    Dim prfLst As XmlNode = algNod.SelectSingleNode(".//lx:Profile", nsmng)
+                                    ' only when the units change, and LandXML lets an alignment
+                                    ' have none.
                                     For Each prfNod As XmlNode In prfLst.ChildNodes
                                         Select Case prfNod.Name
                                             Case "ProfSurf"
