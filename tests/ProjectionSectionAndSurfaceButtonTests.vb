@@ -295,6 +295,21 @@ Public Class ProjectionSectionAndSurfaceButtonTests
         End Using
     End Sub
 
+    ' A path at elevation 5 (a 3D line) is sampled in plan like one at zero.
+    <Fact>
+    Public Sub ProSample_PathAboveZeroSamplesInPlan()
+        Flat("B1PRZ", 75200, 7000, 100, 100, 110)
+        Dim PthHnd As String = AddEnt(New Line(New Point3d(75200, 7050, 5), New Point3d(75225, 7050, 5)))
+        Using Dlg As New TorneTix.ProSample : Dlg.Show()
+            For SurIdx = 0 To Dlg.SurLst.Items.Count - 1
+                Dlg.SurLst.SetItemChecked(SurIdx, CStr(Dlg.SurLst.Items(SurIdx)) = "B1PRZ")
+            Next
+            Dlg.SmpDis.Text = "5"
+            Clk(Dlg.PikObj, PthHnd)
+            Assert.Equal({"100.00", "102.50"}, {Dlg.ElvMin.Text, Dlg.ElvMax.Text}) : Dlg.Close()
+        End Using
+    End Sub
+
     ' AliPik, SerPik read the picked alignment and section; GrpTmp makes the temporary group.
     <Fact>
     Public Sub SecConnect_PickButtons()

@@ -260,7 +260,7 @@ Public Class ProSample
     ' check compares exact doubles, so it only drops a vertex that falls exactly on a station
     ' already in the list.
     For Each CurPnt As Point3d In PntLst
-      Dim TmpDis As Double = PlnTmp.GetDistAtPoint(CurPnt)
+      Dim TmpDis As Double = PlnTmp.GetDistAtPoint(SupExtPoint3d.Flattened(CurPnt, 0.0))
       If DisLst.Contains(TmpDis) = False Then DisLst.Add(TmpDis)
     Next
     DisLst.Sort()
