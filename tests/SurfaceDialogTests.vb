@@ -330,6 +330,26 @@ Public Class SurfaceDialogTests
         Assert.True(IO.File.Exists(IO.Path.ChangeExtension(TinFil, ".csv")))
     End Sub
 
+    ' An ITF file of the older TIN01 signature (no extents block) reads its points and
+    ' triangles, its extents taken from the points.
+    <Fact>
+    Public Sub ReadTinFile_ItfTin01GivesPointsAndTriangles()
+        Dim TinFil As String = IO.Path.Combine(IO.Path.GetTempPath(), "SurfaceDialogTin01.itf")
+        Using ItfWtr As New IO.BinaryWriter(IO.File.Open(TinFil, IO.FileMode.Create), System.Text.Encoding.ASCII)
+            ItfWtr.Write("TIN01".ToCharArray) : ItfWtr.Write(3) : ItfWtr.Write(1) : ItfWtr.Write(21) : ItfWtr.Write(0)
+            For Each CrdArr In {New Double() {0, 0, 1}, New Double() {10, 0, 2}, New Double() {0, 10, 3}}
+                ItfWtr.Write(CrdArr(0)) : ItfWtr.Write(CrdArr(1)) : ItfWtr.Write(CSng(CrdArr(2)))
+            Next
+            ItfWtr.Write(0UI) : ItfWtr.Write(1UI) : ItfWtr.Write(2UI)
+        End Using
+        Dim TinHed As TorneTix.TinSupport.OldHeader
+        Dim TinEdg() As TorneTix.TinSupport.TinEdge = Nothing, TinTri() As TorneTix.TinSupport.TinTriangle = Nothing, TinPts() As Point3d = Nothing
+        Assert.True(TorneTix.ComSurFileIO.ReadTinFile(TinFil, TinHed, TinEdg, TinTri, TinPts, False))
+        Assert.Equal({3, 1}, {TinPts.Length, TinTri.Length})
+        Assert.Equal(3.0, TinHed.ElvMax, 6)
+        Assert.Equal(10.0, TinHed.NorMax, 6)
+    End Sub
+
     ' On a plane of 20% eastward slope, a 10% path from the middle rises 0.5 per 5-unit step;
     ' a longest length of 12 stops it after three steps. The TIN method crosses the diagonal to
     ' the north edge on grade, and its first pick takes the nearest run across north; after a

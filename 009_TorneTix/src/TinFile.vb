@@ -213,7 +213,7 @@ Public Class TinFile
                         _MinElv = TinRdr.ReadSingle : _MaxElv = TinRdr.ReadSingle
                     End If
 
-                    If (HdrOnl = False And HdrStr.ToUpper = "TIN02") Then
+                    If (HdrOnl = False And (HdrStr.ToUpper = "TIN02" Or HdrStr.ToUpper = "TIN01")) Then
                         ' Capacities are bounded by the bytes left: a point record is 20 bytes
                         ' (two doubles and a Single) and a triangle record is 12 bytes (three
                         ' UInt32).
