@@ -20,9 +20,9 @@ Public Module SupExtPoint2d
     Public Function IsValid(ByVal WrkPnt As Point2d) As Boolean
         Dim RetVal As Boolean = False
         ' A point is invalid if either coordinate has a magnitude of 1E20 or more. It is also
-        ' invalid if X and Y sum to zero, such as the origin or (5,-5).
+        ' invalid if it is the origin, which is what an unset point holds.
         If Math.Abs(WrkPnt.X) < 1.0E+20 AndAlso Math.Abs(WrkPnt.Y) < 1.0E+20 Then
-            RetVal = (WrkPnt.X + WrkPnt.Y) <> 0
+            RetVal = Not (WrkPnt.X = 0 AndAlso WrkPnt.Y = 0)
         End If
         Return RetVal
     End Function

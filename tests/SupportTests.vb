@@ -118,6 +118,14 @@ Public Class SupportTests
     End Sub
 
     <Fact>
+    Public Sub Point2dIsValidTestsEachCoordinate()
+        Assert.True(SupExtPoint2d.IsValid(New Point2d(5, -5))) ' on Y = -X, sum 0
+        Assert.True(SupExtPoint2d.IsValid(New Point2d(0, 3)))
+        Assert.False(SupExtPoint2d.IsValid(Point2d.Origin)) ' unset, as the 3D check
+        Assert.False(SupExtPoint2d.IsValid(New Point2d(1.0E+20, 1)))
+    End Sub
+
+    <Fact>
     Public Sub PntPolarAndPntIntDirDir()
         ' 10 + 2 sin 30 = 11, 20 + 2 cos 30 = 21.7320508; Z kept, then given.
         PntEqu(11.0, 20.0 + Math.Sqrt(3.0), 5.0, SupGenMath.PntPolar(P3(10, 20, 5), 30.0, 2.0))
