@@ -402,6 +402,18 @@ Public Class SurfaceDialogTests
             End Using
         Next
         Assert.Equal(12250.0, PthPln.StartPoint.X, 6)
+        ' On a plane rising west at 20%, 0.35% runs at azimuth 359 (-1 from north): a pick just
+        ' east of north takes 0, and the march goes on at -1 until the longest length of 12.
+        MakeTin("D9DGRDPTHW", 12600, 12000, 100, 20, 0, 0, 20)
+        Using Dlg As New TorneTix.SurGradePath
+            Dlg.Show()
+            Dlg.SurNam.Text = "D9DGRDPTHW" : Dlg.MthPol.Checked = True : Dlg.PanSwp.Checked = False
+            Dlg.PerGrd.Value = 0.35D : Dlg.HorVal.Value = 5 : Dlg.TolVal.Value = 0.99D : Dlg.MaxVal.Value = 12
+            Console.SetIn(New IO.StringReader("12650,12050" & vbLf & "12650.1,12070" & vbLf & vbLf))
+            PthPln = Added(Of Polyline3d)(AddressOf Dlg.Accept.PerformClick).SingleOrDefault()
+        End Using
+        Assert.NotNull(PthPln)
+        Assert.Equal(12065.0, PthPln.EndPoint.Y, 0) : Assert.True(PthPln.EndPoint.X < 12650)
     End Sub
 
     ' From an anchor on a flat base (z 0) looking east at 50%, the vector meets the flat target

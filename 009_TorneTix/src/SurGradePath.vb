@@ -313,7 +313,9 @@ Public Class SurGradePath
                                     End If
                                 Next
 
-                                If FndAng > -1 Then
+                                ' TolDif is finite only once an angle was found; the angle itself
+                                ' may be negative, west of a heading near north.
+                                If TolDif < Double.MaxValue Then
                                     CurAng = FndAng
                                     Dim NxtPnt As Point3d = PntPolar(StaPnt, CurAng, DisPro, -9999)
                                     'Correct Z of NxtPnt to that of the surface.
