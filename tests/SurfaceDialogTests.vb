@@ -425,10 +425,14 @@ Public Class SurfaceDialogTests
         Dim BlkNam As String = "D9DANCHOR"
         Dim SelTxt As String
         DefBlock(BlkNam, "SLOPE", "LENGTH", "ELEV")
+        ' A block without the slope tag, selected first, is passed over.
+        DefBlock("D9DMARK", "NAME")
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim MrkRef As BlockReference = TorneTix.SupExtBlockRec.AddInsert(TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite), TorneTix.SupExtDatabase.BlockRecByName(Db, "D9DMARK", OpenMode.ForRead),
+                                                                             New Point3d(13002, 13002, 7), 1, 0, New Dictionary(Of String, String) From {{"NAME", "M1"}})
             Dim BlkRef As BlockReference = TorneTix.SupExtBlockRec.AddInsert(TorneTix.SupExtDatabase.ModelSpace(Db, OpenMode.ForWrite), TorneTix.SupExtDatabase.BlockRecByName(Db, BlkNam, OpenMode.ForRead),
                                                                              New Point3d(13004, 13005, 7), 1, 0, New Dictionary(Of String, String) From {{"SLOPE", "50%"}})
-            SelTxt = BlkRef.Handle.ToString() & vbLf
+            SelTxt = MrkRef.Handle.ToString() & " " & BlkRef.Handle.ToString() & vbLf
             Trn.Commit()
         End Using
         Using Dlg As New TorneTix.SurGradeVecs
@@ -448,6 +452,7 @@ Public Class SurfaceDialogTests
         Dim AtrDic = TorneTix.SupExtBlockRef.GetAttributes(AnkRef)
         Assert.Equal("1.000", AtrDic("ELEV"))
         Assert.Equal(Math.Sqrt(5).ToString("0.000"), AtrDic("LENGTH"))
+        Assert.Equal(7.0, Db.StubObjects().OfType(Of BlockReference)().Single(Function(b) b.Name = "D9DMARK").Position.Z, 6)
     End Sub
 
     ' Three-node-square grid from a plane 1..9 eastward, cell 5: the middle column is 5.

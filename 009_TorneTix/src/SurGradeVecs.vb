@@ -91,8 +91,12 @@ Public Class SurGradeVecs
                             Dim TrgAtb As Dictionary(Of String, String) = GetAttributes(TrgBlk)
 
                             Dim TrgAng As Double = Math2Azimuth(TrgBlk.Rotation)
-                            ' Every selected block must carry the tag chosen in SlpLst, because
-                            ' this dictionary lookup has no fallback.
+                            ' A selected block without the tag chosen in SlpLst has no slope, so
+                            ' it is passed over and left as it is.
+                            If Not TrgAtb.ContainsKey(SlpLst.Text) Then
+                                ProgressBump(ActEdt)
+                                Continue For
+                            End If
                             Dim SurSlp As Double = ToSlope(TrgAtb(SlpLst.Text))
 
                             Dim UpdElv As Double = CutSur.ElevationAt(TrgBlk.Position)
