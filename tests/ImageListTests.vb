@@ -72,11 +72,13 @@ Public Class ImageListTests
             Dlg.TarTxt.Text = "UTM84-33N"
             Dlg.EntOne.Text = "" : Dlg.EntTwo.Text = ""
             Dim RowCnt As Integer = Dlg.ResGrd.Rows.Count
-            Console.SetIn(New IO.StringReader("15,0" & vbLf))
+            Console.SetIn(New IO.StringReader("15.5,0.25" & vbLf))
             Dlg.PikPnt.PerformClick()
             Assert.Equal(RowCnt + 1, Dlg.ResGrd.Rows.Count)
-            Assert.Equal({"15", "0"}, {Dlg.EntOne.Text, Dlg.EntTwo.Text})
-            Assert.Equal("500000.0000", Dlg.ResGrd.Rows(Dlg.ResGrd.Rows.Count - 1).Cells(5).Value)
+            With Dlg.ResGrd.Rows(Dlg.ResGrd.Rows.Count - 1)
+                ' The picked decimal degrees stay as picked (not read as DDD.MMSS).
+                Assert.Equal({"0.2500", "15.5000"}, {.Cells(1).Value, .Cells(2).Value})
+            End With
             Dlg.Cancel.PerformClick()
         End Using
     End Sub

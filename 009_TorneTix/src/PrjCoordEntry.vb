@@ -150,9 +150,11 @@ Public Class PrjCoordEntry
     If Result.Status = BricscadEditor.PromptStatus.OK Then
       Select Case UseEnt
         ' For methods 1, 3 and 5 the picked Y goes to the first box; for 2, 4 and 6 the picked X
-        ' goes there.
-        Case 1, 3, 5 : EntOne.Text = Result.Value.Y.ToString() : EntTwo.Text = Result.Value.X.ToString()
-        Case 2, 4, 6 : EntOne.Text = Result.Value.X.ToString() : EntTwo.Text = Result.Value.Y.ToString()
+        ' goes there. The DMS methods get the picked degrees as DMS text, as Dms2DD reads them.
+        Case 1, 3 : EntOne.Text = Result.Value.Y.ToString() : EntTwo.Text = Result.Value.X.ToString()
+        Case 2, 4 : EntOne.Text = Result.Value.X.ToString() : EntTwo.Text = Result.Value.Y.ToString()
+        Case 5 : EntOne.Text = Dd2Dms(Result.Value.Y, 4) : EntTwo.Text = Dd2Dms(Result.Value.X, 4)
+        Case 6 : EntOne.Text = Dd2Dms(Result.Value.X, 4) : EntTwo.Text = Dd2Dms(Result.Value.Y, 4)
       End Select
       WasPik = True : EntTwo.Focus() : Call ProcessRow()
     End If
