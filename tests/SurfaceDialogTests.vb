@@ -218,6 +218,24 @@ Public Class SurfaceDialogTests
         Assert.Equal(4, OutLst(0).NumberOfVertices)
     End Sub
 
+    ' FaceCmds Edges On: every face of the drawing shows its edges, and is reported changed (as
+    ' the host prints it).
+    <Fact>
+    Public Sub SurCmdUtils_FaceEdgesOnShowsAndChangesEveryFace()
+        Dim FacEnt As New Face(New Point3d(9100, 9000, 0), New Point3d(9110, 9000, 0), New Point3d(9110, 9010, 0), New Point3d(9110, 9010, 0), False, False, False, False)
+        Dim SelTxt As String = AddEnts("D9D-FACEDG", FacEnt)
+        Dim ModLst As New List(Of DBObject)
+        Dim ModHnd As ObjectEventHandler = Sub(s, e) ModLst.Add(e.DBObject)
+        AddHandler Db.ObjectModified, ModHnd
+        Try
+            RunJob(AddressOf TorneTix.SurCmdUtils.FaceCmds, "edGes", SelTxt.TrimEnd(), "oN")
+        Finally
+            RemoveHandler Db.ObjectModified, ModHnd
+        End Try
+        Assert.Contains(FacEnt, ModLst)
+        Assert.All({0, 1, 2, 3}, Sub(i) Assert.True(FacEnt.IsEdgeVisibleAt(CShort(i))))
+    End Sub
+
     ' Builds a TIN of one square (side SidLen from OrgX, OrgY; corner elevations Z0..Z3) in the
     ' drawing through the TIN dialog, named SurNam.
     Private Shared Sub MakeTin(ByVal SurNam As String, ByVal OrgX As Double, ByVal OrgY As Double, ByVal SidLen As Double, ParamArray ElvLst() As Double)
