@@ -236,6 +236,23 @@ Public Class SurfaceDialogTests
         Assert.All({0, 1, 2, 3}, Sub(i) Assert.True(FacEnt.IsEdgeVisibleAt(CShort(i))))
     End Sub
 
+    ' FaceCmds Edges Off: every face of the drawing hides its edges, and is reported changed.
+    <Fact>
+    Public Sub SurCmdUtils_FaceEdgesOffHidesAndChangesEveryFace()
+        Dim FacEnt As Face = Tri3d(New Point3d(9100, 9100, 0), New Point3d(9110, 9100, 0), New Point3d(9110, 9110, 0))
+        Dim SelTxt As String = AddEnts("D9D-FACEDG", FacEnt)
+        Dim ModLst As New List(Of DBObject)
+        Dim ModHnd As ObjectEventHandler = Sub(s, e) ModLst.Add(e.DBObject)
+        AddHandler Db.ObjectModified, ModHnd
+        Try
+            RunJob(AddressOf TorneTix.SurCmdUtils.FaceCmds, "edGes", SelTxt.TrimEnd(), "Off")
+        Finally
+            RemoveHandler Db.ObjectModified, ModHnd
+        End Try
+        Assert.Contains(FacEnt, ModLst)
+        Assert.All({0, 1, 2, 3}, Sub(i) Assert.False(FacEnt.IsEdgeVisibleAt(CShort(i))))
+    End Sub
+
     ' Builds a TIN of one square (side SidLen from OrgX, OrgY; corner elevations Z0..Z3) in the
     ' drawing through the TIN dialog, named SurNam.
     Private Shared Sub MakeTin(ByVal SurNam As String, ByVal OrgX As Double, ByVal OrgY As Double, ByVal SidLen As Double, ParamArray ElvLst() As Double)

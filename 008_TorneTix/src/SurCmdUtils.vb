@@ -713,7 +713,7 @@ Public Module SurCmdUtils
 
                                                 For Each AllOid As ObjectId In AllFac.Value.GetObjectIds
 
-                                                    Dim FacEnt As Face = TrnAct.GetObject(AllOid, OpenMode.ForRead)
+                                                    Dim FacEnt As Face = TrnAct.GetObject(AllOid, OpenMode.ForWrite)
                                                     Dim FacVis As Short = 0
                                                     Do
                                                         FacEnt.MakeEdgeInvisibleAt(FacVis)
