@@ -317,6 +317,28 @@ Public Class CmdJobsAliTests
         End Using
     End Sub
 
+    ' ProLabSlp on a view drawn without a source line (as SecGenerate draws its sections), after a
+    ' run on a profile that had one: the grade comes from the drawn view (10 run, 2 rise), not
+    ' from the other profile's source line.
+    <Fact>
+    Public Sub ProLabSlp_ViewWithoutSourceLineGradesFromTheDrawing()
+        ProLabSlp_SegmentsOfTheProfileGetTheirGrades()
+        Dim VewHnd As String
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            TorneTix.ComDrawing.DrawInit("CJAPLS", 1.0)
+            TorneTix.ComDrawing.DrawView("CJAPLS", New List(Of Point2d) From {New Point2d(0, 0), New Point2d(10, 2)}, 3, ObjectId.Null)
+            Dim BlkRec As BlockTableRecord = TorneTix.SupExtDatabase.BlockRecByName(Db, "CJAPLS", OpenMode.ForRead)
+            VewHnd = BlkRec.Cast(Of ObjectId).Single().Handle.ToString()
+            AddEnt(New BlockReference(New Point3d(34000, 600, 0), BlkRec.ObjectId))
+            Trn.Commit()
+        End Using
+        RunJob(AddressOf TorneTix.ComDrawing.AddLabels, VewHnd & " 34000,600", "Slopes", "34000,600", "34010,602", "eXit")
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkRec As BlockTableRecord = TorneTix.SupExtDatabase.BlockRecByName(Db, "CJAPLS", OpenMode.ForRead)
+            Assert.Equal({"20.0%"}, BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).OfType(Of MText).Select(Function(m) m.Contents))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub SecSmpExp_SurfaceElevationsAtTheAskedOffsetsListed()
         Dim AliHnd = AddSecAli("CJASX", "CJASXS", 31900)

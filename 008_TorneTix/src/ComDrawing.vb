@@ -85,6 +85,7 @@ Module ComDrawing
                         If BlkOid.IsValid AndAlso RefOid.IsValid Then
 
                             ProPln = TmpEnt
+                            SrcAct = False
 
                             Dim XdtTlr() As Short = Nothing
                             Dim XdtVal() As Object = Nothing
