@@ -307,6 +307,20 @@ Public Class DrawingPointAndPipeCommandTests
         Assert.Equal(4.197, SolExt.MaxPoint.Z - SolExt.MinPoint.Z, 3)
     End Sub
 
+    ' PipDrwSol on a structure of diameter 1.2 (rim 100, sump 90): the solid and the circle of
+    ' the thickness are 1.2 across, not twice that.
+    <Fact>
+    Public Sub PipDraw3DGeom_StructureIsItsDiameterAcross()
+        Dim StrHnd As String = AddNetwork(-300, 3, 9600, 9640)(0)
+        Dim SolExt = NewEnts(Of Solid3d)(AddressOf TorneTix.PipCmdUtils.Draw3DGeom, StrHnd, "Solids", "No").Single().GeometricExtents
+        Assert.Equal(1.2, SolExt.MaxPoint.X - SolExt.MinPoint.X, 6)
+        Assert.Equal(1.2, SolExt.MaxPoint.Y - SolExt.MinPoint.Y, 6)
+        Assert.Equal(10.0, SolExt.MaxPoint.Z - SolExt.MinPoint.Z, 6)
+        Dim StrCir = NewEnts(Of Circle)(AddressOf TorneTix.PipCmdUtils.Draw3DGeom, StrHnd, "Thickness", "No").Single()
+        Assert.Equal(0.6, StrCir.Radius, 6)
+        Assert.Equal(-10.0, StrCir.Thickness, 6)
+    End Sub
+
     <Fact>
     Public Sub AliLabelStaOfs_BlockModeLabelsThePickedPoint()
         Dim VtxLst As New List(Of TorneTix.Vertex3d) From {New TorneTix.Vertex3d(New Point3d(9500, 100, 0), 0), New TorneTix.Vertex3d(New Point3d(9600, 100, 0), 0)}

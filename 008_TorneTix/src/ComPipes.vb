@@ -358,7 +358,7 @@ Module ComPipes
                 ' The frustum is built centred on the origin, so it is moved to the midpoint
                 ' between rim and sump. For a rim of 100 and a sump of 96, the height is 4 and the
                 ' centre Z is 100 - 2 = 98.
-                SolCon.CreateFrustum(Math.Abs(RimPnt.Z - SmpPnt.Z), StrObj.StrDia, StrObj.StrDia, StrObj.StrDia)
+                SolCon.CreateFrustum(Math.Abs(RimPnt.Z - SmpPnt.Z), StrObj.StrDia * 0.5, StrObj.StrDia * 0.5, StrObj.StrDia * 0.5)
                 Dim MovVct As New Vector3d(RimPnt.X, RimPnt.Y, StrObj.RimElv - ((StrObj.RimElv - StrObj.SmpElv) * 0.5))
                 SolCon.TransformBy(Matrix3d.Displacement(MovVct))
                 ActSpc.AppendEntity(SolCon)
@@ -367,7 +367,7 @@ Module ComPipes
 
             ElseIf DrwMod = Draw3dMode.UseThk Then
 
-                Dim CirCon As Circle = AddCircle(ActSpc, RimPnt, StrObj.StrDia)
+                Dim CirCon As Circle = AddCircle(ActSpc, RimPnt, StrObj.StrDia * 0.5)
                 ' A negative thickness extrudes the circle down from the rim. For a rim of 100 and
                 ' a sump of 96, the thickness is -4 and the circle reaches down to 96.
                 CirCon.Thickness = -(RimPnt.Z - SmpPnt.Z)

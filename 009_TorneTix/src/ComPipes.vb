@@ -267,7 +267,7 @@ Module ComPipes
                 Dim SymSol As Solid3d = New Solid3d
                 ' The frustum is built centred on the origin, spanning half its height above and
                 ' below, so it must be moved to the midpoint afterwards.
-                SymSol.CreateFrustum(Math.Abs(RimPnt.Z - SmpPnt.Z), StrObj.StrDia, StrObj.StrDia, StrObj.StrDia)
+                SymSol.CreateFrustum(Math.Abs(RimPnt.Z - SmpPnt.Z), StrObj.StrDia * 0.5, StrObj.StrDia * 0.5, StrObj.StrDia * 0.5)
                 ' Z is the midpoint between rim and sump. A rim of 100 and a sump of 96 give Z 98
                 ' and a height of 4.
                 Dim VtrMov As Vector3d = New Vector3d(RimPnt.X, RimPnt.Y, StrObj.RimElv - ((StrObj.RimElv - StrObj.SmpElv) * 0.5))
@@ -276,7 +276,7 @@ Module ComPipes
                 ActTrn.AddNewlyCreatedDBObject(SymSol, True)
                 NewEnt = SymSol
             ElseIf DrwMod = Draw3dMode.UseCir Then
-                Dim SymCir As Circle = AddCircle(ActSpc, RimPnt, StrObj.StrDia)
+                Dim SymCir As Circle = AddCircle(ActSpc, RimPnt, StrObj.StrDia * 0.5)
                 ' With a +Z normal a negative thickness runs down from the rim. A rim of 100 and a
                 ' sump of 96 give -4.
                 SymCir.Thickness = -(RimPnt.Z - SmpPnt.Z)
