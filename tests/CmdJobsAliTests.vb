@@ -188,6 +188,29 @@ Public Class CmdJobsAliTests
         End Using
     End Sub
 
+    ' A plain block (no label of this tool) picked on the line: a new label is made at the pick,
+    ' and the block is left as it was.
+    <Fact>
+    Public Sub DrwTxtAlo_PlainBlockPickedOnTheLineGetsANewLabel()
+        Dim LinHnd = AddEnt(New Line(New Point3d(31100, 40, 0), New Point3d(31200, 40, 0)))
+        Dim BlkOid As ObjectId
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            BlkOid = TorneTix.SupExtDatabase.BlockAdd(Db, "CJATXB")
+            Trn.Commit()
+        End Using
+        Dim BlkHnd = AddEnt(New BlockReference(New Point3d(31110, 40, 0), BlkOid))
+        Dim NewRef As BlockReference = Nothing
+        WithForm(Of TorneTix.DrwTxtAlongForm)(Sub(f)
+                                                 f.TxtStr.Text = "AB"
+                                                 f.Accept.PerformClick()
+                                             End Sub, Sub() NewRef = NewEnts(Of BlockReference)(AddressOf TorneTix.DrwTxtAlong.ObjectText, BlkHnd & " 31110,40").Single())
+        Assert.Equal(31110.0, NewRef.Position.X, 6)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.Equal({"TAO", "AB"}, NewRef.GetXDataForApplication("DSMW_UPDATE").AsArray().Skip(1).Take(2).Select(Function(v) CStr(v.Value)))
+            Assert.Null(EntAt(Of BlockReference)(BlkHnd).GetXDataForApplication("DSMW_UPDATE"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ParBrkAll_CrossingLinesBreakIntoFourAtAMarkedPoint()
         Dim HndOne = AddEnt(New Line(New Point3d(31300, 0, 0), New Point3d(31310, 0, 0)))

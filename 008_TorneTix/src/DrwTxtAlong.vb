@@ -28,7 +28,7 @@ Public Module DrwTxtAlong
                 Next
                 Dim BlkRef As BlockReference = Nothing
                 Dim ObjEnt As Entity = PrmRes.ObjectId.GetObject(OpenMode.ForWrite)
-                If TypeOf (ObjEnt) Is BlockReference Then
+                If TypeOf (ObjEnt) Is BlockReference AndAlso ObjEnt.GetXDataForApplication("DSMW_UPDATE") IsNot Nothing Then
                     ' This read expects the XData order written below: app name, "TAO", text,
                     ' LinPos, SpcFac, height, style handle, reverse flag, offset.
                     Dim BlkDat As Array = ObjEnt.GetXDataForApplication("DSMW_UPDATE").AsArray
@@ -58,7 +58,7 @@ Public Module DrwTxtAlong
                 End If
                 DlgFrm.ShowDialog()
                 If DlgFrm.DialogResult = Windows.Forms.DialogResult.OK Then
-                    If TypeOf (ObjEnt) Is BlockReference Then
+                    If TypeOf (ObjEnt) Is BlockReference AndAlso ObjEnt.GetXDataForApplication("DSMW_UPDATE") IsNot Nothing Then
                         BlkRef = ObjEnt
                     Else
                         BlkRef = New BlockReference(PrmRes.PickedPoint,
