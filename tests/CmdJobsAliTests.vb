@@ -300,13 +300,18 @@ Public Class CmdJobsAliTests
         End Using
     End Function
 
+    ' A plain polyline, picked after a run on a profile, is no section: no options are offered for
+    ' the earlier profile.
     <Fact>
     Public Sub ProLabSlp_PlainPolylineIsNoSectionAndLabelsNothing()
+        ProLabSlp_SegmentsOfTheProfileGetTheirGrades()
         Dim NoxPln As New Polyline()
         NoxPln.AddVertexAt(0, New Point2d(31850, 0), 0, 0, 0) : NoxPln.AddVertexAt(1, New Point2d(31860, 0), 0, 0, 0)
         Dim PlnHnd = AddEnt(NoxPln)
-        Dim NewEnt = NewEnts(Of Entity)(AddressOf TorneTix.ComDrawing.AddLabels, PlnHnd)
+        Dim OutTxt As String = Nothing
+        Dim NewEnt = Added(Of Entity)(Sub() OutTxt = RunJob(AddressOf TorneTix.ComDrawing.AddLabels, PlnHnd, "eXit"))
         Assert.Empty(NewEnt)
+        Assert.DoesNotContain("DS> Option", OutTxt)
     End Sub
 
     ' ProLabSlp on a profile view (ProPolyline's block, based at its lowest level): the segment

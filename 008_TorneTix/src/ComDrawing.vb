@@ -54,6 +54,7 @@ Module ComDrawing
         Dim PntOpt As New PromptNestedEntityOptions(vbCrLf & "DS> Select Nested Polyline to Label:")
         Dim PntRes As PromptNestedEntityResult = ActEdt.GetNestedEntity(PntOpt)
         If PntRes.Status <> PromptStatus.OK Then Exit Sub
+        ProPln = Nothing
         Using DbsTrn As Transaction = ActDbs.TransactionManager.StartTransaction
             Dim TmpEnt As Entity = PntRes.ObjectId.GetObject(OpenMode.ForRead)
             If TypeOf TmpEnt Is Polyline Then
