@@ -307,6 +307,18 @@ Public Class MapFileAndSurfaceDesignCommandTests
         Assert.Equal({New Point3d(10, 20, 0), New Point3d(30, 20, 0), New Point3d(30, 40, 0)}, TorneTix.SupExtEntity.Points(InpEnt, 0))
     End Sub
 
+    ' MapFile.Import MIF: each MID row goes to the entities of its object (both parts of a
+    ' Pline MULTIPLE), after the entities the list already held.
+    <Fact>
+    Public Sub MapFileImport_MidRowsGoToTheirObjects()
+        Dim MifFil = TmpFile(".mif")
+        File.WriteAllText(MifFil, "Columns 1" & vbLf & "  NAME Char(5)" & vbLf & "Data" & vbLf & "Pline Multiple 2" & vbLf & "2" & vbLf & "0 0" & vbLf & "10 0" & vbLf & "2" & vbLf & "0 5" & vbLf & "10 5" & vbLf & "Line 0 10 10 10" & vbLf)
+        File.WriteAllText(Path.ChangeExtension(MifFil, ".mid"), """A""" & vbLf & """B""" & vbLf)
+        Dim InpMap As New TorneTix.MapFile With {.Entities = New List(Of Entity) From {New Line(New Point3d(0, 0, 0), New Point3d(1, 0, 0))}}
+        RunJob(Sub() InpMap.Import(MifFil))
+        Assert.Equal({"", "A", "A", "B"}, InpMap.Entities.Select(Function(e) String.Join(",", TorneTix.SupExtEntity.GetExtended(e, "DSMW_XDATA").Values)))
+    End Sub
+
 
     ' FigLinkOffsets: a figure shorter than one unit loads too, and the form comes back.
     <Fact>

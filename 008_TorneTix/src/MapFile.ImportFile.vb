@@ -1287,6 +1287,10 @@ Partial Public Class MapFile
                 Dim BldStr As String = ""
                 Dim MifPen As Long = 256
                 Dim ColSep As String = ","
+                ' The _EntLst index of each object's first entity. Each MID row belongs to one
+                ' object and goes to all of its entities (each part of a multipart Pline or
+                ' Region), after the entities that the list already held.
+                Dim ObjIdx As New List(Of Integer)
 
                 Dim Cols As New List(Of String)
                 Using SR As New StreamReader(FilNam)
@@ -1319,6 +1323,7 @@ Partial Public Class MapFile
                                         CurLin.SetDatabaseDefaults()
                                         CurLin.LayerId = _CurLay
                                         CurLin.ColorIndex = 256
+                                        ObjIdx.Add(_EntLst.Count)
                                         _EntLst.Add(CurLin)
                                     Case "POINT"
                                         Dim PntStr As Point3d = New Point3d(CDbl(Cur(1)), CDbl(Cur(2)), 0.0)
@@ -1326,6 +1331,7 @@ Partial Public Class MapFile
                                         CurPnt.SetDatabaseDefaults()
                                         CurPnt.LayerId = _CurLay
                                         CurPnt.ColorIndex = 256
+                                        ObjIdx.Add(_EntLst.Count)
                                         _EntLst.Add(CurPnt)
                                     Case "PLINE", "REGION"
                                         Dim PlineQty As Integer = 1
@@ -1348,6 +1354,7 @@ Partial Public Class MapFile
                                                 RndPntQty = CInt(Cur(1))
                                             End If
                                         End If
+                                        ObjIdx.Add(_EntLst.Count)
                                         For PlnCnt As Integer = 1 To PlineQty
                                             ' For example, Pline 5 reads its five points at once,
                                             ' while Region 1 still reads a count line because
@@ -1385,6 +1392,8 @@ Partial Public Class MapFile
                 If File.Exists(MidFil) Then
                     ' --- Evaluate a Valid MIF File
                     Dim MifCnt As Integer = 0
+                    ' The end of the last object.
+                    ObjIdx.Add(_EntLst.Count)
                     Using SR As New StreamReader(MidFil, Encoding.Default)
                         While SR.Peek >= 0
                             ' --- This file could be ANY character set.
@@ -1401,9 +1410,11 @@ Partial Public Class MapFile
                                 Dim DatStr As String = SupExtStrings.UnQuote(Cur(DatCnt))
                                 CurDatDic.Add(HdrStr, DatStr)
                             Next
-                            ' --- Find the right entity to add the Dictionary to its XData as a ResBuf
-                            Dim CurEnt As Entity = _EntLst(MifCnt)
-                            SupExtEntity.SetExtended(CurEnt, CurDatDic, "DSMW_XDATA")
+                            ' --- Find the right entities to add the Dictionary to their XData as a ResBuf
+                            For EntIdx As Integer = ObjIdx(MifCnt) To ObjIdx(MifCnt + 1) - 1
+                                Dim CurEnt As Entity = _EntLst(EntIdx)
+                                SupExtEntity.SetExtended(CurEnt, CurDatDic, "DSMW_XDATA")
+                            Next
                             MifCnt += 1
                         End While
                         SR.Close()
