@@ -307,6 +307,24 @@ Public Class MapFileAndSurfaceDesignCommandTests
         Assert.Equal({New Point3d(10, 20, 0), New Point3d(30, 20, 0), New Point3d(30, 40, 0)}, TorneTix.SupExtEntity.Points(InpEnt, 0))
     End Sub
 
+    ' MapFile.Import GeoJSON in LF-ended lines: a LineString with empty properties and one with
+    ' none (the last) each become a two-vertex line.
+    <Fact>
+    Public Sub MapFileImport_GeoJsonLinesWithoutPropertiesAreRead()
+        Dim JsnFil = TmpFile(".geojson")
+        File.WriteAllText(JsnFil, "{""type"": ""FeatureCollection"", ""features"": [" & vbLf &
+                          "{""type"": ""Feature"", ""geometry"": {""type"": ""LineString"", ""coordinates"": [" & vbLf & "[15.0, 45.0]," & vbLf & "[15.001, 45.0]" & vbLf & "]}, ""properties"": {}}," & vbLf &
+                          "{""type"": ""Feature"", ""geometry"": {""type"": ""LineString"", ""coordinates"": [[15.0, 45.001], [15.001, 45.001]]}}" & vbLf & "]}")
+        Dim InpMap As New TorneTix.MapFile
+        RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
+        Try
+            RunJob(Sub() InpMap.Import(JsnFil))
+        Finally
+            RunJob(Sub() TorneTix.Project.DwgCodeSet(""))
+        End Try
+        Assert.Equal({2, 2}, InpMap.Entities.Select(Function(e) TorneTix.SupExtEntity.Points(e, 0).Count))
+    End Sub
+
     ' MapFile.Import MIF: each MID row goes to the entities of its object (both parts of a
     ' Pline MULTIPLE), after the entities the list already held.
     <Fact>

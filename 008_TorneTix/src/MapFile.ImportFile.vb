@@ -548,7 +548,7 @@ Partial Public Class MapFile
                         CoordPos = InpStr.IndexOf("COORDINATES", CoordPos + 10)
                     Loop
 
-                    InpStr = InpStr.Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbTab, " ")
+                    InpStr = InpStr.Replace(vbCrLf, " ").Replace(vbCr, " ").Replace(vbLf, " ").Replace(vbTab, " ")
 
                     ' The keywords are listed longest first. Replacing FEATURE before
                     ' FEATURECOLLECTION and FEATURES would leave COLLECTION and S behind as stray
@@ -596,10 +596,12 @@ Partial Public Class MapFile
                         ElseIf Cur(i) = "POLYGON" Or Cur(i) = "LINESTRING" Then
                             i += 1
                             Dim PlnLst As New List(Of Point3d)
-                            ' Coordinate tokens are read up to the first key¦value token, so
-                            ' properties are bound to the geometry they follow in the file. All
-                            ' rings of a polygon, holes included, end up in one point list.
-                            Do While Not Cur(i).Contains("¦")
+                            ' Coordinate tokens are read up to the first key¦value token, or up
+                            ' to the next geometry name or END when the feature has no
+                            ' properties, so properties are bound to the geometry they follow in
+                            ' the file. All rings of a polygon, holes included, end up in one
+                            ' point list.
+                            Do While Not Cur(i).Contains("¦") AndAlso IsNumeric(Cur(i).Split(",")(0))
                                 Dim Cord As New List(Of String)(Cur(i).Split(","))
                                 PlnLst.Add(New Point3d(CDbl(Cord(0)), CDbl(Cord(1)), 0.0))
                                 i += 1
