@@ -307,6 +307,26 @@ Public Class MapFileAndSurfaceDesignCommandTests
         Assert.Equal({New Point3d(10, 20, 0), New Point3d(30, 20, 0), New Point3d(30, 40, 0)}, TorneTix.SupExtEntity.Points(InpEnt, 0))
     End Sub
 
+    ' MapFile.Export GeoJSON: a text with extended data goes out with two properties, and the
+    ' file parses.
+    <Fact>
+    Public Sub MapFileExport_GeoJsonTextWithDataParses()
+        Dim SrcTxt As New DBText With {.Position = New Point3d(500000, 5000000, 0), .TextString = "Gate"}
+        TorneTix.SupExtEntity.SetExtended(SrcTxt, New Dictionary(Of String, String) From {{"NAME", "East"}}, "DSMW_XDATA")
+        Dim JsnFil = TmpFile(".geojson")
+        Dim OutMap As New TorneTix.MapFile With {.Entities = New List(Of Entity) From {SrcTxt}}
+        RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
+        Try
+            RunJob(Sub() Assert.True(OutMap.Export(JsnFil)))
+        Finally
+            RunJob(Sub() TorneTix.Project.DwgCodeSet(""))
+        End Try
+        Using JsnRdr = Runtime.Serialization.Json.JsonReaderWriterFactory.CreateJsonReader(System.Text.Encoding.UTF8.GetBytes(File.ReadAllText(JsnFil)), Xml.XmlDictionaryReaderQuotas.Max)
+            Dim PrpElm = XDocument.Load(JsnRdr).Descendants("properties").Single()
+            Assert.Equal({"East", "Gate"}, {PrpElm.Element("NAME").Value, PrpElm.Element("text").Value})
+        End Using
+    End Sub
+
     ' MapFile.Import GeoJSON in LF-ended lines: a LineString with empty properties and one with
     ' none (the last) each become a two-vertex line.
     <Fact>

@@ -139,7 +139,8 @@ Partial Public Class MapFile
                             End If
                             SavCvs.AppendLine(StrDup(2, vbTab) + "},'properties': {")
                             For Each Att In Atts
-                                SavCvs.AppendLine(StrDup(3, vbTab) + "'" & Att.Key & "': '" & Att.Value & "'")
+                                ' Every property except the last is followed by a comma.
+                                SavCvs.AppendLine(StrDup(3, vbTab) + "'" & Att.Key & "': '" & Att.Value & "'" & CStr(IIf(Att.Key <> Atts.Last.Key, ",", "")))
                             Next
                             SavCvs.AppendLine(StrDup(2, vbTab) + "}")
                             SavCvs.AppendLine(StrDup(1, vbTab) + "}")
