@@ -292,6 +292,24 @@ Public Class CmdJobsPntLabTests
             RemoveHandler Db.ObjectModified, ModHdl
         End Try
         Assert.Equal("L7", ModLst.OfType(Of AttributeReference).Single(Function(a) a.OwnerId = NewRef.ObjectId).TextString)
+        ' Edit to L9 in the input box: that change is committed too.
+        ModLst.Clear()
+        AddHandler Db.ObjectModified, ModHdl
+        Using AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
+            AddHandler AnsTmr.Tick, Sub(s, e)
+                                        For Each InpFrm In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(f) f.Visible AndAlso f.Text = "MapWorks").ToArray()
+                                            InpFrm.Controls.OfType(Of Windows.Forms.TextBox).Single().Text = "L9"
+                                            InpFrm.AcceptButton.PerformClick()
+                                        Next
+                                    End Sub
+            AnsTmr.Start()
+            Try
+                RunJob(Sub() TorneTix.MapLabels.LineCurveTable("L"), "Edit", NewRef.Handle.ToString())
+            Finally
+                RemoveHandler Db.ObjectModified, ModHdl
+            End Try
+        End Using
+        Assert.Equal("L9", ModLst.OfType(Of AttributeReference).Single(Function(a) a.OwnerId = NewRef.ObjectId).TextString)
     End Sub
 
     <Fact>

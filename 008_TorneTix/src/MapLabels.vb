@@ -721,19 +721,22 @@ Public Module MapLabels
                     TsrOpt.AddAllowedClass(GetType(BlockReference), True)
                     Dim TsrRes As PromptEntityResult = SupExtEditor.ActEdt.GetEntity(TsrOpt)
                     If TsrRes.Status = PromptStatus.OK Then
-                        Dim CurOid As ObjectId = TsrRes.ObjectId
-                        Dim CurBln As BlockReference = CurOid.GetObject(0)
-                        Dim AttDic As Dictionary(Of String, String) = SupExtBlockRef.GetAttributes(CurBln)
-                        If AttDic.ContainsKey("TAGATT") = True Then
-                            Dim CurVal As String = AttDic.Item("TAGATT") : Dim NewVal As String = GenInputMod.InputWindow("Enter the desired tag value:", "MapWorks", CurVal, SupGenForms.Center(SupExtEditor.WindowsRect(SupExtEditor.ActEdt)))
-                            ' The tag changes only when the new value is valid and differs from
-                            ' the old one. Any block may be picked, but only one with a TAGATT
-                            ' attribute is edited.
-                            If SupExtStrings.IsValid(NewVal) = True And NewVal <> CurVal Then
-                                AttDic.Item("TAGATT") = NewVal
-                                SupExtBlockRef.SetAttributes(CurBln, AttDic)
+                        Using Ts As Transaction = SupExtDatabase.ActDbs.TransactionManager.StartTransaction
+                            Dim CurOid As ObjectId = TsrRes.ObjectId
+                            Dim CurBln As BlockReference = CurOid.GetObject(0)
+                            Dim AttDic As Dictionary(Of String, String) = SupExtBlockRef.GetAttributes(CurBln)
+                            If AttDic.ContainsKey("TAGATT") = True Then
+                                Dim CurVal As String = AttDic.Item("TAGATT") : Dim NewVal As String = GenInputMod.InputWindow("Enter the desired tag value:", "MapWorks", CurVal, SupGenForms.Center(SupExtEditor.WindowsRect(SupExtEditor.ActEdt)))
+                                ' The tag changes only when the new value is valid and differs from
+                                ' the old one. Any block may be picked, but only one with a TAGATT
+                                ' attribute is edited.
+                                If SupExtStrings.IsValid(NewVal) = True And NewVal <> CurVal Then
+                                    AttDic.Item("TAGATT") = NewVal
+                                    SupExtBlockRef.SetAttributes(CurBln, AttDic)
+                                End If
                             End If
-                        End If
+                            Ts.Commit()
+                        End Using
                     End If
 
                 Case "FIND" 'find tag
