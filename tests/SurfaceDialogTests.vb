@@ -218,39 +218,24 @@ Public Class SurfaceDialogTests
         Assert.Equal(4, OutLst(0).NumberOfVertices)
     End Sub
 
-    ' FaceCmds Edges On: every face of the drawing shows its edges, and is reported changed (as
-    ' the host prints it).
+    ' FaceCmds Edges On, then Off: every face of the drawing shows, then hides its edges, and is
+    ' reported changed each time (as the host prints it).
     <Fact>
-    Public Sub SurCmdUtils_FaceEdgesOnShowsAndChangesEveryFace()
+    Public Sub SurCmdUtils_FaceEdgesOnAndOffChangeEveryFace()
         Dim FacEnt As New Face(New Point3d(9100, 9000, 0), New Point3d(9110, 9000, 0), New Point3d(9110, 9010, 0), New Point3d(9110, 9010, 0), False, False, False, False)
         Dim SelTxt As String = AddEnts("D9D-FACEDG", FacEnt)
-        Dim ModLst As New List(Of DBObject)
-        Dim ModHnd As ObjectEventHandler = Sub(s, e) ModLst.Add(e.DBObject)
-        AddHandler Db.ObjectModified, ModHnd
-        Try
-            RunJob(AddressOf TorneTix.SurCmdUtils.FaceCmds, "edGes", SelTxt.TrimEnd(), "oN")
-        Finally
-            RemoveHandler Db.ObjectModified, ModHnd
-        End Try
-        Assert.Contains(FacEnt, ModLst)
-        Assert.All({0, 1, 2, 3}, Sub(i) Assert.True(FacEnt.IsEdgeVisibleAt(CShort(i))))
-    End Sub
-
-    ' FaceCmds Edges Off: every face of the drawing hides its edges, and is reported changed.
-    <Fact>
-    Public Sub SurCmdUtils_FaceEdgesOffHidesAndChangesEveryFace()
-        Dim FacEnt As Face = Tri3d(New Point3d(9100, 9100, 0), New Point3d(9110, 9100, 0), New Point3d(9110, 9110, 0))
-        Dim SelTxt As String = AddEnts("D9D-FACEDG", FacEnt)
-        Dim ModLst As New List(Of DBObject)
-        Dim ModHnd As ObjectEventHandler = Sub(s, e) ModLst.Add(e.DBObject)
-        AddHandler Db.ObjectModified, ModHnd
-        Try
-            RunJob(AddressOf TorneTix.SurCmdUtils.FaceCmds, "edGes", SelTxt.TrimEnd(), "Off")
-        Finally
-            RemoveHandler Db.ObjectModified, ModHnd
-        End Try
-        Assert.Contains(FacEnt, ModLst)
-        Assert.All({0, 1, 2, 3}, Sub(i) Assert.False(FacEnt.IsEdgeVisibleAt(CShort(i))))
+        For Each EdgVis In {True, False}
+            Dim ModLst As New List(Of DBObject)
+            Dim ModHnd As ObjectEventHandler = Sub(s, e) ModLst.Add(e.DBObject)
+            AddHandler Db.ObjectModified, ModHnd
+            Try
+                RunJob(AddressOf TorneTix.SurCmdUtils.FaceCmds, "edGes", SelTxt.TrimEnd(), If(EdgVis, "oN", "Off"))
+            Finally
+                RemoveHandler Db.ObjectModified, ModHnd
+            End Try
+            Assert.Contains(FacEnt, ModLst)
+            Assert.All({0, 1, 2, 3}, Sub(i) Assert.Equal(EdgVis, FacEnt.IsEdgeVisibleAt(CShort(i))))
+        Next
     End Sub
 
     ' Builds a TIN of one square (side SidLen from OrgX, OrgY; corner elevations Z0..Z3) in the
