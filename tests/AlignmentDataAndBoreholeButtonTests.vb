@@ -67,6 +67,12 @@ Public Class AlignmentDataAndBoreholeButtonTests
             Dim PrtTxt = Click(Dlg.TbrPrt)
             Assert.Contains("Report Saved As: ", PrtTxt)
             Assert.Contains(">B0AST<", IO.File.ReadAllText(PrtTxt.Substring(PrtTxt.IndexOf("As: ") + 4).Trim()))
+            ' Picking what is no alignment (a plain polyline, a line) keeps the alignment, which Accept then marks.
+            Click(Dlg.AliPik, AddPln(False, 70000, 20, 70050, 20))
+            Click(Dlg.AliPik, AddEnt(New Line(New Point3d(70000, 30, 0), New Point3d(70050, 30, 0))))
+            Assert.Equal("B0AST", Dlg.AliLst.Text)
+            Dlg.MajInt.Text = "100" : Dlg.MinInt.Text = "40" : Dlg.DrwScl.Text = "1"
+            Assert.Equal({70000.0, 70040.0, 70080.0}, Added(Of BlockReference)(Sub() Dlg.Accept.PerformClick()).Where(Function(b) b.Name <> "AliStaLin").Select(Function(b) Math.Round(b.Position.X, 6)).Distinct().OrderBy(Function(x) x))
         End Using
     End Sub
 

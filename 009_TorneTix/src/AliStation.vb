@@ -473,17 +473,19 @@ Partial Public Class AliStation
         Dim AliEnt As New PromptEntityOptions(vbLf & "DS> Select Alignment: ")
         AliEnt.SetRejectMessage(vbLf & "DS> Selection Error !")
         Dim AliRes As PromptEntityResult = ActEdt.GetEntity(AliEnt)
-        ' On cancel or a failed pick, AliInf and the list are left unchanged.
+        ' On cancel, a failed pick or a pick of anything but an alignment, AliInf and the list are
+        ' left unchanged.
         If AliRes.Status = PromptStatus.OK Then
             ' == Save Selection Id ==
             Dim AliOid As ObjectId = AliRes.ObjectId
             ' == Start the Transaction ==
             Using Tx As Transaction = ActDbs.TransactionManager.StartTransaction
                 ' == Load Selection into List ==
-                AliInf = Alignments.GetInfo(AliOid)
+                Dim PikInf As Alignments.AlignInfo = Alignments.GetInfo(AliOid)
                 ' Setting Text on the drop-down list selects the item with that name, which raises
                 ' SelectedIndexChanged and refreshes the grid and stations.
-                If AliInf.HorOid.IsValid = True Then
+                If PikInf.ValAli = True Then
+                    AliInf = PikInf
                     ' == Set List Value ==
                     AliLst.Text = AliInf.AliNam
                     ' == Notify User ==
