@@ -142,6 +142,22 @@ Public Class BlockFileTests
         TicSet.Clear() : NewRef.Single(Function(b) b.Name = "AliMajOfs" AndAlso b.Position.X = 48000.0).Explode(TicSet)
         TicLin = TicSet.OfType(Of Line).Single()
         Assert.Equal(0.0, TicLin.EndPoint.X - TicLin.StartPoint.X, 6)
+        ' A closed alignment whose closing segment, from its last vertex, is a 90 degree arc of
+        ' radius 100: that arc's PI label sits at the arc's middle.
+        VtxLst = New List(Of TorneTix.Vertex3d) From {New TorneTix.Vertex3d(New Point3d(48400, 0, 0), 0), New TorneTix.Vertex3d(New Point3d(48500, 0, 0), 0), New TorneTix.Vertex3d(New Point3d(48500, 100, 0), Math.Tan(Math.PI / 8))}
+        Dim CloOid = TorneTix.Alignments.CreateFromPoly(VtxLst, "H9PIC", 0).HorOid
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            CType(CloOid.GetObject(OpenMode.ForWrite), Polyline).Closed = True
+            Trn.Commit()
+        End Using
+        Using Dlg As New TorneTix.AliStation
+            Dlg.Show()
+            Dlg.AliLst.Text = "H9PIC"
+            Dlg.MajInt.Text = "100" : Dlg.MinInt.Text = "50" : Dlg.DrwScl.Text = "1" : Dlg.LabPis.Checked = True : Dlg.LabBen.Checked = False : Dlg.LabPct.Checked = False : Dlg.LabPip.Checked = False : Dlg.LabVtx.Checked = False
+            NewRef = Added(Of BlockReference)(Sub() Dlg.Accept.PerformClick())
+        End Using
+        Dim PiiRef = NewRef.Single(Function(b) b.Name = "AliStaLin")
+        Assert.Equal(48500 - 100 / Math.Sqrt(2), PiiRef.Position.X, 6) : Assert.Equal(100 / Math.Sqrt(2), PiiRef.Position.Y, 6)
     End Sub
 
 End Class

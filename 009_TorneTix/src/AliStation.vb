@@ -248,10 +248,11 @@ Partial Public Class AliStation
                     ' == Add Individual Curve PI Station ==
                     If LabPis.Checked Or LabPip.Checked Or LabVtx.Checked Then
                         ' A zero bulge is a straight segment. A non-zero bulge is an arc from this
-                        ' vertex to the next one.
+                        ' vertex to the next one (from the last vertex of a closed alignment back to
+                        ' the first).
                         For I As Integer = 0 To CrvPrm.Count - 1
                             If CrvPrm(I).Bulge <> 0 Then
-                                Using CurCrv As New GenCurve(CrvPrm(I).Point, CrvPrm(I + 1).Point, CrvPrm(I).Bulge)
+                                Using CurCrv As New GenCurve(CrvPrm(I).Point, CrvPrm((I + 1) Mod CrvPrm.Count).Point, CrvPrm(I).Bulge)
                                     ' Nothing is labelled for an arc whose geometry did not solve.
                                     If CurCrv.CrvSol Then
                                         ' == Add Station ==
