@@ -106,6 +106,19 @@ Public Class ImageListTests
             Assert.Equal({"21000 E", "21100 E", "21200 E"}, EntLst.OfType(Of MText).Select(Function(m) m.Contents).OrderBy(Function(s) s))
             Assert.Equal(6, EntLst.OfType(Of Line).Count)
         End Using
+        ' Tics mode with the top tic option off: the border has its left, bottom and right sides only.
+        Using Dlg As New TorneTix.DrwMapGrid
+            Dlg.Show()
+            Dlg.LowEas.Text = "21000" : Dlg.LowNor.Text = "0" : Dlg.HghEas.Text = "21200" : Dlg.HghNor.Text = "100"
+            Dlg.HorInt.Text = "100" : Dlg.VerInt.Text = "50" : Dlg.TicSiz.Text = "10" : Dlg.IntTic.Checked = True
+            Dlg.TicBot.Checked = True : Dlg.TicLft.Checked = True : Dlg.TicRgt.Checked = True : Dlg.TicTop.Checked = False
+            GrdRef = Added(Of BlockReference)(Sub() Dlg.Accept.PerformClick()).Single()
+        End Using
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Dim BlkRec As BlockTableRecord = GrdRef.BlockTableRecord.GetObject(OpenMode.ForRead)
+            Dim BrdLin = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).OfType(Of Line).Where(Function(l) l.Length > 10)
+            Assert.Equal({"0,50", "100,0", "200,50"}, BrdLin.Select(Function(l) ((l.StartPoint.X + l.EndPoint.X) / 2) & "," & ((l.StartPoint.Y + l.EndPoint.Y) / 2)).OrderBy(Function(t) t))
+        End Using
     End Sub
 
     ' PrjGpsTrk's palette, built as the command builds it; guidance shows direction and distance to the target.

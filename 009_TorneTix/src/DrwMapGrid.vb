@@ -194,49 +194,57 @@ Public Class DrwMapGrid
             Next
             End If
 
-            ' A border is drawn only in Tics mode. In Lines mode the outer edge comes from the
-            ' first and last grid lines, which reach the corner only when the extents are whole
-            ' multiples of the interval.
+            ' A border is drawn only in Tics mode, each side only when its tic option is checked. In
+            ' Lines mode the outer edge comes from the first and last grid lines, which reach the
+            ' corner only when the extents are whole multiples of the interval.
             If IntTic.Checked Then
                 dStaX = 0.0
                 dStaY = 0.0
                 dEndX = 0.0
                 dEndY = dGrdEndNor - dGrdStaNor
+                If TicLft.Checked Then
                 Using SclTic As New Line(New Point3d(dStaX, dStaY, 0.0), New Point3d(dEndX, dEndY, 0.0))
                     SclTic.SetDatabaseDefaults()
                     BlkDyn.AppendEntity(SclTic)
                     LenTrx.AddNewlyCreatedDBObject(SclTic, True)
                 End Using
+                End If
 
                 dStaX = 0.0
                 dStaY = dGrdEndNor - dGrdStaNor
                 dEndX = dGrdEndEas - dGrdStaEas
                 dEndY = dGrdEndNor - dGrdStaNor
+                If TicTop.Checked Then
                 Using SclTic As New Line(New Point3d(dStaX, dStaY, 0.0), New Point3d(dEndX, dEndY, 0.0))
                     SclTic.SetDatabaseDefaults()
                     BlkDyn.AppendEntity(SclTic)
                     LenTrx.AddNewlyCreatedDBObject(SclTic, True)
                 End Using
+                End If
 
                 dStaX = dGrdEndEas - dGrdStaEas
                 dStaY = dGrdEndNor - dGrdStaNor
                 dEndX = dGrdEndEas - dGrdStaEas
                 dEndY = 0.0
+                If TicRgt.Checked Then
                 Using SclTic As New Line(New Point3d(dStaX, dStaY, 0.0), New Point3d(dEndX, dEndY, 0.0))
                     SclTic.SetDatabaseDefaults()
                     BlkDyn.AppendEntity(SclTic)
                     LenTrx.AddNewlyCreatedDBObject(SclTic, True)
                 End Using
+                End If
 
                 dStaX = dGrdEndEas - dGrdStaEas
                 dStaY = 0.0
                 dEndX = 0.0
                 dEndY = 0.0
+                If TicBot.Checked Then
                 Using SclTic As New Line(New Point3d(dStaX, dStaY, 0.0), New Point3d(dEndX, dEndY, 0.0))
                     SclTic.SetDatabaseDefaults()
                     BlkDyn.AppendEntity(SclTic)
                     LenTrx.AddNewlyCreatedDBObject(SclTic, True)
                 End Using
+                End If
 
             End If
             ' Every entity above was drawn relative to the lower-left corner. Inserting the block
