@@ -243,6 +243,11 @@ Public Class CmdJobsAliTests
         Assert.Equal({"ParDedInp", "CJADED", "31600,0", "190", "100", "100", "100", "E"}, ScrLin.Take(8))
         Assert.Contains("CloDis: 141.4214", ScrLin(8))
         Assert.Equal("; TotDis: 200.0000 CloRat: 1/1", ScrLin(9))
+        ' A deed that closes on its start ends as well, its script written with a zero misclosure.
+        RunJob(AddressOf TorneTix.ParCmdUtils.DeedEntry, "CJADE2", "31800,0", "190", "100", "100", "100", "490", "100", "300", "100", "End")
+        ScrLin = IO.File.ReadAllLines(IO.Path.Combine(DwgDir, "CJADE2.scr"))
+        Assert.Contains("CloDis: 0.0000", ScrLin(12))
+        Assert.StartsWith("; TotDis: 400.0000 CloRat: 1/", ScrLin(13))
     End Sub
 
     <Fact>

@@ -578,8 +578,9 @@ Module ParCmdUtils
                             Dim cloAzi As Double = SupGenMath.Azimuth(pobLst(pobLst.Count - 1), pobLst(0))
                             Dim cloDis As Double = SupGenMath.Distance(pobLst(pobLst.Count - 1), pobLst(0), False)
                             ' The precision ratio is perimeter over misclosure: 1500.00 over 0.25
-                            ' gives 1/6000. CInt rounds to the nearest whole number.
-                            Dim cloRat As Integer = CInt(totDis / cloDis)
+                            ' gives 1/6000. Math.Round rounds to the nearest whole number; a Double holds
+                            ' the ratio of a deed closing on its start (a zero or near-zero misclosure).
+                            Dim cloRat As Double = Math.Round(totDis / cloDis)
                             Dim ratStr As String = "CloAzi: " + SupGenFormat.FmtDmsAng(cloAzi, 0) + " CloDis: " + cloDis.ToString("n4")
                             Dim disStr As String = "TotDis: " + totDis.ToString("n4") + " CloRat: " + "1/" + cloRat.ToString
 
