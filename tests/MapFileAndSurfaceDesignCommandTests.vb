@@ -357,6 +357,22 @@ Public Class MapFileAndSurfaceDesignCommandTests
         Assert.Equal({"", "A", "A", "B"}, InpMap.Entities.Select(Function(e) String.Join(",", TorneTix.SupExtEntity.GetExtended(e, "DSMW_XDATA").Values)))
     End Sub
 
+    ' MapFile.Import OS MasterMap GML: a cartographic text oriented 900 (tenths of a degree) is
+    ' turned a quarter turn.
+    <Fact>
+    Public Sub MapFileImport_GmlCartographicTextTurnsByItsOrientation()
+        Dim GmlFil = TmpFile(".gml")
+        File.WriteAllText(GmlFil, "<osgb:FeatureCollection xmlns:osgb='http://www.ordnancesurvey.co.uk/xml/namespaces/osgb' xmlns:gml='http://www.opengis.net/gml'>" &
+                          "<osgb:cartographicMember><osgb:CartographicText><osgb:textRendering><osgb:height>3</osgb:height><osgb:orientation>900</osgb:orientation></osgb:textRendering>" &
+                          "<osgb:textString>Mill Lane</osgb:textString><osgb:anchorPoint><gml:Point><gml:coordinates>100,200</gml:coordinates></gml:Point></osgb:anchorPoint>" &
+                          "</osgb:CartographicText></osgb:cartographicMember></osgb:FeatureCollection>")
+        Dim InpMap As New TorneTix.MapFile
+        RunJob(Sub() InpMap.Import(GmlFil))
+        Dim InpTxt As MText = Assert.IsType(Of MText)(InpMap.Entities.Single())
+        Assert.Equal("Mill Lane", InpTxt.Contents)
+        Assert.Equal(Math.PI / 2, InpTxt.Rotation, 6)
+    End Sub
+
 
     ' FigLinkOffsets: a figure shorter than one unit loads too, and the form comes back.
     <Fact>

@@ -699,8 +699,9 @@ Partial Public Class MapFile
                                 ' exactly.
                                 CurTxt.Location = SupGenConvert.Str2P3D(SupExtStrings.Extract(Nod.InnerXml, "<gml:coordinates>", "</gml:coordinates>"), "XYZ")
                                 CurTxt.Height = SupExtStrings.Extract(Nod.InnerXml, "<osgb:height>", "</osgb:height>")
-                                ' For example, an orientation of 900 gives a Rotation of 90.
-                                CurTxt.Rotation = SupExtStrings.Extract(Nod.InnerXml, "<osgb:orientation>", "</osgb:orientation>") / 10.0
+                                ' The orientation is in tenths of a degree and Rotation in radians, so an
+                                ' orientation of 900 gives a Rotation of PI / 2.
+                                CurTxt.Rotation = SupGenMath.Deg2Rad(SupExtStrings.Extract(Nod.InnerXml, "<osgb:orientation>", "</osgb:orientation>") / 10.0)
                                 CurTxt.Contents = SupExtStrings.Extract(Nod.InnerXml, "<osgb:textString>", "</osgb:textString>")
                                 ' --- GML files always output text with "&amp;" in place of just "&".
                                 CurTxt.Contents = CurTxt.Contents.Replace("&amp;", "&")
