@@ -373,6 +373,17 @@ Public Class MapFileAndSurfaceDesignCommandTests
         Assert.Equal(Math.PI / 2, InpTxt.Rotation, 6)
     End Sub
 
+    ' MapFile.Import FLT: the description on a block's lettered header goes to that block's line
+    ' only; the next block, whose header has none, gets none.
+    <Fact>
+    Public Sub MapFileImport_FltHeaderDescriptionGoesToItsBlock()
+        Dim FltFil = TmpFile(".flt")
+        File.WriteAllText(FltFil, "S10 20 1 Hill" & vbLf & " 11 20 2" & vbLf & "S30 40 3" & vbLf & " 31 40 4" & vbLf)
+        Dim InpMap As New TorneTix.MapFile
+        RunJob(Sub() InpMap.Import(FltFil))
+        Assert.Equal({"Hill", ""}, InpMap.Entities.Select(Function(e) String.Join(",", TorneTix.SupExtEntity.GetExtended(e, "DSMW_XDATA").Values)))
+    End Sub
+
 
     ' FigLinkOffsets: a figure shorter than one unit loads too, and the form comes back.
     <Fact>

@@ -263,7 +263,8 @@ Partial Public Class MapFile
                     Dim Cur As String = LinLst(i).Trim
                     ' A line that starts with a non-digit is a block header. It closes the
                     ' previous block before its own point is taken.
-                    If Cur = "END" Or Not IsNumeric(Cur.Substring(0, 1)) Then
+                    Dim HdrLin As Boolean = Not IsNumeric(Cur.Substring(0, 1))
+                    If Cur = "END" Or HdrLin Then
                         ' --- Have a line of data in PntCol and need to test for the END tag
                         ' --- The next line is a new block
                         If PntColl.Count > 0 Then
@@ -292,8 +293,9 @@ Partial Public Class MapFile
                         ' --- Collect the points
                         PntColl.Add(New Point3d(PntX, PntY, PntZ))
                         ' --- Evaluate: 3004644.25 175859.99 0.00 Hill    NOTE anything after the 3rd value is a description
-                        If Not IsNumeric(Cur.Substring(0, 1)) AndAlso AttArr.Count > 3 Then
-                            ' --- There is a description for a point string ("Hill" for example)
+                        If HdrLin Then
+                            ' --- A header may carry a description for its point string ("Hill" for
+                            ' --- example); one without keeps none from an earlier block
                             Des = ""
                             For k As Integer = 3 To AttArr.Count - 1
                                 ' Each word is wrapped in spaces, so the words of a multi-word
