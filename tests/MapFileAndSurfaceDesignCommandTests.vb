@@ -374,14 +374,16 @@ Public Class MapFileAndSurfaceDesignCommandTests
     End Sub
 
     ' MapFile.Import FLT: the description on a block's lettered header goes to that block's line
-    ' only; the next block, whose header has none, gets none.
+    ' only; the next block, whose header has none, gets none. A vertex west of the origin is no
+    ' header: it stays in its block with its sign.
     <Fact>
     Public Sub MapFileImport_FltHeaderDescriptionGoesToItsBlock()
         Dim FltFil = TmpFile(".flt")
-        File.WriteAllText(FltFil, "S10 20 1 Hill" & vbLf & " 11 20 2" & vbLf & "S30 40 3" & vbLf & " 31 40 4" & vbLf)
+        File.WriteAllText(FltFil, "S10 20 1 Hill" & vbLf & " 11 20 2" & vbLf & "S30 40 3" & vbLf & " -31 40 4" & vbLf)
         Dim InpMap As New TorneTix.MapFile
         RunJob(Sub() InpMap.Import(FltFil))
         Assert.Equal({"Hill", ""}, InpMap.Entities.Select(Function(e) String.Join(",", TorneTix.SupExtEntity.GetExtended(e, "DSMW_XDATA").Values)))
+        Assert.Equal({New Point3d(30, 40, 3), New Point3d(-31, 40, 4)}, TorneTix.SupExtEntity.Points(InpMap.Entities(1), 0))
     End Sub
 
 

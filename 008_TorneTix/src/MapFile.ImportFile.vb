@@ -261,9 +261,9 @@ Partial Public Class MapFile
                 Dim PntColl As New List(Of Point3d)
                 For i As Integer = 0 To LinLst.Count - 1
                     Dim Cur As String = LinLst(i).Trim
-                    ' A line that starts with a non-digit is a block header. It closes the
+                    ' A line that starts with a letter is a block header. It closes the
                     ' previous block before its own point is taken.
-                    Dim HdrLin As Boolean = Not IsNumeric(Cur.Substring(0, 1))
+                    Dim HdrLin As Boolean = Char.IsLetter(Cur, 0)
                     If Cur = "END" Or HdrLin Then
                         ' --- Have a line of data in PntCol and need to test for the END tag
                         ' --- The next line is a new block
@@ -284,8 +284,8 @@ Partial Public Class MapFile
                         End If
                     End If
                     If Cur <> "END" Then
-                        ' --- Drop an incidental first letter (Not IsNumeric(Cur.Substring(0, 1)))
-                        If Not IsNumeric(Cur.Substring(0, 1)) Then Cur = Cur.Substring(1)
+                        ' --- Drop the header's first letter; a sign or point starts a coordinate
+                        If HdrLin Then Cur = Cur.Substring(1)
                         Dim AttArr As New List(Of String)(Cur.Split(" "))
                         Dim PntX As Double = SupExtStrings.ToDouble(AttArr(0))
                         Dim PntY As Double = SupExtStrings.ToDouble(AttArr(1))
