@@ -293,12 +293,13 @@ Public Class CmdJobsPntLabTests
         End Try
         Assert.Equal("L7", ModLst.OfType(Of AttributeReference).Single(Function(a) a.OwnerId = NewRef.ObjectId).TextString)
         ' Edit to L9 in the input box: that change is committed too.
+        Dim EdtVal As String = "L9"
         ModLst.Clear()
         AddHandler Db.ObjectModified, ModHdl
         Using AnsTmr As New Windows.Forms.Timer With {.Interval = 250}
             AddHandler AnsTmr.Tick, Sub(s, e)
                                         For Each InpFrm In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).Where(Function(f) f.Visible AndAlso f.Text = "MapWorks").ToArray()
-                                            InpFrm.Controls.OfType(Of Windows.Forms.TextBox).Single().Text = "L9"
+                                            InpFrm.Controls.OfType(Of Windows.Forms.TextBox).Single().Text = EdtVal
                                             InpFrm.AcceptButton.PerformClick()
                                         Next
                                     End Sub
@@ -308,8 +309,12 @@ Public Class CmdJobsPntLabTests
             Finally
                 RemoveHandler Db.ObjectModified, ModHdl
             End Try
+            Assert.Equal("L9", ModLst.OfType(Of AttributeReference).Single(Function(a) a.OwnerId = NewRef.ObjectId).TextString)
+            ' Then to a free value, no number after the letter: the next run still starts.
+            EdtVal = "Lot A"
+            RunJob(Sub() TorneTix.MapLabels.LineCurveTable("L"), "Edit", NewRef.Handle.ToString())
         End Using
-        Assert.Equal("L9", ModLst.OfType(Of AttributeReference).Single(Function(a) a.OwnerId = NewRef.ObjectId).TextString)
+        Assert.Contains("DS> Highest Tag: ", RunJob(Sub() TorneTix.MapLabels.LineCurveTable("L"), "Status"))
     End Sub
 
     <Fact>

@@ -1583,10 +1583,10 @@ Public Module MapLabels
                     If AttCol.ContainsKey("TAGATT") = True Then
                         Dim StrVal As String = AttCol.Item("TAGATT")
                         ' Tag values are one prefix character followed by the number, so
-                        ' everything after the first character is parsed; "C12" gives 12. The
-                        ' highest number in the drawing is kept, and 0 is returned when no tag of
-                        ' this type exists.
-                        If StrVal.StartsWith(TblTyp) = True Then LastTagValue = Math.Max(LastTagValue, CInt(StrVal.Substring(1)))
+                        ' everything after the first character is parsed; "C12" gives 12, and a
+                        ' value edited to no number ("Cx") gives 0. The highest number in the
+                        ' drawing is kept, and 0 is returned when no tag of this type exists.
+                        If StrVal.StartsWith(TblTyp) = True Then LastTagValue = Math.Max(LastTagValue, CInt(Val(StrVal.Substring(1))))
                     End If
                 Next
             End Using
