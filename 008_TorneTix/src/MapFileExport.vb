@@ -159,7 +159,7 @@ Partial Public Class MapFile
                     End Using
 
                     SavCvs.AppendLine("]}")
-                    Using SavDat As New StreamWriter(FilNam, False, System.Text.Encoding.Default)
+                    Using SavDat As New StreamWriter(FilNam, False, New System.Text.UTF8Encoding(False))
                         SavDat.Write(SavCvs.ToString.Replace("'", Chr(34)))
                         SavDat.Close()
                         SavOk = True
@@ -250,7 +250,7 @@ Partial Public Class MapFile
                 Dim DwgCod = Project.DwgCodeGet
                 If DwgCod.IsValid Then
 
-                    Using SavDat As New StreamWriter(FilNam, False, System.Text.Encoding.Default)
+                    Using SavDat As New StreamWriter(FilNam, False, New System.Text.UTF8Encoding(False))
 
                         Using Prjn As New ProjectX(DwgCod, "LL84")
 
@@ -603,7 +603,7 @@ Partial Public Class MapFile
                     If XmlNodStr.Length >= 2 Then XmlNodStr = XmlNodStr.Substring(0, XmlNodStr.Length - 2)
                     XmlOut = XmlOut.Replace("NODELIST", XmlNodStr)
 
-                    Using SavDat As New StreamWriter(FilNam, False, System.Text.Encoding.Default)
+                    Using SavDat As New StreamWriter(FilNam, False, New System.Text.UTF8Encoding(False))
                         SavDat.Write(XmlOut)
                         SavDat.Close()
                         SavOk = True
