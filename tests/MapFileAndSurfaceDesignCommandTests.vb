@@ -327,6 +327,24 @@ Public Class MapFileAndSurfaceDesignCommandTests
         End Using
     End Sub
 
+    ' MapFile.Export OSM and GPX: an attribute text with an ampersand and an apostrophe goes out
+    ' escaped, so both files parse and give the text back.
+    <Fact>
+    Public Sub MapFileExport_OsmAndGpxAttributeTextParsesBack()
+        Dim SrcPly As New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection({New Point3d(500000, 5000000, 1), New Point3d(500010, 5000000, 2)}), False)
+        TorneTix.SupExtEntity.SetExtended(SrcPly, New Dictionary(Of String, String) From {{"NAME", "Smith & O'Brien"}}, "DSMW_XDATA")
+        Dim OutMap As New TorneTix.MapFile With {.Entities = New List(Of Entity) From {SrcPly}}
+        Dim OsmFil = TmpFile(".osm") : Dim GpxFil = TmpFile(".gpx")
+        RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
+        Try
+            RunJob(Sub() Assert.True(OutMap.Export(OsmFil) And OutMap.Export(GpxFil)))
+        Finally
+            RunJob(Sub() TorneTix.Project.DwgCodeSet(""))
+        End Try
+        Assert.Equal("Smith & O'Brien", XDocument.Load(OsmFil).Descendants("tag").Single().Attribute("v").Value)
+        Assert.Equal("Smith & O'Brien", XDocument.Load(GpxFil).Descendants("NAME").Single().Value)
+    End Sub
+
     ' MapFile.Import GeoJSON in LF-ended lines: a LineString with empty properties and one with
     ' none (the last) each become a two-vertex line.
     <Fact>

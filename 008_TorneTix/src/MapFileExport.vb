@@ -292,7 +292,7 @@ Partial Public Class MapFile
                                         SavDat.WriteLine("      <extensions>")
                                         For Each Att In Atts
                                             SavDat.Write("    <" & Att.Key & ">")
-                                            SavDat.Write(Att.Value)
+                                            SavDat.Write(Security.SecurityElement.Escape(Att.Value))
                                             SavDat.WriteLine("</" & Att.Key & ">")
                                         Next
                                         SavDat.WriteLine("      </extensions>")
@@ -564,7 +564,7 @@ Partial Public Class MapFile
 
                                 If Atts.Count > 0 Then
                                     For Each Att In Atts
-                                        XmlCvs.AppendLine("  <tag k='" + Att.Key + "' v='" + Att.Value + "'/>")
+                                        XmlCvs.AppendLine("  <tag k='" + Att.Key + "' v='" + Security.SecurityElement.Escape(Att.Value) + "'/>")
                                     Next
                                 End If
 
