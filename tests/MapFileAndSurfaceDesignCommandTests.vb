@@ -308,10 +308,10 @@ Public Class MapFileAndSurfaceDesignCommandTests
     End Sub
 
     ' MapFile.Export GeoJSON: a text with extended data goes out with two properties, and the
-    ' file parses.
+    ' file parses (an apostrophe in the text too).
     <Fact>
     Public Sub MapFileExport_GeoJsonTextWithDataParses()
-        Dim SrcTxt As New DBText With {.Position = New Point3d(500000, 5000000, 0), .TextString = "Gate"}
+        Dim SrcTxt As New DBText With {.Position = New Point3d(500000, 5000000, 0), .TextString = "Smith's Gate"}
         TorneTix.SupExtEntity.SetExtended(SrcTxt, New Dictionary(Of String, String) From {{"NAME", "East"}}, "DSMW_XDATA")
         Dim JsnFil = TmpFile(".geojson")
         Dim OutMap As New TorneTix.MapFile With {.Entities = New List(Of Entity) From {SrcTxt}}
@@ -323,7 +323,7 @@ Public Class MapFileAndSurfaceDesignCommandTests
         End Try
         Using JsnRdr = Runtime.Serialization.Json.JsonReaderWriterFactory.CreateJsonReader(System.Text.Encoding.UTF8.GetBytes(File.ReadAllText(JsnFil)), Xml.XmlDictionaryReaderQuotas.Max)
             Dim PrpElm = XDocument.Load(JsnRdr).Descendants("properties").Single()
-            Assert.Equal({"East", "Gate"}, {PrpElm.Element("NAME").Value, PrpElm.Element("text").Value})
+            Assert.Equal({"East", "Smith's Gate"}, {PrpElm.Element("NAME").Value, PrpElm.Element("text").Value})
         End Using
     End Sub
 

@@ -84,8 +84,8 @@ Partial Public Class MapFile
 
                     Dim SavCvs As New StringBuilder(100000)
                     ' The text is built with single quotes and turned into double quotes on write,
-                    ' so literals need no escaping. Every single quote inside a value or text is
-                    ' turned as well.
+                    ' so literals need no escaping. Quotes and backslashes inside a value or text
+                    ' are escaped first, so they are not turned.
                     SavCvs.AppendLine("{'type': 'FeatureCollection', 'features': [")
 
                     Using Prjn As New ProjectX(DwgCod, "LL84")
@@ -140,7 +140,7 @@ Partial Public Class MapFile
                             SavCvs.AppendLine(StrDup(2, vbTab) + "},'properties': {")
                             For Each Att In Atts
                                 ' Every property except the last is followed by a comma.
-                                SavCvs.AppendLine(StrDup(3, vbTab) + "'" & Att.Key & "': '" & Att.Value & "'" & CStr(IIf(Att.Key <> Atts.Last.Key, ",", "")))
+                                SavCvs.AppendLine(StrDup(3, vbTab) + "'" & Att.Key & "': '" & Att.Value.Replace("\", "\\").Replace(Chr(34), "\" & Chr(34)).Replace("'", "\u0027") & "'" & CStr(IIf(Att.Key <> Atts.Last.Key, ",", "")))
                             Next
                             SavCvs.AppendLine(StrDup(2, vbTab) + "}")
                             SavCvs.AppendLine(StrDup(1, vbTab) + "}")
