@@ -336,12 +336,15 @@ Public Class MapFileAndSurfaceDesignCommandTests
         Dim OutMap As New TorneTix.MapFile With {.Entities = New List(Of Entity) From {SrcPly}}
         Dim OsmFil = TmpFile(".osm") : Dim GpxFil = TmpFile(".gpx")
         RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
+        Bricscad.ApplicationServices.Application.SetSystemVariable("USERS1", "O'Brien")
         Try
             RunJob(Sub() Assert.True(OutMap.Export(OsmFil) And OutMap.Export(GpxFil)))
         Finally
             RunJob(Sub() TorneTix.Project.DwgCodeSet(""))
+            Bricscad.ApplicationServices.Application.SetSystemVariable("USERS1", "")
         End Try
         Assert.Equal("Smith & O'Brien", XDocument.Load(OsmFil).Descendants("tag").Single().Attribute("v").Value)
+        Assert.Equal("O'Brien", XDocument.Load(OsmFil).Descendants("way").Single().Attribute("user").Value)
         Assert.Equal("Smith & O'Brien", XDocument.Load(GpxFil).Descendants("NAME").Single().Value)
     End Sub
 

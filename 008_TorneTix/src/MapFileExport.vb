@@ -268,7 +268,7 @@ Partial Public Class MapFile
 
                                 ' All track points of one entity share a single timestamp taken at
                                 ' export time.
-                                Dim TimStr = DateAndTime.Now.ToString("yyyy-MM-ddTHH:mm:ssZ")
+                                Dim TimStr = DateAndTime.Now.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ssZ")
 
                                 Dim Atts = SupExtEntity.GetExtended(Ent, "DSMW_XDATA")
                                 ' A single vertex becomes a waypoint with latitude and longitude
@@ -516,6 +516,7 @@ Partial Public Class MapFile
                     ' USERS1 is tried first; the login name is used when it is empty.
                     Dim XmlUsr As String = CStr(Bricscad.ApplicationServices.Application.GetSystemVariable("USERS1"))
                     If XmlUsr.IsInvalid Then XmlUsr = CStr(Bricscad.ApplicationServices.Application.GetSystemVariable("LOGINNAME"))
+                    XmlUsr = Security.SecurityElement.Escape(XmlUsr)
 
                     Using Prjn As New ProjectX(DwgCod, "LL84")
 
@@ -539,7 +540,7 @@ Partial Public Class MapFile
 
                             Dim Atts = SupExtEntity.GetExtended(Ent, "DSMW_XDATA")
 
-                            XmlTim = DateAndTime.Now.ToString("yyyy-MM-ddTHH:mm:ssZ")
+                            XmlTim = DateAndTime.Now.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ssZ")
 
                             XmlExt.AddExtents(SupExtPoint3d.Extents(VrtsLtLn))
 
@@ -591,7 +592,7 @@ Partial Public Class MapFile
                     XmlOut = XmlOut.Replace("LATMAX", CStr(XmlExt.MaxPoint.Y))
 
                     Dim XmlNodStr = ""
-                    XmlTim = DateAndTime.Now.ToString("yyyy-MM-ddTHH:mm:ssZ")
+                    XmlTim = DateAndTime.Now.ToUniversalTime.ToString("yyyy-MM-ddTHH:mm:ssZ")
 
                     For Each Nod In XmlNodLst
                         XmlNodStr = XmlNodStr + " <node id='" + CStr(Nod.Key) + "' visible='true' version='2' changeset='-1' timestamp='" + XmlTim +
