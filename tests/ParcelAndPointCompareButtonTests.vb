@@ -389,6 +389,10 @@ Public Class ParcelAndPointCompareButtonTests
             Assert.Equal({"Station", "Offset", "StaDiff", "OfsDiff"}, {1, 2, 5, 6}.Select(Function(c) Dlg.WrkGrd.Columns(c).HeaderText).ToArray)
             Assert.Equal({"10.000", "10.300", "0.300"}, {Dlg.WrkGrd(1, 0).Value, Dlg.WrkGrd(1, 1).Value, Dlg.WrkGrd(5, 1).Value})
             Assert.Equal(0.4, Math.Abs(CDbl(Dlg.WrkGrd(6, 1).Value)), 6)
+            ' Picking a line keeps the alignment that the next report rests on.
+            RunJob(Sub() Dlg.AliPik.PerformClick(), AddEnt(New Line(New Point3d(106000, 30, 0), New Point3d(106050, 30, 0))).Handle.ToString())
+            Dlg.GenRep.PerformClick()
+            Assert.Equal("10.300", Dlg.WrkGrd(1, 1).Value)
         End Using
     End Sub
 

@@ -19,10 +19,11 @@ Public Class PntInqCompare
             Case Bricscad.EditorInput.PromptStatus.OK
                 Dim AliOid As Teigha.DatabaseServices.ObjectId = PntRes.ObjectId
                 Using ActDbs.TransactionManager.StartTransaction()
-                    AliInf = Alignments.GetInfo(AliOid)
+                    Dim PikInf As Alignments.AlignInfo = Alignments.GetInfo(AliOid)
                     ' Setting Text on a DropDownList selects the matching item, which fires
                     ' AliLst_SelectedIndexChanged and rebuilds the report.
-                    If AliInf.HorOid.IsValid Then
+                    If PikInf.HorOid.IsValid Then
+                        AliInf = PikInf
                         AliLst.Text = AliInf.AliNam
                         EchoString(ActEdt, "DS> Alignment: " & AliInf.AliNam & " (" & AliInf.BegSta.ToString("0.00") & " > " & AliInf.EndSta.ToString("0.00") & ")", True)
                     End If

@@ -48,9 +48,10 @@ Public Class PrjGpsTrack
             Dim AliOid As ObjectId
             AliOid = Per.ObjectId
             Using TR As Transaction = ActDbs.TransactionManager.StartTransaction
-                AliInf = Alignments.GetInfo(AliOid)
+                Dim PikInf As Alignments.AlignInfo = Alignments.GetInfo(AliOid)
                 ' Only a valid horizontal alignment changes the selection.
-                If AliInf.HorOid.IsValid Then
+                If PikInf.HorOid.IsValid Then
+                    AliInf = PikInf
                     AliLst.Text = AliInf.AliNam
                     EchoString(ActEdt, "DS> Alignment: " & AliInf.AliNam & " (" & AliInf.BegSta.ToString("0.00") & " > " & AliInf.EndSta.ToString("0.00") & ")", True)
                 End If
