@@ -47,7 +47,7 @@ Public Class ImageListTests
         Assert.Equal(25.0, MovPnt.Elevation, 6)
     End Sub
 
-    ' A geographic point on the zone's central meridian, on the equator.
+    ' A geographic point on the zone's central meridian, on the equator; a latitude that is not a number is passed over.
     <Fact>
     Public Sub PrjCoordEntry_LatLongOnCentralMeridianGivesFalseEasting()
         Using Dlg As New TorneTix.PrjCoordEntry
@@ -59,6 +59,10 @@ Public Class ImageListTests
             Dim ResRow = Dlg.ResGrd.Rows(Dlg.ResGrd.Rows.Count - 1)
             Assert.Equal("0.0000", ResRow.Cells(4).Value)
             Assert.Equal("500000.0000", ResRow.Cells(5).Value)
+            ' A box that is not a number adds no row.
+            Dlg.EntOne.Text = "abc"
+            Dlg.PrcEnt.PerformClick()
+            Assert.Equal(ResRow.Index, Dlg.ResGrd.Rows.Count - 1)
             Dlg.Cancel.PerformClick()
         End Using
     End Sub

@@ -259,16 +259,17 @@ Public Class PrjCoordEntry
   Private Sub ProcessRow()
     Dim TmpNor As Double, TmpEas As Double, CkFlg As Boolean, SrcPnt As BricscadGeom.Point3d, DstPnt As BricscadGeom.Point3d
 
-    ' If either box is empty, nothing happens and no message is shown.
+    ' If either box is empty, or a box of methods 1 to 4 is not a number, nothing happens and no
+    ' message is shown.
     If EntOne.Text.IsValid And EntTwo.Text.IsValid Then
       CkFlg = True
       Select Case UseEnt
           ' For methods 1 and 3 the first box holds the northing or latitude; for 2 and 4 it holds
           ' the easting or longitude.
           Case 1, 3
-            TmpNor = CDbl(EntOne.Text) : TmpEas = CDbl(EntTwo.Text)
+            If IsNumeric(EntOne.Text) And IsNumeric(EntTwo.Text) Then TmpNor = CDbl(EntOne.Text) : TmpEas = CDbl(EntTwo.Text) Else CkFlg = False
           Case 2, 4
-            TmpNor = CDbl(EntTwo.Text) : TmpEas = CDbl(EntOne.Text)
+            If IsNumeric(EntOne.Text) And IsNumeric(EntTwo.Text) Then TmpNor = CDbl(EntTwo.Text) : TmpEas = CDbl(EntOne.Text) Else CkFlg = False
           ' DMS methods go through Dms2DD, so the source columns show decimal degrees rather than
           ' the text typed.
           Case 5 : TmpNor = Dms2DD(EntOne.Text) : TmpEas = Dms2DD(EntTwo.Text)
