@@ -105,7 +105,7 @@ Public Class ProjectionAndSectionDialogTests
         Assert.Equal({0, 1, 2, 3}, FacLst.Where(Function(v, i) i Mod 4 <> 0).Distinct.OrderBy(Function(v) v).ToArray)
     End Sub
 
-    ' PrjXmlFil: a LandXML point in LL84 (north east elevation) is rewritten in UTM zone 33N.
+    ' PrjXmlFil: a LandXML point and a surface breakline in LL84 (north east elevation) are rewritten in UTM zone 33N.
     <Fact>
     Public Sub PrjLandXmlFile_ProjectsCgPoints()
         Dim SrcFil As String = IO.Path.Combine(IO.Path.GetTempPath(), "d9c_src.xml")
@@ -113,7 +113,9 @@ Public Class ProjectionAndSectionDialogTests
         IO.File.WriteAllText(SrcFil, "<?xml version='1.0'?><LandXML xmlns='http://www.landxml.org/schema/LandXML-1.2'>" &
             "<Units><Metric linearUnit='meter'/></Units>" &
             "<Application name='x' desc='x' version='1' manufacturer='x' manufacturerURL='x' timeStamp='x'/>" &
-            "<CgPoints><CgPoint name='P1'>0 15 12.5</CgPoint></CgPoints></LandXML>")
+            "<CgPoints><CgPoint name='P1'>0 15 12.5</CgPoint></CgPoints>" &
+            "<Surfaces><Surface name='S1'><SourceData><Breaklines><Breakline><PntList3D>0 15 1 0.001 15 2</PntList3D></Breakline></Breaklines></SourceData>" &
+            "<Definition surfType='TIN' elevMin='1' elevMax='1'><Pnts><P id='1'>0 15 1</P></Pnts></Definition></Surface></Surfaces></LandXML>")
         Using Dlg As New TorneTix.PrjLandXmlFile
             Dlg.Show()
             Dlg.SrcFil.Text = SrcFil : Dlg.TarFil.Text = TarFil
@@ -126,6 +128,10 @@ Public Class ProjectionAndSectionDialogTests
         Assert.Equal(0, CrdVal(0), 3)
         Assert.Equal(500000, CrdVal(1), 3)
         Assert.Equal(12.5, CrdVal(2), 3)
+        ' A breakline with no Feature, which LandXML allows, is projected too.
+        CrdVal = XmlDoc.GetElementsByTagName("PntList3D")(0).InnerText.Split(" "c).Select(Function(v) Double.Parse(v, Globalization.CultureInfo.InvariantCulture)).ToArray
+        Assert.Equal(6, CrdVal.Length)
+        Assert.Equal(500000, CrdVal(1), 3)
     End Sub
 
     ' PrjXmlFil: metres to feet (a feet system added for the run); an alignment with no Profile,

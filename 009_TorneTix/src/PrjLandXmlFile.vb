@@ -400,14 +400,17 @@ Public Class PrjLandXmlFile
                                         Next
                                         ptList.InnerText = pntStr.ToString
 
+                                        ' Feature is optional in a breakline.
                                         Dim astNod As XmlNode = brkNod.SelectSingleNode(".//lx:Feature", nsmng)
-                                        For Each asoNod As XmlNode In astNod.ChildNodes
-                                            For Each asoAtt As XmlAttribute In asoNod.Attributes
-                                                ' Every "value" attribute on the Feature's children
-                                                ' is treated as a length and scaled by unt.
-                                                If asoAtt.Name = "value" Then asoAtt.Value = CDbl(asoAtt.Value) * unt
+                                        If astNod IsNot Nothing Then
+                                            For Each asoNod As XmlNode In astNod.ChildNodes
+                                                For Each asoAtt As XmlAttribute In asoNod.Attributes
+                                                    ' Every "value" attribute on the Feature's children
+                                                    ' is treated as a length and scaled by unt.
+                                                    If asoAtt.Name = "value" Then asoAtt.Value = CDbl(asoAtt.Value) * unt
+                                                Next
                                             Next
-                                        Next
+                                        End If
 
                                     Next
                                 End If
