@@ -62,6 +62,8 @@ Public Class BlockFileTests
                 If NodDic.Contains("MapWorks") Then CType(Trn.GetObject(NodDic.GetAt("MapWorks"), OpenMode.ForWrite), DBDictionary).Remove("ProjCode")
                 Trn.Commit()
             End Using
+            ' A custom property named as a standard one gives way to it.
+            Db.SummaryInfo.CustomProperties("Author") = "H9 Custom" : Db.SummaryInfo.CustomProperties("Client") = "H9 Client"
             Db.SaveAs(DwgPth, DwgVersion.Current)
             Db.Filename = OldNam
             RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
@@ -93,6 +95,7 @@ Public Class BlockFileTests
             ' Its extents (MaxNor, MaxEas) take in the harvested point.
             Assert.True(CDbl(DwgRow.Split(","c)(5)) >= 500 AndAlso CDbl(DwgRow.Split(","c)(6)) >= 47000, DwgRow)
             Assert.Contains(",Title: Subject: Author: ", DwgRow)
+            Assert.Contains(" Client:H9 Client ", DwgRow)
             Dim FrmPly = Added(Of Polyline)(Sub()
                                                 Using Dlg As New TorneTix.PrjDwgHarvest
                                                     Dlg.Show()
@@ -103,6 +106,7 @@ Public Class BlockFileTests
                                             End Sub).Single()
             Assert.Equal(CDbl(DwgRow.Split(","c)(6)), FrmPly.GetPoint2dAt(2).X, 6) : Assert.Equal(CDbl(DwgRow.Split(","c)(5)), FrmPly.GetPoint2dAt(2).Y, 6)
         Finally
+            Db.SummaryInfo.CustomProperties.Clear()
             IO.Directory.Delete(TmpFol, True)
         End Try
     End Sub

@@ -114,7 +114,7 @@ Public Class PrjDwgHarvest
                                         CurDrw.PrpDat.Add("HyperlinkBase:", DatBas.HyperlinkBase)
 
                                         For Each TblEnt As DictionaryEntry In DatBas.CustomPropertyTable
-                                            If Not CurDrw.PrpDat.ContainsKey(CType(TblEnt.Key, String)) Then
+                                            If Not CurDrw.PrpDat.ContainsKey(TblEnt.Key & ":") Then
                                                 CurDrw.PrpDat.Add(TblEnt.Key & ":", CType(TblEnt.Value, String))
                                             End If
                                         Next

@@ -696,7 +696,7 @@ Namespace Teigha.DatabaseServices
         Public Property LastSavedBy As String = ""
         Public Property RevisionNumber As String = ""
         Public Property HyperlinkBase As String = ""
-        Public ReadOnly Property CustomProperties As New System.Collections.Hashtable
+        Public ReadOnly Property CustomProperties As New Dictionary(Of String, String)
     End Class
 
     ''' <summary>Editable copy of a drawing's summary properties.</summary>
