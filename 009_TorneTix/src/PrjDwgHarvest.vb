@@ -330,7 +330,7 @@ Public Class PrjDwgHarvest
                             tmpStr.AppendLine(StrDup(1, vbTab) & "</Document>")
                             tmpStr.AppendLine("</kml>")
 
-                            Using Tsw As New IO.StreamWriter(TarFil.Text, False, Encoding.Default)
+                            Using Tsw As New IO.StreamWriter(TarFil.Text, False, Encoding.UTF8)
                                 Tsw.Write(tmpStr.ToString)
                                 Tsw.Close()
                             End Using
