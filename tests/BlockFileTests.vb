@@ -48,7 +48,8 @@ Public Class BlockFileTests
 
     ' The host's drawing saved with SaveAs, without a coordinate system: PntFilHar harvests its
     ' points, to CSV and, in the UTM system named in the dialog, to KML in lat/long; PrjDwgHar
-    ' lists it with its extents and properties, and frames it where it lies in a UTM drawing.
+    ' lists it with its extents and properties, frames it where it lies in a UTM drawing and, saved
+    ' again with that system, lists it in KML.
     <Fact>
     Public Sub SavedDrawing_PointsHarvestedAndDrawingListed()
         AddPnts("", New Object() {"H9SAV", 47000.0, 500.0, 7.5, "HARVEST ME"})
@@ -105,6 +106,17 @@ Public Class BlockFileTests
                                                 End Using
                                             End Sub).Single()
             Assert.Equal(CDbl(DwgRow.Split(","c)(6)), FrmPly.GetPoint2dAt(2).X, 6) : Assert.Equal(CDbl(DwgRow.Split(","c)(5)), FrmPly.GetPoint2dAt(2).Y, 6)
+            ' Saved again with its system, under a name holding an ampersand, it is listed in KML that parses.
+            Dim AmpPth = IO.Path.Combine(TmpFol, "Saved & Framed.dwg")
+            Db.SaveAs(AmpPth, DwgVersion.Current) : Db.Filename = OldNam
+            Using Dlg As New TorneTix.PrjDwgHarvest
+                Dlg.Show()
+                Dlg.OptFil.Checked = True : Dlg.FilLst.Items.Add(AmpPth)
+                Dlg.TarKml.Checked = True : Dlg.TarRun.Checked = False : Dlg.TarFil.Text = IO.Path.Combine(TmpFol, "Drawings.kml")
+                Dlg.Accept.PerformClick()
+            End Using
+            Dim KmlDoc As New Xml.XmlDocument : KmlDoc.Load(IO.Path.Combine(TmpFol, "Drawings.kml"))
+            Assert.Equal(1, KmlDoc.GetElementsByTagName("Polygon").Count)
         Finally
             Db.SummaryInfo.CustomProperties.Clear()
             IO.Directory.Delete(TmpFol, True)

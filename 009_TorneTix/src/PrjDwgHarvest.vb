@@ -282,7 +282,7 @@ Public Class PrjDwgHarvest
                                     tmpStr.AppendLine(StrDup(3, vbTab) & "</Placemark>")
 
                                     tmpStr.AppendLine(StrDup(3, vbTab) & "<Placemark>")
-                                    tmpStr.AppendLine(StrDup(4, vbTab) & "<name>" & IO.Path.GetFileNameWithoutExtension(CurDrw.DwgNam) & "</name>")
+                                    tmpStr.AppendLine(StrDup(4, vbTab) & "<name>" & IO.Path.GetFileNameWithoutExtension(CurDrw.DwgNam).Replace("&", "-") & "</name>")
                                     ' CDATA lets the HTML table sit inside the description without
                                     ' escaping its angle brackets.
                                     tmpStr.Append(StrDup(4, vbTab) & "<description><![CDATA[<table>")
