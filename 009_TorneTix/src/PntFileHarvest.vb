@@ -289,7 +289,7 @@ Public Class PntFileHarvest
               Next
               KmlTxt.AppendLine(StrDup(1, vbTab) & "</Document>")
               KmlTxt.AppendLine("</kml>")
-              Using KmlWrt As New System.IO.StreamWriter(TarFil.Text, False, System.Text.Encoding.Default)
+              Using KmlWrt As New System.IO.StreamWriter(TarFil.Text, False, System.Text.Encoding.UTF8)
                 KmlWrt.Write(KmlTxt.ToString)
                 KmlWrt.Close()
               End Using
