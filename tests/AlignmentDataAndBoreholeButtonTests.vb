@@ -297,6 +297,10 @@ Public Class AlignmentDataAndBoreholeButtonTests
             Answering("Select Data File", XdcFil, Sub() Dlg.TblOpn.PerformClick())
             Assert.Equal({"R1", "R2"}, ColOne(Dlg.PrcGrd, 1))
             Assert.Equal({True, False}, ColOne(Dlg.PrcGrd, 0).Select(Function(v) CBool(v)))
+            ' A version 1.0 file has no Rotate field: Layer onward go one column right, Rotate is blank.
+            IO.File.WriteAllLines(XdcFil, {"AlreMex XDC 1.0", "1", "*¦Rule¦Draw¦Option¦Size¦Layer¦Color¦Linetype¦Description", "Y¦R3¦INSERT¦B0¦2¦B0L¦red¦DASHED¦three"}, System.Text.Encoding.Default)
+            Answering("Select Data File", XdcFil, Sub() Dlg.TblOpn.PerformClick())
+            Assert.Equal({"R3", "INSERT", "B0", "2", "", "B0L", "red", "DASHED", "three"}, Enumerable.Range(1, 9).Select(Function(c) CStr(Dlg.PrcGrd(c, 0).Value)))
             Dlg.TblNew.PerformClick()
         End Using
     End Sub

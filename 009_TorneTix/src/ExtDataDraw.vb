@@ -315,11 +315,12 @@ Public Class ExtDataDraw
                             If ColIdx = 0 Then
                                 PrcGrd(ColIdx, RowIdx).Value = IIf(ThsLin(0) = "Y", True, False)
                             Else
-                                PrcGrd(ColIdx, RowIdx).Value = ""
+                                If ColIdx <= 5 OrElse Not ExtHdr.EndsWith("1.0") Then PrcGrd(ColIdx, RowIdx).Value = ""
                                 ' Version 1.0 files have no Rotate column, so from field 5 onward
                                 ' each field moves one column right. Example: field 5 of a 1.0
                                 ' line is Layer and goes into column 6. The blank written just
-                                ' before leaves Rotate as "" rather than Nothing.
+                                ' before leaves Rotate as "" rather than Nothing; past column 5 a
+                                ' 1.0 line blanks nothing, which would clear the value just moved.
                                 If ExtHdr.EndsWith("1.0") Then
                                     If ColIdx < 5 Then
                                         PrcGrd(ColIdx, RowIdx).Value = ThsLin(ColIdx).Trim
