@@ -229,9 +229,9 @@ Public Class ExtDataDraw
                                                     ObjMtx.Rotation = AngleMath(ObjPts(0), ObjPts(1))
                                                 End If
                                             ElseIf RulRot.Length > 2 And RulRot.StartsWith("[") And RulRot.EndsWith("]") Then
-                                                ObjMtx.Rotation = CDbl(ExtDat(Mid(RulRot, 2, Len(RulRot) - 2)))
+                                                ObjMtx.Rotation = Deg2Rad(CDbl(ExtDat(Mid(RulRot, 2, Len(RulRot) - 2))))
                                             Else
-                                                ObjMtx.Rotation = CDbl(RulRot)
+                                                ObjMtx.Rotation = Deg2Rad(CDbl(RulRot))
                                             End If
                                         End If
                                         ObjMtx.Contents = MtxBuf
