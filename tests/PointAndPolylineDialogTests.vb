@@ -406,6 +406,18 @@ Public Class PointAndPolylineDialogTests
         Assert.Equal({"5", "7"}, PntLst.Select(Function(p) p.Extended("VTT-ROAD|WIDTH")).ToArray)
     End Sub
 
+    ' A .cal file written by the program reads back with its descriptions.
+    <Fact>
+    Public Sub PntFileWrite_CalReadsBackWithDescriptions()
+        Dim TmpDir = TempFiles()
+        Dim OutLst As New List(Of TorneTix.SurveyPoint) From {
+            New TorneTix.SurveyPoint With {.Point = "1", .Northing = 100, .Easting = 200, .Elevation = 10, .RawDescription = "CL"},
+            New TorneTix.SurveyPoint With {.Point = "2", .Northing = 110, .Easting = 210, .Elevation = 11, .RawDescription = "EP"}}
+        Assert.True(TorneTix.PointSupport.PntFileWrite(TmpDir & "pts.cal", OutLst))
+        Dim PntLst = TorneTix.PointSupport.PntFileRead(TmpDir & "pts.cal")
+        Assert.Equal({"1 200 100 10 CL", "2 210 110 11 EP"}, PntLst.Select(Function(p) String.Join(" ", p.Point, p.Easting, p.Northing, p.Elevation, p.RawDescription)).ToArray)
+    End Sub
+
     <Fact>
     Public Sub PntFileText_CommaFileSplitsIntoFields()
         Dim TmpDir = TempFiles("raw.txt", "P1,100,200,5,IRON" & vbCrLf & "P2,110,210,6,PIPE" & vbCrLf)

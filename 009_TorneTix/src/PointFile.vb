@@ -1107,7 +1107,7 @@ Public Class PointFile
                         SW.WriteLine("XX:" & CStr(TmpPnt.Easting))
                         SW.WriteLine("YY:" & CStr(TmpPnt.Northing))
                         SW.WriteLine("ZZ:" & CStr(TmpPnt.Elevation))
-                        SW.WriteLine("PD:" & TmpPnt.RawDescription)
+                        SW.WriteLine("DE:" & TmpPnt.RawDescription)
                     Next
                     SW.Close()
                     RetVal = True
