@@ -418,6 +418,18 @@ Public Class PointAndPolylineDialogTests
         Assert.Equal({"1 200 100 10 CL", "2 210 110 11 EP"}, PntLst.Select(Function(p) String.Join(" ", p.Point, p.Easting, p.Northing, p.Elevation, p.RawDescription)).ToArray)
     End Sub
 
+    ' An .xml or .kml file of points whose name and description hold "&" and "<" parses, keeping them.
+    <Fact>
+    Public Sub PntFileWrite_XmlAndKmlEscapeNamesAndDescriptions()
+        Dim TmpDir = TempFiles()
+        Dim OutLst As New List(Of TorneTix.SurveyPoint) From {New TorneTix.SurveyPoint With {.Point = "A&1", .Northing = 45, .Easting = 9, .Elevation = 10, .RawDescription = "TREE <6"" & OAK"}}
+        Assert.True(TorneTix.PointSupport.PntFileWrite(TmpDir & "pts.xml", OutLst))
+        Dim XmlDoc = XDocument.Load(TmpDir & "pts.xml")
+        Assert.Equal({"A&1", "TREE <6"" & OAK"}, {XmlDoc...<Name>.Value, XmlDoc...<Description>.Value})
+        Assert.True(TorneTix.PointSupport.PntFileWrite(TmpDir & "pts.kml", OutLst))
+        Assert.Equal("A&1", XDocument.Load(TmpDir & "pts.kml").Descendants().Single(Function(e) e.Name.LocalName = "Placemark").Elements().First().Value)
+    End Sub
+
     <Fact>
     Public Sub PntFileText_CommaFileSplitsIntoFields()
         Dim TmpDir = TempFiles("raw.txt", "P1,100,200,5,IRON" & vbCrLf & "P2,110,210,6,PIPE" & vbCrLf)

@@ -1335,7 +1335,7 @@ Public Class PointFile
 
                 For Each CurPnt As SurveyPoint In _PntLst
                     SB.AppendLine(StrDup(3, vbTab) & "<Placemark>")
-                    SB.AppendLine(StrDup(4, vbTab) & "<name>" & CurPnt.Point & "</name>")
+                    SB.AppendLine(StrDup(4, vbTab) & "<name>" & Security.SecurityElement.Escape(CurPnt.Point) & "</name>")
                     ' Location Y and X are written as latitude and longitude, so the coordinates
                     ' must already be geographic degrees. Zero gets the S or W suffix. "&" is
                     ' replaced inside the CDATA table.
@@ -1413,11 +1413,11 @@ Public Class PointFile
                     SW.WriteLine("<TableData>")
                     For Each CurPnt As SurveyPoint In _PntLst
                         SW.WriteLine((StrDup(1, vbTab) & "<PointData>"))
-                        SW.WriteLine((StrDup(2, vbTab) & "<Name>" & CurPnt.Point & "</Name>"))
+                        SW.WriteLine((StrDup(2, vbTab) & "<Name>" & Security.SecurityElement.Escape(CurPnt.Point) & "</Name>"))
                         SW.WriteLine((StrDup(2, vbTab) & "<Northing>" & CStr(CurPnt.Northing) & "</Northing>"))
                         SW.WriteLine((StrDup(2, vbTab) & "<Easting>" & CStr(CurPnt.Easting) & "</Easting>"))
                         SW.WriteLine((StrDup(2, vbTab) & "<Elevation>" & CStr(CurPnt.Elevation) & "</Elevation>"))
-                        SW.WriteLine((StrDup(2, vbTab) & "<Description>" & CurPnt.RawDescription & "</Description>"))
+                        SW.WriteLine((StrDup(2, vbTab) & "<Description>" & Security.SecurityElement.Escape(CurPnt.RawDescription) & "</Description>"))
                         SW.WriteLine((StrDup(1, vbTab) & "</PointData>"))
                     Next
                     SW.WriteLine("</TableData>")
