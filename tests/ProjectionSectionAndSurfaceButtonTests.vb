@@ -277,11 +277,13 @@ Public Class ProjectionSectionAndSurfaceButtonTests
         End Using
     End Sub
 
-    ' SmpPik rounds the distance; PikObj samples the surface along a picked line (0, 13, 25).
+    ' SmpPik rounds the distance; PikObj samples the surface along a picked line (0, 13, 25);
+    ' a line off the surface samples nothing, so no range is shown and OK stays disabled.
     <Fact>
     Public Sub ProSample_SelectAllPickDistanceAndPath()
         Flat("B1PRO", 75000, 7000, 100, 100, 110)
         Dim PthHnd As String = AddEnt(New Line(New Point3d(75000, 7050, 0), New Point3d(75025, 7050, 0)))
+        Dim OffHnd As String = AddEnt(New Line(New Point3d(75000, 7250, 0), New Point3d(75025, 7250, 0)))
         Using Dlg As New TorneTix.ProSample : Dlg.Show()
             Dlg.SelAll.PerformClick()
             Assert.Equal(Dlg.SurLst.Items.Count, Dlg.SurLst.CheckedItems.Count)
@@ -290,6 +292,8 @@ Public Class ProjectionSectionAndSurfaceButtonTests
             Next
             Clk(Dlg.SmpPik, "12.6")
             Assert.Equal("13", Dlg.SmpDis.Text)
+            Clk(Dlg.PikObj, OffHnd)
+            Assert.Equal({"0.00", "0.00", False}, {Dlg.ElvMin.Text, Dlg.ElvMax.Text, Dlg.Accept.Enabled})
             Clk(Dlg.PikObj, PthHnd)
             Assert.Equal({"100.00", "102.50"}, {Dlg.ElvMin.Text, Dlg.ElvMax.Text}) : Dlg.Close()
         End Using

@@ -20,7 +20,8 @@ Public Class ProSample
   Private DrwLst As New List(Of ProPntType)
 
   ''' <summary>
-  ''' One list of station/elevation points per checked surface, in station order.
+  ''' One list of station/elevation points per checked surface that gave any elevation, in station
+  ''' order.
   ''' </summary>
   Private WrkCol As New List(Of List(Of Point2d))
 
@@ -57,7 +58,7 @@ Public Class ProSample
       DrawGrid(StrLnk, PntMin, PntMax, New Point3d(ToDouble(HorInt.Text), ToDouble(VerInt.Text), 0))
 
       Dim ColNdx As Byte = 0
-      ' Each surface gets its own profile line. The colour index steps up for each surface and
+      ' Each sampled surface gets its own profile line. The colour index steps up for each and
       ' goes back to 0 once it passes the list size.
       For Each CurItm As List(Of Point2d) In WrkCol
         DrawView(StrLnk, CurItm, ColNdx, ObjectId.Null, "Continuous")
@@ -304,7 +305,7 @@ Public Class ProSample
       EchoString(ActEdt, "DS> Surface [" + SurNam + "] ... " + Now.Subtract(StrTim).TotalSeconds.ToString("0.000 Seconds"), True)
       DoEvents()
 
-      WrkCol.Add(TmpLst)
+      If TmpLst.Count > 0 Then WrkCol.Add(TmpLst)
 
       Surfaces.Deactivate()
     Next
