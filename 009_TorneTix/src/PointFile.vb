@@ -1352,7 +1352,7 @@ Public Class PointFile
                 Next
                 SB.AppendLine(StrDup(1, vbTab) & "</Document>")
                 SB.AppendLine("</kml>")
-                Using SW As New StreamWriter(FilNam, False, Encoding.Default)
+                Using SW As New StreamWriter(FilNam, False, Encoding.UTF8)
                     SW.Write(SB.ToString)
                     SW.Close()
                 End Using
@@ -1408,7 +1408,7 @@ Public Class PointFile
                 End Using
                 RetVal = True
             Case ".XML"
-                Using SW As New StreamWriter(FilNam, False, Encoding.Default)
+                Using SW As New StreamWriter(FilNam, False, Encoding.UTF8)
                     SW.WriteLine("<?xml version='1.0'?>")
                     SW.WriteLine("<TableData>")
                     For Each CurPnt As SurveyPoint In _PntLst
