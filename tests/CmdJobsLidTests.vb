@@ -116,9 +116,11 @@ Public Class CmdJobsLidTests
     End Function
 
     ' A bowl (floor 90, rim 100) whose rim dips to 96 on its east side: the pond fills to 96,
-    ' where it spills east; its outline is drawn red.
+    ' where it spills east; its outline is drawn red. A zero Interval (a primary pass that never
+    ' steps) is refused and the next answer taken.
     <Fact>
     Public Sub SurPndSpl_BowlSpillsAtItsLowestRimPoint()
+        Assert.DoesNotContain("DS> Interval:0.0,", RunJob(AddressOf TorneTix.SurCmdUtils.SpillPoint, "Interval", "0", "Interval", "0.5"))
         Dim PntLst As New List(Of Point3d)
         For XxxInd = 0 To 4
             For YyyInd = 0 To 4

@@ -2313,7 +2313,7 @@ Public Module SurCmdUtils
                         Case "Interval"
 
                             Dim IntPrc As New PromptDoubleOptions(vbCrLf & "DS> Standard Contour Interval:")
-                            IntPrc.AllowZero = True
+                            IntPrc.AllowZero = False
                             IntPrc.AllowNone = True
                             IntPrc.DefaultValue = ConInt
 
