@@ -211,7 +211,8 @@ Public Class MapFileAndSurfaceDesignCommandTests
     ' SurTplDesign: a template (-5..5, centre label CL, 1:2 down rays at both ends, the left one
     ' stored first) swept every 40 along an 80 long path at 110 over ground at 100: each section
     ' reaches the ground 20 out from the template ends (offset 25), the rays running due north
-    ' and south; CL, LFT and RGT become lines through the 3 stations.
+    ' and south; CL, LFT and RGT become lines through the 3 stations. Swept every 6, the path's
+    ' end still gets its station.
     <Fact>
     Public Sub SurTplDesign_SectionsReachGroundAlongRays()
         TorneTix.Surfaces.QuickMakeTin(New List(Of Point3d) From {New Point3d(0, 0, 100), New Point3d(100, 0, 100), New Point3d(100, 100, 100), New Point3d(0, 100, 100)}, "D8BTPL")
@@ -239,22 +240,30 @@ Public Class MapFileAndSurfaceDesignCommandTests
             PthEnt.Closed = False : PthEnt.Layer = "D8BTPL"
             Trn.Commit()
         End Using
-        Dim PrvIds = OldIds()
         ' Modal, as the command shows it: the dialog hidden for the pick still works and closes.
-        Using Dlg As New TorneTix.SurTplDesign
-            AddHandler Dlg.Shown, Sub()
-                                      Dlg.SurNam.Text = "D8BTPL" : Dlg.BlkLst.SelectedItem = "D8BTPLBLK"
-                                      Dlg.TarInt.Value = 40 : Dlg.GrpRes.Checked = False
-                                      RunJob(Sub() Dlg.Accept.PerformClick(), PthPln.Handle.ToString())
-                                  End Sub
-            Bricscad.ApplicationServices.Application.ShowModalDialog(Dlg)
-        End Using
-        Dim PlyLst = NewPly3d(PrvIds, "D8BTPL")
+        Dim Sweep = Function(TarVal As Decimal)
+                        Dim PrvIds = OldIds()
+                        Using Dlg As New TorneTix.SurTplDesign
+                            AddHandler Dlg.Shown, Sub()
+                                                      Dlg.SurNam.Text = "D8BTPL" : Dlg.BlkLst.SelectedItem = "D8BTPLBLK"
+                                                      Dlg.TarInt.Value = TarVal : Dlg.GrpRes.Checked = False
+                                                      RunJob(Sub() Dlg.Accept.PerformClick(), PthPln.Handle.ToString())
+                                                  End Sub
+                            Bricscad.ApplicationServices.Application.ShowModalDialog(Dlg)
+                        End Using
+                        Return NewPly3d(PrvIds, "D8BTPL")
+                    End Function
+        Dim PlyLst = Sweep(40)
         Dim SecLst = PlyLst.Where(Function(p) p.Count = 5).OrderBy(Function(p) p(2).X).ToList()
         Assert.Equal({10.0, 50, 90}, SecLst.Select(Function(p) Math.Round(p(2).X, 6)))
         Assert.All(SecLst, Sub(p) Assert.Equal({25.0, 45, 50, 55, 75}, p.Select(Function(v) Math.Round(v.Y, 6)).OrderBy(Function(v) v)))
         Assert.Equal({100.0, 110, 110, 110, 100}, SecLst(1).OrderBy(Function(v) v.Y).Select(Function(v) Math.Round(v.Z, 6)))
         Assert.Equal(3, PlyLst.Where(Function(p) p.Count = 3).Count)
+        ' Every 6 along the 80: 13 steps of 80 / 13, whose running sum passes 80 before the last
+        ' one; the path's end still gets its section (14 in all).
+        Dim SixLst = Sweep(6).Where(Function(p) p.Count = 5).ToList()
+        Assert.Equal(14, SixLst.Count)
+        Assert.Equal(90.0, SixLst.Max(Function(p) Math.Round(p(2).X, 6)))
     End Sub
 
     ' SurPadDesign with PadBuilder: a 10 x 10 pad at 95 under ground at 100 (cut, 100 %): every

@@ -85,7 +85,7 @@ Public Class SurTplDesign
                             Dim PolGrp As New Dictionary(Of String, List(Of Point3d))()
                             ' CrvLen / CrvStp equals SteCnt, the number of stations.
                             SupExtEditor.ProgressInit(SupExtEditor.ActEdt(), "Evaluating:", CrvLen / CrvStp)
-                            For CrvDst As Double = 0 To CrvLen Step CrvStp
+                            For CrvDst As Double = 0 To CrvLen + 0.0001 Step CrvStp
                                 Dim CrvPnt As Point3d = SupExtCurve.PointAtDist(CrvFlt, CrvDst, True)
                                 Dim CrvDir As Double = SupExtCurve.DirectionAtPoint(CrvFlt, CrvPnt)
                                 Dim CrvPrm As Double = CrvFlt.GetParameterAtPoint(CrvPnt)
