@@ -408,7 +408,7 @@ Public Class ProjectionSectionAndSurfaceButtonTests
         End Using
     End Sub
 
-    ' Grid to TIN (SrcGrd, TarTin) and back (SrcTin, TarGrd); MulAdd lists a file, MulClr empties the list.
+    ' Grid to TIN (SrcGrd, TarTin) and back (SrcTin, TarGrd), TIN to points (TarCsv); MulAdd lists a file, MulClr empties the list.
     <Fact>
     Public Sub SurConvert_FormatButtonsAndFiles()
         Dim SrcFil As String = TmpFil("b1cnv.asc"), TinFil As String = TmpFil("b1cnv.mst"), GrdFil As String = TmpFil("b1cnv2.asc")
@@ -429,6 +429,13 @@ Public Class ProjectionSectionAndSurfaceButtonTests
             Dlg.Accept.PerformClick()
         End Using
         Assert.True(File.Exists(GrdFil))
+        Dim CsvFil As String = TmpFil("b1cnv.csv")
+        Using Dlg As New TorneTix.SurConvert : Dlg.Show()
+            Dlg.SrcTin.PerformClick() : Dlg.TarCsv.Checked = True
+            Dlg.SrcFil.Text = TinFil : Dlg.TarFil.Text = CsvFil
+            Dlg.Accept.PerformClick()
+        End Using
+        Assert.Contains(File.ReadAllLines(CsvFil), Function(l) l.Replace(" ", "") = "75005,205,4")
         Using Dlg As New TorneTix.SurConvert : Dlg.Show()
             Answering("Select Data Files", SrcFil, AddressOf Dlg.MulAdd.PerformClick)
             Assert.Equal("b1cnv.asc", CStr(Dlg.MulGrd(0, 0).Value))

@@ -96,6 +96,8 @@ H07:									StaLbl.Text = "Writing the data to the export file."
 H08:									StaLbl.Text = "Writing the data to the export file."
 										Call DoEvents() 'Allow Form to Refresh
 										Call ExpTin.SaveFile(TarFil.Text, TinOpt)
+									Case "CSV"
+										Call Save(ExpTin.Points, TarFil.Text)
 								End Select
 								ExpTin = Nothing
 								Me.Close()
