@@ -475,7 +475,8 @@ Public Class SurfaceDialogTests
         Assert.Equal(7.0, Db.StubObjects().OfType(Of BlockReference)().Single(Function(b) b.Name = "D9DMARK").Position.Z, 6)
     End Sub
 
-    ' Three-node-square grid from a plane 1..9 eastward, cell 5: the middle column is 5.
+    ' Three-node-square grid from a plane 1..9 eastward, cell 5: the middle column is 5. The
+    ' same plane saved as a triangulation file, picked with no objects picked, gives the same grid.
     <Fact>
     Public Sub SurGridCreate_GridFileFromPointsHasPlaneValues()
         Dim TarFil As String = TmpFil("SurfaceDialogMak.asc")
@@ -493,9 +494,26 @@ Public Class SurfaceDialogTests
         End Using
         Dim GrdHdr As New TorneTix.GridSupport.GridHeader
         Dim GrdDat(,) As Double = Nothing
-        Assert.True(TorneTix.ComSurFileIO.ReadGridFile(TarFil, GrdHdr, GrdDat, False))
-        Assert.Equal(3, GrdDat.GetLength(0)) : Assert.Equal(3, GrdDat.GetLength(1))
-        Assert.Equal(1.0, GrdDat(1, 0), 6) : Assert.Equal(5.0, GrdDat(1, 1), 6) : Assert.Equal(9.0, GrdDat(1, 2), 6)
+        Dim ChkGrd = Sub()
+                         Assert.True(TorneTix.ComSurFileIO.ReadGridFile(TarFil, GrdHdr, GrdDat, False))
+                         Assert.Equal(3, GrdDat.GetLength(0)) : Assert.Equal(3, GrdDat.GetLength(1))
+                         Assert.Equal(1.0, GrdDat(1, 0), 6) : Assert.Equal(5.0, GrdDat(1, 1), 6) : Assert.Equal(9.0, GrdDat(1, 2), 6)
+                     End Sub
+        ChkGrd()
+        Dim TinFil As String = TmpFil("SurfaceDialogMak.mst")
+        Dim SrcTin As New TorneTix.TinSurface
+        SrcTin.SetPoints(Square(14000, 14000, 1, 9, 9, 1).Select(Function(e) DirectCast(e, DBPoint).Position).ToList())
+        SrcTin.Build(True) : SrcTin.SaveFile(TinFil)
+        IO.File.Delete(TarFil)
+        Using Dlg As New TorneTix.SurGridCreate
+            Dlg.Show()
+            Dlg.TabCon.SelectedTab = Dlg.TabCon.TabPages("SngPag")
+            Dlg.SngTin.Checked = True : Dlg.SrcInf.Text = TinFil
+            Dlg.CelSiz.Text = "5"
+            Dlg.SngExt.Checked = True : Dlg.ExtFil.Text = TarFil
+            Dlg.Accept.PerformClick()
+        End Using
+        ChkGrd()
     End Sub
 
     ' One grid per layer, kept in the drawing, carries the layer name and the description.

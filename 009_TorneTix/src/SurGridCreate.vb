@@ -118,6 +118,7 @@ Public Class SurGridCreate
                     '
                     TinSur = New TinSurface()
                     TinSur.LoadFile(Me.SrcInf.Text)
+                    NewSur = New GridSurface(DateTimeKey(Nothing), TinSur.Extents, ToDouble(Me.CelSiz.Text))
                     NewSur.ApplyTriangulation(TinSur)
                 End If
                 '
