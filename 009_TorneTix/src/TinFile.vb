@@ -600,9 +600,9 @@ Public Class TinFile
                 'For an ASCII TN3 the beginning of the file will be TIN TRIANGLES
                 Dim StrFil As Integer = FreeFile()
                 FileOpen(StrFil, FilNam, Microsoft.VisualBasic.OpenMode.Binary, OpenAccess.Read)
-                ' The first 256 bytes are read as text only to tell the ASCII layout from any
-                ' other; for anything else IsValid stays False.
-                Dim HdrStr As String = InputString(StrFil, &H100)
+                ' The first 256 bytes (the whole file when shorter) are read as text only to tell
+                ' the ASCII layout from any other; for anything else IsValid stays False.
+                Dim HdrStr As String = InputString(StrFil, Math.Min(&H100, LOF(StrFil)))
                 FileClose(StrFil)
 
                 If (HdrStr.ToUpper.StartsWith("TIN TRIANGLES")) Then
