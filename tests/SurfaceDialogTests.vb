@@ -151,7 +151,7 @@ Public Class SurfaceDialogTests
     End Sub
 
     ' The Multiple tab converts a listed grid to points, written under its own name in the chosen
-    ' output folder.
+    ' output folder; so too to a format of a two-letter extension.
     <Fact>
     Public Sub SurConvert_MultipleGridToCsvInOutputFolder()
         Dim SrcFil As String = TmpFil("SurfaceDialogMul.asc"), OutDir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetDirectoryName(SrcFil), "MulOut")).FullName
@@ -167,6 +167,17 @@ Public Class SurfaceDialogTests
             Dlg.Accept.PerformClick()
         End Using
         Assert.Contains(IO.File.ReadAllLines(TarFil), Function(l) l.Replace(" ", "") = "105,205,4")
+        ' A two-letter extension (VTP .bt) names the file whole.
+        Dim BtFil As String = IO.Path.ChangeExtension(TarFil, ".bt")
+        If IO.File.Exists(BtFil) Then IO.File.Delete(BtFil)
+        Using Dlg As New TorneTix.SurConvert
+            Dlg.Show()
+            Dlg.TabCon.SelectedTab = Dlg.TabCon.TabPages("CnvMul")
+            Dlg.MulGrd.Rows.Add("SurfaceDialogMul.asc", IO.Path.GetDirectoryName(SrcFil) & "/")
+            Dlg.OutFol.Text = OutDir : Dlg.ExpFmt.Text = "VTP Binary Terrain (*.bt)"
+            Dlg.Accept.PerformClick()
+        End Using
+        Assert.True(IO.File.Exists(BtFil))
     End Sub
 
     ' Runs SurTinRecon on the selection, its TIN stored as the surface SurNam.

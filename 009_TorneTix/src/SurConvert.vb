@@ -126,7 +126,7 @@ H10:				Call MsgBox("Source File Not Specified", MsgBoxStyle.Exclamation + MsgBo
 							' The output keeps the source name with only the extension swapped and
 							' goes to the chosen output folder, or beside the source file when none
 							' is set, e.g. C:\Data\site.grd becomes C:\Data\site.csv.
-							Dim ExpFil As String = Path.ChangeExtension(SrcNam, TarExt)
+							Dim ExpFil As String = Path.ChangeExtension(SrcNam, TarExt.TrimStart("*"c))
 							If OutFol.Text.Length > 0 Then ExpFil = Path.Combine(OutFol.Text, Path.GetFileName(ExpFil))
 							Dim CurExt As String = Path.GetExtension(SrcNam).Replace(".", "").ToUpper
 							'Process based on import file info
