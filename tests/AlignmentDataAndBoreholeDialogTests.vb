@@ -431,13 +431,15 @@ Public Class AlignmentDataAndBoreholeDialogTests
         Assert.False(TorneTix.SupExtObjectId.ObjMix2Oid(LinHnd.Split(" "c)(0)).IsErased)
     End Sub
 
+    ' MText rules: each placeholder is filled when a value is shorter than its key, and the Rotate
+    ' column is degrees, as for inserts, typed or read from a [KEY].
     <Fact>
     Public Sub ExtDataDraw_MTextFillsEachPlaceholderWhenAValueIsShorterThanItsKey()
         Dim LinHnd As String = AddLine(New Point3d(24250, 0, 0), New Point3d(24260, 0, 0))
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim LinEnt As Entity = Trn.GetObject(TorneTix.SupExtObjectId.ObjMix2Oid(LinHnd), OpenMode.ForWrite)
             TorneTix.SupExtDatabase.RegAppAdd(Db, "DSMW_XDATA")
-            TorneTix.SupExtEntity.SetExtended(LinEnt, New Dictionary(Of String, String) From {{"LAYER", "R"}, {"NO", "7"}}, "DSMW_XDATA")
+            TorneTix.SupExtEntity.SetExtended(LinEnt, New Dictionary(Of String, String) From {{"LAYER", "R"}, {"NO", "7"}, {"ANG", "30"}}, "DSMW_XDATA")
             Trn.Commit()
         End Using
         Using Dlg As New TorneTix.ExtDataDraw
@@ -445,31 +447,12 @@ Public Class AlignmentDataAndBoreholeDialogTests
             Dlg.DelOld.Checked = False
             Console.SetIn(New IO.StringReader(LinHnd & vbLf))
             Dlg.ObjSel.PerformClick()
-            Dlg.PrcGrd.Rows.Clear() : Dlg.RowAdd.PerformClick()
+            Dlg.PrcGrd.Rows.Clear() : Dlg.RowAdd.PerformClick() : Dlg.RowAdd.PerformClick() : Dlg.RowAdd.PerformClick()
             Dlg.PrcGrd(2, 0).Value = "MTEXT" : Dlg.PrcGrd(3, 0).Value = "Lot [LAYER] [NO]"
-            Assert.Equal("Lot R 7", Added(Of MText)(Sub() Dlg.Accept.PerformClick()).Single().Contents)
-        End Using
-    End Sub
-
-    ' The Rotate column is degrees for MText as for inserts, typed or read from a [KEY].
-    <Fact>
-    Public Sub ExtDataDraw_MTextRotationIsInDegrees()
-        Dim LinHnd As String = AddLine(New Point3d(24270, 0, 0), New Point3d(24280, 0, 0))
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Dim LinEnt As Entity = Trn.GetObject(TorneTix.SupExtObjectId.ObjMix2Oid(LinHnd), OpenMode.ForWrite)
-            TorneTix.SupExtDatabase.RegAppAdd(Db, "DSMW_XDATA")
-            TorneTix.SupExtEntity.SetExtended(LinEnt, New Dictionary(Of String, String) From {{"ANG", "30"}}, "DSMW_XDATA")
-            Trn.Commit()
-        End Using
-        Using Dlg As New TorneTix.ExtDataDraw
-            Dlg.Show()
-            Dlg.DelOld.Checked = False
-            Console.SetIn(New IO.StringReader(LinHnd & vbLf))
-            Dlg.ObjSel.PerformClick()
-            Dlg.PrcGrd.Rows.Clear() : Dlg.RowAdd.PerformClick() : Dlg.RowAdd.PerformClick()
-            Dlg.PrcGrd(2, 0).Value = "MTEXT" : Dlg.PrcGrd(3, 0).Value = "A" : Dlg.PrcGrd(5, 0).Value = "90"
-            Dlg.PrcGrd(2, 1).Value = "MTEXT" : Dlg.PrcGrd(3, 1).Value = "B" : Dlg.PrcGrd(5, 1).Value = "[ANG]"
+            Dlg.PrcGrd(2, 1).Value = "MTEXT" : Dlg.PrcGrd(3, 1).Value = "A" : Dlg.PrcGrd(5, 1).Value = "90"
+            Dlg.PrcGrd(2, 2).Value = "MTEXT" : Dlg.PrcGrd(3, 2).Value = "B" : Dlg.PrcGrd(5, 2).Value = "[ANG]"
             Dim NewMtx = Added(Of MText)(Sub() Dlg.Accept.PerformClick()).OrderBy(Function(m) m.Contents).ToList()
+            Assert.Equal({"A", "B", "Lot R 7"}, NewMtx.Select(Function(m) m.Contents))
             Assert.Equal(Math.PI / 2, NewMtx(0).Rotation, 6)
             Assert.Equal(Math.PI / 6, NewMtx(1).Rotation, 6)
         End Using

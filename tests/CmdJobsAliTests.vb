@@ -157,6 +157,23 @@ Public Class CmdJobsAliTests
             Dim TxtLst = BlkRec.Cast(Of ObjectId).Select(Function(i) i.GetObject(OpenMode.ForRead)).OfType(Of DBText).ToList()
             Assert.Equal({"A", "B", "C"}, TxtLst.Select(Function(t) t.TextString))
         End Using
+        ' A plain block (no label of this tool) picked on the line: a new label is made at the
+        ' pick, and the block is left as it was.
+        Dim BlkOid As ObjectId
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            BlkOid = TorneTix.SupExtDatabase.BlockAdd(Db, "CJATXB")
+            Trn.Commit()
+        End Using
+        Dim BlkHnd = AddEnt(New BlockReference(New Point3d(31150, 0, 0), BlkOid))
+        WithForm(Of TorneTix.DrwTxtAlongForm)(Sub(f)
+                                                 f.TxtStr.Text = "AB"
+                                                 f.Accept.PerformClick()
+                                             End Sub, Sub() NewRef = NewEnts(Of BlockReference)(AddressOf TorneTix.DrwTxtAlong.ObjectText, BlkHnd & " 31150,0").Single())
+        Assert.Equal(31150.0, NewRef.Position.X, 6)
+        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
+            Assert.Equal({"TAO", "AB"}, NewRef.GetXDataForApplication("DSMW_UPDATE").AsArray().Skip(1).Take(2).Select(Function(v) CStr(v.Value)))
+            Assert.Null(EntAt(Of BlockReference)(BlkHnd).GetXDataForApplication("DSMW_UPDATE"))
+        End Using
     End Sub
 
     ' Editing a label: the dialog opens on the label's own text style (not the current one), which OK keeps.
@@ -185,29 +202,6 @@ Public Class CmdJobsAliTests
         Using Trn As Transaction = Db.TransactionManager.StartTransaction()
             Dim StyRec As TextStyleTableRecord = TorneTix.SupExtObjectId.ObjMix2Oid(NewRef.GetXDataForApplication("DSMW_UPDATE").AsArray()(6).Value.ToString()).GetObject(OpenMode.ForRead)
             Assert.Equal("CJATXS", StyRec.Name)
-        End Using
-    End Sub
-
-    ' A plain block (no label of this tool) picked on the line: a new label is made at the pick,
-    ' and the block is left as it was.
-    <Fact>
-    Public Sub DrwTxtAlo_PlainBlockPickedOnTheLineGetsANewLabel()
-        Dim LinHnd = AddEnt(New Line(New Point3d(31100, 40, 0), New Point3d(31200, 40, 0)))
-        Dim BlkOid As ObjectId
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            BlkOid = TorneTix.SupExtDatabase.BlockAdd(Db, "CJATXB")
-            Trn.Commit()
-        End Using
-        Dim BlkHnd = AddEnt(New BlockReference(New Point3d(31110, 40, 0), BlkOid))
-        Dim NewRef As BlockReference = Nothing
-        WithForm(Of TorneTix.DrwTxtAlongForm)(Sub(f)
-                                                 f.TxtStr.Text = "AB"
-                                                 f.Accept.PerformClick()
-                                             End Sub, Sub() NewRef = NewEnts(Of BlockReference)(AddressOf TorneTix.DrwTxtAlong.ObjectText, BlkHnd & " 31110,40").Single())
-        Assert.Equal(31110.0, NewRef.Position.X, 6)
-        Using Trn As Transaction = Db.TransactionManager.StartTransaction()
-            Assert.Equal({"TAO", "AB"}, NewRef.GetXDataForApplication("DSMW_UPDATE").AsArray().Skip(1).Take(2).Select(Function(v) CStr(v.Value)))
-            Assert.Null(EntAt(Of BlockReference)(BlkHnd).GetXDataForApplication("DSMW_UPDATE"))
         End Using
     End Sub
 

@@ -157,26 +157,20 @@ Public Class SurfaceDialogTests
         Dim SrcFil As String = TmpFil("SurfaceDialogMul.asc"), OutDir As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetDirectoryName(SrcFil), "MulOut")).FullName
         IO.File.WriteAllText(SrcFil, "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 100" & vbLf & "yllcorner 200" & vbLf &
                              "cellsize 5" & vbLf & "nodata_value -32767" & vbLf & "3 4" & vbLf & "1 2" & vbLf)
-        Dim TarFil As String = IO.Path.Combine(OutDir, "SurfaceDialogMul.csv")
+        Dim TarFil As String = IO.Path.Combine(OutDir, "SurfaceDialogMul.csv"), BtFil As String = IO.Path.ChangeExtension(TarFil, ".bt")
         If IO.File.Exists(TarFil) Then IO.File.Delete(TarFil)
-        Using Dlg As New TorneTix.SurConvert
-            Dlg.Show()
-            Dlg.TabCon.SelectedTab = Dlg.TabCon.TabPages("CnvMul")
-            Dlg.MulGrd.Rows.Add("SurfaceDialogMul.asc", IO.Path.GetDirectoryName(SrcFil) & "/")
-            Dlg.OutFol.Text = OutDir : Dlg.ExpFmt.Text = "Comma Separated Values X,Y,Z (*.csv)"
-            Dlg.Accept.PerformClick()
-        End Using
+        If IO.File.Exists(BtFil) Then IO.File.Delete(BtFil)
+        For Each ExpFmt As String In {"Comma Separated Values X,Y,Z (*.csv)", "VTP Binary Terrain (*.bt)"}
+            Using Dlg As New TorneTix.SurConvert
+                Dlg.Show()
+                Dlg.TabCon.SelectedTab = Dlg.TabCon.TabPages("CnvMul")
+                Dlg.MulGrd.Rows.Add("SurfaceDialogMul.asc", IO.Path.GetDirectoryName(SrcFil) & "/")
+                Dlg.OutFol.Text = OutDir : Dlg.ExpFmt.Text = ExpFmt
+                Dlg.Accept.PerformClick()
+            End Using
+        Next
         Assert.Contains(IO.File.ReadAllLines(TarFil), Function(l) l.Replace(" ", "") = "105,205,4")
         ' A two-letter extension (VTP .bt) names the file whole.
-        Dim BtFil As String = IO.Path.ChangeExtension(TarFil, ".bt")
-        If IO.File.Exists(BtFil) Then IO.File.Delete(BtFil)
-        Using Dlg As New TorneTix.SurConvert
-            Dlg.Show()
-            Dlg.TabCon.SelectedTab = Dlg.TabCon.TabPages("CnvMul")
-            Dlg.MulGrd.Rows.Add("SurfaceDialogMul.asc", IO.Path.GetDirectoryName(SrcFil) & "/")
-            Dlg.OutFol.Text = OutDir : Dlg.ExpFmt.Text = "VTP Binary Terrain (*.bt)"
-            Dlg.Accept.PerformClick()
-        End Using
         Assert.True(IO.File.Exists(BtFil))
     End Sub
 
