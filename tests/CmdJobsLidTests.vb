@@ -134,14 +134,21 @@ Public Class CmdJobsLidTests
         Assert.Contains(Db.StubObjects().OfType(Of Polyline), Function(p) Not p.IsErased AndAlso p.Closed AndAlso p.ColorIndex = 1 AndAlso p.GetPoint2dAt(0).X > 64000 AndAlso p.GetPoint2dAt(0).X < 64040 AndAlso p.Area > 100)
     End Sub
 
-    ' Two 3D lines: their four ends go to a comma separated file.
+    ' Two 3D lines: their four ends go to a comma separated file, with decimal points under a
+    ' decimal-comma locale too.
     <Fact>
     Public Sub SurExpPts_SelectedObjectsWriteCsv()
         Dim CsvPth = TmpFil("ExpPts.csv")
-        Dim SelTxt = AddEnt(New Line(New Point3d(65000, 0, 5), New Point3d(65010, 0, 6))) & " " & AddEnt(New Line(New Point3d(65000, 10, 7), New Point3d(65010, 10, 8)))
+        Dim SelTxt = AddEnt(New Line(New Point3d(65000, 0, 5.5), New Point3d(65010, 0, 6))) & " " & AddEnt(New Line(New Point3d(65000, 10, 7), New Point3d(65010, 10, 8)))
         Dim OutTxt As String = Nothing
-        Answering("Specify Output File", CsvPth, Sub() OutTxt = RunJob(AddressOf TorneTix.SurCmdUtils.ExportPts, SelTxt))
-        Assert.Equal({"65000,0,5", "65010,0,6", "65000,10,7", "65010,10,8"}.OrderBy(Function(l) l), IO.File.ReadAllLines(CsvPth).OrderBy(Function(l) l))
+        Dim OldCul = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Answering("Specify Output File", CsvPth, Sub() OutTxt = RunJob(AddressOf TorneTix.SurCmdUtils.ExportPts, SelTxt))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = OldCul
+        End Try
+        Assert.Equal({"65000,0,5.5", "65010,0,6", "65000,10,7", "65010,10,8"}.OrderBy(Function(l) l), IO.File.ReadAllLines(CsvPth).OrderBy(Function(l) l))
         Assert.Contains("(4) Points Extracted", OutTxt)
     End Sub
 

@@ -474,7 +474,7 @@ Public Module SurCmdUtils
 
                             Using NewFile As StreamWriter = New StreamWriter(FilOut, False, System.Text.Encoding.ASCII)
                                 For Each Pnt As Point3d In PtsOut
-                                    NewFile.WriteLine("{0},{1},{2}", Pnt.X, Pnt.Y, Pnt.Z)
+                                    NewFile.WriteLine(String.Format(Globalization.CultureInfo.InvariantCulture, "{0},{1},{2}", Pnt.X, Pnt.Y, Pnt.Z))
                                 Next
                                 NewFile.Close()
                             End Using
@@ -483,7 +483,7 @@ Public Module SurCmdUtils
 
                             Using NewFile As StreamWriter = New StreamWriter(FilOut, False, System.Text.Encoding.ASCII)
                                 For Each Pnt As Point3d In PtsOut
-                                    NewFile.WriteLine("{0} {1} {2}", Pnt.X, Pnt.Y, Pnt.Z)
+                                    NewFile.WriteLine(String.Format(Globalization.CultureInfo.InvariantCulture, "{0} {1} {2}", Pnt.X, Pnt.Y, Pnt.Z))
                                 Next
                                 NewFile.Close()
                             End Using
