@@ -426,6 +426,7 @@ Public Class AlignmentDataAndBoreholeDialogTests
         Assert.Equal(2.0, FstMtx(0).Height, 6)
         Assert.Equal(Math.PI / 4, FstMtx(0).Rotation, 6)
         Assert.Equal(24205.0, FstMtx(0).Location.X, 6)
+        Assert.Contains("D9AXD", TorneTix.SupExtDatabase.LayerList(Db, False))
         Assert.Equal(2, DrawExtData(LinHnd).Count)
         Assert.True(FstMtx(0).IsErased)
         Assert.False(TorneTix.SupExtObjectId.ObjMix2Oid(LinHnd.Split(" "c)(0)).IsErased)

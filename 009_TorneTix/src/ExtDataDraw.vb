@@ -237,9 +237,9 @@ Public Class ExtDataDraw
                                         ObjMtx.Contents = MtxBuf
                                         If RulLay.Length > 0 Then
                                             If RulLay.Length > 2 And RulLay.StartsWith("[") And RulLay.EndsWith("]") Then
-                                                ObjMtx.Layer = ExtDat(Mid(RulLay, 2, Len(RulLay) - 2))
+                                                ObjMtx.LayerId = LayerAdd(ActDbs, ExtDat(Mid(RulLay, 2, Len(RulLay) - 2)), -1)
                                             Else
-                                                ObjMtx.Layer = RulLay
+                                                ObjMtx.LayerId = LayerAdd(ActDbs, RulLay, -1)
                                             End If
                                         End If
                                         If RulCol.Length > 0 Then
