@@ -316,6 +316,19 @@ Public Class MapFileAndSurfaceDesignCommandTests
         Assert.Equal({New Point3d(10, 20, 0), New Point3d(30, 20, 0), New Point3d(30, 40, 0)}, TorneTix.SupExtEntity.Points(InpEnt, 0))
     End Sub
 
+    ' MapFile.Export MOSS: a line below datum keeps its fields 23 wide and reads back.
+    <Fact>
+    Public Sub MapFileExport_MosNegativeElevationReadsBack()
+        Dim SrcPln As New Polyline With {.Elevation = -5}
+        SrcPln.AddVertexAt(0, New Point2d(10, 20), 0, 0, 0) : SrcPln.AddVertexAt(1, New Point2d(30, 20), 0, 0, 0)
+        Dim MosFil = TmpFile(".mos")
+        Dim OutMap As New TorneTix.MapFile With {.Entities = New List(Of Entity) From {SrcPln}}
+        RunJob(Sub() Assert.True(OutMap.Export(MosFil)))
+        Dim InpMap As New TorneTix.MapFile
+        RunJob(Sub() InpMap.Import(MosFil))
+        Assert.Equal({New Point3d(10, 20, -5), New Point3d(30, 20, -5)}, TorneTix.SupExtEntity.Points(InpMap.Entities.Single(), 0))
+    End Sub
+
     ' MapFile.Export GeoJSON: a text with extended data goes out with two properties, and the
     ' file parses (an apostrophe in the text too).
     <Fact>

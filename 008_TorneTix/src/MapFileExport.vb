@@ -447,7 +447,7 @@ Partial Public Class MapFile
                     ' Each coordinate field is 23 characters wide with 17 digits. "E16" gives one
                     ' digit, 16 decimals and a three-digit exponent, so 1234.5 becomes
                     ' 1.2345000000000000E+003. Swapping E for D gives the Fortran double form. A
-                    ' negative value adds a sign character.
+                    ' negative value takes "E15", one decimal fewer, so its sign keeps it 23 wide.
                     SavDat.WriteLine("001FORMAT(3D23.17)")
                     SavDat.WriteLine("003,ORDR,4=1,1,2,3,")
 
@@ -467,9 +467,9 @@ Partial Public Class MapFile
                             Dim RecNum As String = Conversion.Hex(EntCnt)
                             SavDat.WriteLine("080," & RecNum & ",7=3")
                             For Each Pnt In Vrts
-                                Y = Pnt.Y.ToString("E16").Replace("E", "D")
-                                X = Pnt.X.ToString("E16").Replace("E", "D")
-                                Z = Pnt.Z.ToString("E16").Replace("E", "D")
+                                Y = Pnt.Y.ToString(If(Pnt.Y < 0, "E15", "E16")).Replace("E", "D")
+                                X = Pnt.X.ToString(If(Pnt.X < 0, "E15", "E16")).Replace("E", "D")
+                                Z = Pnt.Z.ToString(If(Pnt.Z < 0, "E15", "E16")).Replace("E", "D")
                                 ' The fields are joined with no separator, so the fixed field
                                 ' width is what keeps X, Y and Z apart.
                                 SavDat.WriteLine(X + Y + Z)
