@@ -8,14 +8,15 @@ Public Class MapExportFormatTests
 
     ' MapFilExp: a 3D line exported by the dialog to OSM (its ways carry the login name when
     ' USERS1 is empty), GML (well formed, the id on the LineString) and FLT and PLN, whose
-    ' LF-ended lines read back to the same vertices.
+    ' LF-ended lines read back to the same vertices. (The name's apostrophe and ampersand leave
+    ' the GML well formed.)
     <Fact>
     Public Sub MapExport_OsmGmlFltAndPlnFilesAreWrittenAndReadBack()
         RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
         Dim VtxLst As New List(Of Point3d) From {New Point3d(500000, 5000000, 1), New Point3d(500010, 5000000, 2), New Point3d(500010, 5000010, 3)}
         Dim FigPly As New Polyline3d(Poly3dType.SimplePoly, New Point3dCollection(VtxLst.ToArray()), False)
         Dim FigHnd = AddEnt(FigPly)
-        Dim FilBas = Path.Combine(Path.GetTempPath(), "MapExport_" & Guid.NewGuid().ToString("N"))
+        Dim FilBas = Path.Combine(Path.GetTempPath(), "MapExport_O'Brien&" & Guid.NewGuid().ToString("N"))
         For Each FilExt In {".osm", ".gml", ".flt", ".pln"}
             Using Dlg As New TorneTix.MapExport
                 Dlg.Show()

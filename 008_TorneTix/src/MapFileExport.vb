@@ -179,7 +179,8 @@ Partial Public Class MapFile
                 Dim GmlAtt As New StringBuilder(1000)
 
                 Dim XsdGml As String = Path.ChangeExtension(GmlFil, ".xsd")
-                Dim XsdNam As String = Path.GetFileNameWithoutExtension(XsdGml)
+                ' The name is escaped, so an apostrophe or ampersand in it is not turned or left bare.
+                Dim XsdNam As String = Security.SecurityElement.Escape(Path.GetFileNameWithoutExtension(XsdGml))
 
                 Dim GmlNam As String = Path.GetFileNameWithoutExtension(GmlFil).Replace(" ", "_")
 
