@@ -406,6 +406,16 @@ Public Class PointAndPolylineDialogTests
         Assert.Equal({"5", "7"}, PntLst.Select(Function(p) p.Extended("VTT-ROAD|WIDTH")).ToArray)
     End Sub
 
+    ' An .mdb whose table read fails (no database helper here) leaves no copy that makes the next
+    ' read throw on copying.
+    <Fact>
+    Public Sub PntFileRead_FailedMdbReadDoesNotBlockTheNext()
+        Dim TmpDir = TempFiles("pts.mdb", "")
+        For Each RunIdx In {1, 2}
+            Assert.IsNotType(Of IO.IOException)(Record.Exception(Sub() TorneTix.PointSupport.PntFileRead(TmpDir & "pts.mdb")))
+        Next
+    End Sub
+
     ' A .cal file written by the program reads back with its descriptions.
     <Fact>
     Public Sub PntFileWrite_CalReadsBackWithDescriptions()

@@ -384,11 +384,11 @@ Public Class PointFile
 
             Case ".CGX"
 
-                ' The copy is not allowed to overwrite, so an existing tempfile.mdb in the temp
-                ' folder makes it throw. The copy is deleted only after the table has been read
-                ' without error. The same applies to .MDB and .ZAK.
+                ' The copy overwrites any tempfile.mdb left in the temp folder, since the copy is
+                ' deleted only after the table has been read without error. The same applies to
+                ' .MDB and .ZAK.
                 Dim TmpFil As String = Path.GetTempPath() & "tempfile.mdb"
-                File.Copy(FilNam, TmpFil)
+                File.Copy(FilNam, TmpFil, True)
 
                 SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Reading Point Table ...", False)
                 Dim PntTab As DataTable = AppSupport.DbGetDataTable(TmpFil, "COORDS")
@@ -886,7 +886,7 @@ Public Class PointFile
             Case ".MDB"
 
                 Dim TmpFil As String = Path.GetTempPath() & "tempfile.mdb"
-                File.Copy(FilNam, TmpFil)
+                File.Copy(FilNam, TmpFil, True)
 
                 SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Reading Point Table ...", False)
                 Dim PntTab As DataTable = AppSupport.DbGetDataTable(TmpFil, "POINTS")
@@ -1049,7 +1049,7 @@ Public Class PointFile
             Case ".ZAK"
 
                 Dim TmpFil As String = Path.GetTempPath() & "tempfile.mdb"
-                File.Copy(FilNam, TmpFil)
+                File.Copy(FilNam, TmpFil, True)
 
                 SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Reading Point Table ...", False)
                 Dim PntTab As DataTable = AppSupport.DbGetDataTable(TmpFil, "Coordinates")
