@@ -71,59 +71,66 @@ Public Class PrjDwgHarvest
                             Dim CurDrw As New DataRecord
 
                             Dim CurDwg As Teigha.DatabaseServices.Database = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
-                            ' Builds an empty database that belongs to no open document, so
-                            ' ReadDwgFile can fill it without opening the drawing in the editor.
-                            ' The Using block disposes it after each file.
-                            Using Dbs As New Teigha.DatabaseServices.Database(False, True)
-                                ' Opens the file with FileShare.Read, so other readers keep
-                                ' access, and with no password.
-                                Dbs.ReadDwgFile(DwgFil, IO.FileShare.Read, False, Nothing)
-                                Using Dbs.TransactionManager.StartTransaction()
-                                    Teigha.DatabaseServices.HostApplicationServices.WorkingDatabase = Dbs
+                            Try
+                                ' Builds an empty database that belongs to no open document, so
+                                ' ReadDwgFile can fill it without opening the drawing in the editor.
+                                ' The Using block disposes it after each file.
+                                Using Dbs As New Teigha.DatabaseServices.Database(False, True)
+                                    ' Opens the file with FileShare.Read, so other readers keep
+                                    ' access, and with no password.
+                                    Dbs.ReadDwgFile(DwgFil, IO.FileShare.Read, False, Nothing)
+                                    Using Dbs.TransactionManager.StartTransaction()
+                                        Teigha.DatabaseServices.HostApplicationServices.WorkingDatabase = Dbs
 
-                                    CurDrw.DwgNam = Dbs.Filename
-                                    CurDrw.DwgSig = Dbs.FingerprintGuid.Replace("{", "").Replace("}", "")
-                                    CurDrw.PrvBmp = Dbs.ThumbnailBitmap
-                                    CurDrw.MinPnt = Dbs.Extmin
-                                    CurDrw.MaxPnt = Dbs.Extmax
+                                        CurDrw.DwgNam = Dbs.Filename
+                                        CurDrw.DwgSig = Dbs.FingerprintGuid.Replace("{", "").Replace("}", "")
+                                        CurDrw.PrvBmp = Dbs.ThumbnailBitmap
+                                        CurDrw.MinPnt = Dbs.Extmin
+                                        CurDrw.MaxPnt = Dbs.Extmax
 
-                                    ' The first value of the ProjCode XRecord is a format tag.
-                                    ' "2.0A" stores an EPSG integer that is mapped to an alias,
-                                    ' and "7.0" stores the alias text itself. Any other tag, or no
-                                    ' XRecord at all, leaves CrdSys as Nothing.
-                                    Dim ResBuf As Teigha.DatabaseServices.ResultBuffer = XRecordGet(Dbs, "MapWorks", "ProjCode")
-                                    If ResBuf IsNot Nothing Then
-                                        If ResBuf.AsArray(0).Value.ToString = "2.0A" Then
-                                            Dim EpsCod As Integer = CType(ResBuf.AsArray(1).Value, Integer)
-                                            CurDrw.CrdSys = Project.FindAliasFromEpsg(EpsCod)
-                                        ElseIf ResBuf.AsArray(0).Value.ToString = "7.0" Then
-                                            CurDrw.CrdSys = CType(ResBuf.AsArray(1).Value, String)
-                                        End If
-                                    End If
-
-                                    Dim DatBas As New Teigha.DatabaseServices.DatabaseSummaryInfoBuilder(Dbs.SummaryInfo)
-                                    If DatBas IsNot Nothing Then
-                                        CurDrw.PrpDat = New Dictionary(Of String, String)
-                                        CurDrw.PrpDat.Add("Title:", DatBas.Title)
-                                        CurDrw.PrpDat.Add("Subject:", DatBas.Subject)
-                                        CurDrw.PrpDat.Add("Author:", DatBas.Author)
-                                        CurDrw.PrpDat.Add("Keywords:", DatBas.Keywords)
-                                        CurDrw.PrpDat.Add("Comments:", DatBas.Comments)
-                                        CurDrw.PrpDat.Add("LastSavedBy:", DatBas.LastSavedBy)
-                                        CurDrw.PrpDat.Add("RevisionNumber:", DatBas.RevisionNumber)
-                                        CurDrw.PrpDat.Add("HyperlinkBase:", DatBas.HyperlinkBase)
-
-                                        For Each TblEnt As DictionaryEntry In DatBas.CustomPropertyTable
-                                            If Not CurDrw.PrpDat.ContainsKey(TblEnt.Key & ":") Then
-                                                CurDrw.PrpDat.Add(TblEnt.Key & ":", CType(TblEnt.Value, String))
+                                        ' The first value of the ProjCode XRecord is a format tag.
+                                        ' "2.0A" stores an EPSG integer that is mapped to an alias,
+                                        ' and "7.0" stores the alias text itself. Any other tag, or no
+                                        ' XRecord at all, leaves CrdSys as Nothing.
+                                        Dim ResBuf As Teigha.DatabaseServices.ResultBuffer = XRecordGet(Dbs, "MapWorks", "ProjCode")
+                                        If ResBuf IsNot Nothing Then
+                                            If ResBuf.AsArray(0).Value.ToString = "2.0A" Then
+                                                Dim EpsCod As Integer = CType(ResBuf.AsArray(1).Value, Integer)
+                                                CurDrw.CrdSys = Project.FindAliasFromEpsg(EpsCod)
+                                            ElseIf ResBuf.AsArray(0).Value.ToString = "7.0" Then
+                                                CurDrw.CrdSys = CType(ResBuf.AsArray(1).Value, String)
                                             End If
-                                        Next
-                                    End If
+                                        End If
 
+                                        Dim DatBas As New Teigha.DatabaseServices.DatabaseSummaryInfoBuilder(Dbs.SummaryInfo)
+                                        If DatBas IsNot Nothing Then
+                                            CurDrw.PrpDat = New Dictionary(Of String, String)
+                                            CurDrw.PrpDat.Add("Title:", DatBas.Title)
+                                            CurDrw.PrpDat.Add("Subject:", DatBas.Subject)
+                                            CurDrw.PrpDat.Add("Author:", DatBas.Author)
+                                            CurDrw.PrpDat.Add("Keywords:", DatBas.Keywords)
+                                            CurDrw.PrpDat.Add("Comments:", DatBas.Comments)
+                                            CurDrw.PrpDat.Add("LastSavedBy:", DatBas.LastSavedBy)
+                                            CurDrw.PrpDat.Add("RevisionNumber:", DatBas.RevisionNumber)
+                                            CurDrw.PrpDat.Add("HyperlinkBase:", DatBas.HyperlinkBase)
+
+                                            For Each TblEnt As DictionaryEntry In DatBas.CustomPropertyTable
+                                                If Not CurDrw.PrpDat.ContainsKey(TblEnt.Key & ":") Then
+                                                    CurDrw.PrpDat.Add(TblEnt.Key & ":", CType(TblEnt.Value, String))
+                                                End If
+                                            Next
+                                        End If
+
+                                    End Using
                                 End Using
-                            End Using
-
-                            Teigha.DatabaseServices.HostApplicationServices.WorkingDatabase = CurDwg
+                            Catch ex As System.Exception
+                                ' A drawing that cannot be read (corrupt, or failing partway) is
+                                ' skipped like those above, and the working database is put back.
+                                EchoString(ActEdt, "DS> Skipped, Drawing Could Not Be Read!", True)
+                                Continue For
+                            Finally
+                                Teigha.DatabaseServices.HostApplicationServices.WorkingDatabase = CurDwg
+                            End Try
 
                             GrfDat.Add(CurDrw)
                         Else
