@@ -68,9 +68,11 @@ Public Class BlockFileTests
             Db.SaveAs(DwgPth, DwgVersion.Current)
             Db.Filename = OldNam
             RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
+            ' A corrupt drawing listed first is skipped and each harvest goes on.
+            Dim BadPth = IO.Path.Combine(TmpFol, "Bad.dwg") : IO.File.WriteAllText(BadPth, "corrupt")
             Using Dlg As New TorneTix.PntFileHarvest
                 Dlg.Show()
-                Dlg.SrcTab.SelectedIndex = 1 : Dlg.FilLst.Items.Add(DwgPth)
+                Dlg.SrcTab.SelectedIndex = 1 : Dlg.FilLst.Items.Add(BadPth) : Dlg.FilLst.Items.Add(DwgPth)
                 Dlg.TarCsv.Checked = True : Dlg.TarRun.Checked = False : Dlg.TarFil.Text = IO.Path.Combine(TmpFol, "Points.csv")
                 Dlg.Accept.PerformClick()
             End Using
@@ -85,8 +87,6 @@ Public Class BlockFileTests
             Dim KmlTxt = IO.File.ReadAllText(IO.Path.Combine(TmpFol, "Points.kml"))
             Dim KmlCrd = KmlTxt.Substring(KmlTxt.IndexOf("<coordinates>", KmlTxt.IndexOf("<name>H9SAV</name>")) + 13).Split("<"c)(0).Trim().Split(","c)
             Assert.Equal(10.932447, CDbl(KmlCrd(0)), 6) : Assert.Equal(0.004512, CDbl(KmlCrd(1)), 6)
-            ' A corrupt drawing listed first is skipped and the harvest goes on.
-            Dim BadPth = IO.Path.Combine(TmpFol, "Bad.dwg") : IO.File.WriteAllText(BadPth, "corrupt")
             Using Dlg As New TorneTix.PrjDwgHarvest
                 Dlg.Show()
                 Dlg.OptFil.Checked = True : Dlg.FilLst.Items.Add(BadPth) : Dlg.FilLst.Items.Add(DwgPth)

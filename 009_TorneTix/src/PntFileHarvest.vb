@@ -83,59 +83,66 @@ Public Class PntFileHarvest
                 Dim CurDb As Teigha.DatabaseServices.Database = _
                       Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
 
-                ' This is a side database with no document, so the drawing is read without opening
-                ' it in the editor.
-                Using TmpDb As New Teigha.DatabaseServices.Database(False, True)
-                  TmpDb.ReadDwgFile(Pth, IO.FileShare.Read, False, Nothing)
+                Try
+                  ' This is a side database with no document, so the drawing is read without opening
+                  ' it in the editor.
+                  Using TmpDb As New Teigha.DatabaseServices.Database(False, True)
+                    TmpDb.ReadDwgFile(Pth, IO.FileShare.Read, False, Nothing)
 
-                  Using Tx As Teigha.DatabaseServices.Transaction = TmpDb.TransactionManager.StartTransaction
+                    Using Tx As Teigha.DatabaseServices.Transaction = TmpDb.TransactionManager.StartTransaction
 
-                    Teigha.DatabaseServices.HostApplicationServices.WorkingDatabase = TmpDb
+                      Teigha.DatabaseServices.HostApplicationServices.WorkingDatabase = TmpDb
 
-                    Dim Bt As Teigha.DatabaseServices.BlockTable = Tx.GetObject(TmpDb.BlockTableId, Teigha.DatabaseServices.OpenMode.ForRead)
+                      Dim Bt As Teigha.DatabaseServices.BlockTable = Tx.GetObject(TmpDb.BlockTableId, Teigha.DatabaseServices.OpenMode.ForRead)
 
-                    Dim BtrId As Teigha.DatabaseServices.ObjectId = Bt(Teigha.DatabaseServices.BlockTableRecord.ModelSpace)
-                    Dim Btr As Teigha.DatabaseServices.BlockTableRecord = BtrId.GetObject(Teigha.DatabaseServices.OpenMode.ForRead)
+                      Dim BtrId As Teigha.DatabaseServices.ObjectId = Bt(Teigha.DatabaseServices.BlockTableRecord.ModelSpace)
+                      Dim Btr As Teigha.DatabaseServices.BlockTableRecord = BtrId.GetObject(Teigha.DatabaseServices.OpenMode.ForRead)
 
-                    ' Only two record formats are read: "2.0A" stores an EPSG number, which is
-                    ' turned into an alias, and "7.0" stores the alias itself. Any other format
-                    ' leaves OutPrj empty.
-                    Dim XRec As Teigha.DatabaseServices.ResultBuffer = SupExtDatabase.XRecordGet(TmpDb, "MapWorks", "ProjCode")
-                    If XRec IsNot Nothing Then
-                      If XRec.AsArray(0).Value.ToString = "2.0A" Then
-                        OutPrj = Project.FindAliasFromEpsg(CInt(XRec.AsArray(1).Value))
-                      ElseIf XRec.AsArray(0).Value.ToString = "7.0" Then
-                        OutPrj = CStr(XRec.AsArray(1).Value)
+                      ' Only two record formats are read: "2.0A" stores an EPSG number, which is
+                      ' turned into an alias, and "7.0" stores the alias itself. Any other format
+                      ' leaves OutPrj empty.
+                      Dim XRec As Teigha.DatabaseServices.ResultBuffer = SupExtDatabase.XRecordGet(TmpDb, "MapWorks", "ProjCode")
+                      If XRec IsNot Nothing Then
+                        If XRec.AsArray(0).Value.ToString = "2.0A" Then
+                          OutPrj = Project.FindAliasFromEpsg(CInt(XRec.AsArray(1).Value))
+                        ElseIf XRec.AsArray(0).Value.ToString = "7.0" Then
+                          OutPrj = CStr(XRec.AsArray(1).Value)
+                        End If
                       End If
-                    End If
 
-                    ' BtrId is reused as the loop variable. Its model-space value is no longer
-                    ' needed once Btr is open.
-                    For Each BtrId In Btr
-                      ' Erased entities are not opened. Entities on locked layers are opened too,
-                      ' so their point blocks are still collected.
-                      Dim Ent As Object = BtrId.GetObject(Teigha.DatabaseServices.OpenMode.ForRead, False, True)
-                      If TypeOf Ent Is Teigha.DatabaseServices.BlockReference Then
+                      ' BtrId is reused as the loop variable. Its model-space value is no longer
+                      ' needed once Btr is open.
+                      For Each BtrId In Btr
+                        ' Erased entities are not opened. Entities on locked layers are opened too,
+                        ' so their point blocks are still collected.
+                        Dim Ent As Object = BtrId.GetObject(Teigha.DatabaseServices.OpenMode.ForRead, False, True)
+                        If TypeOf Ent Is Teigha.DatabaseServices.BlockReference Then
 
-                        Dim BlkRef As Teigha.DatabaseServices.BlockReference = Ent
+                          Dim BlkRef As Teigha.DatabaseServices.BlockReference = Ent
 
-                        For Each AttId As Teigha.DatabaseServices.ObjectId In BlkRef.AttributeCollection
-                          Dim AttRef As Teigha.DatabaseServices.AttributeReference = AttId.GetObject(Teigha.DatabaseServices.OpenMode.ForRead)
-                          If "POINT,PN,PNTNUM,PNTNO,PT#".Contains(AttRef.Tag.ToUpper) Then
-                            PntCol.Add(Points.Block2Survey(BlkRef))
-                            ' A block is added only once, even when several of its attributes
-                            ' carry a point tag.
-                            Exit For
-                          End If
-                        Next
+                          For Each AttId As Teigha.DatabaseServices.ObjectId In BlkRef.AttributeCollection
+                            Dim AttRef As Teigha.DatabaseServices.AttributeReference = AttId.GetObject(Teigha.DatabaseServices.OpenMode.ForRead)
+                            If "POINT,PN,PNTNUM,PNTNO,PT#".Contains(AttRef.Tag.ToUpper) Then
+                              PntCol.Add(Points.Block2Survey(BlkRef))
+                              ' A block is added only once, even when several of its attributes
+                              ' carry a point tag.
+                              Exit For
+                            End If
+                          Next
 
-                      End If
-                    Next
+                        End If
+                      Next
 
+                    End Using
                   End Using
-                End Using
-
-                Teigha.DatabaseServices.HostApplicationServices.WorkingDatabase = CurDb
+                Catch ex As System.Exception
+                  ' A drawing that cannot be read (corrupt, or failing partway) is skipped like those
+                  ' above, and the working database is put back.
+                  SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> Skipped, Drawing Could Not Be Read!", True)
+                  Continue For
+                Finally
+                  Teigha.DatabaseServices.HostApplicationServices.WorkingDatabase = CurDb
+                End Try
 
               Else
                 SupExtEditor.EchoString(SupExtEditor.ActEdt, "DS> " & ErrMsg, True)
