@@ -96,7 +96,8 @@ Public Class SurfaceParcelAndLabelJobTests
 #Region "Parcels, profiles and labels"
 
     ' ParDedInp: a course undone leaves the drawing and the total; after a right curve (delta 90,
-    ' radius 50, from heading east) the next course starts at the curve's end; a curve undoes as a course.
+    ' radius 50, from heading east) the next course starts at the curve's end and the script holds
+    ' the curve; a curve undoes as a course.
     <Fact>
     Public Sub ParDedInp_UndoAndRightCurve()
         Dim ActDoc = TorneTix.SupExtEditor.ActEdt.Document
@@ -115,6 +116,8 @@ Public Class SurfaceParcelAndLabelJobTests
             Assert.Equal({"153000,0-153100,0", "153150,-50-153150,-60"}, NewLin.Select(Function(l) Math.Round(l.StartPoint.X, 6) & "," & Math.Round(l.StartPoint.Y, 6) & "-" & Math.Round(l.EndPoint.X, 6) & "," & Math.Round(l.EndPoint.Y, 6)).OrderBy(Function(t) t))
             ' 100 + 50 x pi / 2 + 10.
             Assert.Contains("TotDis: " & (110 + 25 * Math.PI).ToString("n4"), OutTxt)
+            ' The script holds the curve as typed (not the course undone), so it replays.
+            Assert.Equal({"190", "100", "Curve", "Right", "DR", "90", "50", "200", "10", "E"}, IO.File.ReadAllLines(IO.Path.Combine(IO.Path.GetDirectoryName(ActDoc.Name), "SLPDED.scr")).Skip(3).Take(10))
             ' A curve undone, then the course before it: back at the start.
             NewLin = NewEnts(Of Line)(Sub() OutTxt = RunJob(AddressOf TorneTix.ParCmdUtils.DeedEntry, "SLPDE2", "153500,0", "190", "100", "Curve", "Right", "DR", "90", "50", "Undo", "Undo", "100", "50", "End"))
             Assert.Equal("153500,50", NewLin.Single().EndPoint.X & "," & NewLin.Single().EndPoint.Y)

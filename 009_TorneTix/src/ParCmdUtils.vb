@@ -386,8 +386,8 @@ Module ParCmdUtils
         Dim totDis As Double = 0
         Dim uisDis As Double = 0
 
-        ' Holds one entry per call, giving how many datLst lines that call added (a curve adds
-        ' none), so Undo can remove exactly those.
+        ' Holds one entry per call, giving how many datLst lines that call added (two for a
+        ' course, five for a curve), so Undo can remove exactly those.
         Dim schLst As New List(Of Integer)
         ' Index 0 is the point of beginning. Each segment appends its end point, so the last entry
         ' is always the current position.
@@ -398,8 +398,9 @@ Module ParCmdUtils
         Dim docUnt As Integer = SupExtEditor.Units(SupExtEditor.ActEdt)
 
         ' Script lines go in this order: this header, the parcel name, the start point as X,Y, two
-        ' lines per straight call (the call as typed and the distance in drawing units), then "E"
-        ' and two closure lines.
+        ' lines per straight call (the call as typed and the distance in drawing units), five per
+        ' curve (Curve, the turn, the method and both parameters as typed), then "E" and two
+        ' closure lines.
         Dim datLst As New List(Of String)({"ParDedInp"})
 
         ' The date-time key is both the default offered and the name kept when the prompt is
@@ -557,7 +558,8 @@ Module ParCmdUtils
                                                 ' The arc length, not the chord, goes into the
                                                 ' perimeter used for the closure ratio.
                                                 totDis += SupExtCircularArc.ArcLength2D(cirArc)
-                                                schLst.Add(0)
+                                                datLst.AddRange({kyw, turDir, elfMtc, prmPr1.Value.ToString, para02.ToString})
+                                                schLst.Add(5)
 
                                             End If
                                         End If
