@@ -76,6 +76,22 @@ Public Class CmdJobsLidTests
         Assert.Equal({5.0, 6.0, 7.0, 8.0}, PntLst.Select(Function(p) Math.Round(p(2), 2)).OrderBy(Function(z) z).ToArray())
     End Sub
 
+    ' The cloud reader and writer of LAS take colour words as 16-bit: red 0x800A reads as 128 (it
+    ' threw) and is written back as 0x8000.
+    <Fact>
+    Public Sub CloudFile_LasColourWordsAreSixteenBit()
+        Dim LasPth = LasFil("LidCol.las", {61500, 0, 1, 2}), OutPth = TmpFil("LidCol2.las")
+        Dim LasByt = IO.File.ReadAllBytes(LasPth) : LasByt(BitConverter.ToInt32(LasByt, 96) + 21) = 128 : IO.File.WriteAllBytes(LasPth, LasByt)
+        Using CldFil As New TorneTix.CloudFile
+            CldFil.Import(LasPth)
+            Assert.Equal(128, CInt(CldFil.Records.Single().R))
+            CldFil.Export(OutPth)
+        End Using
+        Dim LasRdr As New LASzip.Net.laszip()
+        LasRdr.open_reader(OutPth, False) : LasRdr.read_point() : LasRdr.close_reader()
+        Assert.Equal(32768, CInt(LasRdr.point.rgb(0)))
+    End Sub
+
     ' A 2 x 2 ASCII grid becomes a .laz of its four nodes, all ground.
     <Fact>
     Public Sub SurLidCnv_GridFileBecomesGroundLaz()

@@ -638,9 +638,9 @@ Public Class CloudFile : Implements IDisposable
                                         CurRec.C = ClassValue(FilRdr.ReadByte)
                                         FilRdr.ReadByte()
                                         FilRdr.ReadUInt16()
-                                        CurRec.R = CByte(FilRdr.ReadUInt16)
-                                        CurRec.G = CByte(FilRdr.ReadUInt16)
-                                        CurRec.B = CByte(FilRdr.ReadUInt16)
+                                        CurRec.R = CByte(FilRdr.ReadUInt16 \ 256)
+                                        CurRec.G = CByte(FilRdr.ReadUInt16 \ 256)
+                                        CurRec.B = CByte(FilRdr.ReadUInt16 \ 256)
                                     ElseIf PrvCod = 2 AndAlso PrvLen = 26 Then
                                         CurRec.I = CShort(FilRdr.ReadUInt16)
                                         FilRdr.ReadBytes(1) ' Return Angle
@@ -648,9 +648,9 @@ Public Class CloudFile : Implements IDisposable
                                         FilRdr.ReadByte()
                                         FilRdr.ReadByte()
                                         FilRdr.ReadUInt16()
-                                        CurRec.R = CByte(FilRdr.ReadUInt16)
-                                        CurRec.G = CByte(FilRdr.ReadUInt16)
-                                        CurRec.B = CByte(FilRdr.ReadUInt16)
+                                        CurRec.R = CByte(FilRdr.ReadUInt16 \ 256)
+                                        CurRec.G = CByte(FilRdr.ReadUInt16 \ 256)
+                                        CurRec.B = CByte(FilRdr.ReadUInt16 \ 256)
                                     ElseIf PrvCod = 7 Then
                                         CurRec.I = CShort(FilRdr.ReadUInt16)
                                         FilRdr.ReadBytes(2) ' Return & No. of Returns
@@ -1206,9 +1206,9 @@ Public Class CloudFile : Implements IDisposable
                         WriteByte(FilWrt, 0, 1)
 
                         WriteShort(FilWrt, 0, 1)
-                        WriteUShort(FilWrt, CurPnt.R, 1)
-                        WriteUShort(FilWrt, CurPnt.G, 1)
-                        WriteUShort(FilWrt, CurPnt.B, 1)
+                        WriteUShort(FilWrt, CUShort(CurPnt.R * 256), 1)
+                        WriteUShort(FilWrt, CUShort(CurPnt.G * 256), 1)
+                        WriteUShort(FilWrt, CUShort(CurPnt.B * 256), 1)
                     Next
 
                     ' The writer goes back to the remembered header position to store the data
