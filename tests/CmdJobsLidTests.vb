@@ -92,6 +92,17 @@ Public Class CmdJobsLidTests
         Assert.Equal(32768, CInt(LasRdr.point.rgb(0)))
     End Sub
 
+    ' A LAS 1.4 point format 6 record holds its class in byte 16, after the flags byte (here 2).
+    <Fact>
+    Public Sub CloudFile_LasFormatSixClassAfterTheFlags()
+        Dim LasPth = LasFil("LidFm6.las", {61600, 0, 1, 2})
+        Dim LasByt = IO.File.ReadAllBytes(LasPth) : LasByt(104) = 6 : LasByt(BitConverter.ToInt32(LasByt, 96) + 16) = 6 : IO.File.WriteAllBytes(LasPth, LasByt)
+        Using CldFil As New TorneTix.CloudFile
+            CldFil.Import(LasPth)
+            Assert.Equal(6, CInt(CldFil.Records.Single().C))
+        End Using
+    End Sub
+
     ' A 2 x 2 ASCII grid becomes a .laz of its four nodes, all ground.
     <Fact>
     Public Sub SurLidCnv_GridFileBecomesGroundLaz()

@@ -659,6 +659,13 @@ Public Class CloudFile : Implements IDisposable
                                         CurRec.R = CByte(FilRdr.ReadUInt16 \ 256)
                                         CurRec.G = CByte(FilRdr.ReadUInt16 \ 256)
                                         CurRec.B = CByte(FilRdr.ReadUInt16 \ 256)
+                                    ElseIf PrvCod >= 6 Then
+                                        ' Formats 6, 8, 9 and 10 hold the class where format 7
+                                        ' does, after two bytes of returns and flags; only the
+                                        ' class is read.
+                                        FilRdr.ReadBytes(4) ' Intensity + Return & Flags
+                                        CurRec.C = ClassValue(FilRdr.ReadByte)
+                                        FilRdr.ReadBytes(PrvLen - 17)
                                     Else
                                         ' Other formats read only the class. The rest of the
                                         ' record is skipped from its stated length, so 16
