@@ -416,6 +416,17 @@ Public Class MapFileAndSurfaceDesignCommandTests
         Assert.Equal(Math.PI / 2, InpTxt.Rotation, 6)
     End Sub
 
+    ' MapFile.Import DLG: after the 15 header rows, the last record is read though the file
+    ' does not end in a line break.
+    <Fact>
+    Public Sub MapFileImport_DlgLastRecordWithoutLineBreakIsRead()
+        Dim DlgFil = TmpFile(".dlg")
+        File.WriteAllText(DlgFil, String.Concat(Enumerable.Repeat("H" & vbLf, 15)) & "A      " & "10".PadLeft(11) & " " & "20".PadLeft(11))
+        Dim InpMap As New TorneTix.MapFile
+        RunJob(Sub() InpMap.Import(DlgFil))
+        Assert.Equal(New Point3d(10, 20, 0), Assert.IsType(Of DBPoint)(InpMap.Entities.Single()).Position)
+    End Sub
+
     ' MapFile.Import FLT: the description on a block's lettered header goes to that block's line
     ' only; the next block, whose header has none, gets none. A vertex west of the origin is no
     ' header: it stays in its block with its sign.

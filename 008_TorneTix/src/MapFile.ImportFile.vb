@@ -151,9 +151,10 @@ Partial Public Class MapFile
                     ' its first character. With CRLF endings the text is split on Chr(13) alone,
                     ' each row keeps a leading Chr(10), and the Replace below removes it.
                     Dim AsciRow() As String = DlgStr.Split(DelStr)
-                    ' Rows 0 to 14 are the file header and are skipped.
-                    For i As Integer = 15 To AsciRow.Length - 1
-                        Dim CurRow As String = AsciRow(i).Replace(Chr(10), "")
+                    ' Rows 0 to 14 are the file header and are skipped. The pass at i =
+                    ' AsciRow.Length, one past the last row, reads as an empty row.
+                    For i As Integer = 15 To AsciRow.Length
+                        Dim CurRow As String = If(i < AsciRow.Length, AsciRow(i).Replace(Chr(10), ""), "")
                         Dim NewRec As Boolean = False
                         If i = AsciRow.Length Then
                             NewRec = True
@@ -166,8 +167,8 @@ Partial Public Class MapFile
                             If CurRow.Substring(0, 1) <> " " AndAlso i > 15 Then NewRec = True
                         End If
                         ' The collected record (header row plus continuation rows) is drawn when
-                        ' the next record or an empty row begins. A file ending in a line break
-                        ' supplies that final empty row.
+                        ' the next record or an empty row begins, or after the last row, so a
+                        ' file need not end in a line break.
                         If NewRec Then
                             ' An empty row is itself stored as a record header; this length check
                             ' makes that record produce nothing.
