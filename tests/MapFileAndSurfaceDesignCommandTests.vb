@@ -427,6 +427,16 @@ Public Class MapFileAndSurfaceDesignCommandTests
         Assert.Equal(New Point3d(10, 20, 0), Assert.IsType(Of DBPoint)(InpMap.Entities.Single()).Position)
     End Sub
 
+    ' MapFile.Import PLN: the last string is drawn though the file does not end in a line break.
+    <Fact>
+    Public Sub MapFileImport_PlnLastStringWithoutLineBreakIsRead()
+        Dim PlnFil = TmpFile(".pln")
+        File.WriteAllText(PlnFil, "POLYLINE,3,0,00," & vbLf & "0,0,1" & vbLf & "10,0,1")
+        Dim InpMap As New TorneTix.MapFile
+        RunJob(Sub() InpMap.Import(PlnFil))
+        Assert.Equal(10.0, Assert.IsType(Of Polyline)(InpMap.Entities.Single()).Length, 6)
+    End Sub
+
     ' MapFile.Import FLT: the description on a block's lettered header goes to that block's line
     ' only; the next block, whose header has none, gets none. A vertex west of the origin is no
     ' header: it stays in its block with its sign.

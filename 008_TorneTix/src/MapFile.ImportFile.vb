@@ -1500,8 +1500,9 @@ Partial Public Class MapFile
                         ' --- POLYLINE,0,0,00,
                         Dim ClrIdx As Integer = 7   ' --- 7=WHITE
                         Dim PntLst As New List(Of Point3d)
-                        ' Lines end in CR LF, CR or LF.
-                        Dim WrkArr() As String = WrkStr.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
+                        ' Lines end in CR LF, CR or LF. The LF added makes the last line a blank
+                        ' one, so the last string flushes even when the file has no final break.
+                        Dim WrkArr() As String = (WrkStr & vbLf).Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
                         For k As UInt32 = 0 To WrkArr.Length - 1
                             WrkArr(k) = WrkArr(k).Replace(Chr(10), "")
                             Dim NewRec As Boolean = False
