@@ -437,6 +437,16 @@ Public Class MapFileAndSurfaceDesignCommandTests
         Assert.Equal(10.0, Assert.IsType(Of Polyline)(InpMap.Entities.Single()).Length, 6)
     End Sub
 
+    ' MapFile.Import GPX: a waypoint with two links is read, keeping its other elements.
+    <Fact>
+    Public Sub MapFileImport_GpxWaypointWithTwoLinksIsRead()
+        Dim GpxFil = TmpFile(".gpx")
+        File.WriteAllText(GpxFil, "<gpx xmlns='http://www.topografix.com/GPX/1/1'><wpt lat='45' lon='15'><name>Well</name><link href='a'/><link href='b'/></wpt></gpx>")
+        Dim InpMap As New TorneTix.MapFile
+        RunJob(Sub() InpMap.Import(GpxFil))
+        Assert.Equal("Well", TorneTix.SupExtEntity.GetExtended(InpMap.Entities.Single(), "DSMW_XDATA")("name"))
+    End Sub
+
     ' MapFile.Import FLT: the description on a block's lettered header goes to that block's line
     ' only; the next block, whose header has none, gets none. A vertex west of the origin is no
     ' header: it stays in its block with its sign.

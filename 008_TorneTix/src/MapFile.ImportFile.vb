@@ -1009,9 +1009,9 @@ Partial Public Class MapFile
                     If XNmC.Count > 0 Then
                         Dim XDatDic As New Dictionary(Of String, String)
                         For Each CurNod As XmlNode In XNmC
-                            ' There is no duplicate check here, unlike routes and tracks, so a
-                            ' waypoint with two children of the same name throws on Add.
-                            If CurNod.InnerText.Length < 256 Then XDatDic.Add(CurNod.Name, CurNod.InnerText)
+                            ' As for routes and tracks, the first element of each name wins, so
+                            ' a waypoint with two links keeps the first.
+                            If CurNod.InnerText.Length < 256 AndAlso Not XDatDic.ContainsKey(CurNod.Name) Then XDatDic.Add(CurNod.Name, CurNod.InnerText)
                         Next
                         SupExtEntity.SetExtended(CurHtp, XDatDic, "DSMW_XDATA")
                     End If
