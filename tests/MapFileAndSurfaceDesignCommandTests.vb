@@ -447,6 +447,17 @@ Public Class MapFileAndSurfaceDesignCommandTests
         Assert.Equal("Well", TorneTix.SupExtEntity.GetExtended(InpMap.Entities.Single(), "DSMW_XDATA")("name"))
     End Sub
 
+    ' MapFile.Import GPX: a track segment with an extensions element, as MapFile.Export writes
+    ' one, gives its line.
+    <Fact>
+    Public Sub MapFileImport_GpxTrackSegmentExtensionsAreNoPoint()
+        Dim GpxFil = TmpFile(".gpx")
+        File.WriteAllText(GpxFil, "<gpx><trk><trkseg><trkpt lat='45' lon='15'/><trkpt lat='45' lon='16'/><extensions><A>1</A></extensions></trkseg></trk></gpx>")
+        Dim InpMap As New TorneTix.MapFile
+        RunJob(Sub() InpMap.Import(GpxFil))
+        Assert.Equal(1.0, Assert.IsType(Of Polyline)(InpMap.Entities.Single()).Length, 6)
+    End Sub
+
     ' MapFile.Import FLT: the description on a block's lettered header goes to that block's line
     ' only; the next block, whose header has none, gets none. A vertex west of the origin is no
     ' header: it stays in its block with its sign.

@@ -936,9 +936,9 @@ Partial Public Class MapFile
                     Dim XTrkSeg As XmlNodeList = CurLst.SelectNodes(".//gpx:trkseg", GpxNamMng)
                     For Each CurSeg As XmlNode In XTrkSeg
                         Dim Pts As New List(Of Point3d)
-                        ' Every child of trkseg is read as a track point and must carry lat and
-                        ' lon attributes.
-                        For Each X As XmlNode In CurSeg
+                        ' Only the trkpt children are track points, each with lat and lon
+                        ' attributes; a segment's extensions element is no point.
+                        For Each X As XmlNode In CurSeg.SelectNodes("gpx:trkpt", GpxNamMng)
                             Dim DecLat As Double = X.Attributes.GetNamedItem("lat").Value
                             Dim DecLon As Double = X.Attributes.GetNamedItem("lon").Value
                             Dim DecEle As Double = 0.0
