@@ -458,6 +458,16 @@ Public Class MapFileAndSurfaceDesignCommandTests
         Assert.Equal(1.0, Assert.IsType(Of Polyline)(InpMap.Entities.Single()).Length, 6)
     End Sub
 
+    ' MapFile.Import KML: a placemark whose ExtendedData repeats its name as a NAME field is read.
+    <Fact>
+    Public Sub MapFileImport_KmlNameFieldBesideNameIsRead()
+        Dim KmlFil = TmpFile(".kml")
+        File.WriteAllText(KmlFil, "<kml><Placemark><name>Well</name><ExtendedData><SchemaData><SimpleData name='NAME'>Well</SimpleData></SchemaData></ExtendedData><Point><coordinates>15,45</coordinates></Point></Placemark></kml>")
+        Dim InpMap As New TorneTix.MapFile
+        RunJob(Sub() InpMap.Import(KmlFil))
+        Assert.Equal(New Point3d(15, 45, 0), Assert.IsType(Of DBPoint)(InpMap.Entities.Single()).Position)
+    End Sub
+
     ' MapFile.Import FLT: the description on a block's lettered header goes to that block's line
     ' only; the next block, whose header has none, gets none. A vertex west of the origin is no
     ' header: it stays in its block with its sign.

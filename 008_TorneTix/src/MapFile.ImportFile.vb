@@ -1221,11 +1221,11 @@ Partial Public Class MapFile
                                     If SubXNod.Name.ToUpper = "SCHEMADATA" Then
                                         For Each SdXNod As XmlNode In SubXNod
                                             For Each Atr As XmlNode In SdXNod.Attributes
-                                                ' SaveDat compares keys case-insensitively. A
-                                                ' SimpleData name that already came from the
-                                                ' description table, in any letter case, makes Add
-                                                ' throw.
-                                                SaveDat.Add(Atr.Value, SdXNod.InnerText)
+                                                ' SaveDat compares keys case-insensitively. As for
+                                                ' the description table, the first value for a name
+                                                ' wins, so a SimpleData named like the Placemark's
+                                                ' name or a table row keeps that value.
+                                                If Not SaveDat.ContainsKey(Atr.Value) Then SaveDat.Add(Atr.Value, SdXNod.InnerText)
                                             Next
                                         Next
                                     End If
