@@ -370,14 +370,16 @@ Public Class MapFileAndSurfaceDesignCommandTests
         Assert.Equal("Smith & O'Brien", XDocument.Load(GpxFil).Descendants("NAME").Single().Value)
     End Sub
 
-    ' MapFile.Import GeoJSON in LF-ended lines: a LineString with empty properties and one with
-    ' none (the last) each become a two-vertex line.
+    ' MapFile.Import GeoJSON in LF-ended lines: a LineString with empty properties and ones with
+    ' none each become a two-vertex line, the last with its pairs written without spaces or over
+    ' lines.
     <Fact>
     Public Sub MapFileImport_GeoJsonLinesWithoutPropertiesAreRead()
         Dim JsnFil = TmpFile(".geojson")
         File.WriteAllText(JsnFil, "{""type"": ""FeatureCollection"", ""features"": [" & vbLf &
                           "{""type"": ""Feature"", ""geometry"": {""type"": ""LineString"", ""coordinates"": [" & vbLf & "[15.0, 45.0]," & vbLf & "[15.001, 45.0]" & vbLf & "]}, ""properties"": {}}," & vbLf &
-                          "{""type"": ""Feature"", ""geometry"": {""type"": ""LineString"", ""coordinates"": [[15.0, 45.001], [15.001, 45.001]]}}" & vbLf & "]}")
+                          "{""type"": ""Feature"", ""geometry"": {""type"": ""LineString"", ""coordinates"": [[15.0, 45.001], [15.001, 45.001]]}}," & vbLf &
+                          "{""type"": ""Feature"", ""geometry"": {""type"": ""LineString"", ""coordinates"": [[15.0,45.002],[" & vbLf & "15.001," & vbLf & "45.002]]}}" & vbLf & "]}")
         Dim InpMap As New TorneTix.MapFile
         RunJob(Sub() TorneTix.Project.DwgCodeSet("UTM84-33N"))
         Try
@@ -385,7 +387,7 @@ Public Class MapFileAndSurfaceDesignCommandTests
         Finally
             RunJob(Sub() TorneTix.Project.DwgCodeSet(""))
         End Try
-        Assert.Equal({2, 2}, InpMap.Entities.Select(Function(e) TorneTix.SupExtEntity.Points(e, 0).Count))
+        Assert.Equal({2, 2, 2}, InpMap.Entities.Select(Function(e) TorneTix.SupExtEntity.Points(e, 0).Count))
     End Sub
 
     ' MapFile.Import MIF: each MID row goes to the entities of its object (both parts of a

@@ -530,20 +530,20 @@ Partial Public Class MapFile
                         Next
                         ColonIndx = InpStr.IndexOf("PROPERTIES", ColonIndx + 10)
                     Loop
-                    ' Inside each coordinates section, a space that follows a comma becomes '~'.
-                    ' After the separators are removed, " ~" is turned back into ',', which joins
-                    ' each longitude and latitude into one "X,Y" token. Only a comma followed by a
-                    ' space is marked, so a pair written as [1.5,2.5] ends up as two separate
-                    ' tokens.
+                    ' Inside each coordinates section, a comma that does not follow ']' (one
+                    ' within a position, not one between positions) becomes '~'. After the
+                    ' separators are removed, '~' and a space either side of it are turned back
+                    ' into ',', which joins each longitude and latitude into one "X,Y" token,
+                    ' whether the pair is written [1.5, 2.5], [1.5,2.5] or over several lines.
                     Dim CoordPos As Integer = InpStr.IndexOf("COORDINATES")
                     Do While CoordPos > -1
-                        ' --- Spaces put back into the coordinates
+                        ' --- Commas within a position marked
                         Dim Char1 As String = ""
                         Dim Char2 As String = ""
                         Dim CoordStr As String = InpStr.Substring(CoordPos, InpStr.IndexOf("}", CoordPos + 10) - CoordPos + 1)
                         For k As Integer = 0 To CoordStr.Length - 1
                             Char1 = CoordStr.Substring(k, 1)
-                            If Char2 = "," And Char1 = " " Then
+                            If Char1 = "," And Char2 <> "]" Then
                                 InpStr = InpStr.Remove(CoordPos + k, 1).Insert(CoordPos + k, "~")
                             End If
                             Char2 = Char1
@@ -562,7 +562,7 @@ Partial Public Class MapFile
                     ' --- Ex. {"type": "Polygon", "coordinates": [[[...]]], "properties": {...}}
                     For Each RmvStr As String In RmvLst : InpStr = InpStr.Replace(RmvStr, "  ") : Next
 
-                    InpStr = SupExtStrings.StripDouble(InpStr).Trim.Replace(" ¦ ", "¦").Replace(" ~", ",")
+                    InpStr = SupExtStrings.StripDouble(InpStr).Trim.Replace(" ¦ ", "¦").Replace(" ~", "~").Replace("~ ", "~").Replace("~", ",")
 
                     Dim Cur As New List(Of String)(InpStr.Split(" "))
                     ' END is appended so the attribute loops, which stop on the first token
