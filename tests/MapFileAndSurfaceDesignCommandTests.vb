@@ -391,12 +391,13 @@ Public Class MapFileAndSurfaceDesignCommandTests
     End Sub
 
     ' MapFile.Import MIF: each MID row goes to the entities of its object (both parts of a
-    ' Pline MULTIPLE), after the entities the list already held.
+    ' Pline MULTIPLE), after the entities the list already held; an object of no geometry keeps
+    ' its row.
     <Fact>
     Public Sub MapFileImport_MidRowsGoToTheirObjects()
         Dim MifFil = TmpFile(".mif")
-        File.WriteAllText(MifFil, "Columns 1" & vbLf & "  NAME Char(5)" & vbLf & "Data" & vbLf & "Pline Multiple 2" & vbLf & "2" & vbLf & "0 0" & vbLf & "10 0" & vbLf & "2" & vbLf & "0 5" & vbLf & "10 5" & vbLf & "Line 0 10 10 10" & vbLf)
-        File.WriteAllText(Path.ChangeExtension(MifFil, ".mid"), """A""" & vbLf & """B""" & vbLf)
+        File.WriteAllText(MifFil, "Columns 1" & vbLf & "  NAME Char(5)" & vbLf & "Data" & vbLf & "Pline Multiple 2" & vbLf & "2" & vbLf & "0 0" & vbLf & "10 0" & vbLf & "2" & vbLf & "0 5" & vbLf & "10 5" & vbLf & "none" & vbLf & "Line 0 10 10 10" & vbLf)
+        File.WriteAllText(Path.ChangeExtension(MifFil, ".mid"), """A""" & vbLf & """X""" & vbLf & """B""" & vbLf)
         Dim InpMap As New TorneTix.MapFile With {.Entities = New List(Of Entity) From {New Line(New Point3d(0, 0, 0), New Point3d(1, 0, 0))}}
         RunJob(Sub() InpMap.Import(MifFil))
         Assert.Equal({"", "A", "A", "B"}, InpMap.Entities.Select(Function(e) String.Join(",", TorneTix.SupExtEntity.GetExtended(e, "DSMW_XDATA").Values)))

@@ -1339,6 +1339,9 @@ Partial Public Class MapFile
                                         CurPnt.ColorIndex = 256
                                         ObjIdx.Add(_EntLst.Count)
                                         _EntLst.Add(CurPnt)
+                                    Case "NONE", "TEXT", "ARC", "RECT", "ROUNDRECT", "ELLIPSE", "MULTIPOINT"
+                                        ' --- Objects not drawn still own their MID row, with no entities
+                                        ObjIdx.Add(_EntLst.Count)
                                     Case "PLINE", "REGION"
                                         Dim PlineQty As Integer = 1
                                         Dim RndPntQty As Integer = -1
