@@ -440,25 +440,17 @@ Public Class MapFileAndSurfaceDesignCommandTests
         Assert.Equal(10.0, Assert.IsType(Of Polyline)(InpMap.Entities.Single()).Length, 6)
     End Sub
 
-    ' MapFile.Import GPX: a waypoint with two links is read, keeping its other elements.
+    ' MapFile.Import GPX: a waypoint with two links is read, keeping its other elements, and a
+    ' track segment with an extensions element, as MapFile.Export writes one, gives its line.
     <Fact>
-    Public Sub MapFileImport_GpxWaypointWithTwoLinksIsRead()
+    Public Sub MapFileImport_GpxWaypointWithTwoLinksAndTrackExtensionsAreRead()
         Dim GpxFil = TmpFile(".gpx")
-        File.WriteAllText(GpxFil, "<gpx xmlns='http://www.topografix.com/GPX/1/1'><wpt lat='45' lon='15'><name>Well</name><link href='a'/><link href='b'/></wpt></gpx>")
+        File.WriteAllText(GpxFil, "<gpx xmlns='http://www.topografix.com/GPX/1/1'><wpt lat='45' lon='15'><name>Well</name><link href='a'/><link href='b'/></wpt>" &
+                          "<trk><trkseg><trkpt lat='45' lon='15'/><trkpt lat='45' lon='16'/><extensions><A>1</A></extensions></trkseg></trk></gpx>")
         Dim InpMap As New TorneTix.MapFile
         RunJob(Sub() InpMap.Import(GpxFil))
-        Assert.Equal("Well", TorneTix.SupExtEntity.GetExtended(InpMap.Entities.Single(), "DSMW_XDATA")("name"))
-    End Sub
-
-    ' MapFile.Import GPX: a track segment with an extensions element, as MapFile.Export writes
-    ' one, gives its line.
-    <Fact>
-    Public Sub MapFileImport_GpxTrackSegmentExtensionsAreNoPoint()
-        Dim GpxFil = TmpFile(".gpx")
-        File.WriteAllText(GpxFil, "<gpx><trk><trkseg><trkpt lat='45' lon='15'/><trkpt lat='45' lon='16'/><extensions><A>1</A></extensions></trkseg></trk></gpx>")
-        Dim InpMap As New TorneTix.MapFile
-        RunJob(Sub() InpMap.Import(GpxFil))
-        Assert.Equal(1.0, Assert.IsType(Of Polyline)(InpMap.Entities.Single()).Length, 6)
+        Assert.Equal("Well", TorneTix.SupExtEntity.GetExtended(InpMap.Entities.Single(Function(Ent) Not TypeOf Ent Is Polyline), "DSMW_XDATA")("name"))
+        Assert.Equal(1.0, InpMap.Entities.OfType(Of Polyline).Single().Length, 6)
     End Sub
 
     ' MapFile.Import KML: a placemark whose ExtendedData repeats its name as a NAME field is read.
