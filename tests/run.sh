@@ -15,7 +15,8 @@ rm -rf tests/results && mkdir -p tests/results
 export HOME=$(mktemp -d)
 for cls in $(sed -n 's/^Public Class \([A-Za-z0-9]*Tests\)\b.*/\1/p' tests/*.vb | sort -u); do
   for try in 1 2; do
-    timeout 300 mono "$runner" tests/bin/Debug/TorneTix.Tests.dll -noshadow -parallel none \
+    # A Mono stuck in its own crash report ignores the stop signal and is killed 10 s later.
+    timeout -k 10 300 mono "$runner" tests/bin/Debug/TorneTix.Tests.dll -noshadow -parallel none \
       -json -class "TorneTix.Tests.$cls" > "tests/results/$cls.log" 2>&1 || true
     # Mono's file dialogs end their own threads at times: a class that stopped early runs once more.
     grep -q '"message":"testCollectionFinished"' "tests/results/$cls.log" && break
